@@ -1,6 +1,5 @@
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Config.My.Resources
-Imports GaldeLio.MyriadRemote6.Config.My.Resources
 Imports System.Security.AccessControl
 Imports System.Security.Cryptography
 

@@ -1,0 +1,17 @@
+' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): invariant-culture
+' text conversion used when numbers go into commands, URLs and files.
+Imports System.Globalization
+Imports System.Runtime.CompilerServices
+
+Namespace GaldeLio.Common6
+
+    Public Module InvariantExtensions
+
+        <Extension>
+        Public Function ToInvariantString(value As Integer) As String
+            Return value.ToString(CultureInfo.InvariantCulture)
+        End Function
+
+    End Module
+
+End Namespace

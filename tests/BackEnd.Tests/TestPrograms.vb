@@ -1,0 +1,34 @@
+Imports System.IO
+
+''' <summary>Starts a part's program from the test output folder, as its users would, with a netsh
+''' stand-in first on PATH that records each command it is handed.</summary>
+Public Module TestPrograms
+
+    Public Class ProgramRun
+        Public Property ExitCode As Integer
+        Public Property Output As String
+        Public Property NetshCommands As String()
+    End Class
+
+    Public Function Run(exeName As String, arguments As String) As ProgramRun
+        Dim folder = Path.Combine(Path.GetTempPath(), "backend-tests-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim log = Path.Combine(folder, "netsh.log")
+        Dim netsh = Path.Combine(folder, "netsh")
+        File.WriteAllText(netsh, "#!/bin/sh" & vbLf & "echo ""$*"" >> """ & log & """" & vbLf)
+        Process.Start("chmod", "+x """ & netsh & """").WaitForExit()
+
+        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exeName)
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & arguments) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True}
+        info.EnvironmentVariables("PATH") = folder & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH")
+        Using p = Process.Start(info)
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return New ProgramRun With {
+                .ExitCode = p.ExitCode, .Output = output,
+                .NetshCommands = If(File.Exists(log), File.ReadAllLines(log), New String() {})}
+        End Using
+    End Function
+
+End Module

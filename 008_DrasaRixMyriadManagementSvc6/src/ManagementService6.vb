@@ -9,7 +9,6 @@ Imports DrasaRix.MyriadManagementSvc6.My.Resources
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
-Imports DrasaRix.MyriadManagementSvc6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections
@@ -286,7 +285,7 @@ Public Class ManagementService6
 
     With ServiceSettings
       Dim argStr As New List(Of String)
-      Select Case DebugMode
+      Select Case ___BRDebug.DebugMode
         Case DebugMode.Debug : argStr.Add("/Debug")
         Case DebugMode.Max : argStr.Add("/DebugMax")
       End Select

@@ -219,10 +219,10 @@ Public Class MainWindow
         InitializeComponent()
     End Sub
 
-    Private Sub ApplicationConnection_MouseDown(sender As FrameworkElement, e As Input.MouseButtonEventArgs)
-        ' Only a PlayoutServiceApplicationConnection data context responds. Any other sender or
-        ' context makes the click do nothing.
-        Dim Connection = TryCast(sender?.DataContext, PlayoutServiceApplicationConnection)
+    Private Sub ApplicationConnection_MouseDown(sender As Object, e As Input.MouseButtonEventArgs)
+        ' Each tile's data context is its connection, whose own ApplicationClicked answers the
+        ' click (the remote program for playout, the site for RES). Any other context does nothing.
+        Dim Connection = TryCast(TryCast(sender, FrameworkElement)?.DataContext, ApplicationConnectionBase)
         Connection?.ApplicationClickedCommand.Execute()
     End Sub
 
@@ -254,7 +254,7 @@ Public Class MainWindow
             Me.MonitorSettings = MonitorSettings
 
             'Restart
-            Await Task.Run(Async Function() Await LoadDisplayAsync())
+            Await Task.Run(Function() LoadDisplayAsync())
         End If
 
     End Sub
@@ -263,7 +263,7 @@ Public Class MainWindow
         HelperWpf.SetFrameworkElementCulture(Me)
         ' Task.Run keeps the UI thread free while connections start. UI work inside
         ' LoadDisplayAsync goes through DispatchService.
-        Await Task.Run(Async Function() Await LoadDisplayAsync())
+        Await Task.Run(Function() LoadDisplayAsync())
     End Sub
 
     Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed

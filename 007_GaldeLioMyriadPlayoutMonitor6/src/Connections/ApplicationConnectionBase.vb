@@ -3,7 +3,6 @@ Imports System.Net.Http
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadPlayoutMonitor6.My.Resources
-Imports GaldeLio.MyriadPlayoutMonitor6.My.Resources
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports System.Timers

@@ -1,0 +1,39 @@
+' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): its debug-log
+' module, which the parts call by this name. It writes plain debug lines and nothing more.
+Namespace GaldeLio.Common6
+
+    Public Enum DebugMode
+        Info
+        Verbose
+        Debug
+        Max
+        Details
+    End Enum
+
+    Public Enum DebugIndent
+        None
+    End Enum
+
+    Partial Public Module ___BRDebug
+
+        Public Sub Append(message As String, mode As DebugMode, indent As DebugIndent)
+            Debug.WriteLine($"{mode}: {message}")
+        End Sub
+
+        Public Sub EnterMethod(Optional message As String = "")
+            Debug.WriteLine($"Enter {message}")
+        End Sub
+
+        Public Sub ExitMethod(Optional message As String = "")
+            Debug.WriteLine($"Exit {message}")
+        End Sub
+
+        ''' <summary>Logs the error; the silent flag only matters to the real library's message box.</summary>
+        Public Function ReportError(message As String, ex As Exception, silent As Boolean) As String
+            Debug.WriteLine($"Error: {message}: {ex?.Message}")
+            Return message
+        End Function
+
+    End Module
+
+End Namespace

@@ -1,0 +1,69 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' playout database types that the status monitor (part 007) reads back from the programs' Web
+' APIs (queue modes, on-air status, the current log item, scheduled task records). Plain data.
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class DbCoreShared
+
+        Public Enum QaeModeEnum
+            Unknown
+            Auto
+            Standby
+        End Enum
+
+    End Class
+
+    Partial Public Class OnAirControl
+
+        Public Enum StatusEnum
+            [Error]
+        End Enum
+
+    End Class
+
+    ''' <summary>An item of a station's log (playlist).</summary>
+    Partial Public Class LogItem
+
+        Public Property ItemTitle As String
+        Public Property ItemSubTitle As String
+        Public Property MediaItem As MediaItem
+
+    End Class
+
+    ''' <summary>A media item (only its images are read here).</summary>
+    Partial Public Class MediaItem
+
+        Public Property ImageLocations As New List(Of ImageLocation)
+
+    End Class
+
+    Partial Public Class ImageLocation
+
+        Public Property Location As String
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    ''' <summary>A scheduled Myriad task, as the management service lists it.</summary>
+    Partial Public Class MyriadTaskInfo
+
+        Public Property Reference As Integer
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.My.Resources
+
+    ''' <summary>The library's own texts; each value is the plain words of its name.</summary>
+    Partial Public Class DatabaseResources
+
+        Public Shared ReadOnly Property MustEnterComputerNameIPAddressForMyriadPlayoutText As String = "Must enter computer name IP address for Myriad playout"
+        Public Shared ReadOnly Property MustEnterOpenAPIKeyToReadInfoFromRESText As String = "Must enter open API key to read info from RES"
+
+    End Class
+
+End Namespace

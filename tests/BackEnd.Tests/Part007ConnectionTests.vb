@@ -96,6 +96,47 @@ Public Class Part007ConnectionTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The remote edit server answers on https (port 6947), which has no certificate here, so its
+    ''' status is handed to the connection's own processing with a base address on this server.
+    ''' </summary>
+    <Fact>
+    Public Sub ResConnectionReadsSessionsAndAsksForTheSiteNameUntilItHasOne()
+        Using api As New LocalApi("/BrMyriadRES/v6/api/")
+            api.Answer("Session/GetSessions", "[{},{}]")
+            api.Answer("Application/GetAnywhereSiteName", "{""Result"":""""}")
+            Dim connection As New ResConnectionOnLocalApi(New ApplicationConnectionSettings(ApplicationTypeEnum.RES, "127.0.0.1"))
+            Dim baseUrl = "http://127.0.0.1:9180/BrMyriadRES/v6/api/"
+
+            connection.ProcessStatusAsync(baseUrl, "{""CurrentConnectionsCount"":2}").Wait()
+            Assert.Equal(ConnectionStatusEnum.OK, connection.ConnectionStatus)
+            Assert.Equal(2, DirectCast(connection.ResApplicationStatus, MyriadResApplicationStatus).CurrentConnectionsCount)
+            Assert.Equal(2, connection.Sessions.Count)
+            Assert.Null(connection.StationName)
+
+            api.Answer("Application/GetAnywhereSiteName", "{""Result"":""abc""}")
+            connection.ProcessStatusAsync(baseUrl, "{}").Wait()
+            connection.ProcessStatusAsync(baseUrl, "{}").Wait()
+            Assert.Equal("abc.myriadanywhere.com", connection.StationName)
+            Assert.Equal(2, api.Requests.Where(Function(r) r.StartsWith("GET Application/GetAnywhereSiteName")).Count())
+            Assert.Equal(3, api.Requests.Where(Function(r) r.StartsWith("GET Session/GetSessions")).Count())
+        End Using
+    End Sub
+
+    Private NotInheritable Class ResConnectionOnLocalApi
+        Inherits ResApplicationConnection
+
+        Public Sub New(settings As ApplicationConnectionSettings)
+            MyBase.New(settings)
+            _HttpClient = GaldeLio.Common6.HttpController.Instance
+        End Sub
+
+        Public Function ProcessStatusAsync(baseUrl As String, statusJson As String) As Task
+            Return DoProcessAppStatusStringWorkAsync(baseUrl, statusJson)
+        End Function
+
+    End Class
+
     Private Shared Sub ServeManagementService(api As LocalApi, enableManualStart As Boolean)
         api.Answer("Application/GetVersion", "{""Result"":{""FileVersion"":""6.1.0.0""}}")
         api.Answer("Application/GetStatus", "{}")

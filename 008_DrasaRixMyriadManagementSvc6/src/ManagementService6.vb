@@ -117,8 +117,9 @@ Public Class ManagementService6
 #Region "Load Service profile"
 
     ServiceSettings = New ManagementServiceSettings
-    ' LoadProfile returns Nothing when the profile cannot be read.
-    If ServiceSettings.LoadProfile(ProfileName) Is Nothing Then
+    ' LoadProfile reports a profile folder or settings file it cannot read with a fail message. A
+    ' missing file only reads as False, and the defaults are used.
+    If ServiceSettings.LoadProfile(ProfileName).FailOrExceptionMessage() > "" Then
       LogStartupFailed(String.Format(DatabaseResources.CouldntLoadSettings0Text, ProfileName))
       [Stop]()
       Environment.[Exit](-1)

@@ -25,7 +25,7 @@ Public Class Part008ServiceRun
     Private ReadOnly _Output As New Text.StringBuilder
 
     ''' <summary>Starts the service with a profile whose settings choose the daemons, and waits until its API answers (or it exits).</summary>
-    Public Sub New(withInitialDatabase As Boolean, extraArguments As String)
+    Public Sub New(withInitialDatabase As Boolean, extraArguments As String, Optional settingsFileText As String = Nothing)
         Dim settings As New ManagementServiceSettings
         settings.LoadProfile(ProfileName)
         ProfileFolder = Path.GetDirectoryName(settings.GetSettingsFilename())
@@ -37,6 +37,7 @@ Public Class Part008ServiceRun
         settings.StartOcpDaemon = True
         settings.OcpStationIds = New List(Of Integer) From {3, 5}
         settings.SaveProfile()
+        If settingsFileText IsNot Nothing Then File.WriteAllText(settings.GetSettingsFilename(), settingsFileText)
 
         Dim appFolder = Path.Combine(Folder, "app")
         Directory.CreateDirectory(appFolder)
@@ -218,6 +219,17 @@ Public Class Part008StartupFailureTests
             Assert.NotEqual(0, exitCode.Value)
             Assert.Contains("Could not determine which myriad database to open from", service.Output)
             Assert.Empty(service.DaemonArguments("MyriadPlayout"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartupEndsWhenTheProfilesSettingsFileCannotBeRead()
+        Using service As New Part008ServiceRun(withInitialDatabase:=True, extraArguments:="", settingsFileText:="<serviceSettings><startup>")
+            Dim exitCode = service.WaitForExit(30)
+
+            Assert.NotNull(exitCode)
+            Assert.NotEqual(0, exitCode.Value)
+            Assert.Contains($"Couldnt load settings {service.ProfileName}", service.Output)
         End Using
     End Sub
 

@@ -489,7 +489,7 @@ Partial Public Class Application : Inherits System.Windows.Application
         ' Received messages are not sent again, so a message from the topic is not echoed back;
         ' nothing is sent while the engine has no messaging provider.
         If sender Is Nothing OrElse e.IsReceivedMessage OrElse ImporterEngine?.AzureMessagingProvider Is Nothing Then Exit Sub
-        Dim topicStructure = New TopicStructure(TopicStructure.TopicEnum.MediaWatch)
+        Dim topicStructure As New TopicStructure(TopicStructure.TopicEnum.MediaWatch)
         Dim message = New MediaActionMessage() With {.e = e}
         Await ImporterEngine.AzureMessagingProvider.SendTopicMessageAsync(topicStructure, message)
     End Sub

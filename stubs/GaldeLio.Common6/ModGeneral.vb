@@ -2,7 +2,7 @@
 ' that the parts call, doing their work for real.
 Namespace GaldeLio.Common6
 
-    Public Module ModGeneral
+    Partial Public Module ModGeneral
 
         ''' <summary>Value of the first argument of the form "name=value" (name matched ignoring case); "" when absent.</summary>
         Public Function GetArgStringSection(args() As String, name As String) As String

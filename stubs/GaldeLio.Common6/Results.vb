@@ -3,7 +3,7 @@
 Namespace GaldeLio.Common6
 
     ''' <summary>What every result carries: success, an error message and the exception, if any.</summary>
-    Public MustInherit Class ResultBase
+    Partial Public MustInherit Class ResultBase
 
         Public Property Success As Boolean
         Public Property ErrorMessage As String = ""
@@ -31,7 +31,7 @@ Namespace GaldeLio.Common6
 
     End Class
 
-    Public Class BooleanResult
+    Partial Public Class BooleanResult
         Inherits ResultBase
 
         Public Sub New()

@@ -97,7 +97,7 @@ Public Class Part008ServiceRun
     Public Function DaemonArguments(daemonFolder As String) As String()
         Dim file = Path.Combine(Folder, "Myriad Daemons", daemonFolder, "args.txt")
         Dim deadline = Date.UtcNow.AddSeconds(10)
-        While Not IO.File.Exists(file) AndAlso Date.UtcNow < deadline
+        While Not IO.File.Exists(file) AndAlso Date.UtcNow < deadline AndAlso Not _Process.HasExited
             Threading.Thread.Sleep(100)
         End While
         Return If(IO.File.Exists(file), IO.File.ReadAllLines(file), New String() {})

@@ -24,7 +24,7 @@ Namespace Microsoft.Owin.Hosting
         Private Sub New()
         End Sub
 
-        ''' <summary>Runs TStartup.Configuration(app) and serves url. A listener that cannot start throws a TargetInvocationException whose InnerException is the HttpListenerException, as the OWIN host does.</summary>
+        ''' <summary>Runs TStartup.Configuration(app) and serves url. A listener that cannot start throws a TargetInvocationException whose InnerException is the listener's exception (an HttpListenerException when the address is refused), as the OWIN host does.</summary>
         Public Shared Function Start(Of TStartup)(url As String) As IDisposable
             Dim builder As New AppBuilder
             builder.Properties("host.Addresses") = url
@@ -40,7 +40,7 @@ Namespace Microsoft.Owin.Hosting
             Dim host As New ListenerHost(url, builder)
             Try
                 host.Start()
-            Catch ex As HttpListenerException
+            Catch ex As Exception
                 host.Dispose()
                 Throw New TargetInvocationException(ex)
             End Try

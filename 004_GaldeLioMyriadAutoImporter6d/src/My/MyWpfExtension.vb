@@ -11,32 +11,32 @@ Namespace My
         Private ReadOnly s_Log As New ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Logging.Log)
 
         ''' <summary>The application object of the running program.</summary>
-        <Global.System.Diagnostics.DebuggerHidden()>
         Friend ReadOnly Property Application() As Application
+            <Global.System.Diagnostics.DebuggerHidden()>
             Get
                 Return CType(Global.System.Windows.Application.Current, Application)
             End Get
         End Property
 
         ''' <summary>Information about the host computer.</summary>
-        <Global.System.Diagnostics.DebuggerHidden()>
         Friend ReadOnly Property Computer() As Global.Microsoft.VisualBasic.Devices.Computer
+            <Global.System.Diagnostics.DebuggerHidden()>
             Get
                 Return s_Computer.GetInstance()
             End Get
         End Property
 
         ''' <summary>The current user.</summary>
-        <Global.System.Diagnostics.DebuggerHidden()>
         Friend ReadOnly Property User() As Global.Microsoft.VisualBasic.ApplicationServices.User
+            <Global.System.Diagnostics.DebuggerHidden()>
             Get
                 Return s_User.GetInstance()
             End Get
         End Property
 
         ''' <summary>The application log.</summary>
-        <Global.System.Diagnostics.DebuggerHidden()>
         Friend ReadOnly Property Log() As Global.Microsoft.VisualBasic.Logging.Log
+            <Global.System.Diagnostics.DebuggerHidden()>
             Get
                 Return s_Log.GetInstance()
             End Get
@@ -50,7 +50,6 @@ Partial Class Application
     Inherits Global.System.Windows.Application
 
     ''' <summary>Information about the program's assembly (title, version, ...).</summary>
-    <Global.System.Diagnostics.DebuggerHidden()>
     <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Advanced)>
     Friend ReadOnly Property Info() As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
         <Global.System.Diagnostics.DebuggerHidden()>

@@ -56,8 +56,16 @@ Namespace System.Windows
             Shutdown(0)
         End Sub
 
-        ''' <summary>Raises Exit with the code.</summary>
+        Private _IsShuttingDown As Boolean
+
+        ''' <summary>
+        ''' Raises Exit with the code, which becomes the process's exit code. As in WPF, once shutdown
+        ''' has begun, further calls (from Exit's handlers) change nothing.
+        ''' </summary>
         Public Sub Shutdown(exitCode As Integer)
+            If _IsShuttingDown Then Exit Sub
+            _IsShuttingDown = True
+            Environment.ExitCode = exitCode
             RaiseEvent [Exit](Me, New ExitEventArgs(exitCode))
         End Sub
 

@@ -20,6 +20,7 @@ Imports Xunit
 ''' My.Application, so the tests make the part's Application object as its start does.
 ''' </summary>
 Public Class Part004AutoImporterTests
+    Implements IDisposable
 
     Private Const WriteKey As String = "part004-write-key"
     Private Const LocationId As Integer = 7
@@ -56,6 +57,56 @@ Public Class Part004AutoImporterTests
         Return New ImporterGroup(database) With {.GroupName = name, .IsEnabled = enabled, .LocationId = locationId,
                                                  .Settings = New GroupSettings With {.FileSourcePath = "C:\Import\" & name}}
     End Function
+
+    Private ReadOnly _ProgramHomes As New List(Of String)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each home In _ProgramHomes.Where(Function(h) IO.Directory.Exists(h))
+            IO.Directory.Delete(home, True)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Runs the program (its WPF host on the test runs' WPF stand-in) with its own data folder, and
+    ''' answers its exit code, its console output and that folder.
+    ''' </summary>
+    Private Function RunProgram(arguments As String) As Tuple(Of Integer, String, String)
+        Dim home = IO.Path.Combine(IO.Path.GetTempPath(), "part004-" & Guid.NewGuid().ToString("N"))
+        _ProgramHomes.Add(home)
+        Dim info As New ProcessStartInfo("mono", $"""{IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MyriadAutoImporter6d.exe")}"" {arguments}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True}
+        info.EnvironmentVariables("HOME") = home
+        info.EnvironmentVariables("XDG_DATA_HOME") = IO.Path.Combine(home, ".local", "share")
+        Using p = Process.Start(info)
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return Tuple.Create(p.ExitCode, output, IO.Path.Combine(home, ".local", "share", "GaldeLio", "Myriad v6"))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StartOpensTheNamedDatabaseAndEndsAtTheLicenceCheck()
+        Dim run = RunProgram("/Profile=Studio /Database=Myriad")
+
+        ' 59: DatabaseOpenFailed, the code for "no station has the AutoImporter feature enabled".
+        Assert.Equal(59, run.Item1)
+        Assert.Contains("Opening database Myriad...", run.Item2)
+        Assert.Contains("Auto importer not enabled in any station enablers for this database", run.Item2)
+        Assert.DoesNotContain("Found enabled importer groups", run.Item2)
+        ' The refused database is not kept as the one to open next time.
+        Dim settings = XDocument.Load(IO.Path.Combine(run.Item3, "Studio", "AutoImporterSettings.xml"))
+        Assert.Equal("", settings.Root.Element("startup").Element("initialDatabase").Value)
+    End Sub
+
+    <Fact>
+    Public Sub StartWithoutADatabaseNamedOrSavedEndsBeforeOpeningOne()
+        Dim run = RunProgram("/Profile=Studio")
+
+        ' 52: NoDatabaseSelected; the stand-in server lists no playout database to fall back on.
+        Assert.Equal(52, run.Item1)
+        Assert.Contains("No database specified, could not determine correct database", run.Item2)
+        Assert.DoesNotContain("Opening database", run.Item2)
+    End Sub
 
     <Fact>
     Public Sub FirstLoadWritesTheSixDefaultGroupsDisabledAndOnlyOnce()

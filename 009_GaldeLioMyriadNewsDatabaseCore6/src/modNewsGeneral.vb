@@ -75,13 +75,13 @@ Module modNewsGeneral
     ''' then recurses into each child. The rows must form a tree, since a parent chain that loops
     ''' back would recurse without end.
     ''' </summary>
-    Public Sub FillCategoriesFromDataTableEx(dt As DataTable, ByRef root As Database.Category, indentLevel As Integer, sortChildren As Boolean)
-        Dim row As DataRow, category As Database.Category
+    Public Sub FillCategoriesFromDataTableEx(dt As DataTable, ByRef root As News.Database.Category, indentLevel As Integer, sortChildren As Boolean)
+        Dim row As DataRow, category As News.Database.Category
         Dim parentReference As Integer = root.Reference
 
         For Each row In (From d As DataRow In dt.Rows
                          Where d("ParentItemNumber") = parentReference).OrderBy(Function(d) d("SortKey")).ToList
-            category = New Database.Category
+            category = New News.Database.Category
             category.Reference = row("ItemNumber")
             category.ParentReference = row("ParentItemNumber")
             category.ParentCategory = root.Reference
@@ -102,10 +102,10 @@ Module modNewsGeneral
             ' A parent with SortKey 1 has its children re-sorted by Description, ignoring case,
             ' after every add. This replaces the SortKey order.
             If root.SortKey = 1 Then
-                Dim temp As List(Of Database.Category)
+                Dim temp As List(Of News.Database.Category)
                 temp = root.Categories.ToList
 
-                temp.Sort(Function(a As Database.Category, b As Database.Category) _
+                temp.Sort(Function(a As News.Database.Category, b As News.Database.Category) _
                 String.Compare(a.Description, b.Description, True))
                 root.Categories = temp
             End If

@@ -12,7 +12,7 @@ Partial Public Class NewsDatabase
 	''' Loads one bulletin and its items in Position order, filling in story details for story
 	''' items. A missing bulletin gives a result with no value and the not-found text.
 	''' </summary>
-	Public Async Function ReadBulletinAsync(reference As Integer) As Task(Of ObjectResult(Of Bulletin))
+	Public Async Function ReadBulletinAsync(reference As Integer) As Task(Of ObjectResult(Of Bulletin)) Implements News.Database.INewsDatabase.ReadBulletinAsync
 
 		Dim rVal As ObjectResult(Of Bulletin)
 

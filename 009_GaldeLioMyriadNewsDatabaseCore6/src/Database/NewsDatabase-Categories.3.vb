@@ -2,7 +2,6 @@ Imports System.Data.SqlClient
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.News.Database
 Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
-Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
 
 Namespace Database
 
@@ -10,7 +9,7 @@ Namespace Database
         Implements INewsDatabase
 
 
-        Public Async Function WriteCategoriesAsync(catType As CategoryTypeEnum, categories As List(Of Database.Category)) As Task(Of BooleanResult) Implements INewsDatabase.WriteCategoriesAsync
+        Public Async Function WriteCategoriesAsync(catType As CategoryTypeEnum, categories As List(Of Category)) As Task(Of BooleanResult) Implements INewsDatabase.WriteCategoriesAsync
 
             ' Only these three types are accepted. The type also names the table that
             ' ReadCategoriesAsync reads, so any other value is refused before the database is
@@ -55,25 +54,25 @@ Namespace Database
 
         End Function
 
-        Public Async Function ReadStoryCategoriesAsync() As Task(Of ObjectResult(Of List(Of Database.Category))) Implements INewsDatabase.ReadStoryCategoriesAsync
+        Public Async Function ReadStoryCategoriesAsync() As Task(Of ObjectResult(Of List(Of Category))) Implements INewsDatabase.ReadStoryCategoriesAsync
             Return Await ReadCategoriesAsync(CategoryTypeEnum.Story)
         End Function
 
-        Public Async Function WriteStoryCategoriesAsync(categories As List(Of Database.Category)) As Task(Of BooleanResult) Implements INewsDatabase.WriteStoryCategoriesAsync
+        Public Async Function WriteStoryCategoriesAsync(categories As List(Of Category)) As Task(Of BooleanResult) Implements INewsDatabase.WriteStoryCategoriesAsync
             Return Await WriteCategoriesAsync(CategoryTypeEnum.Story, categories)
         End Function
 
 
-        Public Async Function ReadCategoriesAsync(catType As CategoryTypeEnum) As Task(Of ObjectResult(Of List(Of Database.Category))) Implements INewsDatabase.ReadCategoriesAsync
+        Public Async Function ReadCategoriesAsync(catType As CategoryTypeEnum) As Task(Of ObjectResult(Of List(Of Category))) Implements INewsDatabase.ReadCategoriesAsync
 
             If Not (catType = CategoryTypeEnum.Programme OrElse
                 catType = CategoryTypeEnum.Story OrElse
                 catType = CategoryTypeEnum.WorkExperience) Then
                 Append2(DebugMode.Database, "Invalid Category Type")
-                Return New ObjectResult(Of List(Of Database.Category))(Nothing, GeneralResources.InvalidCategoryTypeText)
+                Return New ObjectResult(Of List(Of Category))(Nothing, GeneralResources.InvalidCategoryTypeText)
             End If
 
-            Dim rootCategory As Database.Category
+            Dim rootCategory As Category
 
             ' This is a synthetic root with reference 0. The tree is built beneath it, and only
             ' its children are returned.
@@ -105,11 +104,11 @@ Namespace Database
                 ReportError(
                   String.Format(DatabaseResources.ReadingValueCategoriesFromTheDatabaseErrorText, catType),
                   ex.Message, True)
-                Return New ObjectResult(Of List(Of Database.Category))(ex)
+                Return New ObjectResult(Of List(Of Category))(ex)
             End Try
 
             ' This is reached only on success. An error returns early from the catch.
-            Return New ObjectResult(Of List(Of Database.Category))(rootCategory.Categories.ToList)
+            Return New ObjectResult(Of List(Of Category))(rootCategory.Categories.ToList)
 
         End Function
 

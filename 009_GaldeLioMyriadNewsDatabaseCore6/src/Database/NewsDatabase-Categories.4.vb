@@ -89,7 +89,7 @@ Namespace Database
         ''' <summary>
         ''' Available Category Icons
         ''' </summary>
-        Public Async Function GetCategoryIcons() As Task(Of ObjectResult(Of Dictionary(Of String, Byte())))
+        Public Async Function GetCategoryIcons() As Task(Of ObjectResult(Of Dictionary(Of String, Byte()))) Implements INewsDatabase.GetCategoryIcons
 
             ' This keeps the method Async although nothing is awaited.
             Await Task.CompletedTask

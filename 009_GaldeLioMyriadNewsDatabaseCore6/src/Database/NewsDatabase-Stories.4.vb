@@ -13,7 +13,6 @@ Imports GaldeLio.MyriadDatabaseCore6.News
 Imports GaldeLio.MyriadDatabaseCore6.News.Database
 Imports GaldeLio.MyriadDatabaseCore6.News.Stories
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
 Imports HtmlAgilityPack
 Imports System.Text
 Imports GaldeLio.MyriadDatabaseCore6.News.Enums

@@ -84,7 +84,7 @@ Partial Public Class NewsDatabase
     ''' </summary>
     ''' <param name="category"></param>
     ''' <returns></returns>
-    Public Async Function IsBulletinCategoryInUseAsync(ByVal category As Integer) As Task(Of BooleanResult)
+    Public Async Function IsBulletinCategoryInUseAsync(ByVal category As Integer) As Task(Of BooleanResult) Implements INewsDatabase.IsBulletinCategoryInUseAsync
         Try
             Using SQCn As SqlClient.SqlConnection = Await GetNewDbConnectionAsync()
                 ' TOP 1 is enough because only the existence of a row matters.

@@ -267,7 +267,7 @@ Namespace Database
             Me.CurrentLogin = My.User.Name
         End Sub
 
-        Public Sub CloseDatabase()
+        Public Sub CloseDatabase() Implements INewsDatabase.CloseDatabase
             ' The housekeeping timer is disposed before the database is closed, so no new ticks
             ' start once it is gone. Clearing MyriadDatabase makes a second call do nothing beyond
             ' disposing the timer again.

@@ -10,7 +10,7 @@ Partial Public Class NewsDatabase
     Implements System.ComponentModel.INotifyPropertyChanged
     Implements GaldeLio.MyriadDatabaseCore6.News.Database.INewsDatabase
 
-    Public Async Function ReadSendToLocationsAsync() As Task(Of ObjectResult(Of List(Of Global.GaldeLio.MyriadDatabaseCore6.News.SendTo.SendToLocation)))
+    Public Async Function ReadSendToLocationsAsync() As Task(Of ObjectResult(Of List(Of Global.GaldeLio.MyriadDatabaseCore6.News.SendTo.SendToLocation))) Implements News.Database.INewsDatabase.ReadSendToLocationsAsync
         Dim results As New List(Of Global.GaldeLio.MyriadDatabaseCore6.News.SendTo.SendToLocation)
         Try
 
@@ -109,7 +109,7 @@ Partial Public Class NewsDatabase
         Return results
     End Function
 
-    Public Async Function ReadBulletinCategoriesAsync() As Task(Of ObjectResult(Of List(Of Global.GaldeLio.MyriadDatabaseCore6.News.Database.Category)))
+    Public Async Function ReadBulletinCategoriesAsync() As Task(Of ObjectResult(Of List(Of Global.GaldeLio.MyriadDatabaseCore6.News.Database.Category))) Implements News.Database.INewsDatabase.ReadBulletinCategoriesAsync
         Dim catResults = Await ReadCategoriesAsync(CategoryTypeEnum.Bulletin)
         Return catResults
     End Function

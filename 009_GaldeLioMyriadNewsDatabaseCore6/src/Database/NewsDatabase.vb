@@ -387,7 +387,7 @@ Partial Public Class NewsDatabase
 		End Set
 	End Property
 
-	Public Property DatabaseSettings As NewsDatabaseSettings
+	Public Property DatabaseSettings As NewsDatabaseSettings Implements INewsDatabase.DatabaseSettings
 		Get
 			Return _DatabaseSettings
 		End Get

@@ -15,11 +15,11 @@ Imports System.Text
 
 Namespace LegacyMyriad4
     Partial Public Class MyriadNewsDatabase4
-        Inherits GaldeLio.MyriadDatabaseCore6.News.Database.INewsDatabase
+        Implements GaldeLio.MyriadDatabaseCore6.News.Database.INewsDatabase
         Implements INewsSr6
         Implements System.ComponentModel.INotifyPropertyChanged
 
-        Public Async Function WriteBulletinAsync(ByVal bulletin As GaldeLio.MyriadDatabaseCore6.News.Bulletins.Bulletin) As Task(Of GaldeLio.Common6.IntegerResult)
+        Public Async Function WriteBulletinAsync(ByVal bulletin As GaldeLio.MyriadDatabaseCore6.News.Bulletins.Bulletin) As Task(Of GaldeLio.Common6.IntegerResult) Implements INewsDatabase.WriteBulletinAsync
 
             ' A null bulletin is reported in the result with a reference of 0, not thrown.
             If bulletin Is Nothing Then Return New GaldeLio.Common6.IntegerResult(0, New ArgumentNullException(NameOf(bulletin)))
@@ -200,7 +200,7 @@ Namespace LegacyMyriad4
         ''' No transaction scope is used here. The items are deleted before their bulletin in one
         ''' batch, so no item is left pointing to a removed row.
         ''' </summary>
-        Public Async Function DeleteBulletinAsync(ByVal reference As Integer) As Task(Of GaldeLio.Common6.BooleanResult)
+        Public Async Function DeleteBulletinAsync(ByVal reference As Integer) As Task(Of GaldeLio.Common6.BooleanResult) Implements INewsDatabase.DeleteBulletinAsync
 
             Try
 

@@ -28,7 +28,7 @@ Namespace LegacyMyriad4
 
     Partial Public Class MyriadNewsDatabase4
 
-        Public Async Function ReadStoryImageAttachmentInfosAsync(storyReference As Integer) As Task(Of ObjectResult(Of List(Of String)))
+        Public Async Function ReadStoryImageAttachmentInfosAsync(storyReference As Integer) As Task(Of ObjectResult(Of List(Of String))) Implements INewsDatabase.ReadStoryImageAttachmentInfosAsync
             ' We can just make the output array filled with records as we find them
             Dim retVal As New List(Of String)
 
@@ -51,7 +51,7 @@ Namespace LegacyMyriad4
             End Try
         End Function
 
-        Public Async Function ReadStoryImageAttachmentAsync(storyReference As Integer, filename As String) As Task(Of ObjectResult(Of Byte()))
+        Public Async Function ReadStoryImageAttachmentAsync(storyReference As Integer, filename As String) As Task(Of ObjectResult(Of Byte())) Implements INewsDatabase.ReadStoryImageAttachmentAsync
             Await Task.CompletedTask
 
             Dim storyFile As String = Path.Combine(_FileLocations.News, "StoryFiles", $"{storyReference.ToInvariantString}-{filename}")
@@ -90,13 +90,13 @@ Namespace LegacyMyriad4
             Return New BooleanResult(True)
         End Function
 
-        Public Async Function GetDatabaseSettingsAsync() As Task(Of ObjectResult(Of NewsDatabaseSettings))
+        Public Async Function GetDatabaseSettingsAsync() As Task(Of ObjectResult(Of NewsDatabaseSettings)) Implements INewsDatabase.GetDatabaseSettingsAsync
             Await Task.CompletedTask
 
             Return New ObjectResult(Of NewsDatabaseSettings)(DatabaseSettings)
         End Function
 
-        Public Async Function WriteDatabaseSettingsAsync(settings As NewsDatabaseSettings) As Task(Of BooleanResult)
+        Public Async Function WriteDatabaseSettingsAsync(settings As NewsDatabaseSettings) As Task(Of BooleanResult) Implements INewsDatabase.WriteDatabaseSettingsAsync
             Try
                 ' Write the settings
                 If (Not Await WriteDatabaseSettingsInternalAsync(settings)) Then

@@ -9,7 +9,7 @@ Namespace LegacyMyriad4
 
 #Region "Functions"
 
-        Public Async Function WriteStoryCategoriesAsync(categories As List(Of Category)) As Task(Of BooleanResult)
+        Public Async Function WriteStoryCategoriesAsync(categories As List(Of Category)) As Task(Of BooleanResult) Implements INewsDatabase.WriteStoryCategoriesAsync
             ' A missing or empty list fails before a connection is opened, so nothing is written
             ' or deleted.
             If categories Is Nothing OrElse categories.Count = 0 Then Return New BooleanResult(False, New ArgumentException("categories"))

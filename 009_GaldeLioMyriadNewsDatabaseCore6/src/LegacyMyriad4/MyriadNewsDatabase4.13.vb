@@ -94,7 +94,7 @@ Partial Public Class MyriadNewsDatabase4
     ''' Reads Story Categories
     ''' </summary>
     ''' <returns></returns>
-    Public Async Function ReadStoryCategoriesAsync() As Task(Of ObjectResult(Of List(Of News.Database.Category)))
+    Public Async Function ReadStoryCategoriesAsync() As Task(Of ObjectResult(Of List(Of News.Database.Category))) Implements INewsDatabase.ReadStoryCategoriesAsync
 
         'Create root category
         Dim objRoot As New News.Database.Category With {.Description = NewsCoreShared.ROOT_CATEGORY_DESC, .IsExpanded = True}

@@ -25,7 +25,7 @@ Namespace LegacyMyriad4
 Partial Public Class MyriadNewsDatabase4
     Implements INewsDatabase, INewsSr6, INotifyPropertyChanged
 
-    Public Async Function ReadDatabaseSettingsAsync() As Task(Of ObjectResult(Of which.NewsDatabaseSettings))
+    Public Async Function ReadDatabaseSettingsAsync() As Task(Of ObjectResult(Of which.NewsDatabaseSettings)) Implements INewsDatabase.ReadDatabaseSettingsAsync
         Try
             Dim settings As which.NewsDatabaseSettings = Await ReadDatabaseSettingsInternalAsync()
             settings.HtmlTemplateFiles = ReadHtmlTemplateFiles(True)

@@ -18,7 +18,7 @@ Partial Public Class MyriadNewsDatabase4
 
 #Region "Bulletin Categories"
 
-    Public Async Function WriteBulletinCategoriesAsync(categories As List(Of Category)) As Task(Of BooleanResult)
+    Public Async Function WriteBulletinCategoriesAsync(categories As List(Of Category)) As Task(Of BooleanResult) Implements INewsDatabase.WriteBulletinCategoriesAsync
 
         ' An empty or missing list returns False before any connection is opened, so the cleanup
         ' delete never runs without a category list.

@@ -16,7 +16,7 @@ Partial Public Class MyriadNewsDatabase4
     Implements INewsDatabase, INewsSr6
 
     ''' <inheritdoc/>
-    Public Async Function PublishNewsStoryToSendToAsync(storyReference As Integer, sendToLocationId As Integer, params As SendToParams) As Task(Of BooleanResult)
+    Public Async Function PublishNewsStoryToSendToAsync(storyReference As Integer, sendToLocationId As Integer, params As SendToParams) As Task(Of BooleanResult) Implements INewsDatabase.PublishNewsStoryToSendToAsync
         ' A missing params object is replaced so that the logging call and the Publish section can
         ' read its members without a null check.
         If params Is Nothing Then

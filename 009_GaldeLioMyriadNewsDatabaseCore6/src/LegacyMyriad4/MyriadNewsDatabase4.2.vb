@@ -8,7 +8,6 @@ Imports GaldeLio.MyriadDatabaseCore6.News.Sections
 Imports GaldeLio.MyriadDatabaseCore6.News.Stories
 Imports GaldeLio.MyriadNewsDatabaseCore6.Sources
 Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
-Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
 Imports System.Data.SqlClient
 Imports System.Drawing
 Imports GaldeLio.Common6.LoggingFramework

@@ -18,7 +18,7 @@ Partial Public Class MyriadNewsDatabase4
 	''' </summary>
 	Public Delegate Sub StoryWrittenEventHandler(sender As Object, e As GaldeLio.MyriadDatabaseCore6.UnitaryEventArgs(Of GaldeLio.MyriadDatabaseCore6.News.NewsItemBase))
 
-	Public Async Function ReadNewsLocationNames() As Task(Of ObjectResult(Of List(Of String)))
+	Public Async Function ReadNewsLocationNames() As Task(Of ObjectResult(Of List(Of String))) Implements News.Database.INewsDatabase.ReadNewsLocationNames
 
 		Dim outValue As New List(Of String)
 		Try

@@ -33,7 +33,7 @@ Namespace LegacyMyriad4
 
 #Region "Attachments"
 
-		Public Async Function AddStoryImageAttachmentAsync(ByVal storyReference As Integer, ByVal filename As String, ByVal data As Byte()) As Task(Of StringResult)
+		Public Async Function AddStoryImageAttachmentAsync(ByVal storyReference As Integer, ByVal filename As String, ByVal data As Byte()) As Task(Of StringResult) Implements INewsDatabase.AddStoryImageAttachmentAsync
 			If storyReference <= 0 Then Return New StringResult(False, My.Resources.NewsResources.InvalidStoryReferenceErrorText)
 			If String.IsNullOrWhiteSpace(filename) Then Return New StringResult(False, New ArgumentNullException("filename"))
 			If data Is Nothing OrElse data.Length = 0 Then Return New StringResult("", New ArgumentException("data"))
@@ -90,7 +90,7 @@ Namespace LegacyMyriad4
 		''' Deletes the given Story and all associated data
 		''' </summary>
 		''' <param name="reference">The Story reference</param>
-		Public Async Function DeleteStoryAsync(ByVal reference As Integer) As Task(Of BooleanResult)
+		Public Async Function DeleteStoryAsync(ByVal reference As Integer) As Task(Of BooleanResult) Implements INewsDatabase.DeleteStoryAsync
 			EnterMethod2(DebugMode.Database, $"Reference: {reference}")
 			' This return sits outside the Try, so it must call ExitMethod2 itself. Later paths
 			' rely on the Finally.

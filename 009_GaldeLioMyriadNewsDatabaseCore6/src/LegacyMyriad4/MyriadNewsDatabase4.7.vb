@@ -24,7 +24,7 @@ Partial Public Class MyriadNewsDatabase4
     Implements INewsSr6, INewsDatabase, INotifyPropertyChanged
 
 
-    Public Async Function ArchiveStoryAsync(reference As Integer) As Task(Of BooleanResult)
+    Public Async Function ArchiveStoryAsync(reference As Integer) As Task(Of BooleanResult) Implements INewsDatabase.ArchiveStoryAsync
 
     ___BRDebug.EnterMethod2(, $"Reference: {reference}")
 
@@ -109,7 +109,7 @@ End Function
     ''' Opens and disposes its own connection, and returns errors instead of throwing them.
     ''' </summary>
     Public Async Function AddToEditHistoryAsync(itemType As NewsItemTypeEnum,
-        reference As Integer, historyDateUtc As Date, notes As String) As Task(Of BooleanResult)
+        reference As Integer, historyDateUtc As Date, notes As String) As Task(Of BooleanResult) Implements INewsDatabase.AddToEditHistoryAsync
 
 
         Try

@@ -96,7 +96,7 @@ Partial Public Class MyriadNewsDatabase4
     ''' Reads the summary fields of one story. When no row matches or the read fails, it returns a
     ''' StoryInfo that is blank or only partly filled, not an error.
     ''' </summary>
-    Private Async Function ReadStoryInfoAsync(reference As Integer) As Task(Of StoryInfo)
+    Private Async Function ReadStoryInfoAsync(reference As Integer) As Task(Of StoryInfo) Implements INewsDatabase.ReadStoryInfoAsync
         Dim news As New StoryInfo
         Dim command_string = "SELECT [Reference],[GUID],[Author],[ApprovedBy],[Used],[Title],[Category],[Created],[LastModified] FROM [Stories] WHERE [Reference] = @StoryRef"
         Try

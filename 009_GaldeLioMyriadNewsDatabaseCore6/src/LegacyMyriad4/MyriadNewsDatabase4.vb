@@ -17,7 +17,7 @@ Imports Microsoft.Win32
 
 Namespace LegacyMyriad4
     Partial Public Class MyriadNewsDatabase4
-        Implements Database.INewsDatabase
+        Implements INewsDatabase
         Implements INewsSr6
         Implements INotifyPropertyChanged
 
@@ -42,7 +42,7 @@ Namespace LegacyMyriad4
         Private _DatabaseDescription As DatabaseDescription
         Private _MyriadDatabase As MyriadDatabase
 
-        Public Property CurrentUser As MyriadUser
+        Public Property CurrentUser As MyriadUser Implements INewsDatabase.CurrentUser
             Get
                 Return _CurrentUser
             End Get
@@ -61,7 +61,7 @@ Namespace LegacyMyriad4
 
 #Region "Properties"
 
-        Public Property DatabaseSettings As NewsDatabaseSettings Implements Database.INewsDatabase.DatabaseSettings
+        Public Property DatabaseSettings As NewsDatabaseSettings Implements INewsDatabase.DatabaseSettings
             Get
                 Return _DatabaseSettings
             End Get
@@ -73,7 +73,7 @@ Namespace LegacyMyriad4
             End Set
         End Property
 
-        Public Property DatabaseDescription As DatabaseDescription Implements Database.INewsDatabase.DatabaseDescription
+        Public Property DatabaseDescription As DatabaseDescription Implements INewsDatabase.DatabaseDescription
             Get
                 Return _DatabaseDescription
             End Get
@@ -85,7 +85,7 @@ Namespace LegacyMyriad4
             End Set
         End Property
 
-        Public Property MyriadDatabase As MyriadDatabase Implements Database.INewsDatabase.MyriadReadDatabase
+        Public Property MyriadDatabase As MyriadDatabase Implements INewsDatabase.MyriadDatabase
             Get
                 Return _MyriadDatabase
             End Get
@@ -106,7 +106,7 @@ Namespace LegacyMyriad4
         ''' Each setter raises PropertyChanged. Categories, send-to locations and icons are not
         ''' cleared here.
         ''' </summary>
-        Public Sub CloseDatabase() Implements Database.INewsDatabase.CloseDatabase
+        Public Sub CloseDatabase() Implements INewsDatabase.CloseDatabase
             MyriadDatabase = Nothing
             DatabaseSettings = Nothing
             DatabaseDescription = Nothing
@@ -120,7 +120,7 @@ Namespace LegacyMyriad4
         ''' categoryOut is left unchanged when nothing matches.
         ''' </summary>
         Private Sub FindCategory(reference As Integer, category As Category,
-                                 ByRef categoryOut As Category)
+                                 ByRef categoryOut As Category) Implements INewsDatabase.FindCategory
             If category.Reference = reference Then
                 categoryOut = category
                 Exit Sub
@@ -150,7 +150,7 @@ Namespace LegacyMyriad4
             _FileLocations = fileLocations
         End Sub
 
-        Public Function GetNewStory() As ObjectResult(Of Story) Implements Database.INewsDatabase.GetNewStory
+        Public Function GetNewStory() As ObjectResult(Of Story) Implements INewsDatabase.GetNewStory
             Dim s As New Story
             With s
                 .Category = Category.NewCategory
@@ -165,7 +165,7 @@ Namespace LegacyMyriad4
             Return New ObjectResult(Of Story)(s)
         End Function
 
-        Public Function CanAutoAlterAudio(mediaId As Integer) As BooleanResult
+        Public Function CanAutoAlterAudio(mediaId As Integer) As BooleanResult Implements INewsDatabase.CanAutoAlterAudio
             Dim result As New BooleanResult
             ' With no media loaded, this returns a new BooleanResult without setting Result.
             If MyriadDatabase?.Media Is Nothing Then Return result
@@ -178,7 +178,7 @@ Namespace LegacyMyriad4
 
         End Function
 
-        Public Function AudioIsInCaptureRange(mediaId As Integer) As BooleanResult
+        Public Function AudioIsInCaptureRange(mediaId As Integer) As BooleanResult Implements INewsDatabase.AudioIsInCaptureRange
             ' Both ends are inclusive: with start 1000 and end 1999, 1000 and 1999 pass and 2000
             ' does not. DatabaseSettings must be set before calling.
             Return New BooleanResult(mediaId >= DatabaseSettings.AudioCaptureRangeStart AndAlso mediaId <= DatabaseSettings.AudioCaptureRangeEnd)
@@ -303,19 +303,19 @@ Namespace LegacyMyriad4
             Return l
         End Function
 
-        Public Function GetBulletinCategories() As ObjectResult(Of List(Of Category)) Implements Database.INewsDatabase.GetBulletinCategories
+        Public Function GetBulletinCategories() As ObjectResult(Of List(Of Category)) Implements INewsDatabase.GetBulletinCategories
             Return New ObjectResult(Of List(Of Category))(_BulletinCategories)
         End Function
 
-        Public Function GetStoryCategories() As ObjectResult(Of List(Of Category)) Implements Database.INewsDatabase.GetStoryCategories
+        Public Function GetStoryCategories() As ObjectResult(Of List(Of Category)) Implements INewsDatabase.GetStoryCategories
             Return New ObjectResult(Of List(Of Category))(_StoryCategories)
         End Function
-        Public Function GetStoryPriorities() As ObjectResult(Of List(Of Category)) Implements Database.INewsDatabase.GetStoryPriorities
+        Public Function GetStoryPriorities() As ObjectResult(Of List(Of Category)) Implements INewsDatabase.GetStoryPriorities
             Return New ObjectResult(Of List(Of Category))(_StoryPriorities)
         End Function
 
 
-        Public Function GetSendToLocations() As ObjectResult(Of List(Of SendToLocation)) Implements Database.INewsDatabase.GetSendToLocations
+        Public Function GetSendToLocations() As ObjectResult(Of List(Of SendToLocation)) Implements INewsDatabase.GetSendToLocations
             Return New ObjectResult(Of List(Of SendToLocation))(_SendToLocations)
         End Function
     End Class

@@ -1,6 +1,5 @@
 Imports System.Threading
 Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
-Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6

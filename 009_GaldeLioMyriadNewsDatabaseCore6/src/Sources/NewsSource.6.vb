@@ -13,7 +13,6 @@ Imports GaldeLio.MyriadDatabaseCore6.News.Stories
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6.Capture
 Imports GaldeLio.MyriadNewsDatabaseCore6.Converters
-Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
 Imports GaldeLio.MyriadNewsDatabaseCore6.News
 Imports GaldeLio.MyriadNewsDatabaseCore6.News.Database
 Imports GaldeLio.MyriadNewsDatabaseCore6.News.FtpUploads

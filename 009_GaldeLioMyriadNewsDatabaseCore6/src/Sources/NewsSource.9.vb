@@ -10,7 +10,6 @@ Imports GaldeLio.MyriadDatabaseCore6.News.ViewFilters
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
 Imports GaldeLio.MyriadNewsDatabaseCore6.My
-Imports GaldeLio.MyriadNewsDatabaseCore6.My.Resources
 Imports SysSql = System.Data.SqlClient
 
 Namespace Sources

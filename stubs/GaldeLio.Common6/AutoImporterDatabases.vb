@@ -11,6 +11,8 @@ Namespace GaldeLio.Common6
             Unknown
             MyriadPlayout6
             MyriadDatabase
+            News
+            MyriadNews
         End Enum
 
         Public Property DBName As String = ""

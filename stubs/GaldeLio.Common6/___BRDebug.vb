@@ -8,6 +8,14 @@ Namespace GaldeLio.Common6
         Debug
         Max
         Details
+        News
+        Database
+        Full
+        DebugModeNotice
+        Problems
+        Detail
+        Details_All
+        Trace
     End Enum
 
     Public Enum DebugIndent

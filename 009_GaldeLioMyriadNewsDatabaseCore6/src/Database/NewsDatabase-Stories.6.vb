@@ -31,21 +31,21 @@ Namespace Database
 #Region "News Stories Archive, Reinstate, Search, History etc"
 		Public Async Function ArchiveStoryAsync(reference As Integer) As Task(Of BooleanResult) _
 			Implements INewsDatabase.ArchiveStoryAsync
-			Debug("Reference: {0}", reference)
+			___BRDebug.WriteLine("Reference: {0}", reference)
 			If reference <= 0 Then
-				Debug("Invalid Story reference")
+				___BRDebug.WriteLine("Invalid Story reference")
 				Return New BooleanResult(False, NewsResources.InvalidStoryReferenceErrorText)
 			End If
 			Try
 				Dim readItem = Await ReadStoryAsync(reference)
 				If readItem?.Result Is Nothing Then
-					Debug("Failed to read story from database")
+					___BRDebug.WriteLine("Failed to read story from database")
 					Return New BooleanResult(readItem)
 				End If
 				' An already archived story returns success without moving audio or adding an edit
 				' history entry, so repeated calls are harmless.
 				If readItem.Result.Category = StoryCategoryEnum.Archive Then
-					Debug("Already in Archive Category")
+					___BRDebug.WriteLine("Already in Archive Category")
 					Return New BooleanResult(True)
 				End If
 				' The category change is only in memory until WriteStoryAsync saves it together
@@ -77,7 +77,7 @@ Namespace Database
 					Dim writeItem = Await WriteStoryAsync(readItem.Result, False)
 					' A zero result means the write failed, so no edit history entry is added.
 					If writeItem.Result = 0 Then
-						Debug("Failed to move story's audio")
+						___BRDebug.WriteLine("Failed to move story's audio")
 						Return New BooleanResult(writeItem)
 					End If
 
@@ -92,7 +92,7 @@ Namespace Database
 			Catch ex As Exception
 				Return New BooleanResult(ex)
 			Finally
-				Debug()
+				___BRDebug.WriteLine()
 			End Try
 		End Function
 

@@ -81,7 +81,7 @@ Partial Public Class NewsDatabase
     Public Async Function StoryCategoryContainsItemsAsync(category As Category) As Task(Of Boolean)
         If category Is Nothing OrElse category.Reference <= 0 Then Return False
 
-        Using DebugMode(True, TraceCaller:=NameOf(StoryCategoryContainsItemsAsync))
+        Using New DebugFunction(BRDebug, NameOf(StoryCategoryContainsItemsAsync))
 
             Try
 

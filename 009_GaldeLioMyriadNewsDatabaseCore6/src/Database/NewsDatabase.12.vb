@@ -25,7 +25,7 @@ Partial Public Class NewsDatabase
             ' Therefore we cannot delete non-edited priorities that use description and colour as a reference
 
             If priorities.Where(Function(p) p.IsEdited).Count = 0 Then
-                Append("No edited Priorities").ToDebug
+                ___BRDebug.Append("No edited Priorities")
                 Exit Try
             End If
 
@@ -75,13 +75,13 @@ Partial Public Class NewsDatabase
 
         Catch ex As Exception
 
-            DebugMode.AppendException.ToDebug(ex)
+            ___BRDebug.AppendException(ex)
 
             Return New BooleanResult(ex)
 
         Finally
 
-            EndMethod.ToDebug()
+            ___BRDebug.ExitMethod()
 
         End Try
 
@@ -176,11 +176,11 @@ Partial Public Class NewsDatabase
 
         Catch ex As Exception
 
-            DebugMode.AppendException.ToDebug(ex)
+            ___BRDebug.AppendException(ex)
 
         Finally
 
-            EndMethod.ToDebug()
+            ___BRDebug.ExitMethod()
 
         End Try
 

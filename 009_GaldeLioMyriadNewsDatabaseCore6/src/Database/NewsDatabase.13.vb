@@ -54,22 +54,22 @@ Namespace Database
         ''' If an error occurs the result is False and holds the exception.
         ''' </returns>
         Async Function WriteDatabaseSettingsAsync(settings As MyriadDatabaseCore6.News.Database.NewsDatabaseSettings) As Task(Of GaldeLio.Common6.BooleanResult) Implements MyriadDatabaseCore6.News.Database.INewsDatabase.WriteDatabaseSettingsAsync
-            DebugMode.EnterMethod()
+            ___BRDebug.EnterMethod()
             Try
                 Return Await NewsDbCoreShared.WriteDatabaseSettingsAsync(settings, Me, True)
             Catch ex As Exception
-                DebugMode.AppendException(ex)
+                ___BRDebug.AppendException(ex)
                 Return New GaldeLio.Common6.BooleanResult(False, ex)
             Finally
                 ' Runs on success and on error, so each EnterMethod entry is always matched by an
                 ' exit.
-                DebugMode.ExitMethod()
+                ___BRDebug.ExitMethod()
             End Try
         End Function
 
 
         Async Function ReadStoryPrioritiesAsync() As Task(Of ObjectResult(Of List(Of Category))) Implements INewsDatabase.ReadStoryPrioritiesAsync
-            DebugMode.EnterMethod()
+            ___BRDebug.EnterMethod()
 
             Dim list As New List(Of Category)
             Try
@@ -102,7 +102,7 @@ Namespace Database
                 ReportError(My.Resources.NewsResources.ReadingStoryPrioritiesFromTheDatabaseErrorText, ex.Message, True)
                 Return New ObjectResult(Of List(Of Category))(ex)
             Finally
-                DebugMode.ExitMethod()
+                ___BRDebug.ExitMethod()
             End Try
 
             ' Reached only when every row converted; a failure returns from the Catch instead, so

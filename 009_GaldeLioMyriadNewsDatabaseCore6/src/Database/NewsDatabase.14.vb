@@ -160,7 +160,7 @@ Namespace Database
 
                     ' The ini path is the only thing passed to the posting application. All story
                     ' and publish data travels through that file.
-                    startParams = ModGeneral.AddStringSection2(startParams, "/params", iniFilename, "=", False, " ")
+                    startParams = AddStringSection2(startParams, "/params", iniFilename, "=", False, " ")
 
                     If ___BRDebug.DebugEnabled = True Then startParams += " /debug"
 

@@ -121,7 +121,7 @@ Partial Public Class MyriadNewsDatabase4
                                         ' application folder.
                                         Dim fullPath = Path.Combine(NewsDbCoreShared.GetLocalNewsCMSAppPath(MyriadDatabase.FileLocations.ProfileName), "MyriadNewsPost" & targetLocation.Settings.Name & ".exe")
                                         Dim args = ""
-                                        args = ModGeneral.AddStringSection2(args, "/params", fn, "=", False, " ")
+                                        args = AddStringSection2(args, "/params", fn, "=", False, " ")
                                         ' The current debug state is passed on to the posting
                                         ' program.
                                         If ___BRDebug.DebugEnabled Then

@@ -19,7 +19,23 @@ Namespace Owin
             If startupAssembly IsNot Nothing AndAlso TypeOf configuration.Services.GetAssembliesResolver() Is DefaultAssembliesResolver Then
                 configuration.Services.Replace(GetType(IAssembliesResolver), New StartupAssembliesResolver(startupAssembly))
             End If
+            ' Web API looks at every public type of those assemblies for controllers. Where a type
+            ' cannot load here (a field of a WPF type: Mono has no WPF), it is no controller.
+            If configuration.Services.GetHttpControllerTypeResolver().GetType() Is GetType(DefaultHttpControllerTypeResolver) Then
+                configuration.Services.Replace(GetType(IHttpControllerTypeResolver), New DefaultHttpControllerTypeResolver(AddressOf IsControllerType))
+            End If
             Return builder.Use(New HttpServer(configuration))
+        End Function
+
+        ''' <summary>Web API's own test for a controller type (a public, concrete IHttpController class named ...Controller), False for a type that cannot load.</summary>
+        Private Function IsControllerType(t As Type) As Boolean
+            Try
+                Return t IsNot Nothing AndAlso t.IsClass AndAlso t.IsVisible AndAlso Not t.IsAbstract AndAlso
+                    GetType(Controllers.IHttpController).IsAssignableFrom(t) AndAlso
+                    t.Name.Length > "Controller".Length AndAlso t.Name.EndsWith("Controller", StringComparison.OrdinalIgnoreCase)
+            Catch ex As Exception When TypeOf ex Is TypeLoadException OrElse TypeOf ex Is IO.FileNotFoundException OrElse TypeOf ex Is IO.FileLoadException
+                Return False
+            End Try
         End Function
 
         <Runtime.CompilerServices.Extension>

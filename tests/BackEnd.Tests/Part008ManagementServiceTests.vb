@@ -41,7 +41,7 @@ Public Class Part008ServiceRun
 
         Dim appFolder = Path.Combine(Folder, "app")
         Directory.CreateDirectory(appFolder)
-        For Each file In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory).Where(Function(f) f.EndsWith(".dll") OrElse f.EndsWith(".exe") OrElse f.EndsWith(".config"))
+        For Each file In Directory.GetFiles(ServiceBuildFolder())
             IO.File.Copy(file, Path.Combine(appFolder, Path.GetFileName(file)))
         Next
         WriteDaemon("MyriadPlayout", "MyriadPlayout6d.exe")
@@ -114,6 +114,19 @@ Public Class Part008ServiceRun
         File.WriteAllText(exe, "#!/bin/sh" & vbLf & "printf '%s\n' ""$@"" > ""$(dirname ""$0"")/args.txt""" & vbLf)
         Process.Start("chmod", $"+x ""{exe}""").WaitForExit()
     End Sub
+
+    ''' <summary>The service's own build folder (the part's src/bin/&lt;configuration&gt;), else this test folder.</summary>
+    Private Shared Function ServiceBuildFolder() As String
+        Dim testFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
+        Dim configuration = Path.GetFileName(testFolder)
+        Dim dir = New DirectoryInfo(testFolder)
+        While dir IsNot Nothing
+            Dim candidate = Path.Combine(dir.FullName, "008_DrasaRixMyriadManagementSvc6", "src", "bin", configuration)
+            If File.Exists(Path.Combine(candidate, "MyriadManagementService6.exe")) Then Return candidate
+            dir = dir.Parent
+        End While
+        Return testFolder
+    End Function
 
     Private Shared Sub WaitForFreePort()
         Dim deadline = Date.UtcNow.AddSeconds(60)

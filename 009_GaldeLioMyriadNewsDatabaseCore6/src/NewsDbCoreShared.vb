@@ -518,7 +518,7 @@ Public Class NewsDbCoreShared
 			Dim catSave = database.WriteStoryCategoriesAsync(settings.StoryCategories)
 			Dim prioritySave = database.WriteStoryPrioritiesAsync(settings.StoryPriorities)
 			Dim bullCatSave = database.WriteBulletinCategoriesAsync(settings.BulletinCategories)
-			Dim destCatSave = database.WriteCategoriesAsync(Database.CategoryTypeEnum.Destination, settings.Destinations)
+			Dim destCatSave = database.WriteCategoriesAsync(Global.GaldeLio.MyriadNewsDatabaseCore6.Database.CategoryTypeEnum.Destination, settings.Destinations)
 			Dim sendSave = database.WriteSendToLocationsAsync(settings.SendToLocations, silentMode)
 			Await Task.WhenAll(catSave, prioritySave, bullCatSave, destCatSave, sendSave)
 		End Using

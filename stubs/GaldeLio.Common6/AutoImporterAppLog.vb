@@ -13,6 +13,7 @@ Namespace GaldeLio.Common6
             System
             SoftwarePlugin
             AutoImport
+            News
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -43,6 +44,8 @@ Namespace GaldeLio.Common6
             LogFile = 1
             ErrorFile = 2
             SystemEvents = 4
+            Daily = 8
+            Append = 16
         End Enum
 
         Public Event ItemAdded(sender As AppLog, item As AppLogItemStruct)

@@ -57,6 +57,8 @@ Namespace GaldeLio.Common6
         dfYYYYMMDD
         dfYYYYMMDDHHMMSS
         dfYYYYMMDDHHMMSSFFF
+        dfYYYYMMDDHHMM
+        dfHHMM
     End Enum
 
     Partial Public Module ___BRGeneral

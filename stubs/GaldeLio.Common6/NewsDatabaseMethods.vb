@@ -12,7 +12,7 @@ Imports System.Transactions
 
 Namespace GaldeLio.Common6
 
-    Public Module DatabaseMethods
+    Partial Public Module DatabaseMethods
 
         <Flags>
         Public Enum CheckSQLDbOptionsFlags
@@ -25,7 +25,7 @@ Namespace GaldeLio.Common6
 #Region "Reading columns"
         ''' <summary>The column's value as T, or defaultValue when the column is missing, null or not convertible.</summary>
         <Extension>
-        Public Function SafeItem(Of T)(record As IDataRecord, name As String, defaultValue As T) As T
+        Public Function SafeItem(Of T)(record As IDataRecord, name As String, Optional defaultValue As T = Nothing) As T
             Try
                 Dim ordinal = record.GetOrdinal(name)
                 If record.IsDBNull(ordinal) Then Return defaultValue
@@ -35,8 +35,19 @@ Namespace GaldeLio.Common6
             End Try
         End Function
 
+        ''' <summary>The column's value, or defaultValue (Nothing when not given) when missing or null.</summary>
         <Extension>
-        Public Function SafeItem(Of T)(row As DataRow, name As String, defaultValue As T) As T
+        Public Function SafeItem(record As IDataRecord, name As String, Optional defaultValue As Object = Nothing) As Object
+            Return SafeItem(Of Object)(record, name, defaultValue)
+        End Function
+
+        <Extension>
+        Public Function SafeItem(row As DataRow, name As String, Optional defaultValue As Object = Nothing) As Object
+            Return SafeItem(Of Object)(row, name, defaultValue)
+        End Function
+
+        <Extension>
+        Public Function SafeItem(Of T)(row As DataRow, name As String, Optional defaultValue As T = Nothing) As T
             If row Is Nothing OrElse Not row.Table.Columns.Contains(name) OrElse row.IsNull(name) Then Return defaultValue
             Return ConvertValue(row(name), defaultValue)
         End Function
@@ -316,8 +327,16 @@ Namespace GaldeLio.Common6
             End Try
         End Function
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        ''' <summary>Commits the version change made under the lock (the lock is released too).</summary>
+        Public Sub CommitVersionChange()
             _transaction?.Commit()
+            _committed = True
+        End Sub
+
+        Private _committed As Boolean
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not _committed Then _transaction?.Commit()
             _conn?.Dispose()
         End Sub
 
@@ -364,8 +383,9 @@ Namespace GaldeLio.Common6
         End Function
 
         ''' <summary>The file name with characters that are not allowed replaced by "_".</summary>
-        Public Function SanitiseFilename(fileName As String) As String
-            Return ModGeneral.SanitiseString(fileName)
+        Public Function SanitiseFilename(fileName As String, Optional replacement As String = "_") As String
+            Dim invalid = IO.Path.GetInvalidFileNameChars()
+            Return String.Concat(If(fileName, "").Select(Function(c) If(invalid.Contains(c), replacement, c.ToString)))
         End Function
 
         Public Function GetApplicationProductName() As String

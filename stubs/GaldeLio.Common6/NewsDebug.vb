@@ -46,6 +46,11 @@ Namespace GaldeLio.Common6
             AppendException(ex)
         End Sub
 
+        Public Function ReportError(message As String, detail As Object, silent As Boolean) As String
+            Debug.WriteLine($"Error: {message}: {detail}")
+            Return message
+        End Function
+
         Public Function ReportError(message As String, ex As Exception, Optional silent As Boolean = True, Optional showDetails As Boolean = True) As String
             Debug.WriteLine($"Error: {message}: {ex?.Message}")
             Return message
@@ -57,6 +62,10 @@ Namespace GaldeLio.Common6
     Public Module DebugShared
 
         Public ReadOnly Property BRDebug As New DebugLogger
+
+        Public Sub AppendDebug(message As String)
+            BRDebug.Append(message)
+        End Sub
 
         <Extension>
         Public Sub AppendDebug(ex As Exception)
@@ -103,11 +112,11 @@ Namespace GaldeLio.Common6
 
     Partial Public Module ___BRDebug
 
-        Public Sub EnterMethod2(mode As DebugMode, message As String, method As String, file As String, line As Integer)
+        Public Sub EnterMethod2(mode As DebugMode, message As String, method As String, file As String, Optional line As Integer = 0)
             Debug.WriteLine($"Enter {method} {message}")
         End Sub
 
-        Public Sub ExitMethod2(mode As DebugMode, message As String, method As String, file As String, line As Integer)
+        Public Sub ExitMethod2(mode As DebugMode, message As String, method As String, file As String, Optional line As Integer = 0)
             Debug.WriteLine($"Exit {method} {message}")
         End Sub
 

@@ -27,7 +27,7 @@ Namespace GaldeLio.Common6
     Partial Public Class Metrics
 
         ''' <summary>Keeps the object whose use is measured; telemetry is not sent from here.</summary>
-        Public Class ObjectWatcher
+        Partial Public Class ObjectWatcher
 
             Public Sub New(owner As Object)
                 Me.Owner = owner

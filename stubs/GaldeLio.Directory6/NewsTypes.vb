@@ -8,4 +8,9 @@ Namespace GaldeLio.Directory6
     Partial Public Class EventItem
     End Class
 
+    ''' <summary>A person in the directory (a Myriad user is one).</summary>
+    Public Class Contact
+        Public Property LoginName As String = ""
+    End Class
+
 End Namespace

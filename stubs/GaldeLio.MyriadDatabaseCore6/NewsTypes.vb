@@ -11,13 +11,13 @@ Namespace GaldeLio.MyriadDatabaseCore6.News
         Public Property Reference As Integer
         Public Property Title As String = ""
         Public Property Category As Integer
-        Public Property CreatedDateUtc As Date
-        Public Property LastModifiedDateUtc As Date
+        Public Property CreatedDateUtc As Date?
+        Public Property LastModifiedDateUtc As Date?
         Public Property IsEdited As Boolean
     End Class
 
     Public Class EditHistoryItem
-        Public Property TimestampUtc As Date
+        Public Property TimestampUtc As Date?
         Public Property LocationName As String
         Public Property LoginName As String
         Public Property Notes As String
@@ -27,6 +27,18 @@ Namespace GaldeLio.MyriadDatabaseCore6.News
 
     ''' <summary>A font for story HTML, stored in the settings as JSON.</summary>
     Public Class HtmlFont
+        Public Sub New()
+        End Sub
+
+        Public Sub New(name As String, color As System.Windows.Media.Color, isBold As Boolean, Optional isItalic As Boolean = False, Optional isUnderline As Boolean = False, Optional size As Single = 10)
+            Me.Name = name
+            Me.Color = color
+            Me.IsBold = isBold
+            Me.IsItalic = isItalic
+            Me.IsUnderline = isUnderline
+            Me.Size = size
+        End Sub
+
         Public Property Name As String = ""
         Public Property Size As Single
         Public Property IsBold As Boolean
@@ -52,7 +64,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.News
     Public Class SearchNewsEditHistoryParams
         Public Property StartDateUtc As Date?
         Public Property EndDateUtc As Date?
-        Public Property ItemType As Enums.NewsItemTypeEnum
+        Public Property ItemType As Enums.NewsItemTypeEnum?
         Public Property LocationName As String
         Public Property LoginName As String
         Public Property Notes As String
@@ -84,6 +96,17 @@ Namespace GaldeLio.MyriadDatabaseCore6.News.Enums
         StoryItem = 10
         StoryEventAttachments = 11
         StoryFileHandler = 12
+        ''' <summary>Bulletin item kinds of a legacy (v4) database.</summary>
+        StoryOrHotTake = 1
+        Audio = 6
+        CommV = 13
+    End Enum
+
+
+    ''' <summary>Story categories with a fixed meaning.</summary>
+    Public Enum StoryCategoryEnum
+        NewStory = 100
+        Archive = 900
     End Enum
 
     Public Enum NewsApplicationTypeEnum
@@ -96,6 +119,12 @@ Namespace GaldeLio.MyriadDatabaseCore6.News.Enums
 End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.News.Database
+
+    ''' <summary>The story categories a new database gets, by reference.</summary>
+    Public Enum DefaultStoryCategoryKeyEnum
+        NewStories = 100
+        Archive = 900
+    End Enum
 
     ''' <summary>A node of a category tree (story and bulletin categories, priorities, destinations).</summary>
     Public Class Category
@@ -232,6 +261,13 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.News.Stories
 
+    ''' <summary>The story priorities a new database gets (Normal, Important, Flash).</summary>
+    Public Enum StoryPriorityEnum
+        Normal = 1
+        MoreImportant = 2
+        MostImportant = 3
+    End Enum
+
     <Flags>
     Public Enum SearchFlagsEnum
         None = 0
@@ -320,7 +356,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.News.Stories
 
         Public ReadOnly Property LastModifiedDateLocal As Date
             Get
-                Return DateTime.SpecifyKind(LastModifiedDateUtc, DateTimeKind.Utc).ToLocalTime
+                Return DateTime.SpecifyKind(LastModifiedDateUtc.GetValueOrDefault, DateTimeKind.Utc).ToLocalTime
             End Get
         End Property
 
@@ -427,6 +463,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.News.SendTo
         Public Property FilenameSuffix As String = ""
         Public Property AudioFormat As New GaldeLio.Multimedia6.AudioFormat
         Public Property IsEdited As Boolean
+        ''' <summary>Settings of a CMS location (a CMSSettings); Nothing for others.</summary>
+        Public Property Settings As Object
 
         Public ReadOnly Property AudioFormatSerialisation As String
             Get

@@ -6,3 +6,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+
+    Public Enum MediaItemTypes
+        Unknown = 0
+        Story = 1
+        ScriptMessage = 2
+        News_Audio = 3
+    End Enum
+
+End Namespace

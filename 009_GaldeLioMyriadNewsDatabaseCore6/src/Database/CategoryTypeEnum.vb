@@ -22,5 +22,11 @@ Namespace Database
         ''' </summary>
         <Description("[Destinations]")>
         Destination
+
+        Programme
+        WorkExperience
+        AudioAction
+        MediaLibraries
+        MediaFiles
     End Enum
 End Namespace

@@ -108,6 +108,16 @@ Namespace Global.GaldeLio.MyriadDatabaseCore6.News.Database
                 MyBase.New(result, errorMessage, ex)
             End Sub
 
+            Public Sub New(ex As Exception)
+                MyBase.New(ex)
+            End Sub
+
+            ''' <summary>Where in the whole result this page starts.</summary>
+            Public Property ResultsStartOffset As Integer
+
+            ''' <summary>True when more results follow this page.</summary>
+            Public Property MoreResultsAvailable As Boolean
+
         End Class
 
         ''' <summary>A page of bulletin search results (BulletinInfo items), or the error that stopped the search.</summary>
@@ -121,6 +131,16 @@ Namespace Global.GaldeLio.MyriadDatabaseCore6.News.Database
             Public Sub New(result As List(Of Bulletins.BulletinInfo), errorMessage As String, Optional ex As Exception = Nothing)
                 MyBase.New(result, errorMessage, ex)
             End Sub
+
+            Public Sub New(ex As Exception)
+                MyBase.New(ex)
+            End Sub
+
+            ''' <summary>Where in the whole result this page starts.</summary>
+            Public Property ResultsStartOffset As Integer
+
+            ''' <summary>True when more results follow this page.</summary>
+            Public Property MoreResultsAvailable As Boolean
 
         End Class
 

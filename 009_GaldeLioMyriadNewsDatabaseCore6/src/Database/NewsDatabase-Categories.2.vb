@@ -7,7 +7,7 @@ Namespace Database
   Partial Public Class NewsDatabase
 
     Private Async Function DeleteCategoriesAsync(conn As SqlClient.SqlConnection, catType As CategoryTypeEnum, existingCatIDs As List(Of Integer)) As Task(Of BooleanResult)
-      ___BRDebug.EnterMethod2(PRIORITY)
+      ___BRDebug.EnterMethod2(DebugMode.Database)
       ' Only these three types are accepted, and the type's enum description gives the table name
       ' in the DELETE.
       Select Case catType
@@ -38,7 +38,7 @@ Namespace Database
         Return New BooleanResult(False, ex)
 
       Finally
-        ___BRDebug.ExitMethod2(PRIORITY)
+        ___BRDebug.ExitMethod2(DebugMode.Database)
 
       End Try
 

@@ -76,7 +76,7 @@ Namespace Database
 
             ' This is a synthetic root with reference 0. The tree is built beneath it, and only
             ' its children are returned.
-            rootCategory = New Database.Category With {
+            rootCategory = New Category With {
                 .Reference = 0,
                 .ParentReference = 0,
                 .Description = ROOT_CATEGORY_DESC,

@@ -112,7 +112,7 @@ Partial Public Class NewsDatabase
                         ' If the media read yields no result, attachments keep only their ids and
                         ' positions, and no error is raised.
                         If res?.Result IsNot Nothing Then
-                            For Each media In loadedStory.MediaAttachments
+                            For Each media As StoryMediaAttachment In loadedStory.MediaAttachments
                                 ' Attachments that share a MediaId all receive the same title,
                                 ' artist and length.
                                 Dim mi = res.Result.Where(Function(item) item.Reference = media.MediaId).FirstOrDefault

@@ -82,7 +82,7 @@ Partial Public Class NewsDatabase
                     ' The result of HtmlToText replaces InnerText. If it throws, the InnerText
                     ' taken above is HTML-decoded instead, and if decoding also fails the raw
                     ' InnerText is kept.
-                    textContent = HtmlHelper.HtmlToText(story.Body)
+                    textContent = NewsDbCoreShared.HtmlHelper.HtmlToText(story.Body)
                 Catch ex As Exception
                     Try
                         textContent = WebUtility.HtmlDecode(textContent)
@@ -133,7 +133,7 @@ Partial Public Class NewsDatabase
             story.ExternalReference = Left(story.ExternalReference, 250)
 
             'Decode any escaped HTML.
-            HtmlDecodeStory(story)
+            NewsDbCoreShared.HtmlDecodeStory(story)
 
             ' This is set only for existing stories, and it is read only when the story is not
             ' new.

@@ -169,7 +169,7 @@ Namespace Database
 				End Using
 				Return New ObjectResult(Of List(Of EditHistoryItem))(retVal)
 			Catch ex As Exception
-				Debug.AppendException(ex)
+				___BRDebug.AppendException(ex)
 				Return New ObjectResult(Of List(Of EditHistoryItem))(Nothing, ex.Message, ex)
 			End Try
 		End Function

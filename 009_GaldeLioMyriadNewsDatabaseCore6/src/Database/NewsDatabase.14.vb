@@ -150,7 +150,7 @@ Namespace Database
                     ini.SaveTo(iniFilename)
 
                     ' Read executable location
-                    Dim executableFile = Path.Combine(GetLocalNewsCMSAppPath(MyriadDatabase.FileLocations.ProfileName), $"MyriadNewsPost{sendToLocation.Settings.Name}.exe")
+                    Dim executableFile = Path.Combine(NewsDbCoreShared.GetLocalNewsCMSAppPath(MyriadDatabase.FileLocations.ProfileName), $"MyriadNewsPost{sendToLocation.Settings.Name}.exe")
 
                     Dim executableFileLocal = Path.Combine(GetMyriadLocalFilesDirectory(SharedSettings.ProfileName, MyriadVersionEnum.MyriadPlayout6), "News", "CMSApp", $"MyriadNewsPost{sendToLocation.Settings.Name}.exe")
 
@@ -197,7 +197,7 @@ Namespace Database
             If sendToLocation Is Nothing Then
                 ' Nothing here is truly asynchronous, and this await completes at once.
                 Await Task.CompletedTask
-                Return New ObjectResult(Of Byte())(NewsResources.SendToLocationCouldNotBeFoundErrorText, Nothing)
+                Return New ObjectResult(Of Byte())(Nothing, NewsResources.SendToLocationCouldNotBeFoundErrorText)
             End If
 
             Select Case sendToLocation.FileType

@@ -149,7 +149,7 @@ Partial Public Class NewsDatabase
                                 ' leaves MediaAttachments unset.
                                 If media_strs > "" Then
                                     .MediaAttachments = New List(Of StoryMediaAttachment)
-                                    For Each str In Split(media_strs, ",")
+                                    For Each str As String In Split(media_strs, ",")
                                         ' Val returns 0 for text that is not a number, so such
                                         ' entries are skipped.
                                         If Val(str) > 0 Then

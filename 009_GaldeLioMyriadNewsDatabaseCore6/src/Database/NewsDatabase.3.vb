@@ -38,7 +38,7 @@ Namespace Database
                 'build connection string to the db server
                 Try
                     ' If the HTML helper fails to initialise, the database still opens.
-                    If HtmlHelper Is Nothing Then InitHtmlHelper()
+                    If NewsDbCoreShared.HtmlHelper Is Nothing Then NewsDbCoreShared.InitHtmlHelper()
                 Catch ex As Exception
                     ' NOP
                 End Try
@@ -292,7 +292,7 @@ Namespace Database
                     ' This is "" when the setting is absent.
                     MyriadDatabaseName = DatabaseMethods.ReadSettingFromDatabase(Conn, "MyriadDatabase.Name", "", False)
 
-                    Dim myDatabaseSettingsResult = Await ReadDatabaseSettingsAsync(Me)
+                    Dim myDatabaseSettingsResult = Await NewsDbCoreShared.ReadDatabaseSettingsAsync(Me)
                     ' If settings fail to read, the open does not fail and DatabaseSettings keeps
                     ' its previous value.
                     If myDatabaseSettingsResult.FailOrExceptionMessage() = "" Then

@@ -5,7 +5,7 @@ Imports Newtonsoft.Json
 
 Namespace LDRS
 <DebuggerDisplay("Type: {Type}, Headline: {Headline}")>
-Public Class LDRSNewsStory
+Partial Public Class LDRSNewsStory
 
     Public Enum ContentTypeEnum
         Unknown

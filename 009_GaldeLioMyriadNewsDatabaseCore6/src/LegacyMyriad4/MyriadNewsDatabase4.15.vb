@@ -126,10 +126,10 @@ Partial Public Class MyriadNewsDatabase4
     ' ambient transaction.
     Using scope As New TransactionScope
       Using conn = Await GetNewDbConnectionAsync()
-        WriteNumericSettingToDatabase(conn, "Audio.CaptureRangeStart", settings.AudioCaptureRangeStart, 0, False)
-        WriteNumericSettingToDatabase(conn, "Audio.CaptureRangeEnd", settings.AudioCaptureRangeEnd, 0, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Audio.CaptureRangeStart", settings.AudioCaptureRangeStart, 0, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Audio.CaptureRangeEnd", settings.AudioCaptureRangeEnd, 0, False)
 
-        WriteNumericSettingToDatabase(conn, "Stories.ReadWordsPerMinute", settings.ReadWordsPerMinute, 200, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Stories.ReadWordsPerMinute", settings.ReadWordsPerMinute, 200, False)
 
         ' Fonts are stored as JSON. The read path parses them back with HtmlFont.FromJson, so the
         ' two formats must stay in step.
@@ -152,8 +152,8 @@ Partial Public Class MyriadNewsDatabase4
         WriteSettingToDatabase(conn, "Audio.UpdateStoriesWithAudioChanges", settings.UpdateStoriesWithAudioChanges, True, False)
         WriteSettingToDatabase(conn, "Audio.WarnForAudioInCaptureRange", settings.WarnForAudioInCaptureRange, True, False)
 
-        WriteNumericSettingToDatabase(conn, "Audio.ArchiveAudioRangeStart", settings.ArchiveAudioRangeStart, 9900, False)
-        WriteNumericSettingToDatabase(conn, "Audio.ArchiveAudioRangeEnd", settings.ArchiveAudioRangeEnd, 9999, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Audio.ArchiveAudioRangeStart", settings.ArchiveAudioRangeStart, 9900, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Audio.ArchiveAudioRangeEnd", settings.ArchiveAudioRangeEnd, 9999, False)
 
         WriteSettingToDatabase(conn, "Stories.WarnBodyNotWebBodyChanged", settings.WarnBodyNotWebBodyChanged, True, False)
         WriteSettingToDatabase(conn, "Stories.WarnTitleNotWebTitleChanged", settings.WarnTitleNotWebTitleChanged, True, False)
@@ -173,11 +173,11 @@ Partial Public Class MyriadNewsDatabase4
         WriteSettingToDatabase(conn, "Stories.WebSubTitleLimitChars", settings.WebSubTitleLimitChars, 1000, False)
 
         WriteSettingToDatabase(conn, "Stories.DisplayImagesPanel", settings.AllowImages, True, False)
-        WriteNumericSettingToDatabase(conn, "Stories.MaxImages", settings.MaxImages, 3, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Stories.MaxImages", settings.MaxImages, 3, False)
         WriteSettingToDatabase(conn, "Stories.FixedImageSize", settings.RestrictImageSize, False, False)
         WriteSettingToDatabase(conn, "Stories.MaxImages", settings.RestrictMaxImages, False, False)
-        WriteNumericSettingToDatabase(conn, "Stories.ImageWidth", settings.MaxImageWidth, 800, False)
-        WriteNumericSettingToDatabase(conn, "Stories.ImageHeight", settings.MaxImageHeight, 600, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Stories.ImageWidth", settings.MaxImageWidth, 800, False)
+        NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Stories.ImageHeight", settings.MaxImageHeight, 600, False)
         WriteSettingToDatabase(conn, "Stories.ImageBackColour", settings.ImageBackColour, -1, False)
 
         WriteSettingToDatabase(conn, "Twitter.Username", settings.TwitterUsername, "", False)

@@ -157,7 +157,7 @@ Partial Public Class MyriadNewsDatabase4
         Dim location = _SendToLocations.Where(Function(xx) xx.Id = sendToLocationId).FirstOrDefault
         If location Is Nothing Then
             Await Task.CompletedTask
-            Return New ObjectResult(Of Byte())(NewsResources.SendToLocationCouldNotBeFoundErrorText, Nothing)
+            Return New ObjectResult(Of Byte())(Nothing, NewsResources.SendToLocationCouldNotBeFoundErrorText)
         Else
             Select Case location.FileType
                 Case SendToLocation.SendToFileTypeEnum.MyriadNewsCMS

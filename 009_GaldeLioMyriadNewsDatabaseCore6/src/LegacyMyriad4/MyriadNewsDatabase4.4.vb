@@ -185,7 +185,7 @@ Namespace LegacyMyriad4
                         ' Read the related media items
 
                         Dim mediaIds As List(Of Integer) = items.Select(Function(item) item.MediaId).Distinct.ToList
-                        Dim mediaItemsResult As ObjectResult(Of MyriadMediaEngineCore6.MediaItems) =
+                        Dim mediaItemsResult As ObjectResult(Of List(Of MediaItem)) =
                             Await MyriadDatabase.Media.ReadItemsAsync(mediaIds, 0, False, MyriadCore6.MediaItemAdditionalInfoEnum.All)
 
                         ' If the media lookup fails or returns nothing, the attachments are still
@@ -193,7 +193,7 @@ Namespace LegacyMyriad4
                         If mediaItemsResult?.Result IsNot Nothing Then
                             For Each item In items
                                 ' Attempt to locate associated media item
-                                Dim mediaItem As MyriadMediaEngineCore6.MediaItem =
+                                Dim mediaItem As MediaItem =
                                     mediaItemsResult.Result.Where(Function(x) x.Id = item.MediaId).FirstOrDefault
 
                                 If mediaItem IsNot Nothing Then

@@ -288,7 +288,7 @@ Namespace LegacyMyriad4
         End Sub
 
         Private Function ReadHtmlTemplateFiles(silentMode As Boolean) As List(Of String)
-            ___BRDebug.EnterMethod2(DebugMode.Debug, , )
+            ___BRDebug.EnterMethod2(DebugMode.Debug)
             Dim l As New List(Of String)
             Try
                 Dim result = My.Computer.FileSystem.GetFiles(IO.Path.Combine(_FileLocations.News, "HtmlDocs"),
@@ -298,7 +298,7 @@ Namespace LegacyMyriad4
             Catch ex As Exception
                 ___BRDebug.Append2(DebugMode.Debug, String.Format("Failed to read HTML template files: {0}", ex.Message))
             Finally
-                ___BRDebug.ExitMethod2(DebugMode.Debug, , )
+                ___BRDebug.ExitMethod2(DebugMode.Debug)
             End Try
             Return l
         End Function

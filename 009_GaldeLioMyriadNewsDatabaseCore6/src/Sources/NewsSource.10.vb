@@ -32,7 +32,7 @@ Namespace Sources
 
             ' A new story is stored back on incomingStory, so that AddImageToStoryAsync later
             ' works on the same object that was saved.
-            If incomingStory.Type = NewStoryInfoTypeEnum.StoryObject Then
+            If incomingStory.Type = NewStoryInfo.NewStoryTypeEnum.StoryObject Then
 
                 currentStory = incomingStory.StoryObject
 

@@ -13,6 +13,7 @@ Namespace Sources
 			Active
 			SourceIsInvalid
 			SourceIsUnavailable
+			Inactive
 		End Enum
 
 		''' <summary>

@@ -62,7 +62,7 @@ Partial Public Class NewsSource
                     .RemoteLocation = Configuration.BasePath + objFile.FullName
                     .UniqueReference = strFilenameSizeKey
                     .ExternalReference = objFile.Name 'For alert string to user
-                    .MimeType = Capture.NewsDbCoreShared.MimeTypeFromExtension(IO.Path.GetExtension(objFile.FullName))
+                    .MimeType = NewsDbCoreShared.MimeTypeFromExtension(IO.Path.GetExtension(objFile.FullName))
                 End With
 
                 aryAttachments.Add(objRemoteAttachment)
@@ -247,7 +247,7 @@ Skip:
             Dim strFileTemp As String = Nothing
 
             If blnZoom Then
-                Using objImage = Image.FromFile(imageFile)
+                Using objImage = Drawing.Image.FromFile(imageFile)
                     ' Only a size restriction can set blnScale. Without one the image is loaded
                     ' and the original file is stored as it is.
                     Dim blnScale As Boolean = False
@@ -269,7 +269,7 @@ Skip:
                         strFile = strFileTemp
 
                         If dblScale <> 1 Then
-                            Using objFinal = Capture.NewsDbCoreShared.ScaleImage(objImage, dblScale)
+                            Using objFinal = NewsDbCoreShared.ScaleImage(objImage, dblScale)
                                 ' If ScaleImage returns Nothing, no file is written. ReadAllBytes
                                 ' then throws and the catch returns False.
                                 objFinal?.Save(strFileTemp, ImageFormat.Jpeg)

@@ -52,13 +52,13 @@ Partial Public Class NewsSource
 
   Friend Property CheckForNewStoriesCts As CancellationTokenSource
   Friend ReadOnly Property FtpClient As AsyncFtpClient
-  ReadOnly _CanStopEvent As New ManualResetEventSlim(True)
+  Private _CanStopEvent As New ManualResetEventSlim(True)
 
   Private _LastRecordedMediaId As Integer
 
   Private ReadOnly _TempFiles As New List(Of String)()
 
-  Private ReadOnly _HtmlHelper As New HtmlHelper()
+  Private _HtmlHelper As New HtmlHelper()
   Public Sub New()
     ' Replaces the instance created by the field initialiser. Progress has to exist before
     ' IsEnabled is set, because that setter writes to it unconditionally.
@@ -322,7 +322,7 @@ Partial Public Class NewsSource
         ' Reads the import date with .Value whenever a media ID is present, so
         ' LastSuccessfulImportDateUtc must be given a value before or together with
         ' LastSuccessfulImportMediaId, or this getter throws InvalidOperationException.
-        Return $"{ToInvariantString(_LastSuccessfulImportMediaId.Value)} ({_LastSuccessfulImportDateUtc.Value.ToLocalTime.ToFixedFormat(DateFormatEnum.dfHHMM)})"
+        Return $"{ToInvariantString(_LastSuccessfulImportMediaId.Value)} ({ToFixedFormat(_LastSuccessfulImportDateUtc.Value.ToLocalTime, DateFormatEnum.dfHHMM)})"
       Else
         Return Nothing
       End If

@@ -274,6 +274,8 @@ Namespace Sources
 
         Public Property Prefix As String = ""
         Public Property Suffix As String = ""
+        ''' <summary>Where in the source text the last field GetField found ended (-1 when none).</summary>
+        Public Property LastEndPosition As Integer = -1
 
         Public ReadOnly Property HasSettings As Boolean
             Get
@@ -283,6 +285,7 @@ Namespace Sources
 
         ''' <summary>The field's text in source, or defaultValue when it is not there.</summary>
         Public Function GetField(source As String, defaultValue As String) As String
+            LastEndPosition = -1
             If String.IsNullOrEmpty(source) OrElse Not HasSettings Then Return defaultValue
             Dim start As Integer = 0
             If Prefix > "" Then
@@ -298,6 +301,7 @@ Namespace Sources
                 finish = source.IndexOfAny({ChrW(13), ChrW(10)}, start)
                 If finish < 0 Then finish = source.Length
             End If
+            LastEndPosition = finish + If(Suffix > "", Suffix.Length, 0)
             Return source.Substring(start, finish - start)
         End Function
 

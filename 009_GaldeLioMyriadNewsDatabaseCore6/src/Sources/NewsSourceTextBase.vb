@@ -26,6 +26,9 @@ Namespace Sources
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
+        ''' <summary>The debug level of the source's log lines.</summary>
+        Protected ReadOnly Property DebugMode As DebugMode = GaldeLio.Common6.DebugMode.Debug
+
         Protected Sub NotifyPropertyChanged(propName As String)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
         End Sub

@@ -22,5 +22,8 @@ Namespace Sources
         ''' </summary>
         <Description("IPTC Ninjs")>
         IptcNinjs
+
+        <Description("Text file cut into fields")>
+        TextFile
     End Enum
 End Namespace

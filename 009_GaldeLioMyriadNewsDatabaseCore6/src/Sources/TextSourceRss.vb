@@ -127,7 +127,7 @@ Namespace Sources
                             ' this is a new story - generate the records
                             Dim s As New GaldeLio.MyriadDatabaseCore6.News.Stories.Story() With {.Title = item.Title.Text, .SourceReference = Me.Source.Reference, .Category = rssFeed.Category}
                             Dim textbody As String = If(item.Summary?.Text, "")
-                            s.BodyShort = HtmlHelper.HtmlToText(textbody)
+                            s.BodyShort = NewsDbCoreShared.HtmlHelper.HtmlToText(textbody)
 
                             ' The web version is kept only when HTML conversion changed the text,
                             ' meaning the summary held markup.
@@ -136,7 +136,7 @@ Namespace Sources
                             ' Content, when present, replaces the summary as the body source.
                             ' Otherwise the body repeats the summary.
                             textbody = If(item.Content?.ToString(), textbody)
-                            s.Body = HtmlHelper.HtmlToText(textbody)
+                            s.Body = NewsDbCoreShared.HtmlHelper.HtmlToText(textbody)
                             If s.Body <> textbody Then s.WebBody = textbody
 
                             ' only take the content author
@@ -238,7 +238,7 @@ Namespace Sources
 
                     ' The dump fetches the feed a second time over HTTP. Its failures are
                     ' swallowed, so it cannot stop story collection.
-                    If ___BRDebug.DebugMode > DebugModes.InfoTrace Then Await DumpRssFeedAsync(rssFeed)
+                    If ___BRDebug.DebugMode > DebugMode.Info Then Await DumpRssFeedAsync(rssFeed)
                 End Using
 
                 ' This is only reached when the whole feed was read. An exception part way through

@@ -1,0 +1,351 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' media library client that part 009 (the news library) imports captured audio into and reads
+' story audio from. No Myriad database runs here: what callers write or import is kept in memory
+' and read back; what nothing wrote reads as empty.
+Imports System.Collections.Concurrent
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadMediaEngineCore6
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadMedia
+
+        <Flags>
+        Public Enum WriteMediaItemFlags
+            None = 0
+            SuppressAudit = 1
+            DoNotUpdateDateModified = 2
+            NoTransaction = 4
+            DefaultButRaiseEventsAndTouchMedia = 8
+        End Enum
+
+        Public Class ImportMediaFileParams
+
+            <Flags>
+            Public Enum ImportFlags
+                None = 0
+                AsInsert = 1
+                ToPreview = 2
+                ToTop = 4
+                AutoTopFiles = 8
+                AutoGenerateAudioBins = 16
+                DisableDuplicateChecking = 32
+            End Enum
+
+            Public Property Flags As ImportFlags
+            Public Property Progress As GaldeLio.Common6.ProgressClass
+            Public Property Settings As New ImportSettings
+
+        End Class
+
+        Public Class ImportSettings
+            Public Property ForceGenerateRemotePreviews As Boolean
+            Public Property ForceExternalReference As String
+            Public Property ForceItemTitle As String
+            Public Property IgnoreSourceItemAttributes As Boolean
+            Public Property ForceAttributes As New List(Of StationAttribute)
+
+            Public Sub AddForceAttribute(attribute As StationAttribute)
+                ForceAttributes.Add(attribute)
+            End Sub
+        End Class
+
+        Public Class ImportMediaFileResult
+            Public Property Success As Boolean
+            Public Property FailureReason As String = ""
+            Public Property MediaItem As MediaItem
+        End Class
+
+        ''' <summary>A range of media ids set aside (for example for a user or a capture source).</summary>
+        Public Class MediaRange
+            Public Property MediaId As Integer
+            Public Property StartId As Integer
+            Public Property EndId As Integer
+            Public Property UserReference As Integer
+            Public Property Description As String = ""
+        End Class
+
+        Private ReadOnly _Items As New ConcurrentDictionary(Of Integer, MediaItem)
+
+        Public Shared Function IsMediaIdInRange(mediaId As Integer, rangeStart As Integer, rangeEnd As Integer) As Boolean
+            Return mediaId >= rangeStart AndAlso mediaId <= rangeEnd
+        End Function
+
+        ''' <summary>Removes the story-media link rows of a media item (a SQL Server call; nothing to remove here).</summary>
+        Public Shared Function DeleteNewsStoryMediaAttachmentFromDatabaseAsync(connectionString As String, mediaId As Integer) As Task(Of GaldeLio.Common6.BooleanResult)
+            Return Task.FromResult(New GaldeLio.Common6.BooleanResult(True))
+        End Function
+
+        Public Function ReadMediaRanges() As List(Of MediaRange)
+            Return New List(Of MediaRange)
+        End Function
+
+        Public Function ReadItem(mediaId As Integer, silentMode As Boolean) As MediaItem
+            Dim item As MediaItem = Nothing
+            Return If(_Items.TryGetValue(mediaId, item), item, Nothing)
+        End Function
+
+        Public Function ReadItem(mediaId As Integer, stationReference As Integer, info As MediaItemAdditionalInfoEnum, includeDeleted As Boolean, silentMode As Boolean) As MediaItem
+            Return ReadItem(mediaId, silentMode)
+        End Function
+
+        Public Function ReadEntireItem(mediaId As Integer, silentMode As Boolean) As MediaItem
+            Return ReadItem(mediaId, silentMode)
+        End Function
+
+        Public Function ReadItemsAsync(mediaIds As IEnumerable(Of Integer), stationReference As Integer, includeDeleted As Boolean, info As MediaItemAdditionalInfoEnum) As Task(Of GaldeLio.Common6.ObjectResult(Of List(Of MediaItem)))
+            Dim found = mediaIds.Select(Function(id) ReadItem(id, True)).Where(Function(i) i IsNot Nothing).ToList
+            Return Task.FromResult(New GaldeLio.Common6.ObjectResult(Of List(Of MediaItem))(found))
+        End Function
+
+        ''' <summary>The file of the item: none is stored here.</summary>
+        Public Function ReadItemLocation(mediaId As Integer, locationType As DataLocations.LocationTypeEnum, silentMode As Boolean) As String
+            Return ""
+        End Function
+
+        ''' <summary>The first id at or after startId that holds no item.</summary>
+        Public Function ReadFirstAvailableId(startId As Integer, silentMode As Boolean) As Integer
+            Dim id = Math.Max(startId, 1)
+            While _Items.ContainsKey(id)
+                id += 1
+            End While
+            Return id
+        End Function
+
+        Public Function WriteItem(item As MediaItem, info As MediaItemAdditionalInfoEnum, flags As WriteMediaItemFlags) As Boolean
+            If item Is Nothing Then Return False
+            _Items(item.MediaId) = item
+            Return True
+        End Function
+
+        Public Function MoveItemAsync(fromId As Integer, toId As Integer, params As Object, silentMode As Boolean) As Task(Of Boolean)
+            Dim item As MediaItem = Nothing
+            If _Items.ContainsKey(toId) OrElse Not _Items.TryRemove(fromId, item) Then Return Task.FromResult(False)
+            item.MediaId = toId
+            _Items(toId) = item
+            Return Task.FromResult(True)
+        End Function
+
+        Public Function DeleteItemAsync(mediaId As Integer, progress As Object, silentMode As Boolean) As Task(Of Boolean)
+            Dim removed As MediaItem = Nothing
+            Return Task.FromResult(_Items.TryRemove(mediaId, removed))
+        End Function
+
+        Public Async Function DeleteItemAsync(mediaId As Integer, progress As Object, params As Media.DeleteItemParams) As Task(Of GaldeLio.Common6.BooleanResult)
+            Return New GaldeLio.Common6.BooleanResult(Await DeleteItemAsync(mediaId, progress, True))
+        End Function
+
+        ''' <summary>Records an imported file as the media item with this id (no audio is converted here).</summary>
+        Public Function ImportMediaFileAsync(mediaId As Integer, fileName As String, params As ImportMediaFileParams, silentMode As Boolean) As Task(Of ImportMediaFileResult)
+            If Not IO.File.Exists(fileName) Then
+                Return Task.FromResult(New ImportMediaFileResult With {.Success = False, .FailureReason = $"{fileName} not found"})
+            End If
+            Dim item As New MediaItem With {
+                .MediaId = mediaId,
+                .ItemTitle = If(params?.Settings?.ForceItemTitle, If(params?.Settings?.ForceExternalReference, IO.Path.GetFileNameWithoutExtension(fileName))),
+                .OriginalMediaLocation = fileName}
+            _Items(mediaId) = item
+            Return Task.FromResult(New ImportMediaFileResult With {.Success = True, .MediaItem = item})
+        End Function
+
+        Public Function SearchMediaAsync(params As SearchMediaParams) As Task(Of SearchMediaResult)
+            Dim items = _Items.Values.Where(Function(i) Not params.SearchItemTitle OrElse String.Equals(i.ItemTitle, params.ItemTitle, StringComparison.OrdinalIgnoreCase)).OrderBy(Function(i) i.MediaId).ToList
+            Return Task.FromResult(New SearchMediaResult With {.Items = items})
+        End Function
+
+    End Class
+
+    Public Class SearchMediaParams
+        Public Property AdvancedMode As Boolean
+        Public Property ItemTitle As String = ""
+        Public Property SearchItemTitle As Boolean
+    End Class
+
+    Public Class SearchMediaResult
+        Public Property Items As New List(Of MediaItem)
+    End Class
+
+    Public Class MediaArtist
+        Public Property ArtistName As String = ""
+    End Class
+
+    Public Class MediaLengthInfo
+        Public Property Length As TimeSpan
+
+        Public ReadOnly Property HasLength As Boolean
+            Get
+                Return Length > TimeSpan.Zero
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class MediaItem
+        Public Property MediaId As Integer
+
+        ''' <summary>The media id under the other names callers use (Reference, Id).</summary>
+        Public Property Id As Integer
+            Get
+                Return MediaId
+            End Get
+            Set(value As Integer)
+                MediaId = value
+            End Set
+        End Property
+
+        Public Property Reference As Integer
+            Get
+                Return MediaId
+            End Get
+            Set(value As Integer)
+                MediaId = value
+            End Set
+        End Property
+        Public Property ItemTitle As String = ""
+        Public Property ItemTitleId As Integer
+        Public Property ItemType As MediaItemTypes
+        Public Property ContentType As MediaContentTypesEnum
+        Public Property OriginalMediaLocation As String = ""
+        Public Property Notes As New List(Of MediaNote)
+        Public Property ItemDescription As String = ""
+        Public Property DisplayBy As String = ""
+        Public Property DisplayAs As String = ""
+        Public Property ArtistNames As String = ""
+        Public Property Artists As New List(Of MediaArtist)
+        Public Property MediaLength As New MediaLengthInfo
+        Public Property Extro As New MediaLengthInfo
+
+        Public ReadOnly Property TotalLength As TimeSpan
+            Get
+                Return MediaLength.Length
+            End Get
+        End Property
+        Public Property ContentExists As ContentExistsEnum = ContentExistsEnum.Unknown
+        Public Property Attributes As New Dictionary(Of AttributeTypeInfo.AttributesTypeEnum, Integer)
+
+        Public Sub CheckContentExists()
+            ContentExists = If(IO.File.Exists(OriginalMediaLocation), ContentExistsEnum.Exists, ContentExistsEnum.Missing)
+        End Sub
+
+        ''' <summary>Sets the item's first attribute of that type (for example its category).</summary>
+        Public Sub SetFirstAttribute(stationReference As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, value As Integer)
+            Attributes(attributeType) = value
+        End Sub
+    End Class
+
+    ''' <summary>A note on a media item (a script, a comment).</summary>
+    Public Class MediaNote
+        Public Sub New()
+        End Sub
+
+        Public Sub New(notes As String, type As NoteType.NotesTypeEnum)
+            Me.Notes = notes
+            NoteType = New NoteType With {.NotesType = type}
+        End Sub
+
+        Public Property Notes As String = ""
+        Public Property NoteType As NoteType
+    End Class
+
+    Public Class NoteType
+        Public Enum NotesTypeEnum
+            Script = 1
+            Comment = 2
+            CommentNote = 2
+        End Enum
+
+        Public Property NotesType As NotesTypeEnum
+
+        Public Shared Operator =(left As NoteType, right As NotesTypeEnum) As Boolean
+            Return left IsNot Nothing AndAlso left.NotesType = right
+        End Operator
+
+        Public Shared Operator <>(left As NoteType, right As NotesTypeEnum) As Boolean
+            Return Not left = right
+        End Operator
+    End Class
+
+    Public Class AttributeTypeInfo
+        Public Enum AttributesTypeEnum
+            ItemCategory = 1
+        End Enum
+    End Class
+
+    ''' <summary>An attribute value a station defines (for example a media category).</summary>
+    Public Class StationAttribute
+        Public Property Reference As Integer
+        Public Property ExternalReference As String = ""
+        Public Property AttributeType As AttributeTypeInfo.AttributesTypeEnum
+        Public Property Description As String = ""
+    End Class
+
+    Public Class DataLocations
+        Public Enum LocationTypeEnum
+            Local = 0
+            Segment = 1
+        End Enum
+    End Class
+
+    Partial Public Class MyriadDatabase
+
+        ''' <summary>Station attribute lists by station (none read here).</summary>
+        Public ReadOnly Property StationsAttributes As New Dictionary(Of Integer, List(Of StationAttribute))
+
+        Public ReadOnly Property NotificationManager As New Notifications.NotificationManager
+
+    End Class
+
+    Partial Public Class MyriadDatabaseBase
+
+        Partial Public Class DatabaseSettingsClass
+            Public ReadOnly Property Media As New MediaSettings
+        End Class
+
+        Public Class MediaSettings
+            Public Property ImportAudioAutoTop As Boolean
+        End Class
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Media
+
+    Public Class DeleteItemParams
+        Public Sub New(flags As MyriadMedia.WriteMediaItemFlags)
+            Me.Flags = flags
+        End Sub
+        Public ReadOnly Property Flags As MyriadMedia.WriteMediaItemFlags
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Notifications
+
+    Public Enum NotificationTypeEnum
+        ImportantStoryNotification = 1
+        FlashStoryNotification = 2
+    End Enum
+
+    Public Class NotificationParams
+        Public Property NotificationType As NotificationTypeEnum
+        Public Property Title As String = ""
+        Public Property LongText As String = ""
+    End Class
+
+    Public Class Manager
+        Public Shared Function GetNotificationParams(type As NotificationTypeEnum, title As String) As NotificationParams
+            Return New NotificationParams With {.NotificationType = type, .Title = title}
+        End Function
+    End Class
+
+    ''' <summary>Sends notifications to users (the notification service does not run here: sent ones are kept).</summary>
+    Public Class NotificationManager
+        Public ReadOnly Property Sent As New ConcurrentQueue(Of NotificationParams)
+
+        Public Function TriggerNotificationAsync(type As NotificationTypeEnum, recipients As Object, params As NotificationParams) As Task(Of Boolean)
+            Sent.Enqueue(params)
+            Return Task.FromResult(True)
+        End Function
+    End Class
+
+End Namespace

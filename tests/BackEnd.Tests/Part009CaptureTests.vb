@@ -1,0 +1,139 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadNewsDatabaseCore6
+Imports GaldeLio.MyriadNewsDatabaseCore6.Capture
+Imports GaldeLio.MyriadNewsDatabaseCore6.Sources
+Imports Xunit
+
+''' <summary>
+''' Part 009's capture sources, as NewsSource drives them: stories read from an RSS feed (a file
+''' and a local HTTP server) and from story files in a folder. Writing the captured stories needs
+''' SQL Server and is not run here.
+''' </summary>
+Public Class Part009CaptureTests
+
+    Friend Const FEED As String =
+        "<?xml version=""1.0""?><rss version=""2.0""><channel><title>Local news</title><link>http://127.0.0.1/</link><description>d</description>" &
+        "<item><title>Bridge reopens</title><description>&lt;p&gt;The bridge &lt;b&gt;reopened&lt;/b&gt; today.&lt;/p&gt;</description><guid>story-1</guid><pubDate>Mon, 14 Dec 2026 09:00:00 GMT</pubDate>" &
+        "<enclosure url=""http://127.0.0.1/audio/bridge.mp3"" type=""audio/mpeg"" length=""1"" /></item>" &
+        "<item><title>Council meets</title><description>Budget talks.</description><guid>story-2</guid><pubDate>Mon, 14 Dec 2026 10:00:00 GMT</pubDate></item>" &
+        "</channel></rss>"
+
+    Friend Shared Function NewSource(newsFolder As String) As NewsSource
+        NewsDbCoreShared.InitHtmlHelper()
+        Dim source As New NewsSource With {.Name = "Test source"}
+        source.NewsDatabase = New Database.NewsDatabase(Nothing, New SharedSettings.FileLocationsClass With {.News = newsFolder})
+        Return source
+    End Function
+
+    Private Shared Async Function ReadRssAsync(feedUri As String, newsFolder As String) As Task(Of List(Of NewStoryInfo))
+        Dim source = NewSource(newsFolder)
+        source.Configuration.AutoAssignAudio = True
+        Dim rss = DirectCast(NewsSourceTextBase.Create(NewsSourceTextBase.TextSourceTypeEnum.RssFeed), TextSourceRss)
+        rss.RssFeeds.Add(New TwitterRssInfo With {.SourceUri = feedUri})
+        source.Configuration.TextConfiguration = rss
+        Await rss.InitialiseAsync(source)
+        Return Await rss.GetNewStoriesAsync(source, CancellationToken.None)
+    End Function
+
+    Private Shared Function TempFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "part009-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    <Fact>
+    Public Async Function RssSourceReadsTheStoriesOfAFeedFileOldestFirst() As Task
+        Dim folder = TempFolder()
+        Dim feedFile = Path.Combine(folder, "feed.xml")
+        File.WriteAllText(feedFile, FEED)
+
+        Dim stories = Await ReadRssAsync(feedFile, folder)
+
+        Assert.Equal({"Bridge reopens", "Council meets"}, stories.Select(Function(s) s.StoryObject.Title))
+        Dim first = stories(0)
+        Assert.Equal("The bridge reopened today.", first.StoryObject.BodyShort)
+        Assert.Equal("story-1", first.StoryObject.ExternalReference)
+        Assert.Equal({"http://127.0.0.1/audio/bridge.mp3"}, first.AudioFiles.Select(Function(a) a.RemoteLocation))
+        Assert.Equal(feedFile, first.SourceItem)
+    End Function
+
+    <Fact>
+    Public Async Function RssSourceReadsAFeedFromAnHttpServer() As Task
+        Dim port As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim prefix = $"http://127.0.0.1:{port}/"
+        Using listener As New HttpListener
+            listener.Prefixes.Add(prefix)
+            listener.Start()
+            Dim serve = Task.Run(Sub()
+                                     Dim context = listener.GetContext()
+                                     Dim body = Text.Encoding.UTF8.GetBytes(FEED)
+                                     context.Response.ContentType = "application/rss+xml"
+                                     context.Response.OutputStream.Write(body, 0, body.Length)
+                                     context.Response.Close()
+                                 End Sub)
+
+            Dim stories = Await ReadRssAsync(prefix & "news/feed.xml", TempFolder())
+
+            Await serve
+            Assert.Equal(2, stories.Count)
+            Assert.Equal(prefix & "news/feed.xml", stories(1).SourceItem)
+            Assert.Equal("Council meets", stories(1).StoryObject.Title)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function RssSourceSkipsStoriesOnTheProcessedList() As Task
+        Dim folder = TempFolder()
+        Dim feedFile = Path.Combine(folder, "feed.xml")
+        File.WriteAllText(feedFile, FEED)
+        Dim source = NewSource(folder)
+        Dim rss = DirectCast(NewsSourceTextBase.Create(NewsSourceTextBase.TextSourceTypeEnum.RssFeed), TextSourceRss)
+        rss.RssFeeds.Add(New TwitterRssInfo With {.SourceUri = feedFile})
+        source.Configuration.TextConfiguration = rss
+        Await rss.InitialiseAsync(source)
+        Dim firstRead = Await rss.GetNewStoriesAsync(source, CancellationToken.None)
+        source.Configuration.LoadProcessedStoryList(Path.Combine(folder, "test.dsl"))
+        source.Configuration.AddStoryToProcessedList(firstRead(0).UniqueReference)
+
+        Dim secondRead = Await rss.GetNewStoriesAsync(source, CancellationToken.None)
+
+        Assert.Equal({"Council meets"}, secondRead.Select(Function(s) s.StoryObject.Title))
+        Assert.Equal({firstRead(0).UniqueReference}, File.ReadAllLines(Path.Combine(folder, "test.dsl")))
+    End Function
+
+    <Fact>
+    Public Async Function FolderSourceConfiguredFromItsFileReadsTheMatchingStoryFiles() As Task
+        Dim folder = TempFolder()
+        Dim wire = Path.Combine(folder, "wire")
+        Directory.CreateDirectory(Path.Combine(wire, "today"))
+        Directory.CreateDirectory(Path.Combine(wire, "old"))
+        File.WriteAllText(Path.Combine(wire, "NEWS1.txt"), "HEAD: Floods" & vbCrLf & "Rivers rose overnight.")
+        File.WriteAllText(Path.Combine(wire, "today", "NEWS2.txt"), "HEAD: Roads" & vbCrLf & "Two roads closed.")
+        File.WriteAllText(Path.Combine(wire, "old", "NEWS3.txt"), "HEAD: Old")
+        File.WriteAllText(Path.Combine(wire, "notes.txt"), "not a story")
+        Dim configFile = Path.Combine(folder, "wire.cfg")
+        File.WriteAllText(configFile,
+            "<newsSource><configuration><title>Wire</title><basePath>" & folder & "</basePath></configuration>" &
+            "<textSource type=""Folder""><subPath>wire</subPath><fileName><prefix>NEWS</prefix><suffix>.txt</suffix></fileName>" &
+            "<excludeFolder>old</excludeFolder><field type=""Title""><prefix>HEAD: </prefix><suffix>{0D}{0A}</suffix></field></textSource></newsSource>")
+        Dim source = NewSource(folder)
+        source.Configuration.Read(configFile)
+        Await source.Configuration.TextConfiguration.InitialiseAsync(source)
+
+        Dim stories = Await source.Configuration.TextConfiguration.GetNewStoriesAsync(source, CancellationToken.None)
+
+        Assert.Equal({"NEWS1.txt", "NEWS2.txt"}, stories.Select(Function(s) s.ExternalReference).OrderBy(Function(n) n))
+        Assert.All(stories, Sub(s) Assert.Equal(NewStoryInfo.NewStoryTypeEnum.StoryText, s.Type))
+        Dim titleField = source.Configuration.TextConfiguration.TextFields.Single.Field
+        Assert.Equal({"Floods", "Roads"}, stories.Select(Function(s) titleField.GetField(s.StoryText, "")).OrderBy(Function(t) t))
+    End Function
+
+End Class

@@ -231,3 +231,75 @@ Namespace LegacyMyriad4
     End Class
 
 End Namespace
+
+Namespace LegacyMyriad4
+
+    ''' <summary>
+    ''' The INewsSr6 calls of part 005's hub, answered by the legacy database's own members; smart
+    ''' info and station look-ups belong to the Myriad database, not a news one.
+    ''' </summary>
+    Partial Public Class MyriadNewsDatabase4
+
+        Private Const NOT_A_NEWS_DATABASE_CALL As String = "Not answered by a news database."
+
+        Public Function SearchNewsStories(params As SearchStoriesParams) As Task(Of INewsDatabase.SearchNewsStoriesResults) Implements INewsSr6.SearchNewsStories
+            Return SearchStoriesAsync(params)
+        End Function
+
+        Public Function ReadNewsStory(reference As Integer) As Task(Of ObjectResult(Of Story)) Implements INewsSr6.ReadNewsStory
+            Return ReadStoryAsync(reference)
+        End Function
+
+        Public Function ReadNewsStoryEditHistory(storyReference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem))) Implements INewsSr6.ReadNewsStoryEditHistory
+            Return ReadStoryEditHistoryAsync(storyReference)
+        End Function
+
+        Public Function ReadNewsStoryImageAttachmentSr(storyReference As Integer, filename As String) As Task(Of ObjectResult(Of Byte())) Implements INewsSr6.ReadNewsStoryImageAttachmentSr
+            Return ReadStoryImageAttachmentAsync(storyReference, filename)
+        End Function
+
+        Public Function DeleteNewsStoryImageAttachment(storyReference As Integer, filename As String) As Task(Of BooleanResult) Implements INewsSr6.DeleteNewsStoryImageAttachment
+            Return DeleteStoryImageAttachmentAsync(storyReference, filename)
+        End Function
+
+        Public Function ReadNewsBulletin(reference As Integer) As Task(Of ObjectResult(Of Bulletins.Bulletin)) Implements INewsSr6.ReadNewsBulletin
+            Return ReadBulletinAsync(reference)
+        End Function
+
+        Public Async Function ReadNewsBulletinInfos(params As SearchStoriesParams) As Task(Of ObjectResult(Of List(Of Bulletins.BulletinInfo))) Implements INewsSr6.ReadNewsBulletinInfos
+            Dim results = Await SearchNewsBulletinsAsync(params)
+            If results.Success Then Return New ObjectResult(Of List(Of Bulletins.BulletinInfo))(results.Result)
+            Return New ObjectResult(Of List(Of Bulletins.BulletinInfo))(Nothing, results.ErrorMessage, results.Exception)
+        End Function
+
+        Public Function ReadNewsBulletinEditHistory(reference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem))) Implements INewsSr6.ReadNewsBulletinEditHistory
+            Return ReadBulletinEditHistoryAsync(reference)
+        End Function
+
+        Public Function IsNewsStoryCategoryInUse(category As Integer) As Task(Of BooleanResult) Implements INewsSr6.IsNewsStoryCategoryInUse
+            Return IsNewsCategoryInUseAsync(category)
+        End Function
+
+        Public Function IsNewsStoryPriorityInUse(priority As Integer) As Task(Of BooleanResult) Implements INewsSr6.IsNewsStoryPriorityInUse
+            Return IsNewsPriorityInUseAsync(priority)
+        End Function
+
+        Public Function IsNewsBulletinCategoryInUse(category As Integer) As Task(Of BooleanResult) Implements INewsSr6.IsNewsBulletinCategoryInUse
+            Return IsBulletinCategoryInUseAsync(category)
+        End Function
+
+        Public Function ReadSmartInfoForMediaItemAsync(mediaId As Integer) As Task(Of ObjectResult(Of SmartInfo.SmartInfoItem)) Implements INewsSr6.ReadSmartInfoForMediaItemAsync
+            Return Task.FromResult(New ObjectResult(Of SmartInfo.SmartInfoItem)(Nothing, NOT_A_NEWS_DATABASE_CALL))
+        End Function
+
+        Public Function ReadSmartInfoForLogItemAsync(logReference As Integer) As Task(Of ObjectResult(Of SmartInfo.SmartInfoItem)) Implements INewsSr6.ReadSmartInfoForLogItemAsync
+            Return Task.FromResult(New ObjectResult(Of SmartInfo.SmartInfoItem)(Nothing, NOT_A_NEWS_DATABASE_CALL))
+        End Function
+
+        Public Function ReadFirstFeatureCapableStation(stationType As StationInfo.StationTypeEnum, capabilities As GaldeLio.MyriadRemote6.Core.IDatabaseSr.FeatureCapableFlags) As Task(Of ObjectResult(Of StationInfo)) Implements INewsSr6.ReadFirstFeatureCapableStation
+            Return Task.FromResult(New ObjectResult(Of StationInfo)(Nothing, NOT_A_NEWS_DATABASE_CALL))
+        End Function
+
+    End Class
+
+End Namespace

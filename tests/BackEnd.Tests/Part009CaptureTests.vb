@@ -136,4 +136,28 @@ Public Class Part009CaptureTests
         Assert.Equal({"Floods", "Roads"}, stories.Select(Function(s) titleField.GetField(s.StoryText, "")).OrderBy(Function(t) t))
     End Function
 
+    <Fact>
+    Public Async Function InitialiseSourceLoadsTheProcessedListStartsTheTextSourceAndGoesActive() As Task
+        Dim folder = TempFolder()
+        Directory.CreateDirectory(Path.Combine(folder, "Sources"))
+        File.WriteAllLines(Path.Combine(folder, "Sources", "wire.dsl"), {"12:seen-before"})
+        Dim source = NewSource(folder)
+        source.ConfigurationFile = "wire.cfg"
+        Dim files = NewsSourceTextBase.Create(NewsSourceTextBase.TextSourceTypeEnum.Folder)
+        source.Configuration.TextConfiguration = files
+        Dim log As New List(Of String)
+        AddHandler source.LogItemAdded, Sub(s, item) log.Add(item.Text)
+
+        Dim started = source.InitialiseSource(Path.Combine(folder, "Logs"))
+        Dim status = source.Status
+        Await source.ShutdownSourceAsync()
+
+        Assert.True(started)
+        Assert.Equal(NewsSource.StatusEnum.Active, status)
+        Assert.Same(source, files.Source)
+        Assert.True(source.Configuration.AlreadyProcessedStory("12:seen-before"))
+        Assert.False(source.Configuration.AlreadyProcessedStory("13:new"))
+        Assert.Contains(log, Function(line) line.Contains("Test source"))
+    End Function
+
 End Class

@@ -8,10 +8,8 @@ Imports GaldeLio.Directory6.UI
 Imports GaldeLio.HardCoreClient6
 Imports GaldeLio.MyriadServiceSettings6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadServiceSettings6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.UI
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadServiceSettings6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6.UI
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
@@ -476,7 +474,7 @@ TidyUpAndExit:
 				Dim ApplicationType As MediaEngineSettings.LoadProfileAppTypeEnum
 				Select Case My.Application.SoftwareType
 					Case LocationInfo.SoftwareTypeEnum.MyriadPlaybackAndScheduleServer
-						ApplicationType = MediaEngineSettings.LoadProfileAppTypeEnum.MyriadPlayback
+						ApplicationType = MyriadMediaEngineCore6.MediaEngineSettings.LoadProfileAppTypeEnum.MyriadPlayback
 
 					Case Else
 						ApplicationType = 0

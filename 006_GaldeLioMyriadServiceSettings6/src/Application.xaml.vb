@@ -12,7 +12,6 @@ Imports GaldeLio.HardCoreClient6
 Imports GaldeLio.Licensing6
 Imports GaldeLio.MyriadServiceSettings6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadServiceSettings6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.UI
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.UI

@@ -16,7 +16,6 @@ Imports GaldeLio.Directory6.UI
 Imports GaldeLio.MyriadServiceSettings6.My.Resources
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadServiceSettings6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
 Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
 Imports GaldeLio.MyriadDatabaseCore6.UI
@@ -81,7 +80,7 @@ Public Class MainWindow : Implements INotifyPropertyChanged
 
     ' WPF bindings format values using the element's Language, which defaults to en-US. This makes
     ' them follow the current thread culture instead.
-    Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+    Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
     'Set title of window
     Title = String.Format(ServiceDaemonResources.MyriadManagementServiceSettingsProfileText, My.Application.ProfileName)

@@ -5,7 +5,7 @@ Imports System.Windows.Input
 Namespace GaldeLio.Common6
 
     ''' <summary>Shows the wait cursor until disposed (when a WPF application is running).</summary>
-    Public Class WaitCursor
+    Partial Public Class WaitCursor
         Implements IDisposable
 
         Private ReadOnly _previous As Cursor

@@ -10,6 +10,7 @@ Namespace GaldeLio.Common6.UI
         Public Enum ThemeEnum
             Light
             Dark
+            ComputerSynchronised
         End Enum
 
         Public Shared ReadOnly Property Current As New TelerikMethods

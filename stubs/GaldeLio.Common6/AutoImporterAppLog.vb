@@ -14,6 +14,7 @@ Namespace GaldeLio.Common6
             SoftwarePlugin
             AutoImport
             News
+            Application
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -46,6 +47,7 @@ Namespace GaldeLio.Common6
             SystemEvents = 4
             Daily = 8
             Append = 16
+            StandardDebugLogging = 1 Or 2
         End Enum
 
         Public Event ItemAdded(sender As AppLog, item As AppLogItemStruct)

@@ -13,6 +13,8 @@ Namespace GaldeLio.Common6
             MyriadDatabase
             News
             MyriadNews
+            MyriadMediaEngineContent
+            MyriadDb
         End Enum
 
         Public Property DBName As String = ""

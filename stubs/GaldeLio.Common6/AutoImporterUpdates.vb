@@ -7,6 +7,7 @@ Namespace GaldeLio.Common6.Updates
         Daily
         Weekly
         Monthly
+        InitialOnly
     End Enum
 
     Partial Public Class UpdatesSettings

@@ -10,8 +10,9 @@ Namespace GaldeLio.Common6
 
     Partial Public Module ___BRDebug
 
-        ''' <summary>The debug mode in force: forced, else /DebugMax or /Debug on the command line, else the default, else Info.</summary>
-        Public ReadOnly Property DebugMode As DebugMode
+        ''' <summary>The debug mode in force: forced, else /DebugMax or /Debug on the command line, else the default, else Info.
+        ''' Setting it forces that mode.</summary>
+        Public Property DebugMode As DebugMode
             Get
                 Dim config = SharedConfig
                 If config Is Nothing Then Return DebugMode.Info
@@ -20,6 +21,10 @@ Namespace GaldeLio.Common6
                 If config.CommandLineArgs.Any(Function(a) String.Equals(a, "/Debug", StringComparison.OrdinalIgnoreCase)) Then Return DebugMode.Debug
                 Return If(config.DefaultDebugMode, DebugMode.Info)
             End Get
+            Set(value As DebugMode)
+                If SharedConfig Is Nothing Then SharedConfig = New DebugConfig()
+                SharedConfig.ForceDebugMode = value
+            End Set
         End Property
 
     End Module
@@ -57,8 +62,9 @@ Namespace GaldeLio.Common6
 
     Partial Public Class SqlConnectionSettings
 
-        ''' <summary>The server (and instance) the connection string names: its Data Source or Server value.</summary>
-        Public ReadOnly Property ServerNameInstance As String
+        ''' <summary>The server (and instance) the connection string names: its Data Source or Server value.
+        ''' Setting it puts the new server into the connection string as its Data Source.</summary>
+        Public Property ServerNameInstance As String
             Get
                 For Each part As String In If(ConnectionString, "").Split(";"c)
                     Dim pair = part.Split({"="c}, 2)
@@ -69,6 +75,10 @@ Namespace GaldeLio.Common6
                 Next
                 Return ""
             End Get
+            Set(value As String)
+                Dim builder As New System.Data.SqlClient.SqlConnectionStringBuilder(If(ConnectionString, "")) With {.DataSource = If(value, "")}
+                ConnectionString = builder.ConnectionString
+            End Set
         End Property
 
     End Class
@@ -104,6 +114,14 @@ Namespace GaldeLio.Common6
         DirectoryDatabaseNotOpened = 2
         DirectoryApplicationNotRegistered = 3
         DirectorySecurityAreasNotRegistered = 4
+        UserCancelled = 20
+        UserCancelledOrExitedApplication = 21
+        WizardCancelled = 22
+        ProfileDirectoryCannotBeCreated = 23
+        CouldNotReadSettingsFromMyriadAnywhere = 24
+        CouldNotCreateSQLDatabaseConnectionSettings = 25
+        CouldNotCreateMyriadDatabase = 26
+        RestartRequested = 27
     End Enum
 
     Partial Public Class CommonShared

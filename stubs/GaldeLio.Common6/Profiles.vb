@@ -16,6 +16,7 @@ Namespace GaldeLio.Common6
         Public Enum LocationTypeFlags
             Local = 1
             All = 255
+            AllSoftware = 255
         End Enum
 
     End Class

@@ -9,7 +9,7 @@ Namespace GaldeLio.Directory6
     End Class
 
     ''' <summary>A person in the directory (a Myriad user is one).</summary>
-    Public Class Contact
+    Partial Public Class Contact
         Public Property LoginName As String = ""
     End Class
 

@@ -10,6 +10,12 @@ Namespace GaldeLio.MyriadCore6
             Unknown = 0
             AutoImporter6 = 6
             ManagementService = 8
+            Playout = 9
+            MyriadPlaybackAndScheduleServer = 10
+            MyriadPlayoutApp = 11
+            MyriadPlayoutQae = 12
+            MyriadMediaEngine6Hardcore = 13
+            MyriadMediaEngine6Classic = 14
         End Enum
 
     End Class

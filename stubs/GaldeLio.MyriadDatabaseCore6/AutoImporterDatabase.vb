@@ -107,6 +107,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             All
             Local
             Cloud
+            Playout
         End Enum
 
         Public Property Reference As Integer

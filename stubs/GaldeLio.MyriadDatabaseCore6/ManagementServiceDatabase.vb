@@ -18,6 +18,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Failed
             CouldntLoadProfile
             FileNotFound
+            FailedLoadingSettings
+            SettingsFileDoesNotExist
+            SettingsLoadedAndExists
         End Enum
 
         <Flags>
@@ -26,6 +29,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             ReportErrors = 1
             ReportWarnings = 2
             All = ReportErrors Or ReportWarnings
+            UserWarning = 4
         End Enum
 
         Public Property ProfileName As String = ""

@@ -1,0 +1,177 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
+' by any registry): what part 006 (the settings program) reads and writes: database settings and
+' their remote (replication) part, connection records, station records, station enabler codes,
+' example replication tasks and the station portal lookups of its first-run setup. No SQL Server or
+' portal is reachable here: what callers write is kept in memory by the open database and read
+' back; what nothing wrote reads as empty. A station enabler code is never found.
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>Database-wide settings.</summary>
+    Public Class DatabaseSettings
+
+        ''' <summary>Replication to a remote (cloud) system.</summary>
+        Public Class RemoteSettings
+            Public Property ConnectToRemotePlayout As Boolean
+            Public Property StoreReplicationInformation As Boolean
+        End Class
+
+        Public Property Remote As New RemoteSettings
+
+    End Class
+
+    Partial Public Class MyriadDatabaseBase
+
+        Partial Public Class DatabaseSettingsClass
+            Inherits GaldeLio.MyriadDatabaseCore6.DatabaseSettings
+        End Class
+
+    End Class
+
+    Partial Public Class StationInfo
+        Public Property StationId As Integer
+        Public Property BRApiKey As String = ""
+    End Class
+
+    Partial Public Class SharedSettings
+
+        Public Shared ReadOnly Property SharedHkcuRegistryKeyBase As String = "SOFTWARE\GaldeLio\Profiles\(Shared)"
+
+    End Class
+
+    Partial Public Class MyriadDatabase
+
+        Private ReadOnly _Stations As New List(Of StationInfo)
+        Private ReadOnly _Connections As New List(Of Object)
+
+        ''' <summary>The station records written so far.</summary>
+        Public Function ReadStationInfosAsync() As Task(Of List(Of StationInfo))
+            SyncLock _Stations
+                Return Task.FromResult(_Stations.ToList())
+            End SyncLock
+        End Function
+
+        ''' <summary>The station with this id; Nothing when none was written.</summary>
+        Public Function ReadStationInfoAsync(stationId As Integer, silentMode As Boolean) As Task(Of StationInfo)
+            SyncLock _Stations
+                Return Task.FromResult(_Stations.FirstOrDefault(Function(s) s.StationId = stationId))
+            End SyncLock
+        End Function
+
+        Public Sub WriteStationInfo(station As StationInfo)
+            If station Is Nothing Then Exit Sub
+            SyncLock _Stations
+                _Stations.RemoveAll(Function(s) s.StationId = station.StationId)
+                _Stations.Add(station)
+            End SyncLock
+        End Sub
+
+        ''' <summary>The station's enabler code: none is ever found here.</summary>
+        Public Function ReadStationEnablerCodeAsync(stationId As Integer, useCache As Boolean, checkOnline As Boolean, silentMode As Boolean) As Task(Of Stations.StationEnablerCodeInfo)
+            Return Task.FromResult(Of Stations.StationEnablerCodeInfo)(Nothing)
+        End Function
+
+        ''' <summary>The connection records of this kind written so far.</summary>
+        Public Function ReadDatabaseConnectionsAsync(Of T)(connectionType As ConnectionTypeEnum, silentMode As Boolean) As Task(Of ObjectResult(Of List(Of T)))
+            SyncLock _Connections
+                Return Task.FromResult(New ObjectResult(Of List(Of T))(_Connections.OfType(Of T)().ToList()))
+            End SyncLock
+        End Function
+
+        Public Sub WriteDatabaseConnection(connection As Object)
+            If connection Is Nothing Then Exit Sub
+            SyncLock _Connections
+                _Connections.Add(connection)
+            End SyncLock
+        End Sub
+
+    End Class
+
+    Partial Public Class DbCoreShared
+
+        ''' <summary>Writes the open database's settings; they are already held by the database here.</summary>
+        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, silentMode As Object) As Task(Of Boolean)
+            Return Task.FromResult(database IsNot Nothing)
+        End Function
+
+    End Class
+
+    ''' <summary>The station portal's web service (station details by API key). It cannot be reached here:
+    ''' each lookup succeeds with no details.</summary>
+    Partial Public Class BroadcastDotRadio
+
+        Public Class BRStationInformation
+            Public Property StationName As String = ""
+        End Class
+
+        Public Class BRMyriadAnywhereInformation
+            Public Property AnywhereCloudSiteName As String = ""
+        End Class
+
+        Public Shared Function ReadStationInformationAsync(apiKey As String) As Task(Of ObjectResult(Of BRStationInformation))
+            Return Task.FromResult(New ObjectResult(Of BRStationInformation)())
+        End Function
+
+        Public Shared Function ReadStationAnywhereInformationAsync(apiKey As String) As Task(Of ObjectResult(Of BRMyriadAnywhereInformation))
+            Return Task.FromResult(New ObjectResult(Of BRMyriadAnywhereInformation)())
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    Partial Public Class MyriadTaskStorage
+
+        Public Const ExampleReplicationTaskType As String = "CLReplicateMyriadTask"
+
+        ''' <summary>Writes an example replication task (disabled) into this store.</summary>
+        Public Async Function CreateExampleReplicationTasksAsync(silentMode As Boolean) As Task(Of BooleanResult)
+            Dim written = Await WriteMyriadTaskAsync(New MyriadTaskInfo With {.Title = "Replicate", .TaskType = ExampleReplicationTaskType, .IsEnabled = False})
+            Return New BooleanResult(written IsNot Nothing AndAlso Not written.Failed)
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Stations
+
+    ''' <summary>A station's enabler code and what it enables.</summary>
+    Public Class StationEnablerCodeInfo
+        Public Property StationId As Integer
+        Public Property EnablerCode As String = ""
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
+
+    Public Enum ConnectionTypeEnum
+        Unknown = 0
+        CloudHost = 1
+    End Enum
+
+    ''' <summary>Where a remote (replication) system is.</summary>
+    Public Class RemoteDatabaseSettings
+        Public Property ComputerAddress As String = ""
+        Public Property ComputerPort As Integer
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class SharedSettings
+
+        ''' <summary>Saves the profile's shared settings: they are kept in memory by this object here.</summary>
+        Public Function SaveProfile() As Boolean
+            Return Not String.IsNullOrWhiteSpace(ProfileName)
+        End Function
+
+    End Class
+
+End Namespace

@@ -2,6 +2,7 @@ Imports System.IO
 Imports Xunit
 Imports ServiceSettings = GaldeLio.MyriadServiceSettings6.ManagementServiceSettings
 Imports ServiceSideSettings = DrasaRix.MyriadManagementSvc6.ManagementServiceSettings
+Imports Svc = GaldeLio.MyriadServiceSettings6.ServiceMethods
 
 ''' <summary>
 ''' Part 006, the settings program: what runs without WPF. Its ManagementServiceSettings writes the
@@ -78,5 +79,15 @@ Public Class Part006SettingsTests
             DeleteProfileFolder(newFile)
         End Try
     End Sub
+
+    <Fact>
+    Public Async Function ServiceStartWithoutAServiceManagerEndsFalseWithoutThrowing() As Task
+        ' Mono has no Windows service manager: every ServiceController call throws. The menu
+        ' handlers await these calls in Async Subs, so an escaping exception would end the program.
+        Dim started = Await Svc.StartServiceAsync(Svc.MYRIAD_MANAGEMENT_SERVICE_NAME, 1000, True, "Profile1")
+        Assert.False(started)
+        Svc.StopService(Svc.MYRIAD_MANAGEMENT_SERVICE_NAME, 1000, True)
+        Await Svc.RestartServiceAsync(Svc.MYRIAD_MANAGEMENT_SERVICE_NAME, 1000, True, "Profile1")
+    End Function
 
 End Class

@@ -28,7 +28,7 @@ Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Core
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Core.IConnectionSr
+Imports EnabledRESFeaturesInfo = GaldeLio.MyriadRemote6.Core.IConnectionSr.EnabledRESFeaturesInfo
 Imports Microsoft.Owin.Hosting
 Imports Newtonsoft.Json
 Imports Swashbuckle.Application

@@ -15,6 +15,17 @@ Namespace GaldeLio.Common6
             AutoImport
             News
             Application
+            App
+            AnywhereTunnel
+            CaptureStation
+            [Error]
+            General
+            Internal
+            None
+            Remote
+            RemoteSession
+            SERVICE
+            Services
         End Enum
 
         Public Property SourceType As SourceTypeEnum

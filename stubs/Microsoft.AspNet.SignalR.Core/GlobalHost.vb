@@ -5,7 +5,7 @@ Imports Newtonsoft.Json
 
 Namespace Microsoft.AspNet.SignalR
 
-    Public NotInheritable Class GlobalHost
+    Partial Public NotInheritable Class GlobalHost
 
         Private Shared ReadOnly _DependencyResolver As New DefaultDependencyResolver
 

@@ -1,0 +1,47 @@
+' Visual Basic's WPF template module (MyType Custom): My.Application is this program's
+' Application class, and My.Computer, My.User and My.Log are the runtime's own objects. The Application class
+' gives the assembly's information itself (Info).
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleName()>
+    Module MyWpfExtension
+
+        Private ReadOnly s_Computer As New ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Devices.Computer)
+        Private ReadOnly s_User As New ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.ApplicationServices.User)
+        Private ReadOnly s_Log As New ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Logging.Log)
+
+        ''' <summary>The application object of the running program.</summary>
+        Friend ReadOnly Property Application() As Application
+            <Global.System.Diagnostics.DebuggerHidden()>
+            Get
+                Return CType(Global.System.Windows.Application.Current, Application)
+            End Get
+        End Property
+
+        ''' <summary>Information about the host computer.</summary>
+        Friend ReadOnly Property Computer() As Global.Microsoft.VisualBasic.Devices.Computer
+            <Global.System.Diagnostics.DebuggerHidden()>
+            Get
+                Return s_Computer.GetInstance()
+            End Get
+        End Property
+
+        ''' <summary>The current user.</summary>
+        Friend ReadOnly Property User() As Global.Microsoft.VisualBasic.ApplicationServices.User
+            <Global.System.Diagnostics.DebuggerHidden()>
+            Get
+                Return s_User.GetInstance()
+            End Get
+        End Property
+
+        ''' <summary>The application log.</summary>
+        Friend ReadOnly Property Log() As Global.Microsoft.VisualBasic.Logging.Log
+            <Global.System.Diagnostics.DebuggerHidden()>
+            Get
+                Return s_Log.GetInstance()
+            End Get
+        End Property
+
+    End Module
+
+End Namespace

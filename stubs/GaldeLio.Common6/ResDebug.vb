@@ -1,0 +1,40 @@
+' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the debug-log and
+' small number helpers as the remote edit server (part 005) calls them. They write plain debug
+' lines (or do the arithmetic) for real.
+Namespace GaldeLio.Common6
+
+    Partial Public Module ___BRDebug
+
+        Public Sub AppendException(level As Integer, ex As Exception)
+            Debug.WriteLine($"Exception ({level}): {ex}")
+        End Sub
+
+    End Module
+
+    Partial Public Module ModGeneral
+
+        ''' <summary>True when the two numbers lie within tolerance of each other.</summary>
+        Public Function IsNumberNear(first As Double, second As Double, tolerance As Double) As Boolean
+            Return Math.Abs(first - second) <= tolerance
+        End Function
+
+        Public Function Max(first As Long, second As Long) As Long
+            Return Math.Max(first, second)
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GaldeLio
+
+    Partial Public Module XmlFn
+
+        ''' <summary>The child element's text, or the default (which may be Nothing).</summary>
+        Public Function ReadXmlValue(el As XElement, name As String, defaultValue As String) As String
+            Return ReadXmlValue(Of String)(el, name, defaultValue)
+        End Function
+
+    End Module
+
+End Namespace

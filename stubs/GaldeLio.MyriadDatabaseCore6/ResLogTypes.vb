@@ -1,0 +1,96 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): a
+' station's playout log as the remote edit server (part 005) reads it and hears of its changes,
+' and the smart-info and research engines it keeps per connection. There is no SQL Server here:
+' a log holds what is written to it in memory and raises no change events of its own.
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Interface ILog
+
+        Enum ItemChangeTypeEnum
+            Added
+            Removed
+            Moved
+            Refreshed
+        End Enum
+
+        Class LogItemChangedEventArgs
+            Inherits EventArgs
+            Public Property ChangeType As ItemChangeTypeEnum
+            Public Property Reference As Integer
+        End Class
+
+        Class LogHoursChangedEventArgs
+            Inherits EventArgs
+        End Class
+
+        Class HourStartItem
+        End Class
+
+    End Interface
+
+    Public Enum LogItemAdditionalInfoEnum
+        None = 0
+        AllInfoRequested = -1
+    End Enum
+
+    Partial Public Class LogItemSequence
+    End Class
+
+    Partial Public Class LogItems
+        Inherits List(Of LogItem)
+    End Class
+
+    Partial Public Class LogBulkChangeManager
+        Public Enum BulkChangeManagerReasonEnum
+            None
+        End Enum
+    End Class
+
+    Partial Public Class MyriadLog
+        Implements ILog
+
+        Public Class HourStartTimesUpdatedEventArgs
+            Inherits EventArgs
+        End Class
+
+        Public Event ItemChangedEvent(sender As ILog, e As ILog.LogItemChangedEventArgs)
+        Public Event HoursChangedEvent(sender As ILog, e As ILog.LogHoursChangedEventArgs)
+        Public Event HourStartTimesUpdated(sender As MyriadLog, e As HourStartTimesUpdatedEventArgs)
+
+        Public Property StationId As Integer
+        Public Property MyriadDatabase As MyriadDatabase
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
+
+    Partial Public Class SmartInfoEngine
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+
+    End Class
+
+    Namespace Traffic
+        Partial Public Class TrafficReport
+        End Class
+    End Namespace
+
+    Namespace Weather
+        Partial Public Class WeatherReport
+        End Class
+    End Namespace
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Research
+
+    Partial Public Class ResearchEngine
+        Public Property MyriadDatabase As MyriadDatabase
+        Public Property SmartInfoEngine As SmartInfo.SmartInfoEngine
+    End Class
+
+End Namespace

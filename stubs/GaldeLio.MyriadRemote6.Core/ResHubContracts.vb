@@ -1,0 +1,108 @@
+' Stand-in for the maker's GaldeLio.MyriadRemote6.Core library (not served by any registry): the
+' remote edit server's hub contracts as part 005 uses them -- the calls the server makes on its
+' clients (ICallbackSr), the connection contract's feature flags, the server's logging levels,
+' the kinds of client, and the temporary-file cache entry. Plain data and declarations.
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
+Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadPlayoutCore6
+Imports GaldeLio.MyriadCore6.Connections
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    ''' <summary>What the server calls on a connected client (SignalR client proxy).</summary>
+    Partial Public Interface ICallbackSr
+        Sub Poke(message As String)
+        Sub DeathIsComing(message As String)
+        Sub LogChangeNotification(reference As Integer, notificationReference As Integer)
+        Sub TaskAdded(task As MyriadTaskBase, callbackId As Integer)
+        Sub TaskRemoved(taskGuid As Guid, callbackId As Integer)
+        Sub TaskStatusChanged(taskGuid As Guid, callbackId As Integer, status As MyriadTaskBase.TaskStatusEnum, taskResult As Object)
+        Sub ProgressRequestDisplay(callbackId As Integer, progress As ProgressClass)
+        Sub ProgressReleaseDisplay(callbackId As Integer)
+        Sub ProgressCurrentActionCaptionChanged(callbackId As Integer, caption As String)
+        Sub ProgressAddActionItem(callbackId As Integer, action As ProgressItem)
+        Sub ProgressActionItemProgress(callbackId As Integer, sequenceIndex As Integer, value As Double)
+        Sub ProgressActionItemEvent(callbackId As Integer, action As ProgressItem, e As ComponentModel.PropertyChangedEventArgs)
+        Sub PlayoutRemoteConnectionStateChanged(e As RemoteClientConnectionBase.StateChangeEventArgs)
+        Sub PlayoutRemoteQaeEventCallback(params As IPlayoutManagerCallback.QaeCallbackParams)
+        Sub PlayoutRemoteQaeItemPositionUpdate(itemReference As Integer, newPosition As QaeBase.QaeItemPositionUpdate)
+        Sub PlayoutRemoteQaeItemsUpdate(items As QaeItems)
+        Sub PlayoutRemoteQaeStateUpdate(state As QaeState)
+        Sub PlayoutRemoteLogItemChanged(reference As Integer, changeType As ILog.ItemChangeTypeEnum, jsonValue As String)
+        Sub PlayoutRemoteMediaPlayerAction(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)
+        Sub PlayoutRemoteMediaPlayerPreviewAction(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)
+        Sub PlayoutRemoteMediaPlayerItemCued(playerReference As Integer, e As ItemCuedEventArgs)
+        Sub PlayoutRemoteMediaPlayerMediaItemChanged(playerReference As Integer, changedMediaItem As MyriadDatabaseCore6.MediaItem)
+        Sub PlayoutRemoteMediaPlayerPositionLevelsChanged(playerReference As Integer, e As PositionLevelChangedEventArgs)
+        Sub PlayoutRemoteMediaPlayerCurrentVolumeChanged(playerReference As Integer, newVolume As Single)
+        Sub PlayoutRemoteMediaPlayerDefaultVolumeChanged(playerReference As Integer, newVolume As Single)
+        Sub PlayoutRemoteSmartInfoCurrentItemUpdate(info As SmartInfoItem)
+        Sub PlayoutRemoteSmartInfoTrafficUpdate(info As Traffic.TrafficReport)
+        Sub PlayoutRemoteSmartInfoWeatherUpdate(info As Weather.WeatherReport)
+        Sub PlayoutRemoteMediaPlayersConfigurationUpdated(stationId As Integer)
+        Sub PlayoutRemoteCurrentUserChanged(user As MyriadUser)
+        Sub PlayoutRemoteStationOpened(station As StationInfo)
+        Sub PlayoutRemoteStationClosed(stationId As Integer)
+        Sub PlayoutRemoteOnAirStatusChanged(newStatus As OnAirControl.StatusEnum?)
+        Sub PlayoutRemoteSplitPlayerSplitBreakNotification(stationId As Integer, e As SplitBreakNotificationEventArgs)
+    End Interface
+
+    Partial Public Interface IConnectionSr
+
+        ''' <summary>The remote edit features a server (or station) has enabled.</summary>
+        Class EnabledRESFeaturesInfo
+            Public Property LogEditing As Boolean
+            Public Property AiVoiceLinks As Boolean
+        End Class
+
+    End Interface
+
+    Partial Public Class RemoteLogging
+        Public Enum LoggingLevelEnum
+            Essential = 0
+            Alert = 1
+            Normal = 2
+            Informational = 3
+        End Enum
+    End Class
+
+    Public Enum ClientApplicationTypeEnum
+        MyriadRemoteEditor
+        MyriadPlaylistManager
+        MyriadRemoteOnAirStudio
+        Reserved_Directory
+        Reserved_News_Replication
+        Reserved_Schedule_Replication
+    End Enum
+
+    Public Enum ClientSoftwareTypeEnum
+        Unknown
+        MyriadPlayoutRemote
+        MyriadAnywhere
+        MyriadAnywhereCloud
+    End Enum
+
+    Partial Public Class SessionInformation
+        Public Enum ConnectionTypeEnum
+            Relay
+            Anywhere
+        End Enum
+    End Class
+
+    ''' <summary>A temporary file the server keeps for a client (preview, transport or download).</summary>
+    Partial Public Class RESCacheEntry
+        Public Enum CacheEntryTypeEnum
+            None
+        End Enum
+        Public Property MediaId As Integer
+        Public Property RequestType As CacheEntryTypeEnum
+        Public Property RequestGuid As String = ""
+        Public Property ServerFilename As String = ""
+        Public Property EntryLastUsedUtc As Date
+        Public Property FileSize As Long
+    End Class
+
+End Namespace

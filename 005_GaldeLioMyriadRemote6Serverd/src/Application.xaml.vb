@@ -350,7 +350,7 @@ skip_icons_export:
 
     End Try
 
-    RemoteEditEngine.Current = New RemoteEditEngine(Windows.Threading.Dispatcher.CurrentDispatcher, RemoteEditServerSettings, CmdLineSilent)
+    RemoteEditEngine.Current = New RemoteEditEngine(System.Windows.Threading.Dispatcher.CurrentDispatcher, RemoteEditServerSettings, CmdLineSilent)
 
     If Not DirectoryDatabase Is Nothing Then
       Await DirectoryDatabase.LogApplicationLoadedAsync(Info, Not AzureStorage.IsConnected)

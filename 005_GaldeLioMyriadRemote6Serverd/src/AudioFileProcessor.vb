@@ -5,7 +5,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 ''' <summary>
 ''' Voice track files queued by AddFile wait until NextFiles is called. Each file is then run

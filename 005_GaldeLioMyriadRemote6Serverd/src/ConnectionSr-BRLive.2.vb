@@ -8,7 +8,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 Imports Microsoft.AspNet.SignalR.Client
 Imports Newtonsoft.Json

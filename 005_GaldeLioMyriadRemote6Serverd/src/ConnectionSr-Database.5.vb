@@ -5,8 +5,6 @@ Imports GaldeLio.MyriadDatabaseCore6.Notifications
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

@@ -7,7 +7,6 @@ Imports GaldeLio.Common6
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Partial Public Class ConnectionSr
 

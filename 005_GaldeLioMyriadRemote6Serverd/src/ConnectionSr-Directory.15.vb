@@ -3,15 +3,12 @@ Imports GaldeLio.Common6
 Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 
 Partial Public Class ConnectionSr

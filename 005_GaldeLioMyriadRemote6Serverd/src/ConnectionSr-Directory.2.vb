@@ -8,10 +8,8 @@ Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.Localisation
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports Microsoft.AspNet.SignalR
 

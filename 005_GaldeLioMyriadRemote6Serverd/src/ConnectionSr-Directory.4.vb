@@ -9,9 +9,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports AppLogItemStruct = GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct

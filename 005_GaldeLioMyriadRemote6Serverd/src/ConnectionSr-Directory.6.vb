@@ -8,7 +8,6 @@ Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Imports Newtonsoft.Json
 

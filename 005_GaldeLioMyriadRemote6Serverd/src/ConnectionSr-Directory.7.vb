@@ -4,11 +4,8 @@ Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Partial Public Class ConnectionSr
     Inherits Microsoft.AspNet.SignalR.Hub(Of ICallbackSr)

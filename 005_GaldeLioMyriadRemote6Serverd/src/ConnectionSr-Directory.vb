@@ -3,12 +3,9 @@ Imports GaldeLio.Directory6
 Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Partial Public Class ConnectionSr
 

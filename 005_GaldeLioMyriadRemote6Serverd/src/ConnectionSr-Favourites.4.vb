@@ -3,15 +3,12 @@ Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.FavouritesSet
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports MyriadFavouritesSet = GaldeLio.MyriadDatabaseCore6.FavouritesSet.MyriadFavouritesSet
 Imports RESStringResources = GaldeLio.MyriadRemote6.Serverd.My.Resources.RESStringResources
 Imports ValueItem = GaldeLio.MyriadMediaEngineCore6.MediaItem

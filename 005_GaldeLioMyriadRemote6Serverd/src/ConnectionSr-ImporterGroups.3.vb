@@ -5,11 +5,8 @@ Imports GaldeLio.MyriadDatabaseCore6.ImporterGroups.Storage
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 
 Partial Class ConnectionSr

@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Partial Public Class ConnectionSr
     Inherits Global.Microsoft.AspNet.SignalR.Hub(Of Global.GaldeLio.MyriadRemote6.Core.ICallbackSr)

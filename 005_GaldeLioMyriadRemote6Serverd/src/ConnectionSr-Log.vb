@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadDatabaseCore6.ILog
 

@@ -4,7 +4,6 @@ Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadCore6.EngineItems
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Workflows
 Imports GaldeLio.MyriadPlayoutCore6
@@ -22,7 +21,6 @@ Imports GaldeLio.MyriadRemote6.Core.STL
 Imports System.Data.SqlClient
 Imports GaldeLio.MyriadDatabaseCore6.Messaging
 Imports GaldeLio.MyriadMediaEngineCore6.RemoteModels.SignalREntities
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 
 Partial Public Class ConnectionSr

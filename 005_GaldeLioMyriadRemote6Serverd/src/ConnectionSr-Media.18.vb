@@ -3,10 +3,8 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Xml
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 Imports Task = System.Threading.Tasks.Task
 

@@ -8,7 +8,6 @@ Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports Microsoft.AspNet.SignalR
 Imports Newtonsoft.Json

@@ -8,7 +8,6 @@ Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
 Imports Microsoft.AspNet.SignalR
 

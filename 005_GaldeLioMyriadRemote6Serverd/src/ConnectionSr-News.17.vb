@@ -3,7 +3,6 @@ Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 
 Partial Public Class ConnectionSr

@@ -17,7 +17,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPublicData.Core
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.News
 
 Partial Public Class ConnectionSr

@@ -11,7 +11,6 @@ Imports GaldeLio.MyriadNewsDatabaseCore6.Sources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.News
 
 
@@ -30,7 +29,7 @@ Partial Public Class ConnectionSr
 
 #Region "Sources"
 
-    Public Async Function CheckNewsSourceForStories(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.CheckNewsSourceForStories
+    Public Async Function CheckNewsSourceForStories(reference As Integer) As Task(Of BooleanResult) Implements INewsSr6.CheckNewsSourceForStories
         'No Log as calls so often
 
         'Check
@@ -49,7 +48,7 @@ Partial Public Class ConnectionSr
         Return BooleanResult.TrueResult()
     End Function
 
-    Public Async Function AddNewsSource(template As SourceTemplateInfo, source As NewsSource) As Task(Of IntegerResult) Implements INewsSr.AddNewsSource
+    Public Async Function AddNewsSource(template As SourceTemplateInfo, source As NewsSource) As Task(Of IntegerResult) Implements INewsSr6.AddNewsSource
         Await Task.CompletedTask
 
         DebugMode.EnterMethod()
@@ -173,7 +172,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function ReadNewsSourceConfiguration(template As SourceTemplateInfo) As Task(Of ObjectResult(Of NewsSourceConfiguration)) Implements INewsSr.ReadNewsSourceConfiguration
+    Public Async Function ReadNewsSourceConfiguration(template As SourceTemplateInfo) As Task(Of ObjectResult(Of NewsSourceConfiguration)) Implements INewsSr6.ReadNewsSourceConfiguration
         ' This is the only Await here, so the whole method runs synchronously on the caller's
         ' thread.
         Await Task.CompletedTask

@@ -18,7 +18,6 @@ Imports GaldeLio.MyriadPlayoutCore6.Database
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.NewsChange
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports GaldeLio.MyriadRemote6.Serverd.Database.Media
 Imports Microsoft.AspNet.SignalR

@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadRemote6.Core.News
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 Imports GaldeLio.MyriadMediaEngineCore6
 

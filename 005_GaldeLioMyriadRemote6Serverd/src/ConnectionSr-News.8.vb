@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadRemote6.Core.News
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks.TaskJobBase
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Localisation = GaldeLio.Localisation
 
 

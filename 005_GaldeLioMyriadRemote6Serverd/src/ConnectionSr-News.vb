@@ -13,7 +13,6 @@ Imports GaldeLio.MyriadDatabaseCore6.News.Stories.Segments
 Imports GaldeLio.MyriadDatabaseCore6.News.Themes
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Partial Public Class ConnectionSr
 	Inherits Hub(Of ICallbackSr)

@@ -12,9 +12,6 @@ Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports System.Drawing
 Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Myr_SourceTypeEnum = GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct.SourceTypeEnum
 Imports Microsoft.VisualBasic
 Imports System

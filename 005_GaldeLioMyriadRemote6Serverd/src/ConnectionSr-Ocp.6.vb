@@ -7,13 +7,10 @@ Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadDatabaseCore6.OCP.Outputs
 Imports GaldeLio.MyriadDatabaseCore6.OCP
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 
 Partial Public Class ConnectionSr

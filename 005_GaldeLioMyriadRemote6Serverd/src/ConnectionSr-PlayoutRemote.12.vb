@@ -3,7 +3,6 @@ Imports GaldeLio.Common6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports Microsoft.AspNet.SignalR

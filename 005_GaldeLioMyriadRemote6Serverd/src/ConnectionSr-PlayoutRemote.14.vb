@@ -19,7 +19,6 @@ Imports GaldeLio.MyriadPlayoutCore6.Services
 Imports GaldeLio.MyriadPublicData
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.DataClasses
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports Microsoft.AspNet.SignalR

@@ -11,7 +11,6 @@ Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.SmoothStream6

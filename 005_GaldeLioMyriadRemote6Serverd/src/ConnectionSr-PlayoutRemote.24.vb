@@ -12,7 +12,6 @@ Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports Newtonsoft.Json
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports FishyFlip.Models
 Partial Public Class ConnectionSr

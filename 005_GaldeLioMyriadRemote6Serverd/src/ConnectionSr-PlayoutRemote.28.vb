@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.Extensions
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 
 Partial Public Class ConnectionSr

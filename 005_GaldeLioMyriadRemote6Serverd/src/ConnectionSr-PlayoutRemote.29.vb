@@ -11,7 +11,6 @@ Imports GaldeLio.MyriadPlayoutCore6.Events
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Reports
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
 Imports SignalRResults = GaldeLio.MyriadPlayoutCore6.Connections.SignalR.Results
 Imports System.Threading.Tasks

@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.OCP.Outputs
 Imports GaldeLio.MyriadRemote6.Serverd.My
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 
 Partial Public Class ConnectionSr

@@ -7,10 +7,7 @@ Imports GaldeLio.MyriadDatabaseCore6.Schedule.Storage
 Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Microsoft.AspNet.SignalR
 Imports System.IO
 

@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadPlayoutCore6.AudioPool.CartCluster
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports Newtonsoft.Json

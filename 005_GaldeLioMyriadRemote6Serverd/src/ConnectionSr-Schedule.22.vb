@@ -8,13 +8,11 @@ Imports GaldeLio.MyriadDatabaseCore6.Others.Models
 Imports GaldeLio.MyriadDatabaseCore6.Reports
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Broadcast
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Items.Music
 Imports GaldeLio.MyriadPlayoutCore6.Schedule.SchedulerDestinations
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports System.Linq
 Imports GaldeLio.MyriadDatabaseCore6.Scheduling.Models
 Imports GaldeLio.MyriadDatabaseCore6.Settings

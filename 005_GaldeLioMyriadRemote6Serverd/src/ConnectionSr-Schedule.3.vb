@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks.TaskJobBase.TaskTypeEnum

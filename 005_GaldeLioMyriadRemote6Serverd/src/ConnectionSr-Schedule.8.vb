@@ -1,7 +1,6 @@
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Logs
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.News
 Imports GaldeLio.MyriadDatabaseCore6.Scheduling
 Imports GaldeLio.MyriadMediaEngineCore6
@@ -9,7 +8,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
 Imports Microsoft.AspNet.SignalR
 

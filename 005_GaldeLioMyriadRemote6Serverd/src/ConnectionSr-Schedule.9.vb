@@ -3,7 +3,6 @@ Imports GaldeLio.Common6.IlmParamsWCF
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
 Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
 Imports GaldeLio.MyriadDatabaseCore6.Scheduling
@@ -13,7 +12,6 @@ Imports GaldeLio.MyriadDatabaseCore6.UserOutputDevices.ExportFormatSettings
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks

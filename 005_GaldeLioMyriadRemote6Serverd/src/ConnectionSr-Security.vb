@@ -9,7 +9,7 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.News6.Connection
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Core.ISecuritySr
+Imports MFASettingsResult = GaldeLio.MyriadRemote6.Core.ISecuritySr.MFASettingsResult
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports Microsoft.AspNet.SignalR
 
@@ -156,7 +156,7 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
 
     End Function
 
-    Public Async Function StartNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.StartNewsSource
+    Public Async Function StartNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr6.StartNewsSource
         If (reference <= 0) Then Return New BooleanResult(False, PlayoutStringResources.InvalidSourceReferenceText)
 
         If (RemoteEditEngine.Current.AzureMessagingProvider Is Nothing) Then Return New BooleanResult(False, PlayoutStringResources.NoAzureMessagingProviderText)
@@ -168,7 +168,7 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
         Return BooleanResult.TrueResult
     End Function
 
-    Public Async Function StopNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.StopNewsSource
+    Public Async Function StopNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr6.StopNewsSource
         If (reference <= 0) Then Return New BooleanResult(False, PlayoutStringResources.InvalidSourceReferenceText)
 
         If (RemoteEditEngine.Current.AzureMessagingProvider Is Nothing) Then Return New BooleanResult(False, PlayoutStringResources.NoAzureMessagingProviderText)

@@ -10,8 +10,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadCore6.ServiceMessaging
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)

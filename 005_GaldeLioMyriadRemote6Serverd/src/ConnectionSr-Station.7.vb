@@ -4,7 +4,6 @@ Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadCore6.ServiceMessaging
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Messaging
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.OCP
 Imports GaldeLio.MyriadDatabaseCore6.OCP.SocialMedia
 Imports GaldeLio.MyriadDatabaseCore6.SocialMedia
@@ -13,9 +12,7 @@ Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
 Imports GaldeLio.MyriadRemote6.Core.Session
 Imports GaldeLio.MyriadRemote6.Core.Utility

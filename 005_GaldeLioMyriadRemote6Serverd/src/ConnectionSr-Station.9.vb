@@ -18,11 +18,9 @@ Imports GaldeLio.MyriadPlayoutCore6.IStationSr
 Imports GaldeLio.MyriadRemote6.Core.IPlayHistorySr
 Imports GaldeLio.MyriadRemote6.Serverd.RemoteConnectionManager
 
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6.INewsSr6
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.ISecuritySr
 Imports GaldeLio.MyriadRemote6.Core.Simulcast
 Imports GaldeLio.SmoothStream6

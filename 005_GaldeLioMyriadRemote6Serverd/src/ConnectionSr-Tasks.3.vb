@@ -12,9 +12,6 @@ Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
 Imports GaldeLio.MyriadRemote6.Core.Serialisation
 Imports GaldeLio.MyriadRemote6.Core.SignalRObjects.Dtos
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports Newtonsoft.Json
 
 Partial Public Class ConnectionSr

@@ -6,7 +6,6 @@ Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports Microsoft.AspNet.SignalR
 

@@ -10,7 +10,6 @@ Imports GaldeLio.MyriadCore6.CurrentEvents
 Imports GaldeLio.MyriadCore6.Periodic
 Imports GaldeLio.MyriadCore6.Tasks
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Links
 Imports GaldeLio.MyriadDatabaseCore6.News
 Imports GaldeLio.MyriadDatabaseCore6.Presets
@@ -19,11 +18,9 @@ Imports GaldeLio.MyriadDatabaseCore6.Reports
 Imports GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
 
 Partial Public Class ConnectionSr

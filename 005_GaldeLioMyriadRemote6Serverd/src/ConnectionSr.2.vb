@@ -14,15 +14,12 @@ Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6.LineupItemTypes
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.RundownItemType
 Imports GaldeLio.MyriadPlayoutCore6.RundownItemType.MediaRundownItemType
 Imports GaldeLio.MyriadPlayoutCore6.RundownItemType.SecondaryRundownItemType
 Imports GaldeLio.MyriadPlayoutCore6.StationTypes
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.News
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.SmoothStream6
 Imports Newtonsoft.Json
 

@@ -21,7 +21,6 @@ Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging

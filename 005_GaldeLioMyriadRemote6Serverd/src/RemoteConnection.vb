@@ -24,7 +24,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Core.News.INewsSr
 
 ''' <summary>Extends the MyriadRemote Server's RemoteConnection, which is passed into EditEngine functions, to provide additional information linking it to the SignalR Connection with state to Main App</summary>
 Public Class RemoteConnection

@@ -26,6 +26,8 @@ Namespace GaldeLio.Common6
             RemoteSession
             SERVICE
             Services
+            REM
+            RemoteEditServer
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -59,6 +61,7 @@ Namespace GaldeLio.Common6
             Daily = 8
             Append = 16
             StandardDebugLogging = 1 Or 2
+            [Error] = 2
         End Enum
 
         Public Event ItemAdded(sender As AppLog, item As AppLogItemStruct)

@@ -15,6 +15,7 @@ Namespace GaldeLio.Common6
             MyriadNews
             MyriadMediaEngineContent
             MyriadDb
+            MyriadRemote
         End Enum
 
         Public Property DBName As String = ""

@@ -122,6 +122,8 @@ Namespace GaldeLio.Common6
         CouldNotCreateSQLDatabaseConnectionSettings = 25
         CouldNotCreateMyriadDatabase = 26
         RestartRequested = 27
+        DatabaseUpgradeNeeded = 28
+        Starting = 29
     End Enum
 
     Partial Public Class CommonShared

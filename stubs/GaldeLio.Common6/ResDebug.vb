@@ -22,6 +22,23 @@ Namespace GaldeLio.Common6
             Return Math.Max(first, second)
         End Function
 
+        ''' <summary>The file's length in bytes, or 0 when it does not exist.</summary>
+        Public Function GetFileLength(fileName As String) As Long
+            Dim info As New IO.FileInfo(fileName)
+            Return If(info.Exists, info.Length, 0L)
+        End Function
+
+    End Module
+
+    Partial Public Module ___BRGeneral
+
+        ''' <summary>A new, unused file name in the folder, with the extension.</summary>
+        Public Function GetTempFilename(folder As String, extension As String) As String
+            If String.IsNullOrEmpty(extension) Then extension = ".tmp"
+            If Not extension.StartsWith(".") Then extension = "." & extension
+            Return IO.Path.Combine(folder, Guid.NewGuid.ToString("N") & extension)
+        End Function
+
     End Module
 
 End Namespace

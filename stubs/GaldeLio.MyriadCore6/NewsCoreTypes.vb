@@ -14,12 +14,26 @@ Namespace GaldeLio.MyriadCore6
         None = 0
         Notes = 1
         All = &HFFFF
+        AllAttributesRequested = 2
+        ExpiryDate = 4
+        AllInfoRequested = &HFFFF
+        CustomIdsOnly = 8
+        DuplicatesOnly = 16
+        HasDuplicates = 32
+        HasValidatedReports = 64
+        IsDuplicate = 128
+        LinkedItems = 256
+        RelationshipsOnly = 512
+        ValidatedReportsOnly = 1024
     End Enum
 
     Public Enum MediaContentTypesEnum
         Unknown = 0
         News = 1
         Talk = 2
+        Audio = 3
+        BroadcastStream = 4
+        Video = 5
     End Enum
 
 End Namespace

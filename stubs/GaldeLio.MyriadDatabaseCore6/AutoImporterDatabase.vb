@@ -108,6 +108,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Local
             Cloud
             Playout
+            NotDefined
         End Enum
 
         Public Property Reference As Integer
@@ -143,6 +144,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
             Public Enum LogPathTypeEnum
                 General
+                RemoteEditServer
             End Enum
 
             ''' <summary>The profile's log folder: Logs under the local application data folder of Myriad v6.</summary>
@@ -215,6 +217,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations
     Public Enum EnablerCodeFeaturesFlags
         None = 0
         AutoImporter = 1
+        News = 2
+        Playout = 4
+        Schedule = 8
+        ScheduleAIVoiceLink = 16
+        RequiredRESFeaturesMask = 30
     End Enum
 
 End Namespace

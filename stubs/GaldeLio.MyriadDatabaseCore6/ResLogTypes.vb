@@ -94,3 +94,26 @@ Namespace GaldeLio.MyriadDatabaseCore6.Research
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
+
+    Public Enum FactsTypeEnum
+        None = 0
+        Industry = 1
+    End Enum
+
+    Partial Public Class SmartInfoEngine
+
+        ''' <summary>What to read about an item.</summary>
+        Public Class ReadSmartInfoParams
+            Public Property FactsType As FactsTypeEnum
+            Public Sub New()
+            End Sub
+            Public Sub New(factsType As FactsTypeEnum)
+                Me.FactsType = factsType
+            End Sub
+        End Class
+
+    End Class
+
+End Namespace

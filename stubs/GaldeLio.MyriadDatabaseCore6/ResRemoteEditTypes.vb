@@ -58,3 +58,78 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadMedia
+
+        <Flags>
+        Public Enum WriteArtistGroupFlags
+            None = 0
+        End Enum
+
+    End Class
+
+    Partial Public Class StationSettings
+
+        ''' <summary>A station's AI voice-link settings.</summary>
+        Public Class AiVoiceLinkSettingsClass
+            Public Enum VoiceSourceEnum
+                None
+                ElevenLabs
+            End Enum
+            Public Property VoiceSource As VoiceSourceEnum
+        End Class
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Schedule
+
+    Partial Public Class Storage
+
+        <Flags>
+        Public Enum WriteFlags
+            None = 0
+        End Enum
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    <Flags>
+    Public Enum MediaItemExtraInfoEnum
+        None = 0
+    End Enum
+
+    ''' <summary>A list of media items, as a range or search reads them.</summary>
+    Partial Public Class MediaItems
+        Inherits List(Of MediaItem)
+    End Class
+
+    Partial Public Class MyriadDatabaseBase
+
+        ''' <summary>One attribute type a station uses.</summary>
+        Partial Public Class AttributeType
+            Public Property AttributeType As AttributeTypeInfo.AttributesTypeEnum
+        End Class
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Media
+
+    Partial Public Interface IMedia
+
+        ''' <summary>The items a media search found.</summary>
+        Class SearchMediaResults
+            Public Property Items As New MediaItems
+        End Class
+
+    End Interface
+
+End Namespace

@@ -5,6 +5,7 @@
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 
 Namespace GaldeLio.MyriadPlayoutCore6
@@ -59,10 +60,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 
 End Namespace
 
-' The playout's media engine seen over its hub (its player events are raised by no one here).
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 
-
+    ''' <summary>A media engine reached over the network; its player events are raised by no one here.</summary>
     Partial Public Class MediaEngineRemote
         Public Event MediaPlayerActionNotificationEvent(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)
         Public Event MediaPlayerPreviewActionNotificationEvent(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)

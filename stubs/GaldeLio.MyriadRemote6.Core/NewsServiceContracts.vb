@@ -12,6 +12,9 @@ Namespace GaldeLio.MyriadRemote6.Core
             News = 1
             VoiceTracking = 2
             RemoteEdit = 4
+            EditSchedule = 8
+            NewText = 16
+            Play = 32
         End Enum
 
     End Interface

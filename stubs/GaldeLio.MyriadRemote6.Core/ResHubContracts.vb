@@ -66,6 +66,8 @@ Namespace GaldeLio.MyriadRemote6.Core
             Alert = 1
             Normal = 2
             Informational = 3
+            Info = 4
+            Medium = 5
         End Enum
     End Class
 
@@ -76,6 +78,9 @@ Namespace GaldeLio.MyriadRemote6.Core
         Reserved_Directory
         Reserved_News_Replication
         Reserved_Schedule_Replication
+        MyriadPlaylistManager6
+        MyriadRemoteEditor6
+        MyriadRemoteOnAirStudio6
     End Enum
 
     Public Enum ClientSoftwareTypeEnum
@@ -83,6 +88,8 @@ Namespace GaldeLio.MyriadRemote6.Core
         MyriadPlayoutRemote
         MyriadAnywhere
         MyriadAnywhereCloud
+        AnywhereCloud
+        PlayoutRemotePro
     End Enum
 
     Partial Public Class SessionInformation

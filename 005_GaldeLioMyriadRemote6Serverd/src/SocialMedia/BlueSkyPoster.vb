@@ -1,7 +1,6 @@
 Imports System.Text.RegularExpressions
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports FishyFlip
 Imports FishyFlip.Lexicon
 

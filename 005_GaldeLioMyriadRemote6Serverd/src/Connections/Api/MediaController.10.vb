@@ -16,7 +16,6 @@ Imports GaldeLio.MyriadDatabaseCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPublicData.Core.Models.Responses
 
 Imports GaldeLio.MyriadRemote6.Serverd.Connections.Responses

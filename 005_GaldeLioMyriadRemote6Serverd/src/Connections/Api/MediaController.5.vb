@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6.ImporterGroups
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Core
 

@@ -14,8 +14,6 @@ Imports GaldeLio.MyriadDatabaseCore6.TaskBus
 Imports System.Net.Http
 Imports System.Web.Http
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
-Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 
 Namespace Connections.Api
     Partial Public Class MediaController

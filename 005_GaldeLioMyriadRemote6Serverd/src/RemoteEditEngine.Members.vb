@@ -1,0 +1,14 @@
+''' <summary>
+''' Engine members that ShutdownAsync clears but that no other piece of the engine declares: the
+''' wizards and media views an interactive host would keep. The server holds none of them.
+''' </summary>
+Partial Public Class RemoteEditEngine
+
+  Public Property ConnectionWizard As Object
+  Public Property DatabaseWizard As Object
+  Public Property IlsClips As Object
+  Public Property IlsDownloadClips As Object
+  Public Property MonitoredMedia As Object
+  Public Property SendReceive As Object
+
+End Class

@@ -1,0 +1,121 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' database members the remote edit server (part 005) calls. There is no SQL Server here: stations,
+' settings and logs are kept in memory as they are written or first asked for; what nothing wrote
+' reads empty. Enabler (licence) questions always answer "not enabled".
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadDatabaseCore6.Stations
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        Private ReadOnly _StationSettings As New Dictionary(Of Integer, StationSettings)
+        Private ReadOnly _PlayoutLogs As New Dictionary(Of Integer, MyriadLog)
+
+        ''' <summary>The user the database was opened for.</summary>
+        Public Property CurrentUser As MyriadUser
+
+        ''' <summary>The database's description row.</summary>
+        Public Property DatabaseDescription As New DatabaseDescription
+
+        ''' <summary>True when the database is held in Azure (never here).</summary>
+        Public ReadOnly Property IsDatabaseInAzure As Boolean
+
+        ''' <summary>The stations written so far, by id.</summary>
+        Public ReadOnly Property Stations As Dictionary(Of Integer, StationInfo)
+            Get
+                SyncLock _Stations
+                    Return _Stations.ToDictionary(Function(s) s.StationId)
+                End SyncLock
+            End Get
+        End Property
+
+        Public Function GetStationInfo(stationId As Integer) As StationInfo
+            SyncLock _Stations
+                Return _Stations.FirstOrDefault(Function(s) s.StationId = stationId)
+            End SyncLock
+        End Function
+
+        Public Function GetStationInfoViewModel(stationId As Integer) As StationInfo
+            Return GetStationInfo(stationId)
+        End Function
+
+        ''' <summary>The station whose attributes a station uses: its own.</summary>
+        Public Function GetStationAttributesId(stationId As Integer) As Integer
+            Return stationId
+        End Function
+
+        ''' <summary>A station's settings, kept from the first time they are asked for.</summary>
+        Public Function GetStationSettings(stationId As Integer, silentMode As Boolean) As StationSettings
+            SyncLock _StationSettings
+                Dim settings As StationSettings = Nothing
+                If Not _StationSettings.TryGetValue(stationId, settings) Then
+                    settings = New StationSettings With {.StationId = stationId}
+                    _StationSettings(stationId) = settings
+                End If
+                Return settings
+            End SyncLock
+        End Function
+
+        ''' <summary>A station's playout log, kept from the first time it is asked for.</summary>
+        Public Function GetPlayoutLog(stationId As Integer, Optional silentMode As Boolean = True) As MyriadLog
+            SyncLock _PlayoutLogs
+                Dim log As MyriadLog = Nothing
+                If Not _PlayoutLogs.TryGetValue(stationId, log) Then
+                    log = New MyriadLog With {.StationId = stationId, .MyriadDatabase = Me}
+                    _PlayoutLogs(stationId) = log
+                End If
+                Return log
+            End SyncLock
+        End Function
+
+        ''' <summary>The station's enabler code (none is ever found here).</summary>
+        Public Function ReadStationEnablerCodeAsync(stationId As Integer) As Task(Of StationEnablerCodeInfo)
+            Return ReadStationEnablerCodeAsync(stationId, True, False, True)
+        End Function
+
+        ''' <summary>Stations with these features enabled: none, as no enabler code is found here.</summary>
+        Public Function ReadAllFeaturesEnabledStationsAsync(stationType As StationInfo.StationTypeEnum, features As EnablerCodeFeaturesFlags) As Task(Of List(Of StationInfo))
+            Return Task.FromResult(New List(Of StationInfo))
+        End Function
+
+        ''' <summary>Whether a station has a feature enabled: never, as no enabler code is found here.</summary>
+        Public Function IsStationFeatureEnabledAsync(stationId As Integer, feature As EnablerCodeFeaturesFlags) As Task(Of Boolean)
+            Return Task.FromResult(False)
+        End Function
+
+        ''' <summary>The log items' titles and artists are already as written; nothing to resolve here.</summary>
+        Public Function ResolveLogItemsTitleAndArtistIdsAsync(items As IEnumerable(Of LogItem)) As Task
+            Return Task.CompletedTask
+        End Function
+
+        ''' <summary>Every cloud station exists here (there is no cloud to compare with).</summary>
+        Public Function VerifyAllCloudStationsExistAsync(progress As Object, silentMode As Boolean) As Task(Of BooleanResult)
+            Return Task.FromResult(BooleanResult.TrueResult)
+        End Function
+
+        Public Property StationAttributesLastModifiedUtc As Date
+
+        Public Sub WriteStationAttributesLastModifiedDate(dateUtc As Date)
+            StationAttributesLastModifiedUtc = dateUtc
+        End Sub
+
+        ''' <summary>No statistics service can be reached here: nothing is sent.</summary>
+        Public Function SendDatabaseStatisticsAsync(properties As Dictionary(Of String, String), silentMode As Boolean) As Task
+            Return Task.CompletedTask
+        End Function
+
+    End Class
+
+    Partial Public Class StationSettings
+        Public Property LastScheduleReplicationDateUtc As Date
+        Public Property LastScheduledLogReplicationDateUtc As Date
+        Public Sub SetLastScheduleReplicationDate(dateUtc As Date)
+            LastScheduleReplicationDateUtc = dateUtc
+        End Sub
+        Public Sub SetLastScheduledLogReplicationDate(dateUtc As Date)
+            LastScheduledLogReplicationDateUtc = dateUtc
+        End Sub
+    End Class
+
+End Namespace

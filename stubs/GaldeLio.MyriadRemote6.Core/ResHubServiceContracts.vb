@@ -1,0 +1,228 @@
+' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
+' served by any registry): the remote edit hub's service contracts, each holding the members that
+' part 005's hub (ConnectionSr) implements against it, with the signatures it implements them with.
+' Declarations only.
+Imports GaldeLio.Common6
+Imports GaldeLio.Common6.DateTimeExt
+Imports GaldeLio.Common6.Metrics
+Imports GaldeLio.Directory6
+Imports GaldeLio.Directory6.ObjectTypes
+Imports GaldeLio.Multimedia6
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadCore6.Categorisation.NewsManagement
+Imports GaldeLio.MyriadCore6.Connections
+Imports GaldeLio.MyriadCore6.CoreClasses
+Imports GaldeLio.MyriadCore6.Debug
+Imports GaldeLio.MyriadCore6.FileServers
+Imports GaldeLio.MyriadCore6.ServiceMessaging
+Imports GaldeLio.MyriadCoreGrpc6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
+Imports GaldeLio.MyriadDatabaseCore6.Locations
+Imports GaldeLio.MyriadDatabaseCore6.MyriadLog
+Imports GaldeLio.MyriadDatabaseCore6.News
+Imports GaldeLio.MyriadDatabaseCore6.News.Database
+Imports GaldeLio.MyriadDatabaseCore6.News.Stories
+Imports GaldeLio.MyriadDatabaseCore6.Notifications
+Imports GaldeLio.MyriadDatabaseCore6.Schedule
+Imports GaldeLio.MyriadDatabaseCore6.Security
+Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
+Imports GaldeLio.MyriadDatabaseCore6.Songfacts
+Imports GaldeLio.MyriadDatabaseCore6.Stations
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadMediaEngineCore6.RES
+Imports GaldeLio.MyriadNewsDatabaseCore6
+Imports GaldeLio.MyriadNewsDatabaseCore6.Database
+Imports GaldeLio.MyriadNewsDatabaseCore6.Narrations
+Imports GaldeLio.MyriadNewsDatabaseCore6.ObjectTypes
+Imports GaldeLio.MyriadNewsDatabaseCore6.Objects
+Imports GaldeLio.MyriadNewsDatabaseCore6.Project
+Imports GaldeLio.MyriadNewsDatabaseCore6.Search
+Imports GaldeLio.MyriadNewsDatabaseCore6.Sources
+Imports GaldeLio.MyriadNewsDatabaseCore6.Stories
+Imports GaldeLio.MyriadNewsDatabaseCore6.Story
+Imports GaldeLio.MyriadNewsDatabaseCore6.Templates
+Imports GaldeLio.MyriadNewsDatabaseCore6.User
+Imports GaldeLio.MyriadPlayoutCore6
+Imports GaldeLio.MyriadPlayoutCore6.Connections
+Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
+Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
+Imports GaldeLio.MyriadPlayoutCore6.Database
+Imports GaldeLio.MyriadPlayoutCore6.News6.Connection
+Imports GaldeLio.MyriadPlayoutCore6.NewsChange
+Imports GaldeLio.MyriadPublicData.Core
+Imports GaldeLio.MyriadRemote6.Core
+Imports GaldeLio.MyriadRemote6.Core.MyriadDelivery
+Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
+Imports GaldeLio.MyriadRemote6.Core.MyriadTasks.TaskJobBase
+Imports GaldeLio.MyriadRemote6.Core.News
+Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
+Imports Microsoft.AspNet.SignalR
+Imports Microsoft.AspNet.SignalR.Client
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+Imports System.Drawing
+Imports System.Net.Http
+Imports System.Net.Http.Formatting
+Imports System.Web.Http
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IAnalysisSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IConnectionSr
+        Function Logout() As VoidResult
+        Function CloseOtherSession(sessionId As String) As BooleanResult
+        Function Ping() As VoidResult
+        Function ApplicationGetLocalTimeZoneInfo() As IConnectionSr.TimeZoneResult
+        Function ApplicationGetVersion() As ObjectResult(Of ApplicationVersion)
+        Function ReportClientVersion(clientSoftware As String, clientSoftwareVersion As String) As VoidResult
+        Function ReportClientVersion(clientSoftware As String, clientSoftwareVersion As String, clientUserAgent As String) As VoidResult
+        Function ReadEnabledRESFeatures() As ObjectResult(Of IConnectionSr.EnabledRESFeaturesInfo)
+        Sub CloseStation()
+        Function GetCurrentMyriadUser() As ObjectResult(Of MyriadUser)
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6
+
+    Partial Public Interface ICredentialsSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IDatabaseSr
+        Function ReadFirstFeatureCapableStation(stationType As StationInfo.StationTypeEnum, capabilities As IDatabaseSr.FeatureCapableFlags) As Task(Of ObjectResult(Of StationInfo))
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
+
+    Partial Public Interface IDirectorySr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IFavouritesSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IImporterGroupsSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
+
+    Partial Public Interface ILogSr
+        Function AddLogHour(params As AddLogHourParams) As Task(Of BooleanResult)
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
+
+    Partial Public Interface IMediaSr
+        Function RestoreArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
+        Function AddArtistToArtistGroup(artistGroupId As Integer, artistId As Integer, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of BooleanResult)
+        Function ReadMediaLocationLastModifiedUtc(mediaId As Integer) As ObjectResult(Of Date)
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core.News
+
+    Partial Public Interface INewsSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IOcpSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IPlayHistorySr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
+
+    Partial Public Interface IPlayoutManager
+        Function ReadNearestItemSequenceBaseByOffsetAsync(stationId As Integer, sequenceBase As LogItemSequence, maxOffset As Integer, maxHours As Integer) As Task(Of IntegerResult)
+        Function WriteClockWithFlags(jClock As JObject, flags As Storage.WriteFlags) As Task(Of IntegerResult)
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IReportsSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
+
+    Partial Public Interface IScheduleSr
+        Function DeleteClock(stationId As Integer, clockReference As Integer) As Task(Of BooleanResult)
+        Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface ISecuritySr
+        Function GetMFASettings() As MFASettingsResult
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface ISessionSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6
+
+    Partial Public Interface IStationSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core.MyriadTasks
+
+    Partial Public Interface ITasksSr
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IVoiceTracksSr
+        Function GetDefaultVoiceSettings(stationId As Integer, settings As MyriadDatabaseCore6.StationSettings.AiVoiceLinkSettingsClass, voiceReference As String) As Task(Of StringResult)
+    End Interface
+
+End Namespace

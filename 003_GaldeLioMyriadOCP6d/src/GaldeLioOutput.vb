@@ -32,9 +32,9 @@ Public Class GaldeLioOutput
         MyBase.ShutdownOutput()
     End Sub
 
-    Public Overrides ReadOnly Property OutputType As OCP.OutputTypeEnum
+    Public Overrides ReadOnly Property OutputType As MyriadDatabaseCore6.OCP.OutputTypeEnum
         Get
-            Return OCP.OutputTypeEnum.GaldeLio
+            Return MyriadDatabaseCore6.OCP.OutputTypeEnum.GaldeLio
         End Get
     End Property
 
@@ -184,7 +184,7 @@ Public Class GaldeLioOutput
         ' a failure.
         If Not Settings.UpdateWhenEmpty AndAlso String.IsNullOrWhiteSpace(showInformation.ShowTitle) AndAlso
                 Not showInformation.ShowPresenters.HasItems Then
-            Status = OCP.UpdateStatusEnum.OK
+            Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
             Exit Function
         End If
 
@@ -216,7 +216,7 @@ Public Class GaldeLioOutput
             If Not (sourceDataHasChanged OrElse Not currentPresenters.SequenceEqual(lastPresenters)) Then
                 msg = $"Show/Presenter Update for {_LastShowInfo.Reference}: '{_LastShowInfo.ShowTitle}' has not changed"
                 ___BRDebug.Append2(DebugMode.Mutation, msg)
-                Status = OCP.UpdateStatusEnum.OK
+                Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
                 Exit Function
             End If
 
@@ -239,10 +239,10 @@ Public Class GaldeLioOutput
                              Await PostShowPresentersUpdateAsync(payload, Settings.SendDelay)
                          Catch ex As TaskCanceledException
                          Catch ex As OperationCanceledException
-                             Status = OCP.UpdateStatusEnum.OK
+                             Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
                              UpdateStatus = New MyriadDatabaseCore6.Outputs.OutputStatus(0, MyriadDatabaseCore6.My.Resources.OCPResources.ShowUpdateCancelledText, MyriadDatabaseCore6.My.Resources.OCPResources.ShowUpdateCancelledBeforeCouldCompleteText)
                          Catch ex As Exception
-                             Status = OCP.UpdateStatusEnum.Error
+                             Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.Error
                              Dim innerMessage = ex.InnerException?.Message
                              UpdateStatus = New MyriadDatabaseCore6.Outputs.OutputStatus(ex.HResult, String.Format(Localisation.My.Resources.GeneralResources.FailedValueText, ex.Message), innerMessage)
                          End Try
@@ -253,7 +253,7 @@ Public Class GaldeLioOutput
 
     End Function
 
-    Protected Overrides Async Function DoUpdateOutputWorkAsync(updateMode As OCP.ForceUpdateModeEnum, ct As Threading.CancellationToken) As Task
+    Protected Overrides Async Function DoUpdateOutputWorkAsync(updateMode As MyriadDatabaseCore6.OCP.ForceUpdateModeEnum, ct As Threading.CancellationToken) As Task
 
         ' Grab the current ANC item for further processing...
         Dim currentItem = Station.CurrentItem
@@ -268,7 +268,7 @@ Public Class GaldeLioOutput
         Dim itemTitle = currentItem?.ItemTitle
 
         If Not Settings.UpdateWhenEmpty AndAlso String.IsNullOrWhiteSpace(itemTitle) Then
-            Status = OCP.UpdateStatusEnum.OK
+            Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
             Exit Function
         End If
 
@@ -290,7 +290,7 @@ Public Class GaldeLioOutput
             If Not (sourceDataHasChanged OrElse Not currentArtists.SequenceEqual(lastArtists)) Then
                 msg = $"Update for {_LastNowPlaying.MediaId.ToInvariantString}: '{_LastNowPlaying.Title}' has not changed"
                 ___BRDebug.Append2(DebugMode.Mutation, msg)
-                Status = OCP.UpdateStatusEnum.OK
+                Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
                 Exit Function
             End If
         End If
@@ -321,10 +321,10 @@ Public Class GaldeLioOutput
                              Await PostNowPlayingUpdateAsync(currentItem, Settings.SendDelay, ct)
                          Catch ex As TaskCanceledException
                          Catch ex As OperationCanceledException
-                             Status = OCP.UpdateStatusEnum.OK
+                             Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
                              UpdateStatus = New MyriadDatabaseCore6.Outputs.OutputStatus(0, MyriadDatabaseCore6.My.Resources.OCPResources.UpdateCancelledText, MyriadDatabaseCore6.My.Resources.OCPResources.UpdateCancelledBeforeItCouldCompleteText)
                          Catch ex As Exception
-                             Status = OCP.UpdateStatusEnum.Error
+                             Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.Error
                              Dim innerMessage = ex.InnerException?.Message
                              ___BRDebug.AppendException2(ex)
                              UpdateStatus = New MyriadDatabaseCore6.Outputs.OutputStatus(ex.HResult, String.Format(Localisation.My.Resources.GeneralResources.FailedValueText, ex.Message), innerMessage)
@@ -394,7 +394,7 @@ Public Class GaldeLioOutput
                 Await PostUpdateAsync(currentItem, mediaImage, imageHasher, ct)
             End If
             LastUpdateText = currentItem.ItemTitle
-            Status = OCP.UpdateStatusEnum.OK
+            Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
 
         Catch ex As Exception
             ' Clearing the remembered item means the next update is not suppressed as unchanged

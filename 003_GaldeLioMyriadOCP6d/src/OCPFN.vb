@@ -69,13 +69,13 @@ Public Module OCPFN
 
             'Timing fields where the rest don't change
             If checkForTimingChange Then
-                If (logItem1.EstimatedStartDateTimeUtc - logItem2.EstimatedStartDateTimeUtc).Duration() > TimeSpan.FromSeconds(1) Then Return False
+                If (logItem1.GetBaseEstimatedStartDateTimeUtc - logItem2.GetBaseEstimatedStartDateTimeUtc).Duration() > TimeSpan.FromSeconds(1) Then Return False
             End If
 
             'Notes
             If .HasNotes <> logItem2.HasNotes Then Return False
-            Dim noteIDs1 As List(Of Integer) = (From n In .Notes Select n.GetHashCode()).ToList()
-            Dim noteIDs2 As List(Of Integer) = (From n In logItem2.Notes Select n.GetHashCode()).ToList()
+            Dim noteIDs1 As List(Of Integer) = (From n In .Notes Select hashCode = n.GetHashCode()).ToList()
+            Dim noteIDs2 As List(Of Integer) = (From n In logItem2.Notes Select hashCode = n.GetHashCode()).ToList()
             If noteIDs1.Count <> noteIDs2.Count Then Return False
 
             If noteIDs1.Count > 0 Then
@@ -312,7 +312,7 @@ Public Module OCPFN
         Dim outputs As List(Of OcpOutputBase) = New List(Of OcpOutputBase)()
 
         Try
-            Using cn As Data.SqlClient.SqlConnection = Await myriadDatabase.GetNewDbConnectionAsync(False)
+            Using cn As System.Data.SqlClient.SqlConnection = Await myriadDatabase.GetNewDbConnectionAsync(False)
                 outputs = Await OCPFN.ReadOutputsAsync(cn, stationId)
             End Using
         Catch ex As Exception
@@ -331,7 +331,7 @@ Public Module OCPFN
         Dim res As OCPStation = Nothing
 
         Try
-            Using cn As Data.SqlClient.SqlConnection = Await database.GetNewDbConnectionAsync(False)
+            Using cn As System.Data.SqlClient.SqlConnection = Await database.GetNewDbConnectionAsync(False)
                 res = Await OCPFN.ReadOcpStationAsync(cn, database, id, forceStandardMode, silentMode)
             End Using
         Catch ex As Exception
@@ -344,7 +344,7 @@ Public Module OCPFN
     End Function
 
 
-    Public Async Function ReadOcpStationAsync(cn As Data.SqlClient.SqlConnection, database As MyriadDatabase, id As Integer, forceStandardMode As Boolean, silentMode As Boolean) As Task(Of OCPStation)
+    Public Async Function ReadOcpStationAsync(cn As System.Data.SqlClient.SqlConnection, database As MyriadDatabase, id As Integer, forceStandardMode As Boolean, silentMode As Boolean) As Task(Of OCPStation)
 
         BRDebug.EnterMethod($"StationID: {id}")
         Dim station As OCPStation = Nothing
@@ -444,7 +444,7 @@ Public Module OCPFN
     ''' </summary>
     ''' <param name="connection">Open database connection to read from</param>
     ''' <returns>Collection of Output instances</returns>
-    Public Async Function ReadOutputsAsync(connection As Data.SqlClient.SqlConnection, stationId As Integer) As Task(Of List(Of OcpOutputBase))
+    Public Async Function ReadOutputsAsync(connection As System.Data.SqlClient.SqlConnection, stationId As Integer) As Task(Of List(Of OcpOutputBase))
         BRDebug.EnterMethod()
         Dim outputs As List(Of OcpOutputBase) = New List(Of OcpOutputBase)()
 
@@ -477,7 +477,7 @@ Public Module OCPFN
     Public Async Function ReadOutputAsync(reference As Integer, myriadDatabase As MyriadDatabase) As Task(Of OcpOutputBase)
         Dim res As OcpOutputBase = Nothing
 
-        Using cn As Data.SqlClient.SqlConnection = Await myriadDatabase.GetNewDbConnectionAsync(False)
+        Using cn As System.Data.SqlClient.SqlConnection = Await myriadDatabase.GetNewDbConnectionAsync(False)
 
             Const sql As String = "SELECT * FROM [OcpOutputs] WHERE [Reference] = @Reference"
             Using cmd As New SqlClient.SqlCommand(sql, cn)

@@ -26,6 +26,11 @@ Namespace GaldeLio.Common6
             RemoteSession
             SERVICE
             Services
+            Station
+            MediaStartStop
+            Output
+            SourceOcp
+            Internal_System
             REM
             RemoteEditServer
         End Enum
@@ -60,6 +65,7 @@ Namespace GaldeLio.Common6
             SystemEvents = 4
             Daily = 8
             Append = 16
+            [Date] = 32
             StandardDebugLogging = 1 Or 2
             [Error] = 2
         End Enum

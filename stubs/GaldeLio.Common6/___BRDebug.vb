@@ -16,10 +16,20 @@ Namespace GaldeLio.Common6
         Detail
         Details_All
         Trace
+        Ocp
+        Expanded
+        Mutation
+        Warning
+        Traffic
+        Errors
+        FTP
+        Detailed
     End Enum
 
     Public Enum DebugIndent
         None
+        Increase
+        Decrease
     End Enum
 
     Partial Public Module ___BRDebug

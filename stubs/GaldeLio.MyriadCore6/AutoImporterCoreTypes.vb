@@ -68,6 +68,8 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             MediaWatch
             SettingsChangedMessage
             SystemErrorMessage
+            DatabaseChanged
+            LocationStationsChanged
         End Enum
 
         Public Property Topic As TopicEnum
@@ -86,6 +88,7 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
 
         Public Enum QueueEnum
             StopApplicationMessage
+            UnitLocationChanged
         End Enum
 
         Public Property Queue As QueueEnum

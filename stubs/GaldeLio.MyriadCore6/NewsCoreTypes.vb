@@ -6,6 +6,8 @@ Namespace GaldeLio.MyriadCore6
         Unknown = 0
         Exists = 1
         OK = 1
+        Yes = 1
+        No = 2
         Missing = 2
     End Enum
 

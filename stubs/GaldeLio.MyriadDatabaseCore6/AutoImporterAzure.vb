@@ -127,6 +127,12 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
             DatabaseSettingsChanged
             StationSettingsChanged
             StationAttributesChanged
+            AzureSettings
+            DatabaseSettings
+            Station
+            StationAttribute
+            OCP
+            OcpOutputs
         End Enum
 
         Public Property SettingsType As SettingsTypeEnum

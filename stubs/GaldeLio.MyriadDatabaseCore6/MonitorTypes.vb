@@ -26,7 +26,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Property ItemTitle As String
         Public Property ItemSubTitle As String
-        Public Property MediaItem As MediaItem
+        Public Property MediaItem As MyriadMediaEngineCore6.MediaItem
 
     End Class
 

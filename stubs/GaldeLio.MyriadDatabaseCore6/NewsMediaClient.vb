@@ -251,6 +251,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Script = 1
             Comment = 2
             CommentNote = 2
+            Media = 3
+            Other = 4
+            Story = 5
+            Web = 6
         End Enum
 
         Public Property NotesType As NotesTypeEnum

@@ -141,7 +141,7 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6.Stations
 
     ''' <summary>A station's enabler code and what it enables.</summary>
-    Public Class StationEnablerCodeInfo
+    Partial Public Class StationEnablerCodeInfo
         Public Property StationId As Integer
         Public Property EnablerCode As String = ""
     End Class

@@ -3,7 +3,7 @@
 ' stand-in, the lowest library its callers share.
 Namespace GaldeLio.Multimedia6
 
-    Public Class AudioFormat
+    Partial Public Class AudioFormat
 
         ''' <summary>The format as one line of text (for example "PCM,44100,16,2").</summary>
         Public Property LegacySerialisation As String = "PCM,44100,16,2"

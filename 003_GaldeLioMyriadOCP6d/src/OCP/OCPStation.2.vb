@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadOCP6d.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.NowPlaying
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadOCP6d.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.OCP
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadOCP6d.Formats

@@ -186,7 +186,7 @@ Partial Public Class OCPStation
 	End Sub
 
 
-	Public Event LogItemAdded(sender As OCPStation, e As AppLogItemStruct, writeToDebugFile As Boolean)
+	Public Event LogItemAdded As LogItemAddedEventHandler
 
 #End Region
 

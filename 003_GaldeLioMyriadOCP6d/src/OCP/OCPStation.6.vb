@@ -98,13 +98,13 @@ Namespace OCP
 
                     Dim blueskyPoster As New BlueskyPoster(Me.Settings.BlueskyIdentity, decryptedPassword, Me.Settings.BlueskyViaUrl)
 
-                    Dim result = Await blueskyPoster.AuthenticateAsync()
+                    Dim result = Await blueskyPoster.AuthenticateAsync(Threading.CancellationToken.None)
 
                     If CommonMethods.IsSuccess(result) Then
 
                         For Each acct In artistsToAdd
 
-                            Dim addResult = Await blueskyPoster.AddHandleToListAsync(New ATUri(Me.Settings.BlueskyArtistsListUri), acct)
+                            Dim addResult = Await blueskyPoster.AddHandleToListAsync(New ATUri(Me.Settings.BlueskyArtistsListUri), acct, Threading.CancellationToken.None)
 
                             If addResult IsNot Nothing Then
                                 If addResult.FailOrExceptionMessage > "" Then

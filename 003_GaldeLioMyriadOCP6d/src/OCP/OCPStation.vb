@@ -659,7 +659,6 @@ Namespace OCP
         Private _TravelFlagIsActive As Boolean
         Private _TravelFlagDeactivatePending As Boolean
         Private ReadOnly _MyriadDatabase As MyriadDatabase
-        Private Shared ReadOnly Cache As System.Runtime.Caching.MemoryCache
         Private _LoggingViewModel As AppLogViewModel
         Private Const ARTIST_CACHE_KEY_PREFIX As String = "ArtistInfo_"
         Private ReadOnly _UpdateArtistInfoCacheSemaphore As SemaphoreSlim

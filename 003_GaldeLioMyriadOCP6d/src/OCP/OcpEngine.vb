@@ -555,7 +555,7 @@ Namespace OCP
                                       MyriadDatabaseCore6.My.Resources.OCPResources.RestoredStationStateText)
                     ' Not awaited, so the outputs of restored stations update while the reload
                     ' goes on.
-                    station.UpdateOutputsAsync()
+                    station.UpdateOutputsAsync(ForceUpdateModeEnum.None)
                 End If
             Next
 

@@ -11,18 +11,18 @@ Public Class CustomOutputFactory
 
 		Dim f As New cINIFile(filename)
 
-		Dim tOut As OCP.OutputTypeEnum
+		Dim tOut As MyriadDatabaseCore6.OCP.OutputTypeEnum
 		' Numeric text also parses, so undefined values reach the Select and return Nothing.
-		If Not [Enum].TryParse(Of OCP.OutputTypeEnum)(f.ReadString("General", "Type", -1), tOut) Then Return Nothing
-		If tOut = OCP.OutputTypeEnum.SapTicode Then Return Nothing
+		If Not [Enum].TryParse(Of MyriadDatabaseCore6.OCP.OutputTypeEnum)(f.ReadString("General", "Type", -1), tOut) Then Return Nothing
+		If tOut = MyriadDatabaseCore6.OCP.OutputTypeEnum.SapTicode Then Return Nothing
 		Select Case tOut
-			Case OCP.OutputTypeEnum.IpSerialOut
+			Case MyriadDatabaseCore6.OCP.OutputTypeEnum.IpSerialOut
 				Return New IpSerialOutput With {
-					.Settings = OCP.OcpShared.CreateSettingsFromFile(tOut, f, silentMode)
+					.Settings = MyriadDatabaseCore6.OCP.OcpShared.CreateSettingsFromFile(tOut, f, silentMode)
 				}
-			Case OCP.OutputTypeEnum.Http
+			Case MyriadDatabaseCore6.OCP.OutputTypeEnum.Http
 				Return New HttpOutput With {
-					.Settings = OCP.OcpShared.CreateSettingsFromFile(tOut, f, silentMode)
+					.Settings = MyriadDatabaseCore6.OCP.OcpShared.CreateSettingsFromFile(tOut, f, silentMode)
 				}
 		End Select
 

@@ -149,7 +149,7 @@ Namespace Outputs
             Dim networkAddress As String = Settings.NetworkAddress
             If IsLocalIpAddress(networkAddress) Then
               Dim message = My.Resources.OCPResources.OCPCannotSendIPRequestToLocalMachineText
-              Throw New OCPException(My.Resources.GeneralResources.UnauthorisedText, message, message)
+              Throw New OCPException(My.Resources.GeneralResources.UnauthorisedText, message, message, 0)
             End If
 
             Dim addresses = Await Dns.GetHostAddressesAsync(networkAddress)
@@ -157,7 +157,7 @@ Namespace Outputs
               For Each addr In addresses
                 If addr.MapToIPv4().ToString().StartsWith("10.", StringComparison.InvariantCultureIgnoreCase) Then
                   Dim message = My.Resources.OCPResources.OCPCannotSendIPRequestToLocalNetworkText
-                  Throw New OCPException(My.Resources.GeneralResources.UnauthorisedText, message, message)
+                  Throw New OCPException(My.Resources.GeneralResources.UnauthorisedText, message, message, 0)
                 End If
               Next
             End If

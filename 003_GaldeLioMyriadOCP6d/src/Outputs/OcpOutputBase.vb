@@ -5,7 +5,6 @@ Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.NowPlaying
 Imports GaldeLio.MyriadCore6.Ocp
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadOCP6d.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.OCP
 Imports GaldeLio.MyriadDatabaseCore6.OCP.Outputs
 Imports GaldeLio.MyriadDatabaseCore6.Outputs

@@ -83,7 +83,7 @@ Namespace SocialMedia
 			___BRDebug.ExitMethod2(DebugMode.Verbose, "Cannot authenticate in Daemon mode", "Authenticate", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadOCPShared6\SocialMedia\FacebookPoster.vb", 63)
 			Return False
 		End Function
-		Public Function HasValidPageToken(page As OCP.SocialMedia.FacebookPageDescriptor) As Boolean
+		Public Function HasValidPageToken(page As MyriadDatabaseCore6.OCP.SocialMedia.FacebookPageDescriptor) As Boolean
 			___BRDebug.EnterMethod2(DebugMode.Verbose, "", "HasValidPageToken", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadOCPShared6\SocialMedia\FacebookPoster.vb", 101)
 			If (page Is Nothing) Then
 				Return False
@@ -142,7 +142,7 @@ Namespace SocialMedia
 						Dim nodes = jProp.Value.Children()
 						Dim validPageIDs As New List(Of String)
 						For Each Item As Newtonsoft.Json.Linq.JToken In nodes
-							Dim page As New OCP.SocialMedia.FacebookPageDescriptor
+							Dim page As New MyriadDatabaseCore6.OCP.SocialMedia.FacebookPageDescriptor
 							page.PageId = Item.Value(Of Decimal)("id")
 							page.PageName = Item.Value(Of String)("name")
 							page.AccessToken = Item.Value(Of String)("access_token")
@@ -178,7 +178,7 @@ Namespace SocialMedia
 			Next
 			___BRDebug.ExitMethod2(DebugMode.Verbose, "", "AcquirePages", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadOCPShared6\SocialMedia\FacebookPoster.vb", 234)
 		End Sub
-		ReadOnly Property UserPages As List(Of OCP.SocialMedia.FacebookPageDescriptor)
+		ReadOnly Property UserPages As List(Of MyriadDatabaseCore6.OCP.SocialMedia.FacebookPageDescriptor)
 			Get
 				Return _UserPages
 			End Get

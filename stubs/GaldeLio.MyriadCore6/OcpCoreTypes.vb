@@ -1,0 +1,86 @@
+' Stand-in for the maker's GaldeLio.MyriadCore6 library (not served by any registry): what part 003
+' (the now-playing outputs daemon) uses from it: the OCP service base path, item types, string
+' encodings and station status values of the now-playing outputs, and the show information the
+' playout sends. Plain data.
+Namespace GaldeLio.MyriadCore6
+
+    Public Enum MyriadItemTypes
+        Unknown = 0
+        Song = 1
+        Link = 2
+        Advert = 3
+        Jingle = 4
+        News = 5
+    End Enum
+
+
+End Namespace
+
+Namespace GaldeLio.MyriadCore6.Connections
+
+    Partial Public Class SharedFn
+
+        Public Const OcpServiceBasePathv6 As String = "BrMyriadOcp/v6"
+
+    End Class
+
+End Namespace
+
+
+Namespace GaldeLio.MyriadCore6.Ocp
+
+    ''' <summary>How text put into an output is encoded.</summary>
+    Public Enum OcpStringEncodingEnum
+        None = 0
+        Url = 1
+        UrlEncode = 1
+        Xml = 2
+        XmlString = 2
+        JsonEncode = 3
+        JavaScriptString = 4
+    End Enum
+
+End Namespace
+
+Namespace GaldeLio.MyriadCore6.Ocp.Station
+
+    Public Enum OcpStationOutputsStatusEnum
+        Success
+        PartialFailure
+        Failed
+        NoData
+    End Enum
+
+    Public Enum OcpStationRunningStatusEnum
+        Stopped
+        Running
+    End Enum
+
+End Namespace
+
+Namespace GaldeLio.MyriadCore6.NowPlaying
+
+    ''' <summary>The show on air, as the playout sends it.</summary>
+    Public Class ShowInformation
+        Public Property Reference As Integer
+        Public Property ShowName As String = ""
+        Public Property ShowTitle As String = ""
+        Public Property ShowPresenters As New List(Of Integer)
+        Public Property UserLoginName As String = ""
+        Public Property UserFullName As String = ""
+    End Class
+
+End Namespace
+
+
+Namespace GaldeLio.MyriadCore6
+
+    ''' <summary>Where a program runs (the playout controlling a station), as it reports itself.</summary>
+    Partial Public Class LocationInfo
+        Public Property LocationId As Integer
+        Public Property LocationName As String = ""
+        Public Property NetworkName As String = ""
+        Public Property APIKeys As List(Of String)
+    End Class
+
+End Namespace

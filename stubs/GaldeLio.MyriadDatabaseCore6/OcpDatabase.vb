@@ -1,0 +1,239 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' log item, media lookups, station and database members that part 003 (the now-playing outputs daemon)
+' reads. Log items are plain data whose XML form carries their plain fields (so a copy made through
+' SetXml reads the same values back); the database keeps what is written in memory and reads it
+' back, and what nothing wrote reads as empty (no SQL Server runs here).
+Imports System.Xml.Linq
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadCore6
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class LogItem
+
+        Public Enum ChainTypeEnum
+            Unknown
+            Mix
+            [Stop]
+            Segue
+        End Enum
+
+        Public Enum AutoTrimModeEnum
+            Off
+            [On]
+        End Enum
+
+        Public Property Reference As Integer
+        Public Property MediaId As Integer
+        Public Property ItemType As MyriadItemTypes
+        Public Property EffectiveItemType As MyriadItemTypes
+        Public Property ItemTitleId As Integer
+        Public Property ItemReference As Integer
+        Public Property ItemNumber As Integer
+        Public Property Artists As New List(Of MyriadMediaEngineCore6.ArtistInfo)
+        Public Property Notes As New List(Of MyriadMediaEngineCore6.MediaItemNote)
+        Public Property EffectiveMainLength As TimeSpan
+        Public Property EstimatedStartDateTimeUtc As Date
+        Public Property EstimatedEndUtc As Date
+        Public Property ReferenceDateTimeUtc As Date
+        Public Property LastModifiedDateTime As Date
+        Public Property PlayedDateTime As Date
+        Public Property PlayedLocation As Integer
+        Public Property ChainType As ChainTypeEnum
+        Public Property AutoTrimMode As AutoTrimModeEnum
+        Public Property InformationLevel As Integer
+        Public Property ExtSchedulerReference As String = ""
+        Public Property MediaExternalReference As String = ""
+        Public Property HasAutoTrim As Boolean
+        Public Property HasExtroOffset As Boolean
+        Public Property HasFadeOut As Boolean
+        Public Property HasPlayed As Boolean
+        Public Property IsDroppable As Boolean
+        Public Property IsEditableByRemoteUser As Boolean
+        Public Property IsLocked As Boolean
+        Public Property IsTrimmable As Boolean
+        Public Property SaveNeeded As Boolean
+
+        Public ReadOnly Property HasLength As Boolean
+            Get
+                Return EffectiveMainLength > TimeSpan.Zero
+            End Get
+        End Property
+
+        Public ReadOnly Property HasNotes As Boolean
+            Get
+                Return Notes.Any
+            End Get
+        End Property
+
+        ''' <summary>The item's information lines (0-based); "" for a line it does not have.</summary>
+        Public Property InformationStrings As New List(Of String)
+
+        Public Function InformationString(index As Integer) As String
+            Return If(index >= 0 AndAlso index < InformationStrings.Count, InformationStrings(index), "")
+        End Function
+
+        Public Function ItemTypeDescription(Optional index As Integer = 0) As String
+            Return ItemType.ToString
+        End Function
+
+        Public Function ChainTypeDescription(Optional descriptionType As ItemDescriptionTypeEnum = ItemDescriptionTypeEnum.ItemTypeOnly) As String
+            Return ChainType.ToString
+        End Function
+
+        ''' <summary>The item's plain fields as XML.</summary>
+        Public Function Xml() As XElement
+            Dim el As New XElement("logItem",
+                                   New XElement("reference", Reference),
+                                   New XElement("mediaId", MediaId),
+                                   New XElement("itemTitle", If(ItemTitle, "")),
+                                   New XElement("itemType", CInt(ItemType)),
+                                   New XElement("length", EffectiveMainLength.Ticks),
+                                   New XElement("startUtc", EstimatedStartDateTimeUtc.Ticks),
+                                   New XElement("endUtc", EstimatedEndUtc.Ticks))
+            For Each artist In Artists
+                el.Add(New XElement("artist", New XAttribute("id", artist.ArtistId), artist.ArtistName))
+            Next
+            If MediaItem IsNot Nothing Then el.Add(MediaItem.Xml())
+            Return el
+        End Function
+
+        Public Function SetXml(el As XElement) As Boolean
+            If el Is Nothing Then Return False
+            Reference = CInt(If(el.Element("reference")?.Value, "0"))
+            MediaId = CInt(If(el.Element("mediaId")?.Value, "0"))
+            ItemTitle = If(el.Element("itemTitle")?.Value, "")
+            ItemType = CType(CInt(If(el.Element("itemType")?.Value, "0")), MyriadItemTypes)
+            EffectiveMainLength = TimeSpan.FromTicks(CLng(If(el.Element("length")?.Value, "0")))
+            EstimatedStartDateTimeUtc = New Date(CLng(If(el.Element("startUtc")?.Value, "0")), DateTimeKind.Utc)
+            EstimatedEndUtc = New Date(CLng(If(el.Element("endUtc")?.Value, "0")), DateTimeKind.Utc)
+            Artists = el.Elements("artist").Select(Function(a) New MyriadMediaEngineCore6.ArtistInfo With {.ArtistId = CInt(a.Attribute("id").Value), .ArtistName = a.Value}).ToList
+            Dim mediaEl = el.Element("mediaItem")
+            If mediaEl IsNot Nothing Then
+                MediaItem = New MyriadMediaEngineCore6.MediaItem
+                MediaItem.SetXml(mediaEl, True)
+            End If
+            Return True
+        End Function
+
+        Public Function SetXml(xmlText As String) As Boolean
+            If String.IsNullOrWhiteSpace(xmlText) Then Return False
+            Return SetXml(XElement.Parse(xmlText))
+        End Function
+
+    End Class
+
+    Partial Public Class StationInfo
+        Public Property IsEnabled As Boolean = True
+        Public Property CallSign As String = ""
+        Public Property Tagline As String = ""
+    End Class
+
+    Partial Public Class MyriadUser
+        Public Property PermissionsCollection As Object
+        Public Property MyriadPermissions As Object
+        Public Property DirectoryPermissions As Object
+    End Class
+
+    Partial Public Class StationSettings
+
+        Public Class NowPlayingSettings
+            Public Property SendNowPlayingToMediaEngine As Boolean
+        End Class
+
+        Private ReadOnly _NumericSettings As New Dictionary(Of String, Integer)
+
+        Public Property NowPlaying As New NowPlayingSettings
+
+        Public Property NumericSetting(name As String) As Integer
+            Get
+                Dim value As Integer
+                _NumericSettings.TryGetValue(name, value)
+                Return value
+            End Get
+            Set(value As Integer)
+                _NumericSettings(name) = value
+            End Set
+        End Property
+
+    End Class
+
+    Partial Public Class MyriadDatabase
+
+        Private _OcpStorage As OCP.OcpStorage
+
+        Public ReadOnly Property OcpStorage As OCP.OcpStorage
+            Get
+                If _OcpStorage Is Nothing Then _OcpStorage = New OCP.OcpStorage
+                Return _OcpStorage
+            End Get
+        End Property
+
+        ''' <summary>A station attribute by type and number: none was written, so Nothing.</summary>
+        Public Function GetStationAttribute(attributesId As Integer, itemType As MyriadItemTypes, attributeType As MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum, number As Integer) As StationAttribute
+            Return Nothing
+        End Function
+
+        Public Function ReadStationSettings(stationId As Integer) As ObjectResult(Of StationSettings)
+            SyncLock _StationSettings
+                Dim settings As StationSettings = Nothing
+                _StationSettings.TryGetValue(stationId, settings)
+                Return New ObjectResult(Of StationSettings)(settings)
+            End SyncLock
+        End Function
+
+    End Class
+
+    Partial Public Class MyriadMedia
+
+        ''' <summary>A media item by id: none was written, so Nothing.</summary>
+        Public Function ReadItem(mediaId As Integer, stationId As Integer) As MyriadMediaEngineCore6.MediaItem
+            Return Nothing
+        End Function
+
+        ''' <summary>An artist's external accounts: none was written, so an empty list.</summary>
+        Public Function ReadArtistExternalInfoAsync(artistId As Integer) As Task(Of ObjectResult(Of List(Of MyriadMediaEngineCore6.ArtistExternalInfo)))
+            Return Task.FromResult(New ObjectResult(Of List(Of MyriadMediaEngineCore6.ArtistExternalInfo))(New List(Of MyriadMediaEngineCore6.ArtistExternalInfo)))
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Stations
+
+    Partial Public Class StationEnablerCodeInfo
+        ''' <summary>Whether the code enables the now-playing outputs (OCP).</summary>
+        Public Property Ocp As Boolean
+        Public Property OcpPro As Boolean
+        Public Property AvailableFeaturesLine As String = ""
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class SharedSettings
+        Partial Public Class FileLocationsClass
+            ''' <summary>The folder of the social-post insert files.</summary>
+            Public Property Social As String = ""
+        End Class
+    End Class
+
+    ''' <summary>The station portal's web service: its address (set by the program; empty here) for the now-playing posts.</summary>
+    Partial Public Class BroadcastDotRadio
+        Public Shared Property ApiServerBaseUrl As String = ""
+    End Class
+
+    ''' <summary>The station portal's station lookup (part 003's GaldeLio output): not reachable here, so no information.</summary>
+    Partial Public Class GarnoBex
+        Public Class StationInformation
+            Public Property StationName As String = ""
+            Public Property Webroot As String
+        End Class
+        Public Shared Function ReadStationInformationAsync(apiKey As String) As Task(Of ObjectResult(Of StationInformation))
+            Return Task.FromResult(New ObjectResult(Of StationInformation) With {.FailMessage = "The station portal is not reachable."})
+        End Function
+    End Class
+
+End Namespace

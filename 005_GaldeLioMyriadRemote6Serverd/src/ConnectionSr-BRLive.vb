@@ -8,7 +8,7 @@ Imports GaldeLio.MyriadNewsDatabaseCore6
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
     Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr
-    Implements IConnectionSr, Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, Connections.RES.IDirectorySr, IImporterGroupsSr, Connections.RES.ILogSr, Connections.RES.IMediaSr, Connections.RES.IScheduleSr, ISecuritySr
+    Implements IConnectionSr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
     ''' <summary>
     ''' Work out what Live room to open for a given location

@@ -8,7 +8,7 @@ Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR.Common.EditEngine
 
 Partial Public Class ConnectionSr
     Inherits Hub(Of Core.ICallbackSr)
-    Implements Core.IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadPlayoutCore6.IDatabaseSr, Core.IFavouritesSr, Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, Core.IOcpSr, Core.IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, Core.IReportsSr, Core.IAnalysisSr, Core.ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr, Core.IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, Core.IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, Core.ISecuritySr
+    Implements Core.IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadRemote6.Core.IDatabaseSr, Core.IFavouritesSr, Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, Core.IOcpSr, Core.IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, Core.IReportsSr, Core.IAnalysisSr, Core.ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr, Core.IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, Core.IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, Core.ISecuritySr
 
 #Region "    Read"
 

@@ -27,21 +27,20 @@ Partial Public Class ConnectionSr
 	Implements INewsSr6
 	Implements IOcpSr
 	Implements IPlayHistorySr
-	Implements Connections.SignalR.IPlayoutManager
+	Implements MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager
 	Implements IReportsSr
 	Implements IAnalysisSr
 	Implements ISessionSr
 	Implements IStationSr
 	Implements MyriadTasks.ITasksSr
 	Implements IConnectionSr
-	Implements Connections.RES.IDirectorySr
+	Implements MyriadPlayoutCore6.Connections.RES.IDirectorySr
 	Implements IImporterGroupsSr
-	Implements Connections.RES.ILogSr
-	Implements Connections.RES.IMediaSr
-	Implements Connections.RES.IScheduleSr
+	Implements MyriadPlayoutCore6.Connections.RES.ILogSr
+	Implements MyriadPlayoutCore6.Connections.RES.IMediaSr
+	Implements MyriadPlayoutCore6.Connections.RES.IScheduleSr
 	Implements ISecuritySr
 
-	Private _Metrics As GaldeLio.Common6.Metrics.ObjectWatcher
 
 
 	''' <summary>

@@ -14,7 +14,7 @@ Partial Public Class ConnectionSr
     Inherits Global.Microsoft.AspNet.SignalR.Hub(Of Global.GaldeLio.MyriadRemote6.Core.ICallbackSr)
     Implements Global.GaldeLio.MyriadRemote6.Core.IVoiceTracksSr,
         Global.GaldeLio.MyriadPlayoutCore6.ICredentialsSr,
-        Global.GaldeLio.MyriadPlayoutCore6.IDatabaseSr,
+        Global.GaldeLio.MyriadRemote6.Core.IDatabaseSr,
         Global.GaldeLio.MyriadRemote6.Core.IFavouritesSr,
         Global.GaldeLio.MyriadRemote6.Core.News.INewsSr,
         Global.GaldeLio.MyriadNewsDatabaseCore6.INewsSr6,

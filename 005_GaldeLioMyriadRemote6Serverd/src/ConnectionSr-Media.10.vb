@@ -22,18 +22,18 @@ Partial Public Class ConnectionSr
     Implements GaldeLio.MyriadNewsDatabaseCore6.INewsSr6
     Implements IOcpSr
     Implements IPlayHistorySr
-    Implements Connections.SignalR.IPlayoutManager
+    Implements MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager
     Implements IReportsSr
     Implements IAnalysisSr
     Implements ISessionSr
     Implements IStationSr
     Implements MyriadTasks.ITasksSr
     Implements IConnectionSr
-    Implements Connections.RES.IDirectorySr
+    Implements MyriadPlayoutCore6.Connections.RES.IDirectorySr
     Implements IImporterGroupsSr
-    Implements Connections.RES.ILogSr
-    Implements Connections.RES.IMediaSr
-    Implements Connections.RES.IScheduleSr
+    Implements MyriadPlayoutCore6.Connections.RES.ILogSr
+    Implements MyriadPlayoutCore6.Connections.RES.IMediaSr
+    Implements MyriadPlayoutCore6.Connections.RES.IScheduleSr
     Implements ISecuritySr
 
 
@@ -43,7 +43,7 @@ Partial Public Class ConnectionSr
     ''' Rejections return Guid.Empty with a message. Success returns the task's GUID so the client
     ''' can follow the background import.
     ''' </summary>
-    Public Async Function ImportPoolTrackByTask(trackId As Long, mediaId As Integer, params As MyriadMedia.ImportMediaFileParams, callbackId As Integer) As Task(Of GuidResult) Implements Connections.RES.IMediaSr.ImportPoolTrackByTask
+    Public Async Function ImportPoolTrackByTask(trackId As Long, mediaId As Integer, params As MyriadMedia.ImportMediaFileParams, callbackId As Integer) As Task(Of GuidResult) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.ImportPoolTrackByTask
         Try
             Dim fromSession = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
             fromSession.UpdateMessageReceivedDate()
@@ -121,7 +121,7 @@ Partial Public Class ConnectionSr
     ''' <summary>
     ''' No editing or user checks are made here. The call cannot be cancelled once started.
     ''' </summary>
-    Public Async Function RequestIlmUserInfo() As Task(Of ObjectResult(Of IlmClient.UserInfo)) Implements Connections.RES.IMediaSr.RequestIlmUserInfo
+    Public Async Function RequestIlmUserInfo() As Task(Of ObjectResult(Of IlmClient.UserInfo)) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.RequestIlmUserInfo
         Try
             Dim fromSession = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
             fromSession.UpdateMessageReceivedDate()
@@ -134,7 +134,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function RequestIlmTrackInfo(ilmId As IlmClient.IlmTrackIdentifier) As Task(Of ObjectResult(Of IlmClient.AssetsResultDto)) Implements Connections.RES.IMediaSr.RequestIlmTrackInfo
+    Public Async Function RequestIlmTrackInfo(ilmId As IlmClient.IlmTrackIdentifier) As Task(Of ObjectResult(Of IlmClient.AssetsResultDto)) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.RequestIlmTrackInfo
         Try
             Dim fromSession = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
             fromSession.UpdateMessageReceivedDate()

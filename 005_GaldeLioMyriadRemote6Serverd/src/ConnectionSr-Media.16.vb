@@ -4,7 +4,7 @@ Imports GaldeLio.MyriadMediaEngineCore6
 
 Partial Public Class ConnectionSr
     Inherits Microsoft.AspNet.SignalR.Hub(Of Core.ICallbackSr)
-    Implements Core.IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadPlayoutCore6.IDatabaseSr,
+    Implements Core.IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadRemote6.Core.IDatabaseSr,
         Core.IFavouritesSr, Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, Core.IOcpSr,
         Core.IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, Core.IReportsSr,
         Core.IAnalysisSr, Core.ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr,

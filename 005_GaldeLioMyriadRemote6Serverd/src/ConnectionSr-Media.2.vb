@@ -42,7 +42,7 @@ Partial Public Class ConnectionSr
     Implements IStationSr
     Implements MyriadTasks.ITasksSr
     Implements IConnectionSr
-    Implements RES.IDirectorySr
+    Implements MyriadPlayoutCore6.Connections.RES.IDirectorySr
     Implements IImporterGroupsSr
     Implements ILogSr
     Implements IMediaSr

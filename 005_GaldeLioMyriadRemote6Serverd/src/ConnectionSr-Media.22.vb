@@ -7,7 +7,7 @@ Imports Microsoft.AspNet.SignalR
 
 Partial Public Class ConnectionSr
   Inherits Hub(Of ICallbackSr)
-  Implements IVoiceTracksSr, IFavouritesSr, News.INewsSr, MyriadPlayoutCore6.ICredentialsSr, MyriadPlayoutCore6.IDatabaseSr,
+  Implements IVoiceTracksSr, IFavouritesSr, News.INewsSr, MyriadPlayoutCore6.ICredentialsSr, MyriadRemote6.Core.IDatabaseSr,
     MyriadNewsDatabaseCore6.INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr,
     IAnalysisSr, ISessionSr, MyriadPlayoutCore6.IStationSr, MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr,
     IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr

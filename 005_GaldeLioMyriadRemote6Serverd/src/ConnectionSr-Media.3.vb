@@ -11,7 +11,7 @@ Imports Microsoft.AspNet.SignalR
 
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
-    Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IConnectionSr, Connections.RES.IDirectorySr, IImporterGroupsSr, Connections.RES.ILogSr, Connections.RES.IMediaSr, Connections.RES.IScheduleSr, ISecuritySr
+    Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
     ''' <summary>
     ''' Reads media items between the two ids for the caller's own station and attribute station.

@@ -14,10 +14,10 @@ Partial Public Class ConnectionSr
     Inherits Microsoft.AspNet.SignalR.Hub(Of ICallbackSr)
     Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, IOcpSr,
         IPlayHistorySr, IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr,
-        MyriadTasks.ITasksSr, IConnectionSr, RES.IDirectorySr, IImporterGroupsSr, RES.ILogSr, RES.IMediaSr, RES.IScheduleSr, ISecuritySr
+        MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
 
-    Public Async Function ReadPendingStationMediaItemFutureMoves(attributeStationId As Integer?) As Task(Of ObjectResult(Of List(Of MediaItemFutureMove))) Implements RES.IMediaSr.ReadPendingStationMediaItemFutureMoves
+    Public Async Function ReadPendingStationMediaItemFutureMoves(attributeStationId As Integer?) As Task(Of ObjectResult(Of List(Of MediaItemFutureMove))) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.ReadPendingStationMediaItemFutureMoves
         _DebugEnterMethod
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
@@ -52,7 +52,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function RunMediaFutureMovesReport(params As MediaFutureMovesReport.MediaFutureMovesReportParams) As Task(Of ObjectResult(Of List(Of Reports.ReportItem))) Implements RES.IMediaSr.RunMediaFutureMovesReport
+    Public Async Function RunMediaFutureMovesReport(params As MediaFutureMovesReport.MediaFutureMovesReportParams) As Task(Of ObjectResult(Of List(Of Reports.ReportItem))) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.RunMediaFutureMovesReport
         _DebugEnterMethod
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
@@ -86,7 +86,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function ReadMediaIdsByExternalReferenceAsync(externalReference As String, ignoreMediaId As Integer?) As Task(Of ObjectResult(Of List(Of Integer))) Implements RES.IMediaSr.ReadMediaIdsByExternalReferenceAsync
+    Public Async Function ReadMediaIdsByExternalReferenceAsync(externalReference As String, ignoreMediaId As Integer?) As Task(Of ObjectResult(Of List(Of Integer))) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.ReadMediaIdsByExternalReferenceAsync
         _DebugEnterMethod($"externalReference: {externalReference}, ignoreMediaId: {ignoreMediaId} ")
 
         If String.IsNullOrWhiteSpace(externalReference) Then
@@ -118,7 +118,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function SetMediaItemExternalReferenceAsync(mediaId As Integer, externalReference As String) As Task(Of BooleanResult) Implements RES.IMediaSr.SetMediaItemExternalReferenceAsync
+    Public Async Function SetMediaItemExternalReferenceAsync(mediaId As Integer, externalReference As String) As Task(Of BooleanResult) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.SetMediaItemExternalReferenceAsync
         _DebugEnterMethod
         If mediaId <= 0 Then
             _DebugExitMethod("no mediaId")

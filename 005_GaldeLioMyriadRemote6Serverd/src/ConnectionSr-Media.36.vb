@@ -19,7 +19,7 @@ Partial Class ConnectionSr
 
 #Region "IMediaSr Implementation"
 
-    Public Async Function ReadStationsItemAllAttributesCounts(stationId As Integer) As Task(Of ObjectResult(Of List(Of ItemCountByAttributeStructure))) Implements Connections.RES.IMediaSr.ReadStationsItemAllAttributesCounts
+    Public Async Function ReadStationsItemAllAttributesCounts(stationId As Integer) As Task(Of ObjectResult(Of List(Of ItemCountByAttributeStructure))) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.ReadStationsItemAllAttributesCounts
         Try
             Dim connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
             connection.UpdateMessageReceivedDate()
@@ -31,7 +31,7 @@ Partial Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function ReadStationsItemCountsByAttribute(stationId As Integer, params As ReadStationsItemCountsByAttributesParams) As Task(Of ObjectResult(Of List(Of ItemCountByAttributeStructure))) Implements Connections.RES.IMediaSr.ReadStationsItemCountsByAttribute
+    Public Async Function ReadStationsItemCountsByAttribute(stationId As Integer, params As ReadStationsItemCountsByAttributesParams) As Task(Of ObjectResult(Of List(Of ItemCountByAttributeStructure))) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.ReadStationsItemCountsByAttribute
         Await Task.CompletedTask
 
         Try
@@ -45,7 +45,7 @@ Partial Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function ReadMediaTotalDuration(includeRecycledMedia As Boolean) As Task(Of TimeSpanResult) Implements Connections.RES.IMediaSr.ReadMediaTotalDuration
+    Public Async Function ReadMediaTotalDuration(includeRecycledMedia As Boolean) As Task(Of TimeSpanResult) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.ReadMediaTotalDuration
         Await Task.CompletedTask
 
         Try
@@ -62,7 +62,7 @@ Partial Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function ParseCueFileContents(params As ParseCueFileParams) As Task(Of ObjectResult(Of List(Of MediaNowPlayingItem))) Implements Connections.RES.IMediaSr.ParseCueFileContents
+    Public Async Function ParseCueFileContents(params As ParseCueFileParams) As Task(Of ObjectResult(Of List(Of MediaNowPlayingItem))) Implements MyriadPlayoutCore6.Connections.RES.IMediaSr.ParseCueFileContents
         Await Task.CompletedTask
 
         Try

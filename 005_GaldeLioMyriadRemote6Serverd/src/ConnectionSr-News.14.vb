@@ -11,7 +11,7 @@ Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
     Implements GaldeLio.MyriadRemote6.Core.IVoiceTracksSr,
         GaldeLio.MyriadPlayoutCore6.ICredentialsSr,
-        GaldeLio.MyriadPlayoutCore6.IDatabaseSr,
+        GaldeLio.MyriadRemote6.Core.IDatabaseSr,
         GaldeLio.MyriadRemote6.Core.IFavouritesSr,
         GaldeLio.MyriadRemote6.Core.News.INewsSr,
         GaldeLio.MyriadNewsDatabaseCore6.INewsSr6,

@@ -105,7 +105,7 @@ Partial Public Class ConnectionSr
             Dim templateFile As String = IO.Path.Combine(templateFolder, template.Filename)
 
             'Check our source file exists
-            If Not IsPathInsideFolder(templateFolder, templateFile) OrElse Not CheckFileExists(templateFile) Then
+            If Not IsPathInsideFolder(templateFile, templateFolder) OrElse Not CheckFileExists(templateFile) Then
                 DebugMode.Append("Configuration Template file not found.")
                 Return New IntegerResult(0, PlayoutStringResources.ConfigurationTemplateFileNotFoundText)
             End If
@@ -225,7 +225,7 @@ Partial Public Class ConnectionSr
             Dim templateFile As String = IO.Path.Combine(templateFolder, template.Filename)
 
             'Check our source file exists
-            If Not IsPathInsideFolder(templateFolder, templateFile) OrElse Not CheckFileExists(templateFile) Then
+            If Not IsPathInsideFolder(templateFile, templateFolder) OrElse Not CheckFileExists(templateFile) Then
                 DebugMode.Append("Configuration Template file not found.")
                 Return New ObjectResult(Of NewsSourceConfiguration)(Nothing, PlayoutStringResources.ConfigurationTemplateFileNotFoundText)
             End If
@@ -250,20 +250,6 @@ Partial Public Class ConnectionSr
         Finally
             DebugMode.ExitMethod()
         End Try
-    End Function
-
-    ''' <summary>
-    ''' Resolves both paths with GetFullPath first, so ".." segments are collapsed before comparing
-    ''' and a name that climbs out of the folder is refused.
-    ''' </summary>
-    Private Shared Function IsPathInsideFolder(baseFolder As String, path As String) As Boolean
-        ' The trailing separator stops a sibling folder sharing the prefix from passing. For
-        ' example, base "C:\News\Sources" becomes "C:\News\Sources\", so "C:\News\Sources2\a.xml"
-        ' does not match.
-        Dim fullBase = IO.Path.GetFullPath(baseFolder).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
-        Dim fullPath = IO.Path.GetFullPath(path)
-        ' The comparison ignores case because Windows paths are case-insensitive.
-        Return fullPath.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase)
     End Function
 
 #End Region 'Sources

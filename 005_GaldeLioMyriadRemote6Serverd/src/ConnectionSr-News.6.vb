@@ -16,7 +16,7 @@ Imports Microsoft.AspNet.SignalR.Client
 Imports Newtonsoft.Json
 Partial Public Class ConnectionSr
   Inherits Hub(Of Core.ICallbackSr)
-  Implements Core.IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadPlayoutCore6.IDatabaseSr, Core.IFavouritesSr, Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, Core.IOcpSr, Core.IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, Core.IReportsSr, Core.IAnalysisSr, Core.ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr, Core.IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, Core.IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, Core.ISecuritySr
+  Implements Core.IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadRemote6.Core.IDatabaseSr, Core.IFavouritesSr, Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, Core.IOcpSr, Core.IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, Core.IReportsSr, Core.IAnalysisSr, Core.ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr, Core.IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, Core.IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, Core.ISecuritySr
 
   ''' <summary>
   ''' Archive a story from the news table

@@ -18,7 +18,7 @@ Partial Public Class ConnectionSr
 	Inherits Hub(Of ICallbackSr)
 	Implements IVoiceTracksSr,
 		Global.GaldeLio.MyriadPlayoutCore6.ICredentialsSr,
-		Global.GaldeLio.MyriadPlayoutCore6.IDatabaseSr,
+		Global.GaldeLio.MyriadRemote6.Core.IDatabaseSr,
 		IFavouritesSr,
 		INewsSr,
 		INewsSr6,

@@ -14,8 +14,8 @@ Imports GaldeLio.MyriadDatabaseCore6
 Partial Public Class ConnectionSr
 	Inherits Hub(Of ICallbackSr)
 	Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr,
-INewsSr6, IOcpSr, IPlayHistorySr, Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr,
-MyriadTasks.ITasksSr, IConnectionSr, RES.IDirectorySr, IImporterGroupsSr, RES.ILogSr, RES.IMediaSr, RES.IScheduleSr, ISecuritySr
+INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr,
+MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
 #Region "Log file reading"
 	Public Async Function ReadOCPStationLogItems(ByVal logName As String) As Task(Of ObjectResult(Of List(Of GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct))) Implements IOcpSr.ReadOCPStationLogItems

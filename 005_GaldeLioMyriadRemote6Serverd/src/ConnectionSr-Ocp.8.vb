@@ -10,7 +10,7 @@ Imports Newtonsoft.Json
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Partial Public Class ConnectionSr
 	Inherits Microsoft.AspNet.SignalR.Hub(Of ICallbackSr)
-	Implements IConnectionSr, IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IDirectorySr, IImporterGroupsSr, ILogSr, IMediaSr, IScheduleSr, ISecuritySr
+	Implements IConnectionSr, IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IDirectorySr, IImporterGroupsSr, ILogSr, IMediaSr, IScheduleSr, ISecuritySr
 
 #Region "Public Methods"
 

@@ -53,7 +53,7 @@ Partial Public Class ConnectionSr
 
 #Region "Media"
 
-	Public Function MediaReadImage(mediaId As Integer, imageType As MyriadMediaEngineCore6.MediaImage.ImageTypeEnum) As ObjectResult(Of Byte()) Implements MyriadPlayoutCore6.IDatabaseSr.MediaReadImage
+	Public Function MediaReadImage(mediaId As Integer, imageType As MyriadMediaEngineCore6.MediaImage.ImageTypeEnum) As ObjectResult(Of Byte()) Implements MyriadRemote6.Core.IDatabaseSr.MediaReadImage
 		___BRDebug.EnterMethod2(DebugMode.Serverd, "", "MediaReadImage")
 
 		Try

@@ -9,7 +9,7 @@ Imports GaldeLio.MyriadNewsDatabaseCore6
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
     Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr
-    Implements IConnectionSr, Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, Connections.RES.IDirectorySr, IImporterGroupsSr, Connections.RES.ILogSr, Connections.RES.IMediaSr, Connections.RES.IScheduleSr, ISecuritySr
+    Implements IConnectionSr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
 #Region "IMediaPlayerSr"
 
@@ -18,7 +18,7 @@ Partial Public Class ConnectionSr
     ''' </summary>
     ''' <param name="playerReference">Player to get the volume changes from</param>
     ''' <returns>List of all the volume changes. Error if action couldn't be carried out</returns>
-    Public Async Function GetVolumeChangesAsync(playerReference As Integer) As Task(Of ObjectResult(Of List(Of VolumeChange))) Implements Connections.SignalR.IPlayoutManager.GetVolumeChangesAsync
+    Public Async Function GetVolumeChangesAsync(playerReference As Integer) As Task(Of ObjectResult(Of List(Of VolumeChange))) Implements MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager.GetVolumeChangesAsync
         ' There are two catch levels. This outer one covers the session lookup and the guards and
         ' reports through ___BRDebug. The inner one around the player call returns the exception
         ' without reporting it.
@@ -64,7 +64,7 @@ Partial Public Class ConnectionSr
     ''' <param name="changeReference">The volume change reference number. This needs to be between 1 and 98, as 99 and 0 (Zero) are 
     ''' two special change reference number. Error if action couldn't be carried out</param>
     ''' <returns>True of volumeChangeReference was created. Error if action couldn't be carried out</returns>
-    Public Async Function FadeAsync(playerReference As Integer, startTime As TimeSpan, duration As TimeSpan, notifyVolume As Single, changeReference As VolumeChangeReasonEnum) As Task(Of BooleanResult) Implements Connections.SignalR.IPlayoutManager.FadeAsync
+    Public Async Function FadeAsync(playerReference As Integer, startTime As TimeSpan, duration As TimeSpan, notifyVolume As Single, changeReference As VolumeChangeReasonEnum) As Task(Of BooleanResult) Implements MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager.FadeAsync
         ' This uses the same guards and catch layout as GetVolumeChangesAsync. Every early exit
         ' returns False together with a message.
         Try
@@ -104,7 +104,7 @@ Partial Public Class ConnectionSr
     ''' <param name="changeReference">The volume change reference number. This needs to be between 1 and 98, as 99 and 0 (Zero) are 
     ''' two special change reference number. Error if action couldn't be carried out</param>
     ''' <returns>True of volumeChangeReference was created</returns>
-    Public Async Function FadeToAsync(playerReference As Integer, startTime As TimeSpan, duration As TimeSpan, toVolume As Single, changeReference As VolumeChangeReasonEnum) As Task(Of BooleanResult) Implements Connections.SignalR.IPlayoutManager.FadeToAsync
+    Public Async Function FadeToAsync(playerReference As Integer, startTime As TimeSpan, duration As TimeSpan, toVolume As Single, changeReference As VolumeChangeReasonEnum) As Task(Of BooleanResult) Implements MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager.FadeToAsync
         ' This uses the same guards and error handling as FadeAsync; only the player method called
         ' differs.
         Try

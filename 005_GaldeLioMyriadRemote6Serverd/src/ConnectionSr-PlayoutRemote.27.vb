@@ -23,11 +23,11 @@ Partial Public Class ConnectionSr
     Implements IStationSr
     Implements MyriadTasks.ITasksSr
     Implements IConnectionSr
-    Implements Connections.RES.IDirectorySr
+    Implements MyriadPlayoutCore6.Connections.RES.IDirectorySr
     Implements IImporterGroupsSr
-    Implements Connections.RES.ILogSr
-    Implements Connections.RES.IMediaSr
-    Implements Connections.RES.IScheduleSr
+    Implements MyriadPlayoutCore6.Connections.RES.ILogSr
+    Implements MyriadPlayoutCore6.Connections.RES.IMediaSr
+    Implements MyriadPlayoutCore6.Connections.RES.IScheduleSr
     Implements ISecuritySr
 #Region "IPlayoutManager"
     ''' <summary>

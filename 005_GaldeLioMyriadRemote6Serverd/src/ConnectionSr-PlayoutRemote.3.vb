@@ -13,7 +13,7 @@ Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
     Implements IVoiceTracksSr
     Implements MyriadPlayoutCore6.ICredentialsSr
-    Implements MyriadPlayoutCore6.IDatabaseSr
+    Implements MyriadRemote6.Core.IDatabaseSr
     Implements IFavouritesSr
     Implements Core.News.INewsSr
     Implements MyriadNewsDatabaseCore6.INewsSr6

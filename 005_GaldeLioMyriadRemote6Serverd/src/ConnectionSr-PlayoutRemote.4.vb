@@ -11,8 +11,8 @@ Imports GaldeLio.MyriadRemote6.Core.MyriadTasks.TaskListViewModels
 Imports Microsoft.AspNet.SignalR.Hubs
 Partial Public Class ConnectionSr
 Inherits Hub(Of ICallbackSr)
-    Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr,
-              ISessionSr, IStationSr, ITasksSr, IConnectionSr, RES.IDirectorySr, IImporterGroupsSr, RES.ILogSr, RES.IMediaSr, RES.IScheduleSr, ISecuritySr
+    Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr,
+              ISessionSr, IStationSr, ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
 ''' <summary>
 ''' Fixed-filter form of ReadLocations that returns only Default and MyriadRes locations.

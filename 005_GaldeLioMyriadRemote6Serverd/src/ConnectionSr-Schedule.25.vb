@@ -20,7 +20,7 @@ Imports GaldeLio.Directory6
 
 Partial Public Class ConnectionSr
     Inherits Microsoft.AspNet.SignalR.Hub(Of ICallbackSr)
-    Implements IConnectionSr, ISessionSr, ISecuritySr, IImporterGroupsSr, IPlayHistorySr, IReportsSr, MyriadNewsDatabaseCore6.INewsSr6, News.INewsSr, IVoiceTracksSr, Connections.SignalR.IPlayoutManager, IScheduleSr, ILogSr, IMediaSr, IDirectorySr, MyriadTasks.ITasksSr, IAnalysisSr, ICredentialsSr, IDatabaseSr, IStationSr, IFavouritesSr, IOcpSr
+    Implements IConnectionSr, ISessionSr, ISecuritySr, IImporterGroupsSr, IPlayHistorySr, IReportsSr, MyriadNewsDatabaseCore6.INewsSr6, News.INewsSr, IVoiceTracksSr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IScheduleSr, ILogSr, IMediaSr, IDirectorySr, MyriadTasks.ITasksSr, IAnalysisSr, ICredentialsSr, IDatabaseSr, IStationSr, IFavouritesSr, IOcpSr
 
 #Region " Reports "
     ''' <summary>

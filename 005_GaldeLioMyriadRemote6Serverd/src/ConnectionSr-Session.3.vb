@@ -27,11 +27,11 @@ Partial Public Class ConnectionSr
     Implements IStationSr
     Implements ITasksSr
     Implements IConnectionSr
-    Implements RES.IDirectorySr
+    Implements MyriadPlayoutCore6.Connections.RES.IDirectorySr
     Implements IImporterGroupsSr
-    Implements RES.ILogSr
-    Implements RES.IMediaSr
-    Implements RES.IScheduleSr
+    Implements MyriadPlayoutCore6.Connections.RES.ILogSr
+    Implements MyriadPlayoutCore6.Connections.RES.IMediaSr
+    Implements MyriadPlayoutCore6.Connections.RES.IScheduleSr
     Implements ISecuritySr
 
 #Region "Session Logs"
@@ -40,7 +40,7 @@ Partial Public Class ConnectionSr
     ''' Lists the session log file names for a user. Every refusal or failure comes back as an
     ''' ObjectResult with a message or exception rather than being thrown to the caller.
     ''' </summary>
-    Public Async Function ReadAvailableUserSessionLogs(ByVal username As String) As Task(Of ObjectResult(Of List(Of String))) Implements RES.ILogSr.ReadAvailableUserSessionLogs
+    Public Async Function ReadAvailableUserSessionLogs(ByVal username As String) As Task(Of ObjectResult(Of List(Of String))) Implements MyriadPlayoutCore6.Connections.RES.ILogSr.ReadAvailableUserSessionLogs
         Debug.EnterMethod()
         Try
             ' If no connection matches this id, the next line throws NullReferenceException, which
@@ -105,7 +105,7 @@ Partial Public Class ConnectionSr
     ''' Reads the entries of one session log named by a value from ReadAvailableUserSessionLogs. The
     ''' checks are the same as there.
     ''' </summary>
-    Public Async Function ReadUserSessionLogItems(ByVal username As String, logName As String) As Task(Of ObjectResult(Of List(Of AppLogItemStruct))) Implements RES.ILogSr.ReadUserSessionLogItems
+    Public Async Function ReadUserSessionLogItems(ByVal username As String, logName As String) As Task(Of ObjectResult(Of List(Of AppLogItemStruct))) Implements MyriadPlayoutCore6.Connections.RES.ILogSr.ReadUserSessionLogItems
         Debug.EnterMethod()
         Try
             Dim conn As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)

@@ -17,7 +17,7 @@ Imports GaldeLio.Directory6
 Partial Public Class ConnectionSr
 	Inherits Hub(Of ICallbackSr)
 	Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, IPlayoutManager,
-		IReportsSr, IAnalysisSr, ISessionSr, IStationSr, ITasksSr, IConnectionSr, RES.IDirectorySr, IImporterGroupsSr, RES.ILogSr, RES.IMediaSr, RES.IScheduleSr, ISecuritySr
+		IReportsSr, IAnalysisSr, ISessionSr, IStationSr, ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
 
 	Public Async Function WriteAllStationAttributes(stationId As Int32, allAttributes As List(Of StationAttribute), setLastModifiedDateUtc As Date) As Task(Of BooleanResult) Implements IStationSr.WriteAllStationAttributes

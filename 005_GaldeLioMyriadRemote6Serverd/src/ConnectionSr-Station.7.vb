@@ -30,18 +30,18 @@ Partial Public Class ConnectionSr
         INewsSr6,
         IOcpSr,
         IPlayHistorySr,
-        Connections.SignalR.IPlayoutManager,
+        MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager,
         IReportsSr,
         IAnalysisSr,
         ISessionSr,
         IStationSr,
         MyriadTasks.ITasksSr,
         IConnectionSr,
-        RES.IDirectorySr,
+        MyriadPlayoutCore6.Connections.RES.IDirectorySr,
         IImporterGroupsSr,
-        RES.ILogSr,
-        RES.IMediaSr,
-        RES.IScheduleSr,
+        MyriadPlayoutCore6.Connections.RES.ILogSr,
+        MyriadPlayoutCore6.Connections.RES.IMediaSr,
+        MyriadPlayoutCore6.Connections.RES.IScheduleSr,
         ISecuritySr
 
 #Region "SignalR"

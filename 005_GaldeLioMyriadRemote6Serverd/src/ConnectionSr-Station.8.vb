@@ -8,7 +8,7 @@ Imports GaldeLio.MyriadRemote6.Core
 Imports FishyFlip.Lexicon.App.Bsky.Graph
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
-    Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IConnectionSr, Connections.RES.IDirectorySr, IImporterGroupsSr, Connections.RES.ILogSr, Connections.RES.IMediaSr, Connections.RES.IScheduleSr, ISecuritySr
+    Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
     Public Async Function ValidateStationCredentials(stationId As Integer, params As IStationSr.WriteCredentialsParam) As Task(Of ValidateStationCredentialsResult) Implements IStationSr.ValidateStationCredentials
         Debug.EnterMethodAndLog(New DebugMethodDescriptor("", NameOf(ConnectionSr), NameOf(ValidateStationCredentials)))

@@ -13,8 +13,8 @@ Imports Microsoft.AspNet.SignalR
 Partial Public Class ConnectionSr
 	Inherits Hub(Of ICallbackSr)
 	Implements IVoiceTracksSr, ICredentialsSr, IDatabaseSr, IFavouritesSr, News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, IPlayoutManager,
-			   IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IConnectionSr, RES.IDirectorySr, IImporterGroupsSr,
-			   RES.ILogSr, RES.IMediaSr, RES.IScheduleSr, ISecuritySr
+			   IReportsSr, IAnalysisSr, ISessionSr, IStationSr, MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr,
+			   MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
 
 #Region "Tasks"

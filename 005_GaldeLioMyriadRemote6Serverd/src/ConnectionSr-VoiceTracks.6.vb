@@ -15,7 +15,7 @@ Partial Public Class ConnectionSr
 	Implements IConnectionSr
 	Implements ISecuritySr
 	Implements MyriadPlayoutCore6.ICredentialsSr
-	Implements MyriadPlayoutCore6.IDatabaseSr
+	Implements MyriadRemote6.Core.IDatabaseSr
 	Implements MyriadPlayoutCore6.IStationSr
 	Implements MyriadPlayoutCore6.Connections.RES.ILogSr
 	Implements MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager

@@ -8,7 +8,7 @@ Imports Microsoft.AspNet.SignalR
 
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
-    Implements IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadPlayoutCore6.IDatabaseSr, IFavouritesSr, MyriadRemote6.Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, MyriadPlayoutCore6.IStationSr, MyriadRemote6.Core.MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
+    Implements IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadRemote6.Core.IDatabaseSr, IFavouritesSr, MyriadRemote6.Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, IOcpSr, IPlayHistorySr, MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, MyriadPlayoutCore6.IStationSr, MyriadRemote6.Core.MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
     Private _Message As String
     Private Const MAINWEBSITE_URL As String = "mainsite.example"
@@ -275,7 +275,7 @@ Partial Public Class ConnectionSr
     End Function
 
 
-    Public Function ReadDatabases() As ObjectResult(Of List(Of DatabaseDescription)) Implements MyriadPlayoutCore6.IDatabaseSr.ReadDatabases
+    Public Function ReadDatabases() As ObjectResult(Of List(Of DatabaseDescription)) Implements MyriadRemote6.Core.IDatabaseSr.ReadDatabases
         EnterMethod2(DebugMode.Error, "")
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
@@ -298,7 +298,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Function GetDatabaseDescription() As ObjectResult(Of DatabaseDescription) Implements MyriadPlayoutCore6.IDatabaseSr.GetDatabaseDescription
+    Public Function GetDatabaseDescription() As ObjectResult(Of DatabaseDescription) Implements MyriadRemote6.Core.IDatabaseSr.GetDatabaseDescription
         EnterMethod2(DebugMode.Error, "")
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
@@ -321,7 +321,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Sub CloseDatabase() Implements MyriadPlayoutCore6.IDatabaseSr.CloseDatabase
+    Public Sub CloseDatabase() Implements MyriadRemote6.Core.IDatabaseSr.CloseDatabase
         EnterMethod2(DebugMode.Error, "")
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
@@ -337,7 +337,7 @@ Partial Public Class ConnectionSr
         End Try
     End Sub
 
-    Public Function GetDatabaseSettings() As ObjectResult(Of DatabaseSettings) Implements MyriadPlayoutCore6.IDatabaseSr.GetDatabaseSettings
+    Public Function GetDatabaseSettings() As ObjectResult(Of DatabaseSettings) Implements MyriadRemote6.Core.IDatabaseSr.GetDatabaseSettings
         EnterMethod2(DebugMode.Error, "")
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)

@@ -15,7 +15,7 @@ Imports System.Threading.Tasks
 
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)
-    Implements IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadPlayoutCore6.IDatabaseSr, IFavouritesSr, Core.News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
+    Implements IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadRemote6.Core.IDatabaseSr, IFavouritesSr, Core.News.INewsSr, INewsSr6, IOcpSr, IPlayHistorySr, IPlayoutManager, IReportsSr, IAnalysisSr, ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr, IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr, MyriadPlayoutCore6.Connections.RES.ILogSr, MyriadPlayoutCore6.Connections.RES.IMediaSr, MyriadPlayoutCore6.Connections.RES.IScheduleSr, ISecuritySr
 
 
 #Region "Reports"
@@ -23,7 +23,7 @@ Partial Public Class ConnectionSr
     ''' Builds the database file statistics report for the caller's station. Each failure comes back
     ''' as a result rather than a fault, so the client always gets a reply.
     ''' </summary>
-    Public Async Function ReadDatabaseFileStatsReport() As Task(Of ObjectResult(Of List(Of ReportItem))) Implements MyriadPlayoutCore6.IDatabaseSr.ReadDatabaseFileStatsReport
+    Public Async Function ReadDatabaseFileStatsReport() As Task(Of ObjectResult(Of List(Of ReportItem))) Implements MyriadRemote6.Core.IDatabaseSr.ReadDatabaseFileStatsReport
         Try
             Dim fromSession = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
             With fromSession
@@ -85,7 +85,7 @@ Partial Public Class ConnectionSr
     ''' Same station, feature, login and permission sequence as the file statistics report, but
     ''' builds the station information report.
     ''' </summary>
-    Public Async Function ReadStationInformationReport() As Task(Of ObjectResult(Of List(Of ReportItem))) Implements MyriadPlayoutCore6.IDatabaseSr.ReadStationInformationReport
+    Public Async Function ReadStationInformationReport() As Task(Of ObjectResult(Of List(Of ReportItem))) Implements MyriadRemote6.Core.IDatabaseSr.ReadStationInformationReport
         Try
             Dim fromSession = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
             With fromSession
@@ -140,7 +140,7 @@ Partial Public Class ConnectionSr
     ''' Saves with default parameters; callers needing other options use
     ''' WriteDatabaseSettingsWithParams directly.
     ''' </summary>
-    Public Async Function WriteDatabaseSettings(settings As DatabaseSettings) As Task(Of BooleanResult) Implements MyriadPlayoutCore6.IDatabaseSr.WriteDatabaseSettings
-        Return Await WriteDatabaseSettingsWithParams(settings, New MyriadPlayoutCore6.IDatabaseSr.WriteDatabaseSettingsParams())
+    Public Async Function WriteDatabaseSettings(settings As DatabaseSettings) As Task(Of BooleanResult) Implements MyriadRemote6.Core.IDatabaseSr.WriteDatabaseSettings
+        Return Await WriteDatabaseSettingsWithParams(settings, New MyriadRemote6.Core.IDatabaseSr.WriteDatabaseSettingsParams())
     End Function
 End Class

@@ -45,7 +45,7 @@ Partial Public Class ConnectionSr
     Implements IScheduleSr
     Implements IImporterGroupsSr
     Implements IVoiceTracksSr
-    Implements Connections.SignalR.IPlayoutManager
+    Implements MyriadPlayoutCore6.Connections.SignalR.IPlayoutManager
     Implements IReportsSr
     Implements IAnalysisSr
     Implements IDirectorySr

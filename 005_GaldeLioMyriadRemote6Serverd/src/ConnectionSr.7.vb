@@ -9,7 +9,7 @@ Imports GaldeLio.MyriadRemote6.Core
 
 Partial Public Class ConnectionSr
   Inherits Microsoft.AspNet.SignalR.Hub(Of ICallbackSr)
-  Implements IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadPlayoutCore6.IDatabaseSr, IFavouritesSr,
+  Implements IVoiceTracksSr, MyriadPlayoutCore6.ICredentialsSr, MyriadRemote6.Core.IDatabaseSr, IFavouritesSr,
     Core.News.INewsSr, MyriadNewsDatabaseCore6.INewsSr6, IOcpSr, IPlayHistorySr, IPlayoutManager,
     IReportsSr, IAnalysisSr, ISessionSr, MyriadPlayoutCore6.IStationSr, Core.MyriadTasks.ITasksSr,
     IConnectionSr, MyriadPlayoutCore6.Connections.RES.IDirectorySr, IImporterGroupsSr,

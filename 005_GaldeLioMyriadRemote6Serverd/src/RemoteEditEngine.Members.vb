@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Engine members that ShutdownAsync clears but that no other piece of the engine declares: the
-''' wizards and media views an interactive host would keep. The server holds none of them.
+''' wizards and media views an interactive host would keep (the server holds none of them), and
+''' the flag ShutdownAsync sets.
 ''' </summary>
 Partial Public Class RemoteEditEngine
 
@@ -10,5 +11,8 @@ Partial Public Class RemoteEditEngine
   Public Property IlsDownloadClips As Object
   Public Property MonitoredMedia As Object
   Public Property SendReceive As Object
+
+  ''' <summary>Set once ShutdownAsync has begun.</summary>
+  Public Property ShutdownCalled As Boolean
 
 End Class

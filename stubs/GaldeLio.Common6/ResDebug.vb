@@ -9,6 +9,21 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"Exception ({level}): {ex}")
         End Sub
 
+        ''' <summary>False: method entry and exit are not traced.</summary>
+        Public ReadOnly Property bDEBUG As Boolean = False
+
+        Public Sub DebugInfo(<Runtime.CompilerServices.CallerMemberName> Optional method As String = "")
+            Debug.WriteLine($"Info: {method}")
+        End Sub
+
+        Public Sub DebugDetail(message As String)
+            Debug.WriteLine($"Detail: {message}")
+        End Sub
+
+        Public Sub LogError(Optional ex As Exception = Nothing, Optional message As String = "", <Runtime.CompilerServices.CallerMemberName> Optional method As String = "")
+            Debug.WriteLine($"Error in {method}: {message} {ex?.Message}")
+        End Sub
+
     End Module
 
     Partial Public Module ModGeneral
@@ -40,6 +55,20 @@ Namespace GaldeLio.Common6
         End Function
 
     End Module
+
+End Namespace
+
+Namespace GaldeLio.Common6
+
+    ''' <summary>An error passed back to a remote caller, wrapping the error that happened here.</summary>
+    Public Class RemoteException
+        Inherits Exception
+
+        Public Sub New(innerException As Exception)
+            MyBase.New(innerException?.Message, innerException)
+        End Sub
+
+    End Class
 
 End Namespace
 

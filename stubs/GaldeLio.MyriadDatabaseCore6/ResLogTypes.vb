@@ -2,6 +2,8 @@
 ' station's playout log as the remote edit server (part 005) reads it and hears of its changes,
 ' and the smart-info and research engines it keeps per connection. There is no SQL Server here:
 ' a log holds what is written to it in memory and raises no change events of its own.
+Imports GaldeLio.Common6
+
 Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Interface ILog
@@ -114,6 +116,52 @@ Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
             End Sub
         End Class
 
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>A log sequence found (or why none was).</summary>
+    Public Class LogItemSequenceResult
+        Inherits ObjectResult(Of LogItemSequence)
+
+        Public Sub New(sequence As LogItemSequence)
+            MyBase.New(sequence)
+        End Sub
+
+        Public Sub New(sequence As LogItemSequence, ex As Exception)
+            MyBase.New(sequence, ex)
+        End Sub
+
+    End Class
+
+    Partial Public Class MyriadLog
+
+        ''' <summary>What to write for one log item.</summary>
+        Public Class WriteItemParams
+            Public Property Item As LogItem
+            Public Sub New(item As LogItem)
+                Me.Item = item
+            End Sub
+        End Class
+
+    End Class
+
+    ''' <summary>The media a log or media item resolves to when played.</summary>
+    Partial Public Class ResolveActualMediaToPlayResults
+        Public Property MediaId As Integer
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Schedule
+
+    ''' <summary>A scheduling clock.</summary>
+    Partial Public Class Clock
+        Public Property Reference As Integer
+        Public Property StationId As Integer
+        Public Property Name As String = ""
     End Class
 
 End Namespace

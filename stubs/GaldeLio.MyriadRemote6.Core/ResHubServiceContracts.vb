@@ -4,35 +4,58 @@
 ' Declarations only.
 Imports GaldeLio.Common6
 Imports GaldeLio.Common6.DateTimeExt
+Imports GaldeLio.Common6.Extensions6
+Imports GaldeLio.Common6.LogEngine
 Imports GaldeLio.Common6.Metrics
+Imports GaldeLio.Common6.Remote
+Imports GaldeLio.Common6.Utilities
 Imports GaldeLio.Directory6
 Imports GaldeLio.Directory6.ObjectTypes
+Imports GaldeLio.IlmClient
 Imports GaldeLio.Multimedia6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.Categorisation.NewsManagement
 Imports GaldeLio.MyriadCore6.Connections
+Imports GaldeLio.MyriadCore6.Connections.MediaEngine.Services
 Imports GaldeLio.MyriadCore6.CoreClasses
 Imports GaldeLio.MyriadCore6.Debug
 Imports GaldeLio.MyriadCore6.FileServers
+Imports GaldeLio.MyriadCore6.MyriadCoreServer
+Imports GaldeLio.MyriadCore6.MyriadMediaItemsCore6
 Imports GaldeLio.MyriadCore6.ServiceMessaging
 Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
+Imports GaldeLio.MyriadDatabaseCore6.Bookings
+Imports GaldeLio.MyriadDatabaseCore6.DSP
 Imports GaldeLio.MyriadDatabaseCore6.Locations
+Imports GaldeLio.MyriadDatabaseCore6.Media
+Imports GaldeLio.MyriadDatabaseCore6.Messaging
 Imports GaldeLio.MyriadDatabaseCore6.MyriadLog
 Imports GaldeLio.MyriadDatabaseCore6.News
+Imports GaldeLio.MyriadDatabaseCore6.News.Bulletins
 Imports GaldeLio.MyriadDatabaseCore6.News.Database
+Imports GaldeLio.MyriadDatabaseCore6.News.Enums
 Imports GaldeLio.MyriadDatabaseCore6.News.Stories
+Imports GaldeLio.MyriadDatabaseCore6.News.Stories.Segments
+Imports GaldeLio.MyriadDatabaseCore6.News.Themes
 Imports GaldeLio.MyriadDatabaseCore6.Notifications
+Imports GaldeLio.MyriadDatabaseCore6.OCP
 Imports GaldeLio.MyriadDatabaseCore6.Schedule
 Imports GaldeLio.MyriadDatabaseCore6.Security
 Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
 Imports GaldeLio.MyriadDatabaseCore6.Songfacts
 Imports GaldeLio.MyriadDatabaseCore6.Stations
+Imports GaldeLio.MyriadDatabaseCore6.Utilities
 Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct
+Imports GaldeLio.MyriadMediaEngineCore6.FileSources
+Imports GaldeLio.MyriadMediaEngineCore6.MediaEngCoreShared
 Imports GaldeLio.MyriadMediaEngineCore6.RES
+Imports GaldeLio.MyriadMediaEngineCore6.Streams
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6.Database
+Imports GaldeLio.MyriadNewsDatabaseCore6.GeneralModels
 Imports GaldeLio.MyriadNewsDatabaseCore6.Narrations
 Imports GaldeLio.MyriadNewsDatabaseCore6.ObjectTypes
 Imports GaldeLio.MyriadNewsDatabaseCore6.Objects
@@ -44,12 +67,17 @@ Imports GaldeLio.MyriadNewsDatabaseCore6.Story
 Imports GaldeLio.MyriadNewsDatabaseCore6.Templates
 Imports GaldeLio.MyriadNewsDatabaseCore6.User
 Imports GaldeLio.MyriadPlayoutCore6
+Imports GaldeLio.MyriadPlayoutCore6.Classes.BreakInsertion
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Database
 Imports GaldeLio.MyriadPlayoutCore6.News6.Connection
 Imports GaldeLio.MyriadPlayoutCore6.NewsChange
+Imports GaldeLio.MyriadPlayoutCore6.Playout
+Imports GaldeLio.MyriadPlayoutCore6.Plugging
+Imports GaldeLio.MyriadPlayoutCore6.RemoteClient6
+Imports GaldeLio.MyriadPlayoutCore6.TextToSpeech
 Imports GaldeLio.MyriadPublicData.Core
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.MyriadDelivery
@@ -57,13 +85,25 @@ Imports GaldeLio.MyriadRemote6.Core.MyriadTasks
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks.TaskJobBase
 Imports GaldeLio.MyriadRemote6.Core.News
 Imports GaldeLio.MyriadRemote6.Core.RemoteLogging
+Imports GaldeLio.PlayoutEngine
 Imports Microsoft.AspNet.SignalR
 Imports Microsoft.AspNet.SignalR.Client
+Imports Microsoft.AspNet.SignalR.Hubs
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
+Imports System.Collections.Concurrent
+Imports System.Collections.Generic
+Imports System.Data.OleDb
+Imports System.Data.SqlClient
 Imports System.Drawing
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Linq
 Imports System.Net.Http
 Imports System.Net.Http.Formatting
+Imports System.Security
+Imports System.Security.Permissions
+Imports System.Threading.Tasks
 Imports System.Web.Http
 
 Namespace GaldeLio.MyriadRemote6.Core
@@ -129,6 +169,15 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface ILogSr
+        Function WriteNewLogItem(stationId As Integer, logItem As LogItem) As IntegerResult
+        Function WriteNewLogItemWithParams(stationId As Integer, params As MyriadLog.WriteItemParams) As IntegerResult
+        Function WriteLogItem(stationId As Integer, item As LogItem) As BooleanResult
+        Function WriteLogItemWithParams(stationId As Integer, params As MyriadLog.WriteItemParams) As BooleanResult
+        Function GetLogInsertSequenceBefore(stationId As Integer, itemSequence As LogItemSequence) As LogItemSequenceResult
+        Function GetLogSequenceBetween(stationId As Integer, prevItemSequence As LogItemSequence, postItemSequence As LogItemSequence) As LogItemSequenceResult
+        Function GetLogInsertSequenceAfter(stationId As Integer, itemSequence As LogItemSequence) As LogItemSequenceResult
+        Function CopyLogItem(stationId As Integer, sourceReference As Integer, copyToBeforeSequence As LogItemSequence) As BooleanResult
+        Function MoveLogItem(stationId As Integer, itemSequence As LogItemSequence, moveToBeforeSequence As LogItemSequence) As LogItemSequenceResult
         Function AddLogHour(params As AddLogHourParams) As Task(Of BooleanResult)
     End Interface
 
@@ -137,6 +186,9 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IMediaSr
+        Function ImportMediaImageFromStaging(filename As String, mediaId As Integer, imageNumber As Integer) As ObjectResult(Of MediaImage)
+        Function RemoveMediaChangeNotification(notificationReference As Integer) As VoidResult
+        Function GetFileConversionProgress(requestGuid As String) As ObjectResult(Of ConversionProgress)
         Function RestoreArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
         Function AddArtistToArtistGroup(artistGroupId As Integer, artistId As Integer, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of BooleanResult)
         Function ReadMediaLocationLastModifiedUtc(mediaId As Integer) As ObjectResult(Of Date)
@@ -144,16 +196,13 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
 End Namespace
 
-Namespace GaldeLio.MyriadRemote6.Core.News
 
-    Partial Public Interface INewsSr
-    End Interface
-
-End Namespace
 
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IOcpSr
+        Function ReadOCPStationSettings(stationId As Integer) As Task(Of ObjectResult(Of OCPStationSettings))
+        Function WriteOCPStationSettings(stationId As Integer, settings As OCPStationSettings) As Task(Of BooleanResult)
     End Interface
 
 End Namespace
@@ -184,6 +233,8 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IScheduleSr
+        Function GetClockSerialization(clock As Schedule.Clock) As StringResult
+        Function GetClockFromSerialization(serialization As String) As ObjectResult(Of Schedule.Clock)
         Function DeleteClock(stationId As Integer, clockReference As Integer) As Task(Of BooleanResult)
         Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult
     End Interface

@@ -114,7 +114,6 @@ Namespace GaldeLio.MyriadRemote6.Core.News
         Function GetNewsCategoryIcons() As Task(Of ObjectResult(Of Dictionary(Of String, Byte())))
         Function GetNewsDatabaseCompatibilityLevel() As EnumResult(Of INewsSr.NewsDatabaseCompatibilityLevelEnum)
         Function GetNewNewsStory() As ObjectResult(Of Story)
-        Function GetTemplateInfoFromFile(file As String, defaultName As String, locationType As NewsTemplateLocationTypeEnum) As SourceTemplateInfo
     End Interface
 
 End Namespace

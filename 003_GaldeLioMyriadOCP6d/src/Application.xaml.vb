@@ -105,7 +105,7 @@ Partial Public Class Application : Inherits System.Windows.Application
         AddHandler Console.CancelKeyPress, AddressOf CancelKeyPressHandler
 
         InitDebug(config, True)
-        EnterMethod()
+        ___BRDebug.EnterMethod()
 
         If IsApplicationAlreadyRunning(CmdLineSilent) Then
             Shutdown(ExitCodesEnum.AlreadyRunning)
@@ -127,7 +127,7 @@ Partial Public Class Application : Inherits System.Windows.Application
             Console.WriteLine($"{station.StationId}: {station.StationInfo?.StationName}")
         Next
         Console.WriteLine(Localisation.My.Resources.GeneralResources.ReadyFullStopText)
-        ExitMethod()
+        ___BRDebug.ExitMethod()
     End Sub
 
     Private Async Function StartApplicationAsync(profileName As String) As Task(Of ExitCodesEnum)

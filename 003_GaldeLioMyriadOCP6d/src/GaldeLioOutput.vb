@@ -384,7 +384,7 @@ Public Class GaldeLioOutput
                 If Settings.UploadImages Then
                     ' Picks the first image whose file has a length above zero, so missing or
                     ' empty files are skipped.
-                    mediaImage = mi.ImageLocations.FirstOrDefault(Function(f)
+                    mediaImage = DirectCast(mi, MyriadMediaEngineCore6.MediaItem).ImageLocations.FirstOrDefault(Function(f)
                                                                       Return GetFileLength(f.Location) > 0
                                                                   End Function)
                     If mediaImage IsNot Nothing Then

@@ -191,44 +191,7 @@ End Namespace
 
 Namespace GaldeLio.Common6
 
-    Partial Public Module ___BRDebug
-
-        ' The station's own entry, exit and message lines, with the flag its calls name am5.
-        Public Sub EnterMethod(message As String, am5 As Boolean)
-            Debug.WriteLine($"> {message}")
-        End Sub
-
-        Public Sub ExitMethod(message As String, am5 As Boolean)
-            Debug.WriteLine($"< {message}")
-        End Sub
-
-        Public Sub Append(message As String, am5 As Boolean)
-            Debug.WriteLine(message)
-        End Sub
-
-    End Module
-
     Partial Public Module ModGeneral
-
-        <Runtime.CompilerServices.Extension>
-        Public Function HasItems(Of T)(items As List(Of T)) As Boolean
-            Return items IsNot Nothing AndAlso items.Count > 0
-        End Function
-
-        ''' <summary>The time rounded up to the next whole second (unchanged when already whole).</summary>
-        <Runtime.CompilerServices.Extension>
-        Public Function RoundUpToSecond(value As Date?) As Date
-            Dim ticks = value.GetValueOrDefault.Ticks
-            Dim remainder = ticks Mod TimeSpan.TicksPerSecond
-            Return New Date(If(remainder = 0, ticks, ticks - remainder + TimeSpan.TicksPerSecond), value.GetValueOrDefault.Kind)
-        End Function
-
-        ''' <summary>The length rounded up to the next whole millisecond.</summary>
-        <Runtime.CompilerServices.Extension>
-        Public Function RoundUpToMillisecond(value As TimeSpan) As TimeSpan
-            Dim remainder = value.Ticks Mod TimeSpan.TicksPerMillisecond
-            Return If(remainder = 0, value, TimeSpan.FromTicks(value.Ticks - remainder + TimeSpan.TicksPerMillisecond))
-        End Function
 
         ''' <summary>True for a loopback or private-network address (127.x, 10.x, 172.16-31.x, 192.168.x) or "localhost".</summary>
         Public Function IsLocalIpAddress(host As String) As Boolean
@@ -240,15 +203,6 @@ Namespace GaldeLio.Common6
             Dim b = address.GetAddressBytes()
             If b.Length <> 4 Then Return False
             Return b(0) = 10 OrElse (b(0) = 172 AndAlso b(1) >= 16 AndAlso b(1) <= 31) OrElse (b(0) = 192 AndAlso b(1) = 168)
-        End Function
-
-    End Module
-
-    Partial Public Module ___BRGeneral
-
-        <Runtime.CompilerServices.Extension>
-        Public Function ToFixedFormat(value As Date?, format As DateFormatEnum) As String
-            Return ToFixedFormat(value.GetValueOrDefault, format)
         End Function
 
     End Module
@@ -275,41 +229,19 @@ Namespace GaldeLio.Common6
 
 End Namespace
 
-Namespace GaldeLio
 
-    Partial Public Module XmlFn
+Namespace GaldeLio.Common6
 
-        <Runtime.CompilerServices.Extension>
-        Public Function ToXElement(value As String, name As String) As XElement
-            Return New XElement(name, If(value, ""))
-        End Function
+    Partial Public Class ObjectResult(Of T)
 
-        <Runtime.CompilerServices.Extension>
-        Public Function ToXElement(value As Integer, name As String) As XElement
-            Return New XElement(name, value)
-        End Function
+        ''' <summary>
+        ''' A failed result from an error message and its exception (the Bluesky poster's error path).
+        ''' The extra ParamArray keeps New(result As T, ex) the first choice when T is String.
+        ''' </summary>
+        Public Sub New(errorMessage As String, ex As Exception, ParamArray details As Object())
+            SetError(errorMessage, ex)
+        End Sub
 
-        <Runtime.CompilerServices.Extension>
-        Public Function ToXElement(value As Boolean, name As String) As XElement
-            Return New XElement(name, value)
-        End Function
-
-        <Runtime.CompilerServices.Extension>
-        Public Function ToXElement(value As TimeSpan, name As String) As XElement
-            Return New XElement(name, value.ToString)
-        End Function
-
-        <Runtime.CompilerServices.Extension>
-        Public Function ToXElement(value As [Enum], name As String) As XElement
-            Return New XElement(name, value.ToString)
-        End Function
-
-        ''' <summary>An element holding the text as a CDATA section.</summary>
-        <Runtime.CompilerServices.Extension>
-        Public Function ToXElementCData(value As String, name As Object) As XElement
-            Return New XElement(CStr(name), New XCData(If(value, "")))
-        End Function
-
-    End Module
+    End Class
 
 End Namespace

@@ -64,7 +64,7 @@ Namespace GaldeLio.Common6
 
     End Class
 
-    Public Class ObjectResult(Of T)
+    Partial Public Class ObjectResult(Of T)
         Inherits ResultBase
 
         Public Sub New()

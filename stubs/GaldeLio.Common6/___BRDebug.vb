@@ -24,6 +24,7 @@ Namespace GaldeLio.Common6
         Errors
         FTP
         Detailed
+        Normal
     End Enum
 
     Public Enum DebugIndent

@@ -271,6 +271,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Class AttributeTypeInfo
         Public Enum AttributesTypeEnum
             ItemCategory = 1
+            Category = 1
+            AttCategory = 1
+            AttType = 2
+            AttGender = 3
+            AttEra = 4
         End Enum
     End Class
 

@@ -69,6 +69,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The item's information lines (0-based); "" for a line it does not have.</summary>
         Public Property InformationStrings As New List(Of String)
 
+        ''' <summary>The item's numeric information values (0-based), such as its category number; 0 for one it does not have.</summary>
+        Public Property InformationValues As New List(Of Integer)
+
+        Public Function Information(index As Integer) As Integer
+            Return If(index >= 0 AndAlso index < InformationValues.Count, InformationValues(index), 0)
+        End Function
+
         Public Function InformationString(index As Integer) As String
             Return If(index >= 0 AndAlso index < InformationStrings.Count, InformationStrings(index), "")
         End Function
@@ -170,7 +177,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Property
 
         ''' <summary>A station attribute by type and number: none was written, so Nothing.</summary>
-        Public Function GetStationAttribute(attributesId As Integer, itemType As MyriadItemTypes, attributeType As MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum, number As Integer) As StationAttribute
+        Public Function GetStationAttribute(attributesId As Integer, itemType As MyriadItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer) As StationAttribute
             Return Nothing
         End Function
 
@@ -235,5 +242,19 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New ObjectResult(Of StationInformation) With {.FailMessage = "The station portal is not reachable."})
         End Function
     End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Public Module OcpStationInfoExtensions
+
+        ''' <summary>Whether the station is a training station; no station info here says so, so False.</summary>
+        <Runtime.CompilerServices.Extension>
+        Public Function IsTrainingStation(station As StationInfo) As Boolean
+            Return False
+        End Function
+
+    End Module
 
 End Namespace

@@ -23,16 +23,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Video
     End Enum
 
-    Public Class AttributeTypeInfo
-        Public Enum AttributesTypeEnum
-            Category = 1
-            AttCategory = 1
-            AttType = 2
-            AttGender = 3
-            AttEra = 4
-        End Enum
-    End Class
-
     ''' <summary>A marker in an item (intro, hook, extro, loop).</summary>
     Public Class MediaTiming
         Public Property Start As TimeSpan
@@ -165,13 +155,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ContentExists = If(LocalContentExists, MyriadCore6.ContentExistsEnum.Exists, MyriadCore6.ContentExistsEnum.Missing)
         End Sub
 
-        Public Function GetAttributeNumbers(stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum) As List(Of Integer)
+        Public Function GetAttributeNumbers(stationId As Integer, attributeType As Integer) As List(Of Integer)
             Dim numbers As List(Of Integer) = Nothing
             If Attributes.TryGetValue(stationId, numbers) Then Return numbers
             Return New List(Of Integer)
         End Function
 
-        Public Function GetFirstAttribute(stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum) As Integer
+        Public Function GetFirstAttribute(stationId As Integer, attributeType As Integer) As Integer
             Return GetAttributeNumbers(stationId, attributeType).FirstOrDefault
         End Function
 

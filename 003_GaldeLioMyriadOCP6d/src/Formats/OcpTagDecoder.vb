@@ -1114,14 +1114,14 @@ Public Class OcpTagDecoder
                                         ' CATEGORYNAME / CATEGORYNAME1       - first category name
                                         Dim attId = My.Application.MyriadDatabase.GetStationAttributesId(stationId)
 
-                                        Dim catNumber = xItem.MediaItem.GetAttributeNumbers(attId, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttCategory)
+                                        Dim catNumber = xItem.MediaItem.GetAttributeNumbers(attId, AttributeTypeInfo.AttributesTypeEnum.AttCategory)
                                         ' Exit Select leaves subString holding the incoming tag
                                         ' text, which is then case-converted, encoded and
                                         ' returned. The same holds for every Exit Select in the
                                         ' attribute lookups below.
                                         If Not HasItems(catNumber) OrElse catNumber.Count < 1 Then Exit Select
 
-                                        Dim cat = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttCategory, catNumber.Item(0))
+                                        Dim cat = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttCategory, catNumber.Item(0))
                                         If cat Is Nothing Then Exit Select
                                         subString = cat.Description
 
@@ -1130,11 +1130,11 @@ Public Class OcpTagDecoder
 
                                         Dim attId = My.Application.MyriadDatabase.GetStationAttributesId(stationId)
 
-                                        Dim catNumber = xItem.MediaItem.GetAttributeNumbers(attId, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttCategory)
+                                        Dim catNumber = xItem.MediaItem.GetAttributeNumbers(attId, AttributeTypeInfo.AttributesTypeEnum.AttCategory)
                                         ' Two categories are needed; the second is at index 1.
                                         If Not HasItems(catNumber) OrElse catNumber.Count < 2 Then Exit Select
 
-                                        Dim cat = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttCategory, catNumber.Item(1))
+                                        Dim cat = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttCategory, catNumber.Item(1))
                                         If cat Is Nothing Then Exit Select
                                         subString = cat.Description
 
@@ -1143,12 +1143,12 @@ Public Class OcpTagDecoder
 
                                         Dim attId = My.Application.MyriadDatabase.GetStationAttributesId(stationId)
 
-                                        Dim catNumbers = xItem.MediaItem.GetAttributeNumbers(attId, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttCategory)
+                                        Dim catNumbers = xItem.MediaItem.GetAttributeNumbers(attId, AttributeTypeInfo.AttributesTypeEnum.AttCategory)
                                         If Not HasItems(catNumbers) Then Exit Select
 
                                         ' Every category number is looked up, and the names are
                                         ' joined with ", ".
-                                        Dim cats = catNumbers.Select(Function(c) My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttCategory, c)).ToList()
+                                        Dim cats = catNumbers.Select(Function(c) My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttCategory, c)).ToList()
 
                                         subString = Join(cats.Select(Function(c) c.Description).ToArray, ", ")
 
@@ -1156,29 +1156,29 @@ Public Class OcpTagDecoder
                                         ' TYPENAME          - scheduling type name
                                         Dim attId = My.Application.MyriadDatabase.GetStationAttributesId(stationId)
 
-                                        Dim attNumber = xItem.MediaItem.GetFirstAttribute(attId, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttType)
+                                        Dim attNumber = xItem.MediaItem.GetFirstAttribute(attId, AttributeTypeInfo.AttributesTypeEnum.AttType)
                                         ' An attribute number of 0 or below means none is set.
                                         If attNumber <= 0 Then Exit Select
 
-                                        Dim att = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttType, attNumber)
+                                        Dim att = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttType, attNumber)
                                         If att Is Nothing Then Exit Select
                                         subString = att.Description
 
                                     Case "GENDERNAME"
                                         ' GENDERNAME        - music gender name
                                         Dim attId = My.Application.MyriadDatabase.GetStationAttributesId(stationId)
-                                        Dim attNumber = xItem.MediaItem.GetFirstAttribute(attId, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttGender)
+                                        Dim attNumber = xItem.MediaItem.GetFirstAttribute(attId, AttributeTypeInfo.AttributesTypeEnum.AttGender)
                                         If attNumber <= 0 Then Exit Select
-                                        Dim typ = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttGender, attNumber)
+                                        Dim typ = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttGender, attNumber)
                                         If typ Is Nothing Then Exit Select
                                         subString = typ.Description
 
                                     Case "ERANAME"
                                         ' ERANAME           - music era name
                                         Dim attId = My.Application.MyriadDatabase.GetStationAttributesId(stationId)
-                                        Dim attNumber = xItem.MediaItem.GetFirstAttribute(attId, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttEra)
+                                        Dim attNumber = xItem.MediaItem.GetFirstAttribute(attId, AttributeTypeInfo.AttributesTypeEnum.AttEra)
                                         If attNumber <= 0 Then Exit Select
-                                        Dim att = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.AttEra, attNumber)
+                                        Dim att = My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttEra, attNumber)
                                         If att Is Nothing Then Exit Select
                                         subString = att.Description
 

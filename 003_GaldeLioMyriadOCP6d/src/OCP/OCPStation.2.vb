@@ -18,9 +18,9 @@ Namespace OCP
         Implements INotifyPropertyChanged
 
         'Items
-        Private ReadOnly _NextItems As ConcurrentDictionary(Of Integer, OcpLogItem)
+        Private ReadOnly _NextItems As New ConcurrentDictionary(Of Integer, OcpLogItem)
 
-        Private ReadOnly _PrevItems As ConcurrentDictionary(Of Integer, OcpLogItem)
+        Private ReadOnly _PrevItems As New ConcurrentDictionary(Of Integer, OcpLogItem)
 
         'Force Update
 
@@ -453,7 +453,7 @@ Namespace OCP
 
 #Region "Force Update"
 
-        Public ReadOnly Property ForceUpdateCommand As DelegateCommand
+        Public ReadOnly Property ForceUpdateCommand As New DelegateCommand(AddressOf ExecuteForceUpdateAsync, AddressOf CanExecuteForceUpdate)
 
         ''' <summary>
         ''' Force update is unavailable while an update runs or when there are no outputs.
@@ -479,8 +479,8 @@ Namespace OCP
                     ' both are refreshed on every real change.
                     Me.UpdateAggregateStatus()
 
-                    ' ForceUpdateCommand is used without a null check, so it must be assigned
-                    ' before this value first changes.
+                    ' ForceUpdateCommand is assigned where it is declared, so it needs no null
+                    ' check here.
                     Me.ForceUpdateCommand.RaiseCanExecuteChanged()
                 End If
             End Set

@@ -46,10 +46,10 @@ Namespace OCP
         ''' current and next updates, and SetCurrentItem takes it again inside that. SyncLock is
         ''' re-entrant on the same thread, so this nesting does not deadlock.
         ''' </summary>
-        ReadOnly _CurrentItemUpdateLockObject As Object
+        ReadOnly _CurrentItemUpdateLockObject As New Object
 
 
-        Private WithEvents _ObjectWatcher As ObjectWatcher
+        Private WithEvents _ObjectWatcher As New ObjectWatcher(Me)
 
         ''' <summary>
         ''' Each watcher tick flushes the counts gathered since the previous tick.
@@ -59,7 +59,7 @@ Namespace OCP
         End Sub
 
         ''' <summary>Dictionary that keeps track of how many times each metric has been called since the last hour started</summary>
-        Private ReadOnly _MetricsDictionary As ConcurrentDictionary(Of String, Integer)
+        Private ReadOnly _MetricsDictionary As New ConcurrentDictionary(Of String, Integer)
 
         Public Sub AddTrackedEventCall(eventName As String)
 
@@ -101,7 +101,7 @@ Namespace OCP
         ''' <summary>Last time we were updated</summary>
         Private _LastFacebookTokenRefreshUtc As Date?
 
-        Private _Outputs As List(Of OcpOutputBase)
+        Private _Outputs As New List(Of OcpOutputBase)
 
         ''' <summary>The collection of outputs associated with this station</summary>
         Public ReadOnly Property Outputs As ReadOnlyCollection(Of OcpOutputBase)
@@ -649,10 +649,10 @@ Namespace OCP
         Public ApplicationUser As MyriadUser
         Private _Status As OcpStationRunningStatusEnum
         Private WithEvents _PeriodicTimer As System.Timers.Timer
-        Friend ReadOnly UpdatingInfoSemaphore As SemaphoreSlim
+        Friend ReadOnly UpdatingInfoSemaphore As New SemaphoreSlim(1)
         Friend IsBulkChangeActive As Boolean
         Private _UpdateInProgress As Boolean
-        Private ReadOnly _UpdateOutputsSemaphore As SemaphoreSlim
+        Private ReadOnly _UpdateOutputsSemaphore As New SemaphoreSlim(1)
         Private _Items As List(Of RecentOcpItem)
         Private _TravelFlagActivatedUtc As Date?
         Private _TravelFlagDeactivatedUtc As Date?
@@ -661,7 +661,7 @@ Namespace OCP
         Private ReadOnly _MyriadDatabase As MyriadDatabase
         Private _LoggingViewModel As AppLogViewModel
         Private Const ARTIST_CACHE_KEY_PREFIX As String = "ArtistInfo_"
-        Private ReadOnly _UpdateArtistInfoCacheSemaphore As SemaphoreSlim
+        Private ReadOnly _UpdateArtistInfoCacheSemaphore As New SemaphoreSlim(1)
     End Class
 
 End Namespace

@@ -1,0 +1,101 @@
+Imports System.IO
+Imports System.Net
+Imports System.Threading
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.OCP
+Imports GaldeLio.MyriadDatabaseCore6.OCP.Outputs
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadOCP6d.Formats
+Imports GaldeLio.MyriadOCP6d.OCP
+Imports GaldeLio.MyriadOCP6d.Outputs
+Imports Xunit
+
+''' <summary>
+''' Part 003, the now-playing outputs daemon: a station holding the item the playout sent, its tag
+''' language turning templates into text, and the File and HTTP outputs sending that text out.
+''' </summary>
+Public Class Part003OutputsTests
+
+    ''' <summary>
+    ''' A station (standard licence) set up as the station loader sets it up (station info, OCP
+    ''' settings), whose current item is the song given, as the playout's SetNowPlaying leaves it.
+    ''' </summary>
+    Friend Shared Function StationPlaying(title As String, artist As String, Optional itemType As MyriadItemTypes = MyriadItemTypes.Song) As OCPStation
+        Dim station As New OCPStation(Nothing, 1, False) With {
+            .StationInfo = New StationInfo With {.StationId = 1, .StationName = "Test FM"},
+            .Settings = New OCPStationSettings With {.StationId = 1, .StationReference = "StationId1"}}
+        Dim played As New LogItem With {.Reference = 11, .MediaId = 501, .ItemTitle = title, .ItemType = itemType,
+                                        .Artists = New List(Of ArtistInfo) From {New ArtistInfo With {.ArtistId = 9, .ArtistName = artist}}}
+        station.SetNowPlaying(New List(Of OcpLogItem) From {New OcpLogItem(played)})
+        Return station
+    End Function
+
+    <Fact>
+    Public Sub TagLanguageWritesTheCurrentItem()
+        Dim station = StationPlaying("Blue Monday", "New Order")
+
+        Dim text = OcpTagDecoder.OcpProcessString("Now: <OCP_NOW_ITEMTITLE> by <OCP_NOW_ARTISTNAMES>", station)
+
+        Assert.Equal("Now: Blue Monday by New Order", text)
+    End Sub
+
+    <Fact>
+    Public Sub FileOutputWritesTheTemplateWithTheItemsText()
+        Dim folder = Path.Combine(Path.GetTempPath(), "part003-file-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim template = Path.Combine(folder, "template.txt")
+        Dim destination = Path.Combine(folder, "nowplaying.txt")
+        File.WriteAllText(template, "<OCP_NOW_ITEMTITLE> - <OCP_NOW_ARTISTNAMES>")
+
+        Dim output As New FileFtpOutput()
+        output.Settings.Files.Add(New FileFtpFileSettings With {.SourceFile = template, .DestinationFile = destination})
+        Dim station = StationPlaying("Heroes", "David Bowie")
+        output.Station = station
+        station.AddOutput(output)
+
+        output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+
+        Assert.True(File.Exists(destination), output.UpdateStatus?.Title)
+        Assert.Equal("Heroes - David Bowie", File.ReadAllText(destination).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub HttpOutputSendsTheItemToTheServer()
+        Dim port = FreePort()
+        Dim received As String = Nothing
+        Using listener As New HttpListener()
+            listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+            listener.Start()
+            Dim serve = Task.Run(Sub()
+                                     Dim context = listener.GetContext()
+                                     received = context.Request.Url.PathAndQuery
+                                     context.Response.StatusCode = 200
+                                     context.Response.Close()
+                                 End Sub)
+
+            Dim output As New HttpOutput()
+            output.Settings.Host = "127.0.0.1"
+            output.Settings.Port = port
+            output.Settings.Url = "/np"
+            output.Settings.SimpleTextFormat = "?t=<OCP_NOW_ITEMTITLE>&a=<OCP_NOW_ARTISTNAMES>"
+            Dim station = StationPlaying("Teardrop", "Massive Attack")
+            output.Station = station
+            station.AddOutput(output)
+
+            output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+            Assert.True(serve.Wait(TimeSpan.FromSeconds(10)), "no request reached the server")
+        End Using
+
+        Assert.Equal("/np?t=Teardrop&a=Massive Attack", WebUtility.UrlDecode(received))
+    End Sub
+
+    Friend Shared Function FreePort() As Integer
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+
+End Class

@@ -25,7 +25,7 @@ Partial Public Class Application
             If itemId > 0 Then
 
                 ' The recording is marked as a system action, not a user action.
-                Await DesktopAppShared.RecordMediaItemAsync(itemId, New RecordMediaItemParams() With {.ActionSource = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System})
+                Await DesktopAppShared.RecordMediaItemAsync(itemId, New DesktopAppShared.RecordMediaItemParams() With {.ActionSource = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.System})
 
             End If
         End If

@@ -49,7 +49,7 @@ Partial Public Class Application
                     Metrics.SetRaygunUserId($"{My.Computer.Name}:LicenseFree")
                 Else
                     SetMainSplashAction(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.CheckingLicenseEllipsisText)
-                    Dim lm As LicenseManager = New LicenseManager(LIDETAILS, "MyriadPlayout5", True, True) With {.RequestFeaturesDelegate = AddressOf RequestFeaturesCodeFeaturesHandler,
+                    Dim lm As Licensing6.LicenseManager = New Licensing6.LicenseManager(LIDETAILS, "MyriadPlayout5", True, True) With {.RequestFeaturesDelegate = AddressOf RequestFeaturesCodeFeaturesHandler,
                     .SuppressSupportExpiredWarningUntilUtc = PlayoutSettingsCore.SuppressSupportExpiredWarningUntilUtc}
 
                     ' An invalid licence ends start-up before any profile or settings are touched.

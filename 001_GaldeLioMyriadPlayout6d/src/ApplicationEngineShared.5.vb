@@ -73,7 +73,7 @@ Partial Public Class Application
 
         ' BALANCE SETTINGS / STATIONS
         ' What is the State of this specific Installation and if necessary reconfigure the MultiStationEnabled setting
-        If reason = LoginReasonEnum.ApplicationStartup Then
+        If reason = LoginReasonEnum.Startup Then
 
             ' A split-only licence means multi-station is off, no QAE stations are allowed and
             ' at least one split is allowed. Only then is multi-station switched on

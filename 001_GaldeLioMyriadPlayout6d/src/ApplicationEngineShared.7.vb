@@ -63,10 +63,10 @@ Partial Public Class Application
     ''' If a station is playing then this method should fail.
     ''' </remarks>
     Friend Async Function CloseStationAsync(activeStation As ActiveStationInfo, reason As CloseStationReasonEnum, shuttingDown As Boolean) As Task(Of Boolean)
-        DebugMode.EnterMethod2()
+        ___BRDebug.EnterMethod2(DebugMode)
 
         If (activeStation Is Nothing) Then
-            DebugMode.ExitMethod2("Not a valid station")
+            ___BRDebug.ExitMethod2(DebugMode, "Not a valid station")
             Return False
         End If
 
@@ -89,7 +89,7 @@ Partial Public Class Application
         ' If the station isn't opened dont attempt to close it.
         If (Not currentApp.ActiveStations.ContainsKey(stationId)) Then
             ' Counts as success, and the CloseStation metric has already been recorded above.
-            DebugMode.ExitMethod2(DatabaseResources.StationNotOpenText)
+            ___BRDebug.ExitMethod2(DebugMode, DatabaseResources.StationNotOpenText)
             Return True
         End If
 
@@ -180,7 +180,7 @@ Partial Public Class Application
 
         activeStation.Terminate()
 
-        DebugMode.ExitMethod2()
+        ___BRDebug.ExitMethod2(DebugMode)
 
         Return True
     End Function

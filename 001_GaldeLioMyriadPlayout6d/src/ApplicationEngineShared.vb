@@ -187,7 +187,7 @@ Partial Public Class Application
     End Sub
 
 
-    Private _TimeSinceLastStatisticsStopwatch As Diagnostics.Stopwatch
+    Private _TimeSinceLastStatisticsStopwatch As System.Diagnostics.Stopwatch
 
     Private WithEvents _AppTimer As Timers.Timer
 
@@ -392,7 +392,7 @@ Partial Public Class Application
             HardwareManager?.SendMetricsStatistics(sharedProps)
 
             If _TimeSinceLastStatisticsStopwatch Is Nothing Then
-                _TimeSinceLastStatisticsStopwatch = Diagnostics.Stopwatch.StartNew
+                _TimeSinceLastStatisticsStopwatch = System.Diagnostics.Stopwatch.StartNew
             Else
                 _TimeSinceLastStatisticsStopwatch.Restart()
             End If

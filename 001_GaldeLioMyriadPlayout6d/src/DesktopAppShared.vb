@@ -303,7 +303,7 @@ Friend Class DesktopAppShared
     ''' device, the device is not an audio recorder, the id is invalid, the user may not edit
     ''' the item, or the recorder refuses to start.
     ''' </summary>
-    Friend Shared Async Function RecordMediaItemAsync(mediaId As Integer, params As RecordMediaItemParams) As Threading.Tasks.Task(Of Boolean)
+    Friend Shared Async Function RecordMediaItemAsync(mediaId As Integer, params As RecordMediaItemParams) As System.Threading.Tasks.Task(Of Boolean)
 
         'Records media into a new clip with a given mediaid
 
@@ -372,10 +372,10 @@ Friend Class DesktopAppShared
 
 
             'Create a new media item
-            Dim newMediaItem As MediaItem = New MediaItem(mediaId, "Recording", TimeSpan.Zero)
+            Dim newMediaItem As MyriadMediaEngineCore6.MediaItem = New MyriadMediaEngineCore6.MediaItem(mediaId, "Recording", TimeSpan.Zero)
             With newMediaItem
                 .UseCustomColors = True
-                .BackColor = System.Windows.Media.Colors.Red
+                .BackColor = HelperWpf.ToArgb(System.Windows.Media.Colors.Red)
                 ' The artist is set only when a user is logged in.
                 If Not My.Application.CurrentUser Is Nothing Then .AddArtist(0, My.Application.CurrentUser.Name)
                 .ItemDescription = "On " & Environment.MachineName

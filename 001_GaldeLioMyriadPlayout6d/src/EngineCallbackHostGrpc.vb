@@ -23,7 +23,7 @@ Public Class EngineCallbackHostGrpc
 		' The whole JSON payload goes to the debug log on every call.
 		___BRDebug.EnterMethod2(, String.Format("{0}:{1}", request.PlayerReference, request.MediaItemJson))
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			' If _Engine or RemoteMediaEngineClient is Nothing, the null-conditional chain
 			' yields Nothing, which If treats as False, so the call gets the player-not-found
 			' reply instead of an exception.
@@ -52,7 +52,7 @@ Public Class EngineCallbackHostGrpc
 	Public Overrides Function ItemCued(request As ItemCuedRequest, context As ServerCallContext) As Task(Of GBooleanResult)
 		___BRDebug.EnterMethod2(, String.Format("{0}:{1}", request.PlayerReference, request.InfoJson))
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 				Dim newItemCueEventArgs As ItemCuedEventArgs = JsonConvert.DeserializeObject(Of ItemCuedEventArgs)(request.InfoJson)
 				player.ItemCued(newItemCueEventArgs)
@@ -70,7 +70,7 @@ Public Class EngineCallbackHostGrpc
 	Public Overrides Function PreviewAction(request As ActionRequest, context As ServerCallContext) As Task(Of HandledResult)
 		___BRDebug.EnterMethod2(, String.Format("{0}:{1}", request.PlayerReference, request.PlayerEventArgsJson))
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 				Dim cmd As PlayerEventArgs = JsonConvert.DeserializeObject(Of PlayerEventArgs)(request.PlayerEventArgsJson)
 				' Whatever the player's PreviewAction returns is passed back as Handled, so
@@ -95,7 +95,7 @@ Public Class EngineCallbackHostGrpc
 	Public Overrides Function Action(request As ActionRequest, context As ServerCallContext) As Task(Of GBooleanResult)
 		___BRDebug.EnterMethod2(, String.Format("{0}:{1}", request.PlayerReference, request.PlayerEventArgsJson))
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 				Dim cmd As PlayerEventArgs = JsonConvert.DeserializeObject(Of PlayerEventArgs)(request.PlayerEventArgsJson)
 				' For action value 8449 the same JSON is read again as
@@ -131,7 +131,7 @@ Public Class EngineCallbackHostGrpc
 
 	Public Overrides Function CurrentVolumeChanged(request As VolumeRequest, context As ServerCallContext) As Task(Of GBooleanResult)
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 
 				' Only the volume number crosses the wire, so no JSON is read here.
@@ -149,7 +149,7 @@ Public Class EngineCallbackHostGrpc
 	End Function
 	Public Overrides Function DefaultVolumeChanged(request As VolumeRequest, context As ServerCallContext) As Task(Of GBooleanResult)
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 
 				player.DefaultVolumeChanged(request.NewVolume)
@@ -167,7 +167,7 @@ Public Class EngineCallbackHostGrpc
 
 	Public Overrides Function PositionLevelsChanged(request As PositionLevelsChangedRequest, context As ServerCallContext) As Task(Of GBooleanResult)
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 				Dim levels As PositionLevelChangedEventArgs = JsonConvert.DeserializeObject(Of PositionLevelChangedEventArgs)(request.PositionLevelsJson)
 				player.PositionLevelsChanged(levels)
@@ -186,7 +186,7 @@ Public Class EngineCallbackHostGrpc
 	Public Overrides Function PositionNotification(request As PositionNotificationRequest, context As ServerCallContext) As Task(Of GBooleanResult)
 		___BRDebug.EnterMethod2(, String.Format("{0}:{1}", request.PlayerReference, request.PositionNotificationJson))
 		Try
-			Dim player As Connections.MediaPlayerRemote = Nothing
+			Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 				Dim positionInfo As AudioPlayer.PositionNotifyEventArgs = JsonConvert.DeserializeObject(Of AudioPlayer.PositionNotifyEventArgs)(request.PositionNotificationJson)
 				player.PositionNotification(positionInfo)

@@ -6,7 +6,7 @@ Imports System.Runtime.CompilerServices
 Namespace GaldeLio.Common6
 
     ''' <summary>A debug log that a class holds (BRDebug) and passes to DebugFunction blocks.</summary>
-    Public Class DebugLogger
+    Partial Public Class DebugLogger
 
         Public Property DebugMode As DebugMode = DebugMode.Debug
 

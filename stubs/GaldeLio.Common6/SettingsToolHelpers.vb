@@ -15,6 +15,7 @@ Namespace GaldeLio.Common6
         Public Enum HiveConstants
             HKEY_CURRENT_USER = 0
             HKEY_LOCAL_MACHINE = 1
+            HKLM = HKEY_LOCAL_MACHINE
         End Enum
 
         ''' <summary>The DWORD value, or <paramref name="defaultValue"/> when the key or value is missing.</summary>

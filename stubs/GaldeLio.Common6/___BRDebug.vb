@@ -24,13 +24,26 @@ Namespace GaldeLio.Common6
         Errors
         FTP
         Detailed
+        Login
+        [Function]
         Normal
+        Problem
+        dmDefault
+        Development6
+        Playout
+        Hardware
+        Function_Progress_Message_Errors
+        Commands
+        Media
+        Keyboard
+        Connection
     End Enum
 
     Public Enum DebugIndent
         None
         Increase
         Decrease
+        diNone = None
     End Enum
 
     Partial Public Module ___BRDebug

@@ -22,7 +22,7 @@ Namespace GaldeLio.Directory6
     End Class
 
     ''' <summary>Directory-wide settings.</summary>
-    Public Class DirectorySettingsClass
+    Partial Public Class DirectorySettingsClass
         Public Property AllowBlankPasswords As Boolean
         Public Property AllowLoginViaEmailAddress As Boolean
         Public Property PrimaryEmailAddressesMustBeUnique As Boolean

@@ -12,6 +12,7 @@ Namespace GaldeLio.Licensing6
         EvaluationLicense = 1
         FullLicense = 2
         Expired = 3
+        SiteLicense = 4
     End Enum
 
     ''' <summary>Asks the program for the texts of a licence's feature code.</summary>

@@ -16,6 +16,9 @@ Namespace GaldeLio.MyriadCore6
             MyriadPlayoutQae = 12
             MyriadMediaEngine6Hardcore = 13
             MyriadMediaEngine6Classic = 14
+            MyriadPlayoutFull = 15
+            VercastPlayout6 = 16
+            None = 0
         End Enum
 
     End Class
@@ -70,6 +73,9 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             SystemErrorMessage
             DatabaseChanged
             LocationStationsChanged
+            [Global]
+            Station
+            [System]
         End Enum
 
         Public Property Topic As TopicEnum
@@ -89,6 +95,9 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
         Public Enum QueueEnum
             StopApplicationMessage
             UnitLocationChanged
+            Internal
+            LogAppend
+            TrackreportUrl
         End Enum
 
         Public Property Queue As QueueEnum

@@ -15,9 +15,9 @@ Namespace GaldeLio.MyriadCore6
     Public Enum MediaItemAdditionalInfoEnum
         None = 0
         Notes = 1
-        All = &HFFFF
         AllAttributesRequested = 2
         ExpiryDate = 4
+        All = &HFFFF
         AllInfoRequested = &HFFFF
         CustomIdsOnly = 8
         DuplicatesOnly = 16
@@ -27,6 +27,7 @@ Namespace GaldeLio.MyriadCore6
         LinkedItems = 256
         RelationshipsOnly = 512
         ValidatedReportsOnly = 1024
+        Tracktion
     End Enum
 
     Public Enum MediaContentTypesEnum
@@ -36,6 +37,11 @@ Namespace GaldeLio.MyriadCore6
         Audio = 3
         BroadcastStream = 4
         Video = 5
+        Command
+        EpisodeMedia
+        PodcastRecording
+        RadioTrack
+        Export
     End Enum
 
 End Namespace

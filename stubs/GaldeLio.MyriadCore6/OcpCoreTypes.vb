@@ -49,6 +49,10 @@ Namespace GaldeLio.MyriadCore6.Ocp.Station
         PartialFailure
         Failed
         NoData
+        Normal
+        AllOutputsOn
+        SomeOutputsOff
+        SomeOutputsAttendedingOrUnavailable
     End Enum
 
     Public Enum OcpStationRunningStatusEnum

@@ -133,6 +133,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
             StationAttribute
             OCP
             OcpOutputs
+            AzureMessaging
+            DirectoryCache
+            StationAttributes
+            StationConnections
+            StationSettings
         End Enum
 
         Public Property SettingsType As SettingsTypeEnum

@@ -109,6 +109,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Cloud
             Playout
             NotDefined
+            MyriadPlayout
+            Split
+            SplitPlayer
+            Splitter
         End Enum
 
         Public Property Reference As Integer

@@ -21,6 +21,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             FailedLoadingSettings
             SettingsFileDoesNotExist
             SettingsLoadedAndExists
+            Loaded
+            CancelBypassed
         End Enum
 
         <Flags>

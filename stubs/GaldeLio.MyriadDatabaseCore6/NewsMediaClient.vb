@@ -17,6 +17,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             DoNotUpdateDateModified = 2
             NoTransaction = 4
             DefaultButRaiseEventsAndTouchMedia = 8
+            NoSplitPlaybackReload = 1024
+            SuppressOverwriteMessage = 2048
         End Enum
 
         Public Class ImportMediaFileParams
@@ -309,7 +311,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public ReadOnly Property Media As New MediaSettings
         End Class
 
-        Public Class MediaSettings
+        Partial Public Class MediaSettings
             Public Property ImportAudioAutoTop As Boolean
         End Class
 
@@ -333,6 +335,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.Notifications
     Public Enum NotificationTypeEnum
         ImportantStoryNotification = 1
         FlashStoryNotification = 2
+        LicenseExpiryUpdate
+        StationCrashed_Playout
+        StationRestarted_Playout
     End Enum
 
     Public Class NotificationParams

@@ -153,6 +153,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
     Public Enum ConnectionTypeEnum
         Unknown = 0
         CloudHost = 1
+        BREncoder1Service = 2
+        OCP = 3
+        Ivc = 4
     End Enum
 
     ''' <summary>Where a remote (replication) system is.</summary>

@@ -31,12 +31,21 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
 End Namespace
 
-Namespace GaldeLio.MyriadMediaEngineCore6.MediaEngine
+Namespace GaldeLio.MyriadMediaEngineCore6
+
+    Partial Public Class MediaEngine
 
     Public Enum PlayerTypeEnum
         NotSet
         LocalEngine
         RemoteMyriadEngine
+        Preview
+        AutoPlayer
+        Smx
+        Remote
+        Grpc
     End Enum
+
+    End Class
 
 End Namespace

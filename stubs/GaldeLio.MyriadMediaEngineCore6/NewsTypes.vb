@@ -14,6 +14,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Story = 1
         ScriptMessage = 2
         News_Audio = 3
+        VoxPop
+        Song
     End Enum
 
 End Namespace

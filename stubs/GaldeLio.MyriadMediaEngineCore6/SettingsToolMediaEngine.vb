@@ -19,6 +19,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Myriad = 0
             MyriadPlayback = 1
             RecorderClient = 2
+            Playout
+            PlayoutApp
         End Enum
 
         Public Property ApplicationType As LoadProfileAppTypeEnum

@@ -29,6 +29,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.Ocp
                 OK
                 Failed
                 FatalError
+                Registered
+                StationNotHere
             End Enum
             Public Property Result As RegisterResultEnum
             Public Property Message As String = ""

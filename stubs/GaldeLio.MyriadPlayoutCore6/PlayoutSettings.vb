@@ -92,7 +92,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             End Function
         End Class
 
-        Public Class LineAddress
+        Partial Public Class LineAddress
             Public Property DeviceConnectionIndex As Integer
             Public Property LineIndex As Integer
         End Class

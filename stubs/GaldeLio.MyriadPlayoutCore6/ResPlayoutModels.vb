@@ -8,7 +8,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
     Partial Public Class FavouritesModel
 
         Public ReadOnly Property MyriadDatabase As MyriadDatabase
-        Public ReadOnly Property SharedSettings As SharedSettings
+        Public Property SharedSettings As SharedSettings
 
         Public Sub New(database As MyriadDatabase, sharedSettings As SharedSettings)
             _MyriadDatabase = database

@@ -81,6 +81,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         MyriadPlaylistManager6
         MyriadRemoteEditor6
         MyriadRemoteOnAirStudio6
+        MyriadPlayout
     End Enum
 
     Public Enum ClientSoftwareTypeEnum

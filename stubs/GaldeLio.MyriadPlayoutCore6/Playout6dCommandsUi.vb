@@ -1,0 +1,83 @@
+' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library, which no registry serves: the
+' commands that part 001's keyboard shortcuts and command processor call on the automation engine
+' and favourites, the split-master hub client's connect call, and favourites sets. Plain: the
+' automation commands act on the engine's state; favourites hold no sets until one is written; no
+' hub is reached.
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports Prism.Commands
+
+Namespace GaldeLio.MyriadPlayoutCore6
+
+    Partial Public Class QnxtAudioEngine
+
+        Public ReadOnly Property ToggleModeCommand As New DelegateCommand(Sub() QaeState.IsRunning = Not QaeState.IsRunning)
+        Public ReadOnly Property ToggleCurrentItemChainTypeCommand As New DelegateCommand(Sub()
+                                                                                          End Sub)
+        Public ReadOnly Property PreCueCommand As New DelegateCommand(Sub()
+                                                                      End Sub)
+        Public ReadOnly Property GoCommand As New DelegateCommand(Of QaeGoReasonEnum)(Sub(reason) GoPressedAsync(reason))
+
+    End Class
+
+    ''' <summary>A favourites set: its items in order.</summary>
+    Public Class FavouritesSet
+        Public Property Name As String = ""
+        Public Property FavouritesList As New List(Of MyriadMediaEngineCore6.MediaItem)
+    End Class
+
+    Partial Public Class FavouritesModel
+
+        Public Property CurrentSet As FavouritesSet
+
+        Public ReadOnly Property FireFavouriteByIndexCommand As New DelegateCommand(Of Integer)(Sub(index) FireFavouriteByIndexAsync(index))
+
+        Private Function ItemAt(index As Integer) As MyriadMediaEngineCore6.MediaItem
+            If CurrentSet Is Nothing OrElse index < 1 OrElse index > CurrentSet.FavouritesList.Count Then Return Nothing
+            Return CurrentSet.FavouritesList(index - 1)
+        End Function
+
+        ''' <summary>Plays the set's item at the index (1-based) on a free player; Nothing when there is none.</summary>
+        Public Function FireFavouriteByIndexAsync(index As Integer) As Task(Of MediaPlayerBase)
+            Dim item = ItemAt(index)
+            If item Is Nothing Then Return Task.FromResult(Of MediaPlayerBase)(Nothing)
+            Return PlayoutCoreShared.QuickPlayMediaItemAsync(New QuickPlayParams(MediaEngine, item, QuickPlayMediaModeEnum.Normal, MediaEngCoreShared.PlayMediaSourceEnum.User, PlayerOrderSettings.ItemTypesEnum.QuickPlay), True)
+        End Function
+
+        ''' <summary>Cues the set's item at the index (1-based) on a free player; Nothing when there is none.</summary>
+        Public Async Function CueFavouriteByIndexAsync(index As Integer, silentMode As Boolean) As Task(Of MediaPlayerBase)
+            Dim item = ItemAt(index)
+            If item Is Nothing Then Return Nothing
+            Dim engine = Await PlayoutCoreShared.QuickCueMediaItemAsync(New QuickPlayParams(MediaEngine, item, QuickPlayMediaModeEnum.Normal, MediaEngCoreShared.PlayMediaSourceEnum.User, PlayerOrderSettings.ItemTypesEnum.QuickPlay), silentMode)
+            Return engine?.MediaPlayers.Players.Values.FirstOrDefault(Function(p) p.State.MediaItem Is item)
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
+
+    Partial Public Class PlayoutManagerClient
+
+        Public ReadOnly Property ApplicationType As Integer
+        Public ReadOnly Property SoftwareType As GaldeLio.MyriadCore6.LocationInfo.SoftwareTypeEnum
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(applicationType As Integer, softwareType As GaldeLio.MyriadCore6.LocationInfo.SoftwareTypeEnum)
+            _ApplicationType = applicationType
+            _SoftwareType = softwareType
+        End Sub
+
+        ''' <summary>Connects to the playout whose split external reference is given; no playout is reached from here.</summary>
+        Public Function ConnectBySplitExternalReferenceAsync(serverAddress As String, externalReference As String, silentMode As Boolean) As Task(Of BooleanResult)
+            Me.ServerAddress = serverAddress
+            Return Task.FromResult(New BooleanResult(False, $"The playout at {serverAddress} cannot be reached from here."))
+        End Function
+
+    End Class
+
+End Namespace

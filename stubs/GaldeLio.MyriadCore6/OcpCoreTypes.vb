@@ -4,13 +4,18 @@
 ' playout sends. Plain data.
 Namespace GaldeLio.MyriadCore6
 
+    ''' <summary>Item types, numbered as the now-playing tag language compares them.</summary>
     Public Enum MyriadItemTypes
         Unknown = 0
-        Song = 1
-        Link = 2
-        Advert = 3
-        Jingle = 4
-        News = 5
+        Cart = 2
+        Link = 3
+        Jingle = 3
+        Advert = 4
+        Song = 7
+        Voice = 9
+        NewsAudio = 41
+        News = 42
+        NewsStory = 43
     End Enum
 
 

@@ -90,6 +90,23 @@ Public Class Part003OutputsTests
         Assert.Equal("/np?t=Teardrop&a=Massive Attack", WebUtility.UrlDecode(received))
     End Sub
 
+    <Fact>
+    Public Sub TagConditionsChooseTheTextByItemType()
+        Const template As String = "[(<OCP_NOW_ITEMTYPE>=Song)<OCP_NOW_ITEMTITLE> by <OCP_NOW_ARTISTNAMES>][(<OCP_NOW_ITEMTYPE>!=Song)<OCP_NOW_ITEMTITLE>]"
+
+        Assert.Equal("Hallo Spaceboy by David Bowie", OcpTagDecoder.OcpProcessString(template, StationPlaying("Hallo Spaceboy", "David Bowie")))
+        Assert.Equal("Station ident", OcpTagDecoder.OcpProcessString(template, StationPlaying("Station ident", "Voice", MyriadItemTypes.Link)))
+    End Sub
+
+    <Fact>
+    Public Sub StandardLicenceTakesOneOutputOfAType()
+        Dim station = StationPlaying("Heroes", "David Bowie")
+        station.AddOutput(New HttpOutput() With {.Station = station})
+
+        Assert.ThrowsAny(Of Exception)(Sub() station.AddOutput(New HttpOutput() With {.Station = station}))
+        Assert.Single(station.Outputs)
+    End Sub
+
     Friend Shared Function FreePort() As Integer
         Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         probe.Start()

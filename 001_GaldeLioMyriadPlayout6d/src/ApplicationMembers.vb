@@ -81,6 +81,19 @@ Partial Public Class Application
     Friend ReadOnly MainCTS As New CancellationTokenSource
     Friend SmartInfoEngines As New SmartInfoEngines
 
+    ''' <summary>
+    ''' Makes the objects the pieces use from the start but never assign (the file that did is not in
+    ''' the repository): metrics, the open-station list, the view-tile list, the licensed features and
+    ''' the event notifier.
+    ''' </summary>
+    Public Sub New()
+        AppMetrics = New Metrics(Me, True)
+        _ActiveStations = New ObservableDictionary(Of Integer, ActiveStationInfo)
+        _ActiveTiles = New List(Of IViewTile)
+        _AllowedFeatures = New AllowedFeaturesClass
+        _EventNotifier = New EventNotifier
+    End Sub
+
     Public Property PlayoutSettings As PlayoutSettings
         Get
             Return _PlayoutSettings

@@ -30,7 +30,7 @@ Namespace System.Windows
 
     End Class
 
-    Public Class Application
+    Partial Public Class Application
         Inherits Threading.DispatcherObject
 
         ''' <summary>The first application object made in this process.</summary>

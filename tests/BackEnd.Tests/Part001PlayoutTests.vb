@@ -1,0 +1,81 @@
+Imports GaldeLio.MyriadPlayout6d.Commands
+Imports GaldeLio.MyriadPlayoutCore6.Commands
+Imports Xunit
+
+''' <summary>
+''' Part 001, the playout engine daemon: its start runs (on the test runs' WPF stand-in) up to the
+''' licence check, which the stand-in licence client always refuses; and its command processor
+''' answers text commands ("OBJECT VERB|parameters") with the results of its own handlers.
+''' </summary>
+Public Class Part001PlayoutTests
+    Implements IDisposable
+
+    Private ReadOnly _ProgramHomes As New List(Of String)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each home In _ProgramHomes.Where(Function(h) IO.Directory.Exists(h))
+            IO.Directory.Delete(home, True)
+        Next
+    End Sub
+
+    ''' <summary>Runs the daemon with its own home folder; answers its exit code and console output.</summary>
+    Private Function RunProgram(arguments As String) As Tuple(Of Integer, String)
+        Dim home = IO.Path.Combine(IO.Path.GetTempPath(), "part001-" & Guid.NewGuid().ToString("N"))
+        _ProgramHomes.Add(home)
+        Dim info As New ProcessStartInfo("mono", $"""{IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MyriadPlayout6d.exe")}"" {arguments}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True}
+        info.EnvironmentVariables("HOME") = home
+        info.EnvironmentVariables("XDG_DATA_HOME") = IO.Path.Combine(home, ".local", "share")
+        Using p = Process.Start(info)
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return Tuple.Create(p.ExitCode, output)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StartEndsAtTheLicenceCheckBeforeAnySettingsAreRead()
+        Dim run = RunProgram("/Profile=Studio")
+
+        Assert.Equal(CInt(GaldeLio.MyriadPlayout6d.Application.ExitCodesEnum.Unlicensed), run.Item1)
+        Assert.Contains("Starting playout daemon", run.Item2)
+        Assert.Contains("Checking license...", run.Item2)
+        ' Refused, start-up stops before the profile's settings or the database are touched.
+        Assert.DoesNotContain("Loading shared settings", run.Item2)
+        Assert.DoesNotContain("Opening", run.Item2)
+    End Sub
+
+    Private Shared Function Perform(commandText As String) As PerformResult
+        Return New Processor().PerformCommandAsync(commandText, "", ProcessorBase.CommandSourceEnum.UDP, 0).GetAwaiter().GetResult()
+    End Function
+
+    <Fact>
+    Public Sub CommandsObjectReadsBackTheValueWritten()
+        Dim result = Perform("COMMANDS WriteAndRead|42")
+
+        Assert.Equal(PerformResult.ResultEnum.ReturnValue, result.Result)
+        Assert.Equal("42", result.ReturnValue)
+    End Sub
+
+    <Fact>
+    Public Sub CommandsObjectRefusesBadVerbsAndArguments()
+        ' A wait needs a positive number of seconds; a verb the object lacks is refused by name.
+        Dim wait = Perform("COMMANDS Wait|0")
+        Assert.Equal(PerformResult.ResultEnum.Failed, wait.Result)
+
+        Dim missing = Perform("COMMANDS Wait")
+        Assert.Equal(PerformResult.ResultEnum.MissingParameters, missing.Result)
+
+        Dim unknown = Perform("COMMANDS Frobnicate|1")
+        Assert.Equal(PerformResult.ResultEnum.InvalidVerb, unknown.Result)
+        Assert.Contains("Frobnicate", unknown.ResultMessage)
+    End Sub
+
+    <Fact>
+    Public Sub MixerCommandsAreNotSupportedByThisProduct()
+        Dim result = Perform("MIXER Fade|1")
+
+        Assert.Equal(PerformResult.ResultEnum.UnknownCommand, result.Result)
+    End Sub
+
+End Class

@@ -21,8 +21,8 @@ Public Class Part003OutputsTests
     ''' A station (standard licence) set up as the station loader sets it up (station info, OCP
     ''' settings), whose current item is the song given, as the playout's SetNowPlaying leaves it.
     ''' </summary>
-    Friend Shared Function StationPlaying(title As String, artist As String, Optional itemType As MyriadItemTypes = MyriadItemTypes.Song) As OCPStation
-        Dim station As New OCPStation(Nothing, 1, False) With {
+    Friend Shared Function StationPlaying(title As String, artist As String, Optional itemType As MyriadItemTypes = MyriadItemTypes.Song, Optional proMode As Boolean = False) As OCPStation
+        Dim station As New OCPStation(Nothing, 1, proMode) With {
             .StationInfo = New StationInfo With {.StationId = 1, .StationName = "Test FM"},
             .Settings = New OCPStationSettings With {.StationId = 1, .StationReference = "StationId1"}}
         Dim played As New LogItem With {.Reference = 11, .MediaId = 501, .ItemTitle = title, .ItemType = itemType,
@@ -99,12 +99,22 @@ Public Class Part003OutputsTests
     End Sub
 
     <Fact>
-    Public Sub StandardLicenceTakesOneOutputOfAType()
-        Dim station = StationPlaying("Heroes", "David Bowie")
-        station.AddOutput(New HttpOutput() With {.Station = station})
+    Public Sub AStationTakesOneOutputOfATypeButSeveralBroadcastRadioDabOutputs()
+        For Each proMode In {False, True}
+            Dim station = StationPlaying("Heroes", "David Bowie", proMode:=proMode)
+            station.AddOutput(New HttpOutput() With {.Station = station})
+            Assert.ThrowsAny(Of Exception)(Sub() station.AddOutput(New HttpOutput() With {.Station = station}))
+            Assert.Single(station.Outputs)
+        Next
 
-        Assert.ThrowsAny(Of Exception)(Sub() station.AddOutput(New HttpOutput() With {.Station = station}))
-        Assert.Single(station.Outputs)
+        Dim proStation = StationPlaying("Heroes", "David Bowie", proMode:=True)
+        For Each reference In {"BR-DAB-1", "br-dab-2"}
+            Dim dab As New DABOutput() With {.Station = proStation}
+            dab.Settings.BaseOutputType = OutputTypeEnum.DAB
+            dab.Settings.OutputTypeReference = reference
+            proStation.AddOutput(dab)
+        Next
+        Assert.Equal(2, proStation.Outputs.Count)
     End Sub
 
     Friend Shared Function FreePort() As Integer

@@ -37,6 +37,8 @@ Namespace GaldeLio.Common6
         Media
         Keyboard
         Connection
+        Dump
+        Extra5
     End Enum
 
     Public Enum DebugIndent

@@ -414,3 +414,21 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabaseBase
+        Partial Public Class DatabaseSettingsClass
+
+            ''' <summary>The database's command processor settings.</summary>
+            Public Class CommandsSettings
+                ''' <summary>Whether EXTERNAL Open commands may start programs (off unless set).</summary>
+                Public Property ExternalCommandsEnabled As Boolean
+            End Class
+
+            Public Property Commands As New CommandsSettings
+
+        End Class
+    End Class
+
+End Namespace

@@ -437,6 +437,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
 
         Protected ReadOnly MetricsWatcher As New Metrics.ObjectWatcher(Me)
 
+        ''' <summary>The area the processor's debug-log lines are written under.</summary>
+        Public Property DebugMode As DebugMode = DebugMode.Commands
+
         Protected Sub NotifyPropertyChanged(propertyName As String)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
         End Sub

@@ -3,11 +3,8 @@ Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 Imports GaldeLio.MyriadPlayoutCore6.Commands.ProcessorBase
 Imports GaldeLio.SmoothStream6

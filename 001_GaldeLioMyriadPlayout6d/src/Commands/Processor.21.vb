@@ -3,7 +3,6 @@ Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.Licensing6
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 

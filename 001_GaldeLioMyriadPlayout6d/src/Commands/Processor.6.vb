@@ -6,9 +6,7 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
 Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Commands
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 
 Namespace Commands
 

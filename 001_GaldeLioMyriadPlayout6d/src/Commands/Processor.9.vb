@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 Imports GaldeLio.MyriadPlayoutCore6.Commands.ProcessorBase
 Imports GaldeLio.MyriadPlayoutCore6.Connections
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports Newtonsoft.Json
 
 

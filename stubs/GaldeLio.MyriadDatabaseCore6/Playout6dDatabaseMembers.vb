@@ -432,3 +432,32 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>How a log item chains to the next (what starts it).</summary>
+    Public Enum LogItemChainTypeEnum
+        Manual = 0
+        Automatic = 1
+        Segue = 2
+    End Enum
+
+    Partial Public Class DbCoreShared
+        ''' <summary>Whose favourites sets are meant.</summary>
+        Public Enum FavouritesTypeEnum
+            Station = 0
+            User = 1
+            [Shared] = 2
+        End Enum
+    End Class
+
+    ''' <summary>A user's favourites preferences.</summary>
+    Public Class FavouritesPreferences
+        Public Enum PlayModeEnum
+            Play = 0
+            Cue = 1
+        End Enum
+        Public Property PlayMode As PlayModeEnum
+    End Class
+
+End Namespace

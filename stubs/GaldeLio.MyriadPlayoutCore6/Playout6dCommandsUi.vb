@@ -81,3 +81,36 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6
+
+    ''' <summary>The names of the favourites sets there are.</summary>
+    Public Class FavouritesSetList
+        Inherits List(Of String)
+    End Class
+
+    ''' <summary>An item in the automation engine's queue.</summary>
+    Public Class QaeBaseItem
+        Public Property Reference As Integer
+        Public Property Title As String = ""
+        Public Property LogItem As LogItem
+    End Class
+
+    Partial Public Class QaeBase
+        Public Enum DumpTypeEnum
+            Dump = 0
+            DumpAndClose = 1
+        End Enum
+    End Class
+
+    Partial Public Class QnxtAudioEngine
+        Public Enum TransferStatusEnum
+            None = 0
+            Requested = 1
+            InProgress = 2
+            Completed = 3
+            Cancelled = 4
+        End Enum
+    End Class
+
+End Namespace

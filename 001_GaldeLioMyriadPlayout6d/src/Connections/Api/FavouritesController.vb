@@ -6,10 +6,8 @@ Imports GaldeLio.Common6.UI
 Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Connections
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports Owin
 
 Namespace Connections.Api

@@ -461,3 +461,29 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class LogItem
+        ''' <summary>Adds an artist to the item.</summary>
+        Public Sub AddArtist(artistId As Integer, artistName As String)
+            Artists.Add(New MyriadMediaEngineCore6.ArtistInfo With {.ArtistId = artistId, .ArtistName = If(artistName, "")})
+        End Sub
+    End Class
+
+    Partial Public Class MyriadLog
+
+        ''' <summary>A new log item for the media item; the media library is not read here, so it carries the id only.</summary>
+        Public Function GetNewLogItemFromMediaId(mediaId As Integer) As LogItem
+            If mediaId <= 0 Then Return Nothing
+            Return New LogItem With {.MediaId = mediaId, .ItemTitle = ""}
+        End Function
+
+        ''' <summary>The station's billboard (now-playing) file; no billboard file is set for a station here, so nothing is written.</summary>
+        Public Function WriteBillboardFileAsync(items As List(Of LogItem)) As Task
+            Return Task.CompletedTask
+        End Function
+
+    End Class
+
+End Namespace

@@ -39,12 +39,16 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Unknown = 0
             LocalInitiated = 1
             Remote = 2
+            Manual = 3
+            WebController = 4
         End Enum
 
         Public Enum ReleaseReasonEnum
             Unknown = 0
             ClosingStation = 1
             User = 2
+            Manual = 3
+            WebController = 4
         End Enum
 
         Public Property LocationId As Integer

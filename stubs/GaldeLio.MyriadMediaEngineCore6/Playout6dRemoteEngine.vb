@@ -141,6 +141,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         Public ReadOnly Property RemoteMediaPlayers As New MediaPlayersRemote
         Public Property FallbackMediaListIsRunning As Boolean
 
+        ''' <summary>The now-playing items (JSON) last sent to the remote engine.</summary>
+        Public Property LastNowPlayingJson As String
+
+        Public Function SetNowPlayingAsync(nowPlayingJson As String) As Task
+            LastNowPlayingJson = nowPlayingJson
+            Return Task.CompletedTask
+        End Function
+
         Public Sub StopAndClearFallbackList()
             FallbackMediaListIsRunning = False
         End Sub

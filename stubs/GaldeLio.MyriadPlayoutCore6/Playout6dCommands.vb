@@ -426,11 +426,35 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Api = 8
         End Enum
 
-        ''' <summary>The now-playing text a station or command sends out.</summary>
+        ''' <summary>A now-playing item in the reduced form commands send and take (JSON).</summary>
         Public Class SimpleNowPlayingItem
+            Public Property MediaId As Integer
             Public Property Title As String = ""
             Public Property Artist As String = ""
             Public Property Duration As TimeSpan
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(item As GaldeLio.MyriadDatabaseCore6.LogItem)
+                If item Is Nothing Then Return
+                MediaId = item.MediaId
+                Title = If(item.ItemTitle, "")
+                Artist = String.Join(", ", item.Artists.Select(Function(a) a.ArtistName))
+                Duration = item.EffectiveMainLength
+            End Sub
+
+            ''' <summary>Writes the fields given over the log item's (an empty field leaves the item's).</summary>
+            Public Sub FillLogItem(item As GaldeLio.MyriadDatabaseCore6.LogItem)
+                If item Is Nothing Then Return
+                If MediaId > 0 Then item.MediaId = MediaId
+                If Title > "" Then item.ItemTitle = Title
+                If Artist > "" Then
+                    item.Artists.Clear()
+                    item.Artists.Add(New MyriadMediaEngineCore6.ArtistInfo With {.ArtistName = Artist})
+                End If
+                If Duration > TimeSpan.Zero Then item.EffectiveMainLength = Duration
+            End Sub
         End Class
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

@@ -12,6 +12,10 @@ Namespace GaldeLio.MyriadPlayoutCore6
     Partial Public Class QaeState
         Public Property IsRunning As Boolean
         Public Property Mode As DbCoreShared.QaeModeEnum
+        Public Property CurrentHourShowReference As Integer
+        Public Property CurrentHourShowName As String = ""
+        Public Property CurrentHourShowTitle As String = ""
+        Public Property CurrentHourShowPresenters As New List(Of Integer)
     End Class
 
     Public Enum ConnectionStatusEnum
@@ -139,6 +143,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         ReadOnly Property ConnectionStatus As ConnectionStatusEnum
         Sub AddSplit(split As Object)
         Sub RemoveAllRemoteSplitMasters()
+        Function SendCurrentAndNextLogItemsAsync() As Task
+        Function SendCurrentShowInfoAsync() As Task(Of Boolean)
     End Interface
 
     ''' <summary>A split manager: keeps its splits; no split peer is reached here, so it never connects.</summary>
@@ -182,6 +188,15 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         Public Sub RemoveAllRemoteSplitMasters() Implements ISplitManager.RemoveAllRemoteSplitMasters
             Splits.RemoveAll(Function(s) TypeOf s Is RemoteSplitMaster)
         End Sub
+
+        ''' <summary>Sends the station's current items to the split peers; there are no peers here.</summary>
+        Public Function SendCurrentAndNextLogItemsAsync() As Task Implements ISplitManager.SendCurrentAndNextLogItemsAsync
+            Return Task.CompletedTask
+        End Function
+
+        Public Function SendCurrentShowInfoAsync() As Task(Of Boolean) Implements ISplitManager.SendCurrentShowInfoAsync
+            Return Task.FromResult(False)
+        End Function
 
         Public Function ShutdownAsync() As Task Implements IMyriadConnection.ShutdownAsync
             Splits.Clear()
@@ -408,6 +423,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
 
         Protected Sub New(stationId As Integer)
             _StationId = stationId
+            SyncLock _Connections
+                _Connections.Add(Me)
+            End SyncLock
         End Sub
 
         ''' <summary>Notes a station that has outside connections.</summary>
@@ -417,10 +435,25 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
             End SyncLock
         End Sub
 
-        ''' <summary>What the station is playing and its show, for the connection to send (none is known here).</summary>
-        Protected Shared Function GetStationCurrentInfo(stationId As Integer) As StationCurrentInformation
-            Return Nothing
+        Private Shared ReadOnly _StationCurrentInfo As New Concurrent.ConcurrentDictionary(Of Integer, StationCurrentInformation)
+        Private Shared ReadOnly _Connections As New List(Of MyriadConnectionBase)
+
+        ''' <summary>What the station is playing now and its show, as last set (kept per station in this process).</summary>
+        Public Shared Function GetStationCurrentInfo(stationId As Integer) As StationCurrentInformation
+            Return _StationCurrentInfo.GetOrAdd(stationId, Function(id) New StationCurrentInformation With {.StationId = id})
         End Function
+
+        ''' <summary>Has the station's outside connections send its current items and/or show, except the one given.</summary>
+        Public Shared Sub SynchroniseStationCurrentInfo(stationId As Integer, nowPlaying As Boolean, showInformation As Boolean, except As MyriadConnectionBase)
+            Dim targets As MyriadConnectionBase()
+            SyncLock _Connections
+                targets = _Connections.Where(Function(c) c.StationId = stationId AndAlso c IsNot except).ToArray
+            End SyncLock
+            For Each c In targets
+                If nowPlaying Then c.SendCurrentAndNextLogItemsAsync()
+                If showInformation Then c.SendCurrentShowInfoAsync()
+            Next
+        End Sub
 
         Protected Overridable Sub DoSettingsChangedWork()
         End Sub
@@ -458,13 +491,27 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
 
     End Class
 
-    ''' <summary>What a station is playing now and its show.</summary>
+    ''' <summary>What a station is playing now (the first item) and next, and its show.</summary>
     Public Class StationCurrentInformation
-        Public Property ShowInformation As GaldeLio.MyriadCore6.NowPlaying.ShowInformation
-        Public Property CurrentItems As New List(Of LogItem)
 
+        ''' <summary>The station's now-playing items.</summary>
+        Public Class LogItemList
+            Inherits List(Of LogItem)
+            Public Sub AddItems(items As IEnumerable(Of LogItem))
+                If items IsNot Nothing Then AddRange(items)
+            End Sub
+        End Class
+
+        Public Property StationId As Integer
+        Public Property ShowInformation As GaldeLio.MyriadCore6.NowPlaying.ShowInformation
+        Public ReadOnly Property CurrentOcpLogItems As New LogItemList
+        Public ReadOnly Property CurrentOcpLogItemsLock As New Object
+
+        ''' <summary>A copy of the current item, with the ones after it when asked.</summary>
         Public Function GetCurrentOcpLogItems(includeNext As Boolean) As List(Of LogItem)
-            Return CurrentItems.ToList
+            SyncLock CurrentOcpLogItemsLock
+                Return If(includeNext, CurrentOcpLogItems.ToList, CurrentOcpLogItems.Take(1).ToList)
+            End SyncLock
         End Function
     End Class
 

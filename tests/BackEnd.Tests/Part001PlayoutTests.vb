@@ -1,5 +1,8 @@
+Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadPlayout6d.Commands
+Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Commands
+Imports Newtonsoft.Json.Linq
 Imports Xunit
 
 ''' <summary>
@@ -77,5 +80,72 @@ Public Class Part001PlayoutTests
 
         Assert.Equal(PerformResult.ResultEnum.UnknownCommand, result.Result)
     End Sub
+
+End Class
+
+''' <summary>
+''' Part 001's ONAIR commands on an open station: the now-playing items a command sets are the ones
+''' the next command reads back. The commands find the station through My.Application, and WPF allows
+''' one Application per process (other parts' tests make theirs), so the daemon's Application and
+''' its open station live in an application domain of their own.
+''' </summary>
+Public Class Part001OnAirTests
+    Implements IDisposable
+
+    Private ReadOnly _Domain As AppDomain
+    Private ReadOnly _Host As Part001OnAirHost
+
+    Public Sub New()
+        _Domain = AppDomain.CreateDomain("part001-onair-" & Guid.NewGuid.ToString("N"), Nothing,
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+        _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part001OnAirHost).Assembly.FullName, GetType(Part001OnAirHost).FullName), Part001OnAirHost)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(_Domain)
+    End Sub
+
+    <Fact>
+    Public Sub NowPlayingSetOnAStationIsReadBack()
+        Dim setAnswer = _Host.Perform("ONAIR SetOcp|1|[{""Title"":""Blue Monday"",""Artist"":""New Order""},{""Title"":""Temptation""}]")
+        Assert.StartsWith("CommandSuccess|", setAnswer)
+
+        Dim getAnswer = _Host.Perform("ONAIR GetOcp|1")
+        Assert.StartsWith("CommandSuccess|", getAnswer)
+        Dim items = JArray.Parse(getAnswer.Substring(getAnswer.IndexOf("|"c) + 1))
+        Assert.Equal(2, items.Count)
+        Assert.Equal("Blue Monday", items(0).Value(Of String)("Title"))
+        Assert.Equal("New Order", items(0).Value(Of String)("Artist"))
+        Assert.Equal("Temptation", items(1).Value(Of String)("Title"))
+    End Sub
+
+    <Fact>
+    Public Sub StationsThatAreNotOpenAndBadJsonAreRefused()
+        Assert.StartsWith("FailedParameterInvalid|", _Host.Perform("ONAIR GetOcp|2"))
+        Assert.StartsWith("FailedToRun|", _Host.Perform("ONAIR SetOcp|1|not json"))
+        Assert.StartsWith("FailedParameterMissing|", _Host.Perform("ONAIR SetOcp|1"))
+    End Sub
+
+End Class
+
+''' <summary>The daemon's Application with station 1 open (on-air control, log and automation engine), and its command processor.</summary>
+Public Class Part001OnAirHost
+    Inherits MarshalByRefObject
+
+    Private ReadOnly _Processor As Processor
+
+    Public Sub New()
+        Dim app As New GaldeLio.MyriadPlayout6d.Application()
+        Dim station As New ActiveStationInfo(New MyriadDatabase, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
+            .OnAir = New OnAirControl, .MyriadLog = New MyriadLog, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
+        app.ActiveStations.Add(1, station)
+        _Processor = New Processor()
+    End Sub
+
+    ''' <summary>Runs the command; answers "Result|ReturnValue".</summary>
+    Public Function Perform(commandText As String) As String
+        Dim result = _Processor.PerformCommandAsync(commandText, "", ProcessorBase.CommandSourceEnum.UDP, 0).GetAwaiter().GetResult()
+        Return $"{result.Result}|{result.ReturnValue}"
+    End Function
 
 End Class

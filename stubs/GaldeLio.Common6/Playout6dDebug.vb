@@ -80,6 +80,10 @@ Namespace GaldeLio.Common6
 
     Partial Public Module ___BRDebug
 
+        Public Sub ExitMethod(method As String, message As String)
+            Debug.WriteLine($"< {method} {message}")
+        End Sub
+
         Public Sub ExitMethod(mode As DebugMode, message As String)
             Debug.WriteLine($"{mode}: < {message}")
         End Sub

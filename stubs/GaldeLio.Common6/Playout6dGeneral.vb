@@ -97,6 +97,14 @@ Namespace GaldeLio.Common6
 
     Partial Public Module ModGeneral
 
+        ''' <summary>The date and time the text gives (invariant culture, else the current one); Date.MinValue when it gives none.</summary>
+        Public Function ParseDate(text As String) As Date
+            Dim value As Date
+            If Date.TryParse(text, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, value) Then Return value
+            If Date.TryParse(text, value) Then Return value
+            Return Date.MinValue
+        End Function
+
         ''' <summary>The larger of two whole numbers.</summary>
         Public Function Max(first As Integer, second As Integer) As Integer
             Return Math.Max(first, second)

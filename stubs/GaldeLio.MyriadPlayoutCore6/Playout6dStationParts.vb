@@ -135,7 +135,7 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Splits
 
     ''' <summary>Shares a split log between a master station and its split players.</summary>
-    Public Interface ISplitManager
+    Partial Public Interface ISplitManager
         Inherits IMyriadConnection
         Property Settings As StationSettings.SplitSettingsClass
         Property OnAirControl As OnAirControl
@@ -148,7 +148,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
     End Interface
 
     ''' <summary>A split manager: keeps its splits; no split peer is reached here, so it never connects.</summary>
-    Public Class SplitManager
+    Partial Public Class SplitManager
         Implements ISplitManager
 
         Public ReadOnly Property ExternalReference As String
@@ -528,6 +528,104 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
                 Return GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections.ConnectionTypeEnum.BREncoder1Service
             End Get
         End Property
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Splits
+
+    ''' <summary>What a split action does.</summary>
+    Public MustInherit Class SplitActionEventArgsBase
+        Inherits EventArgs
+
+        Public Enum ActionTypeEnum
+            None = 0
+            Play = 1
+            Cue = 2
+            Dump = 3
+        End Enum
+
+        Public ReadOnly Property StationId As Integer
+        Public ReadOnly Property ActionType As ActionTypeEnum
+        Public ReadOnly Property ActionDateUtc As Date
+
+        Protected Sub New(stationId As Integer, actionType As ActionTypeEnum, actionDateUtc As Date)
+            _StationId = stationId
+            _ActionType = actionType
+            _ActionDateUtc = actionDateUtc
+        End Sub
+
+    End Class
+
+    ''' <summary>A split group to play, cue or dump.</summary>
+    Public Class SplitGroupActionEventArgs
+        Inherits SplitActionEventArgsBase
+
+        Public ReadOnly Property GroupId As Integer
+        Public ReadOnly Property SubIndex As Integer
+
+        Public Sub New(stationId As Integer, actionType As ActionTypeEnum, groupId As Integer, subIndex As Integer, actionDateUtc As Date)
+            MyBase.New(stationId, actionType, actionDateUtc)
+            _GroupId = groupId
+            _SubIndex = subIndex
+        End Sub
+
+    End Class
+
+    Partial Public Interface ISplitManager
+        Function PlaySplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean)
+        Function CueSplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean)
+        Function DumpSplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean)
+        Function DumpAllSplitGroupsAsync() As Task(Of Boolean)
+        Function PlaySplitBreakAsync(breakDateUtc As Date, index As Integer) As Task(Of Boolean)
+        Function CueSplitBreakAsync(breakDateUtc As Date, index As Integer) As Task(Of Boolean)
+        Function DumpSplitBreakAsync(breakDateUtc As Date, index As Integer) As Task(Of Boolean)
+        Function DumpAllSplitBreaksAsync() As Task(Of Boolean)
+    End Interface
+
+    ''' <summary>
+    ''' Split actions go to the manager's split players and peers; none is connected here, so no
+    ''' action is carried out and each answers False.
+    ''' </summary>
+    Partial Public Class SplitManager
+
+        Public Function PlaySplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean) Implements ISplitManager.PlaySplitGroupAsync
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function CueSplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean) Implements ISplitManager.CueSplitGroupAsync
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function DumpSplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean) Implements ISplitManager.DumpSplitGroupAsync
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function DumpAllSplitGroupsAsync() As Task(Of Boolean) Implements ISplitManager.DumpAllSplitGroupsAsync
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function PlaySplitBreakAsync(breakDateUtc As Date, index As Integer) As Task(Of Boolean) Implements ISplitManager.PlaySplitBreakAsync
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function CueSplitBreakAsync(breakDateUtc As Date, index As Integer) As Task(Of Boolean) Implements ISplitManager.CueSplitBreakAsync
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function DumpSplitBreakAsync(breakDateUtc As Date, index As Integer) As Task(Of Boolean) Implements ISplitManager.DumpSplitBreakAsync
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function DumpAllSplitBreaksAsync() As Task(Of Boolean) Implements ISplitManager.DumpAllSplitBreaksAsync
+            Return Task.FromResult(False)
+        End Function
+
+        ''' <summary>The advert break now on; no split log is read here, so none (Date.MinValue).</summary>
+        Public Function GetCurrentBreak() As Date
+            Return Date.MinValue
+        End Function
 
     End Class
 

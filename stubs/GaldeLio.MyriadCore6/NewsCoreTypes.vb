@@ -42,6 +42,7 @@ Namespace GaldeLio.MyriadCore6
         PodcastRecording
         RadioTrack
         Export
+        Main
     End Enum
 
 End Namespace

@@ -95,8 +95,22 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
     End Class
 
+    ''' <summary>How a legacy command sets a player's preview mode.</summary>
+    Public Enum PlayerPreviewMode
+        Unknown = 0
+        RequestClear = 1
+        RequestYes = 2
+        ForceYes = 3
+    End Enum
+
     ''' <summary>The engine's players, by player reference.</summary>
     Public Class MediaPlayers
+
+        Public ReadOnly Property NumberPlayers As Integer
+            Get
+                Return Players.Count
+            End Get
+        End Property
 
         Public ReadOnly Property Players As New Dictionary(Of Integer, MediaPlayerBase)
 
@@ -124,6 +138,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Cued = 1
             Playing = 2
             Paused = 3
+            Finished = 4
             [Error] = 9
         End Enum
 
@@ -182,6 +197,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 Remote = 4
                 CommandProcessor = 5
                 [System] = 6
+                LegacyCommand = 7
             End Enum
 
             Public Property Action As ActionEnum
@@ -215,38 +231,43 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Get
         End Property
 
-        Public Function PlayAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task
-            If State.HasContent Then State.Status = MediaPlayerState.StatusEnum.Playing
-            Return Task.CompletedTask
+        Public Function PlayAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task(Of Boolean)
+            If Not State.HasContent Then Return Task.FromResult(False)
+            State.Status = MediaPlayerState.StatusEnum.Playing
+            Return Task.FromResult(True)
         End Function
 
-        Public Function PauseAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task
-            If State.IsPlaying Then State.Status = MediaPlayerState.StatusEnum.Paused
-            Return Task.CompletedTask
+        Public Function PauseAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task(Of Boolean)
+            If Not State.IsPlaying Then Return Task.FromResult(False)
+            State.Status = MediaPlayerState.StatusEnum.Paused
+            Return Task.FromResult(True)
         End Function
 
-        Public Function PlayPauseAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task
+        Public Function PlayPauseAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task(Of Boolean)
             Return If(State.IsPlaying, PauseAsync(source), PlayAsync(source))
         End Function
 
-        Public Function ReCueAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task
-            If State.HasContent Then
-                State.Status = MediaPlayerState.StatusEnum.Cued
-                State.PlayedTimeActual = TimeSpan.Zero
-            End If
-            Return Task.CompletedTask
+        Public Function ReCueAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task(Of Boolean)
+            If Not State.HasContent Then Return Task.FromResult(False)
+            State.Status = MediaPlayerState.StatusEnum.Cued
+            State.PlayedTimeActual = TimeSpan.Zero
+            Return Task.FromResult(True)
         End Function
 
-        Public Function CloseAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task
+        Public Function CloseAsync(source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task(Of Boolean)
             State.MediaItem = Nothing
             State.Status = MediaPlayerState.StatusEnum.Empty
-            Return Task.CompletedTask
+            Return Task.FromResult(True)
         End Function
 
-        Public Function SeekPositionAsync(position As TimeSpan, source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task
-            If State.HasContent Then State.PlayedTimeActual = If(position < TimeSpan.Zero, TimeSpan.Zero, position)
-            Return Task.CompletedTask
+        Public Function SeekPositionAsync(position As TimeSpan, source As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task(Of Boolean)
+            If Not State.HasContent Then Return Task.FromResult(False)
+            State.PlayedTimeActual = If(position < TimeSpan.Zero, TimeSpan.Zero, position)
+            Return Task.FromResult(True)
         End Function
+
+        ''' <summary>Asks for preview mode when the player next finishes (legacy PREVIEWMODE command).</summary>
+        Public Property RequestPreviewMode As Boolean
 
         Public Function CompleteActiveLoopAsync(jumpToEnd As Boolean) As Task
             State.ActiveLoop = Nothing
@@ -262,6 +283,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Enum StatusEnum
             None = -1
             Idle = 0
+            Available = 0
             Recording = 1
             Paused = 2
             Suspended = 3
@@ -283,6 +305,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 User = 2
                 HardwareInput = 3
                 Remote = 4
+                Command = 5
             End Enum
 
             Public Property Action As ActionEnum
@@ -294,25 +317,54 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Status As StatusEnum
         Public Property RecordedTimeActual As TimeSpan
 
-        Public Sub RequestRecordItem(item As MediaItem, source As RecorderEventArgs.ActionSourceEnum)
-        End Sub
+        ''' <summary>The item being recorded (Nothing when idle).</summary>
+        Public Property MediaItem As MediaItem
 
-        Public Sub PauseRecording(source As RecorderEventArgs.ActionSourceEnum)
-            If Status = StatusEnum.Recording Then Status = StatusEnum.Paused
-        End Sub
+        Public ReadOnly Property MediaId As Integer
+            Get
+                Return If(MediaItem?.MediaId, 0)
+            End Get
+        End Property
 
-        Public Sub ResumeRecording(source As RecorderEventArgs.ActionSourceEnum)
-            If Status = StatusEnum.Paused OrElse Status = StatusEnum.Suspended Then Status = StatusEnum.Recording
-        End Sub
+        ''' <summary>What a record request carries.</summary>
+        Public Class RequestRecordItemParams
+            Public Property MediaItem As MediaItem
+        End Class
 
-        Public Sub AbandonRecording(source As RecorderEventArgs.ActionSourceEnum)
+        ''' <summary>Asks for a recording; the native recorder is not here, so none starts.</summary>
+        Public Function RequestRecordItem(params As RequestRecordItemParams, source As RecorderEventArgs.ActionSourceEnum) As Boolean
+            Return False
+        End Function
+
+        Public Function PauseRecording(source As RecorderEventArgs.ActionSourceEnum) As Boolean
+            If Status <> StatusEnum.Recording Then Return False
+            Status = StatusEnum.Paused
+            Return True
+        End Function
+
+        Public Function ResumeRecording(source As RecorderEventArgs.ActionSourceEnum) As Boolean
+            If Status <> StatusEnum.Paused AndAlso Status <> StatusEnum.Suspended Then Return False
+            Status = StatusEnum.Recording
+            Return True
+        End Function
+
+        Public Function AbandonRecording(source As RecorderEventArgs.ActionSourceEnum) As Boolean
             Status = StatusEnum.Idle
             RecordedTimeActual = TimeSpan.Zero
-        End Sub
+            MediaItem = Nothing
+            Return True
+        End Function
 
-        Public Sub CloseAndSaveRecording(source As RecorderEventArgs.ActionSourceEnum)
+        Public Function CloseAndSaveRecording(source As RecorderEventArgs.ActionSourceEnum) As Boolean
+            If Status = StatusEnum.Idle Then Return False
             Status = StatusEnum.Idle
-        End Sub
+            Return True
+        End Function
+
+        ''' <summary>Waits for the input level to start recording; only a recorder that has been asked to record can wait.</summary>
+        Public Function WaitForLevel(source As RecorderEventArgs.ActionSourceEnum) As Boolean
+            Return Status <> StatusEnum.Idle
+        End Function
 
     End Class
 

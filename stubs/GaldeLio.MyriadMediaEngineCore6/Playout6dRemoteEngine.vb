@@ -228,11 +228,42 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     Partial Public Class MediaDeviceBase
+        Public Enum StatusBaseEnum
+            Any = 0
+            Available = 1
+            AvailableForRecord = 2
+        End Enum
+
         ''' <summary>The content a device records or plays (radio tracks, podcasts ...).</summary>
         Public Property DeviceContentType As MyriadCore6.MediaContentTypesEnum
     End Class
 
     Partial Public Class MediaRecorders
+
+        Public ReadOnly Property NumberDevices As Integer
+            Get
+                Return Devices.Count
+            End Get
+        End Property
+
+        Private Function Matches(r As MediaRecorderAudio, status As MediaDeviceBase.StatusBaseEnum) As Boolean
+            Return status = MediaDeviceBase.StatusBaseEnum.Any OrElse r.Status = MediaRecorderAudio.StatusEnum.Idle
+        End Function
+
+        Public Function GetAvailableDeviceCount(status As MediaDeviceBase.StatusBaseEnum) As Integer
+            Return Devices.Values.OfType(Of MediaRecorderAudio).Count(Function(r) Matches(r, status))
+        End Function
+
+        ''' <summary>The index of the recorder recording the item; 0 when none is.</summary>
+        Public Function GetDeviceIndexByMediaId(mediaId As Integer, stationId As Integer, status As MediaDeviceBase.StatusBaseEnum) As Integer
+            Return Devices.Where(Function(d) TryCast(d.Value, MediaRecorderAudio)?.MediaId = mediaId).Select(Function(d) d.Key).FirstOrDefault
+        End Function
+
+        ''' <summary>The index of the first idle recorder; 0 when none is.</summary>
+        Public Function GetAvailableDeviceIndex(contentType As MyriadCore6.MediaContentTypesEnum) As Integer
+            Return Devices.Where(Function(d) TryCast(d.Value, MediaRecorderAudio)?.Status = MediaRecorderAudio.StatusEnum.Idle).Select(Function(d) d.Key).FirstOrDefault
+        End Function
+
         ''' <summary>The first idle audio recorder for the content; Nothing when none is (no recorders exist here).</summary>
         Public Function GetAvailableDevice(contentType As MyriadCore6.MediaContentTypesEnum) As MediaDeviceBase
             Return Devices.Values.OfType(Of MediaRecorderAudio).FirstOrDefault(Function(r) r.Status = MediaRecorderAudio.StatusEnum.Idle)

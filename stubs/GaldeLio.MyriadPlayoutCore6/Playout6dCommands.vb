@@ -394,6 +394,15 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
 
     End Class
 
+    ''' <summary>One recorder's state, as RECORDER Status answers it (JSON).</summary>
+    Public Class RecorderStatusResult
+        Public Property RecorderIndex As Integer
+        Public Property StationId As Integer
+        Public Property Status As MyriadMediaEngineCore6.MediaRecorderAudio.StatusEnum
+        Public Property MediaId As Integer
+        Public Property ItemTitle As String = ""
+    End Class
+
     ''' <summary>A command being run: what, from where, and when.</summary>
     Public Class RunningCommandInfo
         Public Property CommandText As String = ""
@@ -489,6 +498,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
                 Next
             Next
             Return lines
+        End Function
+
+        ''' <summary>The recorder start modes a command may name.</summary>
+        Public Shared Function GetValidRecorderStartModeString() As String
+            Return String.Join(", ", [Enum].GetNames(GetType(GaldeLio.SmoothStream6.AudioRecorderBase.RecordFileParams.StartModeEnum)).Where(Function(n) n <> "NotSet"))
         End Function
 
         ''' <summary>The hardware line states a command may name, as "Off, On, ...".</summary>

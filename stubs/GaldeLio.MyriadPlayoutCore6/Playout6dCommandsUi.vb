@@ -18,6 +18,23 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public ReadOnly Property PreCueCommand As New DelegateCommand(Sub()
                                                                       End Sub)
         Public ReadOnly Property GoCommand As New DelegateCommand(Of QaeGoReasonEnum)(Sub(reason) GoPressedAsync(reason))
+        Public ReadOnly Property ToggleItemChainTypeCommand As New DelegateCommand(Of QaeBaseItem)(Sub(item)
+                                                                                                  End Sub)
+
+        ''' <summary>The items the engine has in its queue (none without a log being played).</summary>
+        Public ReadOnly Property ActiveItems As New QaeItems
+
+        ''' <summary>Takes the queue item at the index out; only an item that is there can be dumped.</summary>
+        Public Function DumpItemAsync(itemIndex As Integer, dumpType As QaeBase.DumpTypeEnum, silentMode As Boolean) As Task(Of Boolean)
+            If itemIndex < 0 OrElse itemIndex >= ActiveItems.ItemsCount Then Return Task.FromResult(False)
+            ActiveItems.QaeItems.RemoveAt(itemIndex)
+            Return Task.FromResult(True)
+        End Function
+
+        ''' <summary>Makes sure enough of the queue's items are cued in players; no players exist here.</summary>
+        Public Function CheckEnoughMediaItemsFullyCuedAsync(force As Boolean) As Task
+            Return Task.CompletedTask
+        End Function
 
     End Class
 
@@ -30,6 +47,11 @@ Namespace GaldeLio.MyriadPlayoutCore6
     Partial Public Class FavouritesModel
 
         Public Property CurrentSet As FavouritesSet
+
+        ''' <summary>Fires the set's item at the index (1-based) without waiting.</summary>
+        Public Sub FireFavouriteByIndex(index As Integer)
+            FireFavouriteByIndexAsync(index)
+        End Sub
 
         Public ReadOnly Property FireFavouriteByIndexCommand As New DelegateCommand(Of Integer)(Sub(index) FireFavouriteByIndexAsync(index))
 
@@ -89,11 +111,26 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Inherits List(Of String)
     End Class
 
+    Partial Public Class QaeItems
+        Public ReadOnly Property QaeItems As New List(Of QaeBaseItem)
+        Public ReadOnly Property ItemsCount As Integer
+            Get
+                Return QaeItems.Count
+            End Get
+        End Property
+    End Class
+
     ''' <summary>An item in the automation engine's queue.</summary>
     Public Class QaeBaseItem
         Public Property Reference As Integer
         Public Property Title As String = ""
         Public Property LogItem As LogItem
+        ''' <summary>Whether the item's chain type can be changed (log items can).</summary>
+        Public ReadOnly Property HasChainType As Boolean
+            Get
+                Return LogItem IsNot Nothing
+            End Get
+        End Property
     End Class
 
     Partial Public Class QaeBase

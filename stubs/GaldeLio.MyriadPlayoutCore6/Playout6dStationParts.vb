@@ -81,6 +81,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             User = 1
             TakeOnAirControl = 2
             Cue = 3
+            GoButtonPressed = 4
         End Enum
 
         ''' <summary>Telemetry has no service to go to here.</summary>

@@ -40,6 +40,7 @@ Namespace GaldeLio.SmoothStream6
         ''' <summary>Where and when a recording is to start.</summary>
         Public Class RecordFileParams
             Public Enum StartModeEnum
+                NotSet = -1
                 Immediate = 0
                 LevelTrigger = 1
             End Enum

@@ -45,6 +45,7 @@ Namespace Commands
             Unknown
             Play
             Cue
+            Load
         End Enum
 
 #End Region

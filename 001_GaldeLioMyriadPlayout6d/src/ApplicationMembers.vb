@@ -122,6 +122,13 @@ Partial Public Class Application
     ''' <summary>The daemon has no log view, so there is no log view command.</summary>
     Friend ReadOnly Property LogViewJumpHomeCommand As Prism.Commands.DelegateCommand = Nothing
 
+    ''' <summary>The application's name, as its dialogs show it: the product name.</summary>
+    Friend ReadOnly Property Name As String
+        Get
+            Return Info.ProductName
+        End Get
+    End Property
+
     ''' <summary>The title message boxes carry: the product name and version.</summary>
     Friend Function GetApplicationTitle() As String
         Return $"{Info.ProductName} v{Info.Version}"

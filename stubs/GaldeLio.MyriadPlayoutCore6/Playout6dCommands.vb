@@ -500,6 +500,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Return lines
         End Function
 
+        ''' <summary>The date intervals a command may name (Visual Basic's DateInterval: Day, Month, Hour ...).</summary>
+        Public Shared Function GetValidDateIntervalString() As String
+            Return String.Join(", ", [Enum].GetNames(GetType(DateInterval)))
+        End Function
+
         ''' <summary>The recorder start modes a command may name.</summary>
         Public Shared Function GetValidRecorderStartModeString() As String
             Return String.Join(", ", [Enum].GetNames(GetType(GaldeLio.SmoothStream6.AudioRecorderBase.RecordFileParams.StartModeEnum)).Where(Function(n) n <> "NotSet"))

@@ -120,6 +120,18 @@ Public Class Part001OnAirTests
     End Sub
 
     <Fact>
+    Public Sub SystemCommandsAnswerDatesWithOffsetsAndRefuseUnknownIntervals()
+        Dim before = Date.UtcNow.AddDays(1).ToString("yyyy-MM-dd")
+        Dim answer = _Host.Perform("SYSTEM GetUTCDateWithOffset|Day|1|yyyy-MM-dd")
+        Dim after = Date.UtcNow.AddDays(1).ToString("yyyy-MM-dd")
+        ' The command reads the clock between the two readings here (midnight may fall between).
+        Assert.True(answer = "Success|" & before OrElse answer = "Success|" & after, answer)
+
+        Assert.StartsWith("MyriadDbRecordNotFound|", _Host.Perform("SYSTEM GetUTCDateWithOffset|Fortnight|1|yyyy-MM-dd"))
+        Assert.StartsWith("InvalidParameterValues|", _Host.Perform("SYSTEM GetUTCDateWithOffset|Day"))
+    End Sub
+
+    <Fact>
     Public Sub StationsThatAreNotOpenAndBadJsonAreRefused()
         Assert.StartsWith("FailedParameterInvalid|", _Host.Perform("ONAIR GetOcp|2"))
         Assert.StartsWith("FailedToRun|", _Host.Perform("ONAIR SetOcp|1|not json"))

@@ -22,7 +22,7 @@ Namespace Commands
     ''' Every branch returns, so reaching the end means no case matched the verb.
     ''' </summary>
     Public Overrides Function HandleSystemCommand(objectVerb As String, parametersArray() As String) As PerformResult
-      Dim methodDebug As New DebugMode(CurrentDebugMode, "HandleSystemCommand")
+      Dim methodDebug As New DebugLogger With {.DebugMode = DebugMode.Commands}
 
       If String.IsNullOrWhiteSpace(objectVerb) Then
         methodDebug.ExitMethod("failed, no Verb")

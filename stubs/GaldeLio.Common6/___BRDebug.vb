@@ -39,6 +39,7 @@ Namespace GaldeLio.Common6
         Connection
         Dump
         Extra5
+        ConsoleOnly
     End Enum
 
     Public Enum DebugIndent

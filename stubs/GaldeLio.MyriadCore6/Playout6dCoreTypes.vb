@@ -90,3 +90,12 @@ Namespace GaldeLio.MyriadCore6.Connections
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadCore6
+
+    Partial Public Class LocationInfo
+        ''' <summary>Whether the location's automation can take on-air control by smart transfer.</summary>
+        Public Property HasQaeSmartTransferMode As Boolean
+    End Class
+
+End Namespace

@@ -440,6 +440,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Manual = 0
         Automatic = 1
         Segue = 2
+        XXX = -1
     End Enum
 
     Partial Public Class DbCoreShared

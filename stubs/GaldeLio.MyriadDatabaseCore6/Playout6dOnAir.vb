@@ -91,6 +91,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.IQae
         User = 1
         AutoRestart = 2
         ClosingStation = 3
+        Automatic = 4
     End Enum
 
     ''' <summary>How an automation engine's mode is to change.</summary>
@@ -101,6 +102,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.IQae
         Public Property PromptStartAfterCurrent As Boolean
         Public Property ForceTakeOnAirControl As Boolean
         Public Property SilentMode As Boolean
+        ''' <summary>The player whose item the new mode starts after (0: none).</summary>
+        Public Property StartAfterItemInPlayer As Integer
     End Class
 
 End Namespace

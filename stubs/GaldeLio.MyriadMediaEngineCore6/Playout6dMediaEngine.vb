@@ -140,6 +140,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Paused = 3
             Finished = 4
             [Error] = 9
+            Finishing = 5
         End Enum
 
         Public Property Status As StatusEnum

@@ -505,6 +505,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Return String.Join(", ", [Enum].GetNames(GetType(DateInterval)))
         End Function
 
+        ''' <summary>The automation modes a command may name.</summary>
+        Public Shared Function GetValidQaeModesString() As String
+            Return String.Join(", ", [Enum].GetNames(GetType(GaldeLio.MyriadDatabaseCore6.DbCoreShared.QaeModeEnum)))
+        End Function
+
+        ''' <summary>The chain types a command may name.</summary>
+        Public Shared Function GetValidLogItemChainTypesString() As String
+            Return String.Join(", ", [Enum].GetNames(GetType(GaldeLio.MyriadDatabaseCore6.LogItemChainTypeEnum)).Where(Function(n) n <> "XXX"))
+        End Function
+
         ''' <summary>The recorder start modes a command may name.</summary>
         Public Shared Function GetValidRecorderStartModeString() As String
             Return String.Join(", ", [Enum].GetNames(GetType(GaldeLio.SmoothStream6.AudioRecorderBase.RecordFileParams.StartModeEnum)).Where(Function(n) n <> "NotSet"))

@@ -31,6 +31,45 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Return Task.FromResult(True)
         End Function
 
+        ''' <summary>The station's on-air control the engine acts under.</summary>
+        Public Property OnAirControl As OnAirControl
+
+        ''' <summary>Switches between automatic and standby.</summary>
+        Public Function ToggleModeAsync() As Task(Of Boolean)
+            If QaeState.Mode = DbCoreShared.QaeModeEnum.Auto Then
+                ChangeToStandbyMode(GaldeLio.MyriadDatabaseCore6.IQae.ChangeModeReasonEnum.User, True)
+                Return Task.FromResult(True)
+            End If
+            Return ChangeModeAsync(New GaldeLio.MyriadDatabaseCore6.IQae.ChangeModeParams With {.NewMode = DbCoreShared.QaeModeEnum.Auto, .Reason = GaldeLio.MyriadDatabaseCore6.IQae.ChangeModeReasonEnum.User})
+        End Function
+
+        ''' <summary>Sets a queue item's chain type on its log item (no log is written here).</summary>
+        Public Function ChangeItemChainTypeAsync(item As QaeBaseItem, chainType As LogItemChainTypeEnum) As Task(Of Boolean)
+            If item Is Nothing OrElse Not item.HasChainType Then Return Task.FromResult(False)
+            item.ChainType = chainType
+            Return Task.FromResult(True)
+        End Function
+
+        ''' <summary>Moves a queue item to the next chain type.</summary>
+        Public Function ToggleItemChainTypeAsync(item As QaeBaseItem) As Task(Of Boolean)
+            If item Is Nothing OrElse Not item.HasChainType Then Return Task.FromResult(False)
+            Dim values = [Enum].GetValues(GetType(LogItemChainTypeEnum)).Cast(Of LogItemChainTypeEnum).Where(Function(v) v >= 0).ToList
+            item.ChainType = values((values.IndexOf(item.ChainType) + 1) Mod values.Count)
+            Return Task.FromResult(True)
+        End Function
+
+        ''' <summary>Fades and closes the items that are ending; no players exist here.</summary>
+        Public Sub FadeAllCompletingItems(fadeDuration As TimeSpan)
+        End Sub
+
+        Public Sub CloseAllCompletingItems()
+        End Sub
+
+        ''' <summary>Hands on-air control to another location; no other location is reached here.</summary>
+        Public Function RequestSmartTransferToLocationAsync(destination As GaldeLio.MyriadCore6.LocationInfo, silentMode As Boolean) As Task(Of Boolean)
+            Return Task.FromResult(False)
+        End Function
+
         ''' <summary>Makes sure enough of the queue's items are cued in players; no players exist here.</summary>
         Public Function CheckEnoughMediaItemsFullyCuedAsync(force As Boolean) As Task
             Return Task.CompletedTask
@@ -120,11 +159,21 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Property
     End Class
 
+    ''' <summary>A station's automation state, as QAE QueryStatus answers it (JSON).</summary>
+    Public Class QaeStatusResult
+        Public ReadOnly Property StationId As Integer
+        Public Property Mode As DbCoreShared.QaeModeEnum
+        Public Sub New(stationId As Integer)
+            _StationId = stationId
+        End Sub
+    End Class
+
     ''' <summary>An item in the automation engine's queue.</summary>
     Public Class QaeBaseItem
         Public Property Reference As Integer
         Public Property Title As String = ""
         Public Property LogItem As LogItem
+        Public Property ChainType As LogItemChainTypeEnum
         ''' <summary>Whether the item's chain type can be changed (log items can).</summary>
         Public ReadOnly Property HasChainType As Boolean
             Get

@@ -12,6 +12,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
     Partial Public Class QaeState
         Public Property IsRunning As Boolean
         Public Property Mode As DbCoreShared.QaeModeEnum
+        ''' <summary>The log position of the item on air (none while nothing plays).</summary>
+        Public Property MainItemSequence As LogItemSequence
         Public Property CurrentHourShowReference As Integer
         Public Property CurrentHourShowName As String = ""
         Public Property CurrentHourShowTitle As String = ""
@@ -82,6 +84,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             TakeOnAirControl = 2
             Cue = 3
             GoButtonPressed = 4
+            Automatic = 5
         End Enum
 
         ''' <summary>Telemetry has no service to go to here.</summary>

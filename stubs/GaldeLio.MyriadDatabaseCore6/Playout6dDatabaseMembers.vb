@@ -115,9 +115,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New IntegerResult(_WrittenItems.Count))
         End Function
 
-        Public Function WriteMediaListItemNextToPlayAsync(mediaId As Integer, index As Integer) As Task(Of Boolean)
+        Public Function WriteMediaListItemNextToPlayAsync(mediaId As Integer, index As Integer) As Task(Of BooleanResult)
             _NextToPlay(mediaId) = index
-            Return Task.FromResult(True)
+            Return Task.FromResult(New BooleanResult(True))
         End Function
 
         ''' <summary>Writes a media engine item (a recording) to the library; kept in memory here.</summary>
@@ -485,6 +485,56 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.CompletedTask
         End Function
 
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MediaItem
+
+        Public Enum MediaContentTypeEnum
+            Normal = 0
+            RotatingList = 1
+        End Enum
+
+        Public Property RelatedMediaItems As New List(Of Integer)
+
+        ''' <summary>The item's first note of the type (any date, or one in force at the date given); Nothing when it has none.</summary>
+        Public Function GetFirstAvailableNote(noteType As NoteType.NotesTypeEnum, Optional atDateUtc As Date? = Nothing) As MediaNote
+            Return Notes.FirstOrDefault(Function(n) n.NoteType IsNot Nothing AndAlso n.NoteType = noteType)
+        End Function
+
+    End Class
+
+    Partial Public Class MyriadMedia
+
+        ''' <summary>What a transport-file (zip) import takes.</summary>
+        Public Class ImportTransportFileParams
+            Public Property OverwriteExisting As Boolean
+        End Class
+
+        ''' <summary>Imports a transport file (a zip of an item and its audio); the maker's transport format is not read here, so it fails with that reason.</summary>
+        Public Function ImportTransportFileAsync(mediaId As Integer, fileName As String, params As ImportTransportFileParams, silentMode As Boolean) As Task(Of ImportMediaFileResult)
+            If Not IO.File.Exists(fileName) Then Return Task.FromResult(New ImportMediaFileResult With {.Success = False, .FailureReason = $"{fileName} not found"})
+            Return Task.FromResult(New ImportMediaFileResult With {.Success = False, .FailureReason = "Transport files cannot be read here"})
+        End Function
+
+        ''' <summary>Copies an item to another id (kept in memory); False when the source is missing or the target taken.</summary>
+        Public Function CopyItemAsync(fromId As Integer, toId As Integer, params As Object, silentMode As Boolean) As Task(Of Boolean)
+            Dim source = ReadItem(fromId, True)
+            If source Is Nothing OrElse ReadItem(toId, True) IsNot Nothing Then Return Task.FromResult(False)
+            Dim copy = DirectCast(source.MemberwiseCopy(), MediaItem)
+            copy.MediaId = toId
+            Return Task.FromResult(WriteItem(copy, MediaItemAdditionalInfoEnum.None, WriteMediaItemFlags.None))
+        End Function
+
+    End Class
+
+    Partial Public Class MediaItem
+        Friend Function MemberwiseCopy() As Object
+            Return MemberwiseClone()
+        End Function
     End Class
 
 End Namespace

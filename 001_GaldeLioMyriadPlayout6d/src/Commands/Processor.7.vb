@@ -237,14 +237,14 @@ Partial Public Class Processor
                 ' itemNumber counts from 1, and the accepted range is 1 to the number of related
                 ' items. For example, with 5 related items, 3 is accepted and 6 or 0 is rejected.
                 Dim itemNumber As Integer = CInt(Val(parametersArray(2)))
-                If Not ModGeneral.IsInRange(itemNumber, 1, item.RelatedMediaItems.Count) Then
+                If Not IsInRange(itemNumber, 1, item.RelatedMediaItems.Count) Then
                     ExitMethod(MethodName, "failed, invalid itemNumber")
                     Return New PerformResult(PerformResult.ResultEnum.InvalidFailure, String.Format(MyriadPlayoutCore6.My.Resources.CommandResources.MediaItemNumberMustBeFrom1To0Text, item.RelatedMediaItems.Count))
                 End If
 
                 ' This check runs after the range check, so an item that is not a rotating list
                 ' can fail on itemNumber first.
-                If item.ContentType <> MediaItem.MediaContentTypeEnum.RotatingList Then
+                If item.ContentType <> MyriadDatabaseCore6.MediaItem.MediaContentTypeEnum.RotatingList Then
                     ExitMethod(MethodName, "failed, media item is not a rotating list")
                     Return New PerformResult(PerformResult.ResultEnum.InvalidFailure, MyriadPlayoutCore6.My.Resources.CommandResources.MediaItemNotRotatingListText)
                 End If

@@ -132,15 +132,15 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Function ResolveActualMediaToPlay(item As MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
+    Public Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
         Return ResolveActualMediaToPlay(item, Nothing, 0)
     End Function
 
-    Public Function ResolveActualMediaToPlay(item As MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
+    Public Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
         Return ResolveActualMediaToPlay(item, validForDateTimeUtc, 0)
     End Function
 
-    Public Function ResolveActualMediaToPlay(item As MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
+    Public Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
         Using New MethodReporter("ResolveActualMediaToPlay")
             Try
 

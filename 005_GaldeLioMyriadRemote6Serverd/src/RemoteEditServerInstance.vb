@@ -316,7 +316,7 @@ Public Class RemoteEditServerInstance
         End Try
     End Sub
 
-    Public Function ReadMediaItem(ByVal mediaId As Integer, Optional ByVal additionalInfo As MediaItemAdditionalInfoEnum = MediaItemAdditionalInfoEnum.None, Optional ByVal silentMode As Boolean = False, Optional ByVal useReadCache As Boolean = True) As MediaItem
+    Public Function ReadMediaItem(ByVal mediaId As Integer, Optional ByVal additionalInfo As MediaItemAdditionalInfoEnum = MediaItemAdditionalInfoEnum.None, Optional ByVal silentMode As Boolean = False, Optional ByVal useReadCache As Boolean = True) As MyriadMediaEngineCore6.MediaItem
         Dim mediaItem As MediaItem = Nothing
 
         Try
@@ -530,7 +530,7 @@ Public Class RemoteEditServerInstance
         End Try
     End Function
 
-    Public Async Function GetMediaItemSuggestedUniqueExternalReferenceAsync(item As MediaItem) As Task(Of String)
+    Public Async Function GetMediaItemSuggestedUniqueExternalReferenceAsync(item As MyriadMediaEngineCore6.MediaItem) As Task(Of String)
         Try
             Return Await Connection.MyriadDatabase.Media.GetSuggestedUniqueExternalReferenceAsync(item)
 

@@ -114,6 +114,7 @@ Namespace GaldeLio.MyriadRemote6.Core.News
         Function GetNewsCategoryIcons() As Task(Of ObjectResult(Of Dictionary(Of String, Byte())))
         Function GetNewsDatabaseCompatibilityLevel() As EnumResult(Of INewsSr.NewsDatabaseCompatibilityLevelEnum)
         Function GetNewNewsStory() As ObjectResult(Of Story)
+        Function GetTemplateInfoFromFile(file As String, defaultName As String, locationType As NewsTemplateLocationTypeEnum) As GaldeLio.MyriadNewsDatabaseCore6.Sources.SourceTemplateInfo
     End Interface
 
 End Namespace

@@ -359,6 +359,19 @@ Namespace Sources
     Public Class SourceTemplateInfo
         Public Property Title As String = ""
         Public Property Filename As String = ""
+        Public Property Location As NewsTemplateLocationTypeEnum
+        Public Property Name As String
+        Public Property TextSource As String
+        Public Property AudioSource As String
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(name As String, filename As String, location As NewsTemplateLocationTypeEnum)
+            Me.Name = name
+            Me.Filename = filename
+            Me.Location = location
+        End Sub
 
         Public Overrides Function ToString() As String
             Return Title

@@ -31,8 +31,9 @@ Namespace GaldeLio.Common6
             Output
             SourceOcp
             Internal_System
-            REM
+            [REM]
             RemoteEditServer
+            Comms
         End Enum
 
         Public Property SourceType As SourceTypeEnum

@@ -40,6 +40,14 @@ Namespace GaldeLio.Common6
         Dump
         Extra5
         ConsoleOnly
+        Downloaded
+        Enabled
+        Functions
+        Inner
+        Remote
+        RemoteEditing
+        SignalR
+        Standard
     End Enum
 
     Public Enum DebugIndent

@@ -19,6 +19,8 @@ Namespace GaldeLio.MyriadCore6
             MyriadPlayoutFull = 15
             VercastPlayout6 = 16
             None = 0
+            GaldeLioMyriadRemote6
+            MyriadRes
         End Enum
 
     End Class
@@ -76,6 +78,15 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             [Global]
             Station
             [System]
+            All
+            LogInvalidation
+            Media
+            MediaAction
+            MyriadNews
+            MyriadNewsTopic
+            NewsDatabase
+            NewsSourcesData
+            PlayoutLogItemChange
         End Enum
 
         Public Property Topic As TopicEnum
@@ -98,6 +109,7 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             Internal
             LogAppend
             TrackreportUrl
+            BackEndMessages
         End Enum
 
         Public Property Queue As QueueEnum

@@ -9,6 +9,9 @@ Namespace GaldeLio.MyriadCore6
         Yes = 1
         No = 2
         Missing = 2
+        FullStorageLocation = 3
+        LocalFile = 4
+        None = 0
     End Enum
 
     <Flags>

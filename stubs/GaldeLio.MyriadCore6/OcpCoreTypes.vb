@@ -16,6 +16,10 @@ Namespace GaldeLio.MyriadCore6
         NewsAudio = 41
         News = 42
         NewsStory = 43
+        MultiAttributeItem
+        PlaylistFolder
+        SequenceItem
+        Sweeper
     End Enum
 
 

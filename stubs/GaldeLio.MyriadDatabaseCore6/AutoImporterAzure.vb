@@ -138,6 +138,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
             StationAttributes
             StationConnections
             StationSettings
+            OCPStation
         End Enum
 
         Public Property SettingsType As SettingsTypeEnum

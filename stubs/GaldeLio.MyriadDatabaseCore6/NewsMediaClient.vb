@@ -19,6 +19,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             DefaultButRaiseEventsAndTouchMedia = 8
             NoSplitPlaybackReload = 1024
             SuppressOverwriteMessage = 2048
+            LevelsOnly = 4096
         End Enum
 
         Public Class ImportMediaFileParams
@@ -278,6 +279,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             AttType = 2
             AttGender = 3
             AttEra = 4
+            AutoPlay
+            PlayCount
         End Enum
     End Class
 

@@ -114,6 +114,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.News.Enums
         NewsEditor = 1
         RemoteServer = 2
         CaptureService = 3
+        RemoteEditServer
     End Enum
 
 End Namespace

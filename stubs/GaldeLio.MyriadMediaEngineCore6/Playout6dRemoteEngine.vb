@@ -181,6 +181,8 @@ Namespace GaldeLio.Multimedia6
         Success = 0
         AudioIsNotValid = 1
         Failed = 2
+        CompletedWithCancellation
+        OK
     End Enum
 
     ''' <summary>Where an audio file's peak (waveform) file lives: beside it, with the extension .pk.</summary>

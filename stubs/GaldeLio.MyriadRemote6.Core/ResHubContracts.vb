@@ -56,6 +56,19 @@ Namespace GaldeLio.MyriadRemote6.Core
         Class EnabledRESFeaturesInfo
             Public Property LogEditing As Boolean
             Public Property AiVoiceLinks As Boolean
+            Public Property AutoImporterAdministration As Boolean
+            Public Property IsCloudStation As Boolean
+            Public Property MaxUserCount As Integer
+            Public Property MediaManagement As Boolean
+            Public Property News As Boolean
+            Public Property NewsMaxConcurrentUsers As Integer
+            Public Property NewsUserMaxSessions As Integer
+            Public Property OCPAdministration As Boolean
+            Public Property RESAdministration As Boolean
+            Public Property ScheduleManagement As Boolean
+            Public Property StudioControl As Boolean
+            Public Property SystemAdministration As Boolean
+            Public Property UserManagement As Boolean
         End Class
 
     End Interface
@@ -68,6 +81,8 @@ Namespace GaldeLio.MyriadRemote6.Core
             Informational = 3
             Info = 4
             Medium = 5
+            Information
+            Warning
         End Enum
     End Class
 

@@ -39,7 +39,7 @@ Partial Public Class Application
 
         If params.Item.ContentType = MediaContentTypesEnum.Command Then
             If _CommandProcessor Is Nothing Then Return Debug.ExitMethod(0, "no command processor")
-            Dim Task As Task(Of PerformResult) = _CommandProcessor.PerformMediaItemCommandAsync(params.Item, , params.Item.MediaId)
+            Dim Task As Task(Of PerformResult) = _CommandProcessor.PerformMediaItemCommandAsync(params.Item, ProcessorBase.CommandSourceEnum.MediaItem, params.Item.MediaId)
             Await Task
             If Not silentMode Then
                 ' Completed, skipped-during-shutdown and Ignored are not reported; any other

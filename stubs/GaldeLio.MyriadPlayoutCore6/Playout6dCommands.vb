@@ -683,13 +683,35 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Return PerformCommand(If(item?.CommandText, ""), "", source, sourceReference)
         End Function
 
+        ''' <summary>The engine a processor's own PerformCommandAsync hands command texts to; made with the processor.</summary>
+        Protected _playoutEngine As New PlayoutCommandEngine(Me)
+
         ''' <summary>Runs a command text and gives its result.</summary>
         Public Overridable Function PerformCommandAsync(commandText As String, commandCaption As String, source As CommandSourceEnum, sourceReference As Integer) As Task(Of PerformResult)
             Return Task.Run(Function() New Executioner(Me).PerformCommandText(commandText))
         End Function
 
-        Public Overridable Function PerformMediaItemCommandAsync(item As MyriadMediaEngineCore6.MediaItem, Optional source As CommandSourceEnum = CommandSourceEnum.MediaItem, Optional sourceReference As Integer = 0) As Task(Of PerformResult)
+        Public Overridable Function PerformMediaItemCommandAsync(item As MyriadMediaEngineCore6.MediaItem, source As CommandSourceEnum, sourceReference As Integer) As Task(Of PerformResult)
             Return PerformCommandAsync(If(item?.CommandText, ""), "", source, sourceReference)
+        End Function
+
+    End Class
+
+    ''' <summary>Runs a command text (or a media item's command text) line by line through its processor's handlers, on the calling thread.</summary>
+    Public Class PlayoutCommandEngine
+
+        Public ReadOnly Property Processor As ProcessorBase
+
+        Public Sub New(processor As ProcessorBase)
+            _Processor = processor
+        End Sub
+
+        Public Function PerformCommand(commandText As String, commandCaption As String, source As ProcessorBase.CommandSourceEnum, sourceReference As Integer) As PerformResult
+            Return New Executioner(Processor).PerformCommandText(commandText)
+        End Function
+
+        Public Function PerformMediaItemCommand(item As MyriadMediaEngineCore6.MediaItem, source As ProcessorBase.CommandSourceEnum, sourceReference As Integer) As PerformResult
+            Return PerformCommand(If(item?.CommandText, ""), "", source, sourceReference)
         End Function
 
     End Class

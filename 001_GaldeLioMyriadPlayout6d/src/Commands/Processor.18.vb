@@ -1,3 +1,4 @@
+Imports GaldeLio.Common6.DebugScopes
 Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.Commands

@@ -12,7 +12,8 @@ Namespace My
         Friend ReadOnly Property Application() As Application
             <Global.System.Diagnostics.DebuggerHidden()>
             Get
-                Return CType(Global.System.Windows.Application.Current, Application)
+                ' Nothing (not a cast error) when the process's current WPF application is another one's.
+                Return TryCast(Global.System.Windows.Application.Current, Application)
             End Get
         End Property
 

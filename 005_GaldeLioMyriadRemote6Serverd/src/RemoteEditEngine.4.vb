@@ -64,7 +64,7 @@ Partial Public Class RemoteEditEngine
                             Try
                                 hubContext.Clients.Client(activeConnection.SessionId).DeathIsComing("")
 
-                                Dim cts As New Threading.CancellationTokenSource(5000)
+                                Dim cts As New System.Threading.CancellationTokenSource(5000)
 
                                 ' Any message from the client changes
                                 ' LastMessageReceivedDateTimeUtc away from the captured value and

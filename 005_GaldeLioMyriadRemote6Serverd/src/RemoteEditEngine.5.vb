@@ -38,7 +38,7 @@ Partial Public Class RemoteEditEngine
 
         ' SubDirs stays Nothing unless the staging folder checks as valid, and then the cleanup
         ' below is skipped.
-        If CheckDirectoryIsValid(RESSettings.StagingDirectory, True) = CheckDirectoryResultsEnum.Success Then SubDirs = My.Computer.FileSystem.GetDirectories(RESSettings.StagingDirectory, FileIO.SearchOption.SearchTopLevelOnly, "*")
+        If CheckDirectoryIsValid(RESSettings.StagingDirectory, True) = CheckDirectoryResultsEnum.Success Then SubDirs = My.Computer.FileSystem.GetDirectories(RESSettings.StagingDirectory, FileIO.SearchOption.SearchTopLevelOnly, "*").ToArray
 
         If SubDirs IsNot Nothing AndAlso SubDirs.Any Then
             'Clean up previous sessions

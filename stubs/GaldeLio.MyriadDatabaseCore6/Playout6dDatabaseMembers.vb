@@ -130,7 +130,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     ''' <summary>A user's preferences (the defaults: none are stored here).</summary>
-    Public Class UserPreferences
+    Partial Public Class UserPreferences
 
         Public Class PlayersPreferences
             Public Property PreventRunningMediaBeingClosed As Boolean

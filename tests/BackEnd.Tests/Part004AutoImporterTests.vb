@@ -203,6 +203,9 @@ Public Class Part004AutoImporterTests
         If apiKey IsNot Nothing Then request.Headers.Add(AuthorizeByApiKeyAttribute.ApiKeyHeaderName, apiKey)
         ' Web API shows a failure's details to local callers only; this caller is in the same process.
         request.Properties("MS_IsLocal") = New Lazy(Of Boolean)(Function() True)
+        ' A host starts each request anonymous; in memory the caller's thread principal (which other
+        ' code in this process may have set to the signed-in user) would carry over.
+        System.Threading.Thread.CurrentPrincipal = New System.Security.Principal.GenericPrincipal(New System.Security.Principal.GenericIdentity(""), Nothing)
         Return api.SendAsync(request, CancellationToken.None).Result
     End Function
 

@@ -1,4 +1,8 @@
 Imports System.IO
+Imports Xunit
+
+' The parts keep process-wide state (engines, API key lists, the WPF application), so test classes run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>Starts a part's program from the test output folder, as its users would, with a netsh
 ''' stand-in first on PATH that records each command it is handed.</summary>

@@ -10,10 +10,10 @@ Imports GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
 Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>Database-wide settings.</summary>
-    Public Class DatabaseSettings
+    Partial Public Class DatabaseSettings
 
         ''' <summary>Replication to a remote (cloud) system.</summary>
-        Public Class RemoteSettings
+        Partial Public Class RemoteSettings
             Public Property ConnectToRemotePlayout As Boolean
             Public Property StoreReplicationInformation As Boolean
         End Class

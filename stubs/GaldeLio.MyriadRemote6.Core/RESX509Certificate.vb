@@ -4,7 +4,7 @@ Imports System.Security.Cryptography.X509Certificates
 
 Namespace GaldeLio.MyriadRemote6.Core
 
-    Public NotInheritable Class RESX509Certificate
+    Partial Public NotInheritable Class RESX509Certificate
 
         Private Sub New()
         End Sub

@@ -7,7 +7,7 @@ Imports System.Collections.Concurrent
 Namespace Microsoft.AspNet.SignalR.Hubs
 
     ''' <summary>Who called a hub method.</summary>
-    Public Class HubCallerContext
+    Partial Public Class HubCallerContext
         Public Overridable ReadOnly Property ConnectionId As String
         Public Sub New(connectionId As String)
             Me.ConnectionId = connectionId

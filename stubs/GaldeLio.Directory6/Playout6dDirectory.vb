@@ -11,6 +11,7 @@ Namespace GaldeLio.Directory6
         Success = 2
         Failed = 3
         Complete = 4
+        ReportedOk = 5
     End Enum
 
     Public Enum EventTypeEnum

@@ -158,7 +158,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     End Class
 
-    Public Class SearchMediaParams
+    Partial Public Class SearchMediaParams
         Public Property AdvancedMode As Boolean
         Public Property ItemTitle As String = ""
         Public Property SearchItemTitle As Boolean

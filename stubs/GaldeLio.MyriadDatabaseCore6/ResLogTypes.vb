@@ -23,7 +23,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Class LogHoursChangedEventArgs
             Inherits EventArgs
+            ''' <summary>True when the change came in as a message from elsewhere.</summary>
+            Public Property IsReceivedMessage As Boolean
         End Class
+
+        Property StationId As Integer
+        ReadOnly Property IsBulkChangeActive As Boolean
 
         Class HourStartItem
         End Class
@@ -59,8 +64,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Event HoursChangedEvent(sender As ILog, e As ILog.LogHoursChangedEventArgs)
         Public Event HourStartTimesUpdated(sender As MyriadLog, e As HourStartTimesUpdatedEventArgs)
 
-        Public Property StationId As Integer
+        Public Property StationId As Integer Implements ILog.StationId
         Public Property MyriadDatabase As MyriadDatabase
+        ''' <summary>No bulk change is ever started on the stand-in log.</summary>
+        Public ReadOnly Property IsBulkChangeActive As Boolean Implements ILog.IsBulkChangeActive
 
     End Class
 

@@ -18,6 +18,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations
         Public Property MaxClockCount As Integer?
         Public Property MaxStationRulesCount As Integer?
         Public Property MyriadCloudSubscription As Integer
+        Public Property MaxUserCount As Integer
         Public Property PlayoutRemotePro As Boolean
         Public Property EnabledFeatures As EnablerCodeFeaturesFlags
 

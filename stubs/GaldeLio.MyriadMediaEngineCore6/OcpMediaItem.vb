@@ -46,7 +46,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Length As TimeSpan
     End Class
 
-    Public Class MediaImage
+    Partial Public Class MediaImage
         Public Property Location As String = ""
         Public Property MediumThumbnailLocation As String = ""
     End Class

@@ -272,7 +272,7 @@ Partial Public Class ConnectionSr
                     Return New BooleanResult(False, String.Format(My.Resources.PlayoutStringResources.NoPermissionsToEditTheMediaItemValueText, mediaId))
                 End If
 
-                Dim item As MediaItem = database.Media.ReadEntireItem(mediaId, True)
+                Dim item As MyriadMediaEngineCore6.MediaItem = database.Media.ReadEntireItem(mediaId, True)
                 Dim resultDetail = If(item Is Nothing, "nothing", item.ToString)
 
                 If item Is Nothing Then

@@ -213,7 +213,7 @@ Public Class RemoteEditServerInstance
     Public Function ReadMediaLocationLastModifiedUtc(ByVal mediaId As Integer) As Date
         Try
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadingMediaItemValueLastModifiedDateText, mediaId.ToInvariantString), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
-            Dim mediaItem As MediaItem = Connection.MyriadDatabase.Media.ReadItem(mediaId, 0, MediaItemAdditionalInfoEnum.None, False, True)
+            Dim mediaItem As MyriadMediaEngineCore6.MediaItem = Connection.MyriadDatabase.Media.ReadItem(mediaId, 0, MediaItemAdditionalInfoEnum.None, False, True)
             'NB: at present the only additional info retrieved for pre-Ultimo clients is total duration
             'We no longer need it, so can leave additional info as zero for sanitisation
 
@@ -317,7 +317,7 @@ Public Class RemoteEditServerInstance
     End Sub
 
     Public Function ReadMediaItem(ByVal mediaId As Integer, Optional ByVal additionalInfo As MediaItemAdditionalInfoEnum = MediaItemAdditionalInfoEnum.None, Optional ByVal silentMode As Boolean = False, Optional ByVal useReadCache As Boolean = True) As MyriadMediaEngineCore6.MediaItem
-        Dim mediaItem As MediaItem = Nothing
+        Dim mediaItem As MyriadMediaEngineCore6.MediaItem = Nothing
 
         Try
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadMediaItemValueText, mediaId.ToInvariantString), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)

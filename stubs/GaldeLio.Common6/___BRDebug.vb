@@ -38,6 +38,7 @@ Namespace GaldeLio.Common6
         Keyboard
         Connection
         Dump
+        WebApi
         Extra5
         ConsoleOnly
         Downloaded

@@ -9,6 +9,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Unknown
             Auto
             Standby
+            Inactive
         End Enum
 
     End Class

@@ -92,6 +92,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.IQae
         AutoRestart = 2
         ClosingStation = 3
         Automatic = 4
+        Api = 5
     End Enum
 
     ''' <summary>How an automation engine's mode is to change.</summary>

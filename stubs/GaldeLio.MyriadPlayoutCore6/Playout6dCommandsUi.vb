@@ -196,6 +196,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             InProgress = 2
             Completed = 3
             Cancelled = 4
+            Idle = 5
         End Enum
     End Class
 

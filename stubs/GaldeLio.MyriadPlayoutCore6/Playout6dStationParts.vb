@@ -85,6 +85,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Cue = 3
             GoButtonPressed = 4
             Automatic = 5
+            ApiRequest = 6
         End Enum
 
         ''' <summary>Telemetry has no service to go to here.</summary>

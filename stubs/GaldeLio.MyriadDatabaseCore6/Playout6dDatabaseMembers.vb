@@ -208,14 +208,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Nothing
         End Function
 
-        Public Function ReadHourStartItem(sequenceBase As Long, silentMode As Boolean) As LogItem
-            Return Nothing
-        End Function
-
-        Public Function ReadItemSequence(reference As Integer) As LogItemSequence
-            Return Nothing
-        End Function
-
     End Class
 
     Partial Public Class DbCoreShared

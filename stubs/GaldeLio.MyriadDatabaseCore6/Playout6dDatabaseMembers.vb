@@ -441,6 +441,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Station = 0
             User = 1
             [Shared] = 2
+            PersonalSets = 3
+            SharedSets = 4
+            NetworkSets = 5
         End Enum
     End Class
 

@@ -78,9 +78,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
     End Class
 
     ''' <summary>A favourites set: its items in order.</summary>
-    Public Class FavouritesSet
+    Partial Public Class FavouritesSet
         Public Property Name As String = ""
-        Public Property FavouritesList As New List(Of MyriadMediaEngineCore6.MediaItem)
+        Public Property FavouritesList As New List(Of FavouriteItemViewModel)
     End Class
 
     Partial Public Class FavouritesModel
@@ -96,7 +96,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         Private Function ItemAt(index As Integer) As MyriadMediaEngineCore6.MediaItem
             If CurrentSet Is Nothing OrElse index < 1 OrElse index > CurrentSet.FavouritesList.Count Then Return Nothing
-            Return CurrentSet.FavouritesList(index - 1)
+            Return CurrentSet.FavouritesList(index - 1).MediaItem
         End Function
 
         ''' <summary>Plays the set's item at the index (1-based) on a free player; Nothing when there is none.</summary>
@@ -145,9 +145,9 @@ End Namespace
 
 Namespace GaldeLio.MyriadPlayoutCore6
 
-    ''' <summary>The names of the favourites sets there are.</summary>
+    ''' <summary>The favourites sets there are: their titles and files.</summary>
     Public Class FavouritesSetList
-        Inherits List(Of String)
+        Public Property Items As New List(Of FavouritesSetListItem)
     End Class
 
     Partial Public Class QaeItems

@@ -1,0 +1,97 @@
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadPlayout6d.Connections.Api
+Imports GaldeLio.MyriadPlayoutCore6
+Imports Xunit
+
+''' <summary>
+''' Part 001's Web API controllers (log and automation engine) on station 1, whose log holds two
+''' items. The controllers find the station and the database through My.Application, so the
+''' daemon's Application lives in an application domain of its own (as in Part001OnAirTests).
+''' </summary>
+Public Class Part001ApiTests
+    Implements IDisposable
+
+    Private ReadOnly _Domain As AppDomain
+    Private ReadOnly _Host As Part001ApiHost
+
+    Public Sub New()
+        _Domain = AppDomain.CreateDomain("part001-api-" & Guid.NewGuid.ToString("N"), Nothing,
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+        _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part001ApiHost).Assembly.FullName, GetType(Part001ApiHost).FullName), Part001ApiHost)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(_Domain)
+    End Sub
+
+    <Fact>
+    Public Sub MediaItemInsertedAtAPositionIsReadBackInItsPlace()
+        Assert.Equal("True|", _Host.InsertMediaItem(positionIndex:=1, mediaId:=7))
+
+        Assert.Equal("5,7,6", _Host.ReadItemsMediaIds())
+    End Sub
+
+    <Fact>
+    Public Sub LogRequestsForBadHoursPositionsAndItemsAreRefused()
+        Assert.StartsWith("False|", _Host.InsertMediaItem(positionIndex:=5, mediaId:=7))
+        Assert.Equal("5,6", _Host.ReadItemsMediaIds())
+        Assert.StartsWith("False|Invalid", _Host.InsertMediaItem(positionIndex:=0, mediaId:=7, logHourSequence:=0))
+        ' A reference no log item has is not found (its sequence base reads 0).
+        Assert.Equal("False|" & GaldeLio.MyriadDatabaseCore6.My.Resources.DatabaseResources.ItemNotFoundText, _Host.SetChainTypeOfUnknownItem())
+    End Sub
+
+    <Fact>
+    Public Sub QaeModeChangedIsReadBackAndAStationNotOpenHasNone()
+        Assert.Equal("Auto", _Host.ChangeAndReadMode(1, DbCoreShared.QaeModeEnum.Auto))
+
+        Assert.Equal("Inactive|" & GaldeLio.MyriadDatabaseCore6.My.Resources.DatabaseResources.StationNotFoundText, _Host.ReadMode(2))
+    End Sub
+
+End Class
+
+''' <summary>The daemon's Application with station 1 open (log with items 5 and 6 in one hour, automation engine).</summary>
+Public Class Part001ApiHost
+    Inherits MarshalByRefObject
+
+    Public Const Hour As Integer = 2026121410
+
+    Public Sub New()
+        Dim app As New GaldeLio.MyriadPlayout6d.Application()
+        Dim database As New MyriadDatabase
+        ' The daemon sets its database when it opens it at start; here it is set as that start would.
+        GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("MyriadDatabase").SetValue(app, database)
+        Dim log = database.GetSharedPlayoutLog(1, True)
+        log.WriteNewItem(New LogItem With {.MediaId = 5, .ItemSequence = New LogItemSequence(Hour, 100)}, True)
+        log.WriteNewItem(New LogItem With {.MediaId = 6, .ItemSequence = New LogItemSequence(Hour, 200)}, True)
+        Dim station As New ActiveStationInfo(database, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
+            .OnAir = New OnAirControl, .MyriadLog = log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
+        app.ActiveStations.Add(1, station)
+    End Sub
+
+    Public Function InsertMediaItem(positionIndex As Integer, mediaId As Integer, Optional logHourSequence As Integer = Hour) As String
+        Dim result = New LogController().InsertMediaItem(1, logHourSequence, positionIndex, mediaId)
+        Return $"{result.Result}|{result.ErrorMessage}"
+    End Function
+
+    Public Function ReadItemsMediaIds() As String
+        Dim result = New LogController().ReadItems(1, Hour, Hour, LogItemAdditionalInfoEnum.None)
+        Return String.Join(",", result.Result.Select(Function(i) i.MediaId))
+    End Function
+
+    Public Function SetChainTypeOfUnknownItem() As String
+        Dim result = New LogController().SetItemChainType(1, 999, LogItemChainTypeEnum.Segue).GetAwaiter().GetResult()
+        Return $"{result.Result}|{result.ErrorMessage}"
+    End Function
+
+    Public Function ChangeAndReadMode(stationId As Integer, mode As DbCoreShared.QaeModeEnum) As String
+        Dim changed = New QaeController().ChangeMode(stationId, mode).GetAwaiter().GetResult()
+        If Not changed.Result Then Return $"not changed: {changed.ErrorMessage}"
+        Return New QaeController().GetMode(stationId).Result.ToString()
+    End Function
+
+    Public Function ReadMode(stationId As Integer) As String
+        Dim result = New QaeController().GetMode(stationId)
+        Return $"{result.Result}|{result.ErrorMessage}"
+    End Function
+
+End Class

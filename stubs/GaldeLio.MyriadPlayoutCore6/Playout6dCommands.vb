@@ -420,7 +420,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
     ''' handler of its object. The handlers are the processor's own; those it does not override
     ''' answer UnsupportedCommand.
     ''' </summary>
-    Public MustInherit Class ProcessorBase
+    Partial Public MustInherit Class ProcessorBase
         Implements INotifyPropertyChanged
 
         Public Enum CommandSourceEnum

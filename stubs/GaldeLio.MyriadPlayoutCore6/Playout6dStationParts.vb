@@ -521,7 +521,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
     End Class
 
     ''' <summary>A station's connection to a BR Encoder service (not reachable here: it never connects).</summary>
-    Public Class BREncoder1ServiceConnection
+    Partial Public Class BREncoder1ServiceConnection
         Inherits MyriadConnectionBase
 
         Public Sub New(stationId As Integer)

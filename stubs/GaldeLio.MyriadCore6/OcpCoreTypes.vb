@@ -20,6 +20,7 @@ Namespace GaldeLio.MyriadCore6
         PlaylistFolder
         SequenceItem
         Sweeper
+        AiVoiceLink
     End Enum
 
 

@@ -73,10 +73,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class StationSettings
 
         ''' <summary>A station's AI voice-link settings.</summary>
-        Public Class AiVoiceLinkSettingsClass
+        Partial Public Class AiVoiceLinkSettingsClass
             Public Enum VoiceSourceEnum
                 None
                 ElevenLabs
+                Azure
+                local
             End Enum
             Public Property VoiceSource As VoiceSourceEnum
         End Class

@@ -98,10 +98,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
         Public Sub New()
         End Sub
 
-        Public Sub New(result As ResultEnum, Optional resultMessage As String = "", Optional returnValue As Object = Nothing)
+        ''' <summary>A result; objectResult is the value it returns (ReturnValue).</summary>
+        Public Sub New(result As ResultEnum, Optional resultMessage As String = "", Optional objectResult As Object = Nothing)
             Me.Result = result
             Me.ResultMessage = If(resultMessage, "")
-            Me.ReturnValue = returnValue
+            Me.ReturnValue = objectResult
         End Sub
 
         Public Sub New(success As Boolean, Optional resultMessage As String = "", Optional returnValue As Object = Nothing)

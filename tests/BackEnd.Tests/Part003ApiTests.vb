@@ -80,14 +80,7 @@ Public Class Part003ApiHost
         _App.MyriadDatabase.OpenDatabaseAsync("Part003-" & Guid.NewGuid.ToString("N"), "Data Source=(local)", New GaldeLio.MyriadDatabaseCore6.OpenDatabaseParams(True, True)).Wait()
         OcpEngine.Current.OCPStations.Add(Part003OutputsTests.StationPlaying("Blue Monday", "New Order"))
 
-        Dim partAssembly = GetType(OcpEngine).Assembly
-        Dim startupType = partAssembly.GetType("GaldeLio.MyriadOCP6d.Connections.StartupWebApp", True)
-        Dim builder As New CapturingAppBuilder
-        builder.Properties(Microsoft.Owin.Hosting.WebApp.StartupAssemblyKey) = partAssembly
-        startupType.GetMethod("Configuration").Invoke(Activator.CreateInstance(startupType, nonPublic:=True), {builder})
-        ' Controllers are looked for in the part's own assembly only.
-        DirectCast(builder.Server, HttpServer).Configuration.Services.Replace(GetType(IAssembliesResolver), New PartAssemblyResolver(partAssembly))
-        _Api = New HttpMessageInvoker(builder.Server, True)
+        _Api = InMemoryApi.Create(GetType(OcpEngine).Assembly, "GaldeLio.MyriadOCP6d.Connections.StartupWebApp")
     End Sub
 
     Public ReadOnly Property DatabaseStillOpen As Boolean
@@ -111,33 +104,5 @@ Public Class Part003ApiHost
         Dim response = _Api.SendAsync(request, CancellationToken.None).Result
         Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
     End Function
-
-    Private Class CapturingAppBuilder
-        Implements IAppBuilder
-
-        Public ReadOnly Property Properties As IDictionary(Of String, Object) = New Dictionary(Of String, Object) Implements IAppBuilder.Properties
-        Public Property Server As HttpMessageHandler
-
-        Public Function Use(middleware As Object, ParamArray args() As Object) As IAppBuilder Implements IAppBuilder.Use
-            If Server Is Nothing AndAlso TypeOf middleware Is HttpMessageHandler Then Server = DirectCast(middleware, HttpMessageHandler)
-            Return Me
-        End Function
-
-    End Class
-
-    Private Class PartAssemblyResolver
-        Implements IAssembliesResolver
-
-        Private ReadOnly _Assembly As Assembly
-
-        Public Sub New(partAssembly As Assembly)
-            _Assembly = partAssembly
-        End Sub
-
-        Public Function GetAssemblies() As ICollection(Of Assembly) Implements IAssembliesResolver.GetAssemblies
-            Return {_Assembly}
-        End Function
-
-    End Class
 
 End Class

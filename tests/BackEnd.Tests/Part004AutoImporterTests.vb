@@ -156,47 +156,10 @@ Public Class Part004AutoImporterTests
         Assert.False(AutoImportEngine.Current.LoadSettingsAsync(True).Result)
     End Sub
 
-    ''' <summary>An OWIN builder that keeps the Web API server the part's StartupWebApp puts into its pipeline.</summary>
-    Private Class CapturingAppBuilder
-        Implements IAppBuilder
-
-        Public ReadOnly Property Properties As IDictionary(Of String, Object) = New Dictionary(Of String, Object) Implements IAppBuilder.Properties
-        Public Property Server As HttpMessageHandler
-
-        Public Function Use(middleware As Object, ParamArray args() As Object) As IAppBuilder Implements IAppBuilder.Use
-            If Server Is Nothing AndAlso TypeOf middleware Is HttpMessageHandler Then Server = DirectCast(middleware, HttpMessageHandler)
-            Return Me
-        End Function
-
-    End Class
-
     ''' <summary>The part's Web API, configured by its own StartupWebApp and served in memory.</summary>
     Private Shared Function PartApi() As HttpMessageInvoker
-        Dim partAssembly = GetType(AutoImportEngine).Assembly
-        Dim startupType = partAssembly.GetType("GaldeLio.MyriadAutoImporter6d.Connections.StartupWebApp", True)
-        Dim builder As New CapturingAppBuilder
-        builder.Properties(Microsoft.Owin.Hosting.WebApp.StartupAssemblyKey) = partAssembly
-        startupType.GetMethod("Configuration").Invoke(Activator.CreateInstance(startupType, nonPublic:=True), {builder})
-        ' The controllers are looked for in the part's own assembly only: the assemblies it references
-        ' hold WPF window helpers, whose types cannot load here.
-        DirectCast(builder.Server, HttpServer).Configuration.Services.Replace(GetType(IAssembliesResolver), New PartAssemblyResolver(partAssembly))
-        Return New HttpMessageInvoker(builder.Server, True)
+        Return InMemoryApi.Create(GetType(AutoImportEngine).Assembly, "GaldeLio.MyriadAutoImporter6d.Connections.StartupWebApp")
     End Function
-
-    Private Class PartAssemblyResolver
-        Implements IAssembliesResolver
-
-        Private ReadOnly _Assembly As Assembly
-
-        Public Sub New(partAssembly As Assembly)
-            _Assembly = partAssembly
-        End Sub
-
-        Public Function GetAssemblies() As ICollection(Of Assembly) Implements IAssembliesResolver.GetAssemblies
-            Return {_Assembly}
-        End Function
-
-    End Class
 
     Private Shared Function Send(api As HttpMessageInvoker, method As HttpMethod, pathAndQuery As String, Optional apiKey As String = WriteKey) As HttpResponseMessage
         Dim request As New HttpRequestMessage(method, "http://localhost:9180/api/" & pathAndQuery)

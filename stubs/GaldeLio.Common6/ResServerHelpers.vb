@@ -32,15 +32,7 @@ Namespace GaldeLio.Common6
 
         ''' <summary>The string value, or <paramref name="defaultValue"/> when the key or value is missing.</summary>
         Public Shared Function ReadString(hive As HiveConstants, keyName As String, valueName As String, defaultValue As String) As String
-            Try
-                Dim root As RegistryKey = If(hive = HiveConstants.HKEY_LOCAL_MACHINE, Registry.LocalMachine, Registry.CurrentUser)
-                Using key = root.OpenSubKey(keyName, False)
-                    Dim value = key?.GetValue(valueName)
-                    If TypeOf value Is String Then Return CStr(value)
-                End Using
-            Catch ex As Exception
-            End Try
-            Return defaultValue
+            Return ReadValue(hive, keyName, valueName, defaultValue)
         End Function
 
     End Class

@@ -20,11 +20,16 @@ Namespace GaldeLio.Common6
 
         ''' <summary>The DWORD value, or <paramref name="defaultValue"/> when the key or value is missing.</summary>
         Public Shared Function ReadDWord(hive As HiveConstants, keyName As String, valueName As String, defaultValue As Integer) As Integer
+            Return ReadValue(hive, keyName, valueName, defaultValue)
+        End Function
+
+        ''' <summary>The value when it is of type T, or <paramref name="defaultValue"/> when the key or value is missing.</summary>
+        Private Shared Function ReadValue(Of T)(hive As HiveConstants, keyName As String, valueName As String, defaultValue As T) As T
             Try
                 Dim root As RegistryKey = If(hive = HiveConstants.HKEY_LOCAL_MACHINE, Registry.LocalMachine, Registry.CurrentUser)
                 Using key = root.OpenSubKey(keyName, False)
                     Dim value = key?.GetValue(valueName)
-                    If TypeOf value Is Integer Then Return CInt(value)
+                    If TypeOf value Is T Then Return DirectCast(value, T)
                 End Using
             Catch ex As Exception
             End Try

@@ -47,7 +47,7 @@ Namespace GaldeLio.MyriadCore6.Ocp
         Xml = 2
         XmlString = 2
         JsonEncode = 3
-        JavaScriptString = 4
+        JavaScriptString = 3
     End Enum
 
 End Namespace

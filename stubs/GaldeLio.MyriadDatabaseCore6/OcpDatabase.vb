@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' log item, media lookups, station and database members that part 003 (the now-playing outputs daemon)
-' reads. Log items are plain data whose XML form carries their plain fields (so a copy made through
+' reads. Log items are plain data whose XML form carries all their fields (so a copy made through
 ' SetXml reads the same values back); the database keeps what is written in memory and reads it
 ' back, and what nothing wrote reads as empty (no SQL Server runs here).
 Imports System.Xml.Linq
@@ -88,33 +88,24 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ChainType.ToString
         End Function
 
-        ''' <summary>The item's plain fields as XML.</summary>
+        ''' <summary>The item as XML: each plain field (an element named after it), its artists, notes, information values and media item.</summary>
         Public Function Xml() As XElement
-            Dim el As New XElement("logItem",
-                                   New XElement("reference", Reference),
-                                   New XElement("mediaId", MediaId),
-                                   New XElement("itemTitle", If(ItemTitle, "")),
-                                   New XElement("itemType", CInt(ItemType)),
-                                   New XElement("length", EffectiveMainLength.Ticks),
-                                   New XElement("startUtc", EstimatedStartDateTimeUtc.Ticks),
-                                   New XElement("endUtc", EstimatedEndUtc.Ticks))
-            For Each artist In Artists
-                el.Add(New XElement("artist", New XAttribute("id", artist.ArtistId), artist.ArtistName))
-            Next
+            Dim el As New XElement("logItem", PlainXml.ToElements(Me, GetType(LogItem)))
+            el.Add(Artists.Select(Function(artist) New XElement("artist", PlainXml.ToElements(artist, artist.GetType))))
+            el.Add(Notes.Select(Function(note) New XElement("note", PlainXml.ToElements(note, note.GetType))))
+            el.Add(InformationStrings.Select(Function(text) New XElement("informationString", text)))
+            el.Add(InformationValues.Select(Function(value) New XElement("informationValue", value)))
             If MediaItem IsNot Nothing Then el.Add(MediaItem.Xml())
             Return el
         End Function
 
         Public Function SetXml(el As XElement) As Boolean
             If el Is Nothing Then Return False
-            Reference = CInt(If(el.Element("reference")?.Value, "0"))
-            MediaId = CInt(If(el.Element("mediaId")?.Value, "0"))
-            ItemTitle = If(el.Element("itemTitle")?.Value, "")
-            ItemType = CType(CInt(If(el.Element("itemType")?.Value, "0")), MyriadItemTypes)
-            EffectiveMainLength = TimeSpan.FromTicks(CLng(If(el.Element("length")?.Value, "0")))
-            EstimatedStartDateTimeUtc = New Date(CLng(If(el.Element("startUtc")?.Value, "0")), DateTimeKind.Utc)
-            EstimatedEndUtc = New Date(CLng(If(el.Element("endUtc")?.Value, "0")), DateTimeKind.Utc)
-            Artists = el.Elements("artist").Select(Function(a) New MyriadMediaEngineCore6.ArtistInfo With {.ArtistId = CInt(a.Attribute("id").Value), .ArtistName = a.Value}).ToList
+            PlainXml.SetFromElements(Me, GetType(LogItem), el)
+            Artists = el.Elements("artist").Select(Function(a) PlainXml.SetFromElements(New MyriadMediaEngineCore6.ArtistInfo, GetType(MyriadMediaEngineCore6.ArtistInfo), a)).ToList
+            Notes = el.Elements("note").Select(Function(n) PlainXml.SetFromElements(New MyriadMediaEngineCore6.MediaItemNote, GetType(MyriadMediaEngineCore6.MediaItemNote), n)).ToList
+            InformationStrings = el.Elements("informationString").Select(Function(i) i.Value).ToList
+            InformationValues = el.Elements("informationValue").Select(Function(i) CInt(i)).ToList
             Dim mediaEl = el.Element("mediaItem")
             If mediaEl IsNot Nothing Then
                 MediaItem = New MyriadMediaEngineCore6.MediaItem
@@ -253,6 +244,50 @@ Namespace GaldeLio.MyriadDatabaseCore6
         <Runtime.CompilerServices.Extension>
         Public Function IsTrainingStation(station As StationInfo) As Boolean
             Return False
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>
+    ''' A class's plain values (text, numbers, flags, enums, dates, lengths) as child elements named after its settable
+    ''' properties, and back: log items copied through their XML, output settings read from a row's settings XML.
+    ''' </summary>
+    Friend Module PlainXml
+
+        Private Function PlainProperties(type As Type) As IEnumerable(Of Reflection.PropertyInfo)
+            Return type.GetProperties.Where(Function(p) p.CanRead AndAlso p.CanWrite AndAlso p.GetIndexParameters.Length = 0 AndAlso IsPlain(If(Nullable.GetUnderlyingType(p.PropertyType), p.PropertyType)))
+        End Function
+
+        Private Function IsPlain(type As Type) As Boolean
+            Return type.IsPrimitive OrElse type.IsEnum OrElse type Is GetType(String) OrElse type Is GetType(Date) OrElse type Is GetType(TimeSpan) OrElse type Is GetType(Decimal)
+        End Function
+
+        ''' <summary>One element a set property; those holding Nothing are left out.</summary>
+        Friend Function ToElements(source As Object, type As Type) As IEnumerable(Of XElement)
+            Return From p In PlainProperties(type) Let value = p.GetValue(source) Where value IsNot Nothing
+                   Select New XElement(p.Name, If(TypeOf value Is Date, System.Xml.XmlConvert.ToString(CDate(value), System.Xml.XmlDateTimeSerializationMode.RoundtripKind),
+                                                  If(TypeOf value Is IFormattable, DirectCast(value, IFormattable).ToString(Nothing, Globalization.CultureInfo.InvariantCulture), value.ToString)))
+        End Function
+
+        ''' <summary>Sets each plain property from the child element of its name (case aside); properties with no element keep their values.</summary>
+        Friend Function SetFromElements(Of T)(target As T, type As Type, el As XElement) As T
+            For Each p In PlainProperties(type)
+                Dim valueEl = el.Elements.FirstOrDefault(Function(e) e.Name.LocalName.Equals(p.Name, StringComparison.OrdinalIgnoreCase))
+                If valueEl IsNot Nothing Then p.SetValue(target, ToValue(valueEl.Value.Trim, If(Nullable.GetUnderlyingType(p.PropertyType), p.PropertyType)))
+            Next
+            Return target
+        End Function
+
+        Private Function ToValue(text As String, type As Type) As Object
+            If type.IsEnum Then Return [Enum].Parse(type, text, True)
+            If type Is GetType(Date) Then Return System.Xml.XmlConvert.ToDateTime(text, System.Xml.XmlDateTimeSerializationMode.RoundtripKind)
+            If type Is GetType(TimeSpan) Then Return TimeSpan.Parse(text, Globalization.CultureInfo.InvariantCulture)
+            If type Is GetType(Boolean) Then Return text = "1" OrElse text.Equals("true", StringComparison.OrdinalIgnoreCase)
+            Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)
         End Function
 
     End Module

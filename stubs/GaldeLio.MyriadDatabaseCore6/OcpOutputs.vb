@@ -101,7 +101,21 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP
 
         Public Property StationId As Integer
         Public Property StationReference As String = ""
-        Public Property IsEnabled As Boolean = True
+
+        Private _IsEnabled As Boolean = True
+
+        ''' <summary>Whether the station's outputs update; a change is raised through PropertyChanged (the station watches it).</summary>
+        Public Property IsEnabled As Boolean
+            Get
+                Return _IsEnabled
+            End Get
+            Set(value As Boolean)
+                If _IsEnabled = value Then Return
+                _IsEnabled = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsEnabled)))
+            End Set
+        End Property
+
         Public Property InstantUpdateIsEnabled As Boolean
         Public Property UpdateInterval As TimeSpan = TimeSpan.FromSeconds(5)
         Public Property LoggingPath As String = ""
@@ -188,9 +202,15 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP
             Return Convert.ToBase64String(IO.File.ReadAllBytes(fileName))
         End Function
 
-        ''' <summary>Output settings from an [OcpOutputs] row: the row's XML settings read into the settings class of the type.</summary>
+        ''' <summary>
+        ''' Output settings from an [OcpOutputs] row: the settings class of the type, each setting read from the element of
+        ''' its name (case aside) in the row's [Settings] XML; a row without settings gives the defaults.
+        ''' </summary>
         Public Shared Function GetOutputSettingsFromDataReader(reader As IDataRecord, outputType As OutputTypeEnum) As OcpOutputSettingsBase
-            Return CreateSettings(outputType)
+            Dim settings = CreateSettings(outputType)
+            Dim xmlText = TryCast(reader("Settings"), String)
+            If settings Is Nothing OrElse String.IsNullOrWhiteSpace(xmlText) Then Return settings
+            Return PlainXml.SetFromElements(settings, settings.GetType, XElement.Parse(xmlText))
         End Function
 
         Public Shared Function CreateSettingsFromFile(outputType As OutputTypeEnum, file As cINIFile, Optional silentMode As Boolean = True) As OcpOutputSettingsBase

@@ -40,6 +40,8 @@ Public Class Part003ApiTests
         Dim item = JObject.Parse(answer.Substring(4))
         Assert.Equal("Blue Monday", item.Value(Of String)("ItemTitle"))
         Assert.Equal("New Order", item("Artists")(0).ToString)
+        Assert.Equal(CStr(CInt(GaldeLio.MyriadCore6.MyriadItemTypes.Song)), item.Value(Of String)("ItemType"))
+        Assert.Equal("New Order", item.Value(Of String)("ArtistNames"))
     End Sub
 
     <Fact>

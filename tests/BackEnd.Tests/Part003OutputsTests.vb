@@ -25,7 +25,7 @@ Public Class Part003OutputsTests
         Dim station As New OCPStation(Nothing, 1, proMode) With {
             .StationInfo = New StationInfo With {.StationId = 1, .StationName = "Test FM"},
             .Settings = New OCPStationSettings With {.StationId = 1, .StationReference = "StationId1"}}
-        Dim played As New LogItem With {.Reference = 11, .MediaId = 501, .ItemTitle = title, .ItemType = itemType,
+        Dim played As New LogItem With {.Reference = 11, .MediaId = 501, .ItemTitle = title, .ItemType = itemType, .EffectiveItemType = itemType, .ItemSubTitle = artist,
                                         .Artists = New List(Of ArtistInfo) From {New ArtistInfo With {.ArtistId = 9, .ArtistName = artist}}}
         station.SetNowPlaying(New List(Of OcpLogItem) From {New OcpLogItem(played)})
         Return station
@@ -62,14 +62,33 @@ Public Class Part003OutputsTests
 
     <Fact>
     Public Sub HttpOutputSendsTheItemToTheServer()
+        Dim received = SendThroughHttpOutput("Teardrop", "Massive Attack", Sub(settings) settings.SimpleTextFormat = "?t=<OCP_NOW_ITEMTITLE>&a=<OCP_NOW_ARTISTNAMES>")
+
+        Assert.Equal("/np?t=Teardrop&a=Massive Attack", WebUtility.UrlDecode(received.PathAndQuery))
+    End Sub
+
+    <Fact>
+    Public Sub HttpOutputPostsATitleWithAQuoteAsValidJson()
+        Dim received = SendThroughHttpOutput("Say ""Hi""", "Ghost", Sub(settings)
+                                                                      settings.Method = HttpOutputSettings.HttpRequestTypeEnum.POST
+                                                                      settings.SimpleTextFormat = "{""title"":""<OCP_NOW_ITEMTITLE>""}"
+                                                                  End Sub)
+
+        Assert.Equal("Say ""Hi""", Newtonsoft.Json.Linq.JObject.Parse(received.Body).Value(Of String)("title"))
+    End Sub
+
+    ''' <summary>The one request an HTTP output (to /np on a server on 127.0.0.1, set up as given) sends for the station playing the song.</summary>
+    Private Shared Function SendThroughHttpOutput(title As String, artist As String, configure As Action(Of HttpOutputSettings)) As (PathAndQuery As String, Body As String)
         Dim port = FreePort()
-        Dim received As String = Nothing
+        Dim received As (PathAndQuery As String, Body As String) = Nothing
         Using listener As New HttpListener()
             listener.Prefixes.Add($"http://127.0.0.1:{port}/")
             listener.Start()
             Dim serve = Task.Run(Sub()
                                      Dim context = listener.GetContext()
-                                     received = context.Request.Url.PathAndQuery
+                                     Using reader As New StreamReader(context.Request.InputStream)
+                                         received = (context.Request.Url.PathAndQuery, reader.ReadToEnd())
+                                     End Using
                                      context.Response.StatusCode = 200
                                      context.Response.Close()
                                  End Sub)
@@ -78,17 +97,16 @@ Public Class Part003OutputsTests
             output.Settings.Host = "127.0.0.1"
             output.Settings.Port = port
             output.Settings.Url = "/np"
-            output.Settings.SimpleTextFormat = "?t=<OCP_NOW_ITEMTITLE>&a=<OCP_NOW_ARTISTNAMES>"
-            Dim station = StationPlaying("Teardrop", "Massive Attack")
+            configure(output.Settings)
+            Dim station = StationPlaying(title, artist)
             output.Station = station
             station.AddOutput(output)
 
             output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
             Assert.True(serve.Wait(TimeSpan.FromSeconds(10)), "no request reached the server")
         End Using
-
-        Assert.Equal("/np?t=Teardrop&a=Massive Attack", WebUtility.UrlDecode(received))
-    End Sub
+        Return received
+    End Function
 
     <Fact>
     Public Sub TagConditionsChooseTheTextByItemType()
@@ -115,6 +133,30 @@ Public Class Part003OutputsTests
             proStation.AddOutput(dab)
         Next
         Assert.Equal(2, proStation.Outputs.Count)
+    End Sub
+
+    <Fact>
+    Public Sub TheArqivaDabOutputWithoutSendingCodeReportsThatNothingWasSent()
+        Dim station = StationPlaying("Heroes", "David Bowie", proMode:=True)
+        Dim output As New ArqivaDABOutput() With {.Station = station}
+        station.AddOutput(output)
+
+        output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+
+        Assert.Equal(UpdateStatusEnum.Failed, output.Status)
+    End Sub
+
+    <Fact>
+    Public Sub SwitchingTheStationOffReachesTheStationAndMarksItForAnUpdateCheck()
+        Dim station = StationPlaying("Heroes", "David Bowie")
+        Dim changed As New List(Of String)
+        AddHandler station.SettingsPropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+        Dim before = Date.UtcNow
+
+        station.Settings.IsEnabled = False
+
+        Assert.Contains(NameOf(OCPStationSettings.IsEnabled), changed)
+        Assert.True(station.LastUpdateReceivedUtc >= before, "the station's update time was not reset")
     End Sub
 
     Friend Shared Function FreePort() As Integer

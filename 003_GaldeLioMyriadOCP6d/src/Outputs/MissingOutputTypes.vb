@@ -16,7 +16,7 @@ Namespace Outputs
 
     ''' <summary>
     ''' An Arqiva DAB output, created for ArqivaDAB rows and settings. Its sending code is not in
-    ''' the repo, so it holds its settings and sends nothing (the base update does no work).
+    ''' the repo, so it holds its settings, sends nothing and fails each update saying so.
     ''' </summary>
     Public Class ArqivaDABOutput
         Inherits OcpOutputBase
@@ -39,6 +39,10 @@ Namespace Outputs
                 Return OutputTypeEnum.ArqivaDAB
             End Get
         End Property
+
+        Protected Overrides Function DoUpdateOutputWorkAsync(updateMode As ForceUpdateModeEnum, ct As Threading.CancellationToken) As Task
+            Return Task.FromException(New Exception("Nothing was sent: this build has no Arqiva DAB sending code."))
+        End Function
 
     End Class
 

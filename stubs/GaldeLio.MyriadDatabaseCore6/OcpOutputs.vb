@@ -246,6 +246,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP.Outputs
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
+        ''' <summary>Raises PropertyChanged for a setting that an output watches.</summary>
+        Protected Sub OnPropertyChanged(propertyName As String)
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
+        End Sub
+
         Public Property Name As String = ""
         Public Property BaseOutputType As OutputTypeEnum
         Public Property OutputTypeReference As String = ""
@@ -403,8 +408,32 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP.Outputs
     Public Class GaldeLioOutputSettings
         Inherits OcpOutputSettingsBase
         Public Property Url As String = ""
-        Public Property APIKey As String = ""
-        Public Property BRStationName As String = ""
+        Private _APIKey As String = ""
+        Private _BRStationName As String = ""
+
+        ''' <summary>The output watches the key (it looks the station name up) and the name (its destination text).</summary>
+        Public Property APIKey As String
+            Get
+                Return _APIKey
+            End Get
+            Set(value As String)
+                If _APIKey = value Then Return
+                _APIKey = value
+                OnPropertyChanged(NameOf(APIKey))
+            End Set
+        End Property
+
+        Public Property BRStationName As String
+            Get
+                Return _BRStationName
+            End Get
+            Set(value As String)
+                If _BRStationName = value Then Return
+                _BRStationName = value
+                OnPropertyChanged(NameOf(BRStationName))
+            End Set
+        End Property
+
         Public Property RemoveArtistTitleChevrons As Boolean
         Public Property UploadImages As Boolean
         Public Property UseSendDelay As Boolean

@@ -25,7 +25,7 @@ Partial Public Class NewsDatabase
 
 #Region "Story methods"
 
-    Public Async Function WriteStoryAsync(story As Story, updateMediaItems As Boolean) As Task(Of IntegerResult)
+    Public Async Function WriteStoryAsync(story As Story, updateMediaItems As Boolean) As Task(Of IntegerResult) Implements INewsDatabase.WriteStoryAsync
 
         ___BRDebug.EnterMethod()
 

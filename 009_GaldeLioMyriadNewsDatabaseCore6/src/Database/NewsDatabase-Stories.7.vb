@@ -19,7 +19,7 @@ Partial Public Class NewsDatabase
     ''' The file on disk is named "{storyReference}-{filename}", e.g. reference 42 and "photo.jpg"
     ''' give "42-photo.jpg".
     ''' </summary>
-    Public Async Function DeleteStoryImageAttachmentAsync(storyReference As Integer, filename As String) As Task(Of BooleanResult)
+    Public Async Function DeleteStoryImageAttachmentAsync(storyReference As Integer, filename As String) As Task(Of BooleanResult) Implements INewsDatabase.DeleteStoryImageAttachmentAsync
         If storyReference <= 0 Then
             Return New BooleanResult(False, New ArgumentException("storyReference"))
         ElseIf String.IsNullOrWhiteSpace(filename) Then

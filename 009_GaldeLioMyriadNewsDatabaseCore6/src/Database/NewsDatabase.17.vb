@@ -75,7 +75,7 @@ Partial Public Class NewsDatabase
     ''' <summary>
     ''' Failures are returned inside the ObjectResult rather than thrown.
     ''' </summary>
-    Public Async Function ReadStoryEditHistoryAsync(storyReference As Int32) As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.News.EditHistoryItem)))
+    Public Async Function ReadStoryEditHistoryAsync(storyReference As Int32) As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.News.EditHistoryItem))) Implements MyriadDatabaseCore6.News.Database.INewsDatabase.ReadStoryEditHistoryAsync
 
         Dim info As New List(Of MyriadDatabaseCore6.News.EditHistoryItem)
 

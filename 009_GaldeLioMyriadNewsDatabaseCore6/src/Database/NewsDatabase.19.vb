@@ -47,7 +47,7 @@ Partial Public Class NewsDatabase
     ''' </summary>
     ''' <param name="reference"></param>
     ''' <returns>a list of edit history entries</returns>
-    Public Async Function ReadBulletinEditHistoryAsync(ByVal reference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem)))
+    Public Async Function ReadBulletinEditHistoryAsync(ByVal reference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem))) Implements INewsDatabase.ReadBulletinEditHistoryAsync
         Try
             Dim hist As New List(Of EditHistoryItem)
             Using SQCn As SqlClient.SqlConnection = Await GetNewDbConnectionAsync()

@@ -62,7 +62,7 @@ Namespace LegacyMyriad4
             End If
         End Function
 
-        Public Async Function DeleteStoryImageAttachmentAsync(storyReference As Integer, filename As String) As Task(Of BooleanResult)
+        Public Async Function DeleteStoryImageAttachmentAsync(storyReference As Integer, filename As String) As Task(Of BooleanResult) Implements INewsDatabase.DeleteStoryImageAttachmentAsync
             If storyReference <= 0 Then
                 Return New BooleanResult(False, New ArgumentException("storyReference"))
             End If

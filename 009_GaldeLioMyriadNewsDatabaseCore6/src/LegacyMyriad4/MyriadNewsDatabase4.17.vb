@@ -117,7 +117,7 @@ Partial Public Class MyriadNewsDatabase4
 
     End Function
 
-    Public Async Function ReadStoryEditHistoryAsync(storyReference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem)))
+    Public Async Function ReadStoryEditHistoryAsync(storyReference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem))) Implements INewsDatabase.ReadStoryEditHistoryAsync
 
         Dim entries As New List(Of EditHistoryItem)
 

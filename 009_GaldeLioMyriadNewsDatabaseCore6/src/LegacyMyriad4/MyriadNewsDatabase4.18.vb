@@ -29,7 +29,7 @@ Partial Public Class MyriadNewsDatabase4
     ''' <summary>
     ''' Retrieve the bulletin edit history.
     ''' </summary>
-    Public Async Function ReadBulletinEditHistoryAsync(reference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem))) Implements INewsBulletinSr.ReadBulletinEditHistoryAsync
+    Public Async Function ReadBulletinEditHistoryAsync(reference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem))) Implements INewsBulletinSr.ReadBulletinEditHistoryAsync, INewsDatabase.ReadBulletinEditHistoryAsync
 
         ' Any failure, including opening the connection, is returned inside the result rather than
         ' thrown, so callers must check the result before using the list.

@@ -24,7 +24,7 @@ Partial Public Class MyriadNewsDatabase4
     ''' <returns>An IntegerResult containing the story reference or error.</returns>
     Public Async Function WriteStoryAsync(ByVal story As Story,
                                           ByVal updateMediaItems As Boolean) _
-                                          As Task(Of IntegerResult)
+                                          As Task(Of IntegerResult) Implements INewsDatabase.WriteStoryAsync
 
         Const procName As String = "WriteStoryAsync"
         EnterMethod2(DebugMode, "", procName)

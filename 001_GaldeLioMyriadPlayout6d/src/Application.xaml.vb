@@ -436,7 +436,7 @@ Partial Public Class Application
 	''' Returns False when the item is Nothing, when no database is open, or when the write fails. A
 	''' failed extro scan never causes False.
 	''' </summary>
-	Friend Shared Function MediaItemRecorded(item As MyriadMediaEngineCore6.MediaItem) As Boolean
+	Friend Shared Function MediaItemRecorded(item As MediaItem) As Boolean
 		DebugEnterMethod(DebugMode.Normal)
 
 		If item Is Nothing Then
@@ -477,7 +477,7 @@ Partial Public Class Application
 			If item.ItemTitle.Equals("Recording") Then
 				item.ItemTitle = String.Format(GeneralResources.Recorded0Text, DateTime.Now.ToString("g"))
 				item.UseCustomColors = False
-				item.BackColor = MyriadMediaEngineCore6.MediaItem.DefaultBackColor
+				item.BackColor = MediaItem.DefaultBackColor
 			End If
 			' NoSplitPlaybackReload is always set. The overwrite prompt is suppressed only when
 			' application message boxes are suppressed.

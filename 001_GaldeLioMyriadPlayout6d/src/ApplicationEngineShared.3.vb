@@ -99,8 +99,8 @@ Partial Public Class Application
 
     End Sub
 
-    Public Async Function BrowseForLibraryItemAsync(parentElement As FrameworkElement, databaseBasic As MyriadDatabaseBase, currentUser As MyriadUser, mediaEngine As MediaEngine, params As MediaLibrary.BrowseForLibraryItemParams) As Task(Of MyriadMediaEngineCore6.MediaItem)
-        Dim result As MyriadMediaEngineCore6.MediaItem = Nothing
+    Public Async Function BrowseForLibraryItemAsync(parentElement As FrameworkElement, databaseBasic As MyriadDatabaseBase, currentUser As MyriadUser, mediaEngine As MediaEngine, params As MediaLibrary.BrowseForLibraryItemParams) As Task(Of MediaItem)
+        Dim result As MediaItem = Nothing
 
         Await Task.CompletedTask
         Return result

@@ -372,7 +372,7 @@ Friend Class DesktopAppShared
 
 
             'Create a new media item
-            Dim newMediaItem As MyriadMediaEngineCore6.MediaItem = New MyriadMediaEngineCore6.MediaItem(mediaId, "Recording", TimeSpan.Zero)
+            Dim newMediaItem As MediaItem = New MediaItem(mediaId, "Recording", TimeSpan.Zero)
             With newMediaItem
                 .UseCustomColors = True
                 .BackColor = HelperWpf.ToArgb(System.Windows.Media.Colors.Red)

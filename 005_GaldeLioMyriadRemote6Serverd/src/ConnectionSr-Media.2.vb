@@ -132,15 +132,15 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
+    Public Function ResolveActualMediaToPlay(item As MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
         Return ResolveActualMediaToPlay(item, Nothing, 0)
     End Function
 
-    Public Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
+    Public Function ResolveActualMediaToPlay(item As MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
         Return ResolveActualMediaToPlay(item, validForDateTimeUtc, 0)
     End Function
 
-    Public Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
+    Public Function ResolveActualMediaToPlay(item As MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults) Implements IMediaSr.ResolveActualMediaToPlay
         Using New MethodReporter("ResolveActualMediaToPlay")
             Try
 
@@ -272,7 +272,7 @@ Partial Public Class ConnectionSr
                     Return New BooleanResult(False, String.Format(My.Resources.PlayoutStringResources.NoPermissionsToEditTheMediaItemValueText, mediaId))
                 End If
 
-                Dim item As MyriadMediaEngineCore6.MediaItem = database.Media.ReadEntireItem(mediaId, True)
+                Dim item As MediaItem = database.Media.ReadEntireItem(mediaId, True)
                 Dim resultDetail = If(item Is Nothing, "nothing", item.ToString)
 
                 If item Is Nothing Then

@@ -1915,7 +1915,7 @@ Public Class RemoteConnection
         End If
     End Sub
 
-    Private Sub _PlayoutRemoteMediaEngine_MediaPlayerMediaItemChangedEvent(playerReference As Integer, changedMediaItem As MyriadMediaEngineCore6.MediaItem) Handles _PlayoutRemoteMediaEngine.MediaPlayerMediaItemChangedEvent
+    Private Sub _PlayoutRemoteMediaEngine_MediaPlayerMediaItemChangedEvent(playerReference As Integer, changedMediaItem As MediaItem) Handles _PlayoutRemoteMediaEngine.MediaPlayerMediaItemChangedEvent
         If Me.ConnectionType = SessionInformation.ConnectionTypeEnum.Relay Then
             Dim hubContext = GlobalHost.ConnectionManager.GetHubContext(Of ConnectionSr, ICallbackSr)()
             If hubContext IsNot Nothing Then

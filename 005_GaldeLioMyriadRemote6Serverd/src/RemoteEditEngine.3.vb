@@ -52,7 +52,7 @@ Partial Public Class RemoteEditEngine
     ''' </summary>
     ''' <param name="item">The logitem to fix.</param>
     ''' <remarks>This intentionally defers to menory savings at the cost of some cpu.  It will generate a lot of GC during serialisation.</remarks>
-    Public Shared Sub SanitiseMediaItem(ByRef item As MyriadMediaEngineCore6.MediaItem, supportsMultiAttributes As Boolean)
+    Public Shared Sub SanitiseMediaItem(ByRef item As MediaItem, supportsMultiAttributes As Boolean)
         If item IsNot Nothing Then
             With item
                 If Not String.IsNullOrWhiteSpace(.MediaLocation) Then

@@ -213,7 +213,7 @@ Public Class RemoteEditServerInstance
     Public Function ReadMediaLocationLastModifiedUtc(ByVal mediaId As Integer) As Date
         Try
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadingMediaItemValueLastModifiedDateText, mediaId.ToInvariantString), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
-            Dim mediaItem As MyriadMediaEngineCore6.MediaItem = Connection.MyriadDatabase.Media.ReadItem(mediaId, 0, MediaItemAdditionalInfoEnum.None, False, True)
+            Dim mediaItem As MediaItem = Connection.MyriadDatabase.Media.ReadItem(mediaId, 0, MediaItemAdditionalInfoEnum.None, False, True)
             'NB: at present the only additional info retrieved for pre-Ultimo clients is total duration
             'We no longer need it, so can leave additional info as zero for sanitisation
 
@@ -316,8 +316,8 @@ Public Class RemoteEditServerInstance
         End Try
     End Sub
 
-    Public Function ReadMediaItem(ByVal mediaId As Integer, Optional ByVal additionalInfo As MediaItemAdditionalInfoEnum = MediaItemAdditionalInfoEnum.None, Optional ByVal silentMode As Boolean = False, Optional ByVal useReadCache As Boolean = True) As MyriadMediaEngineCore6.MediaItem
-        Dim mediaItem As MyriadMediaEngineCore6.MediaItem = Nothing
+    Public Function ReadMediaItem(ByVal mediaId As Integer, Optional ByVal additionalInfo As MediaItemAdditionalInfoEnum = MediaItemAdditionalInfoEnum.None, Optional ByVal silentMode As Boolean = False, Optional ByVal useReadCache As Boolean = True) As MediaItem
+        Dim mediaItem As MediaItem = Nothing
 
         Try
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadMediaItemValueText, mediaId.ToInvariantString), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
@@ -530,7 +530,7 @@ Public Class RemoteEditServerInstance
         End Try
     End Function
 
-    Public Async Function GetMediaItemSuggestedUniqueExternalReferenceAsync(item As MyriadMediaEngineCore6.MediaItem) As Task(Of String)
+    Public Async Function GetMediaItemSuggestedUniqueExternalReferenceAsync(item As MediaItem) As Task(Of String)
         Try
             Return Await Connection.MyriadDatabase.Media.GetSuggestedUniqueExternalReferenceAsync(item)
 

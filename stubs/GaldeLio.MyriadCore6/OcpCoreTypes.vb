@@ -21,6 +21,8 @@ Namespace GaldeLio.MyriadCore6
         SequenceItem
         Sweeper
         AiVoiceLink
+        ScriptMessage
+        VoxPop
     End Enum
 
 

@@ -31,19 +31,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     End Class
 
-    ''' <summary>A media item (only its images are read here).</summary>
-    Partial Public Class MediaItem
-
-        Public Property ImageLocations As New List(Of ImageLocation)
-
-    End Class
-
-    Partial Public Class ImageLocation
-
-        Public Property Location As String
-
-    End Class
-
 End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks

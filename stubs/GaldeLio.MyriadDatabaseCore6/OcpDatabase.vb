@@ -31,7 +31,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property ItemReference As Integer
         Public Property ItemNumber As Integer
         Public Property Artists As New List(Of MyriadMediaEngineCore6.ArtistInfo)
-        Public Property Notes As New List(Of MyriadMediaEngineCore6.MediaItemNote)
+        Public Property Notes As New List(Of MediaNote)
         Public Property EffectiveMainLength As TimeSpan
         Public Property EstimatedStartDateTimeUtc As Date
         Public Property EstimatedEndUtc As Date

@@ -100,7 +100,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Private ReadOnly _NextToPlay As New ConcurrentDictionary(Of Integer, Integer)
         Private ReadOnly _History As New ConcurrentQueue(Of String)
-        Private ReadOnly _WrittenItems As New ConcurrentDictionary(Of Integer, MyriadMediaEngineCore6.MediaItem)
 
         ''' <summary>The first free media id in the user's personal range: no ranges are stored here, so none (0).</summary>
         Public Function FindFirstAvailablePersonalMediaId(user As MyriadUser, checkInUse As Boolean) As Integer
@@ -112,21 +111,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Sub
 
         Public Function ReadNumberOfMediaItemsAsync() As Task(Of IntegerResult)
-            Return Task.FromResult(New IntegerResult(_WrittenItems.Count))
+            Return Task.FromResult(New IntegerResult(_Items.Count))
         End Function
 
         Public Function WriteMediaListItemNextToPlayAsync(mediaId As Integer, index As Integer) As Task(Of BooleanResult)
             _NextToPlay(mediaId) = index
             Return Task.FromResult(New BooleanResult(True))
         End Function
-
-        ''' <summary>Writes a media engine item (a recording) to the library; kept in memory here.</summary>
-        Public Function WriteItem(item As MyriadMediaEngineCore6.MediaItem, info As MediaItemAdditionalInfoEnum, flags As WriteMediaItemFlags) As Boolean
-            If item Is Nothing Then Return False
-            _WrittenItems(item.MediaId) = item
-            Return True
-        End Function
-
     End Class
 
     ''' <summary>A user's preferences (the defaults: none are stored here).</summary>
@@ -349,16 +340,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Enum
     End Class
 
-    Partial Public Class MediaItem
-
-        ''' <summary>The library item as a media engine item (the fields both carry).</summary>
-        Public Shared Widening Operator CType(item As MediaItem) As MyriadMediaEngineCore6.MediaItem
-            If item Is Nothing Then Return Nothing
-            Return New MyriadMediaEngineCore6.MediaItem With {.MediaId = item.MediaId, .ItemTitle = If(item.ItemTitle, "")}
-        End Operator
-
-    End Class
-
 End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.Messaging
@@ -388,7 +369,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The ids in the range that hold an item: those written here.</summary>
         Public Function ReadIdsInUse(firstId As Integer, lastId As Integer, includeDeleted As Boolean, silentMode As Boolean) As List(Of Integer)
-            Return _WrittenItems.Keys.Where(Function(id) id >= firstId AndAlso id <= lastId).OrderBy(Function(id) id).ToList
+            Return _Items.Keys.Where(Function(id) id >= firstId AndAlso id <= lastId).OrderBy(Function(id) id).ToList
         End Function
 
         ''' <summary>The audio file of an item: its id, six digits, with the format's extension, in the temporary folder (no media store here).</summary>
@@ -486,22 +467,6 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6
 
-    Partial Public Class MediaItem
-
-        Public Enum MediaContentTypeEnum
-            Normal = 0
-            RotatingList = 1
-        End Enum
-
-        Public Property RelatedMediaItems As New List(Of Integer)
-
-        ''' <summary>The item's first note of the type (any date, or one in force at the date given); Nothing when it has none.</summary>
-        Public Function GetFirstAvailableNote(noteType As NoteType.NotesTypeEnum, Optional atDateUtc As Date? = Nothing) As MediaNote
-            Return Notes.FirstOrDefault(Function(n) n.NoteType IsNot Nothing AndAlso n.NoteType = noteType)
-        End Function
-
-    End Class
-
     Partial Public Class MyriadMedia
 
         ''' <summary>What a transport-file (zip) import takes.</summary>
@@ -524,12 +489,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(WriteItem(copy, MediaItemAdditionalInfoEnum.None, WriteMediaItemFlags.None))
         End Function
 
-    End Class
-
-    Partial Public Class MediaItem
-        Friend Function MemberwiseCopy() As Object
-            Return MemberwiseClone()
-        End Function
     End Class
 
 End Namespace

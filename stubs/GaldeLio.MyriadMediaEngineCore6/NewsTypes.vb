@@ -9,13 +9,14 @@ End Namespace
 
 Namespace GaldeLio.MyriadMediaEngineCore6
 
+    ''' <summary>The media item types the news library names, numbered as the item types (MyriadItemTypes) that MediaItem.ItemType holds.</summary>
     Public Enum MediaItemTypes
-        Unknown = 0
-        Story = 1
-        ScriptMessage = 2
-        News_Audio = 3
-        VoxPop
-        Song
+        Unknown = MyriadCore6.MyriadItemTypes.Unknown
+        Story = MyriadCore6.MyriadItemTypes.NewsStory
+        ScriptMessage = MyriadCore6.MyriadItemTypes.ScriptMessage
+        News_Audio = MyriadCore6.MyriadItemTypes.NewsAudio
+        VoxPop = MyriadCore6.MyriadItemTypes.VoxPop
+        Song = MyriadCore6.MyriadItemTypes.Song
     End Enum
 
 End Namespace

@@ -17,12 +17,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Cold
     End Enum
 
-    Public Enum ContentTypeEnum
-        Unknown
-        Audio
-        Video
-    End Enum
-
     ''' <summary>A marker in an item (intro, hook, extro, loop).</summary>
     Public Class MediaTiming
         Public Property Start As TimeSpan
@@ -54,19 +48,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     Public Class ArtistInfo
         Public Property ArtistId As Integer
         Public Property ArtistName As String = ""
-    End Class
-
-    Public Class MediaItemNote
-        Public Property Notes As String = ""
-        ''' <summary>The note's kind (a NoteType.NotesTypeEnum value).</summary>
-        Public Property NoteType As Integer
-        Public Property StartDateTime As Date?
-        Public Property EndDateTime As Date?
-        Public ReadOnly Property IsValidNow As Boolean
-            Get
-                Return (Not StartDateTime.HasValue OrElse StartDateTime.Value <= Date.Now) AndAlso (Not EndDateTime.HasValue OrElse EndDateTime.Value >= Date.Now)
-            End Get
-        End Property
     End Class
 
     Public Class CopyrightInfo
@@ -105,13 +86,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property MediaLength As New MediaLength
         Public Property Ending As EndingTypeEnum
         Public Property ImageLocations As New List(Of MediaImage)
-        Public Property Notes As New List(Of MediaItemNote)
+        Public Property Notes As New List(Of MyriadDatabaseCore6.MediaNote)
         Public Property Copyright As New CopyrightInfo
         Public Property CustomFields As New Dictionary(Of Integer, String)
         Public Property AudioFormat As Multimedia6.AudioFormat
         Public Property TextColor As Integer
         Public Property BackColor As Integer
-        Public Property ContentType As ContentTypeEnum
+        Public Property ContentType As MyriadCore6.MediaContentTypesEnum
         Public Property ContentExists As MyriadCore6.ContentExistsEnum
         Public Property LocalContentExists As Boolean
         Public Property MediaLocation As String = ""
@@ -122,7 +103,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property IngestCategoryName As String = ""
         Public Property SavedInDatabase As Boolean
         Public Property ShouldHaveMediaLength As Boolean
-        Public Property Attributes As New Dictionary(Of Integer, List(Of Integer))
+        ''' <summary>The item's attribute numbers by station and attribute type.</summary>
+        Public Property Attributes As New Dictionary(Of (StationId As Integer, AttributeType As Integer), List(Of Integer))
 
         Public ReadOnly Property ArtistNames As String
             Get
@@ -151,13 +133,15 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         Public Sub CheckContentExists()
-            LocalContentExists = MediaLocation > "" AndAlso IO.File.Exists(MediaLocation)
+            ' An item imported into the library keeps its file where it was imported from.
+            Dim location = If(MediaLocation > "", MediaLocation, OriginalMediaLocation)
+            LocalContentExists = location > "" AndAlso IO.File.Exists(location)
             ContentExists = If(LocalContentExists, MyriadCore6.ContentExistsEnum.Exists, MyriadCore6.ContentExistsEnum.Missing)
         End Sub
 
         Public Function GetAttributeNumbers(stationId As Integer, attributeType As Integer) As List(Of Integer)
             Dim numbers As List(Of Integer) = Nothing
-            If Attributes.TryGetValue(stationId, numbers) Then Return numbers
+            If Attributes.TryGetValue((stationId, attributeType), numbers) Then Return numbers
             Return New List(Of Integer)
         End Function
 

@@ -31,11 +31,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Me.ParentSet = parentSet
             Me.MediaItem = mediaItem
         End Sub
-
-        ''' <summary>An item read from the media library: the media item carries its id, title and length.</summary>
-        Public Sub New(favouriteIndex As Integer, parentSet As FavouritesSet, mediaItem As GaldeLio.MyriadDatabaseCore6.MediaItem)
-            Me.New(favouriteIndex, parentSet, New MyriadMediaEngineCore6.MediaItem(mediaItem.MediaId, mediaItem.ItemTitle, mediaItem.TotalLength))
-        End Sub
     End Class
 
     Partial Public Class FavouritesSet

@@ -67,7 +67,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
         Public Event MediaPlayerActionNotificationEvent(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)
         Public Event MediaPlayerPreviewActionNotificationEvent(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)
         Public Event MediaPlayerItemCuedEvent(playerReference As Integer, e As ItemCuedEventArgs)
-        Public Event MediaPlayerMediaItemChangedEvent(playerReference As Integer, changedMediaItem As MyriadDatabaseCore6.MediaItem)
+        Public Event MediaPlayerMediaItemChangedEvent(playerReference As Integer, changedMediaItem As MyriadMediaEngineCore6.MediaItem)
         Public Event MediaPlayerPositionLevelsChangedEvent(playerReference As Integer, e As PositionLevelChangedEventArgs)
         Public Event MediaPlayerCurrentVolumeChangedEvent(playerReference As Integer, newVolume As Single)
         Public Event MediaPlayerDefaultVolumeChangedEvent(playerReference As Integer, newVolume As Single)

@@ -35,7 +35,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Sub PlayoutRemoteMediaPlayerAction(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)
         Sub PlayoutRemoteMediaPlayerPreviewAction(playerReference As Integer, e As MediaPlayerState.PlayerEventArgs)
         Sub PlayoutRemoteMediaPlayerItemCued(playerReference As Integer, e As ItemCuedEventArgs)
-        Sub PlayoutRemoteMediaPlayerMediaItemChanged(playerReference As Integer, changedMediaItem As MyriadDatabaseCore6.MediaItem)
+        Sub PlayoutRemoteMediaPlayerMediaItemChanged(playerReference As Integer, changedMediaItem As MyriadMediaEngineCore6.MediaItem)
         Sub PlayoutRemoteMediaPlayerPositionLevelsChanged(playerReference As Integer, e As PositionLevelChangedEventArgs)
         Sub PlayoutRemoteMediaPlayerCurrentVolumeChanged(playerReference As Integer, newVolume As Single)
         Sub PlayoutRemoteMediaPlayerDefaultVolumeChanged(playerReference As Integer, newVolume As Single)

@@ -404,7 +404,7 @@ Partial Public Class Processor
     Return newCommandInfo.Executioner
   End Function
 
-  Public Overrides Function PerformMediaItemCommand(item As MyriadMediaEngineCore6.MediaItem, source As CommandSourceEnum, sourceReference As Integer) As ExecutionerBase
+  Public Overrides Function PerformMediaItemCommand(item As MediaItem, source As CommandSourceEnum, sourceReference As Integer) As ExecutionerBase
     Const _params As String = "commandText: {0}, source:{1}, sourceReference:{2} "
     Dim _method As DebugMode = DebugMode.Debug
     Dim parameters As String = String.Format(_params, If(item IsNot Nothing, item.ToString, ""), source.ToString(), sourceReference.ToString())

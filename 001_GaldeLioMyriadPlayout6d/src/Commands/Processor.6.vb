@@ -256,7 +256,7 @@ Namespace Commands
           ' new media.
           If commandType = AiCommandTypeEnum.CreateRenderCacheAiMedia Then
             ' Get the Media from the Render Cache
-            Dim mediaItem As MyriadDatabaseCore6.MediaItem = media.ReadItem(mediaId, stationId, MediaItemAdditionalInfoEnum.Notes, False, True)
+            Dim mediaItem As MediaItem = media.ReadItem(mediaId, stationId, MediaItemAdditionalInfoEnum.Notes, False, True)
             If mediaItem IsNot Nothing Then
               Dim note As MediaNote = mediaItem.GetFirstAvailableNote(NoteType.NotesTypeEnum.Script)
               ' Comparing Nothing with "" in VB treats Nothing as empty, so a missing note or
@@ -270,7 +270,7 @@ Namespace Commands
             End If
           End If
 
-          Dim media_result As ObjectResult(Of MyriadDatabaseCore6.MediaItem) = myriadLog.GenerateAiVoiceLinkMediaAsync(logItem, aiVoiceLinkItem, Nothing).GetAwaiter.GetResult
+          Dim media_result As ObjectResult(Of MediaItem) = myriadLog.GenerateAiVoiceLinkMediaAsync(logItem, aiVoiceLinkItem, Nothing).GetAwaiter.GetResult
           If media_result?.Result Is Nothing Then
             Debug_ExitMethod("failed to generate media " & media_result?.FailOrExceptionMessage)
             Return New PerformResult(PerformResult.ResultEnum.Failed, String.Format(CommandResources.FailedToCreateAiMedia0Text, media_result?.FailOrExceptionMessage))

@@ -244,7 +244,7 @@ Partial Public Class Processor
 
                 ' This check runs after the range check, so an item that is not a rotating list
                 ' can fail on itemNumber first.
-                If item.ContentType <> MyriadDatabaseCore6.MediaItem.MediaContentTypeEnum.RotatingList Then
+                If item.ContentType <> MediaItem.MediaContentTypeEnum.RotatingList Then
                     ExitMethod(MethodName, "failed, media item is not a rotating list")
                     Return New PerformResult(PerformResult.ResultEnum.InvalidFailure, MyriadPlayoutCore6.My.Resources.CommandResources.MediaItemNotRotatingListText)
                 End If

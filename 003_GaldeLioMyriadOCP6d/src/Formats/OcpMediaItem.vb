@@ -243,13 +243,13 @@ Namespace Formats
 
 			Get
 				' Station 0 is used when no station is given.
-				Return MyBase.GetFirstAttribute(0, MyriadDatabaseCore6.AttributeTypeInfo.AttributesTypeEnum.Category)
+				Return MyBase.GetFirstAttribute(0, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.Category)
 			End Get
 		End Property
 
 		Public ReadOnly Property CategoryNumber(stationId As Integer) As Integer
 			Get
-				Return MyBase.GetFirstAttribute(stationId, MyriadDatabaseCore6.AttributeTypeInfo.AttributesTypeEnum.Category)
+				Return MyBase.GetFirstAttribute(stationId, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.Category)
 			End Get
 		End Property
 

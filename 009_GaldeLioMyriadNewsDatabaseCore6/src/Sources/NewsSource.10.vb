@@ -478,7 +478,7 @@ Namespace Sources
                                                                                          .SearchItemTitle = True}
 
                                         Dim mediaResults = Await NewsDatabase.MyriadDatabase.Media.SearchMediaAsync(searchMediaParams)
-                                        Dim mediaItem As MyriadDatabaseCore6.MediaItem = mediaResults?.Items?.FirstOrDefault
+                                        Dim mediaItem As MediaItem = mediaResults?.Items?.FirstOrDefault
 
                                         If Not mediaItem Is Nothing Then
                                             currentStory.MediaAttachments.Add(New GaldeLio.MyriadDatabaseCore6.News.Stories.StoryMediaAttachment With {.MediaId = mediaItem.MediaId})

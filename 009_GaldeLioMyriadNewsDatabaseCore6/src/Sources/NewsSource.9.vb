@@ -95,7 +95,7 @@ Partial Public Class NewsSource
             ' Update the last record audio ID
             Await UpdateLastRecordedMediaIdAsync(audioFile.MediaId)
 
-            Dim mediaItem As MyriadDatabaseCore6.MediaItem = importResult.MediaItem
+            Dim mediaItem As MediaItem = importResult.MediaItem
 
             ' Now to get the Story ID and attach it to the media...
             If Me.Configuration.AutoAssignAudio Then

@@ -92,18 +92,26 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Function Xml() As XElement
             Dim el As New XElement("logItem", PlainXml.ToElements(Me, GetType(LogItem)))
             el.Add(Artists.Select(Function(artist) New XElement("artist", PlainXml.ToElements(artist, artist.GetType))))
-            el.Add(Notes.Select(Function(note) New XElement("note", PlainXml.ToElements(note, note.GetType))))
+            el.Add(Notes.Select(Function(note) New XElement("note", PlainXml.ToElements(note, note.GetType), New XElement("notesType", note.NoteType?.NotesType))))
             el.Add(InformationStrings.Select(Function(text) New XElement("informationString", text)))
             el.Add(InformationValues.Select(Function(value) New XElement("informationValue", value)))
             If MediaItem IsNot Nothing Then el.Add(MediaItem.Xml())
             Return el
         End Function
 
+        ''' <summary>A note read back from its element: its plain fields and its type.</summary>
+        Private Shared Function ReadNote(el As XElement) As MediaNote
+            Dim note = PlainXml.SetFromElements(New MediaNote, GetType(MediaNote), el)
+            Dim notesType = el.Element("notesType")?.Value
+            If Not String.IsNullOrEmpty(notesType) Then note.NoteType = New NoteType With {.NotesType = CType([Enum].Parse(GetType(NoteType.NotesTypeEnum), notesType), NoteType.NotesTypeEnum)}
+            Return note
+        End Function
+
         Public Function SetXml(el As XElement) As Boolean
             If el Is Nothing Then Return False
             PlainXml.SetFromElements(Me, GetType(LogItem), el)
             Artists = el.Elements("artist").Select(Function(a) PlainXml.SetFromElements(New MyriadMediaEngineCore6.ArtistInfo, GetType(MyriadMediaEngineCore6.ArtistInfo), a)).ToList
-            Notes = el.Elements("note").Select(Function(n) PlainXml.SetFromElements(New MyriadMediaEngineCore6.MediaItemNote, GetType(MyriadMediaEngineCore6.MediaItemNote), n)).ToList
+            Notes = el.Elements("note").Select(Function(n) ReadNote(n)).ToList
             InformationStrings = el.Elements("informationString").Select(Function(i) i.Value).ToList
             InformationValues = el.Elements("informationValue").Select(Function(i) CInt(i)).ToList
             Dim mediaEl = el.Element("mediaItem")

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
+Imports System.Xml.Linq
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6.Capture
@@ -110,30 +111,35 @@ Public Class Part009CaptureTests
     End Function
 
     <Fact>
-    Public Async Function FolderSourceConfiguredFromItsFileReadsTheMatchingStoryFiles() As Task
+    Public Async Function FolderSourceConfiguredFromItsSavedFileReadsTheMatchingStoryFiles() As Task
         Dim folder = TempFolder()
         Dim wire = Path.Combine(folder, "wire")
         Directory.CreateDirectory(Path.Combine(wire, "today"))
         Directory.CreateDirectory(Path.Combine(wire, "old"))
-        File.WriteAllText(Path.Combine(wire, "NEWS1.txt"), "HEAD: Floods" & vbCrLf & "Rivers rose overnight.")
-        File.WriteAllText(Path.Combine(wire, "today", "NEWS2.txt"), "HEAD: Roads" & vbCrLf & "Two roads closed.")
+        File.WriteAllText(Path.Combine(wire, "NEWS1.txt"), "HEAD: Floods" & vbCrLf & "Rivers rose overnight." & ChrW(2))
+        File.WriteAllText(Path.Combine(wire, "today", "NEWS2.txt"), "HEAD: Roads" & vbCrLf & "Two roads closed." & ChrW(2) & "END")
         File.WriteAllText(Path.Combine(wire, "old", "NEWS3.txt"), "HEAD: Old")
         File.WriteAllText(Path.Combine(wire, "notes.txt"), "not a story")
         Dim configFile = Path.Combine(folder, "wire.cfg")
         File.WriteAllText(configFile,
             "<newsSource><configuration><title>Wire</title><basePath>" & folder & "</basePath></configuration>" &
             "<textSource type=""Folder""><subPath>wire</subPath><fileName><prefix>NEWS</prefix><suffix>.txt</suffix></fileName>" &
-            "<excludeFolder>old</excludeFolder><field type=""Title""><prefix>HEAD: </prefix><suffix>{0D}{0A}</suffix></field></textSource></newsSource>")
+            "<excludeFolder>old</excludeFolder><field type=""Title""><prefix>HEAD: </prefix><suffix>{0D}{0A}</suffix></field>" &
+            "<field type=""Body""><prefix>{0D}{0A}</prefix><suffix>{02}</suffix></field></textSource></newsSource>")
         Dim source = NewSource(folder)
         source.Configuration.Read(configFile)
+        source.Configuration.Save(configFile)
+        source.Configuration.Read(configFile)
+        Assert.Equal({"HEAD: |{0D}{0A}", "{0D}{0A}|{02}"}, XDocument.Load(configFile).Descendants("field").Select(Function(f) f.Element("prefix").Value & "|" & f.Element("suffix").Value))
+        Dim fields = source.Configuration.TextConfiguration.TextFields.Select(Function(f) f.Field).ToList
         Await source.Configuration.TextConfiguration.InitialiseAsync(source)
 
         Dim stories = Await source.Configuration.TextConfiguration.GetNewStoriesAsync(source, CancellationToken.None)
 
         Assert.Equal({"NEWS1.txt", "NEWS2.txt"}, stories.Select(Function(s) s.ExternalReference).OrderBy(Function(n) n))
         Assert.All(stories, Sub(s) Assert.Equal(NewStoryInfo.NewStoryTypeEnum.StoryText, s.Type))
-        Dim titleField = source.Configuration.TextConfiguration.TextFields.Single.Field
-        Assert.Equal({"Floods", "Roads"}, stories.Select(Function(s) titleField.GetField(s.StoryText, "")).OrderBy(Function(t) t))
+        Assert.Equal({"Floods", "Roads"}, stories.Select(Function(s) fields(0).GetField(s.StoryText, "")).OrderBy(Function(t) t))
+        Assert.Equal({"Rivers rose overnight.", "Two roads closed."}, stories.Select(Function(s) fields(1).GetField(s.StoryText, "")).OrderBy(Function(t) t))
     End Function
 
     <Fact>

@@ -6,12 +6,12 @@ Namespace Database
 
         ''' <summary>
         ''' The number of stories created at or after createdSinceUtc. The legacy database answers
-        ''' the same question through INewsDatabase; a v6 database keeps the time in [CreatedUtc].
+        ''' the same question through INewsDatabase; a v6 database keeps the time in [CreateDateUtc].
         ''' </summary>
         Public Async Function ReadTotalNumberStoriesAsync(createdSinceUtc As Date) As Task(Of IntegerResult) Implements INewsDatabase.ReadTotalNumberStoriesAsync
             Try
                 Using conn = Await GetNewDbConnectionAsync()
-                    Using cmd As New SqlClient.SqlCommand("SELECT count([Reference]) FROM [Stories] WHERE [CreatedUtc]>=@createdSinceUtc", conn)
+                    Using cmd As New SqlClient.SqlCommand("SELECT count([Reference]) FROM [Stories] WHERE [CreateDateUtc]>=@createdSinceUtc", conn)
                         cmd.Parameters.AddWithValue("@createdSinceUtc", createdSinceUtc)
                         Dim n As Integer = Await cmd.ExecuteScalarAsync
                         Return New IntegerResult(n)

@@ -244,23 +244,25 @@ Namespace Sources
     ''' <summary>Prefix and suffix added to, or looked for in, a text (title, author, file name).</summary>
     Public Class TextModifier
 
-        ''' <summary>The prefix with {XX} character codes turned into characters.</summary>
+        ''' <summary>Prefix and suffix with {XX} character codes turned into characters.</summary>
         Public Property Prefix As String = ""
         Public Property Suffix As String = ""
-        ''' <summary>The prefix as written in the configuration.</summary>
+        ''' <summary>Prefix and suffix as written in the configuration (saved back as they were read).</summary>
         Public Property RawPrefix As String = ""
+        Public Property RawSuffix As String = ""
 
         Public Shared Function FromXElement(el As XElement) As TextModifier
             Dim m As New TextModifier
             If el Is Nothing Then Return m
             m.RawPrefix = XmlFn.ReadSettingFromXml(el, "prefix", "")
             m.Prefix = ProcessTextFieldChars(m.RawPrefix)
-            m.Suffix = ProcessTextFieldChars(XmlFn.ReadSettingFromXml(el, "suffix", ""))
+            m.RawSuffix = XmlFn.ReadSettingFromXml(el, "suffix", "")
+            m.Suffix = ProcessTextFieldChars(m.RawSuffix)
             Return m
         End Function
 
         Public Function ToXElement(name As String) As XElement
-            Return New XElement(name, XmlFn.ToXElementCData(RawPrefix, "prefix"), XmlFn.ToXElementCData(Suffix, "suffix"))
+            Return New XElement(name, XmlFn.ToXElementCData(RawPrefix, "prefix"), XmlFn.ToXElementCData(RawSuffix, "suffix"))
         End Function
 
     End Class
@@ -274,6 +276,9 @@ Namespace Sources
 
         Public Property Prefix As String = ""
         Public Property Suffix As String = ""
+        ''' <summary>Prefix and suffix as written in the configuration (saved back as they were read).</summary>
+        Public Property RawPrefix As String = ""
+        Public Property RawSuffix As String = ""
         ''' <summary>Where in the source text the last field GetField found ended (-1 when none).</summary>
         Public Property LastEndPosition As Integer = -1
 
@@ -307,9 +312,10 @@ Namespace Sources
 
         Public Shared Function FromXElement(el As XElement) As TextField
             If el Is Nothing Then Return New TextField
-            Return New TextField With {
-                .Prefix = ProcessTextFieldChars(XmlFn.ReadSettingFromXml(el, "prefix", "")),
-                .Suffix = ProcessTextFieldChars(XmlFn.ReadSettingFromXml(el, "suffix", ""))}
+            Dim f As New TextField With {.RawPrefix = XmlFn.ReadSettingFromXml(el, "prefix", ""), .RawSuffix = XmlFn.ReadSettingFromXml(el, "suffix", "")}
+            f.Prefix = ProcessTextFieldChars(f.RawPrefix)
+            f.Suffix = ProcessTextFieldChars(f.RawSuffix)
+            Return f
         End Function
 
     End Class

@@ -114,7 +114,7 @@ Namespace Sources
             Next
             For Each f In TextFields.Concat(RemoveSections)
                 el.Add(New XElement("field", New XAttribute("type", f.Type.ToString),
-                    XmlFn.ToXElementCData(f.Field.Prefix, "prefix"), XmlFn.ToXElementCData(f.Field.Suffix, "suffix")))
+                    XmlFn.ToXElementCData(f.Field.RawPrefix, "prefix"), XmlFn.ToXElementCData(f.Field.RawSuffix, "suffix")))
             Next
             Return el
         End Function

@@ -4,6 +4,7 @@ IF OBJECT_ID(N'[dbo].[SourceInfo]', N'U') IS NULL
 CREATE TABLE [dbo].[SourceInfo] (
     [SourceId] int NOT NULL PRIMARY KEY,
     [ItemGuid] uniqueidentifier NULL,
-    [Value] int NULL,
-    [LastCheckedDateUtc] datetime2 NULL
+    [Value] nvarchar(255) NULL,
+    [LastCheckedDateUtc] datetime2 NULL,
+    [LastRetrievalDateUtc] datetime2 NULL
 );

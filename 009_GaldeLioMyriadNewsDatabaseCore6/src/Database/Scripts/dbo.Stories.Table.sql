@@ -26,7 +26,7 @@ CREATE TABLE [dbo].[Stories] (
     [OriginalAudioFile] nvarchar(1024) NULL,
     [SourceReference] int NOT NULL DEFAULT 0,
     [HasHighlightWords] bit NOT NULL DEFAULT 0,
-    [CreatedUtc] datetime2 NULL,
+    [CreateDateUtc] datetime2 NULL,
     [LastModifiedUtc] datetime2 NULL,
     [StartDateUtc] datetime2 NULL,
     [EndDateUtc] datetime2 NULL,

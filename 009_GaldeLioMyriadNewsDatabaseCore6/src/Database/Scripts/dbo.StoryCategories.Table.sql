@@ -13,5 +13,8 @@ CREATE TABLE [dbo].[StoryCategories] (
     [UserLong] int NOT NULL DEFAULT 0,
     [WriteToScriptFile] int NULL,
     [IconReference] nvarchar(255) NULL,
-    [DefaultCategoryKey] int NULL
+    [DefaultCategoryKey] int NULL,
+    -- GetNextChildStoryCategoryReference and the category count name the number and the parent's number so.
+    [Reference] AS [ItemNumber],
+    [ParentReference] AS [ParentItemNumber]
 );

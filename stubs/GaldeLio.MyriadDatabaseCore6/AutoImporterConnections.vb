@@ -1,8 +1,9 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' Web API pieces that part 004 (the auto-importer) uses: the API-key check on its actions and the
 ' status it answers Application/GetStatus with. The key check does its plain work for real: a
-' request whose X-API-Key header holds one of the keys given to it is signed in; the key lists
-' start empty, as nothing here has given it any.
+' request whose X-API-Key header holds one of the keys given to it is signed in. A program that has
+' given it no key asks callers for none: parts 003 and 004 give none, and part 005's hub calls to
+' their Web APIs carry none (as part 005 adds a location's key only when the location has one).
 Imports System.Security.Principal
 Imports System.Threading
 Imports System.Web.Http.Filters
@@ -31,8 +32,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
             End Get
         End Property
 
-        ''' <summary>True when the key may call an action that needs (or does not need) write permission.</summary>
+        ''' <summary>True when the key may call an action that needs (or does not need) write permission, or when no key has been given.</summary>
         Public Shared Function IsKeyAllowed(apiKey As String, needsWritePermission As Boolean) As Boolean
+            If WriteAuthorizationApiKeys.Count = 0 AndAlso ReadAuthorizationApiKeys.Count = 0 Then Return True
             If String.IsNullOrEmpty(apiKey) Then Return False
             SyncLock WriteAuthorizationApiKeys
                 If WriteAuthorizationApiKeys.Contains(apiKey) Then Return True
@@ -43,10 +45,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
             End SyncLock
         End Function
 
-        ''' <summary>Signs the request in when its X-API-Key header holds an allowed key; [Authorize] turns the rest away.</summary>
+        ''' <summary>Signs the request in when its X-API-Key header holds an allowed key (or none is needed); [Authorize] turns the rest away.</summary>
         Public Function AuthenticateAsync(context As HttpAuthenticationContext, cancellationToken As CancellationToken) As Task Implements IAuthenticationFilter.AuthenticateAsync
             Dim values As IEnumerable(Of String) = Nothing
-            If context.Request.Headers.TryGetValues(ApiKeyHeaderName, values) AndAlso IsKeyAllowed(values.FirstOrDefault(), NeedsWritePermission) Then
+            context.Request.Headers.TryGetValues(ApiKeyHeaderName, values)
+            If IsKeyAllowed(values?.FirstOrDefault(), NeedsWritePermission) Then
                 context.Principal = New GenericPrincipal(New GenericIdentity("ApiKey", ApiKeyHeaderName), {If(NeedsWritePermission, "Write", "Read")})
             End If
             Return Task.CompletedTask

@@ -186,26 +186,25 @@ Public Class Part004AutoImporterTests
         AutoImportEngine.Current.LoadSettingsAsync(True).Wait()
         Dim group = AutoImportEngine.Current.Groups.Single()
         group.InitialiseGroupAsync(group.GetLogPath(App.LoggingBasePath)).Wait()
-        AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add(WriteKey)
+        ' The part gives the key check no key on start, and part 005's hub sends these calls with none.
         Try
             Using api = PartApi()
-                Assert.True(Post(api, $"AutoImporter/StopImporterGroup?reference={group.Reference}").Value(Of Boolean)("Result"))
+                Assert.True(Post(api, $"AutoImporter/StopImporterGroup?reference={group.Reference}", Nothing).Value(Of Boolean)("Result"))
                 Assert.False(group.IsEnabled)
                 Assert.Equal(ImporterGroup.StatusEnum.Stopped, group.Status)
                 ' A stopped group is not checked.
-                Assert.False(Post(api, $"AutoImporter/CheckNow?reference={group.Reference}").Value(Of Boolean)("Result"))
+                Assert.False(Post(api, $"AutoImporter/CheckNow?reference={group.Reference}", Nothing).Value(Of Boolean)("Result"))
                 Assert.Equal(Date.MinValue, group.LastCheckedDateUtc)
 
-                Assert.True(Post(api, $"AutoImporter/StartImporterGroup?reference={group.Reference}").Value(Of Boolean)("Result"))
+                Assert.True(Post(api, $"AutoImporter/StartImporterGroup?reference={group.Reference}", Nothing).Value(Of Boolean)("Result"))
                 Assert.True(group.IsEnabled)
                 Assert.Equal(ImporterGroup.StatusEnum.Waiting, group.Status)
 
-                Assert.True(Post(api, $"AutoImporter/CheckNow?reference={group.Reference}").Value(Of Boolean)("Result"))
+                Assert.True(Post(api, $"AutoImporter/CheckNow?reference={group.Reference}", Nothing).Value(Of Boolean)("Result"))
                 Assert.NotEqual(Date.MinValue, group.LastCheckedDateUtc)
                 Assert.Contains(AutoImportEngine.Current.SharedLogging.Items, Function(i) i.Text = "Remote request to check Group 'Songs'")
             End Using
         Finally
-            AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Remove(WriteKey)
             group.ShutdownGroup()
         End Try
     End Sub
@@ -227,6 +226,7 @@ Public Class Part004AutoImporterTests
                 Assert.False(zero.Value(Of Boolean)("Result"))
                 Assert.Equal("Invalid group reference error", zero.Value(Of String)("ErrorMessage"))
 
+                ' Once keys are given, a call with no key or only a read key is refused.
                 Assert.Equal(HttpStatusCode.Unauthorized, Send(api, HttpMethod.Post, $"AutoImporter/StopImporterGroup?reference={reference}", Nothing).StatusCode)
                 Assert.Equal(HttpStatusCode.Unauthorized, Send(api, HttpMethod.Post, $"AutoImporter/StopImporterGroup?reference={reference}", "part004-read-key").StatusCode)
                 Assert.True(AutoImportEngine.Current.Groups.Single().IsEnabled)

@@ -76,6 +76,11 @@ Namespace GaldeLio.Common6
             Return ReportError(description, ex, True, isSevere)
         End Function
 
+        ''' <summary>Appends a line of a debug area (the form part 001's OCP link calls).</summary>
+        Public Sub Append(message As String, mode As DebugMode)
+            Debug.WriteLine($"{mode}: {message}")
+        End Sub
+
     End Class
 
     Partial Public Module ___BRDebug

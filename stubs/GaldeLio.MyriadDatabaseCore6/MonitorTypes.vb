@@ -16,8 +16,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class OnAirControl
 
+        ''' <summary>Whether this location holds the station's on-air control.</summary>
         Public Enum StatusEnum
             [Error]
+            NotController
+            Controller
         End Enum
 
     End Class

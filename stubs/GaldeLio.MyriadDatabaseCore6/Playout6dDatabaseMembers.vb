@@ -168,7 +168,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class OnAirControl
-        Public Property Status As StatusEnum
+        Public Property Status As StatusEnum = StatusEnum.NotController
         Public Property TakeAtLogStart As Boolean
     End Class
 

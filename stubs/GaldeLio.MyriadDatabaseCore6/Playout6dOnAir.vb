@@ -69,12 +69,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Function RequestOnAirControl(reason As RequestReasonEnum, silentMode As Boolean) As Boolean
             IsControlRequested = True
             IsController = True
+            Status = StatusEnum.Controller
             Return True
         End Function
 
         Public Function ReleaseOnAirControl(reason As ReleaseReasonEnum, silentMode As Boolean) As Boolean
             IsControlRequested = False
             IsController = False
+            Status = StatusEnum.NotController
             Return True
         End Function
 

@@ -508,7 +508,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
         End Class
 
         Public Property StationId As Integer
-        Public Property ShowInformation As GaldeLio.MyriadCore6.NowPlaying.ShowInformation
+        Public Property ShowInformation As New GaldeLio.MyriadCore6.NowPlaying.ShowInformation
         Public ReadOnly Property CurrentOcpLogItems As New LogItemList
         Public ReadOnly Property CurrentOcpLogItemsLock As New Object
 

@@ -4,7 +4,7 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports Xunit
 
 ''' <summary>
-''' Part 001's Web API controllers (log and automation engine) on station 1, whose log holds two
+''' Part 001's Web API controllers (application, log and automation engine) on station 1, whose log holds two
 ''' items. The controllers find the station and the database through My.Application, so the
 ''' daemon's Application lives in an application domain of its own (as in Part001OnAirTests).
 ''' </summary>
@@ -41,6 +41,26 @@ Public Class Part001ApiTests
     End Sub
 
     <Fact>
+    Public Sub ApplicationStatusIsReadAsTheStatusMonitorReadsIt()
+        Dim answer = _Host.Send("GET", "Application/GetStatus")
+
+        Assert.StartsWith("200 ", answer)
+        Dim status = Newtonsoft.Json.JsonConvert.DeserializeObject(Of GaldeLio.MyriadPlayoutMonitor6.MyriadPlayoutApplicationStatus)(answer.Substring(4))
+        Dim station = Assert.Single(status.Stations)
+        Assert.Equal("Studio", station.StationName)
+        Assert.Equal(1, station.StationId)
+        Assert.Equal(OnAirControl.StatusEnum.NotController, station.OnAirStatus)
+    End Sub
+
+    <Fact>
+    Public Sub RequestShutdownWithAWrongKeyIsRefused()
+        Dim answer = _Host.Send("POST", "Application/RequestShutdown?validationKey=not-the-key")
+
+        Assert.StartsWith("200 ", answer)
+        Assert.False(Newtonsoft.Json.Linq.JObject.Parse(answer.Substring(4)).Value(Of Boolean)("Result"))
+    End Sub
+
+    <Fact>
     Public Sub QaeModeChangedIsReadBackAndAStationNotOpenHasNone()
         Assert.Equal("Auto", _Host.ChangeAndReadMode(1, DbCoreShared.QaeModeEnum.Auto))
 
@@ -66,7 +86,20 @@ Public Class Part001ApiHost
         Dim station As New ActiveStationInfo(database, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
             .OnAir = New OnAirControl, .MyriadLog = log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
+        ' The status monitor calls with the read key the engine wrote for its location.
+        Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add("read-key")
+        _Api = InMemoryApi.Create(GetType(GaldeLio.MyriadPlayout6d.Application).Assembly, "GaldeLio.MyriadPlayout6d.Connections.StartupWebApp")
     End Sub
+
+    Private ReadOnly _Api As Net.Http.HttpMessageInvoker
+
+    ''' <summary>The part's Web API's answer as "status body".</summary>
+    Public Function Send(method As String, pathAndQuery As String) As String
+        Dim request As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod(method), "http://localhost:9180/api/" & pathAndQuery)
+        request.Headers.Add(Connections.AuthorizeByApiKeyAttribute.ApiKeyHeaderName, "read-key")
+        Dim response = _Api.SendAsync(request, Threading.CancellationToken.None).Result
+        Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
+    End Function
 
     Public Function InsertMediaItem(positionIndex As Integer, mediaId As Integer, Optional logHourSequence As Integer = Hour) As String
         Dim result = New LogController().InsertMediaItem(1, logHourSequence, positionIndex, mediaId)

@@ -120,6 +120,26 @@ Public Class Part001OnAirTests
     End Sub
 
     <Fact>
+    Public Sub OnAirStatusFollowsControlGrantedAndReleased()
+        Assert.Equal("CommandSuccess|NotController", _Host.Perform("ONAIR GetStatus|1"))
+        Assert.StartsWith("CommandSuccess|", _Host.Perform("ONAIR Request|1"))
+        Assert.Equal("CommandSuccess|Controller", _Host.Perform("ONAIR GetStatus|1"))
+        _Host.Perform("ONAIR Release|1")
+        Assert.Equal("CommandSuccess|NotController", _Host.Perform("ONAIR GetStatus|1"))
+    End Sub
+
+    <Fact>
+    Public Sub ShowInformationSetOnAStationIsReadBack()
+        Assert.StartsWith("CommandSuccess|", _Host.Perform("ONAIR SetShowInfo|1|{""Reference"":12,""ShowName"":""Breakfast"",""ShowTitle"":""Wake up""}"))
+
+        Dim getAnswer = _Host.Perform("ONAIR GetShowInfo|1")
+        Assert.StartsWith("CommandSuccess|", getAnswer)
+        Dim show = JObject.Parse(getAnswer.Substring(getAnswer.IndexOf("|"c) + 1))
+        Assert.Equal(12, show.Value(Of Integer)("Reference"))
+        Assert.Equal("Breakfast", show.Value(Of String)("ShowName"))
+    End Sub
+
+    <Fact>
     Public Sub SystemCommandsAnswerDatesWithOffsetsAndRefuseUnknownIntervals()
         Dim before = Date.UtcNow.AddDays(1).ToString("yyyy-MM-dd")
         Dim answer = _Host.Perform("SYSTEM GetUTCDateWithOffset|Day|1|yyyy-MM-dd")

@@ -140,6 +140,19 @@ Public Class Part001OnAirTests
     End Sub
 
     <Fact>
+    Public Sub MediaImportedIsFoundByItsId()
+        Dim file = IO.Path.GetTempFileName()
+        Try
+            Assert.StartsWith("Success|", _Host.Perform($"MEDIA ImportFile|1|7|{file}"))
+
+            Assert.Equal("Success|True", _Host.Perform("MEDIA Exists|7"))
+            Assert.Equal("Success|False", _Host.Perform("MEDIA Exists|8"))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SystemCommandsAnswerDatesWithOffsetsAndRefuseUnknownIntervals()
         Dim before = Date.UtcNow.AddDays(1).ToString("yyyy-MM-dd")
         Dim answer = _Host.Perform("SYSTEM GetUTCDateWithOffset|Day|1|yyyy-MM-dd")
@@ -168,7 +181,10 @@ Public Class Part001OnAirHost
 
     Public Sub New()
         Dim app As New GaldeLio.MyriadPlayout6d.Application()
-        Dim station As New ActiveStationInfo(New MyriadDatabase, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
+        Dim database As New MyriadDatabase
+        ' The daemon sets its database when it opens it at start; here it is set as that start would.
+        GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("MyriadDatabase").SetValue(app, database)
+        Dim station As New ActiveStationInfo(database, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
             .OnAir = New OnAirControl, .MyriadLog = New MyriadLog, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
         _Processor = New Processor()

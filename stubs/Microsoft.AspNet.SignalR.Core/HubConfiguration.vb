@@ -1,5 +1,6 @@
 ' Stand-in for the SignalR 2 server (Microsoft.AspNet.SignalR.Core), which no registry serves here:
-' the hub configuration and MapSignalR, which accept their configuration. No hub is served.
+' the hub configuration and MapSignalR, which puts the hub server (HubServer.vb) into the OWIN
+' replacement's pipeline under the path given ("" serves the protocol's requests under any path).
 Namespace Microsoft.AspNet.SignalR
 
     Public Class HubConfiguration
@@ -21,7 +22,8 @@ Namespace Owin
         Public Function MapSignalR(builder As IAppBuilder, path As String, configuration As Microsoft.AspNet.SignalR.HubConfiguration) As IAppBuilder
             builder.Properties("signalr.Path") = path
             builder.Properties("signalr.Configuration") = configuration
-            Return builder
+            Microsoft.AspNet.SignalR.HubServer.Configuration = configuration
+            Return builder.Use(New Microsoft.AspNet.SignalR.HubRequestHandler(path))
         End Function
 
     End Module

@@ -178,6 +178,7 @@ Public Class Part001OnAirHost
     Inherits MarshalByRefObject
 
     Private ReadOnly _Processor As Processor
+    Private ReadOnly _Station As ActiveStationInfo
 
     Public Sub New()
         Dim app As New GaldeLio.MyriadPlayout6d.Application()
@@ -187,7 +188,31 @@ Public Class Part001OnAirHost
         Dim station As New ActiveStationInfo(database, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
             .OnAir = New OnAirControl, .MyriadLog = New MyriadLog, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
+        _Station = station
         _Processor = New Processor()
+    End Sub
+
+    Private _OcpLink As GaldeLio.MyriadPlayout6d.Connections.Ocp6Connection
+
+    ''' <summary>Makes the station's OCP link as the daemon makes it for an on-air station (control granted,
+    ''' information updates on) and asks it to connect; True once it is connected.</summary>
+    Public Function ConnectOcp(address As String, stationReference As String) As Boolean
+        _Station.OnAir.IsSendingInformationUpdatesEnabled = True
+        _Station.OnAir.RequestOnAirControl(OnAirControl.RequestReasonEnum.LocalInitiated, True)
+        _OcpLink = New GaldeLio.MyriadPlayout6d.Connections.Ocp6Connection(1) With {
+            .Settings = New Stations.Settings.Connections.OcpSettings With {.ComputerAddress = address, .StationReference = stationReference}}
+        _OcpLink.OnAirControl = _Station.OnAir
+        _Station.ExternalConnections.Add(_OcpLink)
+        If Not _OcpLink.RequestConnection(True) Then Return False
+        Dim deadline = Date.UtcNow.AddSeconds(30)
+        While Not _OcpLink.IsConnected AndAlso Date.UtcNow < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        Return _OcpLink.IsConnected
+    End Function
+
+    Public Sub ReleaseOcp()
+        _OcpLink?.ReleaseConnectionAsync(OnAirControl.ReleaseReasonEnum.ClosingStation).Wait()
     End Sub
 
     ''' <summary>Runs the command; answers "Result|ReturnValue".</summary>

@@ -99,6 +99,26 @@ Public Class Part003ApiHost
         Return OcpEngine.Current.AddStationAsync(_App.MyriadDatabase, station).Result
     End Function
 
+    Private _WebHost As IDisposable
+
+    ''' <summary>Runs the station and serves the part's web host as its engine does (WebApp.Start of its StartupWebApp), on a free port of 127.0.0.1; answers the port.</summary>
+    Public Function Serve() As Integer
+        ' The station runs as the engine runs it once its enabler code is accepted (the stand-in refuses every code).
+        OcpEngine.Current.OCPStations(0).Initialise(_App.LoggingBasePath)
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim startup = GetType(OcpEngine).Assembly.GetType("GaldeLio.MyriadOCP6d.Connections.StartupWebApp", True)
+        Dim start = GetType(Microsoft.Owin.Hosting.WebApp).GetMethod("Start").MakeGenericMethod(startup)
+        _WebHost = DirectCast(start.Invoke(Nothing, {$"http://127.0.0.1:{port}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/"}), IDisposable)
+        Return port
+    End Function
+
+    Public Sub StopServing()
+        _WebHost?.Dispose()
+    End Sub
+
     ''' <summary>The answer as "status body".</summary>
     Public Function Send(method As String, pathAndQuery As String) As String
         Dim request As New HttpRequestMessage(New HttpMethod(method), "http://localhost:9180/api/" & pathAndQuery)
@@ -106,5 +126,73 @@ Public Class Part003ApiHost
         Dim response = _Api.SendAsync(request, CancellationToken.None).Result
         Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
     End Function
+
+End Class
+
+''' <summary>
+''' Part 001's OCP link to part 003's hub over HTTP on 127.0.0.1: 003's web host (its own
+''' StartupWebApp, started as its engine starts it) serves the hub through the SignalR stand-in, and
+''' 001's Ocp6Connection, made as the daemon makes it for an on-air station, connects to it with the
+''' served SignalR client. Each program's Application lives in an application domain of its own.
+''' </summary>
+Public Class Part003OcpLinkTests
+    Implements IDisposable
+
+    Private ReadOnly _OcpDomain As AppDomain = NewDomain("part003-ocp-")
+    Private ReadOnly _PlayoutDomain As AppDomain = NewDomain("part001-ocp-")
+    Private ReadOnly _Ocp As Part003ApiHost
+    Private ReadOnly _Playout As Part001OnAirHost
+    Private ReadOnly _Address As String
+
+    Public Sub New()
+        _Ocp = DirectCast(_OcpDomain.CreateInstanceAndUnwrap(GetType(Part003ApiHost).Assembly.FullName, GetType(Part003ApiHost).FullName), Part003ApiHost)
+        _Address = "127.0.0.1:" & _Ocp.Serve()
+        _Playout = DirectCast(_PlayoutDomain.CreateInstanceAndUnwrap(GetType(Part001OnAirHost).Assembly.FullName, GetType(Part001OnAirHost).FullName), Part001OnAirHost)
+    End Sub
+
+    Private Shared Function NewDomain(name As String) As AppDomain
+        Return AppDomain.CreateDomain(name & Guid.NewGuid.ToString("N"), Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Playout.ReleaseOcp()
+        AppDomain.Unload(_PlayoutDomain)
+        _Ocp.StopServing()
+        AppDomain.Unload(_OcpDomain)
+    End Sub
+
+    ''' <summary>Station 1's current item as 003's Station/NowPlaying answers it, once it is the title (or after 20 s).</summary>
+    Private Function NowPlayingOnceItIs(title As String) As String
+        Dim deadline = Date.UtcNow.AddSeconds(20)
+        Dim answer As String
+        Do
+            answer = _Ocp.Send("GET", "Station/NowPlaying?stationId=1")
+            If answer.Contains($"""ItemTitle"":""{title}""") OrElse Date.UtcNow > deadline Then Return answer
+            Thread.Sleep(200)
+        Loop
+    End Function
+
+    <Fact>
+    Public Sub NowPlayingSentByThePlayoutReachesTheOcpStation()
+        ' What the station plays when the link connects is sent with all its information.
+        Assert.StartsWith("CommandSuccess|", _Playout.Perform("ONAIR SetOcp|1|[{""Title"":""Temptation"",""Artist"":""New Order""}]"))
+        Assert.True(_Playout.ConnectOcp(_Address, "StationId1"), "the OCP link did not connect")
+        Assert.Contains("""ItemTitle"":""Temptation""", NowPlayingOnceItIs("Temptation"))
+
+        ' Then each new now-playing list is sent on its own.
+        Assert.StartsWith("CommandSuccess|", _Playout.Perform("ONAIR SetOcp|1|[{""Title"":""Ceremony"",""Artist"":""New Order""}]"))
+        Assert.Contains("""ItemTitle"":""Ceremony""", NowPlayingOnceItIs("Ceremony"))
+    End Sub
+
+    <Fact>
+    Public Sub AMethodTheHubDoesNotHaveAnswersAnErrorToTheClient()
+        Using connection As New Microsoft.AspNet.SignalR.Client.HubConnection($"http://{_Address}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/")
+            Dim hub = connection.CreateHubProxy("OcpStationManager")
+            connection.Start().Wait(TimeSpan.FromSeconds(30))
+
+            Dim failure = Assert.ThrowsAny(Of Exception)(Sub() hub.Invoke(Of Boolean)("SetNoSuchThing", "StationId1").GetAwaiter().GetResult())
+            Assert.Contains("SetNoSuchThing", failure.Message)
+        End Using
+    End Sub
 
 End Class

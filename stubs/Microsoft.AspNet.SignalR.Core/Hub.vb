@@ -115,10 +115,6 @@ Namespace Microsoft.AspNet.SignalR
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            Dispose(True)
-        End Sub
-
-        Protected Overridable Sub Dispose(disposing As Boolean)
         End Sub
 
     End Class

@@ -12,7 +12,7 @@ Namespace GaldeLio.Common6
             If dispatcher Is Nothing OrElse dispatcher.CheckAccess() Then
                 action()
             Else
-                dispatcher.Invoke(action)
+                RunOnLoopAsync(dispatcher, action).GetAwaiter().GetResult()
             End If
         End Sub
 

@@ -15,7 +15,7 @@ Namespace GaldeLio.Common6
                 action()
                 Return System.Threading.Tasks.Task.CompletedTask
             End If
-            Return dispatcher.InvokeAsync(action).Task
+            Return RunOnLoopAsync(dispatcher, action)
         End Function
 
     End Class

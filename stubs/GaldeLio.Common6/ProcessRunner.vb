@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the runner that a
 ' supervising program starts a child program with (or attaches to one already running) and stops
-' it through: first the child's own shutdown web address, then, if it has not exited in time, by
-' ending the process. It really starts and stops processes.
+' it through: first the child's own shutdown web address, with the launch validation key the child
+' was started with (/LaunchValidationKey=, which its RequestShutdown checks), then, if it has not
+' exited in time, by ending the process. It really starts and stops processes.
 Imports System.Net.Http
 Imports System.Threading
 
@@ -13,6 +14,9 @@ Namespace GaldeLio.Common6
         Public ReadOnly Property Arguments As String
         Public ReadOnly Property ShutdownUri As String
         Public ReadOnly Property Process As Process
+
+        ''' <summary>The key made for the process this runner started, which its shutdown request carries; empty for an attached process.</summary>
+        Public ReadOnly Property LaunchValidationKey As String = ""
 
         ''' <summary>How long CloseProcessAsync waits for the child to exit after asking it to shut down.</summary>
         Public Property ShutdownTimeout As TimeSpan = TimeSpan.FromSeconds(10)
@@ -31,7 +35,7 @@ Namespace GaldeLio.Common6
             _Process = existing
         End Sub
 
-        ''' <summary>Starts the program with its arguments. A missing program is reported and nothing starts.</summary>
+        ''' <summary>Starts the program with its arguments and a new launch validation key. A missing program is reported and nothing starts.</summary>
         Public Function StartApplication() As Boolean
             If _CancellationToken.IsCancellationRequested Then Return False
             If Not ___BRGeneral.CheckFileExists(ProcessFilename) Then
@@ -39,7 +43,8 @@ Namespace GaldeLio.Common6
                 Return False
             End If
             Try
-                Dim info As New ProcessStartInfo(ProcessFilename, Arguments) With {
+                _LaunchValidationKey = Guid.NewGuid().ToString("N")
+                Dim info As New ProcessStartInfo(ProcessFilename, $"{Arguments} /LaunchValidationKey={LaunchValidationKey}".TrimStart()) With {
                     .UseShellExecute = False,
                     .WorkingDirectory = IO.Path.GetDirectoryName(IO.Path.GetFullPath(ProcessFilename))
                 }
@@ -61,13 +66,15 @@ Namespace GaldeLio.Common6
             End Get
         End Property
 
-        ''' <summary>Asks the child to shut down through its shutdown address, waits for it to exit and ends it when it does not (or when forceKill is set and it is still running after the wait).</summary>
+        ''' <summary>Asks the child to shut down through its shutdown address (with ?validationKey= when this runner started it), waits for it to exit and ends it when it does not (or when forceKill is set and it is still running after the wait).</summary>
         Public Async Function CloseProcessAsync(forceKill As Boolean) As Task
             If Not IsRunning Then Return
             If Not String.IsNullOrEmpty(ShutdownUri) Then
                 Try
                     Using cts As New CancellationTokenSource(TimeSpan.FromSeconds(5))
-                        Using response = Await HttpController.Instance.GetAsync(ShutdownUri, cts.Token).ConfigureAwait(False)
+                        Dim address As String = ShutdownUri
+                        If LaunchValidationKey <> "" Then address &= If(address.Contains("?"), "&", "?") & "validationKey=" & Uri.EscapeDataString(LaunchValidationKey)
+                        Using response = Await HttpController.Instance.GetAsync(address, cts.Token).ConfigureAwait(False)
                         End Using
                     End Using
                 Catch ex As Exception

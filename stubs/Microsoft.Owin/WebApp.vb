@@ -77,6 +77,8 @@ Namespace Microsoft.Owin.Hosting
             Private ReadOnly _VirtualPathRoot As String
             Private ReadOnly _Stopping As New CancellationTokenSource
             Private _AcceptLoop As Task
+            Private ReadOnly _Answers As New AnswersInFlight
+            Private _Share As SharedPort
 
             Public Sub New(url As String, builder As AppBuilder)
                 _Builder = builder
@@ -104,7 +106,7 @@ Namespace Microsoft.Owin.Hosting
             End Sub
 
             Public Sub Start()
-                _Listener.Start()
+                _Share = SharedPort.Start(_Listener, _VirtualPathRoot)
                 _AcceptLoop = Task.Run(AddressOf AcceptLoopAsync)
             End Sub
 
@@ -117,6 +119,7 @@ Namespace Microsoft.Owin.Hosting
                         ' The listener was stopped (or failed); no more requests are taken.
                         Exit While
                     End Try
+                    _Answers.Enter()
                     Dim handling As Task = Task.Run(Function() HandleAsync(context))
                 End While
             End Function
@@ -124,7 +127,7 @@ Namespace Microsoft.Owin.Hosting
             Private Async Function HandleAsync(context As HttpListenerContext) As Task
                 Try
                     Using request As HttpRequestMessage = ToRequestMessage(context.Request)
-                        Using response As HttpResponseMessage = Await _Builder.SendAsync(request, _Stopping.Token).ConfigureAwait(False)
+                        Using response As HttpResponseMessage = Await _Builder.SendAsync(request, CancellationToken.None).ConfigureAwait(False)
                             Await WriteResponseAsync(response, context.Response).ConfigureAwait(False)
                         End Using
                     End Using
@@ -138,6 +141,7 @@ Namespace Microsoft.Owin.Hosting
                         context.Response.Close()
                     Catch
                     End Try
+                    _Answers.Leave()
                 End Try
             End Function
 
@@ -191,14 +195,19 @@ Namespace Microsoft.Owin.Hosting
                 Await listenerResponse.OutputStream.WriteAsync(body, 0, body.Length).ConfigureAwait(False)
             End Function
 
+            ''' <summary>Takes no more requests; the listener closes once the answers in flight are sent (a RequestShutdown disposes the host before its own answer is written).</summary>
             Public Sub Dispose() Implements IDisposable.Dispose
                 _Stopping.Cancel()
-                Try
-                    If _Listener.IsListening Then _Listener.Stop()
-                    _Listener.Close()
-                Catch ex As ObjectDisposedException
-                End Try
-                _Builder.DisposePipeline()
+                _Answers.CloseWhenDone(
+                    Sub()
+                        Try
+                            If _Listener.IsListening Then _Listener.Stop()
+                            _Listener.Close()
+                        Catch ex As ObjectDisposedException
+                        End Try
+                        _Builder.DisposePipeline()
+                        _Share?.Leave(_VirtualPathRoot)
+                    End Sub)
             End Sub
         End Class
 

@@ -1,9 +1,13 @@
-' Stand-in for WPF's PresentationFramework (System.Windows.Application and MessageBox), for test
-' runs only: Mono has no WPF, so without it nothing that names a part's WPF Application class can
-' run. It holds the application object model the daemons' code uses (the current application, its
-' Startup and Exit events, Shutdown) and a MessageBox that writes to the console; it shows no
-' window and runs no dispatcher loop.
+' Stand-in for WPF's PresentationFramework (System.Windows.Application and MessageBox): Mono has no
+' WPF, so without it nothing that names a part's WPF Application class can run. It holds the
+' application object model the daemons' code uses (the current application, its Startup and Exit
+' events, Run and Shutdown) and a MessageBox that writes to the console; it shows no window. Run
+' runs the thread's dispatcher loop (Mono's WindowsBase Dispatcher) until Shutdown, as WPF does for
+' a program without a window. It is not copied beside the programs: runs put its folder on
+' MONO_PATH, the tests copy it beside them.
 Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Threading
 
 <Assembly: AssemblyVersion("4.0.0.0")>
 
@@ -46,10 +50,27 @@ Namespace System.Windows
             If ResourceAssembly Is Nothing Then ResourceAssembly = [GetType]().Assembly
         End Sub
 
-        ''' <summary>Raises Startup and returns; there is no message loop to run.</summary>
+        ''' <summary>The frame Run pushes on the dispatcher; Shutdown ends it.</summary>
+        Private ReadOnly _MainFrame As New DispatcherFrame
+
+        ''' <summary>
+        ''' Runs the dispatcher loop of this thread: Startup is raised first on it, then what is posted
+        ''' to the dispatcher (and what awaits on it: the loop is the thread's synchronization context)
+        ''' runs on it, until Shutdown. Returns the exit code given to Shutdown.
+        ''' </summary>
         Public Function Run() As Integer
-            RaiseEvent Startup(Me, New StartupEventArgs())
-            Return 0
+            Dim loopDispatcher = Global.System.Windows.Threading.Dispatcher.CurrentDispatcher
+            Dim previousContext = SynchronizationContext.Current
+            SynchronizationContext.SetSynchronizationContext(New DispatcherLoopContext(loopDispatcher))
+            Try
+                loopDispatcher.BeginInvoke(DispatcherPriority.Send, New Action(Sub() RaiseEvent Startup(Me, New StartupEventArgs())))
+                Global.System.Windows.Threading.Dispatcher.PushFrame(_MainFrame)
+            Finally
+                ' What is posted from now on finds the loop shut down, as in WPF after Run.
+                loopDispatcher.InvokeShutdown()
+                SynchronizationContext.SetSynchronizationContext(previousContext)
+            End Try
+            Return Environment.ExitCode
         End Function
 
         Public Sub Shutdown()
@@ -59,15 +80,45 @@ Namespace System.Windows
         Private _IsShuttingDown As Boolean
 
         ''' <summary>
-        ''' Raises Exit with the code, which becomes the process's exit code. As in WPF, once shutdown
-        ''' has begun, further calls (from Exit's handlers) change nothing.
+        ''' On the application's thread: raises Exit with the code, which becomes the process's exit
+        ''' code, and ends Run's loop once what runs on it now has finished; from another thread it is
+        ''' posted there. As in WPF, once shutdown has begun, further calls (from Exit's handlers)
+        ''' change nothing.
         ''' </summary>
         Public Sub Shutdown(exitCode As Integer)
+            Dim appDispatcher = Me.Dispatcher
+            If appDispatcher IsNot Nothing AndAlso Not CheckAccess() Then
+                appDispatcher.BeginInvoke(DispatcherPriority.Send, New Action(Sub() Shutdown(exitCode)))
+                Exit Sub
+            End If
             If _IsShuttingDown Then Exit Sub
             _IsShuttingDown = True
             Environment.ExitCode = exitCode
             RaiseEvent [Exit](Me, New ExitEventArgs(exitCode))
+            If appDispatcher IsNot Nothing Then
+                ' The loop looks at its frame after each operation it runs: this one ends it.
+                appDispatcher.BeginInvoke(DispatcherPriority.Send, New Action(Sub() _MainFrame.Continue = False))
+            End If
         End Sub
+
+        ''' <summary>Posts continuations to the dispatcher loop (Mono's DispatcherSynchronizationContext is not implemented).</summary>
+        Private NotInheritable Class DispatcherLoopContext
+            Inherits SynchronizationContext
+
+            Private ReadOnly _Dispatcher As Dispatcher
+
+            Public Sub New(loopDispatcher As Dispatcher)
+                _Dispatcher = loopDispatcher
+            End Sub
+
+            Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+                _Dispatcher.BeginInvoke(DispatcherPriority.Normal, d, state)
+            End Sub
+
+            Public Overrides Function CreateCopy() As SynchronizationContext
+                Return New DispatcherLoopContext(_Dispatcher)
+            End Function
+        End Class
 
     End Class
 

@@ -9,7 +9,8 @@ Imports Xunit
 ''' Part 008, the management service, run as its own program under Mono's service host
 ''' (mono-service), on the Web API port its code fixes (9180, served on localhost here). It gets a
 ''' profile of its own, written by its ManagementServiceSettings, and two stand-in daemons beside its
-''' folder that record the arguments they are started with.
+''' folder that record the arguments they are started with, or part 003's own program as its OCP
+''' daemon (with the WPF stand-in on MONO_PATH, as the README starts the daemons).
 ''' </summary>
 Public Class Part008ServiceRun
     Implements IDisposable
@@ -25,7 +26,7 @@ Public Class Part008ServiceRun
     Private ReadOnly _Output As New Text.StringBuilder
 
     ''' <summary>Starts the service with a profile whose settings choose the daemons, and waits until its API answers (or it exits).</summary>
-    Public Sub New(withInitialDatabase As Boolean, extraArguments As String, Optional settingsFileText As String = Nothing)
+    Public Sub New(withInitialDatabase As Boolean, extraArguments As String, Optional settingsFileText As String = Nothing, Optional realOcpDaemon As Boolean = False)
         Dim settings As New ManagementServiceSettings
         settings.LoadProfile(ProfileName)
         ProfileFolder = Path.GetDirectoryName(settings.GetSettingsFilename())
@@ -41,15 +42,21 @@ Public Class Part008ServiceRun
 
         Dim appFolder = Path.Combine(Folder, "app")
         Directory.CreateDirectory(appFolder)
-        For Each file In Directory.GetFiles(ServiceBuildFolder())
-            IO.File.Copy(file, Path.Combine(appFolder, Path.GetFileName(file)))
-        Next
+        CopyFiles(PartBuildFolder("008_DrasaRixMyriadManagementSvc6", "MyriadManagementService6.exe"), appFolder)
         WriteDaemon("MyriadPlayout", "MyriadPlayout6d.exe")
-        WriteDaemon("MyriadOCP", "MyriadOCP6d.exe")
+        If realOcpDaemon Then
+            CopyFiles(PartBuildFolder("003_GaldeLioMyriadOCP6d", "MyriadOCP6d.exe"), Path.Combine(Folder, "Myriad Daemons", "MyriadOCP"))
+        Else
+            WriteDaemon("MyriadOCP", "MyriadOCP6d.exe")
+        End If
+        Dim wpfFolder = Path.Combine(Folder, "wpf")
+        Directory.CreateDirectory(wpfFolder)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PresentationFramework.dll"), Path.Combine(wpfFolder, "PresentationFramework.dll"))
 
         WaitForFreePort()
         Dim info As New ProcessStartInfo("mono-service", $"--no-daemon -l:{Path.Combine(Folder, "service.lock")} -d:{appFolder} {Path.Combine(appFolder, "MyriadManagementService6.exe")} /Profile={ProfileName} {extraArguments}") With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
+        info.EnvironmentVariables("MONO_PATH") = wpfFolder
         _Process = Process.Start(info)
         AddHandler _Process.OutputDataReceived, Sub(s, e) AddOutput(e.Data)
         AddHandler _Process.ErrorDataReceived, Sub(s, e) AddOutput(e.Data)
@@ -115,14 +122,44 @@ Public Class Part008ServiceRun
         Process.Start("chmod", $"+x ""{exe}""").WaitForExit()
     End Sub
 
-    ''' <summary>The service's own build folder (the part's src/bin/&lt;configuration&gt;), else this test folder.</summary>
-    Private Shared Function ServiceBuildFolder() As String
+    ''' <summary>The process of the OCP daemon started from this run's folder (found by its command line) and its arguments; Nothing once it has ended.</summary>
+    Public Function OcpDaemon() As (Process As Process, Arguments As String())
+        Dim exe = Path.Combine(Folder, "Myriad Daemons", "MyriadOCP", "MyriadOCP6d.exe")
+        For Each candidate In Process.GetProcesses()
+            Try
+                Dim commandLine = File.ReadAllText($"/proc/{candidate.Id}/cmdline").Split(ChrW(0))
+                If commandLine.Contains(exe) Then Return (candidate, commandLine.SkipWhile(Function(a) a <> exe).Skip(1).Where(Function(a) a <> "").ToArray())
+            Catch ex As IOException
+            End Try
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Waits until no OCP daemon of this run is left (Mono cannot wait for a process it did not start).</summary>
+    Public Function WaitForOcpDaemonEnd(seconds As Integer) As Boolean
+        Dim deadline = Date.UtcNow.AddSeconds(seconds)
+        While OcpDaemon().Process IsNot Nothing
+            If Date.UtcNow > deadline Then Return False
+            Threading.Thread.Sleep(100)
+        End While
+        Return True
+    End Function
+
+    Private Shared Sub CopyFiles(fromFolder As String, toFolder As String)
+        Directory.CreateDirectory(toFolder)
+        For Each file In Directory.GetFiles(fromFolder)
+            IO.File.Copy(file, Path.Combine(toFolder, Path.GetFileName(file)))
+        Next
+    End Sub
+
+    ''' <summary>A part's own build folder (its src/bin/&lt;configuration&gt;), else this test folder.</summary>
+    Private Shared Function PartBuildFolder(partFolder As String, exeName As String) As String
         Dim testFolder = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar)
         Dim configuration = Path.GetFileName(testFolder)
         Dim dir = New DirectoryInfo(testFolder)
         While dir IsNot Nothing
-            Dim candidate = Path.Combine(dir.FullName, "008_DrasaRixMyriadManagementSvc6", "src", "bin", configuration)
-            If File.Exists(Path.Combine(candidate, "MyriadManagementService6.exe")) Then Return candidate
+            Dim candidate = Path.Combine(dir.FullName, partFolder, "src", "bin", configuration)
+            If File.Exists(Path.Combine(candidate, exeName)) Then Return candidate
             dir = dir.Parent
         End While
         Return testFolder
@@ -207,9 +244,15 @@ Public Class Part008ManagementServiceTests
     End Sub
 
     <Fact>
-    Public Sub DaemonsAreStartedWithArgumentsBuiltFromTheSettings()
-        Assert.Equal({$"/Profile={_Service.ProfileName}", "/Database=Part008Initial", "/StationId=7", "/LogStart"}, _Service.DaemonArguments("MyriadPlayout"))
-        Assert.Equal({$"/Profile={_Service.ProfileName}", "/Database=Part008Initial", "/Stations=3,5"}, _Service.DaemonArguments("MyriadOCP"))
+    Public Sub DaemonsAreStartedWithArgumentsBuiltFromTheSettingsAndALaunchKeyEach()
+        Dim playout = _Service.DaemonArguments("MyriadPlayout")
+        Dim ocp = _Service.DaemonArguments("MyriadOCP")
+
+        Assert.Equal({$"/Profile={_Service.ProfileName}", "/Database=Part008Initial", "/StationId=7", "/LogStart"}, playout.Take(4))
+        Assert.Equal({$"/Profile={_Service.ProfileName}", "/Database=Part008Initial", "/Stations=3,5"}, ocp.Take(3))
+        Assert.Matches("^/LaunchValidationKey=[0-9a-f]{32}$", playout.Last())
+        Assert.Matches("^/LaunchValidationKey=[0-9a-f]{32}$", ocp.Last())
+        Assert.NotEqual(playout.Last(), ocp.Last())
     End Sub
 
     <Fact>
@@ -244,6 +287,56 @@ Public Class Part008StartupFailureTests
             Assert.NotEqual(0, exitCode.Value)
             Assert.Contains($"Couldnt load settings {service.ProfileName}", service.Output)
         End Using
+    End Sub
+
+End Class
+
+''' <summary>Part 008 starting part 003's own program as its OCP daemon, both serving port 9180 under Mono.</summary>
+<Collection("Part008 service on port 9180")>
+Public Class Part008DaemonShutdownTests
+
+    Public Const OcpApiUrl As String = "http://localhost:9180/BrMyriadOcp/v6/api/"
+
+    ''' <summary>Starts the service with the OCP daemon on and waits until the daemon's API answers beside the service's.</summary>
+    Private Shared Function StartWithOcpDaemon() As Part008ServiceRun
+        Dim service As New Part008ServiceRun(withInitialDatabase:=True, extraArguments:="", realOcpDaemon:=True)
+        Dim deadline = Date.UtcNow.AddSeconds(60)
+        While Not service.Output.Contains("API opened at http://+:9180/BrMyriadOcp/v6/") AndAlso Date.UtcNow < deadline AndAlso Not service.HasExited
+            Threading.Thread.Sleep(250)
+        End While
+        Return service
+    End Function
+
+    <Fact>
+    Public Sub OcpDaemonAnswersRequestShutdownWithItsLaunchKeyAndExits()
+        Using service = StartWithOcpDaemon()
+            Dim daemon = service.OcpDaemon()
+            Assert.NotNull(daemon.Process)
+            Dim key = daemon.Arguments.Single(Function(a) a.StartsWith("/LaunchValidationKey=")).Substring("/LaunchValidationKey=".Length)
+
+            Dim answer = JObject.Parse(service.Client.GetStringAsync(OcpApiUrl & "Application/RequestShutdown?validationKey=" & key).Result)
+
+            Assert.True(CBool(answer("Result")))
+            Assert.True(service.WaitForOcpDaemonEnd(30))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StoppingTheServiceShutsTheOcpDaemonDownThroughItsShutdownAddress()
+        Dim service = StartWithOcpDaemon()
+        Dim daemon As (Process As Process, Arguments As String())
+        Dim ocpExe = Path.Combine(service.Folder, "Myriad Daemons", "MyriadOCP", "MyriadOCP6d.exe")
+        Try
+            daemon = service.OcpDaemon()
+        Finally
+            service.Dispose()
+        End Try
+
+        Assert.NotNull(daemon.Process)
+        Assert.True(service.WaitForOcpDaemonEnd(5))
+        ' The daemon's own shutdown ran (a killed daemon writes nothing more) before the service reported it stopped.
+        Dim output = service.Output
+        Assert.InRange(output.IndexOf("[General] Shutdown complete"), output.IndexOf("Stopping " & ocpExe), output.IndexOf("Stopped " & ocpExe))
     End Sub
 
 End Class

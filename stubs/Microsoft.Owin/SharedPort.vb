@@ -16,10 +16,14 @@ Imports System.Threading.Tasks
 
 Namespace Microsoft.Owin.Hosting
 
-    ''' <summary>The answers a listener is writing; closing it waits for them (at most 5 s), and so does the process's exit.</summary>
+    ''' <summary>The answers a listener is writing; closing it waits for them (at most 5 s), and so does the process's exit, but not a new host of the same address in this process.</summary>
     Friend NotInheritable Class AnswersInFlight
 
         Private Shared ReadOnly _PendingCloses As New List(Of Task)
+        Private Shared ReadOnly _ClosingByAddress As New Dictionary(Of String, AnswersInFlight)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>The port and path the listener serves.</summary>
+        Friend Property Address As String
         Private _Count As Integer
         Private _Close As Action
         Private ReadOnly _Closed As New TaskCompletionSource(Of Boolean)
@@ -53,6 +57,7 @@ Namespace Microsoft.Owin.Hosting
             End SyncLock
             SyncLock _PendingCloses
                 _PendingCloses.Add(_Closed.Task)
+                If Address IsNot Nothing Then _ClosingByAddress(Address) = Me
             End SyncLock
             If Volatile.Read(_Count) = 0 Then
                 RunClose()
@@ -73,8 +78,21 @@ Namespace Microsoft.Owin.Hosting
                 close()
             Catch ex As Exception
             Finally
+                SyncLock _PendingCloses
+                    Dim closing As AnswersInFlight = Nothing
+                    If Address IsNot Nothing AndAlso _ClosingByAddress.TryGetValue(Address, closing) AndAlso closing Is Me Then _ClosingByAddress.Remove(Address)
+                End SyncLock
                 _Closed.TrySetResult(True)
             End Try
+        End Sub
+
+        ''' <summary>Closes now the listener of this process that is still sending answers on the address, so that a new host can serve it.</summary>
+        Friend Shared Sub CloseNow(address As String)
+            Dim closing As AnswersInFlight = Nothing
+            SyncLock _PendingCloses
+                _ClosingByAddress.TryGetValue(address, closing)
+            End SyncLock
+            closing?.RunClose()
         End Sub
 
     End Class
@@ -106,8 +124,12 @@ Namespace Microsoft.Owin.Hosting
         ''' the listener serves its path on a private loopback port instead. A path that another live
         ''' host records on the port is refused, as http.sys refuses a prefix registered twice.
         ''' </summary>
-        Friend Shared Function Start(listener As HttpListener, virtualPathRoot As String) As SharedPort
+        Friend Shared Function Start(listener As HttpListener, virtualPathRoot As String, answers As AnswersInFlight) As SharedPort
             Dim prefixes = listener.Prefixes.Select(Function(p) New Uri(p)).ToList()
+            If prefixes.Count > 0 Then
+                answers.Address = $"{prefixes(0).Port}{virtualPathRoot}"
+                AnswersInFlight.CloseNow(answers.Address)
+            End If
             If prefixes.Count = 0 OrElse prefixes.Any(Function(u) u.Scheme <> Uri.UriSchemeHttp) Then
                 listener.Start()
                 Return Nothing

@@ -106,7 +106,7 @@ Namespace Microsoft.Owin.Hosting
             End Sub
 
             Public Sub Start()
-                _Share = SharedPort.Start(_Listener, _VirtualPathRoot)
+                _Share = SharedPort.Start(_Listener, _VirtualPathRoot, _Answers)
                 _AcceptLoop = Task.Run(AddressOf AcceptLoopAsync)
             End Sub
 

@@ -78,6 +78,7 @@ Namespace Microsoft.Owin.Hosting
             Private ReadOnly _Stopping As New CancellationTokenSource
             Private _AcceptLoop As Task
             Private ReadOnly _Answers As New AnswersInFlight
+            Private ReadOnly _Ending As New CancellationTokenSource
             Private _Share As SharedPort
 
             Public Sub New(url As String, builder As AppBuilder)
@@ -127,7 +128,7 @@ Namespace Microsoft.Owin.Hosting
             Private Async Function HandleAsync(context As HttpListenerContext) As Task
                 Try
                     Using request As HttpRequestMessage = ToRequestMessage(context.Request)
-                        Using response As HttpResponseMessage = Await _Builder.SendAsync(request, CancellationToken.None).ConfigureAwait(False)
+                        Using response As HttpResponseMessage = Await _Builder.SendAsync(request, _Ending.Token).ConfigureAwait(False)
                             Await WriteResponseAsync(response, context.Response).ConfigureAwait(False)
                         End Using
                     End Using
@@ -195,9 +196,10 @@ Namespace Microsoft.Owin.Hosting
                 Await listenerResponse.OutputStream.WriteAsync(body, 0, body.Length).ConfigureAwait(False)
             End Function
 
-            ''' <summary>Takes no more requests; the listener closes once the answers in flight are sent (a RequestShutdown disposes the host before its own answer is written).</summary>
+            ''' <summary>Takes no more requests; the listener closes once the answers in flight are sent (a RequestShutdown disposes the host before its own answer is written). What is still waiting a second later (a long poll) is cancelled.</summary>
             Public Sub Dispose() Implements IDisposable.Dispose
                 _Stopping.Cancel()
+                _Ending.CancelAfter(1000)
                 _Answers.CloseWhenDone(
                     Sub()
                         Try

@@ -183,7 +183,7 @@ Module modNewsGeneral
     ''' matches or any exception, the html passed in is returned unchanged.
     ''' </summary>
     Public Function TrimHtmlElements(doc As HtmlAgilityPack.HtmlDocument, html As String, elementName As String, stripLeading As Boolean, stripTrailing As Boolean) As String
-        Using x = New DebugFunction(BRDebug)
+        Using x = New EnterExit(GaldeLio.Common6.DebugMode.Trace)
             TrimHtmlElements = html
 
             Try

@@ -66,6 +66,7 @@ Namespace GaldeLio.Common6
         Private _InstanceMutex As Mutex
 
         ''' <summary>The date in the fixed (culture-free) format named.</summary>
+        <System.Runtime.CompilerServices.Extension>
         Public Function ToFixedFormat(value As Date, format As DateFormatEnum) As String
             Select Case format
                 Case DateFormatEnum.dfYYYYMMDD

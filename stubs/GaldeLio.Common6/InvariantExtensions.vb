@@ -5,7 +5,7 @@ Imports System.Runtime.CompilerServices
 
 Namespace GaldeLio.Common6
 
-    Public Module InvariantExtensions
+    Partial Public Module ModGeneral
 
         <Extension>
         Public Function ToInvariantString(value As Integer) As String

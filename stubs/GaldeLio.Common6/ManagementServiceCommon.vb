@@ -147,7 +147,7 @@ Namespace GaldeLio.Common6
 
     End Class
 
-    Partial Public Module ___BRGeneral
+    Partial Public Module ModGeneral
 
         ''' <summary>True when value lies between low and high, both included.</summary>
         Public Function IsInRange(value As Double, low As Double, high As Double) As Boolean

@@ -144,7 +144,7 @@ Public Class TwitterRssInfo
       ' Date.MinValue shows as "never", the same as no value. Stored values are UTC and are shown
       ' in local time.
       If _LastRetrievalDateUtc.HasValue AndAlso _LastRetrievalDateUtc > Date.MinValue Then
-        Return ToFixedFormat(_LastRetrievalDateUtc.Value.ToLocalTime, DateFormatEnum.dfYYYYMMDDHHMM)
+        Return _LastRetrievalDateUtc.Value.ToLocalTime.ToFixedFormat(DateFormatEnum.dfYYYYMMDDHHMM)
       Else
         Return Localisation.My.Resources.GeneralResources.NeverText
       End If
@@ -168,7 +168,7 @@ Public Class TwitterRssInfo
   Public ReadOnly Property LastCheckedDateLocalText As String
     Get
       If _LastCheckedDateUtc.HasValue AndAlso _LastCheckedDateUtc > Date.MinValue Then
-        Return ToFixedFormat(_LastCheckedDateUtc.Value.ToLocalTime, DateFormatEnum.dfYYYYMMDDHHMM)
+        Return _LastCheckedDateUtc.Value.ToLocalTime.ToFixedFormat(DateFormatEnum.dfYYYYMMDDHHMM)
       Else
         Return Localisation.My.Resources.GeneralResources.NeverText
       End If

@@ -76,7 +76,7 @@ Partial Public Class NewsDatabase
                         End If
                         ' Integer ids are written straight into the SQL in invariant form, e.g.
                         ' "([Category] IN (3,7,12))".
-                        conditions.Add($"([Category] IN ({Join(categories.Select(Function(c) ToInvariantString(c)).ToArray, ",")}))")
+                        conditions.Add($"([Category] IN ({Join(categories.Select(Function(c) ModGeneral.ToInvariantString(c)).ToArray, ",")}))")
                     End If
                     ' With no conditions every bulletin is returned.
                     If conditions.Count <> 0 Then

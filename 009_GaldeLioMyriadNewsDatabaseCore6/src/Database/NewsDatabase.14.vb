@@ -160,7 +160,7 @@ Namespace Database
 
                     ' The ini path is the only thing passed to the posting application. All story
                     ' and publish data travels through that file.
-                    startParams = AddStringSection2(startParams, "/params", iniFilename, "=", False, " ")
+                    startParams = ModGeneral.AddStringSection2(startParams, "/params", iniFilename, "=", False, " ")
 
                     If ___BRDebug.DebugEnabled = True Then startParams += " /debug"
 
@@ -197,7 +197,7 @@ Namespace Database
             If sendToLocation Is Nothing Then
                 ' Nothing here is truly asynchronous, and this await completes at once.
                 Await Task.CompletedTask
-                Return New ObjectResult(Of Byte())(Nothing, NewsResources.SendToLocationCouldNotBeFoundErrorText)
+                Return New ObjectResult(Of Byte())(NewsResources.SendToLocationCouldNotBeFoundErrorText, Nothing)
             End If
 
             Select Case sendToLocation.FileType

@@ -110,7 +110,7 @@ Partial Public Class NewsDatabase
                     ' user is told.
                     If EmptyOldMediaId = 0 OrElse EmptyOldMediaId > DatabaseSettings.ArchiveAudioRangeEnd Then
                         If silentMode Then
-                            DebugMessage = String.Format("Could not move Media Id {0} to {1} - no empty items in Archive Range {2} to {3}", OldMediaId, EmptyOldMediaId, ToInvariantString(DatabaseSettings.ArchiveAudioRangeStart), ToInvariantString(DatabaseSettings.ArchiveAudioRangeEnd))
+                            DebugMessage = String.Format("Could not move Media Id {0} to {1} - no empty items in Archive Range {2} to {3}", OldMediaId, EmptyOldMediaId, ModGeneral.ToInvariantString(DatabaseSettings.ArchiveAudioRangeStart), ModGeneral.ToInvariantString(DatabaseSettings.ArchiveAudioRangeEnd))
                             ___BRDebug.Append2(DebugMode.Problems, DebugMessage)
                             Continue For
                         End If
@@ -122,7 +122,7 @@ Partial Public Class NewsDatabase
                     ' OrElse short-circuits, so in silent mode the prompt is never shown and the
                     ' move always goes ahead.
                     If silentMode OrElse
-                    MessageBox.Show(String.Format(My.Resources.NewsResources.MoveMediaToArchiveAudioPromptText, ToInvariantString(OldMediaId), ToInvariantString(EmptyOldMediaId)), ___BRGeneral.GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
+                    MessageBox.Show(String.Format(My.Resources.NewsResources.MoveMediaToArchiveAudioPromptText, ModGeneral.ToInvariantString(OldMediaId), ModGeneral.ToInvariantString(EmptyOldMediaId)), ___BRGeneral.GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
 
                         MovedOk = Await MyriadDatabase.Media.MoveItemAsync(OldMediaId, EmptyOldMediaId, Nothing, silentMode)
                         ReportMessage = String.Format(My.Resources.NewsResources.StoryMediaArchivedFromToParenthesesText, OldMediaId, EmptyOldMediaId)  ' reporting errors required in English so can be translated at end-user convenience
@@ -146,7 +146,7 @@ Partial Public Class NewsDatabase
                                 Await DatabaseMethods.ExecuteNonQueryRetryAsync(Command, 5, 250)
 
                             End Using
-                            DebugMessage = String.Format("Update StoryMedia with new MediaId {0} from {1} for Story Reference {2}", ToInvariantString(EmptyOldMediaId), ToInvariantString(OldMediaId), ToInvariantString(storyReference))
+                            DebugMessage = String.Format("Update StoryMedia with new MediaId {0} from {1} for Story Reference {2}", ModGeneral.ToInvariantString(EmptyOldMediaId), ModGeneral.ToInvariantString(OldMediaId), ModGeneral.ToInvariantString(storyReference))
                             ___BRDebug.Append2(DebugMode.Problems, DebugMessage)
 
                         Catch ex As Exception

@@ -90,7 +90,7 @@ Partial Public Class MyriadNewsDatabase4
                         End If
                         ' Category ids are integers formatted with the invariant culture and
                         ' written into the SQL text rather than passed as parameters.
-                        where.Add(String.Format("([Category] IN ({0}))", Join(categories.Select(Function(c) ToInvariantString(c)).ToArray, ",")))
+                        where.Add(String.Format("([Category] IN ({0}))", Join(categories.Select(Function(c) ModGeneral.ToInvariantString(c)).ToArray, ",")))
                     End If
 
                     If where.Count Then

@@ -24,7 +24,7 @@ Partial Public Class MyriadNewsDatabase4
         ' delete never runs without a category list.
         If categories Is Nothing OrElse categories.Count = 0 Then Return New BooleanResult(False)
 
-        Using New DebugFunction(BRDebug, "")
+        Using brdebug("")
             Try
                 Dim existingCatIDs As New List(Of Integer)
                 Using conn = Await GetNewDbConnectionAsync()
@@ -65,7 +65,7 @@ Partial Public Class MyriadNewsDatabase4
 
     Private Async Function WriteBulletinCategoryAsync(conn As SqlConnection, cat As Category, existingCatIDs As List(Of Integer)) As Task(Of BooleanResult)
 
-        Using New DebugFunction(BRDebug, "")
+        Using brdebug("")
             Try
 
                 ' ItemNumber is the key, so an existing category keeps its number and is updated

@@ -121,7 +121,7 @@ Partial Public Class MyriadNewsDatabase4
                                         ' application folder.
                                         Dim fullPath = Path.Combine(NewsDbCoreShared.GetLocalNewsCMSAppPath(MyriadDatabase.FileLocations.ProfileName), "MyriadNewsPost" & targetLocation.Settings.Name & ".exe")
                                         Dim args = ""
-                                        args = AddStringSection2(args, "/params", fn, "=", False, " ")
+                                        args = ModGeneral.AddStringSection2(args, "/params", fn, "=", False, " ")
                                         ' The current debug state is passed on to the posting
                                         ' program.
                                         If ___BRDebug.DebugEnabled Then
@@ -157,7 +157,7 @@ Partial Public Class MyriadNewsDatabase4
         Dim location = _SendToLocations.Where(Function(xx) xx.Id = sendToLocationId).FirstOrDefault
         If location Is Nothing Then
             Await Task.CompletedTask
-            Return New ObjectResult(Of Byte())(Nothing, NewsResources.SendToLocationCouldNotBeFoundErrorText)
+            Return New ObjectResult(Of Byte())(NewsResources.SendToLocationCouldNotBeFoundErrorText, Nothing)
         Else
             Select Case location.FileType
                 Case SendToLocation.SendToFileTypeEnum.MyriadNewsCMS

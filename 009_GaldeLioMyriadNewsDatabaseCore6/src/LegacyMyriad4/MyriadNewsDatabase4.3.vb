@@ -70,7 +70,7 @@ Namespace LegacyMyriad4
                             If CategoryList.Count = 0 Then CategoryList.Add(params.Category)
                             ' The ids are integers formatted invariantly, so they are placed
                             ' directly in the SQL text rather than passed as parameters.
-                            WhereParamsList.Add($"([Category] IN ({Join(CategoryList.Select(Function(c) ToInvariantString(c)).ToArray, ",")}))")
+                            WhereParamsList.Add($"([Category] IN ({Join(CategoryList.Select(Function(c) ModGeneral.ToInvariantString(c)).ToArray, ",")}))")
                         End If
                         ' Category 900 is left out of every search unless it is the category being
                         ' asked for.

@@ -193,7 +193,7 @@ Namespace LegacyMyriad4
                         If mediaItemsResult?.Result IsNot Nothing Then
                             For Each item In items
                                 ' Attempt to locate associated media item
-                                Dim mediaItem As MediaItem =
+                                Dim mediaItem As MyriadMediaEngineCore6.MediaItem =
                                     mediaItemsResult.Result.Where(Function(x) x.Id = item.MediaId).FirstOrDefault
 
                                 If mediaItem IsNot Nothing Then

@@ -53,7 +53,7 @@ Namespace Sources
 
             Try
 
-                Dim Media As MyriadMedia = NewsDatabase.MyriadDatabase.Media
+                Dim Media As eMedia = NewsDatabase.MyriadDatabase.Media
 
                 Dim TextConfig As NewsSourceTextBase = Configuration.TextConfiguration
                 If Configuration.RequiresFtp Then

@@ -247,7 +247,7 @@ Skip:
             Dim strFileTemp As String = Nothing
 
             If blnZoom Then
-                Using objImage = Drawing.Image.FromFile(imageFile)
+                Using objImage = Image.FromFile(imageFile)
                     ' Only a size restriction can set blnScale. Without one the image is loaded
                     ' and the original file is stored as it is.
                     Dim blnScale As Boolean = False

@@ -322,7 +322,7 @@ Partial Public Class NewsSource
         ' Reads the import date with .Value whenever a media ID is present, so
         ' LastSuccessfulImportDateUtc must be given a value before or together with
         ' LastSuccessfulImportMediaId, or this getter throws InvalidOperationException.
-        Return $"{ToInvariantString(_LastSuccessfulImportMediaId.Value)} ({ToFixedFormat(_LastSuccessfulImportDateUtc.Value.ToLocalTime, DateFormatEnum.dfHHMM)})"
+        Return $"{ModGeneral.ToInvariantString(_LastSuccessfulImportMediaId.Value)} ({_LastSuccessfulImportDateUtc.Value.ToLocalTime.ToFixedFormat(DateFormatEnum.dfHHMM)})"
       Else
         Return Nothing
       End If

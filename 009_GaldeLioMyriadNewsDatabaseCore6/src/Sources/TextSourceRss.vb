@@ -238,7 +238,7 @@ Namespace Sources
 
                     ' The dump fetches the feed a second time over HTTP. Its failures are
                     ' swallowed, so it cannot stop story collection.
-                    If ___BRDebug.DebugMode > DebugMode.Info Then Await DumpRssFeedAsync(rssFeed)
+                    If ___BRDebug.DebugMode > DebugModes.InfoTrace Then Await DumpRssFeedAsync(rssFeed)
                 End Using
 
                 ' This is only reached when the whole feed was read. An exception part way through

@@ -209,7 +209,7 @@ Namespace Outputs
                     ' Output is treated as XML only when the declaration starts within the first
                     ' 1024 characters, and -1 (not found) falls outside that range. XML output
                     ' gets tag values encoded for XML.
-                    Dim xml As Boolean = IsInRange(sourceText.IndexOf("<?xml version="), 0, 1024)
+                    Dim xml As Boolean = ModGeneral.IsInRange(sourceText.IndexOf("<?xml version="), 0, 1024)
 
                     Dim s1 As String = OCPFN.UnescapeOcpTags(sourceText)
                     'Concatenate OCP Tags in File

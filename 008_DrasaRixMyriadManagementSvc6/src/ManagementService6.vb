@@ -286,7 +286,7 @@ Public Class ManagementService6
 
     With ServiceSettings
       Dim argStr As New List(Of String)
-      Select Case ___BRDebug.DebugMode
+      Select Case DebugMode
         Case DebugMode.Debug : argStr.Add("/Debug")
         Case DebugMode.Max : argStr.Add("/DebugMax")
       End Select

@@ -40,3 +40,22 @@ Namespace GaldeLio.Common6
     End Enum
 
 End Namespace
+
+Namespace Global
+
+    ''' <summary>
+    ''' The debug mode in force read by its bare name (Select Case DebugMode, If DebugMode = ...). It
+    ''' stands in the global namespace so that the name is found before the DebugMode enum of the
+    ''' imported namespace; DebugMode.Debug and the like still name the enum's values.
+    ''' </summary>
+    Public Module DebugModeValue
+
+        Public ReadOnly Property DebugMode As GaldeLio.Common6.DebugMode
+            Get
+                Return GaldeLio.Common6.___BRDebug.DebugMode
+            End Get
+        End Property
+
+    End Module
+
+End Namespace

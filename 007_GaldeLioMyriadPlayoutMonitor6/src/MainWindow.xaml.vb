@@ -219,10 +219,10 @@ Public Class MainWindow
         InitializeComponent()
     End Sub
 
-    Private Sub ApplicationConnection_MouseDown(sender As Object, e As Input.MouseButtonEventArgs)
+    Private Sub ApplicationConnection_MouseDown(sender As FrameworkElement, e As Input.MouseButtonEventArgs)
         ' Each tile's data context is its connection, whose own ApplicationClicked answers the
         ' click (the remote program for playout, the site for RES). Any other context does nothing.
-        Dim Connection = TryCast(TryCast(sender, FrameworkElement)?.DataContext, ApplicationConnectionBase)
+        Dim Connection = TryCast(sender?.DataContext, ApplicationConnectionBase)
         Connection?.ApplicationClickedCommand.Execute()
     End Sub
 

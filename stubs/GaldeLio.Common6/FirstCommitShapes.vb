@@ -59,3 +59,37 @@ Namespace Global
     End Module
 
 End Namespace
+
+Namespace GaldeLio.Common6.DebugModeCalls
+
+    ''' <summary>
+    ''' The log called through the debug mode in force (DebugMode.EnterMethod(...), as part 009
+    ''' writes it): extensions of the mode, so they stand apart from ___BRDebug's members of the same
+    ''' names; part 009 imports this namespace. (No AppendException here: part 009's own unqualified
+    ''' AppendException(ex) calls would then be ambiguous with ___BRDebug's.)
+    ''' </summary>
+    Public Module DebugModeLog
+
+        <Extension>
+        Public Sub EnterMethod(mode As DebugMode)
+            Debug.WriteLine($"Enter ({mode})")
+        End Sub
+
+        <Extension>
+        Public Sub EnterMethod(mode As DebugMode, format As String, ParamArray args() As Object)
+            Debug.WriteLine($"Enter ({mode}) {If(args Is Nothing OrElse args.Length = 0, format, String.Format(format, args))}")
+        End Sub
+
+        <Extension>
+        Public Sub ExitMethod(mode As DebugMode, Optional message As String = "")
+            Debug.WriteLine($"Exit ({mode}) {message}")
+        End Sub
+
+        <Extension>
+        Public Sub Append(mode As DebugMode, message As String)
+            Debug.WriteLine($"{mode}: {message}")
+        End Sub
+
+    End Module
+
+End Namespace

@@ -16,11 +16,11 @@ Namespace Database
 
         Public Async Function ReadStoryFromOriginalAudioFileAsync(sourceReference As Integer, filename As String) As Task(Of ObjectResult(Of Story)) Implements GaldeLio.MyriadDatabaseCore6.News.Database.INewsDatabase.ReadStoryFromOriginalAudioFileAsync
 
-            ___BRDebug.EnterMethod("SourceReference: {0}, filename {1}", sourceReference, filename)
+            DebugMode.EnterMethod("SourceReference: {0}, filename {1}", sourceReference, filename)
 
             If sourceReference <= 0 Then
 
-                ___BRDebug.ExitMethod("Story ID not valid")
+                DebugMode.ExitMethod("Story ID not valid")
 
                 Return New ObjectResult(Of Story)(Nothing, My.Resources.NewsResources.StoryIDNotValidText)
 
@@ -28,7 +28,7 @@ Namespace Database
 
             If String.IsNullOrWhiteSpace(filename) Then
 
-                ___BRDebug.ExitMethod("Filename not valid")
+                DebugMode.ExitMethod("Filename not valid")
 
                 Return New ObjectResult(Of Story)(Nothing, My.Resources.NewsResources.FilenameNotValidText)
 
@@ -56,7 +56,7 @@ Namespace Database
 
                         If reference = 0 Then
 
-                            ___BRDebug.Append("Story not found")
+                            DebugMode.Append("Story not found")
 
                             ' An empty result with no message means not found. Exceptions below
                             ' also end this way after being logged.
@@ -64,7 +64,7 @@ Namespace Database
 
                         End If
 
-                        ___BRDebug.Append("Existing Story found")
+                        DebugMode.Append("Existing Story found")
 
                         ' The full story is read while the lookup connection is still open, and
                         ' that read logs its own enter and exit.
@@ -84,7 +84,7 @@ Namespace Database
 
                 ' Runs on every path inside the Try, including the returns within the Using
                 ' blocks, so each EnterMethod gets one ExitMethod.
-                ___BRDebug.ExitMethod()
+                DebugMode.ExitMethod()
 
             End Try
 
@@ -92,11 +92,11 @@ Namespace Database
 
         Public Async Function ReadStoryAsync(reference As Integer) As Task(Of ObjectResult(Of Story)) Implements GaldeLio.MyriadDatabaseCore6.News.Database.INewsDatabase.ReadStoryAsync
 
-            ___BRDebug.EnterMethod("Reference: {0}", reference)
+            DebugMode.EnterMethod("Reference: {0}", reference)
 
             If reference <= 0 Then
 
-                ___BRDebug.ExitMethod("Story ID not valid")
+                DebugMode.ExitMethod("Story ID not valid")
 
                 Return New ObjectResult(Of Story)(Nothing, My.Resources.NewsResources.StoryIDNotValidText)
 
@@ -106,7 +106,7 @@ Namespace Database
             ' Guid.Empty.
             Dim result = Await PrvReadStoryAsync(reference, System.Guid.Empty)
 
-            ___BRDebug.ExitMethod()
+            DebugMode.ExitMethod()
 
             Return result
 
@@ -114,11 +114,11 @@ Namespace Database
 
         Public Async Function ReadStoryAsync(guid As Guid) As Task(Of ObjectResult(Of Story)) Implements GaldeLio.MyriadDatabaseCore6.News.Database.INewsDatabase.ReadStoryAsync
 
-            ___BRDebug.EnterMethod("guid: {0}", guid)
+            DebugMode.EnterMethod("guid: {0}", guid)
 
             If guid = System.Guid.Empty Then
 
-                ___BRDebug.ExitMethod("Story GUID not valid")
+                DebugMode.ExitMethod("Story GUID not valid")
 
                 Return New ObjectResult(Of Story)(Nothing, My.Resources.NewsResources.StoryGuidNotValidText)
 
@@ -126,7 +126,7 @@ Namespace Database
 
             Dim result = Await PrvReadStoryAsync(0, guid)
 
-            ___BRDebug.ExitMethod()
+            DebugMode.ExitMethod()
 
             Return result
 

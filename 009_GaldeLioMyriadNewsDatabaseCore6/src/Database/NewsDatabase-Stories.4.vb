@@ -27,7 +27,7 @@ Partial Public Class NewsDatabase
 
     Public Async Function WriteStoryAsync(story As Story, updateMediaItems As Boolean) As Task(Of IntegerResult) Implements INewsDatabase.WriteStoryAsync
 
-        ___BRDebug.EnterMethod()
+        DebugMode.EnterMethod()
 
         Try 'catch
 
@@ -63,7 +63,7 @@ Partial Public Class NewsDatabase
                     If charCode < 32 Then
                         ' The position is 1-based and the character code is shown as two hex
                         ' digits.
-                        ___BRDebug.Append($"{String.Format(NewsResources.InvalidCharacterInStoryTitleText, idx, Asc(Mid(story.Title, idx, 1)).ToString("X2"))}")
+                        DebugMode.Append($"{String.Format(NewsResources.InvalidCharacterInStoryTitleText, idx, Asc(Mid(story.Title, idx, 1)).ToString("X2"))}")
                         Exit For
                     End If 'charCode < 32
                 Next idx
@@ -104,7 +104,7 @@ Partial Public Class NewsDatabase
             For idx As Integer = 1 To Len(htmlContent)
                 Dim charCode = Asc(Mid(htmlContent, idx, 1))
                 If charCode <> 13 AndAlso charCode <> 10 AndAlso charCode < 32 Then
-                    ___BRDebug.Append(String.Format(NewsResources.InvalidCharacterInStoryBodyText, idx, Asc(Mid(htmlContent, idx, 1)).ToString("X2")))
+                    DebugMode.Append(String.Format(NewsResources.InvalidCharacterInStoryBodyText, idx, Asc(Mid(htmlContent, idx, 1)).ToString("X2")))
                     Exit For
                 End If 'charCode <> 13 
             Next idx
@@ -428,7 +428,7 @@ Partial Public Class NewsDatabase
             ___BRDebug.AppendException(ex)
             Throw
         Finally
-            ___BRDebug.ExitMethod()
+            DebugMode.ExitMethod()
         End Try 'catch
 
     End Function

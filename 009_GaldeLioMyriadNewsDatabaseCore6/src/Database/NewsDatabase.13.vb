@@ -54,7 +54,7 @@ Namespace Database
         ''' If an error occurs the result is False and holds the exception.
         ''' </returns>
         Async Function WriteDatabaseSettingsAsync(settings As MyriadDatabaseCore6.News.Database.NewsDatabaseSettings) As Task(Of GaldeLio.Common6.BooleanResult) Implements MyriadDatabaseCore6.News.Database.INewsDatabase.WriteDatabaseSettingsAsync
-            ___BRDebug.EnterMethod()
+            DebugMode.EnterMethod()
             Try
                 Return Await NewsDbCoreShared.WriteDatabaseSettingsAsync(settings, Me, True)
             Catch ex As Exception
@@ -63,13 +63,13 @@ Namespace Database
             Finally
                 ' Runs on success and on error, so each EnterMethod entry is always matched by an
                 ' exit.
-                ___BRDebug.ExitMethod()
+                DebugMode.ExitMethod()
             End Try
         End Function
 
 
         Async Function ReadStoryPrioritiesAsync() As Task(Of ObjectResult(Of List(Of Category))) Implements INewsDatabase.ReadStoryPrioritiesAsync
-            ___BRDebug.EnterMethod()
+            DebugMode.EnterMethod()
 
             Dim list As New List(Of Category)
             Try
@@ -102,7 +102,7 @@ Namespace Database
                 ReportError(My.Resources.NewsResources.ReadingStoryPrioritiesFromTheDatabaseErrorText, ex.Message, True)
                 Return New ObjectResult(Of List(Of Category))(ex)
             Finally
-                ___BRDebug.ExitMethod()
+                DebugMode.ExitMethod()
             End Try
 
             ' Reached only when every row converted; a failure returns from the Catch instead, so

@@ -11,7 +11,7 @@ Partial Public Class NewsSource
         ' Repeat calls return here, so shutting down an already stopped or inactive source does
         ' nothing.
         If Status = StatusEnum.Inactive OrElse Status = StatusEnum.Stopped Then Exit Function
-        ___BRDebug.EnterMethod()
+        DebugMode.EnterMethod()
 
         ' Stopping rather than Active keeps the timer handler and check-now from restarting the
         ' timer while shutdown runs.
@@ -42,7 +42,7 @@ Partial Public Class NewsSource
 
         Status = StatusEnum.Stopped
         AddToLog(String.Format(GeneralResources.ShutdownValueText, Name))
-        ___BRDebug.ExitMethod()
+        DebugMode.ExitMethod()
     End Function
 #Region "Periodic check functions"
     Private Async Sub _PeriodicTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles _PeriodicTimer.Elapsed

@@ -93,3 +93,37 @@ Namespace GaldeLio.Common6.DebugModeCalls
     End Module
 
 End Namespace
+
+Namespace GaldeLio.Common6.ImportExport.Base
+
+    ''' <summary>
+    ''' The debug log under the name Debugger, in the namespace part 009's NewsDatabase.4 imports for
+    ''' it (Debugger.EnterMethod(), Debugger.Append(...)); found there before System.Diagnostics'.
+    ''' </summary>
+    Public NotInheritable Class Debugger
+
+        Public Shared ReadOnly Property DebugMode As DebugMode
+            Get
+                Return ___BRDebug.DebugMode
+            End Get
+        End Property
+
+        Public Shared Sub EnterMethod(<CallerMemberName> Optional caller As String = "")
+            Debug.WriteLine($"Enter {caller}")
+        End Sub
+
+        Public Shared Sub ExitMethod(<CallerMemberName> Optional caller As String = "")
+            Debug.WriteLine($"Exit {caller}")
+        End Sub
+
+        Public Shared Sub Append(message As String)
+            Debug.WriteLine(message)
+        End Sub
+
+        Public Shared Sub Append(mode As DebugMode, message As String)
+            Debug.WriteLine($"{mode}: {message}")
+        End Sub
+
+    End Class
+
+End Namespace

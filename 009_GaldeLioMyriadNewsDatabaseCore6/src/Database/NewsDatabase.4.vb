@@ -24,7 +24,7 @@ Namespace Database
     ''' Inserts the default data into the Database
     ''' </summary>
     Private Async Function InsertDefaultDataAsync(cn As SqlConnection) As Task
-      BRDebug.EnterMethod2()
+      Debugger.EnterMethod()
 
       'Insert Default Story Links List Categories
       Try
@@ -43,7 +43,7 @@ Namespace Database
         ' leaves them unchanged.
         DatabaseSettings.BulletinCategories = {cat}.ToList()
       Catch ex As Exception
-        BRDebug.Append($"Failed to insert default Bulletin Categories: {ex.Message}")
+        Debugger.Append($"Failed to insert default Bulletin Categories: {ex.Message}")
       End Try
 
       'Insert default Story item
@@ -59,7 +59,7 @@ Namespace Database
         story.Notes = My.Resources.NewsResources.GaldeLioDefaultStoryNotesText
         Await WriteStoryAsync(story, False)
       Catch ex As Exception
-        BRDebug.Append($"Failed to insert default Story: {ex.Message}")
+        Debugger.Append($"Failed to insert default Story: {ex.Message}")
       End Try
 
       'Insert Default Story Categories
@@ -134,7 +134,7 @@ Namespace Database
         ' through each parent's Categories.
         DatabaseSettings.StoryCategories = categories
       Catch ex As Exception
-        BRDebug.Append($"Failed to insert default Story Categories: {ex.Message}")
+        Debugger.Append($"Failed to insert default Story Categories: {ex.Message}")
       End Try
 
       'Insert Default Story Priorities
@@ -152,10 +152,10 @@ Namespace Database
         ' throw.
         DatabaseSettings.StoryPriorities = storyPriorities
       Catch ex As Exception
-        BRDebug.Append($"Failed to insert default Story Priorities: {ex.Message}")
+        Debugger.Append($"Failed to insert default Story Priorities: {ex.Message}")
       End Try
 
-      BRDebug.ExitMethod2()
+      Debugger.ExitMethod()
     End Function
 
 #Region "Save Settings"
@@ -164,7 +164,7 @@ Namespace Database
     ''' no failure signal.
     ''' </summary>
     Public Async Function SaveSettingsAsync() As Task
-      BRDebug.EnterMethod2()
+      Debugger.EnterMethod()
       Try
         Using cn As SqlConnection = Await GetNewDbConnectionAsync()
           ' The write call is not awaited; the setting is stored under the key
@@ -172,9 +172,9 @@ Namespace Database
           DatabaseMethods.WriteSettingToDatabase(cn, "MyriadDatabase.Name", MyriadDatabaseName, "", False)
         End Using
       Catch ex As Exception
-        BRDebug.Append(BRDebug.DebugMode, $"Error writing settings: {ex.Message}")
+        Debugger.Append(Debugger.DebugMode, $"Error writing settings: {ex.Message}")
       Finally
-        BRDebug.ExitMethod2()
+        Debugger.ExitMethod()
       End Try
     End Function
 

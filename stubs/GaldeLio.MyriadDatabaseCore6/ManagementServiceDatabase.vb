@@ -102,7 +102,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Event LogActionEvent(sender As MyriadDatabase, eventItem As EventItem)
 
         Public ReadOnly Property AppCallback As Object
-        Public ReadOnly Property FileLocations As SharedSettings.FileLocationsClass
         Public ReadOnly Property DirectoryDatabase As DirectoryDatabase
         Public ReadOnly Property DatabaseName As String = ""
         Public ReadOnly Property ConnectionString As String = ""

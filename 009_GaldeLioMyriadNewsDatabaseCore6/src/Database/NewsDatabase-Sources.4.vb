@@ -19,7 +19,7 @@ Partial Public Class NewsDatabase
           ' A failure deleting the config file is ignored, so a missing file never blocks removing
           ' the database rows.
           Try
-            DFSDelete(IO.Path.Combine(MyriadDatabase.FileLocations.News, "Sources", configFile))
+            DFSDelete(IO.Path.Combine(DirectCast(MyriadDatabase, MyriadDatabaseBase).FileLocations.News, "Sources", configFile))
           Catch ex As Exception
           End Try
         End If

@@ -31,6 +31,13 @@ Imports GaldeLio.MyriadDatabaseCore6.DSP
 Imports GaldeLio.MyriadDatabaseCore6.Locations
 Imports GaldeLio.MyriadDatabaseCore6.Media
 Imports GaldeLio.MyriadDatabaseCore6.Messaging
+Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
+Imports GaldeLio.MyriadDatabaseCore6.Presets
+Imports GaldeLio.MyriadDatabaseCore6.Reports
+Imports GaldeLio.MyriadDatabaseCore6.Credentials
+Imports GaldeLio.MyriadDatabaseCore6.PlayHistory
+Imports GaldeLio.MyriadCore6.Splits
+Imports GaldeLio.MyriadPlayoutCore6.Commands
 Imports GaldeLio.MyriadDatabaseCore6.MyriadLog
 Imports GaldeLio.MyriadDatabaseCore6.News
 Imports GaldeLio.MyriadDatabaseCore6.News.Bulletins
@@ -116,6 +123,12 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IConnectionSr
+        Function Login(userName As String, password As String) As Task(Of BooleanResult)
+        Function LoginWithApplicationType(userName As String, password As String, appType As ClientApplicationTypeEnum) As Task(Of BooleanResult)
+        Function LoginSoftwareAccount(userName As String, password As String, appType As ClientApplicationTypeEnum) As Task(Of BooleanResult)
+        Function LoginWithOTPCode(userName As String, password As String, userCode As String, appType As ClientApplicationTypeEnum) As Task(Of IConnectionBase.LoginWithOTPCodeResult)
+        Function OpenStation(stationId As Integer) As Task(Of BooleanResult)
+        Function ApplicationGetCurrentTime() As Task(Of IConnectionSr.CurrentTimeResult)
         Function Logout() As VoidResult
         Function CloseOtherSession(sessionId As String) As BooleanResult
         Function Ping() As VoidResult
@@ -133,6 +146,13 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6
 
     Partial Public Interface ICredentialsSr
+        Function ReadDatabaseCredentials(credentialType As CredentialTypeEnum, includeSecrets As Boolean) As Threading.Tasks.Task(Of ObjectResult(Of List(Of CredentialInfo)))
+        Function ReadStationCredentials(stationId As Integer, credentialType As MyriadDatabaseCore6.Credentials.CredentialTypeEnum, includeSecrets As Boolean) As Task(Of GaldeLio.Common6.ObjectResult(Of List(Of MyriadDatabaseCore6.Credentials.CredentialInfo)))
+        Function DeleteCredential(reference As Integer) As Task(Of BooleanResult)
+        Function WriteCredential(credential As Credential) As Task(Of IntegerResult)
+        Function ReadCredentialInfo(reference As Integer) As Task(Of ObjectResult(Of CredentialInfo))
+        Function OTPStartEnrol() As Threading.Tasks.Task(Of StringResult)
+        Function ChangePassword(oldPassword As String, newPassword As String) As Task(Of BooleanResult)
     End Interface
 
 End Namespace
@@ -169,16 +189,10 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface ILogSr
-        Function WriteNewLogItem(stationId As Integer, logItem As LogItem) As IntegerResult
-        Function WriteNewLogItemWithParams(stationId As Integer, params As MyriadLog.WriteItemParams) As IntegerResult
-        Function WriteLogItem(stationId As Integer, item As LogItem) As BooleanResult
-        Function WriteLogItemWithParams(stationId As Integer, params As MyriadLog.WriteItemParams) As BooleanResult
-        Function GetLogInsertSequenceBefore(stationId As Integer, itemSequence As LogItemSequence) As LogItemSequenceResult
-        Function GetLogSequenceBetween(stationId As Integer, prevItemSequence As LogItemSequence, postItemSequence As LogItemSequence) As LogItemSequenceResult
-        Function GetLogInsertSequenceAfter(stationId As Integer, itemSequence As LogItemSequence) As LogItemSequenceResult
-        Function CopyLogItem(stationId As Integer, sourceReference As Integer, copyToBeforeSequence As LogItemSequence) As BooleanResult
-        Function MoveLogItem(stationId As Integer, itemSequence As LogItemSequence, moveToBeforeSequence As LogItemSequence) As LogItemSequenceResult
+        Function ReadLogDisplayItemsForHoursWithParams(stationId As Integer, params As MyriadPlayoutCore6.Connections.RES.ILogSr.ReadLogDisplayItemsForHoursParams) As Task(Of GaldeLio.Common6.ObjectResult(Of List(Of MyriadDatabaseCore6.LogItem)))
         Function AddLogHour(params As AddLogHourParams) As Task(Of BooleanResult)
+        Function ReadAvailableUserSessionLogs(username As String) As Task(Of ObjectResult(Of List(Of String)))
+        Function ReadUserSessionLogItems(username As String, logName As String) As Task(Of ObjectResult(Of List(Of AppLogItemStruct)))
     End Interface
 
 End Namespace
@@ -186,9 +200,6 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IMediaSr
-        Function ImportMediaImageFromStaging(filename As String, mediaId As Integer, imageNumber As Integer) As ObjectResult(Of MediaImage)
-        Function RemoveMediaChangeNotification(notificationReference As Integer) As VoidResult
-        Function GetFileConversionProgress(requestGuid As String) As ObjectResult(Of ConversionProgress)
         Function RestoreArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
         Function AddArtistToArtistGroup(artistGroupId As Integer, artistId As Integer, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of BooleanResult)
         Function ReadMediaLocationLastModifiedUtc(mediaId As Integer) As ObjectResult(Of Date)
@@ -201,8 +212,6 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IOcpSr
-        Function ReadOCPStationSettings(stationId As Integer) As Task(Of ObjectResult(Of OCPStationSettings))
-        Function WriteOCPStationSettings(stationId As Integer, settings As OCPStationSettings) As Task(Of BooleanResult)
     End Interface
 
 End Namespace
@@ -233,8 +242,6 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IScheduleSr
-        Function GetClockSerialization(clock As Schedule.Clock) As StringResult
-        Function GetClockFromSerialization(serialization As String) As ObjectResult(Of Schedule.Clock)
         Function DeleteClock(stationId As Integer, clockReference As Integer) As Task(Of BooleanResult)
         Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult
     End Interface
@@ -252,6 +259,9 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface ISessionSr
+        Function DisconnectSession(sessionId As String) As Task(Of BooleanResult)
+        Function CreateStation(info As StationInfo) As Task(Of BooleanResult)
+        Function GetSessions() As ObjectResult(Of List(Of SessionInformation))
     End Interface
 
 End Namespace
@@ -266,6 +276,9 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core.MyriadTasks
 
     Partial Public Interface ITasksSr
+        Function RemoveAllFinishedTasks() As Task(Of BooleanResult)
+        Function ReadAllMyriadTasks(params As MyriadTaskStorage.ReadAllTaskParams) As Task(Of ObjectResult(Of List(Of MyriadTaskInfo)))
+        Function WriteMyriadTask(taskInfo As MyriadTaskInfo) As Task(Of IntegerResult)
     End Interface
 
 End Namespace

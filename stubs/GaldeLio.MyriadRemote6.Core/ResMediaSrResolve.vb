@@ -7,9 +7,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IMediaSr
-        Function ResolveActualMediaToPlay(item As GaldeLio.MyriadMediaEngineCore6.MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults)
-        Function ResolveActualMediaToPlay(item As GaldeLio.MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults)
-        Function ResolveActualMediaToPlay(item As GaldeLio.MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults)
     End Interface
 
 End Namespace

@@ -1,0 +1,158 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' database types that part 005's hub core carries through its contracts (presets, reports,
+' credentials, play history, artist groups, adverts, live-read scripts, initial set-up, log display
+' items). Plain data; the members are those the hub's pieces use.
+Imports GaldeLio.Common6
+
+Namespace GaldeLio.MyriadDatabaseCore6.Presets
+
+    Public Enum PresetTypeEnum
+        Unknown = 0
+        AutoComplete = 1
+        MediaSearch = 2
+        LogSearch = 3
+    End Enum
+
+    ''' <summary>A named preset: the name and the value kept under it.</summary>
+    Public Class PresetItem
+        Public Property PresetName As String = ""
+        Public Property PresetValue As String = ""
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Reports
+
+    ''' <summary>A line of a report: a caption and its value.</summary>
+    Public Class ReportItem
+        Public Property Caption As String = ""
+        Public Property Value As String = ""
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Credentials
+
+    Public Enum CredentialTypeEnum
+        Unknown = 0
+        Login = 1
+        ApiKey = 2
+        OAuth = 3
+    End Enum
+
+    ''' <summary>A stored credential's description (its secret only when asked for).</summary>
+    Public Class CredentialInfo
+        Public Property Reference As Integer
+        Public Property StationId As Integer
+        Public Property CredentialType As CredentialTypeEnum
+        Public Property Name As String = ""
+        Public Property UserName As String = ""
+        Public Property Secret As String = ""
+    End Class
+
+    ''' <summary>A credential as it is written.</summary>
+    Public Class Credential
+        Inherits CredentialInfo
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.PlayHistory
+
+    Partial Public Interface IPlayLog
+
+        ''' <summary>Which play-log lines to read.</summary>
+        Class ReadDisplayItemsParams
+            Public Property StationId As Integer
+            Public Property StartDateTimeUtc As Date
+            Public Property EndDateTimeUtc As Date
+        End Class
+
+    End Interface
+
+    ''' <summary>A play-log line as a client shows it.</summary>
+    Public Class PlayLogItemViewModel
+        Public Property MediaId As Integer
+        Public Property Title As String = ""
+        Public Property Artist As String = ""
+        Public Property PlayedDateTimeUtc As Date
+    End Class
+
+    ''' <summary>A copyright report's format.</summary>
+    Public Class CopyrightReportFormat
+        Public Property Name As String = ""
+    End Class
+
+    ''' <summary>A copyright report's line.</summary>
+    Public Class CopyrightReportResultItem
+        Public Property MediaId As Integer
+        Public Property Title As String = ""
+        Public Property Artist As String = ""
+        Public Property PlayCount As Integer
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Adverts
+
+    ''' <summary>An advert: its media item and booking details.</summary>
+    Public Class Advert
+        Public Property MediaId As Integer
+        Public Property StationId As Integer?
+    End Class
+
+    ''' <summary>Which adverts to read.</summary>
+    Public Class ReadAdvertsParams
+        Public Property StationId As Integer?
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>An artist group: its name and member artists.</summary>
+    Public Class ArtistGroupInfo
+        Public Property ArtistGroupId As Integer
+        Public Property Name As String = ""
+    End Class
+
+    Partial Public Class MyriadDatabaseBase
+
+        ''' <summary>A live-read script's reference and title.</summary>
+        Public Class LiveReadScriptInfo
+            Public Property Reference As String = ""
+            Public Property Title As String = ""
+        End Class
+
+    End Class
+
+    ''' <summary>What the first set-up of a new database is given.</summary>
+    Public Class InitialDatabaseSetupParams
+    End Class
+
+    Partial Public Interface ILog
+
+        ''' <summary>Log items for display between two sequences.</summary>
+        Class ReadDisplayItemsResult
+        End Class
+
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>What a user may do in the playout system.</summary>
+    Public Class MyriadPermissions
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Connections
+
+    Partial Public Class AuthorizeByApiKeyAttribute
+        ''' <summary>True when a user's security token may stand for an API key (part 005's actions).</summary>
+        Public Property AllowAccessViaUserToken As Boolean
+    End Class
+
+End Namespace

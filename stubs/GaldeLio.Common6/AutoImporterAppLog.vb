@@ -34,6 +34,10 @@ Namespace GaldeLio.Common6
             [REM]
             RemoteEditServer
             Comms
+            Action
+            Api
+            Internal_Direct
+            Http
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -69,6 +73,7 @@ Namespace GaldeLio.Common6
             [Date] = 32
             StandardDebugLogging = 1 Or 2
             [Error] = 2
+            UserSessionHistory = 64
         End Enum
 
         Public Event ItemAdded(sender As AppLog, item As AppLogItemStruct)

@@ -1,5 +1,6 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): invariant-culture
-' text conversion used when numbers go into commands, URLs and files.
+' text conversion used when numbers go into commands, URLs and files (part of the shared ModGeneral
+' module, where part 005 names it).
 Imports System.Globalization
 Imports System.Runtime.CompilerServices
 

@@ -35,21 +35,7 @@ Namespace GaldeLio.Common6
             End Try
         End Sub
 
-        ''' <summary>Live metrics need their telemetry service, which is not reached from here.</summary>
-        Public Sub InitializeLiveMetrics(params As InitLiveMetricsParams)
-        End Sub
-
     End Module
-
-    ''' <summary>Where live metrics would be sent.</summary>
-    Public Class InitLiveMetricsParams
-        Public ReadOnly Property ConnectionString As String
-        Public ReadOnly Property InstrumentationKey As String
-        Public Sub New(connectionString As String, instrumentationKey As String)
-            _ConnectionString = connectionString
-            _InstrumentationKey = instrumentationKey
-        End Sub
-    End Class
 
     Partial Public Class ResultBase
 

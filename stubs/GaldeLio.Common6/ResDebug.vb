@@ -21,8 +21,14 @@ Namespace GaldeLio.Common6
         End Sub
 
         Public Sub LogError(Optional ex As Exception = Nothing, Optional message As String = "", <Runtime.CompilerServices.CallerMemberName> Optional method As String = "")
-            Debug.WriteLine($"Error in {method}: {message} {ex?.Message}")
+            Debug.WriteLine($"Error in {method}: {If(String.IsNullOrEmpty(message), Reason, message)} {ex?.Message}")
         End Sub
+
+        ''' <summary>Why the caller is about to log an error (LogError writes it when given no message).</summary>
+        Public Property Reason As String = ""
+
+        ''' <summary>The method-scope logger the hub's pieces call EnterMethod/ExitMethod on.</summary>
+        Public ReadOnly Property Methods As New DebugLogger
 
     End Module
 

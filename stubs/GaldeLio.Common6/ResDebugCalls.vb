@@ -7,7 +7,7 @@ Namespace GaldeLio.Common6
 
     Partial Public Module ___BRDebug
 
-        Public Function ReportError(sender As Object, message As String, ex As Exception) As String
+        Public Function ReportError(Optional sender As Object = Nothing, Optional message As String = "", Optional ex As Exception = Nothing) As String
             Debug.WriteLine($"Error: {message}: {ex?.Message}")
             Return message
         End Function

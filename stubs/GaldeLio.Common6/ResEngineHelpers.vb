@@ -6,6 +6,7 @@ Namespace GaldeLio.Common6
         Success
         NotFound
         Invalid
+        IsValid = Success
     End Enum
 
     Partial Public Module ModGeneral

@@ -49,6 +49,8 @@ Namespace GaldeLio.Common6
         RemoteEditing
         SignalR
         Standard
+        Minimal
+        [Error]
     End Enum
 
     Public Enum DebugIndent
@@ -56,6 +58,7 @@ Namespace GaldeLio.Common6
         Increase
         Decrease
         diNone = None
+        Level0 = None
     End Enum
 
     Partial Public Module ___BRDebug
@@ -64,9 +67,10 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"{mode}: {message}")
         End Sub
 
-        Public Sub EnterMethod(Optional message As String = "")
+        Public Function EnterMethod(Optional message As String = "") As String
             Debug.WriteLine($"Enter {message}")
-        End Sub
+            Return message
+        End Function
 
         Public Sub ExitMethod(Optional message As String = "")
             Debug.WriteLine($"Exit {message}")

@@ -87,6 +87,7 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             NewsDatabase
             NewsSourcesData
             PlayoutLogItemChange
+            Settings
         End Enum
 
         Public Property Topic As TopicEnum

@@ -139,6 +139,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
             StationConnections
             StationSettings
             OCPStation
+            All
         End Enum
 
         Public Property SettingsType As SettingsTypeEnum

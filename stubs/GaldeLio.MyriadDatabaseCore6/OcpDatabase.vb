@@ -21,6 +21,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Enum AutoTrimModeEnum
             Off
             [On]
+            UseTimeStretch = 2
         End Enum
 
         Public Property Reference As Integer

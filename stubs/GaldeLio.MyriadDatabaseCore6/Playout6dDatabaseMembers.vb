@@ -425,6 +425,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             PersonalSets = 3
             SharedSets = 4
             NetworkSets = 5
+            Network = NetworkSets
+            Personal = PersonalSets
         End Enum
     End Class
 

@@ -156,3 +156,49 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        ''' <summary>What a new station is created with.</summary>
+        Public Class CreateStationParams
+        End Class
+
+    End Class
+
+    Partial Public Class MyriadLog
+
+        ''' <summary>The voice-track placeholder found or made for a log position.</summary>
+        Public Class ReadOrCreateVtPlaceholderResult
+            Inherits ResultBase
+        End Class
+
+        ''' <summary>The tags an AI voice link's script may use.</summary>
+        Public Class AvailableAiVoiceLinkTags
+        End Class
+
+        ''' <summary>The words an AI voice says differently, and what it says for them.</summary>
+        Public Class AiVoiceReplacementWordsDictionaryResult
+            Inherits ResultBase
+        End Class
+
+    End Class
+
+    ''' <summary>A word and what an AI voice says in its place.</summary>
+    Public Class AiVoiceReplacementWordPair
+        Public Property Word As String = ""
+        Public Property Replacement As String = ""
+    End Class
+
+    ''' <summary>The phrases AI voice links are made from.</summary>
+    Public Class AiVoiceLinkPhrasesCollection
+    End Class
+
+    ''' <summary>A system prompt for the AI that writes voice links.</summary>
+    Public Class MPDSystemPrompt
+        Public Property Name As String = ""
+        Public Property Prompt As String = ""
+    End Class
+
+End Namespace

@@ -116,6 +116,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
         ''' <summary>What to read about an item.</summary>
         Public Class ReadSmartInfoParams
             Public Property FactsType As FactsTypeEnum
+            Public Property ArtistIndex As Integer
+            Public Property SongfactsType As Integer
             Public Sub New()
             End Sub
             Public Sub New(factsType As FactsTypeEnum)

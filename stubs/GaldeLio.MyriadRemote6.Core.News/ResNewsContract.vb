@@ -108,6 +108,13 @@ Imports System.Web.Http
 Namespace GaldeLio.MyriadRemote6.Core.News
 
     Partial Public Interface INewsSr
+        Function NormaliseMediaItem(mediaId As Integer) As BooleanResult
+        Function SearchNewsBulletins(params As SearchStoriesParams) As Task(Of INewsDatabase.SearchNewsBulletinsResults)
+        Function ReadNewsBulletinCategories() As Task(Of ObjectResult(Of List(Of Category)))
+        Function GetNewsCategoryIcons() As Task(Of ObjectResult(Of Dictionary(Of String, Byte())))
+        Function GetNewsDatabaseCompatibilityLevel() As EnumResult(Of INewsSr.NewsDatabaseCompatibilityLevelEnum)
+        Function GetNewNewsStory() As ObjectResult(Of Story)
+        Function GetTemplateInfoFromFile(file As String, defaultName As String, locationType As NewsTemplateLocationTypeEnum) As SourceTemplateInfo
     End Interface
 
 End Namespace

@@ -37,3 +37,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
     End Interface
 
 End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
+
+    Partial Public Interface IPlayoutManager
+
+        ''' <summary>The playout program's time now and when it was asked.</summary>
+        Class CurrentTimeResult
+            Inherits ResultBase
+        End Class
+
+    End Interface
+
+End Namespace

@@ -83,6 +83,10 @@ Namespace GaldeLio.MyriadRemote6.Core
             Medium = 5
             Information
             Warning
+            [Error]
+            Low
+            Minimal
+            Action
         End Enum
     End Class
 
@@ -97,6 +101,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         MyriadRemoteEditor6
         MyriadRemoteOnAirStudio6
         MyriadPlayout
+        Unknown
     End Enum
 
     Public Enum ClientSoftwareTypeEnum
@@ -106,12 +111,17 @@ Namespace GaldeLio.MyriadRemote6.Core
         MyriadAnywhereCloud
         AnywhereCloud
         PlayoutRemotePro
+        ClientSoftwareNode
+        ClientSoftwareRemote
+        ClientSoftwareServerutil
+        ClientSoftwareUnknown
     End Enum
 
     Partial Public Class SessionInformation
         Public Enum ConnectionTypeEnum
             Relay
             Anywhere
+            Remote
         End Enum
     End Class
 

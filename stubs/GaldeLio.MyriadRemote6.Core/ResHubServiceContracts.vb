@@ -127,6 +127,9 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function LoginWithApplicationType(userName As String, password As String, appType As ClientApplicationTypeEnum) As Task(Of BooleanResult)
         Function LoginSoftwareAccount(userName As String, password As String, appType As ClientApplicationTypeEnum) As Task(Of BooleanResult)
         Function LoginWithOTPCode(userName As String, password As String, userCode As String, appType As ClientApplicationTypeEnum) As Task(Of IConnectionBase.LoginWithOTPCodeResult)
+        Function OpenDatabase(dbName As String) As Task(Of BooleanResult)
+        Function CreateStationWithParams(params As MyriadDatabase.CreateStationParams) As Task(Of BooleanResult)
+        Function DeleteStation(stationId As Integer) As Task(Of BooleanResult)
         Function OpenStation(stationId As Integer) As Task(Of BooleanResult)
         Function ApplicationGetCurrentTime() As Task(Of IConnectionSr.CurrentTimeResult)
         Function Logout() As VoidResult
@@ -147,8 +150,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
     Partial Public Interface ICredentialsSr
         Function ReadDatabaseCredentials(credentialType As CredentialTypeEnum, includeSecrets As Boolean) As Threading.Tasks.Task(Of ObjectResult(Of List(Of CredentialInfo)))
-        Function ReadStationCredentials(stationId As Integer, credentialType As MyriadDatabaseCore6.Credentials.CredentialTypeEnum, includeSecrets As Boolean) As Task(Of GaldeLio.Common6.ObjectResult(Of List(Of MyriadDatabaseCore6.Credentials.CredentialInfo)))
-        Function DeleteCredential(reference As Integer) As Task(Of BooleanResult)
         Function WriteCredential(credential As Credential) As Task(Of IntegerResult)
         Function ReadCredentialInfo(reference As Integer) As Task(Of ObjectResult(Of CredentialInfo))
         Function OTPStartEnrol() As Threading.Tasks.Task(Of StringResult)
@@ -161,6 +162,10 @@ Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IDatabaseSr
         Function ReadFirstFeatureCapableStation(stationType As StationInfo.StationTypeEnum, capabilities As IDatabaseSr.FeatureCapableFlags) As Task(Of ObjectResult(Of StationInfo))
+        Function ReadDatabases() As ObjectResult(Of List(Of DatabaseDescription))
+        Function GetDatabaseDescription() As ObjectResult(Of DatabaseDescription)
+        Sub CloseDatabase()
+        Function GetDatabaseSettings() As ObjectResult(Of DatabaseSettings)
     End Interface
 
 End Namespace
@@ -175,6 +180,8 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IFavouritesSr
+        Function FavouritesGetCurrentSet() As Task(Of ObjectResult(Of FavouritesSet))
+        Function FavouritesGetSetsList(setsType As MyriadDatabaseCore6.DbCoreShared.FavouritesTypeEnum) As Task(Of ObjectResult(Of FavouritesSetList))
     End Interface
 
 End Namespace
@@ -189,7 +196,15 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface ILogSr
-        Function ReadLogDisplayItemsForHoursWithParams(stationId As Integer, params As MyriadPlayoutCore6.Connections.RES.ILogSr.ReadLogDisplayItemsForHoursParams) As Task(Of GaldeLio.Common6.ObjectResult(Of List(Of MyriadDatabaseCore6.LogItem)))
+        Function WriteNewLogItem(stationId As Integer, logItem As LogItem) As IntegerResult
+        Function WriteNewLogItemWithParams(stationId As Integer, params As MyriadLog.WriteItemParams) As IntegerResult
+        Function WriteLogItem(stationId As Integer, item As LogItem) As BooleanResult
+        Function WriteLogItemWithParams(stationId As Integer, params As MyriadLog.WriteItemParams) As BooleanResult
+        Function GetLogInsertSequenceBefore(stationId As Integer, itemSequence As LogItemSequence) As LogItemSequenceResult
+        Function GetLogSequenceBetween(stationId As Integer, prevItemSequence As LogItemSequence, postItemSequence As LogItemSequence) As LogItemSequenceResult
+        Function GetLogInsertSequenceAfter(stationId As Integer, itemSequence As LogItemSequence) As LogItemSequenceResult
+        Function CopyLogItem(stationId As Integer, sourceReference As Integer, copyToBeforeSequence As LogItemSequence) As BooleanResult
+        Function MoveLogItem(stationId As Integer, itemSequence As LogItemSequence, moveToBeforeSequence As LogItemSequence) As LogItemSequenceResult
         Function AddLogHour(params As AddLogHourParams) As Task(Of BooleanResult)
         Function ReadAvailableUserSessionLogs(username As String) As Task(Of ObjectResult(Of List(Of String)))
         Function ReadUserSessionLogItems(username As String, logName As String) As Task(Of ObjectResult(Of List(Of AppLogItemStruct)))
@@ -200,6 +215,12 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IMediaSr
+        Function ImportMediaImageFromStaging(filename As String, mediaId As Integer, imageNumber As Integer) As ObjectResult(Of MediaImage)
+        Function RemoveMediaChangeNotification(notificationReference As Integer) As VoidResult
+        Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults)
+        Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults)
+        Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults)
+        Function GetFileConversionProgress(requestGuid As String) As ObjectResult(Of ConversionProgress)
         Function RestoreArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
         Function AddArtistToArtistGroup(artistGroupId As Integer, artistId As Integer, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of BooleanResult)
         Function ReadMediaLocationLastModifiedUtc(mediaId As Integer) As ObjectResult(Of Date)
@@ -212,6 +233,8 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IOcpSr
+        Function ReadOCPStationSettings(stationId As Integer) As Task(Of ObjectResult(Of OCPStationSettings))
+        Function WriteOCPStationSettings(stationId As Integer, settings As OCPStationSettings) As Task(Of BooleanResult)
     End Interface
 
 End Namespace
@@ -227,6 +250,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 
     Partial Public Interface IPlayoutManager
         Function ReadNearestItemSequenceBaseByOffsetAsync(stationId As Integer, sequenceBase As LogItemSequence, maxOffset As Integer, maxHours As Integer) As Task(Of IntegerResult)
+        Function GetCurrentTime() As Task(Of IPlayoutManager.CurrentTimeResult)
         Function WriteClockWithFlags(jClock As JObject, flags As Storage.WriteFlags) As Task(Of IntegerResult)
     End Interface
 
@@ -242,6 +266,8 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IScheduleSr
+        Function GetClockSerialization(clock As Schedule.Clock) As StringResult
+        Function GetClockFromSerialization(serialization As String) As ObjectResult(Of Schedule.Clock)
         Function DeleteClock(stationId As Integer, clockReference As Integer) As Task(Of BooleanResult)
         Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult
     End Interface
@@ -276,9 +302,6 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core.MyriadTasks
 
     Partial Public Interface ITasksSr
-        Function RemoveAllFinishedTasks() As Task(Of BooleanResult)
-        Function ReadAllMyriadTasks(params As MyriadTaskStorage.ReadAllTaskParams) As Task(Of ObjectResult(Of List(Of MyriadTaskInfo)))
-        Function WriteMyriadTask(taskInfo As MyriadTaskInfo) As Task(Of IntegerResult)
     End Interface
 
 End Namespace
@@ -287,6 +310,15 @@ Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IVoiceTracksSr
         Function GetDefaultVoiceSettings(stationId As Integer, settings As MyriadDatabaseCore6.StationSettings.AiVoiceLinkSettingsClass, voiceReference As String) As Task(Of StringResult)
+        Function ReadOrCreateVtPlaceholderSplitStationItems(stationId As Integer, vtLogItem As LogItem, insertBeforeLogItem As LogItem, splitStationId As Integer) As MyriadLog.ReadOrCreateVtPlaceholderResult
+        Function GetAvailableAiVoiceLinkTags() As ObjectResult(Of MyriadLog.AvailableAiVoiceLinkTags)
+        Function ReadAiVoiceReplacementWordsDictionary(stationId As Integer) As MyriadLog.AiVoiceReplacementWordsDictionaryResult
+        Function WriteAiVoiceReplacementWordsDictionary(stationId As Integer, dictionary As List(Of AiVoiceReplacementWordPair)) As BooleanResult
+        Function ReadAiVoiceLinkPhraseCollection(stationId As Integer) As ObjectResult(Of AiVoiceLinkPhrasesCollection)
+        Function WriteAiVoiceLinkPhraseCollection(stationId As Integer, item As AiVoiceLinkPhrasesCollection) As BooleanResult
+        Function WriteAiSystemPrompt(stationId As Integer, systemPrompt As MPDSystemPrompt) As BooleanResult
+        Function GetAiVoiceLinkFromLogItem(item As LogItem) As ObjectResult(Of AiVoiceLinkItem)
+        Function UpdateLogItemFromAiVoiceLink(logItem As LogItem, aiItem As AiVoiceLinkItem) As ObjectResult(Of LogItem)
     End Interface
 
 End Namespace

@@ -1,0 +1,223 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' log, media, schedule and SmartInfo members part 005's hub core calls. The station log keeps its
+' items in memory (see MyriadLog); what the log's SQL notifications and the media library would read
+' from SQL Server reads as nothing here; the AI voice dictionaries, phrase collections and prompts
+' written are kept per log in memory and read back.
+Imports GaldeLio.Common6
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadLog
+
+        Private _AiReplacementWords As New List(Of AiVoiceReplacementWordPair)
+        Private _AiPhrases As AiVoiceLinkPhrasesCollection
+        Private ReadOnly _AiSystemPrompts As New List(Of MPDSystemPrompt)
+        Private ReadOnly _BulkChanges As New List(Of LogBulkChangeManager.BulkChangeManagerReasonEnum)
+
+        ''' <summary>True while an automatic scheduling run writes the log (never here).</summary>
+        Public ReadOnly Property AutoScheduleActive As Boolean
+
+        Public Sub BeginBulkChange(reason As LogBulkChangeManager.BulkChangeManagerReasonEnum)
+            SyncLock _BulkChanges
+                _BulkChanges.Add(reason)
+            End SyncLock
+        End Sub
+
+        Public Sub FinishBulkChange(reason As LogBulkChangeManager.BulkChangeManagerReasonEnum)
+            SyncLock _BulkChanges
+                _BulkChanges.Remove(reason)
+            End SyncLock
+        End Sub
+
+        ''' <summary>Nothing is left running for the log to stop.</summary>
+        Public Sub Shutdown()
+        End Sub
+
+        ''' <summary>The sequence of the first position of the hour the time falls in.</summary>
+        Public Shared Function GetSequenceWithHourStartIndex(hourUtc As Date) As LogItemSequence
+            Return New LogItemSequence(CLng(hourUtc.ToString("yyyyMMddHH", Globalization.CultureInfo.InvariantCulture)))
+        End Function
+
+        ''' <summary>The query a SQL notification on the log's hours between the two sequences would watch.</summary>
+        Public Shared Function GetSqlNotificationParams(startSequence As LogItemSequence, endSequence As LogItemSequence, stationId As Integer?) As SqlNotification.NotificationParams
+            Return New SqlNotification.NotificationParams("SELECT [LastModifiedDateUtc] FROM dbo.[{LOG}] WHERE [SequenceBase]>=@Start AND [SequenceBase]<=@End",
+                New List(Of SqlNotification.NotificationParameter) From {
+                    New SqlNotification.NotificationParameter("@Start", startSequence?.SequenceBase),
+                    New SqlNotification.NotificationParameter("@End", endSequence?.SequenceBase)})
+        End Function
+
+        ''' <summary>The query with the station's log table named in place of {LOG}.</summary>
+        Public Function ProcessSqlString(sql As String) As String
+            Return If(sql, "").Replace("{LOG}", "Log" & StationId.ToString(Globalization.CultureInfo.InvariantCulture))
+        End Function
+
+        Public Function ReadItem(reference As Integer, additionalInfo As LogItemAdditionalInfoEnum) As LogItem
+            Return ReadItems(New LogItemSequence(0), New LogItemSequence(Long.MaxValue), additionalInfo).FirstOrDefault(Function(i) i.Reference = reference)
+        End Function
+
+        Public Function ReadAiVoiceReplacementWordsDictionary() As AiVoiceReplacementWordsDictionaryResult
+            Return New AiVoiceReplacementWordsDictionaryResult With {.Success = True, .Result = _AiReplacementWords.ToList}
+        End Function
+
+        Public Function WriteAiVoiceReplacementWordsDictionary(dictionary As List(Of AiVoiceReplacementWordPair)) As BooleanResult
+            _AiReplacementWords = If(dictionary, New List(Of AiVoiceReplacementWordPair)).ToList
+            Return New BooleanResult(True)
+        End Function
+
+        Public Function ReadOrCreateAiVoicePhraseCollection() As AiVoiceLinkPhrasesCollection
+            If _AiPhrases Is Nothing Then _AiPhrases = New AiVoiceLinkPhrasesCollection
+            Return _AiPhrases
+        End Function
+
+        Public Function WriteAiVoicePhraseCollectionToFile(item As AiVoiceLinkPhrasesCollection) As BooleanResult
+            _AiPhrases = item
+            Return New BooleanResult(item IsNot Nothing)
+        End Function
+
+        Public Function WriteAiSystemPromptToFile(prompt As MPDSystemPrompt) As BooleanResult
+            If prompt Is Nothing Then Return New BooleanResult(False)
+            SyncLock _AiSystemPrompts
+                _AiSystemPrompts.RemoveAll(Function(p) String.Equals(p.Name, prompt.Name, StringComparison.OrdinalIgnoreCase))
+                _AiSystemPrompts.Add(prompt)
+            End SyncLock
+            Return New BooleanResult(True)
+        End Function
+
+        ''' <summary>The tags a voice link's script may use: none are defined here.</summary>
+        Public Shared Function GetAvailableAiVoiceLinkTags() As AvailableAiVoiceLinkTags
+            Return New AvailableAiVoiceLinkTags
+        End Function
+
+        Partial Public Class AiVoiceReplacementWordsDictionaryResult
+            Public Property Result As List(Of AiVoiceReplacementWordPair)
+        End Class
+
+    End Class
+
+    Partial Public Class SqlNotification
+
+        ''' <summary>A notification's query and its parameters.</summary>
+        Public Class NotificationParams
+            Public Property CommandString As String
+            Public Property Params As List(Of NotificationParameter)
+
+            Public Sub New(commandString As String, params As List(Of NotificationParameter))
+                Me.CommandString = commandString
+                Me.Params = If(params, New List(Of NotificationParameter))
+            End Sub
+        End Class
+
+        Public Function SetupNotification(params As NotificationParams, Optional startNow As Boolean = True) As Boolean
+            Return SetupNotification(params.CommandString, params.Params, startNow)
+        End Function
+
+    End Class
+
+    Partial Public Class MyriadMedia
+
+        ''' <summary>No media range is stored here, so no item lies in one.</summary>
+        Public Function ReadMediaRangeForId(mediaId As Integer) As MediaRange
+            Return Nothing
+        End Function
+
+        ''' <summary>The gain that brings the levels to the normalisation level (none without levels).</summary>
+        Public Shared Function GetCustomGainForLevels(normalisation As Object, levelsSummary As Object) As Single?
+            Return Nothing
+        End Function
+
+        ''' <summary>The media library keeps no images here: nothing is imported.</summary>
+        Public Function ImportImageForMediaItem(mediaId As Integer, fileName As String, imageNumber As Integer, silentMode As Boolean) As BooleanResult
+            Return New BooleanResult(False, "No media library is reachable")
+        End Function
+
+        Public Function ReadItemImage(mediaId As Integer, imageNumber As Integer) As ObjectResult(Of GaldeLio.MyriadMediaEngineCore6.MediaImage)
+            Return New ObjectResult(Of GaldeLio.MyriadMediaEngineCore6.MediaImage)(Nothing, "No media library is reachable")
+        End Function
+
+        Public Function RestoreArtistGroupAsync(artistGroupId As Integer) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "No artist group is stored"))
+        End Function
+
+        Public Function AddArtistToArtistGroupAsync(artistGroupId As Integer, artistId As Integer, flags As WriteArtistGroupFlags) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "No artist group is stored"))
+        End Function
+
+        Public Function ReadMediaIdsByExternalReferenceAsync(externalReference As String, ignoreMediaId As Integer?, silentMode As Boolean) As Task(Of List(Of Integer))
+            Return Task.FromResult(New List(Of Integer))
+        End Function
+
+        Public Function SetItemExternalReferenceAsync(mediaId As Integer, externalReference As String, silentMode As Boolean) As Task(Of Boolean)
+            Return Task.FromResult(False)
+        End Function
+
+        Public Function GetSuggestedUniqueExternalReferenceAsync(item As Object) As Task(Of String)
+            Return Task.FromResult("")
+        End Function
+
+    End Class
+
+    Partial Public Class ScheduleStorage
+
+        ''' <summary>No schedule elements are stored here.</summary>
+        Public Function ReadNumberEnabledScheduledElementsAsync(elementType As Schedule.Storage.ScheduleElementTypeEnum, stationId As Integer) As Task(Of Integer)
+            Return Task.FromResult(0)
+        End Function
+
+        Public Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult
+            Return New BooleanResult(False, "No scheduling preset is stored")
+        End Function
+
+        Public Function DeleteClockAsync(stationId As Integer, clockReference As Integer, silentMode As Boolean) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "No clock is stored"))
+        End Function
+
+        ''' <summary>The clock's attributes come from the station's, of which none are stored here.</summary>
+        Public Sub PopulateClockWithAttributes(clock As Schedule.Clock, attributesStationId As Integer)
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Schedule
+
+    Partial Public Class Storage
+        Public Enum ScheduleElementTypeEnum
+            Clock = 0
+            ClockAssignment = 1
+            Rule = 2
+        End Enum
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
+
+    Partial Public Class SmartInfoEngine
+
+        ''' <summary>Whether item information is downloaded from the internet (never here).</summary>
+        Public ReadOnly Property DownloadItemInformation As Boolean
+        Public Property SongfactsFactType As Integer
+        Public Property SmartInfo As SmartInfoItem
+
+        ''' <summary>No SmartInfo source is reachable: nothing is known about the item.</summary>
+        Public Function ReadMediaItemInfoAsync(item As Object, params As ReadSmartInfoParams, download As Boolean, silentMode As Boolean) As Task(Of SmartInfoItem)
+            Return Task.FromResult(Of SmartInfoItem)(Nothing)
+        End Function
+
+        Public Function DisplayLogItemAsync(stationId As Integer, item As LogItem, params As ReadSmartInfoParams, download As Boolean, silentMode As Boolean) As Task(Of SmartInfoItem)
+            Return Task.FromResult(Of SmartInfoItem)(Nothing)
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
+
+    Partial Public Class SmartInfoItem
+        ''' <summary>Which of the item's artists the information is shown for.</summary>
+        Public Property SelectedArtistIndex As Integer
+    End Class
+
+End Namespace

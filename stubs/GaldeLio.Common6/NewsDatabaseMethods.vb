@@ -359,6 +359,7 @@ Namespace GaldeLio.Common6
         End Function
 
         ''' <summary>True for a collection (or text) holding at least one item.</summary>
+        <Runtime.CompilerServices.Extension>
         Public Function HasItems(items As IEnumerable) As Boolean
             If items Is Nothing Then Return False
             Return items.GetEnumerator().MoveNext()

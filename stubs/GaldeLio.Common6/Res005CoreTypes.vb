@@ -47,3 +47,25 @@ Namespace GaldeLio.Common6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.Common6
+
+    ''' <summary>Where an application-log line comes from, under the name part 005's hub uses.</summary>
+    Public Enum LogSourceEnum
+        App = AppLogItemStruct.SourceTypeEnum.App
+    End Enum
+
+    Partial Public Class IntegerResult
+        Public Sub New(result As Integer, ex As Exception)
+            MyBase.New(result, ex)
+        End Sub
+    End Class
+
+    Partial Public Module ___BRGeneral
+        ''' <summary>True when the date lies between the two, both included.</summary>
+        Public Function IsInRange(value As Date, low As Date, high As Date) As Boolean
+            Return value >= low AndAlso value <= high
+        End Function
+    End Module
+
+End Namespace

@@ -68,6 +68,7 @@ Namespace GaldeLio.Directory6
 
         Public Function OpenDefaultDatabaseAsync(Optional createIfMissing As Boolean = True, Optional silentMode As Boolean = False) As Task(Of Boolean)
             _IsOpen = True
+            Current = Me
             Return Task.FromResult(True)
         End Function
 

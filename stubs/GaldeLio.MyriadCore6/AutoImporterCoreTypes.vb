@@ -43,7 +43,8 @@ Namespace GaldeLio.MyriadCore6.CoreClasses
     ''' <summary>A program's versions, as Application/GetVersion answers them.</summary>
     Partial Public Class ApplicationVersion
 
-        Public Property AssemblyVersion As Version
+        ''' <summary>The assembly version (parts set a Version or its text).</summary>
+        Public Property AssemblyVersion As Object
         Public Property InformationVersion As String
         Public Property FileVersion As String
 
@@ -138,7 +139,7 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
     ''' <summary>A service-bus connection that raises received topic messages.</summary>
     Partial Public Interface IMessagingProvider
 
-        Function SendTopicMessageAsync(topic As TopicStructure, message As ServiceMessageBase) As Task
+        Function SendTopicMessageAsync(topic As TopicStructure, message As ServiceMessageBase) As Task(Of Boolean)
 
     End Interface
 

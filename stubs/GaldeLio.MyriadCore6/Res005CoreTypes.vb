@@ -25,3 +25,50 @@ Namespace GaldeLio.MyriadCore6.Connections
     End Interface
 
 End Namespace
+
+Namespace GaldeLio.MyriadCore6.Connections
+
+    Partial Public Interface IConnectionBase
+
+        Partial Class LoginWithOTPCodeResult
+            ''' <summary>The key a client reconnects with after this login.</summary>
+            Public Property ReconnectKey As String = ""
+        End Class
+
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadCore6.CoreClasses
+
+    ''' <summary>The kinds of remote edit program a version belongs to.</summary>
+    Public NotInheritable Class RemoteApplicationVersion
+        Public Enum ApplicationTypeEnum
+            Unknown = 0
+            Server = 1
+            Client = 2
+        End Enum
+    End Class
+
+    Partial Public Class ApplicationVersion
+        Public Property ApplicationType As RemoteApplicationVersion.ApplicationTypeEnum
+        Public Property IsCloudBased As Boolean
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadCore6.ServiceMessaging
+
+    Partial Public Class TopicStructure
+
+        ''' <summary>A topic narrowed to one item of its kind (such as a station id).</summary>
+        Public Property SubTopic As String = ""
+
+        Public Sub New(topic As TopicEnum, subTopic As String)
+            Me.Topic = topic
+            Me.SubTopic = If(subTopic, "")
+        End Sub
+
+    End Class
+
+End Namespace

@@ -6,6 +6,8 @@ Namespace GaldeLio.MyriadCore6
         Public Property RequestGuid As String = ""
         Public Property Percent As Double
         Public Property IsComplete As Boolean
+        Public Property Progress As Double
+        Public Property Status As String = ""
     End Class
 
 End Namespace

@@ -96,11 +96,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.AzureMethods
             Return Task.FromResult(New BooleanResult(True))
         End Function
 
-        Public Function SendTopicMessageAsync(topic As TopicStructure, message As ServiceMessageBase) As Task Implements IMessagingProvider.SendTopicMessageAsync
+        Public Function SendTopicMessageAsync(topic As TopicStructure, message As ServiceMessageBase) As Task(Of Boolean) Implements IMessagingProvider.SendTopicMessageAsync
             SyncLock SentMessages
                 SentMessages.Add(Tuple.Create(topic, message))
             End SyncLock
-            Return Task.CompletedTask
+            Return Task.FromResult(True)
         End Function
 
         Public Function DisconnectAsync() As Task

@@ -73,13 +73,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The item's numeric information values (0-based), such as its category number; 0 for one it does not have.</summary>
         Public Property InformationValues As New List(Of Integer)
 
-        Public Function Information(index As Integer) As Integer
-            Return If(index >= 0 AndAlso index < InformationValues.Count, InformationValues(index), 0)
-        End Function
 
-        Public Function InformationString(index As Integer) As String
-            Return If(index >= 0 AndAlso index < InformationStrings.Count, InformationStrings(index), "")
-        End Function
 
         Public Function ItemTypeDescription(Optional index As Integer = 0) As String
             Return ItemType.ToString
@@ -138,7 +132,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadUser
         Public Property PermissionsCollection As Object
-        Public Property MyriadPermissions As Object
+        Public Property MyriadPermissions As MyriadPermissions
         Public Property DirectoryPermissions As Object
     End Class
 

@@ -74,8 +74,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>No SQL Server is here: a connection object stands for the in-memory database.</summary>
-        Public Function GetNewDbConnection() As IDisposable
-            Return New IO.MemoryStream
+        Public Function GetNewDbConnection() As Data.SqlClient.SqlConnection
+            Return New Data.SqlClient.SqlConnection(ConnectionString)
         End Function
 
         Private ReadOnly Property CreatedStations As ConcurrentDictionary(Of Integer, StationInfo)

@@ -116,7 +116,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class MyriadMedia
 
         ''' <summary>No media range is stored here, so no item lies in one.</summary>
-        Public Function ReadMediaRangeForId(mediaId As Integer) As MediaRange
+        Public Function ReadMediaRangeForId(mediaId As Integer) As GaldeLio.MyriadDatabaseCore6.MediaRange
             Return Nothing
         End Function
 
@@ -159,8 +159,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class ScheduleStorage
 
         ''' <summary>No schedule elements are stored here.</summary>
-        Public Function ReadNumberEnabledScheduledElementsAsync(elementType As Schedule.Storage.ScheduleElementTypeEnum, stationId As Integer) As Task(Of Integer)
-            Return Task.FromResult(0)
+        Public Function ReadNumberEnabledScheduledElementsAsync(elementType As Schedule.Storage.ScheduleElementTypeEnum, stationId As Integer) As Task(Of IntegerResult)
+            Return Task.FromResult(New IntegerResult(0))
         End Function
 
         Public Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult

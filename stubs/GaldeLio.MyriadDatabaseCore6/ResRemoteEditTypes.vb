@@ -26,6 +26,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Class StationAnywhereInformation
             Public Property AnywhereAPIKey As String = ""
+            Public Property AnywhereCloudSiteName As String = ""
         End Class
 
         ''' <summary>The cloud account service is not reachable here: the answer carries no information.</summary>

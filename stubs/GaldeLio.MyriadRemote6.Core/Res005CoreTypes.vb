@@ -2,6 +2,7 @@
 ' result and parameter types the remote edit hub's core contracts carry (staged files, storage,
 ' current time, log display hours). Plain data.
 Imports GaldeLio.Common6
+Imports GaldeLio.MyriadCore6
 
 Namespace GaldeLio.MyriadRemote6.Core
 
@@ -45,6 +46,92 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         ''' <summary>The playout program's time now and when it was asked.</summary>
         Class CurrentTimeResult
             Inherits ResultBase
+        End Class
+
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IConnectionSr
+
+        Partial Class StorageResults
+            Public Property FreeDataSpace As Long
+            Public Property UsedDataSpace As Long
+            Public Property TotalDataSpace As Long
+            Public Property FreeStagingSpace As Long
+            Public Property UsedStagingSpace As Long
+            Public Property TotalStagingSpace As Long
+            Public Property MaxMediaStorageDuration As TimeSpan?
+        End Class
+
+        Partial Class CurrentTimeResult
+            Public Property PlayoutRequestTimeUtc As Date?
+            Public Property PlayoutTimeUtc As Date?
+            Public Property PlayoutTimeLocal As Date?
+            Public Property RESTimeUtc As Date
+            Public Property RESTimeLocal As Date
+        End Class
+
+    End Interface
+
+    ''' <summary>Media conversions the server runs (none run here, so none are known).</summary>
+    Public NotInheritable Class ConversionManager
+        Public Shared Function GetStatusFromGuid(requestGuid As Guid) As ConversionProgress
+            Return Nothing
+        End Function
+    End Class
+
+    ''' <summary>The Anywhere tunnel's config.json, as the server writes it.</summary>
+    Public Class AnywhereTunnelConfig
+
+        Public Class Config
+            Public Property hosted As New HostedSection
+            Public Property anywhere As New AnywhereSection
+            Public Property res As New ResSection
+        End Class
+
+        Public Class HostedSection
+            Public Property managementPort As Integer
+        End Class
+
+        Public Class AnywhereSection
+            Public Property port As String = ""
+        End Class
+
+        Public Class ResSection
+            Public Property port As Integer
+            Public Property disableHTTPS As Boolean
+        End Class
+
+    End Class
+
+    Partial Public Module MyriadRemoteShared
+        ''' <summary>The debug configuration the library writes under.</summary>
+        Public Property DebugConfig As Object
+
+        Public Sub SetDebugMode(config As Object)
+            DebugConfig = config
+        End Sub
+    End Module
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
+
+    Partial Public Interface IPlayoutManager
+
+        Partial Class CurrentTimeResult
+            Public Property CurrentTimeUtc As Date?
+            Public Property CurrentTimeLocal As Date?
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(failMessage As String)
+                ErrorMessage = If(failMessage, "")
+            End Sub
         End Class
 
     End Interface

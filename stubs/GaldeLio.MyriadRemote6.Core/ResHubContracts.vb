@@ -69,6 +69,7 @@ Namespace GaldeLio.MyriadRemote6.Core
             Public Property StudioControl As Boolean
             Public Property SystemAdministration As Boolean
             Public Property UserManagement As Boolean
+            Public Property StorageType As Integer
         End Class
 
     End Interface

@@ -1,0 +1,475 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' members part 005's start path (engine, Azure settings, scheduling messages and tasks) and hub core
+' (permissions, enabler codes, log writes, voice-track placeholders) call. SQL Server, Azure and the
+' scheduler cannot be reached here: writes go to the in-memory station log, Azure settings hold
+' only what is set, no scheduling task exists, and enabler codes carry no features.
+Imports System.Collections.Concurrent
+Imports System.Security.Claims
+Imports GaldeLio.Common6
+Imports GaldeLio.Directory6
+Imports GaldeLio.MyriadCore6
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Public Enum DatabaseSubTypeEnum
+        Standard = 0
+        SMT = 1
+    End Enum
+
+    ''' <summary>A media range's normalisation settings.</summary>
+    Public Class MediaRange
+        Public Property StartId As Integer
+        Public Property EndId As Integer
+        Public Property Settings As New MediaRangeSettings
+
+        Public Class MediaRangeSettings
+            Public Property Normalisation As NormalisationSettings
+        End Class
+
+        Public Class NormalisationSettings
+            Public Property Mode As Integer
+            Public Property LeveldB As Single
+        End Class
+    End Class
+
+    ''' <summary>An item type's settings for a station.</summary>
+    Public Class MyriadItemTypeDetailsClass
+        Public Property ItemType As MyriadItemTypes
+        Public Property Caption As String = ""
+    End Class
+
+    Partial Public Class StationSettings
+
+        Public Property MyriadItemTypeDetails As New List(Of MyriadItemTypeDetailsClass)
+
+        Public Function GetMyriadItemTypeDetails(itemType As MyriadItemTypes) As MyriadItemTypeDetailsClass
+            Return MyriadItemTypeDetails.FirstOrDefault(Function(d) d.ItemType = itemType)
+        End Function
+
+    End Class
+
+    Partial Public Class MyriadPermissions
+        Public Property General As New GeneralPermissions
+        Public Property Log As New LogPermissions
+        Public Property News As New NewsPermissions
+
+        Public Class GeneralPermissions
+            Public Property CanEditDatabaseSettings As Boolean
+            Public Property CanEditApplicationSettings As Boolean
+        End Class
+
+        Public Class LogPermissions
+            Public Property CanMassEditLogRemotely As Boolean
+        End Class
+
+        Public Class NewsPermissions
+            Public Property CanEditStories As Boolean
+        End Class
+    End Class
+
+    Partial Public Class MyriadLog
+
+        Partial Public Class WriteItemParams
+            Public Property LogItem As LogItem
+                Get
+                    Return Item
+                End Get
+                Set(value As LogItem)
+                    Item = value
+                End Set
+            End Property
+            Public Property SilentMode As Boolean
+            Public Property InhibitAutoUpdateLastModified As Boolean
+            Public Property InhibitWriteHistory As Boolean
+        End Class
+
+        ''' <summary>Writes the new item to the in-memory log (the connection and transaction stand for SQL Server's).</summary>
+        Public Function WriteNewItem(connection As Object, transaction As Object, params As WriteItemParams) As Boolean
+            Return WriteNewItem(params.LogItem, params.SilentMode)
+        End Function
+
+        ''' <summary>Replaces the stored item of the same reference.</summary>
+        Public Function WriteItem(connection As Object, transaction As Object, params As WriteItemParams) As Boolean
+            Dim item = params?.LogItem
+            If item Is Nothing Then Return False
+            SyncLock _Items
+                Dim index = _Items.FindIndex(Function(i) i.Reference = item.Reference)
+                If index < 0 Then Return False
+                _Items(index) = item
+            End SyncLock
+            Return True
+        End Function
+
+        Public Function GetInsertSequenceBefore(sequence As LogItemSequence, silentMode As Boolean) As LogItemSequence
+            Return GetInsertSequenceBefore(sequence, silentMode, False)
+        End Function
+
+        Public Function GetInsertSequenceAfter(sequence As LogItemSequence, silentMode As Boolean) As LogItemSequence
+            Return GetInsertSequenceAfter(sequence, silentMode, False)
+        End Function
+
+        ''' <summary>The items from the start sequence on, at most the number asked for.</summary>
+        Public Function ReadItems(startSequence As LogItemSequence, numberItems As Integer, additionalInfo As LogItemAdditionalInfoEnum, additionalWhereSql As String, silentMode As Boolean) As LogItems
+            Dim items = ReadItems(startSequence, New LogItemSequence(Long.MaxValue), additionalInfo)
+            Dim result As New LogItems
+            result.AddRange(items.Take(Math.Max(0, numberItems)))
+            Return result
+        End Function
+
+        Public Function ReadNearestItemSequenceBaseByOffsetAsync(sequenceBase As LogItemSequence, maxOffset As Integer, maxHours As Integer) As Task(Of Integer)
+            Return Task.FromResult(CInt(If(sequenceBase?.SequenceBase, 0L) Mod Integer.MaxValue))
+        End Function
+
+    End Class
+
+    Partial Public Class DbCoreShared
+
+        Public Shared Function CanEditMediaItem(mediaId As Integer, user As MyriadUser, silentMode As Boolean) As Boolean
+            Return CanEditMediaItem(mediaId, user)
+        End Function
+
+        ''' <summary>
+        ''' The cloud station's default user account: its name comes from the station's Azure settings,
+        ''' which cannot be read here, so no account is made (an empty result), as part 001 has it.
+        ''' </summary>
+        Public Shared Function CreateDefaultUserAccountFromAzureAsync(directory As DirectoryDatabase, silentMode As Boolean) As Task(Of StringResult)
+            Return Task.FromResult(New StringResult(""))
+        End Function
+
+    End Class
+
+    Partial Public Class SharedSettings
+        Partial Public Class FileLocationsClass
+            ''' <summary>Whether the data folders are set (and, with create, made when missing).</summary>
+            Public Function ValidateDirectories(create As Boolean) As CheckDirectoryResultsEnum
+                Return ModGeneral.CheckDirectoryIsValid(Data, create)
+            End Function
+        End Class
+    End Class
+
+    ''' <summary>Reads and writes a log item's voice-track placeholder settings (kept in the item's notes here: none).</summary>
+    Public Class VoiceTrackPlaceholderParams
+        Public Property SplitStationIds As New List(Of Integer)
+
+        Public Shared Function ReadFromLogItem(item As LogItem) As VoiceTrackPlaceholderParams
+            Return New VoiceTrackPlaceholderParams
+        End Function
+    End Class
+
+    Partial Public Class MyriadLog
+        ''' <summary>No split-station placeholder is stored here; none is made without the scheduler.</summary>
+        Public Function ReadOrCreateVtPlaceholderSplitStationItems(vtLogItem As LogItem, params As VoiceTrackPlaceholderParams, insertBeforeLogItem As LogItem, splitStationId As Integer, user As MyriadUser) As ReadOrCreateVtPlaceholderResult
+            Return New ReadOrCreateVtPlaceholderResult With {.ErrorMessage = "No voice-track placeholder is stored"}
+        End Function
+    End Class
+
+    Partial Public Class AiVoiceLinkItem
+        ''' <summary>Puts the voice link's script into the log item's information line 0.</summary>
+        Public Sub SetIntoLogItem(item As LogItem)
+            If item Is Nothing Then Return
+            item.InformationString(0) = GetScriptText()
+        End Sub
+    End Class
+
+    ''' <summary>The ElevenLabs voice generator: the service is not reachable, so no voice settings are read.</summary>
+    Public NotInheritable Class ElevenLabsAiVoiceLinkGenerator
+        Public Shared Function GetVoiceSettingsAsync(voiceReference As String, settings As StationSettings.AiVoiceLinkSettingsClass) As Task(Of StringResult)
+            Return Task.FromResult(New StringResult(False, "The AI voice service is not reachable"))
+        End Function
+    End Class
+
+    Partial Public Interface IMediaFileTransfer
+        ReadOnly Property FileStream As IO.Stream
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Stations
+
+    Partial Public Class StationEnablerCodeInfo
+        ''' <summary>Schedule Plus is an enabler feature; the stand-in's codes carry none.</summary>
+        Public ReadOnly Property SchedulePlus As Boolean
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Connections
+
+    Partial Public Class AuthorizeByApiKeyAttribute
+        ''' <summary>The directory a user's security token would be checked against.</summary>
+        Public Shared Property DirectoryDatabase As DirectoryDatabase
+    End Class
+
+    ''' <summary>The users the open API has validated by their security tokens (none here: requests sign in by API key).</summary>
+    Partial Public NotInheritable Class AuthorizedOpenApiConnections
+
+        Public Class ValidatedUserInfo
+            Public Property User As Contact
+        End Class
+
+        Private Shared ReadOnly _Cache As New ConcurrentDictionary(Of String, ValidatedUserInfo)
+
+        Public Shared Function GetValidatedUserInfo(principal As ClaimsPrincipal) As ValidatedUserInfo
+            Dim name = principal?.Identity?.Name
+            If String.IsNullOrEmpty(name) Then Return Nothing
+            Dim info As ValidatedUserInfo = Nothing
+            Return If(_Cache.TryGetValue(name, info), info, Nothing)
+        End Function
+
+        Public Shared Sub PurgeValidatedUserInfoCache()
+            _Cache.Clear()
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
+
+    Partial Public Class SmartInfoEngines
+        ''' <summary>Set by the remote edit server: its engines serve remote clients.</summary>
+        Public Shared Property RemoteEditServerMode As Boolean
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.AzureMethods
+
+    Partial Public Class AzureStorage
+
+        Partial Public Class AzureSettings
+            Public Property RESSettings As String = ""
+            Public Property StorageType As Integer
+            Public Property MaxMediaStorageDuration As TimeSpan?
+
+            Partial Public Class DatabasesLocationSettingsClass
+                Public Property DirectoryDatabaseName As String = ""
+            End Class
+        End Class
+
+        ''' <summary>No Azure station is connected: no station ids.</summary>
+        Public Shared Function ReadStationIdsAsync() As Task(Of ObjectResult(Of List(Of Integer)))
+            Return Task.FromResult(New ObjectResult(Of List(Of Integer))(New List(Of Integer)))
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Messaging
+
+    ''' <summary>Asks a remote edit server to schedule a station's hours.</summary>
+    Public Class AutoScheduleMessage
+        Inherits GaldeLio.MyriadCore6.ServiceMessaging.ServiceMessageBase
+        Public Property Params As MyriadTasks.AutoScheduleMyriadTask.AutoScheduleTaskParams
+    End Class
+
+    ''' <summary>Asks a remote edit server to unschedule a station's hours.</summary>
+    Public Class UnScheduleMessage
+        Inherits GaldeLio.MyriadCore6.ServiceMessaging.ServiceMessageBase
+        Public Property Params As MyriadTasks.UnScheduleMyriadTask.UnScheduleTaskParams
+    End Class
+
+    ''' <summary>Tells other programs that a log's hours have changed.</summary>
+    Public Class LogHoursChangedMessage
+        Inherits GaldeLio.MyriadCore6.ServiceMessaging.ServiceMessageBase
+        Public Property e As ILog.LogHoursChangedEventArgs
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.AutoSchedule
+
+    ''' <summary>The hours an automatic scheduling run covers.</summary>
+    Public Class AutoScheduleParams
+        Inherits Schedule.ScheduleRangeParams
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Scheduling
+
+    ''' <summary>The hours an unscheduling run covers.</summary>
+    Public Class UnScheduleParams
+        Inherits Schedule.ScheduleRangeParams
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Schedule
+
+    ''' <summary>A range of log hours, given as dates.</summary>
+    Public MustInherit Class ScheduleRangeParams
+        Public Property FirstHourUtc As Date
+        Public Property LastHourUtc As Date
+
+        ''' <summary>Puts the range in order (first hour not after the last).</summary>
+        Public Sub ResolveDateRange()
+            If LastHourUtc < FirstHourUtc Then
+                Dim first = LastHourUtc
+                LastHourUtc = FirstHourUtc
+                FirstHourUtc = first
+            End If
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    ''' <summary>A scheduling task: no scheduler is here, so preparing one fails and nothing runs.</summary>
+    Public MustInherit Class SchedulingMyriadTaskBase
+        Inherits MyriadTaskBase
+
+        Public Property PlayoutLogItemChangedEventDelegate As Func(Of ILog, ILog.LogItemChangedEventArgs, Task)
+        Public Property PlayoutLogHoursChangedEventDelegate As Func(Of ILog, ILog.LogHoursChangedEventArgs, Task)
+        Public Property PlayoutLogHourStartTimesUpdatedDelegate As Func(Of ILog, MyriadLog.HourStartTimesUpdatedEventArgs, Task)
+
+        Public Function PrepareTaskAsync(params As Object, manager As MyriadTaskManager) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "No scheduler is reachable"))
+        End Function
+
+        Public Sub StartTask()
+            Status = TaskStatusEnum.Failed
+        End Sub
+    End Class
+
+    Public Class AutoScheduleMyriadTask
+        Inherits SchedulingMyriadTaskBase
+
+        Public Class AutoScheduleTaskParams
+            Public Property StationId As Integer
+            Public Property ASParams As AutoSchedule.AutoScheduleParams
+        End Class
+    End Class
+
+    Public Class UnScheduleMyriadTask
+        Inherits SchedulingMyriadTaskBase
+
+        Public Class UnScheduleTaskParams
+            Public Property StationId As Integer
+            Public Property USParams As Scheduling.UnScheduleParams
+        End Class
+    End Class
+
+    Partial Public Class MyriadTaskManager
+
+        ''' <summary>The manager for a program with a dispatcher (the tasks' events are raised as they come).</summary>
+        Public Sub New(dispatcher As Windows.Threading.Dispatcher, appLog As AppLog)
+            Me.New(appLog)
+        End Sub
+
+        ''' <summary>The scheduling tasks running for the station (the manager holds none of that kind).</summary>
+        Public Function GetExistingSchedulingTasks(stationId As Integer) As List(Of Guid)
+            Return New List(Of Guid)
+        End Function
+
+    End Class
+
+    Partial Public Class MyriadTaskStorage
+
+        ''' <summary>Makes a new task of the type (the stored task list is in memory).</summary>
+        Public Function CreateNewMyriadTaskAsync(sessionId As String, taskType As Type) As Task(Of MyriadTaskBase)
+            Dim task = TryCast(Activator.CreateInstance(taskType), MyriadTaskBase)
+            Return System.Threading.Tasks.Task.FromResult(task)
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Public Module ContactExtensions
+        ''' <summary>The directory contact as a playout user (login name and reference).</summary>
+        <Runtime.CompilerServices.Extension>
+        Public Function GetAsMyriadUser(contact As Contact) As MyriadUser
+            If contact Is Nothing Then Return Nothing
+            Return New MyriadUser With {.Reference = contact.Reference, .LoginName = contact.LoginName}
+        End Function
+    End Module
+
+    Partial Public Class MyriadDatabase
+
+        Public Function ReadStationInfoAsync(stationId As Integer) As Task(Of StationInfo)
+            Return ReadStationInfoAsync(stationId, True)
+        End Function
+
+        ''' <summary>The station's enabler code; invalid and expired codes are not read (the stand-in's carry no features).</summary>
+        Public Function ReadStationEnablerCodeAsync(stationId As Integer, useInvalidEC As Boolean, useExpiredEC As Boolean) As Task(Of Stations.StationEnablerCodeInfo)
+            Return ReadStationEnablerCodeAsync(stationId)
+        End Function
+
+    End Class
+
+    Partial Public Class LogItem
+        ''' <summary>The item's whole playing length.</summary>
+        Public Property TotalLength As TimeSpan
+    End Class
+
+    Partial Public Class ScheduleStorage
+        ''' <summary>No clock can be stored here.</summary>
+        Public Function WriteClock(clock As Schedule.Clock, flags As Schedule.Storage.WriteFlags) As IntegerResult
+            Return New IntegerResult(0, "No clock storage is reachable", Nothing)
+        End Function
+    End Class
+
+    Partial Public Class MyriadLog
+
+        ''' <summary>A sequence between the two (the one after the first).</summary>
+        Public Function GetSequenceBetween(previousSequence As LogItemSequence, nextSequence As LogItemSequence) As LogItemSequence
+            Return GetInsertSequenceAfter(previousSequence, True, True)
+        End Function
+
+        ''' <summary>Copies the item with the reference to just before the sequence.</summary>
+        Public Function CopyItem(sourceReference As Integer, copyToBeforeSequence As LogItemSequence, silentMode As Boolean) As Boolean
+            Dim source = ReadItem(sourceReference, LogItemAdditionalInfoEnum.AllInfoRequested)
+            If source Is Nothing Then Return False
+            Dim copy As New LogItem
+            copy.SetXml(source.Xml())
+            copy.Reference = 0
+            copy.ItemSequence = GetInsertSequenceBefore(copyToBeforeSequence, silentMode, True)
+            Return WriteNewItem(copy, silentMode)
+        End Function
+
+        ''' <summary>Moves the item at the sequence to just before the other; answers its new sequence.</summary>
+        Public Function MoveLogItem(itemSequence As LogItemSequence, moveToBeforeSequence As LogItemSequence, silentMode As Boolean) As LogItemSequence
+            SyncLock _Items
+                Dim item = _Items.FirstOrDefault(Function(i) Compare(i.ItemSequence, itemSequence) = 0)
+                If item Is Nothing Then Return Nothing
+                item.ItemSequence = GetInsertSequenceBefore(moveToBeforeSequence, silentMode, True)
+                Return item.ItemSequence
+            End SyncLock
+        End Function
+
+        ''' <summary>Writes the items into the hour.</summary>
+        Public Function AddHour(hourDateTimeUtc As Date, items As IEnumerable(Of LogItem), updateTiming As Boolean, actionLogNotes As String, addToHistory As Boolean, silentMode As Boolean) As BooleanResult
+            Dim all = True
+            For Each item In If(items, Enumerable.Empty(Of LogItem))
+                all = WriteNewItem(item, silentMode) AndAlso all
+            Next
+            Return New BooleanResult(all)
+        End Function
+
+        Private ReadOnly _HourLastModified As New Dictionary(Of Long, Date)
+
+        Public Function SetHourLastModifiedAsync(sequenceBase As Long, lastModifiedUtc As Date) As Task(Of BooleanResult)
+            SyncLock _HourLastModified
+                _HourLastModified(sequenceBase) = lastModifiedUtc
+            End SyncLock
+            Return Task.FromResult(New BooleanResult(True))
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Connections
+
+    Partial Public NotInheritable Class AuthorizedOpenApiConnections
+        Public Shared Function GetValidatedUserInfo(identity As ClaimsIdentity) As ValidatedUserInfo
+            Return GetValidatedUserInfo(If(identity Is Nothing, Nothing, New ClaimsPrincipal(identity)))
+        End Function
+    End Class
+
+End Namespace

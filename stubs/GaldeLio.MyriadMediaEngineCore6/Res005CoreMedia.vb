@@ -1,0 +1,99 @@
+' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 and GaldeLio.Multimedia6 libraries (not
+' served by any registry): the media members part 005's hub core reaches for when it normalises an
+' item or resolves what an item plays. No audio engine is here: files are not scanned or copied
+' (those calls fail saying so), nothing resolves; the level and decibel arithmetic is done for real.
+Imports GaldeLio.Common6
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+
+    ''' <summary>
+    ''' The media engine's exit codes, named through the namespace (MyriadMediaEngineCore6.ExitCodesEnum);
+    ''' kept in a module so that the parts' unqualified ExitCodesEnum stays the common library's.
+    ''' </summary>
+    <Microsoft.VisualBasic.HideModuleName>
+    Public Module MediaEngineExitCodes
+        ''' <summary>How a start of the engine ended (Starting: the engine is up and running on).</summary>
+        Public Enum ExitCodesEnum
+            Starting = 0
+            Failed = 1
+        End Enum
+    End Module
+
+    Partial Public Class MediaEngCoreShared
+
+        ''' <summary>No media library is reachable here: nothing resolves to play.</summary>
+        Public Shared Function ResolveActualMediaToPlay(item As Object, stationId As Integer, attributesStationId As Integer, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As Object
+            Return Nothing
+        End Function
+
+        ''' <summary>The images here carry nothing a client may not see, so the image is sent as read.</summary>
+        Public Shared Sub SanitiseMediaImage(image As MediaImage)
+        End Sub
+
+    End Class
+
+    ''' <summary>An item's measured levels (peak and loudness, in dB).</summary>
+    Public Class LevelsSummaryInfo
+        Public Property PeakdB As Double
+        Public Property LoudnessdB As Double
+
+        Public Function RoundValuesToDecimalPlaces(places As Integer) As LevelsSummaryInfo
+            Return New LevelsSummaryInfo With {.PeakdB = Math.Round(PeakdB, places), .LoudnessdB = Math.Round(LoudnessdB, places)}
+        End Function
+    End Class
+
+    Partial Public Class MediaLevels
+        Public Property LevelsSummary As LevelsSummaryInfo
+    End Class
+
+    ''' <summary>A media item's levels as a new item gets them.</summary>
+    Public Class MediaItemLevels
+        Inherits MediaLevels
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.Multimedia6
+
+    ''' <summary>Scans an audio file for its levels: no decoder is here, so a scan fails saying so.</summary>
+    Public Class ScanFileForLevels
+        Public ReadOnly Property Levels As MyriadMediaEngineCore6.LevelsSummaryInfo
+
+        Public Function ScanFile(fileName As String, thresholddB As Double, progress As Object, cancellation As Object) As BooleanResult
+            Return New BooleanResult(False, "No audio decoder is available to scan the file")
+        End Function
+    End Class
+
+    Public NotInheritable Class MultimediaApi
+        ''' <summary>The decibel value of a linear level (1 = 0 dB).</summary>
+        Public Shared Function ConvertPercentageToDecibels(level As Double) As Double
+            If level <= 0 Then Return Double.NegativeInfinity
+            Return 20 * Math.Log10(level)
+        End Function
+    End Class
+
+    Public NotInheritable Class MultimediaMethods
+        ''' <summary>The file extension for an audio format type (its name).</summary>
+        Public Shared Function GetAudioFileExtension(formatType As Object) As String
+            Return "." & Convert.ToString(formatType, Globalization.CultureInfo.InvariantCulture).ToLowerInvariant
+        End Function
+    End Class
+
+    ''' <summary>What an audio copy writes.</summary>
+    Public Class CopyAudioFileParams
+        Public Property DestinationFormat As AudioFormat
+    End Class
+
+    Partial Public Class CopyAudioFileNAudio
+        Public Property AutoTop As Boolean
+        Public Property Normalise As Boolean
+        Public Property NormalisationMode As Integer
+        Public Property NormalisationdB As Single
+
+        ''' <summary>No audio encoder is here: nothing is copied.</summary>
+        Public Function CopyAudioFile(source As String, destination As String, params As CopyAudioFileParams, silentMode As Boolean) As CopyResultEnum
+            Return CopyResultEnum.Failed
+        End Function
+    End Class
+
+End Namespace

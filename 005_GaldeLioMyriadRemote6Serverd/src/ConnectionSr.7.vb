@@ -50,7 +50,7 @@ Partial Public Class ConnectionSr
 
       If Not Client.MyriadUser.MyriadPermissions.CanUserAccessStation(DatabaseName:=Client.MyriadDatabase.DatabaseName, StationId:=StationId) Then
         ' - - Operator does not have permissions to this station - do not attach
-        Client.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.UserDoesNotHavePermissionToOpenStationValueText, stationId), logginglevel:=RemoteLogging.LoggingLevelEnum.Low)
+        Client.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.UserDoesNotHavePermissionToOpenStationValueText, stationId), level:=RemoteLogging.LoggingLevelEnum.Low)
         Dim ER = New BooleanResult(False) With {.FailMessage = MyriadPlayoutCore6.My.Resources.PlayoutStringResources.DoNotHaveTheCorrectPermissionsToAccessThisStationText}
         Using _BRDedmr As New DebugExitMethod(___BRDebug.DebugMode, ER.ToString()): End Using
         Return ER

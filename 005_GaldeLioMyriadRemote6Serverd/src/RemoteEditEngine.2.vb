@@ -171,7 +171,7 @@ Partial Public Class RemoteEditEngine
         ' initialisation is forwarded to the shared log.
         AddHandler connection.LogItemAdded, AddressOf RemoteConnectionLogItemAdded
 
-        connection.InitialiseInstance(My.Application.LoggingBasePath)
+        connection.InitialiseInstance(My.Application.LoggingBasePath, False)
 
         SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.RemoteSession, connection.GetShortSessionId(), String.Format(My.Resources.RemoteResources.AddingConnectionValueText, connection?.MyriadUser?.LoginName))
 

@@ -360,7 +360,7 @@ Partial Public Class RemoteEditEngine
 #Region "User Token Change Handler"
 
     Private Sub _UserTokenSqlNotifier_NotificationTriggered(sender As SqlNotification, e As Data.SqlClient.SqlNotificationEventArgs) Handles _UserTokenSqlNotifier.NotificationTriggered
-        Connections.AuthorizedOpenApiConnections.PurgeValidatedUserInfoCache()
+        MyriadDatabaseCore6.Connections.AuthorizedOpenApiConnections.PurgeValidatedUserInfoCache()
         ' A query notification fires only once, so it is re-armed here; purging the cache makes
         ' changed or revoked tokens be validated again.
         _UserTokenSqlNotifier.StartNotificationDelayed(1250)

@@ -1,9 +1,12 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the application
 ' log that part 004 (the auto-importer) keeps for its engine and importer groups. It keeps the
 ' items in memory, raises ItemAdded for each and, once set up with a log file, appends them to it.
+' The log line (AppLogItemStruct) is the media engine library's, as part 005 names it
+' (MyriadMediaEngineCore6.AppLogItemStruct); it is declared here, where the log that holds it is.
 Imports System.IO
+Imports GaldeLio.MyriadMediaEngineCore6
 
-Namespace GaldeLio.Common6
+Namespace GaldeLio.MyriadMediaEngineCore6
 
     ''' <summary>One log line: where it came from, its heading and its text.</summary>
     Partial Public Structure AppLogItemStruct
@@ -38,6 +41,8 @@ Namespace GaldeLio.Common6
             Api
             Internal_Direct
             Http
+            RemoteClient
+            OperatorAction
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -59,6 +64,10 @@ Namespace GaldeLio.Common6
         End Function
 
     End Structure
+
+End Namespace
+
+Namespace GaldeLio.Common6
 
     Partial Public Class AppLog
 

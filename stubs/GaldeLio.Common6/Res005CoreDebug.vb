@@ -88,3 +88,22 @@ Namespace GaldeLio.Common6
 
 
 End Namespace
+
+Namespace GaldeLio.Common6.DebugModeCalls
+
+    ''' <summary>Writes a described step of a method's flow (format and arguments) when the scope is disposed.</summary>
+    Public Class DebugFlowDescription
+        Implements IDisposable
+
+        Private ReadOnly _Text As String
+
+        Public Sub New(mode As DebugMode, format As String, ParamArray args() As Object)
+            _Text = $"{mode}: " & String.Format(If(format, ""), args)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Debug.WriteLine(_Text)
+        End Sub
+    End Class
+
+End Namespace

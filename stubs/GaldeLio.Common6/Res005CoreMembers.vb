@@ -2,6 +2,7 @@
 ' 005's start path and hub core call (MD5 of a password, drive space, the application log's user
 ' session files, result details, live metrics set-up). They do their plain work for real; no
 ' live-metrics service is reached.
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports System.IO
 Imports System.Security.Cryptography
 

@@ -1,5 +1,6 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the number result
 ' and the header-with-reference pair that part 005's hub core answers with. Plain data.
+Imports GaldeLio.MyriadMediaEngineCore6
 Namespace GaldeLio.Common6
 
     Public Class DoubleResult
@@ -67,5 +68,51 @@ Namespace GaldeLio.Common6
             Return value >= low AndAlso value <= high
         End Function
     End Module
+
+End Namespace
+
+Namespace GaldeLio.Common6
+
+    Partial Public Class IntegerResult
+        Public Sub New(other As IntegerResult)
+            If other Is Nothing Then Return
+            Result = other.Result
+            Success = other.Success
+            ErrorMessage = other.ErrorMessage
+            Exception = other.Exception
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.Common6
+
+    Partial Public Class StringResult
+        ''' <summary>Another result's failure (its error) as a text result.</summary>
+        Public Sub New(other As ResultBase)
+            If other Is Nothing Then Return
+            Success = other.Success
+            ErrorMessage = other.ErrorMessage
+            Exception = other.Exception
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.Common6
+
+    Partial Public Class BooleanResult
+        ''' <summary>A copy of another Boolean result (its value, success and error).</summary>
+        Public Sub New(other As BooleanResult)
+            If other Is Nothing Then
+                SetError("No result", Nothing)
+                Return
+            End If
+            Result = other.Result
+            Success = other.Success
+            ErrorMessage = other.ErrorMessage
+            Exception = other.Exception
+        End Sub
+    End Class
 
 End Namespace

@@ -3,7 +3,7 @@
 ' live-metrics service is reached (the program's keys are placeholders); the registry read is real.
 Imports Microsoft.Win32
 
-Namespace GaldeLio.Common6
+Namespace GaldeLio.MyriadMediaEngineCore6
 
     Partial Public Structure AppLogItemStruct
         ''' <summary>The heading that marks an information line.</summary>
@@ -18,6 +18,10 @@ Namespace GaldeLio.Common6
             End Get
         End Property
     End Structure
+
+End Namespace
+
+Namespace GaldeLio.Common6
 
     Partial Public Class Metrics
 

@@ -135,11 +135,6 @@ Namespace GaldeLio.Common6
             MyBase.New(result, ex)
         End Sub
 
-        ''' <summary>A failed result. (A caller's New StringResult(Nothing, ex) takes the text overload: Visual Basic prefers the one that fills no optional parameter.)</summary>
-        Public Sub New(success As Boolean, ex As Exception, Optional errorMessage As String = Nothing)
-            MyBase.New(CStr(Nothing), errorMessage, ex)
-        End Sub
-
         Public Sub New(success As Boolean, errorMessage As String, Optional ex As Exception = Nothing)
             MyBase.New(CStr(Nothing), errorMessage, ex)
         End Sub

@@ -4,6 +4,7 @@
 ' memory, one store per database name, and reads it back. A group runs its check timer and
 ' records each check; importing files into the Myriad database and media store needs hosts that
 ' do not run here, so a check imports nothing.
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports System.IO
 Imports System.Threading
 Imports GaldeLio.Common6

@@ -3,6 +3,7 @@
 ' lists, the housekeeping timer and the directory check it makes at start. No SQL Server runs here:
 ' tasks written to a database are kept in memory under its name and read back, what nothing wrote
 ' reads as empty, and a task manager lists and triggers the tasks its database holds.
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports System.Threading
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks

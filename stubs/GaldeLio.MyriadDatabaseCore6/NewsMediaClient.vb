@@ -151,9 +151,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New ImportMediaFileResult With {.Success = True, .MediaItem = item})
         End Function
 
-        Public Function SearchMediaAsync(params As SearchMediaParams) As Task(Of SearchMediaResult)
+        Public Function SearchMediaAsync(params As SearchMediaParams) As Task(Of GaldeLio.MyriadDatabaseCore6.Media.IMedia.SearchMediaResults)
             Dim items = _Items.Values.Where(Function(i) Not params.SearchItemTitle OrElse String.Equals(i.ItemTitle, params.ItemTitle, StringComparison.OrdinalIgnoreCase)).OrderBy(Function(i) i.MediaId).ToList
-            Return Task.FromResult(New SearchMediaResult With {.Items = items})
+            Dim result As New GaldeLio.MyriadDatabaseCore6.Media.IMedia.SearchMediaResults
+            result.Items.AddRange(items)
+            Return Task.FromResult(result)
         End Function
 
     End Class
@@ -164,9 +166,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property SearchItemTitle As Boolean
     End Class
 
-    Public Class SearchMediaResult
-        Public Property Items As New List(Of MediaItem)
-    End Class
 
     ''' <summary>An attribute value a station defines (for example a media category).</summary>
     Public Class StationAttribute

@@ -4,6 +4,8 @@
 ' from SQL Server reads as nothing here; the AI voice dictionaries, phrase collections and prompts
 ' written are kept per log in memory and read back.
 Imports GaldeLio.Common6
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadDatabaseCore6
 
@@ -90,6 +92,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Partial Public Class AiVoiceReplacementWordsDictionaryResult
             Public Property Result As List(Of AiVoiceReplacementWordPair)
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(errorMessage As String, ex As Exception)
+                SetError(errorMessage, ex)
+            End Sub
         End Class
 
     End Class
@@ -140,6 +149,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Function AddArtistToArtistGroupAsync(artistGroupId As Integer, artistId As Integer, flags As WriteArtistGroupFlags) As Task(Of BooleanResult)
             Return Task.FromResult(New BooleanResult(False, "No artist group is stored"))
+        End Function
+
+        ''' <summary>The items with ids in the range, as the media library holds them.</summary>
+        Public Function ReadItemsRangeAsync(firstMediaId As Integer, lastMediaId As Integer, stationId As Integer, attributesStationId As Integer, populateMissingSequences As Boolean, additionalInfo As MediaItemAdditionalInfoEnum, extraInfo As Object, silentMode As Boolean) As Task(Of List(Of MediaItem))
+            Return ReadItemsAsync(Enumerable.Range(firstMediaId, Math.Max(0, lastMediaId - firstMediaId + 1)), stationId, False, additionalInfo).ContinueWith(Function(t) If(t.Result?.Result, New List(Of MediaItem)))
         End Function
 
         Public Function ReadMediaIdsByExternalReferenceAsync(externalReference As String, ignoreMediaId As Integer?, silentMode As Boolean) As Task(Of List(Of Integer))
@@ -194,6 +208,15 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
 
     Partial Public Class SmartInfoEngine
+
+        Public Sub New()
+        End Sub
+
+        ''' <summary>An engine for the station, reading the database with its SmartInfo settings.</summary>
+        Public Sub New(stationId As Integer, database As MyriadDatabase, familyStationId As Integer, settings As SmartInfoSettings, remoteMode As Boolean, silentMode As Boolean)
+            Me.StationId = stationId
+            Me.FamilyStationId = familyStationId
+        End Sub
 
         ''' <summary>Whether item information is downloaded from the internet (never here).</summary>
         Public ReadOnly Property DownloadItemInformation As Boolean

@@ -52,18 +52,52 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property General As New GeneralPermissions
         Public Property Log As New LogPermissions
         Public Property News As New NewsPermissions
+        Public Property MediaItems As New MediaItemsPermissions
+
+        ''' <summary>The databases and stations the user may open (none listed: every one).</summary>
+        Public Property AllowedDatabases As New List(Of String)
+        Public Property AllowedStations As New List(Of Integer)
+
+        Public Function CanUserAccessDatabase(databaseName As String) As Boolean
+            Return AllowedDatabases.Count = 0 OrElse AllowedDatabases.Contains(databaseName, StringComparer.OrdinalIgnoreCase)
+        End Function
+
+        Public Function CanUserAccessStation(databaseName As String, stationId As Integer) As Boolean
+            Return CanUserAccessDatabase(databaseName) AndAlso (AllowedStations.Count = 0 OrElse AllowedStations.Contains(stationId))
+        End Function
 
         Public Class GeneralPermissions
             Public Property CanEditDatabaseSettings As Boolean
             Public Property CanEditApplicationSettings As Boolean
+            Public Property CanEditScheduleClocks As Boolean
+            Public Property CanSetMediaItemScheduling As Boolean
+            Public Property CanEditStationAttributes As Boolean
+            Public Property CanEditLiveReadScripts As Boolean
+            Public Property CanAccessRemotely As Boolean
+            Public Property CanUsePlayoutRemote As Boolean
+            Public Property CanUseMyriadAnywhereLive As Boolean
+            Public Property MyriadAnywhereLiveRole As Integer
         End Class
 
         Public Class LogPermissions
             Public Property CanMassEditLogRemotely As Boolean
+            Public Property CanMassEditLog As Boolean
+            Public Property CanEditOnAirHourAnywhere As Boolean
+            Public Property CanLockUnlockItems As Boolean
         End Class
 
         Public Class NewsPermissions
             Public Property CanEditStories As Boolean
+            Public Property CanApproveStories As Boolean
+            Public Property CanUseMyriadNews As Boolean
+        End Class
+
+        Public Class MediaItemsPermissions
+            Public Property PersonalMediaRangeStartId As Integer
+            Public Property WriteRanges As New List(Of Object)
+            Public Property CanImportMediaPacks As Boolean
+            Public Property CanEditSharedJumps As Boolean
+            Public Property CanEditPersonalJumps As Boolean
         End Class
     End Class
 
@@ -443,12 +477,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>Writes the items into the hour.</summary>
-        Public Function AddHour(hourDateTimeUtc As Date, items As IEnumerable(Of LogItem), updateTiming As Boolean, actionLogNotes As String, addToHistory As Boolean, silentMode As Boolean) As BooleanResult
+        Public Function AddHour(hourDateTimeUtc As Date, items As IEnumerable(Of LogItem), updateTiming As Boolean, actionLogNotes As String, addToHistory As Boolean, silentMode As Boolean) As Boolean
             Dim all = True
             For Each item In If(items, Enumerable.Empty(Of LogItem))
                 all = WriteNewItem(item, silentMode) AndAlso all
             Next
-            Return New BooleanResult(all)
+            Return all
         End Function
 
         Private ReadOnly _HourLastModified As New Dictionary(Of Long, Date)

@@ -172,6 +172,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The voice-track placeholder found or made for a log position.</summary>
         Public Class ReadOrCreateVtPlaceholderResult
             Inherits ResultBase
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(errorMessage As String, ex As Exception)
+                SetError(errorMessage, ex)
+            End Sub
         End Class
 
         ''' <summary>The tags an AI voice link's script may use.</summary>

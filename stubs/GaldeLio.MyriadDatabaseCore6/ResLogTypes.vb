@@ -30,7 +30,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Property StationId As Integer
         ReadOnly Property IsBulkChangeActive As Boolean
 
+        ''' <summary>The item that starts a log hour.</summary>
         Class HourStartItem
+            Public Property LogItem As LogItem
+
+            Public Shared Widening Operator CType(item As LogItem) As HourStartItem
+                If item Is Nothing Then Return Nothing
+                Return New HourStartItem With {.LogItem = item}
+            End Operator
         End Class
 
     End Interface
@@ -157,10 +164,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     End Class
 
-    ''' <summary>The media a log or media item resolves to when played.</summary>
-    Partial Public Class ResolveActualMediaToPlayResults
-        Public Property MediaId As Integer
-    End Class
 
 End Namespace
 

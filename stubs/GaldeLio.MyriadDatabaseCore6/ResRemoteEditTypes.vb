@@ -108,10 +108,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         None = 0
     End Enum
 
-    ''' <summary>A list of media items, as a range or search reads them.</summary>
-    Partial Public Class MediaItems
-        Inherits List(Of MediaItem)
-    End Class
 
     Partial Public Class MyriadDatabaseBase
 

@@ -17,7 +17,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Public Property ItemStatus As ItemStatusEnum
         Public Property Levels As MediaLevels
-        Public Property RelatedMediaItems As New List(Of Integer)
+        Public Property RelatedMediaItems As New MyriadDatabaseCore6.MediaItems
         Public Property SelectedRelatedMediaItemIndex As Integer
         Public Property UseCustomColors As Boolean
 

@@ -21,9 +21,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
     Partial Public Class MediaEngCoreShared
 
-        ''' <summary>No media library is reachable here: nothing resolves to play.</summary>
-        Public Shared Function ResolveActualMediaToPlay(item As Object, stationId As Integer, attributesStationId As Integer, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As Object
-            Return Nothing
+        ''' <summary>No rotation or scheduling data is here: an item plays itself.</summary>
+        Public Shared Function ResolveActualMediaToPlay(item As MediaItem, stationId As Integer, attributesStationId As Integer, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As MyriadDatabaseCore6.ResolveActualMediaToPlayResults
+            If item Is Nothing Then Return Nothing
+            Return New MyriadDatabaseCore6.ResolveActualMediaToPlayResults With {.MediaId = item.MediaId}
         End Function
 
         ''' <summary>The images here carry nothing a client may not see, so the image is sent as read.</summary>
@@ -94,6 +95,60 @@ Namespace GaldeLio.Multimedia6
         Public Function CopyAudioFile(source As String, destination As String, params As CopyAudioFileParams, silentMode As Boolean) As CopyResultEnum
             Return CopyResultEnum.Failed
         End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>The media a log or media item resolves to when played (held here, where the media engine's resolver makes it).</summary>
+    Partial Public Class ResolveActualMediaToPlayResults
+        Public Property MediaId As Integer
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>A list of media items, as a range, a search or an item's related items hold them.</summary>
+    Partial Public Class MediaItems
+        Inherits List(Of MyriadMediaEngineCore6.MediaItem)
+
+        ''' <summary>The position of the item with the media id (-1 when none has it).</summary>
+        Public Overloads Function IndexOf(mediaId As Integer) As Integer
+            Return FindIndex(Function(i) i IsNot Nothing AndAlso i.MediaId = mediaId)
+        End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+
+    Partial Public Class AttributeTypeInfo
+        ''' <summary>The play-count attribute indexes (song writer, artist or singer, owner ...).</summary>
+        Public Enum PlayCount
+            SongWriter = 0
+            ArtistSinger = 1
+            Owner = 2
+        End Enum
+    End Class
+
+    ''' <summary>An attribute value an item has, for all stations (0) or one.</summary>
+    Public Class ItemAttributeBase
+        Public Property StationId As Integer
+        Public Property AttributeIndex As Integer
+    End Class
+
+    ''' <summary>An item attribute of a plain attribute type.</summary>
+    Public Class SimpleItemAttribute
+        Inherits ItemAttributeBase
+        Public Property AttributeType As AttributeTypeInfo.AttributesTypeEnum
+    End Class
+
+    Partial Public Class MediaItem
+        ''' <summary>Which additional information the item was read with.</summary>
+        Public Property InformationLevel As MyriadCore6.MediaItemAdditionalInfoEnum
+        Public Property ItemAttributes As New List(Of ItemAttributeBase)
     End Class
 
 End Namespace

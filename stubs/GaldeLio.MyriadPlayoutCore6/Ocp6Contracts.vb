@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): the
 ' contract between the playout and the now-playing outputs daemon's SignalR hub (part 003 serves it,
 ' part 001 calls it). Plain declarations.
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.NowPlaying

@@ -94,6 +94,8 @@ Namespace GaldeLio.MyriadRemote6.Core
 
         Public Class HostedSection
             Public Property managementPort As Integer
+            Public Property apiKey As String = ""
+            Public Property regionName As String = ""
         End Class
 
         Public Class AnywhereSection
@@ -131,6 +133,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 
             Public Sub New(failMessage As String)
                 ErrorMessage = If(failMessage, "")
+            End Sub
+
+            Public Sub New(ex As Exception)
+                SetError(Nothing, ex)
             End Sub
         End Class
 

@@ -217,9 +217,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
     Partial Public Interface IMediaSr
         Function ImportMediaImageFromStaging(filename As String, mediaId As Integer, imageNumber As Integer) As ObjectResult(Of MediaImage)
         Function RemoveMediaChangeNotification(notificationReference As Integer) As VoidResult
-        Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults)
-        Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults)
-        Function ResolveActualMediaToPlay(item As MyriadMediaEngineCore6.MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults)
+        Function ResolveActualMediaToPlay(item As MediaItem) As ObjectResult(Of ResolveActualMediaToPlayResults)
+        Function ResolveActualMediaToPlay(item As MediaItem, validForDateTimeUtc As Date?) As ObjectResult(Of ResolveActualMediaToPlayResults)
+        Function ResolveActualMediaToPlay(item As MediaItem, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As ObjectResult(Of ResolveActualMediaToPlayResults)
         Function GetFileConversionProgress(requestGuid As String) As ObjectResult(Of ConversionProgress)
         Function RestoreArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
         Function AddArtistToArtistGroup(artistGroupId As Integer, artistId As Integer, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of BooleanResult)

@@ -65,7 +65,7 @@ Partial Public Class ConnectionSr
       ' From the connection lookup onwards, any exception is reported and returned as a failed
       ' ObjectResult rather than thrown to the client. The same pattern is used by the other
       ' connection-based methods here.
-      Dim Connection = GaldeLio.MyriadRemote6.Core.RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+      Dim Connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
       Connection.UpdateMessageReceivedDate()
 
       Dim StationSettings As StationSettings = Connection.ServiceInstance.GetStationSettings(stationId)
@@ -214,7 +214,7 @@ Partial Public Class ConnectionSr
     ___BRDebug.EnterMethod2()
 
     Try
-      Dim Connection = GaldeLio.MyriadRemote6.Core.RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+      Dim Connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
       Connection.UpdateMessageReceivedDate()
 
       Dim Result As StationAttribute = Connection.ServiceInstance.GetStationAttribute(stationId, itemType, attributeType, attributeNumber)
@@ -244,7 +244,7 @@ Partial Public Class ConnectionSr
 
     Try
 
-      Dim Connection = GaldeLio.MyriadRemote6.Core.RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+      Dim Connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
       Connection.UpdateMessageReceivedDate()
 
       Connection.AddToLog(My.Resources.DatabaseResources.ReadingStationAttributesText, AppLogItemStruct.SourceTypeEnum.Database, RemoteLogging.LoggingLevelEnum.Medium)
@@ -280,7 +280,7 @@ Partial Public Class ConnectionSr
     ___BRDebug.EnterMethod2()
 
     Try
-      Dim Connection = GaldeLio.MyriadRemote6.Core.RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+      Dim Connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
       Connection.UpdateMessageReceivedDate()
 
       Dim Result As DateTime = Connection.MyriadDatabase.ReadStationAttributesLastModifiedDate()

@@ -43,6 +43,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Http
             RemoteClient
             OperatorAction
+            Database
         End Enum
 
         Public Property SourceType As SourceTypeEnum

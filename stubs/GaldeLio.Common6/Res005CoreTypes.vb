@@ -41,11 +41,6 @@ Namespace GaldeLio.Common6
         Public Property Result As Guid
     End Class
 
-    ''' <summary>A caption and the reference it stands for.</summary>
-    Public Class HeaderWithReference
-        Public Property Header As String = ""
-        Public Property Reference As Integer
-    End Class
 
 End Namespace
 
@@ -112,6 +107,22 @@ Namespace GaldeLio.Common6
             Success = other.Success
             ErrorMessage = other.ErrorMessage
             Exception = other.Exception
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.Common6
+
+    Public Class DateTimeResult
+        Inherits ObjectResult(Of Date)
+
+        Public Sub New(result As Date)
+            MyBase.New(result)
+        End Sub
+
+        Public Sub New(ex As Exception)
+            MyBase.New(ex)
         End Sub
     End Class
 

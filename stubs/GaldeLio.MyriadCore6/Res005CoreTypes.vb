@@ -72,3 +72,13 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadCore6.CoreClasses
+
+    ''' <summary>A caption and the reference it stands for.</summary>
+    Public Class HeaderWithReference
+        Public Property Header As String = ""
+        Public Property Reference As Integer
+    End Class
+
+End Namespace

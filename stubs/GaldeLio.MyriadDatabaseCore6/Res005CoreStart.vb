@@ -507,3 +507,78 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        ''' <summary>How many items carry each station attribute value.</summary>
+        Public Class StationAttributeStats
+            Public Property StationId As Integer
+            Public Property CountsByAttribute As New Dictionary(Of Integer, Integer)
+        End Class
+
+        ''' <summary>No media library items carry attributes here: every count is empty.</summary>
+        Public Function GetAllStationCharacteristicStats(stationId As Integer, forceUpdateStats As Boolean) As ObjectResult(Of StationAttributeStats)
+            Return New ObjectResult(Of StationAttributeStats)(New StationAttributeStats With {.StationId = stationId})
+        End Function
+
+        ''' <summary>When the station attributes last changed (none have been written here).</summary>
+        Public Function ReadStationAttributesLastModifiedDate() As Date
+            Return Date.MinValue
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    Partial Public Class MyriadTaskStorage
+
+        ''' <summary>Which task's text replacements to list.</summary>
+        Public Class GetTaskStringReplacementsParams
+            Public Property TaskType As String = ""
+        End Class
+
+        ''' <summary>The tags a task's texts may use: the tasks here define none.</summary>
+        Public Shared Function GetTaskStringReplacements(params As GetTaskStringReplacementsParams) As List(Of GaldeLio.MyriadCore6.CoreClasses.HeaderWithReference)
+            Return New List(Of GaldeLio.MyriadCore6.CoreClasses.HeaderWithReference)
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class StationSettings
+
+        ''' <summary>Where a station's exported logs go (Dropbox tokens included).</summary>
+        Public Class LogExportLocation
+            Public Property DropboxToken As String
+            Public Property DropboxRefreshToken As String
+        End Class
+
+        Public Property MainLogs As New LogExportLocation
+        Public Property AdvertLogs As New LogExportLocation
+
+    End Class
+
+    Partial Public Class MyriadDatabase
+        ''' <summary>No media item carries station attributes here: none use it.</summary>
+        Public Function ReadItemCountUsingStationAttribute(stationId As Integer, itemType As Object, attributeType As Object, attributeNumber As Integer, silentMode As Boolean) As Integer
+            Return 0
+        End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
+
+    ''' <summary>A station's connection to an encoder's API.</summary>
+    Public Class EncoderSettings
+        Inherits SettingsBase
+    End Class
+
+End Namespace

@@ -156,11 +156,14 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
         BREncoder1Service = 2
         OCP = 3
         Ivc = 4
+        EncoderApi = 5
+        OcpApi = 6
+        RemoteDatabase = 7
     End Enum
 
     ''' <summary>Where a remote (replication) system is.</summary>
     Public Class RemoteDatabaseSettings
-        Public Property ComputerAddress As String = ""
+        Inherits SettingsBase
         Public Property ComputerPort As Integer
     End Class
 

@@ -72,6 +72,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             AttEra = 4
             AutoPlay
             PlayCount
+            ArtistAttribute
+            SongAttribute
         End Enum
     End Class
 

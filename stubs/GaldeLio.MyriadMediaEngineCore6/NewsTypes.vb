@@ -17,6 +17,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         News_Audio = MyriadCore6.MyriadItemTypes.NewsAudio
         VoxPop = MyriadCore6.MyriadItemTypes.VoxPop
         Song = MyriadCore6.MyriadItemTypes.Song
+        All = -1
     End Enum
 
 End Namespace

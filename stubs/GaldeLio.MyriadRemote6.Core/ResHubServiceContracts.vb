@@ -31,6 +31,7 @@ Imports GaldeLio.MyriadDatabaseCore6.DSP
 Imports GaldeLio.MyriadDatabaseCore6.Locations
 Imports GaldeLio.MyriadDatabaseCore6.Media
 Imports GaldeLio.MyriadDatabaseCore6.Messaging
+Imports GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
 Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
 Imports GaldeLio.MyriadDatabaseCore6.Presets
 Imports GaldeLio.MyriadDatabaseCore6.Reports
@@ -295,6 +296,16 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6
 
     Partial Public Interface IStationSr
+        Function GetStationSettings(stationId As Integer) As ObjectResult(Of StationSettings)
+        Function GetNewStationConnection(connectionType As ConnectionTypeEnum) As ObjectResult(Of SettingsBase)
+        Function GetAvailableMainLogStationExportSettings(stationId As Integer) As ObjectResult(Of List(Of StationExports.IStationExportSettings))
+        Function GetAvailableAdvertLogStationExportSettings(stationId As Integer) As ObjectResult(Of List(Of StationExports.IStationExportSettings))
+        Function GetNewStationExportSettings(exportType As StationExports.StationExportTypeEnum) As ObjectResult(Of StationExports.IStationExportSettings)
+        Function GetStationAttribute(stationId As Integer, itemType As MediaItemTypes, attributeType As Integer, attributeNumber As Integer) As ObjectResult(Of StationAttribute)
+        Function ReadStationAttributesSync(stationId As Integer?, itemType As MediaItemTypes?, attributeType As Integer?) As ObjectResult(Of List(Of StationAttribute))
+        Function ReadStationAttributesLastModifiedDate() As DateTimeResult
+        Function ReadAllStationCharacteristicStats(stationId As Integer, forceUpdateStats As Boolean) As ObjectResult(Of MyriadDatabase.StationAttributeStats)
+        Function ReadItemCountUsingStationAttribute(stationId As Integer, itemType As MediaItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, attributeNumber As Integer) As IntegerResult
     End Interface
 
 End Namespace
@@ -302,6 +313,7 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core.MyriadTasks
 
     Partial Public Interface ITasksSr
+        Function GetMyriadTaskStringReplacementTags(params As MyriadTaskStorage.GetTaskStringReplacementsParams) As ObjectResult(Of List(Of CoreClasses.HeaderWithReference))
     End Interface
 
 End Namespace

@@ -1,0 +1,138 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Http
+Imports System.Threading
+Imports GaldeLio.MyriadRemote6.Serverd
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+''' <summary>Part 005's program as the management service starts it, under Mono on the WPF stand-ins.</summary>
+Public Class Part005ProgramTests
+
+    <Fact>
+    Public Sub StartRunsTheEngineAndItsWebHostThenEndsAtTheStationEnablerCheck()
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+
+        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MyriadRES6d.exe")
+        Dim info As New ProcessStartInfo("mono", $"""{exe}"" /Profile=Part005-{Guid.NewGuid:N} /Database=MyriadPlayout /ForceHttpModePort={port}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
+        ' WPF's imaging types (for the news icon export at start) come from their stand-in's own folder.
+        info.EnvironmentVariables("MONO_PATH") = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "wpf-core")
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p = Process.Start(info)
+            Dim errors = p.StandardError.ReadToEndAsync()
+            Dim output = p.StandardOutput.ReadToEnd()
+            Assert.True(p.WaitForExit(60000), "the program did not end")
+
+            Assert.Contains($"http://+:{port}/BrMyriadRemoteEditServer/v6", output)
+            Assert.Contains("Started remote engine", output)
+            ' The station enabler (licence) check refuses: the stand-in's enabler codes carry no features.
+            Assert.Contains("cannot be opened because does not have valid features code", output)
+            Assert.Contains("Shutting down", output)
+        End Using
+    End Sub
+
+End Class
+
+''' <summary>
+''' Part 005's hub and Web API as its program makes them: the Application (WPF allows one per process,
+''' which other parts' tests make too, so it lives in an application domain of its own), the engine
+''' with the profile's settings, the directory users sign in against, and the part's own StartupWebApp
+''' served in memory.
+''' </summary>
+Public Class Part005RemoteEditServerTests
+    Implements IDisposable
+
+    Private ReadOnly _Domain As AppDomain
+    Private ReadOnly _Host As Part005Host
+
+    Public Sub New()
+        _Domain = AppDomain.CreateDomain("part005-" & Guid.NewGuid.ToString("N"), Nothing,
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+        _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005Host).Assembly.FullName, GetType(Part005Host).FullName), Part005Host)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(_Domain)
+    End Sub
+
+    <Fact>
+    Public Sub GetStatusAnswersTheEnginesConnectionCount()
+        Dim answer = _Host.Send("Application/GetStatus")
+
+        Assert.StartsWith("200 ", answer)
+        Assert.Equal(0, JObject.Parse(answer.Substring(4)).Value(Of Integer)("CurrentConnectionsCount"))
+    End Sub
+
+    <Fact>
+    Public Sub RequestShutdownRefusesAWrongValidationKey()
+        Dim answer = _Host.Send("Application/RequestShutdown?validationKey=not-the-key")
+
+        Assert.StartsWith("200 ", answer)
+        Dim result = JObject.Parse(answer.Substring(4))
+        Assert.False(result.Value(Of Boolean)("Result"))
+        Assert.True(_Host.EngineStillRunning, "a refused request shut the program down")
+    End Sub
+
+    <Fact>
+    Public Sub ALoginWithAWrongPasswordIsRefusedAndOpensNoSession()
+        Dim refused = _Host.Login("session-1", "presenter", "wrong password")
+
+        Assert.StartsWith("False ", refused)
+        Assert.Contains("not correct", refused)
+        Assert.Equal(0, _Host.SessionCount)
+    End Sub
+
+End Class
+
+''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>
+Public Class Part005Host
+    Inherits MarshalByRefObject
+
+    Private ReadOnly _App As GaldeLio.MyriadRemote6.Serverd.Application
+    Private ReadOnly _Api As HttpMessageInvoker
+
+    Public Sub New()
+        _App = New GaldeLio.MyriadRemote6.Serverd.Application()
+        _App.LoggingBasePath = Path.Combine(Path.GetTempPath(), "Part005Logs")
+        ' The directory the start opens (OpenDefaultDatabaseAsync makes it the one users sign in against), with one user.
+        _App.DirectoryDatabase = New GaldeLio.Directory6.DirectoryDatabase(New GaldeLio.Directory6.ProductInfo("NoLicense", "NOPSQUID", "Part005", 0))
+        _App.DirectoryDatabase.OpenDefaultDatabaseAsync(True, True).Wait()
+        _App.DirectoryDatabase.WriteContactAsync(New GaldeLio.Directory6.Contact With {
+            .LoginName = "presenter", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
+        RemoteEditEngine.Current = New RemoteEditEngine(Windows.Threading.Dispatcher.CurrentDispatcher, New RESSettings, True)
+
+        _Api = InMemoryApi.Create(GetType(RemoteEditEngine).Assembly, "GaldeLio.MyriadRemote6.Serverd.Connections.StartupWebApp")
+    End Sub
+
+    Public ReadOnly Property EngineStillRunning As Boolean
+        Get
+            Return RemoteEditEngine.Current IsNot Nothing AndAlso Not RemoteEditEngine.Current.ShutdownCalled
+        End Get
+    End Property
+
+    Public ReadOnly Property SessionCount As Integer
+        Get
+            Return RemoteEditEngine.Current.ActiveConnections.Count
+        End Get
+    End Property
+
+    ''' <summary>Logs in through a hub made for the caller's connection, as SignalR makes one per call; answers "Result message".</summary>
+    Public Function Login(connectionId As String, userName As String, password As String) As String
+        Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
+        Dim result = hub.Login(userName, password).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The answer as "status body".</summary>
+    Public Function Send(pathAndQuery As String) As String
+        Dim request As New HttpRequestMessage(HttpMethod.Get, "http://localhost:6947/api/" & pathAndQuery)
+        request.Properties("MS_IsLocal") = New Lazy(Of Boolean)(Function() True)
+        Dim response = _Api.SendAsync(request, CancellationToken.None).Result
+        Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
+    End Function
+
+End Class

@@ -12,13 +12,6 @@ Partial Public Class RemoteEditEngine
   Public Property MonitoredMedia As Object
   Public Property SendReceive As Object
 
-  ''' <summary>The debug mode the engine's own debug lines are written under (the shared debug module's).</summary>
-  Friend ReadOnly Property DebugMode As DebugMode
-    Get
-      Return ___BRDebug.DebugMode
-    End Get
-  End Property
-
   ''' <summary>Set once ShutdownAsync has begun.</summary>
   Public Property ShutdownCalled As Boolean
 

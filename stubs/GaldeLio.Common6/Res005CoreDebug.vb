@@ -1,36 +1,10 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the debug-log calls
-' in the further forms part 005's start path and hub core make them (a debug mode used as a value,
-' calls made on a debug mode, an error report with a sender and a silent flag, method-exit scopes).
+' in the further forms part 005's start path and hub core make them (an error report with a sender
+' and a silent flag, Reason/Methods, method-exit and flow-description scopes).
 ' They write plain debug lines, as the rest of the stand-in does.
 Imports System.Runtime.CompilerServices
 
 Namespace GaldeLio.Common6.DebugModeCalls
-
-    ''' <summary>Debug-log calls made on a debug mode (part 005 imports this namespace for them).</summary>
-    Public Module DebugModeCallExtensions
-
-        <Extension>
-        Public Sub Append(mode As DebugMode, message As String)
-            Debug.WriteLine($"{mode}: {message}")
-        End Sub
-
-        <Extension>
-        Public Sub EnterMethod(mode As DebugMode, Optional message As String = "", <CallerMemberName> Optional method As String = "")
-            Debug.WriteLine($"{mode}: > {method} {message}")
-        End Sub
-
-        <Extension>
-        Public Sub ExitMethod(mode As DebugMode, Optional message As String = "", <CallerMemberName> Optional method As String = "")
-            Debug.WriteLine($"{mode}: < {method} {message}")
-        End Sub
-
-        <Extension>
-        Public Function ReportError(mode As DebugMode, message As String, ex As Exception) As String
-            Debug.WriteLine($"{mode}: Error: {message}: {ex?.Message}")
-            Return message
-        End Function
-
-    End Module
 
     ''' <summary>Writes a method's exit (and its result text) when the scope is disposed.</summary>
     Public Class DebugExitMethod

@@ -57,7 +57,7 @@ Namespace GaldeLio.Common6
         End Sub
     End Class
 
-    Partial Public Module ___BRGeneral
+    Partial Public Module ModGeneral
         ''' <summary>True when the date lies between the two, both included.</summary>
         Public Function IsInRange(value As Date, low As Date, high As Date) As Boolean
             Return value >= low AndAlso value <= high

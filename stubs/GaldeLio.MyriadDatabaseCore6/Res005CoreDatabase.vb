@@ -122,12 +122,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabaseBase
 
-        ''' <summary>The file locations of the database (those of a MyriadDatabase).</summary>
-        Public ReadOnly Property FileLocations As SharedSettings.FileLocationsClass
-            Get
-                Return TryCast(Me, MyriadDatabase)?.FileLocations
-            End Get
-        End Property
 
         Partial Public Class DatabaseSettingsClass
             Public Property LastReplicationConnectDateUtc As Date?

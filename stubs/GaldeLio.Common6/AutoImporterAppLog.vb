@@ -44,6 +44,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             RemoteClient
             OperatorAction
             Database
+            Engine
         End Enum
 
         Public Property SourceType As SourceTypeEnum

@@ -49,6 +49,14 @@ Namespace GaldeLio.Common6
 
     Partial Public Class DebugLogger
 
+        ''' <summary>The indent of the log's lines (read through the log as BRDebug.DebugIndent.None).</summary>
+        Public Property DebugIndent As DebugIndent
+
+        Public Function ReportError(sender As Object, message As String, ex As Exception, silent As Boolean, showDetails As Boolean) As String
+            Debug.WriteLine($"Error: {message}: {ex?.Message}")
+            Return message
+        End Function
+
         Public Function ReportError(sender As Object, message As String, ex As Exception) As String
             Debug.WriteLine($"Error: {message}: {ex?.Message}")
             Return message

@@ -7,8 +7,8 @@ Namespace GaldeLio.Common6
 
     Partial Public Module ___BRDebug
 
-        Public Function ReportError(Optional sender As Object = Nothing, Optional message As String = "", Optional ex As Exception = Nothing) As String
-            Debug.WriteLine($"Error: {message}: {ex?.Message}")
+        Public Function ReportError(Optional context As Object = Nothing, Optional message As String = "", Optional exToLog As Exception = Nothing) As String
+            Debug.WriteLine($"Error: {message}: {exToLog?.Message}")
             Return message
         End Function
 

@@ -79,9 +79,9 @@ Namespace GaldeLio.Common6
             SetError(Nothing, ex)
         End Sub
 
-        Public Sub New(result As T, errorMessage As String, Optional ex As Exception = Nothing)
+        Public Sub New(result As T, failMessage As String, Optional ex As Exception = Nothing)
             Me.Result = result
-            SetError(errorMessage, ex)
+            SetError(failMessage, ex)
         End Sub
 
         Public Sub New(result As T, ex As Exception)
@@ -111,8 +111,8 @@ Namespace GaldeLio.Common6
             MyBase.New(0, errorMessage, ex)
         End Sub
 
-        Public Sub New(result As Integer, errorMessage As String, Optional ex As Exception = Nothing)
-            MyBase.New(result, errorMessage, ex)
+        Public Sub New(result As Integer, failMessage As String, Optional ex As Exception = Nothing)
+            MyBase.New(result, failMessage, ex)
         End Sub
 
     End Class

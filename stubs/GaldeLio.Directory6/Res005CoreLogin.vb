@@ -107,3 +107,37 @@ Namespace GaldeLio.Directory6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.Directory6
+
+    Partial Public Class DirectoryDatabase
+        ''' <summary>What a user security token stands for.</summary>
+        Public Enum UserSecurityTokenTypeEnum
+            None = 0
+            OpenApi = 1
+        End Enum
+    End Class
+
+    ''' <summary>A token a user signs in with in place of a password.</summary>
+    Public Class UserSecurityToken
+        Public Property Token As String = ""
+        Public Property Name As String = ""
+        Public Property TokenType As DirectoryDatabase.UserSecurityTokenTypeEnum
+        Public Property ExpiresUtc As Date
+    End Class
+
+    ''' <summary>
+    ''' The directory's contact categories under the name part 005 gives them (Directory6.Category);
+    ''' kept in a module so that other parts' unqualified Category stays the news library's.
+    ''' </summary>
+    <Microsoft.VisualBasic.HideModuleName>
+    Public Module DirectoryCategories
+        ''' <summary>A contact category and the categories under it.</summary>
+        Public Class Category
+            Public Property Reference As Integer
+            Public Property Name As String = ""
+            Public Property Categories As New List(Of Category)
+        End Class
+    End Module
+
+End Namespace

@@ -82,3 +82,13 @@ Namespace GaldeLio.MyriadCore6.CoreClasses
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadCore6.Splits
+
+    ''' <summary>A split group: its number and name.</summary>
+    Public Class SplitGroup
+        Public Property GroupNumber As Integer
+        Public Property Name As String = ""
+    End Class
+
+End Namespace

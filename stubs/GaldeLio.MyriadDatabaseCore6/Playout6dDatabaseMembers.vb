@@ -35,7 +35,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     ''' <summary>The play log of what has been played out; kept in memory here.</summary>
-    Public Class PlayLogStorage
+    Partial Public Class PlayLogStorage
         Public ReadOnly Property Items As New ConcurrentQueue(Of MyriadMediaEngineCore6.PlayLogItem)
 
         Public Function AddPlayLogAsync(item As MyriadMediaEngineCore6.PlayLogItem, silentMode As Boolean) As Task(Of Boolean)

@@ -582,3 +582,201 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Presets
+
+    ''' <summary>The presets of each database and type, kept in memory by name.</summary>
+    Public Module PresetsStorage
+
+        Private ReadOnly _Presets As New Dictionary(Of String, List(Of PresetItem))(StringComparer.OrdinalIgnoreCase)
+
+        Private Function Key(database As MyriadDatabase, presetType As PresetTypeEnum) As String
+            Return $"{database?.DatabaseName}|{presetType}"
+        End Function
+
+        Public Function ReadPresets(database As MyriadDatabase, presetType As PresetTypeEnum) As ObjectResult(Of List(Of PresetItem))
+            SyncLock _Presets
+                Dim list As List(Of PresetItem) = Nothing
+                Return New ObjectResult(Of List(Of PresetItem))(If(_Presets.TryGetValue(Key(database, presetType), list), list.ToList, New List(Of PresetItem)))
+            End SyncLock
+        End Function
+
+        ''' <summary>Adds the preset, or replaces the one of the same name.</summary>
+        Public Function SavePreset(database As MyriadDatabase, presetType As PresetTypeEnum, preset As PresetItem) As BooleanResult
+            If preset Is Nothing OrElse String.IsNullOrWhiteSpace(preset.PresetName) Then Return New BooleanResult(False, "No preset name")
+            SyncLock _Presets
+                Dim list As List(Of PresetItem) = Nothing
+                If Not _Presets.TryGetValue(Key(database, presetType), list) Then
+                    list = New List(Of PresetItem)
+                    _Presets(Key(database, presetType)) = list
+                End If
+                list.RemoveAll(Function(p) String.Equals(p.PresetName, preset.PresetName, StringComparison.OrdinalIgnoreCase))
+                list.Add(preset)
+            End SyncLock
+            Return New BooleanResult(True)
+        End Function
+
+        Public Function DeletePreset(database As MyriadDatabase, presetType As PresetTypeEnum, presetName As String) As BooleanResult
+            SyncLock _Presets
+                Dim list As List(Of PresetItem) = Nothing
+                If Not _Presets.TryGetValue(Key(database, presetType), list) Then Return New BooleanResult(False)
+                Return New BooleanResult(list.RemoveAll(Function(p) String.Equals(p.PresetName, presetName, StringComparison.OrdinalIgnoreCase)) > 0)
+            End SyncLock
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadLog
+        Public Function ReadDisplayItemsAsync(startSequence As LogItemSequence, endSequence As LogItemSequence, progress As Object, silentMode As Boolean) As Task(Of ILog.ReadDisplayItemsResult)
+            Dim result As New ILog.ReadDisplayItemsResult
+            result.Items.AddRange(ReadItems(startSequence, endSequence, LogItemAdditionalInfoEnum.AllInfoRequested))
+            Return Task.FromResult(result)
+        End Function
+    End Class
+
+    Partial Public Class PlayLogStorage
+        ''' <summary>How many played items of the station (0 for all) lie between the two times.</summary>
+        Public Function ReadItemCountAsync(params As IPlayLog.ReadDisplayItemsParams) As Task(Of IntegerResult)
+            Dim count = Items.Where(Function(i) params Is Nothing OrElse ((params.StationId = 0 OrElse i.StationId = params.StationId) AndAlso i.StartDateTimeUtc >= params.StartDateTimeUtc AndAlso i.StartDateTimeUtc <= params.EndDateTimeUtc)).Count
+            Return Task.FromResult(New IntegerResult(count))
+        End Function
+    End Class
+
+    Partial Public Class MyriadDatabase
+
+        Private Shared ReadOnly _SplitGroups As New Dictionary(Of String, List(Of Splits.SplitGroup))(StringComparer.OrdinalIgnoreCase)
+
+        Public Function ReadSplitGroupsAsync(stationId As Integer, silentMode As Boolean) As Task(Of List(Of Splits.SplitGroup))
+            SyncLock _SplitGroups
+                Dim list As List(Of Splits.SplitGroup) = Nothing
+                Return Task.FromResult(If(_SplitGroups.TryGetValue($"{DatabaseName}|{stationId}", list), list.ToList, New List(Of Splits.SplitGroup)))
+            End SyncLock
+        End Function
+
+        Public Function WriteSplitGroupsAsync(stationId As Integer, items As List(Of Splits.SplitGroup), replaceAllExisting As Boolean, silentMode As Boolean) As Task(Of Boolean)
+            SyncLock _SplitGroups
+                Dim key = $"{DatabaseName}|{stationId}"
+                Dim list As List(Of Splits.SplitGroup) = Nothing
+                If replaceAllExisting OrElse Not _SplitGroups.TryGetValue(key, list) Then
+                    list = New List(Of Splits.SplitGroup)
+                    _SplitGroups(key) = list
+                End If
+                list.RemoveAll(Function(g) items.Any(Function(i) i.GroupNumber = g.GroupNumber))
+                list.AddRange(If(items, New List(Of Splits.SplitGroup)))
+            End SyncLock
+            Return Task.FromResult(True)
+        End Function
+
+        ''' <summary>A new database's first set-up creates its SQL Server tables, which cannot be reached here.</summary>
+        Public Function RunInitialDatabaseSetupAsync(params As InitialDatabaseSetupParams) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "SQL Server is not reachable: the database cannot be set up"))
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    Partial Public Class MyriadTaskManager
+
+        Private ReadOnly _FinalStatuses As New Dictionary(Of Guid, MyriadTaskStatus)
+
+        Public Function GetAllTasks() As List(Of MyriadTaskBase)
+            Return ActiveTasks
+        End Function
+
+        Public Function GetTaskByGuid(taskGuid As Guid) As MyriadTaskBase
+            Return ActiveTasks.FirstOrDefault(Function(t) t.TaskGuid = taskGuid)
+        End Function
+
+        ''' <summary>The final status of a finished task that has been removed (kept when RemoveAllFinishedTasks drops it).</summary>
+        Public Function GetFinalTaskStatusFromMemoryCache(taskGuid As Guid) As MyriadTaskStatus
+            SyncLock _FinalStatuses
+                Dim status As MyriadTaskStatus = Nothing
+                Return If(_FinalStatuses.TryGetValue(taskGuid, status), status, Nothing)
+            End SyncLock
+        End Function
+
+        ''' <summary>Drops the completed, failed and cancelled tasks, keeping their final status.</summary>
+        Public Function RemoveAllFinishedTasks() As Boolean
+            Dim finished = ActiveTasks.Where(Function(t) t.Status = MyriadTaskBase.TaskStatusEnum.Completed OrElse t.Status = MyriadTaskBase.TaskStatusEnum.Failed OrElse t.Status = MyriadTaskBase.TaskStatusEnum.Cancelled).ToList
+            For Each task In finished
+                SyncLock _FinalStatuses
+                    _FinalStatuses(task.TaskGuid) = New MyriadTaskStatus With {.TaskGuid = task.TaskGuid, .Status = task.Status, .Progress = task.Progress, .TaskResult = task.TaskResult}
+                End SyncLock
+                RemoveTaskAsync(task.TaskGuid).Wait()
+            Next
+            Return True
+        End Function
+
+        ''' <summary>The task table is in SQL Server, which is not reachable here: nothing is loaded.</summary>
+        Public Function LoadMyriadTasksFromDatabaseAsync(silentMode As Boolean) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "SQL Server is not reachable: no tasks are loaded"))
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    ''' <summary>The adverts the database holds (bookings come from a traffic system; none are stored here).</summary>
+    Public Class AdvertsStorage
+        Public Function ReadAdvertAsync(mediaId As Integer, stationId As Integer?, readMediaItem As Boolean, silentMode As Boolean) As Task(Of Adverts.Advert)
+            Return Task.FromResult(Of Adverts.Advert)(Nothing)
+        End Function
+
+        Public Function ReadAdvertsAsync(params As Adverts.ReadAdvertsParams, silentMode As Boolean) As Task(Of List(Of Adverts.Advert))
+            Return Task.FromResult(New List(Of Adverts.Advert))
+        End Function
+    End Class
+
+    Partial Public Class MyriadDatabase
+        Public ReadOnly Property AdvertsStorage As New AdvertsStorage
+    End Class
+
+    Partial Public Class MyriadMedia
+        ''' <summary>No deck play counts are stored here.</summary>
+        Public Function ClearDeckItemPlayCountAsync(stationId As Integer, mediaId As Integer, categoryNumber As Integer) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "No deck play count is stored"))
+        End Function
+
+        ''' <summary>No media packets are stored here.</summary>
+        Public Function DeleteMediaPacketAsync(packetReference As Integer) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "No media packet is stored"))
+        End Function
+    End Class
+
+    Partial Public Class PlayLogStorage
+        ''' <summary>The played items of the station (0 for all) between the two times, as a client shows them.</summary>
+        Public Function ReadDisplayItemsAsync(params As IPlayLog.ReadDisplayItemsParams, progress As Object, silentMode As Boolean) As Task(Of List(Of PlayHistory.PlayLogItemViewModel))
+            Dim played = Items.Where(Function(i) params Is Nothing OrElse ((params.StationId = 0 OrElse i.StationId = params.StationId) AndAlso i.StartDateTimeUtc >= params.StartDateTimeUtc AndAlso i.StartDateTimeUtc <= params.EndDateTimeUtc)) _
+                             .OrderBy(Function(i) i.StartDateTimeUtc) _
+                             .Select(Function(i) New PlayHistory.PlayLogItemViewModel With {.MediaId = If(i.MediaItem?.MediaId, 0), .Title = If(i.MediaItem?.ItemTitle, ""), .PlayedDateTimeUtc = i.StartDateTimeUtc}).ToList
+            Return Task.FromResult(played)
+        End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Reports
+
+    Partial Public Class PlayLogExportItem
+        Public Sub New()
+        End Sub
+
+        Public Sub New(item As PlayHistory.PlayLogItemViewModel)
+            If item Is Nothing Then Return
+            MediaId = item.MediaId
+            Title = item.Title
+            Artist = item.Artist
+            PlayedDateTimeUtc = item.PlayedDateTimeUtc
+        End Sub
+    End Class
+
+End Namespace

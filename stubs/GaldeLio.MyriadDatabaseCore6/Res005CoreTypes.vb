@@ -57,7 +57,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Credentials
 
 End Namespace
 
-Namespace GaldeLio.MyriadDatabaseCore6.PlayHistory
+Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Interface IPlayLog
 
@@ -66,9 +66,16 @@ Namespace GaldeLio.MyriadDatabaseCore6.PlayHistory
             Public Property StationId As Integer
             Public Property StartDateTimeUtc As Date
             Public Property EndDateTimeUtc As Date
+            Public Property LocationId As Integer
+            Public Property UseItemType As Boolean
+            Public Property ItemType As Integer
         End Class
 
     End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.PlayHistory
 
     ''' <summary>A play-log line as a client shows it.</summary>
     Public Class PlayLogItemViewModel
@@ -128,12 +135,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>What the first set-up of a new database is given.</summary>
     Public Class InitialDatabaseSetupParams
+        Public Property ImportCategoriesDatabaseFilename As String = ""
     End Class
 
     Partial Public Interface ILog
 
         ''' <summary>Log items for display between two sequences.</summary>
         Class ReadDisplayItemsResult
+            Public Property Items As New LogItems
         End Class
 
     End Interface
@@ -206,6 +215,30 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Class MPDSystemPrompt
         Public Property Name As String = ""
         Public Property Prompt As String = ""
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Reports
+
+    ''' <summary>A play-log line as it is exported.</summary>
+    Partial Public Class PlayLogExportItem
+        Public Property MediaId As Integer
+        Public Property Title As String = ""
+        Public Property Artist As String = ""
+        Public Property PlayedDateTimeUtc As Date
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    ''' <summary>A task's status as the task manager reports it.</summary>
+    Public Class MyriadTaskStatus
+        Public Property TaskGuid As Guid
+        Public Property Status As MyriadTaskBase.TaskStatusEnum
+        Public Property Progress As ProgressClass
+        Public Property TaskResult As Object
     End Class
 
 End Namespace

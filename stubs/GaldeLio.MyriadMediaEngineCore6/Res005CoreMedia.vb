@@ -152,3 +152,15 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadMediaEngineCore6.Adverts
+
+    ''' <summary>An advert's play as a traffic system writes or reads it.</summary>
+    Public Class AdvertLogItem
+        Public Property MediaId As Integer
+        Public Property Title As String = ""
+        Public Property PlayedDateTimeUtc As Date
+        Public Property Duration As TimeSpan
+    End Class
+
+End Namespace

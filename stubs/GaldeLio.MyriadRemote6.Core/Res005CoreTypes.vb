@@ -143,3 +143,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
     End Interface
 
 End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    ''' <summary>The reports the remote edit server makes.</summary>
+    Public NotInheritable Class ReportsSr
+        ''' <summary>A report: its title and lines.</summary>
+        Public Class Report
+            Public Property Title As String = ""
+            Public Property Lines As New List(Of String)
+        End Class
+    End Class
+
+End Namespace

@@ -88,6 +88,8 @@ Namespace GaldeLio.MyriadRemote6.Core
             Low
             Minimal
             Action
+            Entry
+            Detailed
         End Enum
     End Class
 

@@ -151,6 +151,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
     Partial Public Interface ICredentialsSr
         Function ReadDatabaseCredentials(credentialType As CredentialTypeEnum, includeSecrets As Boolean) As Threading.Tasks.Task(Of ObjectResult(Of List(Of CredentialInfo)))
+        Function DeleteCredential(reference As Integer) As Task(Of BooleanResult)
         Function WriteCredential(credential As Credential) As Task(Of IntegerResult)
         Function ReadCredentialInfo(reference As Integer) As Task(Of ObjectResult(Of CredentialInfo))
         Function OTPStartEnrol() As Threading.Tasks.Task(Of StringResult)
@@ -167,6 +168,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function GetDatabaseDescription() As ObjectResult(Of DatabaseDescription)
         Sub CloseDatabase()
         Function GetDatabaseSettings() As ObjectResult(Of DatabaseSettings)
+        Function RunInitialDatabaseSetup(params As InitialDatabaseSetupParams) As Task(Of BooleanResult)
     End Interface
 
 End Namespace
@@ -197,6 +199,7 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface ILogSr
+        Function LogReadDisplayItems(startSequence As LogItemSequence, endSequence As LogItemSequence) As Task(Of ObjectResult(Of ILog.ReadDisplayItemsResult))
         Function WriteNewLogItem(stationId As Integer, logItem As LogItem) As IntegerResult
         Function WriteNewLogItemWithParams(stationId As Integer, params As MyriadLog.WriteItemParams) As IntegerResult
         Function WriteLogItem(stationId As Integer, item As LogItem) As BooleanResult
@@ -224,6 +227,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
         Function GetFileConversionProgress(requestGuid As String) As ObjectResult(Of ConversionProgress)
         Function RestoreArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
         Function AddArtistToArtistGroup(artistGroupId As Integer, artistId As Integer, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of BooleanResult)
+        Function DeleteMediaPacket(packetReference As Integer) As Task(Of BooleanResult)
+        Function ClearDeckItemPlayCount(stationId As Integer, mediaId As Integer, categoryNumber As Integer) As Task(Of BooleanResult)
+        Function ReadAdvert(mediaId As Integer, stationId As Integer?, readMediaItem As Boolean) As Task(Of ObjectResult(Of Adverts.Advert))
+        Function ReadAdverts(params As MyriadDatabaseCore6.Adverts.ReadAdvertsParams) As Task(Of ObjectResult(Of List(Of Adverts.Advert)))
         Function ReadMediaLocationLastModifiedUtc(mediaId As Integer) As ObjectResult(Of Date)
     End Interface
 
@@ -250,6 +257,9 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 
     Partial Public Interface IPlayoutManager
+        Function QaeStartSmartTransfer(destinationLocationId As Integer) As Task(Of BooleanResult)
+        Function QaeCompleteSmartTransfer() As Task(Of BooleanResult)
+        Function QaeCancelSmartTransfer() As Task(Of BooleanResult)
         Function ReadNearestItemSequenceBaseByOffsetAsync(stationId As Integer, sequenceBase As LogItemSequence, maxOffset As Integer, maxHours As Integer) As Task(Of IntegerResult)
         Function GetCurrentTime() As Task(Of IPlayoutManager.CurrentTimeResult)
         Function WriteClockWithFlags(jClock As JObject, flags As Storage.WriteFlags) As Task(Of IntegerResult)
@@ -313,6 +323,9 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core.MyriadTasks
 
     Partial Public Interface ITasksSr
+        Function RemoveAllFinishedTasks() As Task(Of BooleanResult)
+        Function ReadAllMyriadTasks(params As MyriadTaskStorage.ReadAllTaskParams) As Task(Of ObjectResult(Of List(Of MyriadTaskInfo)))
+        Function WriteMyriadTask(taskInfo As MyriadTaskInfo) As Task(Of IntegerResult)
         Function GetMyriadTaskStringReplacementTags(params As MyriadTaskStorage.GetTaskStringReplacementsParams) As ObjectResult(Of List(Of CoreClasses.HeaderWithReference))
     End Interface
 

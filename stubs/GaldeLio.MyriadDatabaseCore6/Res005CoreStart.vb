@@ -780,3 +780,85 @@ Namespace GaldeLio.MyriadDatabaseCore6.Reports
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadMedia
+
+        Private ReadOnly _ArtistInfo As New List(Of MyriadMediaEngineCore6.ArtistExternalInfo)
+        Private ReadOnly _ArtistGroups As New List(Of ArtistGroupInfo)
+
+        Public Function ReadArtistExternalInfoAsync(artistId As Integer, infoType As MyriadMediaEngineCore6.ArtistExternalInfo.ExternalInfoTypesEnum?) As Task(Of ObjectResult(Of List(Of MyriadMediaEngineCore6.ArtistExternalInfo)))
+            SyncLock _ArtistInfo
+                Return Task.FromResult(New ObjectResult(Of List(Of MyriadMediaEngineCore6.ArtistExternalInfo))(
+                    _ArtistInfo.Where(Function(i) i.ArtistId = artistId AndAlso (Not infoType.HasValue OrElse i.ExternalInfoType = infoType.Value)).ToList))
+            End SyncLock
+        End Function
+
+        ''' <summary>Sets the artist's information of the type (an empty text removes it).</summary>
+        Public Function WriteArtistExternalInfoAsync(artistId As Integer, infoType As MyriadMediaEngineCore6.ArtistExternalInfo.ExternalInfoTypesEnum, info As String) As Task(Of BooleanResult)
+            SyncLock _ArtistInfo
+                _ArtistInfo.RemoveAll(Function(i) i.ArtistId = artistId AndAlso i.ExternalInfoType = infoType)
+                If Not String.IsNullOrEmpty(info) Then _ArtistInfo.Add(New MyriadMediaEngineCore6.ArtistExternalInfo With {.ArtistId = artistId, .ExternalInfoType = infoType, .Information = info})
+            End SyncLock
+            Return Task.FromResult(New BooleanResult(True))
+        End Function
+
+        Public Function ReadAllArtistGroupsAsync(includeDeleted As Boolean, readMembers As Boolean) As Task(Of ObjectResult(Of List(Of ArtistGroupInfo)))
+            SyncLock _ArtistGroups
+                Return Task.FromResult(New ObjectResult(Of List(Of ArtistGroupInfo))(_ArtistGroups.ToList))
+            End SyncLock
+        End Function
+
+        ''' <summary>Writes the group (a new one when its id is 0) and answers its id.</summary>
+        Public Function WriteArtistGroupAsync(info As ArtistGroupInfo, flags As WriteArtistGroupFlags) As Task(Of IntegerResult)
+            If info Is Nothing Then Return Task.FromResult(New IntegerResult(0, "No artist group", Nothing))
+            SyncLock _ArtistGroups
+                If info.ArtistGroupId <= 0 Then info.ArtistGroupId = If(_ArtistGroups.Any, _ArtistGroups.Max(Function(g) g.ArtistGroupId), 0) + 1
+                _ArtistGroups.RemoveAll(Function(g) g.ArtistGroupId = info.ArtistGroupId)
+                _ArtistGroups.Add(info)
+            End SyncLock
+            Return Task.FromResult(New IntegerResult(info.ArtistGroupId))
+        End Function
+
+        Public Function DeleteArtistGroupAsync(artistGroupId As Integer) As Task(Of BooleanResult)
+            SyncLock _ArtistGroups
+                Return Task.FromResult(New BooleanResult(_ArtistGroups.RemoveAll(Function(g) g.ArtistGroupId = artistGroupId) > 0))
+            End SyncLock
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Database
+
+    ''' <summary>The software versions the database's locations run, as report lines.</summary>
+    Public Class SoftwareVersionSummaryReport
+        Public Property MyriadDatabase As MyriadDatabase
+        Public Property SilentMode As Boolean
+
+        ''' <summary>One line per registered location: its software and version.</summary>
+        Public Function CreateReportWorkAsync(items As List(Of Reports.ReportItem), progress As Object, cancellation As Object) As Task
+            For Each location In If(MyriadDatabase?.ReadRegisteredLocations(), New List(Of RegisterLocationParams))
+                items.Add(New Reports.ReportItem With {.Caption = If(location.Description, location.MachineName), .Value = $"{location.SoftwareType} {location.SoftwareVersion}".Trim})
+            Next
+            Return Task.CompletedTask
+        End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+        ''' <summary>The locations registered with this database (RegisterLocationAsync), in the order they came.</summary>
+        Public Function ReadRegisteredLocations() As List(Of RegisterLocationParams)
+            SyncLock _Locations
+                Dim list As List(Of RegisterLocationParams) = Nothing
+                Return If(_Locations.TryGetValue(DatabaseName, list), list.ToList, New List(Of RegisterLocationParams))
+            End SyncLock
+        End Function
+    End Class
+
+End Namespace

@@ -168,6 +168,9 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function GetDatabaseDescription() As ObjectResult(Of DatabaseDescription)
         Sub CloseDatabase()
         Function GetDatabaseSettings() As ObjectResult(Of DatabaseSettings)
+        Function ReadPresets(presetType As PresetTypeEnum) As Task(Of ObjectResult(Of List(Of PresetItem)))
+        Function SavePreset(presetType As PresetTypeEnum, preset As PresetItem) As Task(Of BooleanResult)
+        Function DeletePreset(presetType As PresetTypeEnum, presetName As String) As Task(Of BooleanResult)
         Function RunInitialDatabaseSetup(params As InitialDatabaseSetupParams) As Task(Of BooleanResult)
     End Interface
 
@@ -227,6 +230,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
         Function GetFileConversionProgress(requestGuid As String) As ObjectResult(Of ConversionProgress)
         Function RestoreArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
         Function AddArtistToArtistGroup(artistGroupId As Integer, artistId As Integer, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of BooleanResult)
+        Function ReadArtistExternalInfo(artistId As Integer) As Task(Of ObjectResult(Of List(Of ArtistExternalInfo)))
+        Function WriteArtistExternalInfo(artistId As Integer, infoType As ArtistExternalInfo.ExternalInfoTypesEnum, info As String) As Task(Of BooleanResult)
+        Function ReadAllArtistGroups(includeDeleted As Boolean, readMembers As Boolean) As Task(Of ObjectResult(Of List(Of ArtistGroupInfo)))
+        Function WriteArtistGroup(info As ArtistGroupInfo, flags As MyriadMedia.WriteArtistGroupFlags) As Task(Of IntegerResult)
+        Function DeleteArtistGroup(artistGroupId As Integer) As Task(Of BooleanResult)
         Function DeleteMediaPacket(packetReference As Integer) As Task(Of BooleanResult)
         Function ClearDeckItemPlayCount(stationId As Integer, mediaId As Integer, categoryNumber As Integer) As Task(Of BooleanResult)
         Function ReadAdvert(mediaId As Integer, stationId As Integer?, readMediaItem As Boolean) As Task(Of ObjectResult(Of Adverts.Advert))
@@ -270,6 +278,7 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IReportsSr
+        Function ReadSoftwareVersionSummaryReport() As Task(Of ObjectResult(Of List(Of ReportItem)))
     End Interface
 
 End Namespace

@@ -13,6 +13,11 @@ Namespace GaldeLio.Common6
             Return value.ToString(CultureInfo.InvariantCulture)
         End Function
 
+        <Extension>
+        Public Function ToInvariantString(value As Double) As String
+            Return value.ToString(CultureInfo.InvariantCulture)
+        End Function
+
     End Module
 
 End Namespace

@@ -862,3 +862,76 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        Private Shared ReadOnly _LiveReadScripts As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.OrdinalIgnoreCase)
+        Private Shared ReadOnly _SplitGroupRanges As New Dictionary(Of String, List(Of MyriadCore6.Splits.SplitGroupRange))(StringComparer.OrdinalIgnoreCase)
+
+        Private ReadOnly Property LiveReadScripts As Dictionary(Of String, String)
+            Get
+                SyncLock _LiveReadScripts
+                    Dim scripts As Dictionary(Of String, String) = Nothing
+                    If Not _LiveReadScripts.TryGetValue(DatabaseName, scripts) Then
+                        scripts = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                        _LiveReadScripts(DatabaseName) = scripts
+                    End If
+                    Return scripts
+                End SyncLock
+            End Get
+        End Property
+
+        ''' <summary>The live-read scripts written to this database (their first line is their title).</summary>
+        Public Function ReadLiveReadScripts() As List(Of MyriadDatabaseBase.LiveReadScriptInfo)
+            SyncLock _LiveReadScripts
+                Return LiveReadScripts.Select(Function(s) New MyriadDatabaseBase.LiveReadScriptInfo With {
+                    .Reference = s.Key, .Title = If(s.Value, "").Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault}).ToList
+            End SyncLock
+        End Function
+
+        Public Function ReadLiveReadScript(reference As String) As String
+            SyncLock _LiveReadScripts
+                Dim script As String = Nothing
+                Return If(reference IsNot Nothing AndAlso LiveReadScripts.TryGetValue(reference, script), script, Nothing)
+            End SyncLock
+        End Function
+
+        ''' <summary>Writes the script under its reference (a new one when none is given) and answers the reference.</summary>
+        Public Function WriteLiveReadScript(reference As String, script As String) As StringResult
+            If String.IsNullOrWhiteSpace(reference) Then reference = Guid.NewGuid.ToString("N")
+            SyncLock _LiveReadScripts
+                LiveReadScripts(reference) = script
+            End SyncLock
+            Return New StringResult(reference)
+        End Function
+
+        Public Function DeleteLiveReadScript(reference As String) As BooleanResult
+            SyncLock _LiveReadScripts
+                Return New BooleanResult(reference IsNot Nothing AndAlso LiveReadScripts.Remove(reference))
+            End SyncLock
+        End Function
+
+        Public Function ReadSplitGroupRanges() As List(Of MyriadCore6.Splits.SplitGroupRange)
+            SyncLock _SplitGroupRanges
+                Dim list As List(Of MyriadCore6.Splits.SplitGroupRange) = Nothing
+                Return If(_SplitGroupRanges.TryGetValue(DatabaseName, list), list.ToList, New List(Of MyriadCore6.Splits.SplitGroupRange))
+            End SyncLock
+        End Function
+
+        Public Function WriteSplitGroupRanges(ranges As List(Of MyriadCore6.Splits.SplitGroupRange)) As BooleanResult
+            SyncLock _SplitGroupRanges
+                _SplitGroupRanges(DatabaseName) = If(ranges, New List(Of MyriadCore6.Splits.SplitGroupRange)).ToList
+            End SyncLock
+            Return New BooleanResult(True)
+        End Function
+
+        ''' <summary>No station logo is stored here: no file.</summary>
+        Public Function GetStationLogoFilename(stationId As Integer) As String
+            Return Nothing
+        End Function
+
+    End Class
+
+End Namespace

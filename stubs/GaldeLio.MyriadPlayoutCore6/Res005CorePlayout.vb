@@ -57,3 +57,31 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6
+
+    Partial Public Class TimeAsWords
+
+        Private Shared ReadOnly Numbers As String() = {"twelve", "one", "two", "three", "four", "five", "six", "seven", "eight", "nine", "ten", "eleven", "twelve",
+            "thirteen", "fourteen", "fifteen", "sixteen", "seventeen", "eighteen", "nineteen", "twenty"}
+
+        ''' <summary>The time of day as a presenter says it ("ten past two", "half past two", "quarter to three").</summary>
+        Public Function GetTimeText(time As TimeSpan) As String
+            Dim hour = time.Hours Mod 12
+            Dim minute = time.Minutes
+            If minute = 0 Then Return $"{Numbers(hour)} o'clock"
+            If minute = 15 Then Return $"quarter past {Numbers(hour)}"
+            If minute = 30 Then Return $"half past {Numbers(hour)}"
+            If minute = 45 Then Return $"quarter to {Numbers((hour + 1) Mod 12)}"
+            If minute < 30 Then Return $"{MinutesText(minute)} past {Numbers(hour)}"
+            Return $"{MinutesText(60 - minute)} to {Numbers((hour + 1) Mod 12)}"
+        End Function
+
+        Private Shared Function MinutesText(minutes As Integer) As String
+            Dim words = If(minutes <= 20, Numbers(minutes), "twenty-" & Numbers(minutes - 20))
+            Return If(minutes Mod 5 = 0, words, words & If(minutes = 1, " minute", " minutes"))
+        End Function
+
+    End Class
+
+End Namespace

@@ -90,6 +90,7 @@ Namespace GaldeLio.MyriadRemote6.Core
             Action
             Entry
             Detailed
+            Important
         End Enum
     End Class
 

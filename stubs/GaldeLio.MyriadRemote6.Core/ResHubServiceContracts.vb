@@ -131,6 +131,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function OpenDatabase(dbName As String) As Task(Of BooleanResult)
         Function CreateStationWithParams(params As MyriadDatabase.CreateStationParams) As Task(Of BooleanResult)
         Function DeleteStation(stationId As Integer) As Task(Of BooleanResult)
+        Function GetTimeAsWords(time As DateTime) As StringResult
         Function OpenStation(stationId As Integer) As Task(Of BooleanResult)
         Function ApplicationGetCurrentTime() As Task(Of IConnectionSr.CurrentTimeResult)
         Function Logout() As VoidResult
@@ -215,6 +216,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
         Function AddLogHour(params As AddLogHourParams) As Task(Of BooleanResult)
         Function ReadAvailableUserSessionLogs(username As String) As Task(Of ObjectResult(Of List(Of String)))
         Function ReadUserSessionLogItems(username As String, logName As String) As Task(Of ObjectResult(Of List(Of AppLogItemStruct)))
+        Function ReadStationLogoImage(stationId As Integer) As ObjectResult(Of Byte())
+        Function ReadLiveReadScripts() As ObjectResult(Of List(Of MyriadDatabaseBase.LiveReadScriptInfo))
+        Function ReadLiveReadScript(reference As String) As ObjectResult(Of String)
+        Function WriteLiveReadScript(reference As String, script As String) As StringResult
+        Function DeleteLiveReadScript(reference As String) As BooleanResult
     End Interface
 
 End Namespace
@@ -239,6 +245,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
         Function ClearDeckItemPlayCount(stationId As Integer, mediaId As Integer, categoryNumber As Integer) As Task(Of BooleanResult)
         Function ReadAdvert(mediaId As Integer, stationId As Integer?, readMediaItem As Boolean) As Task(Of ObjectResult(Of Adverts.Advert))
         Function ReadAdverts(params As MyriadDatabaseCore6.Adverts.ReadAdvertsParams) As Task(Of ObjectResult(Of List(Of Adverts.Advert)))
+        Function ReadSplitGroupRanges() As ObjectResult(Of List(Of SplitGroupRange))
+        Function WriteSplitGroupRanges(ranges As List(Of SplitGroupRange)) As BooleanResult
         Function ReadMediaLocationLastModifiedUtc(mediaId As Integer) As ObjectResult(Of Date)
     End Interface
 
@@ -298,6 +306,14 @@ Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface ISecuritySr
         Function GetMFASettings() As MFASettingsResult
+        Function GetAllRemotePreferences() As ObjectResult(Of RemotePreferences)
+        Function GetRemotePreferenceString(key As String, defaultValue As String) As StringResult
+        Function GetRemotePreferenceNumber(key As String, defaultValue As Double) As DoubleResult
+        Function SetRemotePreferenceString(key As String, value As String) As BooleanResult
+        Function SetRemotePreferenceNumber(key As String, value As Double) As BooleanResult
+        Function DeleteRemotePreferenceString(key As String) As BooleanResult
+        Function DeleteRemotePreferenceNumber(key As String) As BooleanResult
+        Function ClearAllRemotePreferences() As BooleanResult
     End Interface
 
 End Namespace
@@ -308,6 +324,8 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function DisconnectSession(sessionId As String) As Task(Of BooleanResult)
         Function CreateStation(info As StationInfo) As Task(Of BooleanResult)
         Function GetSessions() As ObjectResult(Of List(Of SessionInformation))
+        Function TrackEvent(eventName As String, props As Dictionary(Of String, String), metrics As Dictionary(Of String, Double)) As VoidResult
+        Function GetExampleTrackEventParams() As ObjectResult(Of Dictionary(Of String, String))
     End Interface
 
 End Namespace

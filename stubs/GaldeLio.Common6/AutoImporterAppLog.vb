@@ -45,6 +45,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             OperatorAction
             Database
             Engine
+            UserActionRequired
         End Enum
 
         Public Property SourceType As SourceTypeEnum

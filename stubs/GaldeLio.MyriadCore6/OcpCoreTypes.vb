@@ -23,6 +23,7 @@ Namespace GaldeLio.MyriadCore6
         AiVoiceLink
         ScriptMessage
         VoxPop
+        HourStart = 100
     End Enum
 
 

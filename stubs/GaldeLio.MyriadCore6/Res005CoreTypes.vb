@@ -92,3 +92,20 @@ Namespace GaldeLio.MyriadCore6.Splits
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadCore6
+
+    ''' <summary>
+    ''' What a log read fills in besides the items, under the name part 005's Log API gives it
+    ''' (MyriadCore6.LogItemAdditionalInfoEnum), with the database library's values; kept in a module so
+    ''' that the parts' unqualified name stays the database library's.
+    ''' </summary>
+    <Microsoft.VisualBasic.HideModuleName>
+    Public Module CoreLogReads
+        Public Enum LogItemAdditionalInfoEnum
+            None = 0
+            AllInfoRequested = -1
+        End Enum
+    End Module
+
+End Namespace

@@ -10,6 +10,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Auto
             Standby
             Inactive
+            PreRecordedMusic
         End Enum
 
     End Class

@@ -7,6 +7,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>What else to read with the display items (nothing more is read here).</summary>
     Public Enum ReadDisplayItemsInfoEnum
         None = 0
+        NoInfoItems = 1
     End Enum
 
     Partial Public Class LogItemSequence
@@ -45,7 +46,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class MyriadLog
 
         ''' <summary>The index that stands for the end of an hour in a sequence range.</summary>
-        Public Const SequenceLastHourIndex As Integer = Integer.MaxValue
+        Public Shared ReadOnly Property SequenceLastHourIndex As Integer = Integer.MaxValue
 
         Private ReadOnly _Items As New List(Of LogItem)
         Private ReadOnly _ChainTypes As New Dictionary(Of Integer, LogItemChainTypeEnum)

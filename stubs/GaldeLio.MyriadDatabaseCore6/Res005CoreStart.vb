@@ -935,3 +935,78 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    <Flags>
+    Public Enum LogItemFlagsEnum
+        None = 0
+        IsUserEnteredPreFlag = 1
+        IsEdited = 2
+        IsSegEdited = 4
+    End Enum
+
+    Partial Public Class LogItem
+        Public Property ItemFlags As LogItemFlagsEnum
+
+        ''' <summary>Whether a user has edited the item's hour.</summary>
+        Public ReadOnly Property IsEdited As Boolean
+            Get
+                Return (ItemFlags And LogItemFlagsEnum.IsEdited) <> 0
+            End Get
+        End Property
+
+        Public ReadOnly Property IsSegEdited As Boolean
+            Get
+                Return (ItemFlags And LogItemFlagsEnum.IsSegEdited) <> 0
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class LogItemSequence
+        ''' <summary>The hour a sequence base (yyyyMMddHH, UTC) stands for.</summary>
+        Public Shared Function GetUtcDateTimeFromSequenceBase(sequenceBase As Long) As Date
+            Return Date.SpecifyKind(Date.ParseExact(sequenceBase.ToString(Globalization.CultureInfo.InvariantCulture), "yyyyMMddHH", Globalization.CultureInfo.InvariantCulture), DateTimeKind.Utc)
+        End Function
+    End Class
+
+    Partial Public Class MyriadLog
+
+        Public Class DeleteHoursParams
+            Public Enum DeleteHoursReasonEnum
+                Unknown = 0
+                UserDeleted = 1
+                UserReplaced = 2
+            End Enum
+        End Class
+
+        Public Function ReadItems(startSequence As LogItemSequence, endSequence As LogItemSequence, additionalInfo As Integer, additionalWhereSql As String, silentMode As Boolean) As LogItems
+            Return ReadItems(startSequence, endSequence, CType(additionalInfo, LogItemAdditionalInfoEnum))
+        End Function
+
+        Public Function ReadDisplayItemsForHoursAsync(startSequenceBase As Long, endSequenceBase As Long, populateMissingSequences As Boolean, info As ReadDisplayItemsInfoEnum, cancellation As Threading.CancellationToken, silentMode As Boolean) As Task(Of List(Of LogItem))
+            Return ReadDisplayItemsForHoursAsync(startSequenceBase, endSequenceBase, silentMode, info)
+        End Function
+
+        ''' <summary>The first item of each hour between the two times.</summary>
+        Public Function ReadHourStartItemsAsync(startHourUtc As Date, endHourUtc As Date, cancellation As Threading.CancellationToken, silentMode As Boolean) As Task(Of List(Of ILog.HourStartItem))
+            Dim first = GetSequenceWithHourStartIndex(startHourUtc).SequenceBase
+            Dim last = GetSequenceWithHourStartIndex(endHourUtc).SequenceBase
+            Dim starts = ReadItems(New LogItemSequence(first), New LogItemSequence(last, Integer.MaxValue), LogItemAdditionalInfoEnum.None) _
+                .GroupBy(Function(i) i.ItemSequence.SequenceBase).Select(Function(g) CType(g.First, ILog.HourStartItem)).ToList
+            Return Task.FromResult(starts)
+        End Function
+
+        ''' <summary>Removes the hour's items from the in-memory log.</summary>
+        Public Function DeleteHourAsync(hourUtc As Date, user As MyriadUser, reason As DeleteHoursParams.DeleteHoursReasonEnum, silentMode As Boolean) As Task(Of Boolean)
+            Dim sequenceBase = GetSequenceWithHourStartIndex(hourUtc).SequenceBase
+            Dim removed As Integer
+            SyncLock _Items
+                removed = _Items.RemoveAll(Function(i) i.ItemSequence IsNot Nothing AndAlso i.ItemSequence.SequenceBase = sequenceBase)
+            End SyncLock
+            Return Task.FromResult(removed > 0)
+        End Function
+
+    End Class
+
+End Namespace

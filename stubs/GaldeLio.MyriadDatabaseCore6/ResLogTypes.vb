@@ -33,6 +33,20 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The item that starts a log hour.</summary>
         Class HourStartItem
             Public Property LogItem As LogItem
+            Public Property CreatedDateTime As Date
+            Public Property LastModifiedDateTime As Date
+            Public Property HourStartDateTimeUtc As Date
+            Public Property HourMode As DbCoreShared.QaeModeEnum
+            Public Property ShowName As String = ""
+
+            ''' <summary>The hour start as a log item of the hour (its item, or a new hour-start item with the show name).</summary>
+            Public Function GetAsLogItem(Of T As {LogItem, New})() As T
+                Dim item = TryCast(LogItem, T)
+                If item IsNot Nothing Then Return item
+                item = New T With {.ItemType = MyriadCore6.MyriadItemTypes.HourStart, .ItemTitle = ShowName,
+                    .ItemSequence = New LogItemSequence(CLng(HourStartDateTimeUtc.ToString("yyyyMMddHH", Globalization.CultureInfo.InvariantCulture)), 0)}
+                Return item
+            End Function
 
             Public Shared Widening Operator CType(item As LogItem) As HourStartItem
                 If item Is Nothing Then Return Nothing

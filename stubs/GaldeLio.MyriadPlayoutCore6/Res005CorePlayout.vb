@@ -12,6 +12,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         Public Enum CanEditHourResultEnum
             Ok = 0
+            CanEdit = Ok
             NoUser = 1
             HourInThePast = 2
         End Enum

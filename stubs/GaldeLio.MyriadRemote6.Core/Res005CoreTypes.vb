@@ -39,19 +39,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
 End Namespace
 
-Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-
-    Partial Public Interface IPlayoutManager
-
-        ''' <summary>The playout program's time now and when it was asked.</summary>
-        Class CurrentTimeResult
-            Inherits ResultBase
-        End Class
-
-    End Interface
-
-End Namespace
-
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IConnectionSr
@@ -117,30 +104,6 @@ Namespace GaldeLio.MyriadRemote6.Core
             DebugConfig = config
         End Sub
     End Module
-
-End Namespace
-
-Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-
-    Partial Public Interface IPlayoutManager
-
-        Partial Class CurrentTimeResult
-            Public Property CurrentTimeUtc As Date?
-            Public Property CurrentTimeLocal As Date?
-
-            Public Sub New()
-            End Sub
-
-            Public Sub New(failMessage As String)
-                ErrorMessage = If(failMessage, "")
-            End Sub
-
-            Public Sub New(ex As Exception)
-                SetError(Nothing, ex)
-            End Sub
-        End Class
-
-    End Interface
 
 End Namespace
 

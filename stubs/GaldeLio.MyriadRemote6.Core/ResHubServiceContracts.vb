@@ -270,19 +270,6 @@ Namespace GaldeLio.MyriadRemote6.Core
 
 End Namespace
 
-Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-
-    Partial Public Interface IPlayoutManager
-        Function QaeStartSmartTransfer(destinationLocationId As Integer) As Task(Of BooleanResult)
-        Function QaeCompleteSmartTransfer() As Task(Of BooleanResult)
-        Function QaeCancelSmartTransfer() As Task(Of BooleanResult)
-        Function ReadNearestItemSequenceBaseByOffsetAsync(stationId As Integer, sequenceBase As LogItemSequence, maxOffset As Integer, maxHours As Integer) As Task(Of IntegerResult)
-        Function GetCurrentTime() As Task(Of IPlayoutManager.CurrentTimeResult)
-        Function WriteClockWithFlags(jClock As JObject, flags As Storage.WriteFlags) As Task(Of IntegerResult)
-    End Interface
-
-End Namespace
-
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IReportsSr

@@ -51,6 +51,10 @@ Namespace GaldeLio.Common6
         Standard
         Minimal
         [Error]
+        WebService
+        MyriadRemoteWebservice
+        Favourites
+        MyriadMediaPlayerSignalR
     End Enum
 
     Public Enum DebugIndent

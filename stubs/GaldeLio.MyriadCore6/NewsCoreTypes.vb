@@ -46,6 +46,8 @@ Namespace GaldeLio.MyriadCore6
         RadioTrack
         Export
         Main
+        PresentationLandscape
+        PresentationPortrait
     End Enum
 
 End Namespace

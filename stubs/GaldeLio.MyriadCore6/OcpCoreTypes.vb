@@ -23,6 +23,12 @@ Namespace GaldeLio.MyriadCore6
         AiVoiceLink
         ScriptMessage
         VoxPop
+        FullMedia
+        AutoStartCue
+        Voicetrack
+        Traffic
+        AudioMedia
+        AutoStopPlayer
         HourStart = 100
     End Enum
 

@@ -20,6 +20,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             NoSplitPlaybackReload = 1024
             SuppressOverwriteMessage = 2048
             LevelsOnly = 4096
+            [Default] = 0
         End Enum
 
         Public Class ImportMediaFileParams
@@ -96,9 +97,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ReadItem(mediaId, silentMode)
         End Function
 
-        Public Function ReadItemsAsync(mediaIds As IEnumerable(Of Integer), stationReference As Integer, includeDeleted As Boolean, info As MediaItemAdditionalInfoEnum) As Task(Of GaldeLio.Common6.ObjectResult(Of List(Of MediaItem)))
-            Dim found = mediaIds.Select(Function(id) ReadItem(id, True)).Where(Function(i) i IsNot Nothing).ToList
-            Return Task.FromResult(New GaldeLio.Common6.ObjectResult(Of List(Of MediaItem))(found))
+        Public Function ReadItemsAsync(mediaIds As IEnumerable(Of Integer), stationReference As Integer, includeDeleted As Boolean, info As MediaItemAdditionalInfoEnum) As Task(Of MediaItemsResult)
+            Dim found As New MediaItems
+            found.AddRange(mediaIds.Select(Function(id) ReadItem(id, True)).Where(Function(i) i IsNot Nothing))
+            Return Task.FromResult(New MediaItemsResult(found))
         End Function
 
         ''' <summary>The file of the item: none is stored here.</summary>

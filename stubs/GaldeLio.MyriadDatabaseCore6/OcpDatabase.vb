@@ -22,6 +22,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Off
             [On]
             UseTimeStretch = 2
+            None = Off
         End Enum
 
         Public Property Reference As Integer
@@ -73,7 +74,29 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The item's numeric information values (0-based), such as its category number; 0 for one it does not have.</summary>
         Public Property InformationValues As New List(Of Integer)
 
+        Public Property Information(index As Integer) As Integer
+            Get
+                Return If(index >= 0 AndAlso index < InformationValues.Count, InformationValues(index), 0)
+            End Get
+            Set(value As Integer)
+                While InformationValues.Count <= index
+                    InformationValues.Add(0)
+                End While
+                InformationValues(index) = value
+            End Set
+        End Property
 
+        Public Property InformationString(index As Integer) As String
+            Get
+                Return If(index >= 0 AndAlso index < InformationStrings.Count, InformationStrings(index), "")
+            End Get
+            Set(value As String)
+                While InformationStrings.Count <= index
+                    InformationStrings.Add("")
+                End While
+                InformationStrings(index) = value
+            End Set
+        End Property
 
         Public Function ItemTypeDescription(Optional index As Integer = 0) As String
             Return ItemType.ToString

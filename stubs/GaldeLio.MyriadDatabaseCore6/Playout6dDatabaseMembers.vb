@@ -414,6 +414,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Automatic = 1
         Segue = 2
         XXX = -1
+        ItemChainType_Primary = 3
+        ItemChainType_AutoStart = 4
     End Enum
 
     Partial Public Class DbCoreShared
@@ -427,6 +429,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             NetworkSets = 5
             Network = NetworkSets
             Personal = PersonalSets
+            MediaItem = 6
         End Enum
     End Class
 

@@ -132,7 +132,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>Sets the chain type of the item at this sequence; False when no item is there.</summary>
-        Public Function SetItemChainTypeAsync(sequence As LogItemSequence, chainType As LogItemChainTypeEnum, silentMode As Boolean) As Task(Of Boolean)
+        Public Function SetItemChainTypeAsync(sequence As LogItemSequence, chainType As LogItemChainTypeEnum, silentMode As Boolean) As Task(Of Boolean) Implements ILog.SetItemChainTypeAsync
             Dim item = ItemsInOrder().FirstOrDefault(Function(i) Compare(i.ItemSequence, sequence) = 0)
             If item Is Nothing Then Return Task.FromResult(False)
             SyncLock _ChainTypes

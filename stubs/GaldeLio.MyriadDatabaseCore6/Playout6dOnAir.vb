@@ -41,6 +41,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Remote = 2
             Manual = 3
             WebController = 4
+            Silent = 5
         End Enum
 
         Public Enum ReleaseReasonEnum
@@ -49,6 +50,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             User = 2
             Manual = 3
             WebController = 4
+            Forced = 5
+            ConnectionReleased = 6
+            Silent = 7
         End Enum
 
         Public Property LocationId As Integer
@@ -95,6 +99,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.IQae
         ClosingStation = 3
         Automatic = 4
         Api = 5
+        Manual = 6
+        OperatorShortcut = 7
     End Enum
 
     ''' <summary>How an automation engine's mode is to change.</summary>

@@ -30,7 +30,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Property
 
         Public Property AutoTrimPlayRate As Double
-        Public Property VolumePoints As List(Of Object)
         Public Property EndTriggers As List(Of Object)
 
     End Class

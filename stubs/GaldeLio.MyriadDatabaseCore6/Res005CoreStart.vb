@@ -312,11 +312,13 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
 
 End Namespace
 
-Namespace GaldeLio.MyriadDatabaseCore6.AutoSchedule
+Namespace GaldeLio.MyriadDatabaseCore6
 
-    ''' <summary>The hours an automatic scheduling run covers.</summary>
-    Public Class AutoScheduleParams
-        Inherits Schedule.ScheduleRangeParams
+    Partial Public Class AutoSchedule
+        ''' <summary>The hours an automatic scheduling run covers.</summary>
+        Partial Public Class AutoScheduleParams
+            Inherits Schedule.ScheduleRangeParams
+        End Class
     End Class
 
 End Namespace
@@ -944,6 +946,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         IsUserEnteredPreFlag = 1
         IsEdited = 2
         IsSegEdited = 4
+        AutoStopSoft = 8
     End Enum
 
     Partial Public Class LogItem

@@ -15,9 +15,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The user the database was opened for.</summary>
         Public Property CurrentUser As MyriadUser
 
-        ''' <summary>The database's description row.</summary>
-        Public Property DatabaseDescription As New DatabaseDescription
-
         ''' <summary>True when the database is held in Azure (never here).</summary>
         Public ReadOnly Property IsDatabaseInAzure As Boolean
 

@@ -59,6 +59,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Enum LogItemAdditionalInfoEnum
         None = 0
         AllInfoRequested = -1
+        All = AllInfoRequested
     End Enum
 
     Partial Public Class LogItemSequence

@@ -44,6 +44,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Smx
         Remote
         Grpc
+        Standard
     End Enum
 
     End Class

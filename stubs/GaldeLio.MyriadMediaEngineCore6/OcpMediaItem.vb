@@ -112,10 +112,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Get
         End Property
 
-        Public ReadOnly Property TotalLength As TimeSpan
+        Public Property TotalLength As TimeSpan
             Get
                 Return MediaLength.Length
             End Get
+            Set(value As TimeSpan)
+                MediaLength.Length = value
+            End Set
         End Property
 
         Public ReadOnly Property HasNotes As Boolean

@@ -101,6 +101,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         RequestClear = 1
         RequestYes = 2
         ForceYes = 3
+        None = Unknown
+        Clear = RequestClear
+        Request = RequestYes
+        Force = ForceYes
     End Enum
 
     ''' <summary>The engine's players, by player reference.</summary>
@@ -199,6 +203,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 CommandProcessor = 5
                 [System] = 6
                 LegacyCommand = 7
+                FromUser = User
             End Enum
 
             Public Property Action As ActionEnum
@@ -270,9 +275,11 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         ''' <summary>Asks for preview mode when the player next finishes (legacy PREVIEWMODE command).</summary>
         Public Property RequestPreviewMode As Boolean
 
-        Public Function CompleteActiveLoopAsync(jumpToEnd As Boolean) As Task
+        ''' <summary>Ends the player's loop; False when it runs none.</summary>
+        Public Function CompleteActiveLoopAsync(jumpToEnd As Boolean) As Task(Of Boolean)
+            Dim hadLoop = State.HasActiveLoop
             State.ActiveLoop = Nothing
-            Return Task.CompletedTask
+            Return Task.FromResult(hadLoop)
         End Function
 
     End Class
@@ -440,6 +447,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             MediaEngine = 3
             CommandProcessor = 4
             Remote = 5
+            StationPlayEvent = 6
         End Enum
 
     End Class
@@ -451,6 +459,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Auto = 0
             QuickPlay = 1
             Log = 2
+            Unknown = -1
         End Enum
 
     End Class

@@ -24,7 +24,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         ''' <summary>No rotation or scheduling data is here: an item plays itself.</summary>
         Public Shared Function ResolveActualMediaToPlay(item As MediaItem, stationId As Integer, attributesStationId As Integer, validForDateTimeUtc As Date?, randomGeneratorSeed As Integer) As MyriadDatabaseCore6.ResolveActualMediaToPlayResults
             If item Is Nothing Then Return Nothing
-            Return New MyriadDatabaseCore6.ResolveActualMediaToPlayResults With {.MediaId = item.MediaId}
+            Return New MyriadDatabaseCore6.ResolveActualMediaToPlayResults With {.MediaId = item.MediaId, .ItemToPlay = item}
         End Function
 
         ''' <summary>The images here carry nothing a client may not see, so the image is sent as read.</summary>
@@ -104,6 +104,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>The media a log or media item resolves to when played (held here, where the media engine's resolver makes it).</summary>
     Partial Public Class ResolveActualMediaToPlayResults
         Public Property MediaId As Integer
+        Public Property ItemToPlay As MyriadMediaEngineCore6.MediaItem
     End Class
 
 End Namespace

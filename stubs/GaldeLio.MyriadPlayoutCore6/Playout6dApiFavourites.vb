@@ -26,9 +26,10 @@ Namespace GaldeLio.MyriadPlayoutCore6
             End Get
         End Property
 
-        Public Sub New(favouriteIndex As Integer, parentSet As FavouritesSet, mediaItem As MyriadMediaEngineCore6.MediaItem)
+        ''' <summary>An item of the kind given (a media item for a favourite played from outside a set).</summary>
+        Public Sub New(favouriteIndex As Integer, itemType As DbCoreShared.FavouritesTypeEnum, mediaItem As MyriadMediaEngineCore6.MediaItem)
             Me.FavouriteIndex = favouriteIndex
-            Me.ParentSet = parentSet
+            Me.ItemType = itemType
             Me.MediaItem = mediaItem
         End Sub
     End Class
@@ -48,11 +49,12 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Me.StationId = stationId
         End Sub
 
-        ''' <summary>Takes the set's name from its file; the file's items are not read here.</summary>
-        Public Function LoadFromFileAsync(filename As String) As Task
+        ''' <summary>Takes the set's name from its file, and the items saved to it in this process (SaveToFile); the file itself is not read here.</summary>
+        Public Function LoadFromFileAsync(filename As String) As Task(Of GaldeLio.Common6.BooleanResult)
             Me.Filename = If(filename, "")
             Name = IO.Path.GetFileNameWithoutExtension(Me.Filename)
-            Return Task.CompletedTask
+            ReadSavedItems()
+            Return Task.FromResult(New GaldeLio.Common6.BooleanResult(True))
         End Function
     End Class
 

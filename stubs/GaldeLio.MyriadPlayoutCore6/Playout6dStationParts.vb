@@ -86,6 +86,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             GoButtonPressed = 4
             Automatic = 5
             ApiRequest = 6
+            Manual = 7
         End Enum
 
         ''' <summary>Telemetry has no service to go to here.</summary>
@@ -146,10 +147,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         Property OnAirControl As OnAirControl
         ReadOnly Property ConnectionType As GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections.ConnectionTypeEnum
         ReadOnly Property ConnectionStatus As ConnectionStatusEnum
-        Sub AddSplit(split As Object)
+        Function AddSplit(split As Object) As Boolean
         Sub RemoveAllRemoteSplitMasters()
-        Function SendCurrentAndNextLogItemsAsync() As Task
-        Function SendCurrentShowInfoAsync() As Task(Of Boolean)
     End Interface
 
     ''' <summary>A split manager: keeps its splits; no split peer is reached here, so it never connects.</summary>
@@ -186,9 +185,12 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             _ExternalReference = externalReference
         End Sub
 
-        Public Sub AddSplit(split As Object) Implements ISplitManager.AddSplit
-            If split IsNot Nothing Then Splits.Add(split)
-        End Sub
+        ''' <summary>Adds a split; False when there is none or it is already added.</summary>
+        Public Function AddSplit(split As Object) As Boolean Implements ISplitManager.AddSplit
+            If split Is Nothing OrElse Splits.Contains(split) Then Return False
+            Splits.Add(split)
+            Return True
+        End Function
 
         Public Sub RemoveAllRemoteSplitMasters() Implements ISplitManager.RemoveAllRemoteSplitMasters
             Splits.RemoveAll(Function(s) TypeOf s Is RemoteSplitMaster)
@@ -478,15 +480,15 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
             Return Task.CompletedTask
         End Function
 
-        Public Overridable Function SendCurrentShowInfoAsync() As Task(Of Boolean)
+        Public Overridable Function SendCurrentShowInfoAsync() As Task(Of Boolean) Implements IMyriadConnection.SendCurrentShowInfoAsync
             Return Task.FromResult(False)
         End Function
 
-        Public Overridable Function SendCurrentAndNextLogItemsAsync() As Task
+        Public Overridable Function SendCurrentAndNextLogItemsAsync() As Task Implements IMyriadConnection.SendCurrentAndNextLogItemsAsync
             Return Task.CompletedTask
         End Function
 
-        Public Overridable Function SendSocialMessageAsync(destinations As String, message As String, source As Ocp.SendSocialMessageSourceEnum) As Task(Of Boolean)
+        Public Overridable Function SendSocialMessageAsync(destinations As String, message As String, source As Ocp.SendSocialMessageSourceEnum) As Task(Of Boolean) Implements IMyriadConnection.SendSocialMessageAsync
             Return Task.FromResult(False)
         End Function
 
@@ -549,6 +551,12 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Play = 1
             Cue = 2
             Dump = 3
+            DumpAll = 4
+            PlaySplitBreak = 5
+            CueSplitBreak = 6
+            DumpSplitBreak = 7
+            DumpAllSplitBreaks = 8
+            PlayGroup = 9
         End Enum
 
         Public ReadOnly Property StationId As Integer

@@ -10,11 +10,6 @@ Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 
 Namespace GaldeLio.MyriadPlayoutCore6
 
-    Partial Public Interface IPlayoutManagerCallback
-        Class QaeCallbackParams
-        End Class
-    End Interface
-
     Partial Public Class QaeBase
         Class QaeItemPositionUpdate
         End Class

@@ -8,6 +8,7 @@ Imports GaldeLio.MyriadDatabaseCore6.MyriadTasks
 Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
+Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadCore6.Connections
 
 Namespace GaldeLio.MyriadRemote6.Core
@@ -93,20 +94,6 @@ Namespace GaldeLio.MyriadRemote6.Core
             Important
         End Enum
     End Class
-
-    Public Enum ClientApplicationTypeEnum
-        MyriadRemoteEditor
-        MyriadPlaylistManager
-        MyriadRemoteOnAirStudio
-        Reserved_Directory
-        Reserved_News_Replication
-        Reserved_Schedule_Replication
-        MyriadPlaylistManager6
-        MyriadRemoteEditor6
-        MyriadRemoteOnAirStudio6
-        MyriadPlayout
-        Unknown
-    End Enum
 
     Public Enum ClientSoftwareTypeEnum
         Unknown

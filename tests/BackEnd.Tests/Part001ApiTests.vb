@@ -1,12 +1,20 @@
+Imports System.Net.Http
+Imports System.Threading
 Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.Connections
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayout6d.Connections.Api
+Imports GaldeLio.MyriadPlayout6d.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6
+Imports Microsoft.AspNet.SignalR.Hubs
+Imports Newtonsoft.Json.Linq
 Imports Xunit
 
 ''' <summary>
-''' Part 001's Web API controllers (application, log and automation engine) on station 1, whose log holds two
-''' items. The controllers find the station and the database through My.Application, so the
-''' daemon's Application lives in an application domain of its own (as in Part001OnAirTests).
+''' Part 001's Web API controllers (application, log, automation engine and media library) and its SignalR hub on
+''' station 1, whose log holds two items. They find the station and the database through
+''' My.Application, so the daemon's Application lives in an application domain of its own (as in
+''' Part001OnAirTests).
 ''' </summary>
 Public Class Part001ApiTests
     Implements IDisposable
@@ -67,9 +75,28 @@ Public Class Part001ApiTests
         Assert.Equal("Inactive|" & GaldeLio.MyriadDatabaseCore6.My.Resources.DatabaseResources.StationNotFoundText, _Host.ReadMode(2))
     End Sub
 
+    <Fact>
+    Public Sub MediaExtroSetThroughTheApiIsStoredAndNeedsAWriteKey()
+        Dim answer = _Host.SendToApi("POST", "Media/SetItemExtroRelative?mediaId=7&extroOffset=12.5", Part001ApiHost.WriteKey)
+        Assert.True(answer.StartsWith("200 "), answer)
+        Assert.True(JObject.Parse(answer.Substring(4)).Value(Of Boolean)("Result"), answer)
+        ' 12.5 s back from the end of the three-minute item.
+        Assert.Equal(TimeSpan.Parse("00:02:47.5"), _Host.ExtroStartOf(7))
+
+        Assert.StartsWith("401 ", _Host.SendToApi("POST", "Media/SetItemExtroRelative?mediaId=7&extroOffset=1", Part001ApiHost.ReadKey))
+        Assert.Equal(TimeSpan.Parse("00:02:47.5"), _Host.ExtroStartOf(7))
+    End Sub
+
+    <Fact>
+    Public Sub HubCallerListsTheOpenStationsOnlyOnceAuthenticated()
+        ' The hub is made for each call, as SignalR makes it; what a call sets on the caller's state is there for its next call.
+        Assert.Equal("False|Not authenticated", _Host.OpenStationsForCaller("caller-1", authenticateFirst:=False))
+        Assert.Equal("True|Studio", _Host.OpenStationsForCaller("caller-2", authenticateFirst:=True))
+    End Sub
+
 End Class
 
-''' <summary>The daemon's Application with station 1 open (log with items 5 and 6 in one hour, automation engine).</summary>
+''' <summary>The daemon's Application with station 1 open (log with items 5 and 6 in one hour, automation engine), media item 7 in the library, and the part's Web API.</summary>
 Public Class Part001ApiHost
     Inherits MarshalByRefObject
 
@@ -87,18 +114,46 @@ Public Class Part001ApiHost
             .OnAir = New OnAirControl, .MyriadLog = log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
         ' The status monitor calls with the read key the engine wrote for its location.
-        Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add("read-key")
+        AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add(ReadKey)
+        AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add(WriteKey)
+        database.Media.WriteItem(New MediaItem With {.MediaId = 7, .ItemTitle = "Blue Monday",
+            .MediaLength = New MediaLength With {.End = TimeSpan.FromMinutes(3), .Length = TimeSpan.FromMinutes(3)}}, Nothing, MyriadMedia.WriteMediaItemFlags.None)
+        _Media = database.Media
         _Api = InMemoryApi.Create(GetType(GaldeLio.MyriadPlayout6d.Application).Assembly, "GaldeLio.MyriadPlayout6d.Connections.StartupWebApp")
     End Sub
 
-    Private ReadOnly _Api As Net.Http.HttpMessageInvoker
+    Public Const ReadKey As String = "read-key"
+    Public Const WriteKey As String = "part001-write-key"
+    Private ReadOnly _Api As HttpMessageInvoker
+    Private ReadOnly _Media As MyriadMedia
+
+    ''' <summary>The part's Web API's answer (to a caller with the read key) as "status body".</summary>
+    Public Function Send(method As String, pathAndQuery As String) As String
+        Return SendToApi(method, pathAndQuery, ReadKey)
+    End Function
 
     ''' <summary>The part's Web API's answer as "status body".</summary>
-    Public Function Send(method As String, pathAndQuery As String) As String
-        Dim request As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod(method), "http://localhost:9180/api/" & pathAndQuery)
-        request.Headers.Add(Connections.AuthorizeByApiKeyAttribute.ApiKeyHeaderName, "read-key")
-        Dim response = _Api.SendAsync(request, Threading.CancellationToken.None).Result
+    Public Function SendToApi(method As String, pathAndQuery As String, apiKey As String) As String
+        Dim request As New HttpRequestMessage(New HttpMethod(method), "http://localhost:9180/api/" & pathAndQuery)
+        request.Headers.Add(AuthorizeByApiKeyAttribute.ApiKeyHeaderName, apiKey)
+        request.Properties("MS_IsLocal") = New Lazy(Of Boolean)(Function() True)
+        Thread.CurrentPrincipal = New System.Security.Principal.GenericPrincipal(New System.Security.Principal.GenericIdentity(""), Nothing)
+        Dim response = _Api.SendAsync(request, CancellationToken.None).Result
         Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
+    End Function
+
+    Public Function ExtroStartOf(mediaId As Integer) As TimeSpan
+        Return _Media.ReadItem(mediaId, True).Extro.Start
+    End Function
+
+    ''' <summary>Lists the open stations through the hub for the caller (signing it in first through the hub when asked); "Success|names" or "Success|message".</summary>
+    Public Function OpenStationsForCaller(connectionId As String, authenticateFirst As Boolean) As String
+        If authenticateFirst Then
+            Dim signIn = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.Authenticate("studio", "").Result
+            If Not signIn.Success Then Return $"not signed in: {signIn.ErrorMessage}"
+        End If
+        Dim result = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.StationGetOpenStations().Result
+        Return $"{result.Success}|" & If(result.Success, String.Join(",", result.Result.Select(Function(s) s.StationName)), result.ErrorMessage)
     End Function
 
     Public Function InsertMediaItem(positionIndex As Integer, mediaId As Integer, Optional logHourSequence As Integer = Hour) As String

@@ -84,8 +84,9 @@ Public Class Part001PlayoutTests
 End Class
 
 ''' <summary>
-''' Part 001's ONAIR commands on an open station: the now-playing items a command sets are the ones
-''' the next command reads back. The commands find the station through My.Application, and WPF allows
+''' Part 001's commands on an open station: the now-playing items an ONAIR command sets are the ones
+''' the next command reads back; LOG copies an hour of the station's log; PLAYERS acts on the station's
+''' media engine. The commands find the station through My.Application, and WPF allows
 ''' one Application per process (other parts' tests make theirs), so the daemon's Application and
 ''' its open station live in an application domain of their own.
 ''' </summary>
@@ -165,6 +166,28 @@ Public Class Part001OnAirTests
     End Sub
 
     <Fact>
+    Public Sub LogHourCopiedIntoAnotherHourIsReadBackThere()
+        _Host.WriteLogItem("2026-12-14 10:00", 100, mediaId:=5)
+        _Host.WriteLogItem("2026-12-14 10:00", 200, mediaId:=6)
+
+        Assert.Equal(PerformResult.ResultEnum.Success.ToString & "|", _Host.Perform("LOG Copyhour|1|2026-12-14 10:00|1|2026-12-14 15:00"))
+        Assert.Equal("5,6", _Host.ReadLogMediaIds("2026-12-14 15:00"))
+
+        ' An hour that has items is never written over, and an hour is not copied onto itself.
+        Assert.StartsWith(PerformResult.ResultEnum.Failed.ToString & "|", _Host.Perform("LOG Copyhour|1|2026-12-14 10:00|1|2026-12-14 15:00"))
+        Assert.StartsWith(PerformResult.ResultEnum.StationIdNotValidOrStationNotOpen.ToString & "|", _Host.Perform("LOG Copyhour|1|2026-12-14 10:00|1|2026-12-14 10:30"))
+        Assert.Equal("5,6", _Host.ReadLogMediaIds("2026-12-14 15:00"))
+    End Sub
+
+    <Fact>
+    Public Sub PlayersOfAnEngineWithoutPlayersAreCountedAndMalformedCommandsRefused()
+        Assert.Equal(PerformResult.ResultEnum.NoErrorText.ToString & "|0", _Host.Perform("PLAYERS NumberPlayers|1"))
+        ' The engine has no player 1 to play in; a play without its player index is refused before that.
+        Assert.StartsWith(PerformResult.ResultEnum.NotAvailable.ToString & "|", _Host.Perform("PLAYERS Play|1|1"))
+        Assert.StartsWith(PerformResult.ResultEnum.ParameterError.ToString & "|", _Host.Perform("PLAYERS Play|1"))
+    End Sub
+
+    <Fact>
     Public Sub StationsThatAreNotOpenAndBadJsonAreRefused()
         Assert.StartsWith("FailedParameterInvalid|", _Host.Perform("ONAIR GetOcp|2"))
         Assert.StartsWith("FailedToRun|", _Host.Perform("ONAIR SetOcp|1|not json"))
@@ -173,20 +196,24 @@ Public Class Part001OnAirTests
 
 End Class
 
-''' <summary>The daemon's Application with station 1 open (on-air control, log and automation engine), and its command processor.</summary>
+''' <summary>The daemon's Application with station 1 open (on-air control, log, automation engine and a media engine with no players), and its command processor.</summary>
 Public Class Part001OnAirHost
     Inherits MarshalByRefObject
 
     Private ReadOnly _Processor As Processor
     Private ReadOnly _Station As ActiveStationInfo
+    Private ReadOnly _Log As MyriadLog
 
     Public Sub New()
         Dim app As New GaldeLio.MyriadPlayout6d.Application()
         Dim database As New MyriadDatabase
         ' The daemon sets its database when it opens it at start; here it is set as that start would.
         GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("MyriadDatabase").SetValue(app, database)
-        Dim station As New ActiveStationInfo(database, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
-            .OnAir = New OnAirControl, .MyriadLog = New MyriadLog, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
+        Dim info As New StationInfo With {.StationId = 1, .StationName = "Studio"}
+        database.WriteStationInfo(info)
+        _Log = database.GetSharedPlayoutLog(1, True)
+        Dim station As New ActiveStationInfo(database, info, New GaldeLio.MyriadMediaEngineCore6.MediaEngine, Nothing, Nothing, app, True) With {
+            .OnAir = New OnAirControl, .MyriadLog = _Log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
         _Station = station
         _Processor = New Processor()
@@ -214,6 +241,21 @@ Public Class Part001OnAirHost
     Public Sub ReleaseOcp()
         _OcpLink?.ReleaseConnectionAsync(OnAirControl.ReleaseReasonEnum.ClosingStation).Wait()
     End Sub
+
+    ''' <summary>Writes an item into the log hour (a local time) at the index.</summary>
+    Public Sub WriteLogItem(hour As String, index As Integer, mediaId As Integer)
+        _Log.WriteNewItem(New LogItem With {.MediaId = mediaId, .ItemSequence = New LogItemSequence(HourBase(hour), index)}, True)
+    End Sub
+
+    ''' <summary>The media ids of the log hour's items, in order.</summary>
+    Public Function ReadLogMediaIds(hour As String) As String
+        Dim base = HourBase(hour)
+        Return String.Join(",", _Log.ReadItems(New LogItemSequence(base, 0), New LogItemSequence(base, MyriadLog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.None).Select(Function(i) i.MediaId))
+    End Function
+
+    Private Shared Function HourBase(hour As String) As Long
+        Return LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.Parse(hour, Globalization.CultureInfo.InvariantCulture).ToUniversalTime)
+    End Function
 
     ''' <summary>Runs the command; answers "Result|ReturnValue".</summary>
     Public Function Perform(commandText As String) As String

@@ -56,7 +56,7 @@ Namespace Connections
         End Function
 
         ''' <summary>The players of each station's media engine that clients may reach, by (station, player reference).</summary>
-        Public ReadOnly Property MediaPlayerHostCache As New Concurrent.ConcurrentDictionary(Of Tuple(Of Integer, Integer), MediaPlayerBase)
+        Public ReadOnly Property MediaPlayerHostCache As New Dictionary(Of Tuple(Of Integer, Integer), MediaPlayerHost(Of SignalR.PlayoutManager))
 
         ''' <summary>What the host last told its clients, newest last (station opened/closed, players changed).</summary>
         Public ReadOnly Property SentNotifications As New Concurrent.ConcurrentQueue(Of String)
@@ -64,12 +64,11 @@ Namespace Connections
         ''' <summary>Replaces the cached players of a station (-1: every station) with those of the engine.</summary>
         Public Sub UpdateMediaEngineHostCache(stationId As Integer, engine As MediaEngine)
             For Each key In MediaPlayerHostCache.Keys.Where(Function(k) stationId = -1 OrElse k.Item1 = stationId).ToList
-                Dim removed As MediaPlayerBase = Nothing
-                MediaPlayerHostCache.TryRemove(key, removed)
+                MediaPlayerHostCache.Remove(key)
             Next
             If engine Is Nothing Then Return
             For Each player In engine.MediaPlayers.Players
-                MediaPlayerHostCache(Tuple.Create(stationId, player.Key)) = player.Value
+                MediaPlayerHostCache(Tuple.Create(stationId, player.Key)) = New MediaPlayerHost(Of SignalR.PlayoutManager)(stationId, player.Value)
             Next
         End Sub
 

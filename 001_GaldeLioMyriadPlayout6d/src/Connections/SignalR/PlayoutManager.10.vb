@@ -8,14 +8,12 @@ Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.DbCoreShared
 Imports GaldeLio.MyriadDatabaseCore6.FavouritesPreferences
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Favourites
 Imports GaldeLio.MyriadPlayoutCore6.EncoderSplit
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Splits
 Imports Microsoft.AspNet.SignalR
 

@@ -4,8 +4,6 @@ Imports System.Collections.Concurrent
 Imports System.Threading.Tasks
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadPlayout6d.My.Resources
-Imports GaldeLio.MyriadPlayout6d.My.Resources
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadCore6.Messages
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadCore6.Connections.Messages

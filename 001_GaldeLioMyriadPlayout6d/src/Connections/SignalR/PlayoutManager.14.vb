@@ -15,8 +15,6 @@ Imports GaldeLio.MyriadPlayoutCore6.Tickers
 Imports GaldeLio.MyriadCore6.Splits
 Imports GaldeLio.MyriadPlayoutCore6.PlayoutConfigurations
 Imports GaldeLio.MyriadPlayout6d.My.Resources
-Imports GaldeLio.MyriadPlayout6d.My.Resources
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 
 Namespace Connections.SignalR
 Partial Public Class PlayoutManager

@@ -10,7 +10,6 @@ Imports GaldeLio.MyriadDatabaseCore6.AdvertBreaks
 Imports GaldeLio.MyriadDatabaseCore6.AutomationTriggers
 Imports GaldeLio.MyriadDatabaseCore6.LiveAssist
 Imports GaldeLio.MyriadDatabaseCore6.MediaItems
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Sets
 Imports GaldeLio.MyriadDatabaseCore6.UserDirectory
 Imports GaldeLio.MyriadMediaEngineCore6.Music
@@ -19,7 +18,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.FavouritesSet
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.QnxtAudioEngine
 Imports GaldeLio.MyriadPlayoutCore6.Sessions
 Imports GaldeLio.MyriadPlayoutCore6.SetListItems

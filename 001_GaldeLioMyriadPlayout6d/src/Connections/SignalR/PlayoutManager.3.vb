@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Splits
 Imports Microsoft.AspNet.SignalR
 Imports Microsoft.AspNet.SignalR.Hubs

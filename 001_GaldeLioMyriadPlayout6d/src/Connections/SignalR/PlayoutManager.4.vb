@@ -1,11 +1,9 @@
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadCore6.Connections
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 
 Namespace Connections.SignalR
 Partial Public Class PlayoutManager

@@ -5,13 +5,11 @@ Imports GaldeLio.Common6.UI
 Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Connections
 Imports GaldeLio.MyriadMediaEngineCore6.Connections
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports Microsoft.AspNet.SignalR
 Imports Microsoft.AspNet.SignalR.Hubs
 

@@ -9,9 +9,7 @@ Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 Imports Microsoft.AspNet.SignalR.Hubs
-Imports GaldeLio.MyriadPlayout6d.My.Resources
 
 Namespace Connections.SignalR
 

@@ -1,0 +1,33 @@
+' The two members of the playout manager contract IPlayoutManager that part 005's hub implements
+' (its log and schedule pieces) and that no first-commit file of this hub holds: the hub answers them
+' from the playout's own database, with the guards its other members use (sign-in, then database).
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.Schedule
+Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+
+Namespace Connections.SignalR
+    Partial Public Class PlayoutManager
+
+        ''' <summary>The nearest log hour with items from the sequence base, read from the station's playout log.</summary>
+        Public Async Function ReadNearestItemSequenceBaseByOffsetAsync(stationId As Integer, sequenceBase As LogItemSequence, maxOffset As Integer, maxHours As Integer) As Task(Of IntegerResult) Implements IPlayoutManager.ReadNearestItemSequenceBaseByOffsetAsync
+            If Not IsAuthenticated() Then Return New IntegerResult(0, My.Resources.GeneralResources.NotAuthenticatedText)
+            Dim database = My.Application?.MyriadDatabase
+            If database Is Nothing Then Return New IntegerResult(0, My.Resources.DatabaseResources.NoDatabaseOpenText)
+            Return New IntegerResult(Await database.GetSharedPlayoutLog(stationId, True).ReadNearestItemSequenceBaseByOffsetAsync(sequenceBase, maxOffset, maxHours))
+        End Function
+
+        ''' <summary>Writes the clock (sent as JSON) to the database's schedule, answering what the schedule answers.</summary>
+        Public Function WriteClockWithFlags(jClock As JObject, flags As Storage.WriteFlags) As Task(Of IntegerResult) Implements IPlayoutManager.WriteClockWithFlags
+            If Not IsAuthenticated() Then Return Task.FromResult(New IntegerResult(0, My.Resources.GeneralResources.NotAuthenticatedText))
+            Dim database = My.Application?.MyriadDatabase
+            If database Is Nothing Then Return Task.FromResult(New IntegerResult(0, My.Resources.DatabaseResources.NoDatabaseOpenText))
+            If jClock Is Nothing Then Return Task.FromResult(New IntegerResult(0, "No clock supplied"))
+            Dim clock = New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto}.Deserialize(Of Clock)(New JTokenReader(jClock))
+            Return Task.FromResult(database.ScheduleStorage.WriteClock(clock, flags))
+        End Function
+
+    End Class
+End Namespace

@@ -4,7 +4,7 @@ Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadPlayoutCore6.Connections.RES.IDirectorySr
+Imports DirectoryUserCounts = GaldeLio.MyriadPlayoutCore6.Connections.RES.IDirectorySr.DirectoryUserCounts
 Imports GaldeLio.MyriadRemote6.Core
 Imports Directory = GaldeLio.Directory6
 

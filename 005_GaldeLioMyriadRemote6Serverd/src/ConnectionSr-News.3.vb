@@ -4,7 +4,7 @@ Imports GaldeLio.MyriadDatabaseCore6.News
 Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Core.News
-Imports GaldeLio.MyriadRemote6.Core.News.INewsSr
+Imports OpenNewsDatabaseResult = GaldeLio.MyriadRemote6.Core.News.INewsSr.OpenNewsDatabaseResult
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.MyriadRemote6.Core

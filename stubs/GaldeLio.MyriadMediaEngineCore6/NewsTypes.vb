@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
 End Namespace
 
-Namespace GaldeLio.MyriadMediaEngineCore6
+Namespace GaldeLio.MyriadCore6
 
     ''' <summary>The media item types the news library names, numbered as the item types (MyriadItemTypes) that MediaItem.ItemType holds.</summary>
     Public Enum MediaItemTypes

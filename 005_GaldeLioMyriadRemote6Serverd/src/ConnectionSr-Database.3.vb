@@ -70,7 +70,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Private Shared Sub EnsureNotificationChannelTypes(jItems As JToken)
+    Private Shared Sub EnsureNotificationChannelTypes(jItems As JContainer)
         If jItems Is Nothing Then Return
         For Each typeProperty As JProperty In jItems.Descendants().OfType(Of JProperty)().Where(Function(p) p.Name = "$type").ToList()
             Dim typeName As String = If(typeProperty.Value IsNot Nothing AndAlso typeProperty.Value.Type = JTokenType.String, CStr(typeProperty.Value), Nothing)

@@ -51,7 +51,7 @@ Partial Public Class ConnectionSr
         Dim sLog = "Does not have Manage Directory feature"
         Append(sLog, DebugMode.RemoteServer, DebugIndent.None)
 
-        Return New IDirectorySr.CreateAccountResult(sErrorDescription:=StationNotEnabledForRemoteDirectoryManagementText)
+        Return New IDirectorySr.CreateAccountResult(sErrorDescription:=RESStringResources.StationNotEnabledForRemoteDirectoryManagementText)
       End If
 
       ' A missing user is treated as not logged in. This must come before the permission checks,
@@ -170,7 +170,7 @@ Partial Public Class ConnectionSr
     Catch ex As Exception
       ' Also catches a failed session lookup. Every return inside this Try still passes through
       ' the Finally below.
-      ReportError(Nothing, CouldntFindConnectionErrorText, ex, True, False)
+      ReportError(Nothing, RESStringResources.CouldntFindConnectionErrorText, ex, True, False)
 
       Return New IDirectorySr.CreateAccountResult(ex)
     Finally
@@ -216,7 +216,7 @@ Partial Public Class ConnectionSr
         Dim sLog = "Does not have Manage Directory feature"
         Append(sLog, DebugMode.RemoteServer, DebugIndent.None)
 
-        Return New BooleanResult(False, StationNotEnabledForRemoteDirectoryManagementText)
+        Return New BooleanResult(False, RESStringResources.StationNotEnabledForRemoteDirectoryManagementText)
       End If
 
       If ec.DirectoryDatabase Is Nothing OrElse ec.MyriadUser?.DirectoryPermissions Is Nothing Then
@@ -276,7 +276,7 @@ Partial Public Class ConnectionSr
         Return New BooleanResult(False, ex)
       End Try
     Catch ex As Exception
-      ReportError(Nothing, CouldntFindConnectionErrorText, ex, True, False)
+      ReportError(Nothing, RESStringResources.CouldntFindConnectionErrorText, ex, True, False)
 
       Return New BooleanResult(False, ex)
     Finally

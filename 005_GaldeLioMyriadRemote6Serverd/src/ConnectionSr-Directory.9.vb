@@ -13,7 +13,7 @@ Partial Public Class ConnectionSr : Inherits Microsoft.AspNet.SignalR.Hub(Of Gal
     ''' </summary>
     Public Async Function WriteSecurityGroupPermissions(securityGroupReference As Integer, permissions As GaldeLio.Directory6.PermissionsList) As Task(Of BooleanResult) Implements GaldeLio.MyriadPlayoutCore6.Connections.RES.IDirectorySr.WriteSecurityGroupPermissions
 
-        Debug(2, Method:="WriteSecurityGroupPermissions")
+        Debug.EnterMethod("WriteSecurityGroupPermissions")
 
         Try
             Dim connection As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
@@ -69,7 +69,7 @@ Partial Public Class ConnectionSr : Inherits Microsoft.AspNet.SignalR.Hub(Of Gal
             ReportError(My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex)
             Return New BooleanResult(ex)
         Finally
-            Debug(-2)
+            Debug.ExitMethod()
         End Try
 
     End Function
@@ -80,12 +80,12 @@ Partial Public Class ConnectionSr : Inherits Microsoft.AspNet.SignalR.Hub(Of Gal
     ''' </summary>
     Public Async Function ReadDirectoryHistory(params As GaldeLio.MyriadPlayoutCore6.Connections.RES.IDirectorySr.ReadDirectoryHistoryParams) As Task(Of ObjectResult(Of List(Of EventItem))) Implements GaldeLio.MyriadPlayoutCore6.Connections.RES.IDirectorySr.ReadDirectoryHistory
 
-        Debug(2, Method:="ReadDirectoryHistory")
+        Debug.EnterMethod("ReadDirectoryHistory")
 
-        ' This check sits outside the Try, so the Finally never runs for it and Debug(-2) has to
+        ' This check sits outside the Try, so the Finally never runs for it and Debug.ExitMethod() has to
         ' be called here to balance the Debug(2) above.
         If params Is Nothing Then
-            Debug(-2, "No params supplied")
+            Debug.ExitMethod("No params supplied")
             Return New ObjectResult(Of List(Of EventItem))(Nothing, My.Resources.CommandResources.ParamsWereNotSuppliedText)
         End If
 
@@ -167,7 +167,7 @@ Partial Public Class ConnectionSr : Inherits Microsoft.AspNet.SignalR.Hub(Of Gal
             ReportError(My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex)
             Return New ObjectResult(Of List(Of EventItem))(ex)
         Finally
-            Debug(-2)
+            Debug.ExitMethod()
         End Try
 
     End Function

@@ -50,15 +50,15 @@ Partial Public Class ConnectionSr
             ' gets that message even when no database is open.
             If Not conn.CanRemoteAccessMyriadNews Then
                 DebugMaster.append("Does not have Myriad News feature")
-                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.RESStringResources.StationNotEnabledForRemoteMyriadNewsAccessText)
+                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.RESStringResources.StationNotEnabledForRemoteMyriadNewsAccessText)
             End If
 
             If conn.MyriadNewsDatabase Is Nothing Then
-                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.PlayoutStringResources.NoNewsDatabaseOpenText)
+                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.PlayoutStringResources.NoNewsDatabaseOpenText)
             End If
 
             If conn.DirectoryDatabase Is Nothing Then
-                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.PlayoutStringResources.NoUserDatabaseOpenText)
+                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.PlayoutStringResources.NoUserDatabaseOpenText)
             End If
 
             ' Use cache
@@ -83,7 +83,7 @@ Partial Public Class ConnectionSr
                 If Await ReadAllNewsUsersAsync(conn) Then
                     Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(conn.AllNewsUsers)
                 Else
-                    Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.PlayoutStringResources.NoUsersInSecurityDatabaseAllowedToUseMyriadNewsText)
+                    Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.PlayoutStringResources.NoUsersInSecurityDatabaseAllowedToUseMyriadNewsText)
                 End If
 
             Catch err As Exception
@@ -113,15 +113,15 @@ Partial Public Class ConnectionSr
 
             If Not conn.CanRemoteAccessMyriadNews Then
                 DebugMaster.append("Does not have Myriad News feature")
-                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.RESStringResources.StationNotEnabledForRemoteMyriadNewsAccessText)
+                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.RESStringResources.StationNotEnabledForRemoteMyriadNewsAccessText)
             End If
 
             If conn.MyriadNewsDatabase Is Nothing Then
-                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.PlayoutStringResources.NoNewsDatabaseOpenText)
+                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.PlayoutStringResources.NoNewsDatabaseOpenText)
             End If
 
             If conn.DirectoryDatabase Is Nothing Then
-                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.PlayoutStringResources.NoUserDatabaseOpenText)
+                Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.PlayoutStringResources.NoUserDatabaseOpenText)
             End If
 
             ' Use cache
@@ -142,7 +142,7 @@ Partial Public Class ConnectionSr
                 If Await ReadAllNewsUsersAsync(conn) Then
                     Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(conn.AllNewsUsers.Where(Function(u) u.IsEditor).ToList)
                 Else
-                    Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(My.Resources.PlayoutStringResources.NoUsersInSecurityDatabaseAllowedToUseMyriadNewsText)
+                    Return New ObjectResult(Of List(Of INewsSr.MyriadNewsUserInfo))(Nothing, My.Resources.PlayoutStringResources.NoUsersInSecurityDatabaseAllowedToUseMyriadNewsText)
                 End If
 
             Catch err As Exception

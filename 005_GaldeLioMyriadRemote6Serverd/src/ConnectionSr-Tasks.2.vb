@@ -37,7 +37,7 @@ Partial Public Class ConnectionSr
 				' Both a directory database and a user with directory permissions are required.
 				' CType throws if the user is not a Contact, and that exception is caught below.
 				If rc.DirectoryDatabase Is Nothing OrElse CType(rc.MyriadUser, Contact)?.DirectoryPermissions Is Nothing Then
-					BRDebug(5, "Not logged in")
+					BRDebug.Append("Not logged in")
 					Return New ObjectResult(Of MyriadTaskStatus)(Nothing, Localisation.My.Resources.GeneralResources.NotLoggedInText)
 				End If
 
@@ -79,7 +79,7 @@ Partial Public Class ConnectionSr
 				rc.UpdateMessageReceivedDate()
 
 				If rc.DirectoryDatabase Is Nothing OrElse CType(rc.MyriadUser, Contact)?.DirectoryPermissions Is Nothing Then
-					BRDebug(5, "Not logged in")
+					BRDebug.Append("Not logged in")
 					Return New ObjectResult(Of List(Of MyriadTaskBase))(Nothing, Localisation.My.Resources.GeneralResources.NotLoggedInText)
 				End If
 
@@ -103,7 +103,7 @@ Partial Public Class ConnectionSr
 				rc.UpdateMessageReceivedDate()
 
 				If rc.DirectoryDatabase Is Nothing OrElse CType(rc.MyriadUser, Contact)?.DirectoryPermissions Is Nothing Then
-					BRDebug(5, "Not logged in")
+					BRDebug.Append("Not logged in")
 					Return New ObjectResult(Of List(Of MyriadTaskBase))(Nothing, Localisation.My.Resources.GeneralResources.NotLoggedInText)
 				End If
 
@@ -131,7 +131,7 @@ Partial Public Class ConnectionSr
 				rc.UpdateMessageReceivedDate()
 
 				If rc.DirectoryDatabase Is Nothing OrElse CType(rc.MyriadUser, Contact)?.DirectoryPermissions Is Nothing Then
-					BRDebug(5, "Not logged in")
+					BRDebug.Append("Not logged in")
 					Return New ObjectResult(Of List(Of MyriadTaskBase))(Nothing, Localisation.My.Resources.GeneralResources.NotLoggedInText)
 				End If
 

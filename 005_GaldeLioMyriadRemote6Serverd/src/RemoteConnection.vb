@@ -2146,7 +2146,7 @@ Public Class RemoteConnection
     Friend LastStationAttributesWrittenDateUtc As Date
 
     'Quick fix of an optimisation to avoid repeatedly and repeatedly sending all users back to the client when people keep trying to refresh the users when there aren't any more to update
-    Friend AllNewsUsers As List(Of MyriadNewsUserInfo)
+    Friend AllNewsUsers As List(Of Core.News.INewsSr.MyriadNewsUserInfo)
     Friend AllNewsUsersCacheExpiresUtc As Date?
 
 #End Region

@@ -46,6 +46,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Database
             Engine
             UserActionRequired
+            User
+            serrc
+            Directory
+            Security
+            Network
+            RemoteConnection
+            Information
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -86,6 +93,8 @@ Namespace GaldeLio.Common6
             StandardDebugLogging = 1 Or 2
             [Error] = 2
             UserSessionHistory = 64
+            IncludeCurrent = 128
+            IncludeArchived = 256
         End Enum
 
         Public Event ItemAdded(sender As AppLog, item As AppLogItemStruct)

@@ -116,9 +116,10 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"Enter {method} {message}")
         End Sub
 
-        Public Sub ExitMethod2(mode As DebugMode, message As String, method As String, file As String, Optional line As Integer = 0)
+        Public Function ExitMethod2(mode As DebugMode, message As String, method As String, file As String, Optional line As Integer = 0) As String
             Debug.WriteLine($"Exit {method} {message}")
-        End Sub
+            Return message
+        End Function
 
         Public Sub EnterMethod(mode As DebugMode)
             Debug.WriteLine($"Enter ({mode})")

@@ -55,6 +55,13 @@ Namespace GaldeLio.Common6
         MyriadRemoteWebservice
         Favourites
         MyriadMediaPlayerSignalR
+        Server
+        RemoteServer
+        Information
+        Advanced
+        RemoteEditServer
+        Sequence
+        [On]
     End Enum
 
     Public Enum DebugIndent

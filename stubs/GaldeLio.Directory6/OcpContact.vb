@@ -5,8 +5,8 @@ Namespace GaldeLio.Directory6
 
     Partial Public Class Contact
         Public Property Name As String = ""
-        Public Property PermissionsCollection As Object
-        Public Property DirectoryPermissions As Object
+        Public Property PermissionsCollection As PermissionsList
+        Public Property DirectoryPermissions As DirectoryPermissions
     End Class
 
 End Namespace
@@ -14,9 +14,11 @@ End Namespace
 Namespace GaldeLio.Directory6
 
     Partial Public Class DirectoryDatabase
-        ''' <summary>A contact by reference: none was written here, so Nothing.</summary>
+        ''' <summary>A contact by reference (Nothing when none was written with it).</summary>
         Public Function ReadContactAsync(reference As Integer, Optional useCache As Boolean = True) As Task(Of Contact)
-            Return Task.FromResult(Of Contact)(Nothing)
+            SyncLock _Contacts
+                Return Task.FromResult(_Contacts.FirstOrDefault(Function(c) c.Reference = reference))
+            End SyncLock
         End Function
     End Class
 

@@ -10,6 +10,7 @@ Namespace GaldeLio.Directory6
         Unknown = 1
         Success = 2
         Failed = 3
+        Failure = Failed
         Complete = 4
         ReportedOk = 5
     End Enum

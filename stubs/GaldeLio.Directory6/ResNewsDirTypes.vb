@@ -31,8 +31,7 @@ Namespace GaldeLio.Directory6
     End Class
 
     ''' <summary>Permission names and their values.</summary>
-    Public Class PermissionsList
-        Inherits Dictionary(Of String, String)
+    Partial Public Class PermissionsList
     End Class
 
     ''' <summary>A security token issued to a user.</summary>

@@ -73,6 +73,7 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
         Public Enum TopicEnum
             MediaWatch
             SettingsChangedMessage
+            SettingsChanged
             SystemErrorMessage
             DatabaseChanged
             LocationStationsChanged

@@ -222,6 +222,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations
         None = 0
         AutoImporter = 1
         News = 2
+        MyriadNews = News
         Playout = 4
         Schedule = 8
         ScheduleAIVoiceLink = 16

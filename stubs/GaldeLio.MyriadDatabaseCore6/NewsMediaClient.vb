@@ -221,6 +221,7 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6.Notifications
 
     Public Enum NotificationTypeEnum
+        None = 0
         ImportantStoryNotification = 1
         FlashStoryNotification = 2
         LicenseExpiryUpdate

@@ -432,12 +432,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.News.Bulletins
     End Class
 
     Public Class BulletinInfo
-        Public Property Reference As Integer
-        Public Property Title As String = ""
-        Public Property Category As Integer
+        Inherits NewsItemBase
         Public Property IsLocked As Boolean
-        Public Property CreatedDateUtc As Date
-        Public Property LastModifiedDateUtc As Date
     End Class
 
 End Namespace

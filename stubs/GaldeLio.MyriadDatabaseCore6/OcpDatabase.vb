@@ -154,9 +154,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class MyriadUser
-        Public Property PermissionsCollection As Object
         Public Property MyriadPermissions As MyriadPermissions
-        Public Property DirectoryPermissions As Object
     End Class
 
     Partial Public Class StationSettings

@@ -12,8 +12,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Private ReadOnly _StationSettings As New Dictionary(Of Integer, StationSettings)
         Private ReadOnly _PlayoutLogs As New Dictionary(Of Integer, MyriadLog)
 
-        ''' <summary>The user the database was opened for.</summary>
-        Public Property CurrentUser As MyriadUser
 
         ''' <summary>True when the database is held in Azure (never here).</summary>
         Public ReadOnly Property IsDatabaseInAzure As Boolean

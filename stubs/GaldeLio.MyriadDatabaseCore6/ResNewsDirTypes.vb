@@ -6,29 +6,26 @@ Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadDatabaseCore6.Notifications
 
+    ''' <summary>The class of a notification type (the type's thousands).</summary>
     Public Enum NotificationClassEnum
-        Contact
-        SecurityGroup
-        Channel
+        General = 0
     End Enum
 
     ''' <summary>Where notifications are sent (e-mail, SMS, web hook ...); written and read as JSON with its type.</summary>
-    Public Class ChannelBase
+    Partial Public Class ChannelBase
         Public Property Reference As Integer
         Public Property Name As String = ""
         Public Property IsEnabled As Boolean
 
         ''' <summary>What one send to a channel gave.</summary>
-        Public Class SendSimpleNotificationResult
+        Partial Public Class SendSimpleNotificationResult
             Inherits BooleanResult
             Public Property ChannelReference As Integer
-            Public Property SucceededDestinations As New List(Of String)
-            Public Property FailedDestinations As New List(Of String)
         End Class
     End Class
 
     ''' <summary>Who is told of a notification of a class.</summary>
-    Public Class Subscription
+    Partial Public Class Subscription
         Public Property NotificationClass As NotificationClassEnum
         Public Property NotificationReference As String = ""
         Public Property ChannelReference As Integer
@@ -103,10 +100,9 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6.Schedule
 
     ''' <summary>A set of clock assignments (which clock plays in which hour).</summary>
-    Public Class ClockAssignmentSet
+    Partial Public Class ClockAssignmentSet
         Public Property SetReference As Integer
         Public Property StationId As Integer
-        Public Property Name As String = ""
     End Class
 
 End Namespace

@@ -37,6 +37,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
                 _ActiveTasks.RemoveAll(Function(t) t.TaskGuid = taskGuid)
             End SyncLock
             If removed.Count = 0 Then Return Threading.Tasks.Task.FromResult(New BooleanResult(False))
+            KeepFinalTaskStatuses(removed)
             RaiseEvent TasksRemoved(Me, New MyriadTaskEventArgs With {.Task = removed(0), .Tasks = removed})
             Return Threading.Tasks.Task.FromResult(New BooleanResult(True))
         End Function

@@ -92,8 +92,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class DbCoreShared
 
         ''' <summary>Writes the open database's settings; they are already held by the database here.</summary>
-        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, silentMode As Object) As Task(Of Boolean)
-            Return Task.FromResult(database IsNot Nothing)
+        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, silentMode As Object) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(database IsNot Nothing))
         End Function
 
     End Class

@@ -22,9 +22,10 @@ Namespace GaldeLio.MyriadRemote6.Core.News
 
         ''' <summary>A user of the news database, as the news clients list authors and editors.</summary>
         Class MyriadNewsUserInfo
-            Public Property Reference As Integer
+            Public Property UserReference As Integer
+            Public Property Name As String = ""
             Public Property LoginName As String = ""
-            Public Property DisplayName As String = ""
+            Public Property IsEditor As Boolean
         End Class
 
         ''' <summary>Another session of the same user on the news database.</summary>

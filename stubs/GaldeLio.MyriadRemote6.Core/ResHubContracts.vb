@@ -92,6 +92,8 @@ Namespace GaldeLio.MyriadRemote6.Core
             Entry
             Detailed
             Important
+            Verbose
+            Production
         End Enum
     End Class
 

@@ -12,12 +12,26 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
             Public Property LastModifiedDateUtc As Date?
         End Class
 
+        ''' <summary>Whether a directory settings write also writes the sign-in provider (multi-factor) settings.</summary>
         Class WriteDirectorySettingsParams
-            Public Property LastModifiedDateUtc As Date?
+            Public Property WriteAuthProviderSettings As Boolean
         End Class
 
         ''' <summary>What the directory history search asks for.</summary>
         Class ReadDirectoryHistoryParams
+            Public Property ApplicationAreaId As Integer
+            Public Property EventId As Integer
+            Public Property StartDateTimeUtc As Date?
+            Public Property EndDateTimeUtc As Date?
+            Public Property ContactReference As Integer
+            Public Property LocationName As String
+            Public Property StationName As String
+            Public Property Notes As String
+            Public Property NotesIsWholeWord As Boolean
+            Public Property EventType As Directory6.EventTypeFilterEnum
+            Public Property AffectedHourUtc As Date?
+            Public Property ItemReference As String
+            Public Property SuccessType As Directory6.DirectoryEventStatusEnum?
         End Class
 
         ''' <summary>How many user accounts the subscription allows and how many are enabled.</summary>

@@ -40,6 +40,7 @@ Namespace GaldeLio.Directory6
         Public Property CanEditUsers As Boolean
         Public Property CanEditContacts As Boolean
         Public Property CanEditDirectorySettings As Boolean
+        Public Property CanViewUserHistory As Boolean
     End Class
 
     Partial Public Class EventItem

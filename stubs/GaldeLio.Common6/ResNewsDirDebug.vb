@@ -1,28 +1,8 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the debug-log calls
 ' in the further spellings part 005's news, directory, database and tasks pieces use (a debug scope
-' object, entry/exit/output calls, a tagged method trace, an error report with a sender on a debug
-' mode). They write plain debug lines, as the rest of the stand-in does.
+' object, entry/exit/output calls, a tagged method trace). They write plain debug lines, as the rest
+' of the stand-in does.
 Imports System.Runtime.CompilerServices
-
-Namespace GaldeLio.Common6.DebugModeCalls
-
-    ''' <summary>Further debug-log calls made on a debug mode.</summary>
-    Public Module NewsDirDebugModeCalls
-
-        <Extension>
-        Public Function ReportError(mode As DebugMode, sender As Object, message As String, ex As Exception) As String
-            Debug.WriteLine($"{mode}: Error: {message}: {ex?.Message}")
-            Return message
-        End Function
-
-        <Extension>
-        Public Sub Append2(mode As DebugMode, format As String, ParamArray args As Object())
-            Debug.WriteLine($"{mode}: {String.Format(format, args)}")
-        End Sub
-
-    End Module
-
-End Namespace
 
 Namespace GaldeLio.Common6
 

@@ -29,7 +29,7 @@ Partial Public Class ConnectionSr
 
 #Region "Sources"
 
-    Public Async Function CheckNewsSourceForStories(reference As Integer) As Task(Of BooleanResult) Implements INewsSr6.CheckNewsSourceForStories
+    Public Async Function CheckNewsSourceForStories(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.CheckNewsSourceForStories
         'No Log as calls so often
 
         'Check
@@ -48,7 +48,7 @@ Partial Public Class ConnectionSr
         Return BooleanResult.TrueResult()
     End Function
 
-    Public Async Function AddNewsSource(template As SourceTemplateInfo, source As NewsSource) As Task(Of IntegerResult) Implements INewsSr6.AddNewsSource
+    Public Async Function AddNewsSource(template As SourceTemplateInfo, source As NewsSource) As Task(Of IntegerResult) Implements INewsSr.AddNewsSource
         Await Task.CompletedTask
 
         DebugMode.EnterMethod()
@@ -172,7 +172,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Public Async Function ReadNewsSourceConfiguration(template As SourceTemplateInfo) As Task(Of ObjectResult(Of NewsSourceConfiguration)) Implements INewsSr6.ReadNewsSourceConfiguration
+    Public Async Function ReadNewsSourceConfiguration(template As SourceTemplateInfo) As Task(Of ObjectResult(Of NewsSourceConfiguration)) Implements INewsSr.ReadNewsSourceConfiguration
         ' This is the only Await here, so the whole method runs synchronously on the caller's
         ' thread.
         Await Task.CompletedTask

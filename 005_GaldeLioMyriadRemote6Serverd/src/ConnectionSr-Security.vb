@@ -156,7 +156,7 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
 
     End Function
 
-    Public Async Function StartNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr6.StartNewsSource
+    Public Async Function StartNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.StartNewsSource
         If (reference <= 0) Then Return New BooleanResult(False, PlayoutStringResources.InvalidSourceReferenceText)
 
         If (RemoteEditEngine.Current.AzureMessagingProvider Is Nothing) Then Return New BooleanResult(False, PlayoutStringResources.NoAzureMessagingProviderText)
@@ -168,7 +168,7 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
         Return BooleanResult.TrueResult
     End Function
 
-    Public Async Function StopNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr6.StopNewsSource
+    Public Async Function StopNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.StopNewsSource
         If (reference <= 0) Then Return New BooleanResult(False, PlayoutStringResources.InvalidSourceReferenceText)
 
         If (RemoteEditEngine.Current.AzureMessagingProvider Is Nothing) Then Return New BooleanResult(False, PlayoutStringResources.NoAzureMessagingProviderText)

@@ -1,7 +1,6 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): helpers part 005's
-' directory and database pieces call -- a result's success check, a copy of a result, the
-' TripleDES text sealing of user parameters (keyed by a session), and events tracked with fewer
-' details. They do their work for real.
+' directory and database pieces call -- a result's success check, a copy of a result, and the
+' TripleDES text sealing of user parameters (keyed by a session). They do their work for real.
 Imports System.Security.Cryptography
 Imports System.Text
 
@@ -64,22 +63,6 @@ Namespace GaldeLio.Common6
                 Return Encoding.Unicode.GetString(ms.ToArray)
             End Using
         End Function
-
-    End Class
-
-    Partial Public Class Metrics
-
-        Partial Public Class ObjectWatcher
-
-            Public Sub TrackEvent(eventName As String)
-                TrackEvent(eventName, Nothing, Nothing)
-            End Sub
-
-            Public Sub TrackEvent(eventName As String, properties As Dictionary(Of String, String))
-                TrackEvent(eventName, properties, Nothing)
-            End Sub
-
-        End Class
 
     End Class
 

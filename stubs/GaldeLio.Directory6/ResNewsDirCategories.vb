@@ -1,25 +1,10 @@
 ' Stand-in for the maker's GaldeLio.Directory6 library (directory and security database client, not
 ' served by any registry): the directory's contact categories (a tree of categories) that part 005's
 ' directory pieces read and write, with their last-modified date, and the category a contact search
-' is filtered by. Kept in memory by the open directory. The class sits in a module of the library's
-' namespace: callers name it Directory6.Category, or plainly where only the directory is imported,
-' while files that import the news database's namespace too get its own Category by that name.
+' is filtered by. Kept in memory by the open directory.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.Directory6
-
-    <Microsoft.VisualBasic.HideModuleName>
-    Public Module DirectoryCategories
-
-        ''' <summary>A contact category of the directory (a tree of categories).</summary>
-        Public Class Category
-            Public Property Reference As Integer
-            Public Property ParentReference As Integer
-            Public Property Name As String = ""
-            Public Property Categories As New List(Of Category)
-        End Class
-
-    End Module
 
     Partial Public Class FilterContactsParams
         Public Property SelectedCategory As Category

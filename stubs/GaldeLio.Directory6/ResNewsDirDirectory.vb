@@ -301,7 +301,7 @@ Namespace GaldeLio.Directory6
                 rng.GetBytes(bytes)
             End Using
             Dim token As New UserSecurityToken With {.Token = String.Concat(bytes.Select(Function(b) b.ToString("x2"))), .UserGuid = params.UserGuid, .Description = params.Description,
-                                                     .IssuedByLoginName = params.IssuedByLoginName, .IssuedUtc = Date.UtcNow, .ExpiresUtc = params.ExpiresUtc}
+                                                     .IssuedByLoginName = params.IssuedByLoginName, .IssuedUtc = Date.UtcNow, .ExpiresUtc = If(params.ExpiresUtc, Date.MaxValue)}
             SyncLock _Tokens
                 _Tokens.Add(token)
             End SyncLock

@@ -34,14 +34,12 @@ Namespace GaldeLio.Directory6
     Partial Public Class PermissionsList
     End Class
 
-    ''' <summary>A security token issued to a user.</summary>
-    Public Class UserSecurityToken
-        Public Property Token As String
+    ''' <summary>Who a security token was issued to and by, and whether it was revoked.</summary>
+    Partial Public Class UserSecurityToken
         Public Property UserGuid As Guid
         Public Property Description As String = ""
         Public Property IssuedByLoginName As String = ""
         Public Property IssuedUtc As Date
-        Public Property ExpiresUtc As Date?
         Public Property IsRevoked As Boolean
         Public Property RevokedByLoginName As String = ""
     End Class

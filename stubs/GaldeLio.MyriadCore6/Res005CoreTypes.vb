@@ -13,7 +13,7 @@ Namespace GaldeLio.MyriadCore6.Splits
 
 End Namespace
 
-Namespace GaldeLio.MyriadCore6.Connections
+Namespace GaldeLio.MyriadCore6.Connections.RES
 
     Partial Public Interface IConnectionBase
 
@@ -26,7 +26,7 @@ Namespace GaldeLio.MyriadCore6.Connections
 
 End Namespace
 
-Namespace GaldeLio.MyriadCore6.Connections
+Namespace GaldeLio.MyriadCore6.Connections.RES
 
     Partial Public Interface IConnectionBase
 

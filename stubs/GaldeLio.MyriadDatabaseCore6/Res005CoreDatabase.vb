@@ -141,6 +141,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Enum AppAreaIdsEnum
             Unknown = 0
             DatabaseGeneralSettings = 1
+            DatabaseSettings = DatabaseGeneralSettings
         End Enum
 
         Public Enum EventIdsEnum

@@ -199,6 +199,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Schedule
         Public Enum ScheduleElementTypeEnum
             Clock = 0
             ClockAssignment = 1
+            ClockAssignmentSet = ClockAssignment
             Rule = 2
         End Enum
     End Class

@@ -12,7 +12,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Private ReadOnly _StationSettings As New Dictionary(Of Integer, StationSettings)
         Private ReadOnly _PlayoutLogs As New Dictionary(Of Integer, MyriadLog)
 
-
         ''' <summary>True when the database is held in Azure (never here).</summary>
         Public ReadOnly Property IsDatabaseInAzure As Boolean
 

@@ -77,14 +77,6 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6
 
-    Partial Public Class MyriadLog
-
-        Public Function ReadDisplayItemsForHoursAsync(startSequenceBase As Long, endSequenceBase As Long, populateMissingSequences As Boolean, info As ReadDisplayItemsInfoEnum, stationIds As List(Of Integer), silentMode As Boolean) As Task(Of List(Of LogItem))
-            Return ReadDisplayItemsForHoursAsync(startSequenceBase, endSequenceBase, silentMode, info)
-        End Function
-
-    End Class
-
     Partial Public Class DatabaseSettings
         Public Property Media As New MyriadDatabaseBase.MediaSettings
 

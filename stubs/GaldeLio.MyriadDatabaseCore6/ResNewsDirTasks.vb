@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
-' by any registry): the task manager's lookups that part 005's tasks pieces make (by id, by creator,
-' all, and the final status of a task it no longer holds), a task's cancelling and auto-removal, the
+' by any registry): the task manager's tasks by creator and the final status it keeps of each task it
+' removes, which part 005's tasks pieces read, a task's cancelling and auto-removal, the
 ' example task the hub starts as a test (it waits until a time, then completes), and stored tasks
 ' read by id.
 Imports GaldeLio.Common6
@@ -87,34 +87,15 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
     Partial Public Class MyriadTaskManager
 
-        Private ReadOnly _FinalStatuses As New Dictionary(Of Guid, MyriadTaskStatus)
-
-        Public Function GetTaskByGuid(taskGuid As Guid) As MyriadTaskBase
-            Return ActiveTasks.FirstOrDefault(Function(t) t.TaskGuid = taskGuid)
-        End Function
-
         Public Function GetTasksByContactReference(contactReference As Integer) As List(Of MyriadTaskBase)
             Return ActiveTasks.Where(Function(t) t.CreatorContactReference = contactReference).ToList()
-        End Function
-
-        Public Function GetAllTasks() As List(Of MyriadTaskBase)
-            Return ActiveTasks
-        End Function
-
-        ''' <summary>The last status of a task the manager no longer holds, or Nothing.</summary>
-        Public Function GetFinalTaskStatusFromMemoryCache(taskGuid As Guid) As MyriadTaskStatus
-            SyncLock _FinalStatuses
-                Dim status As MyriadTaskStatus = Nothing
-                _FinalStatuses.TryGetValue(taskGuid, status)
-                Return status
-            End SyncLock
         End Function
 
         ''' <summary>Remembers the removed tasks' final statuses.</summary>
         Private Sub KeepFinalTaskStatuses(removed As IEnumerable(Of MyriadTaskBase))
             SyncLock _FinalStatuses
                 For Each t In removed
-                    _FinalStatuses(t.TaskGuid) = New MyriadTaskStatus With {.Progress = t.Progress, .Status = t.Status, .TaskResult = t.TaskResult}
+                    _FinalStatuses(t.TaskGuid) = New MyriadTaskStatus With {.TaskGuid = t.TaskGuid, .Progress = t.Progress, .Status = t.Status, .TaskResult = t.TaskResult}
                 Next
             End SyncLock
         End Sub

@@ -1,7 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
 ' by any registry): the plain types part 005's database, tasks and news pieces carry -- notification
-' channels and subscriptions, a task's status, media packets, future moves and clock assignment
-' sets. Plain data.
+' channels and subscriptions, media packets, future moves and clock assignment sets. Plain data.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadDatabaseCore6.Notifications
@@ -30,17 +29,6 @@ Namespace GaldeLio.MyriadDatabaseCore6.Notifications
         Public Property NotificationReference As String = ""
         Public Property ChannelReference As Integer
         Public Property Destination As String = ""
-    End Class
-
-End Namespace
-
-Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
-
-    ''' <summary>A task's progress, status and result as a client reads them.</summary>
-    Public Class MyriadTaskStatus
-        Public Property Progress As ProgressClass
-        Public Property Status As MyriadTaskBase.TaskStatusEnum
-        Public Property TaskResult As Object
     End Class
 
 End Namespace

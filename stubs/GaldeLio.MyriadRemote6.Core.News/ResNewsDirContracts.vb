@@ -9,6 +9,8 @@ Imports GaldeLio.MyriadDatabaseCore6.News.Stories
 Namespace GaldeLio.MyriadRemote6.Core.News
 
     Partial Public Interface INewsSr
+        Inherits GaldeLio.MyriadNewsDatabaseCore6.INewsSr6
+
         Function WriteNewsStory(story As Story) As Task(Of IntegerResult)
         Function DeleteNewsStory(reference As Integer) As Task(Of BooleanResult)
         Function ArchiveNewsStory(reference As Integer) As Task(Of BooleanResult)

@@ -127,7 +127,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function Login(userName As String, password As String) As Task(Of BooleanResult)
         Function LoginWithApplicationType(userName As String, password As String, appType As ClientApplicationTypeEnum) As Task(Of BooleanResult)
         Function LoginSoftwareAccount(userName As String, password As String, appType As ClientApplicationTypeEnum) As Task(Of BooleanResult)
-        Function LoginWithOTPCode(userName As String, password As String, userCode As String, appType As ClientApplicationTypeEnum) As Task(Of IConnectionBase.LoginWithOTPCodeResult)
+        Function LoginWithOTPCode(userName As String, password As String, userCode As String, appType As ClientApplicationTypeEnum) As Task(Of MyriadCore6.Connections.RES.IConnectionBase.LoginWithOTPCodeResult)
         Function OpenDatabase(dbName As String) As Task(Of BooleanResult)
         Function CreateStationWithParams(params As MyriadDatabase.CreateStationParams) As Task(Of BooleanResult)
         Function DeleteStation(stationId As Integer) As Task(Of BooleanResult)

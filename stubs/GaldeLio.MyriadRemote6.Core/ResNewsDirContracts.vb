@@ -52,7 +52,9 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function ReadNewsDatabaseSettings() As Task(Of ObjectResult(Of MyriadDatabaseCore6.News.Database.NewsDatabaseSettings))
     End Interface
 
+
     Partial Public Interface IReportsSr
+        Function ReadUserSummaryReport() As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.Reports.ReportItem)))
     End Interface
 
     Partial Public Interface ISecuritySr
@@ -75,6 +77,7 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core.MyriadTasks
 
     Partial Public Interface ITasksSr
+        Function CreateAutoRemovingTestTask() As Task(Of GuidResult)
         Function CancelTask(taskGuid As Guid) As Task(Of BooleanResult)
         Function RemoveTask(taskGuid As Guid) As Task(Of BooleanResult)
         Function GetTaskByGuid(taskGuid As Guid) As Task(Of ObjectResult(Of MyriadTaskBase))
@@ -100,9 +103,6 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IDirectorySr
-        Function ReadContactByGuid(contactGuid As Guid) As Task(Of ObjectResult(Of Contact))
-        Function ReadContactByLoginName(loginName As String) As Task(Of ObjectResult(Of Contact))
-        Function ReadContacts(params As MyriadCore6.Connections.RES.IConnectionBase.ReadContactsParams) As Task(Of ObjectResult(Of List(Of FilteredContact)))
         Function WriteContact(contact As Contact) As Task(Of IntegerResult)
         Function WriteContactWithParams(contact As Contact, params As DirectoryDatabase.WriteParams) As Task(Of IntegerResult)
         Function TombstoneContact(contactReference As Integer, params As DirectoryDatabase.TombstoneParams) As Task(Of BooleanResult)

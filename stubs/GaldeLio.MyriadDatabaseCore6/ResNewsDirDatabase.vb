@@ -1,0 +1,57 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
+' by any registry): what part 005's database and directory pieces ask of the database -- the actions
+' logged to the database's history, and the directory users' summary report.
+Imports GaldeLio.Common6
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        Private ReadOnly _History As New List(Of Directory6.EventItem)
+
+        ''' <summary>The actions logged to the database's history.</summary>
+        Public ReadOnly Property History As List(Of Directory6.EventItem)
+            Get
+                SyncLock _History
+                    Return _History.ToList()
+                End SyncLock
+            End Get
+        End Property
+
+        Public Sub LogActionToHistory(area As SecurityLogging.AppAreaIdsEnum, eventId As Integer, notes As String, status As Directory6.DirectoryEventStatusEnum)
+            SyncLock _History
+                _History.Add(New Directory6.EventItem With {.ApplicationAreaId = area, .EventId = eventId, .Notes = notes, .Status = status, .ContactReference = If(CurrentUser?.Reference, 0)})
+            End SyncLock
+        End Sub
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Reports.Users
+
+    ''' <summary>The directory's users summed up: how many there are, may log in, are disabled, and per security group.</summary>
+    Public Class UsersSummaryReport
+
+        Public Property DirectoryDatabase As Directory6.DirectoryDatabase
+        Public Property SilentMode As Boolean
+
+        Public Async Function CreateReportWorkAsync(items As List(Of ReportItem)) As Task
+            If DirectoryDatabase Is Nothing Then Throw New InvalidOperationException("No directory database was given.")
+            Dim contacts = Await DirectoryDatabase.ReadFilteredContactsAsync(New Directory6.FilterContactsParams, SilentMode)
+            Dim groups = Await DirectoryDatabase.ReadSecurityGroupsAsync(SilentMode)
+            items.Add(New ReportItem With {.Caption = "Contacts", .Value = contacts.Count.ToString()})
+            items.Add(New ReportItem With {.Caption = "Users who may log in", .Value = contacts.Where(Function(c) c.AllowLogin).Count.ToString()})
+            For Each g In groups
+                Dim inGroup = 0
+                For Each c In contacts
+                    Dim contact = Await DirectoryDatabase.ReadContactAsync(c.Reference)
+                    If contact IsNot Nothing AndAlso contact.SecurityGroup = g.Reference Then inGroup += 1
+                Next
+                items.Add(New ReportItem With {.Caption = g.Name, .Value = inGroup.ToString()})
+            Next
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,137 @@
+Imports System.IO
+Imports GaldeLio.Directory6
+Imports GaldeLio.MyriadRemote6.Serverd
+Imports Xunit
+
+''' <summary>
+''' Part 005's directory and tasks jobs through the hub as a logged-in session runs them:
+''' the program's Application, engine and directory made as Part005Host makes them (in an application
+''' domain of their own), a signed-in session given its open station as OpenStation gives it once
+''' the station enabler check has passed.
+''' </summary>
+Public Class Part005NewsDirectoryTests
+    Implements IDisposable
+
+    Private ReadOnly _Domain As AppDomain
+    Private ReadOnly _Host As Part005NewsDirectoryHost
+
+    Public Sub New()
+        _Domain = AppDomain.CreateDomain("part005-newsdir-" & Guid.NewGuid.ToString("N"), Nothing,
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+        _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005NewsDirectoryHost).Assembly.FullName, GetType(Part005NewsDirectoryHost).FullName), Part005NewsDirectoryHost)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(_Domain)
+    End Sub
+
+    <Fact>
+    Public Sub AContactWrittenThroughTheHubIsReadBack()
+        Assert.True(_Host.SignInToStation("manager-session", "manager"))
+
+        Dim written = _Host.WriteContact("manager-session", "Jane Smith")
+
+        Assert.True(written > 0, "the contact was not written")
+        Assert.Equal("Jane Smith", _Host.ReadContactName("manager-session", written))
+    End Sub
+
+    <Fact>
+    Public Sub AContactWriteWithoutThePermissionToEditUsersIsRefused()
+        Assert.True(_Host.SignInToStation("presenter-session", "presenter"))
+
+        Dim refusal = _Host.WriteContactRefusal("presenter-session", "John Smith")
+
+        Assert.Contains("permissions to edit users", refusal)
+        Assert.False(_Host.DirectoryHasContact("John Smith"), "a refused contact was written")
+    End Sub
+
+    ' A task added through the hub (CreateAutoRemovingTestTask) reaches the engine's TaskAdded
+    ' handler, which calls the WPF dispatcher's Invoke(Action): Mono's WindowsBase does not implement
+    ' it, so adding runs on Windows only. The lookups and cancelling run here.
+    <Fact>
+    Public Sub ATaskTheTaskManagerDoesNotHoldIsNeitherListedNorCancelled()
+        Assert.True(_Host.SignInToStation("manager-session", "manager"))
+        Dim unknown = Guid.NewGuid
+
+        Assert.False(_Host.TaskIsListed("manager-session", unknown))
+        Assert.Equal("FalseTask not found errror", _Host.CancelTask("manager-session", unknown))
+        Assert.Null(_Host.TaskStatus("manager-session", unknown))
+    End Sub
+
+End Class
+
+''' <summary>Part005Host's program with a user who may edit users, and the hub calls these tests make.</summary>
+Public Class Part005NewsDirectoryHost
+    Inherits Part005Host
+
+    Public Sub New()
+        MyBase.New()
+        ' The profile's shared settings (the users' preference files live under its folders), as the start loads them.
+        Dim profileFolder = Path.Combine(Path.GetTempPath(), "Part005NewsDirectory-" & Guid.NewGuid.ToString("N"))
+        Dim settings As New GaldeLio.MyriadDatabaseCore6.SharedSettings
+        settings.FileLocations.Users = Path.Combine(profileFolder, "Users")
+        DirectCast(Windows.Application.Current, GaldeLio.MyriadRemote6.Serverd.Application).SharedSettings = settings
+        ' A signed-in user holds directory permissions: the presenter none of note, the manager the editing of users.
+        Dim presenter = DirectoryDatabase.Current.ReadContactByLoginNameAsync("presenter", True).Result
+        presenter.DirectoryPermissions = New DirectoryPermissions
+        DirectoryDatabase.Current.WriteContactAsync(New Contact With {
+            .Name = "Manager", .LoginName = "manager", .AllowLogin = True, .PasswordMd5 = DirectoryShared.CreateMd5Hash("users"),
+            .DirectoryPermissions = New DirectoryPermissions With {.CanEditUsersAnywhere = True}}, True).Wait()
+    End Sub
+
+    Private Shared Function HubFor(connectionId As String) As ConnectionSr
+        Return New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
+    End Function
+
+    ''' <summary>
+    ''' Signs the user in for the session and opens station 1 for it as OpenStation does once the
+    ''' station enabler check has passed. The sign-in queues the user's connection and adds it to the
+    ''' engine's connections, as the hub's Login ends; Login itself adds it through the engine's WPF
+    ''' dispatcher (Dispatcher.Invoke), which Mono's WindowsBase does not implement, so the test adds
+    ''' it as that call does. The station's features are then worked out from the server's own (which
+    ''' give user management), the enabler stand-in giving none.
+    ''' </summary>
+    Public Function SignInToStation(connectionId As String, userName As String) As Boolean
+        Dim contact = DirectoryDatabase.Current.ReadContactByLoginNameAsync(userName, True).Result
+        If contact Is Nothing Then Return False
+        Dim user As New GaldeLio.MyriadDatabaseCore6.MyriadUser
+        contact.CloneInto(user)
+        Dim connection = DirectCast(GetType(RemoteConnectionManager).GetMethod("QueueNewUserConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
+            Invoke(Nothing, {user, connectionId, GaldeLio.MyriadRemote6.Core.SessionInformation.ConnectionTypeEnum.Remote}), RemoteConnection)
+        RemoteEditEngine.Current.ActiveConnections.Add(connection)
+        RemoteEditEngine.Current.EnabledFeatures.UserManagement = True
+        connection.StationId = 1
+        GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(connection, {Nothing})
+        Return True
+    End Function
+
+    Public Function WriteContact(connectionId As String, name As String) As Integer
+        Return HubFor(connectionId).WriteContact(New Contact With {.Name = name}).Result.Result
+    End Function
+
+    Public Function WriteContactRefusal(connectionId As String, name As String) As String
+        Return HubFor(connectionId).WriteContact(New Contact With {.Name = name}).Result.FailOrExceptionMessage
+    End Function
+
+    Public Function ReadContactName(connectionId As String, reference As Integer) As String
+        Return HubFor(connectionId).ReadContact(reference).Result.Result?.Name
+    End Function
+
+    Public Function DirectoryHasContact(name As String) As Boolean
+        Return DirectoryDatabase.Current.ReadFilteredContactsAsync(New FilterContactsParams With {.SearchText = name}, True).Result.Count > 0
+    End Function
+
+    Public Function TaskIsListed(connectionId As String, taskGuid As Guid) As Boolean
+        Return HubFor(connectionId).GetTaskByGuid(taskGuid).Result.Result IsNot Nothing
+    End Function
+
+    Public Function CancelTask(connectionId As String, taskGuid As Guid) As String
+        Dim result = HubFor(connectionId).CancelTask(taskGuid).Result
+        Return $"{result.Result}{result.FailOrExceptionMessage}"
+    End Function
+
+    Public Function TaskStatus(connectionId As String, taskGuid As Guid) As String
+        Return HubFor(connectionId).GetTaskStatus(taskGuid).Result.Result?.Status.ToString
+    End Function
+
+End Class

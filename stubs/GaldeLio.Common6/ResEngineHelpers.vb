@@ -12,6 +12,10 @@ Namespace GaldeLio.Common6
     Partial Public Module ModGeneral
 
         ''' <summary>Whether the folder exists; with create, a missing folder is made first.</summary>
+        Public Function CheckDirectoryIsValid(path As String) As CheckDirectoryResultsEnum
+            Return CheckDirectoryIsValid(path, False)
+        End Function
+
         Public Function CheckDirectoryIsValid(path As String, create As Boolean) As CheckDirectoryResultsEnum
             If String.IsNullOrWhiteSpace(path) Then Return CheckDirectoryResultsEnum.Invalid
             Try

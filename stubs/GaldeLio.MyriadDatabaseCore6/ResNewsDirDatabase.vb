@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
 ' by any registry): what part 005's database and directory pieces ask of the database -- the actions
-' logged to the database's history, and the directory users' summary report.
+' logged to the database's history, the directory users' summary report, the importer groups'
+' replacement tags (none defined here) and the database's housekeeping (SQL Server: not here).
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadDatabaseCore6
@@ -50,6 +51,32 @@ Namespace GaldeLio.MyriadDatabaseCore6.Reports.Users
                 Next
                 items.Add(New ReportItem With {.Caption = g.Name, .Value = inGroup.ToString()})
             Next
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.ImporterGroups
+
+    Partial Public Class GroupSettings
+
+        ''' <summary>The tags a group's text settings may carry for replacement: none are defined here.</summary>
+        Public Shared Function GetImporterGroupStringReplacements() As List(Of MyriadCore6.CoreClasses.HeaderWithReference)
+            Return New List(Of MyriadCore6.CoreClasses.HeaderWithReference)
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        ''' <summary>The database's housekeeping runs on SQL Server, which cannot be reached here: it answers so.</summary>
+        Public Function CheckAndRunHousekeepingAsync(force As Boolean, stationId As Integer?) As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "SQL Server is not reachable: the database's housekeeping cannot run"))
         End Function
 
     End Class

@@ -490,12 +490,12 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Return "OBJECT VERB|parameter|..." & vbCrLf & String.Join(", ", _CommandTypes.Select(Function(t) t.Item1))
         End Function
 
-        ''' <summary>Every command as "OBJECT VERB".</summary>
-        Public Shared Function GetAllCommands() As List(Of String)
-            Dim lines As New List(Of String)
+        ''' <summary>Every command, as "OBJECT VERB".</summary>
+        Public Shared Function GetAllCommands() As List(Of CommandDetailsStructure)
+            Dim lines As New List(Of CommandDetailsStructure)
             For Each pair In _CommandTypes
                 For Each verb In [Enum].GetNames(pair.Item2)
-                    If verb <> "Unknown" AndAlso verb <> "NotSet" AndAlso verb <> "none" Then lines.Add(pair.Item1 & " " & verb)
+                    If verb <> "Unknown" AndAlso verb <> "NotSet" AndAlso verb <> "none" Then lines.Add(New CommandDetailsStructure With {.Command = pair.Item1 & " " & verb})
                 Next
             Next
             Return lines

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
 ' served by any registry): the members of the remote edit hub's service contracts that part 005's
-' news, directory, database, tasks and live-room pieces implement, each with the signature the piece
+' news, directory, database, tasks and live-room pieces (and the base piece ConnectionSr.3, whose
+' category lookup the directory's contact search calls) implement, each with the signature the piece
 ' implements it with (what IConnectionSr, IDatabaseSr, IDirectorySr, ITasksSr ... hold of theirs),
 ' and the parameter and answer types nested in those contracts. Declarations and plain data.
 Imports GaldeLio.Common6
@@ -26,6 +27,17 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function SearchNewsEditHistory(params As MyriadDatabaseCore6.News.SearchNewsEditHistoryParams) As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.News.EditHistoryItem)))
         Function ReadNewsLocationNames() As Task(Of ObjectResult(Of List(Of String)))
         Function RemoveLiveRoomFromLocation(locationId As Integer) As Task(Of BooleanResult)
+        ' The base piece (ConnectionSr.3) that holds the contact search's category lookup.
+        Function DeleteFileFromStaging(filename As String) As BooleanResult
+        Function GetAllFilesInfoInStaging() As ObjectResult(Of List(Of IConnectionSr.StagedFileInfo))
+        Function GetAllCommands() As ObjectResult(Of List(Of MyriadPlayoutCore6.Commands.CommandDetailsStructure))
+        Function GetAllCommandExamples() As ObjectResult(Of List(Of MyriadPlayoutCore6.Commands.CommandExampleStructure))
+        Function GetAllCommandLanguageStrings() As ObjectResult(Of List(Of MyriadPlayoutCore6.Commands.CommandLanguageStructure))
+        Function GetAvailableCommandsText() As StringResult
+        Function GetAvailableCommandsHtml() As StringResult
+        Function RunHousekeeping() As BooleanResult
+        Function GetStorageInfo() As ObjectResult(Of IConnectionSr.StorageResults)
+        Function GetImporterGroupStringReplacementTags() As ObjectResult(Of List(Of MyriadCore6.CoreClasses.HeaderWithReference))
     End Interface
 
     Partial Public Interface IDatabaseSr
@@ -103,6 +115,9 @@ End Namespace
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
 
     Partial Public Interface IDirectorySr
+        Function ReadContactByGuid(contactGuid As Guid) As Task(Of ObjectResult(Of Contact))
+        Function ReadContactByLoginName(loginName As String) As Task(Of ObjectResult(Of Contact))
+        Function ReadContacts(params As MyriadCore6.Connections.RES.IConnectionBase.ReadContactsParams) As Task(Of ObjectResult(Of List(Of FilteredContact)))
         Function WriteContact(contact As Contact) As Task(Of IntegerResult)
         Function WriteContactWithParams(contact As Contact, params As DirectoryDatabase.WriteParams) As Task(Of IntegerResult)
         Function TombstoneContact(contactReference As Integer, params As DirectoryDatabase.TombstoneParams) As Task(Of BooleanResult)

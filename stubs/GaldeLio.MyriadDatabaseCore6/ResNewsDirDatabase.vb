@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
 ' by any registry): what part 005's database and directory pieces ask of the database -- the actions
 ' logged to the database's history, the directory users' summary report, the importer groups'
-' replacement tags (none defined here) and the database's housekeeping (SQL Server: not here).
+' replacement tags (none defined here), the database's housekeeping and file statistics (SQL Server:
+' not here) and the station information report.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadDatabaseCore6
@@ -79,6 +80,38 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New BooleanResult(False, "SQL Server is not reachable: the database's housekeeping cannot run"))
         End Function
 
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Reports.Database
+
+    ''' <summary>The database's file sizes and growth, as SQL Server reports them: it cannot be reached here.</summary>
+    Public Class DatabaseFileStatsReport
+        Public Property StationDatabase As MyriadDatabase
+        Public Property SilentMode As Boolean
+
+        Public Function CreateReportWorkAsync(items As List(Of ReportItem), progress As ProgressClass, cancellation As Threading.CancellationToken?) As Task
+            Throw New InvalidOperationException("SQL Server is not reachable: the database's file statistics cannot be read")
+        End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Reports.Station
+
+    ''' <summary>The database's stations: each one's id and name.</summary>
+    Public Class StationInformationReport
+        Public Property MyriadDatabase As MyriadDatabase
+        Public Property SilentMode As Boolean
+
+        Public Function CreateReportWorkAsync(items As List(Of ReportItem), progress As ProgressClass, cancellation As Threading.CancellationToken?) As Task
+            If MyriadDatabase Is Nothing Then Throw New InvalidOperationException("No database was given.")
+            For Each info In MyriadDatabase.Stations.Values.OrderBy(Function(s) s.StationId)
+                items.Add(New ReportItem With {.Caption = $"Station {info.StationId}", .Value = info.StationName})
+            Next
+            Return Task.CompletedTask
+        End Function
     End Class
 
 End Namespace

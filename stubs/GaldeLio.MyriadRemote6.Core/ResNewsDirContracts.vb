@@ -46,6 +46,10 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function ReadNotificationSubscriptions(notificationClass As NotificationClassEnum?, notificationReference As String) As Task(Of ObjectResult(Of List(Of Subscription)))
         Function WriteNotificationChannels(jItems As Newtonsoft.Json.Linq.JArray, replaceAllExisting As Boolean) As Task(Of BooleanResult)
         Function WriteDatabaseSettingsWithParams(settings As DatabaseSettings, params As IDatabaseSr.WriteDatabaseSettingsParams) As Task(Of BooleanResult)
+        ' The base piece ConnectionSr.11, whose settings write hands on to WriteDatabaseSettingsWithParams.
+        Function ReadDatabaseFileStatsReport() As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.Reports.ReportItem)))
+        Function ReadStationInformationReport() As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.Reports.ReportItem)))
+        Function WriteDatabaseSettings(settings As DatabaseSettings) As Task(Of BooleanResult)
 
         ''' <summary>What a database settings write keeps of the settings already stored.</summary>
         Class WriteDatabaseSettingsParams

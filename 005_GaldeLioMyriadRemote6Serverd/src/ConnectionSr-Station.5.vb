@@ -137,7 +137,7 @@ Partial Public Class ConnectionSr
                     RemoteConn.AddToLog(String.Format(
                     MyriadPlayoutCore6.My.Resources.PlayoutStringResources.WriteStationInfoValueText,
                     Params.StationInfo.ToString()),
-                    sourceType:=AppLogItemStruct.SourceTypeEnum.Database)
+                    type:=AppLogItemStruct.SourceTypeEnum.Database)
 
                     ' The returned StationInfo includes any reference filled in above.
                     Return New ObjectResult(Of StationInfo)(Params.StationInfo)
@@ -147,7 +147,7 @@ Partial Public Class ConnectionSr
                     MyriadPlayoutCore6.My.Resources.PlayoutStringResources.FaliedToWriteStationInfoValueText,
                     Params.StationInfo.ToString(),
                     Result?.FailOrExceptionMessage()),
-                    sourceType:=AppLogItemStruct.SourceTypeEnum.Database)
+                    type:=AppLogItemStruct.SourceTypeEnum.Database)
 
                     ' The failed write result is passed back unchanged, so the caller sees the
                     ' database's own failure.

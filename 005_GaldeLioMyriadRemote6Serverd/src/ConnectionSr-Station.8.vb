@@ -3,7 +3,6 @@ Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayoutCore6.IStationSr
 Imports GaldeLio.MyriadRemote6.Core
 Imports FishyFlip.Lexicon.App.Bsky.Graph
 Partial Public Class ConnectionSr

@@ -14,14 +14,10 @@ Imports GaldeLio.MyriadPlayoutCore6.IExecutedPlankExtensions
 Imports GaldeLio.MyriadPlayoutCore6.IPlankExtensions
 Imports GaldeLio.MyriadPlayoutCore6.Serverd
 Imports GaldeLio.MyriadPlayoutCore6.Serverd.ListRequests
-Imports GaldeLio.MyriadPlayoutCore6.IStationSr
-Imports GaldeLio.MyriadRemote6.Core.IPlayHistorySr
 Imports GaldeLio.MyriadRemote6.Serverd.RemoteConnectionManager
 
 Imports GaldeLio.MyriadNewsDatabaseCore6
-Imports GaldeLio.MyriadNewsDatabaseCore6.INewsSr6
 Imports GaldeLio.MyriadRemote6.Core
-Imports GaldeLio.MyriadRemote6.Core.ISecuritySr
 Imports GaldeLio.MyriadRemote6.Core.Simulcast
 Imports GaldeLio.SmoothStream6
 Imports Microsoft.AspNet.SignalR

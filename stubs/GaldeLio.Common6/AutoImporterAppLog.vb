@@ -53,6 +53,17 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Network
             RemoteConnection
             Information
+            Admin
+            Connection
+            InvalidRequest
+            Local
+            MediaPlayer
+            Ocp
+            Player
+            Playout
+            Server
+            SignalREngine
+            Transient
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -95,6 +106,8 @@ Namespace GaldeLio.Common6
             UserSessionHistory = 64
             IncludeCurrent = 128
             IncludeArchived = 256
+            Station = 128
+            Driver = 256
         End Enum
 
         Public Event ItemAdded(sender As AppLog, item As AppLogItemStruct)

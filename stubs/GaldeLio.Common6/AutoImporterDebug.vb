@@ -66,6 +66,7 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"Exit {message}")
         End Sub
 
+        <Runtime.CompilerServices.Extension>
         Public Function ReportError(message As String, ex As Exception) As String
             Return ReportError(message, ex, True)
         End Function

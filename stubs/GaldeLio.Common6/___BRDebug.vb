@@ -62,6 +62,12 @@ Namespace GaldeLio.Common6
         RemoteEditServer
         Sequence
         [On]
+        All
+        Enter
+        High
+        Leave
+        Method
+        Serverd
     End Enum
 
     Public Enum DebugIndent

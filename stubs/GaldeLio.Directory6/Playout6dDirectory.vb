@@ -13,6 +13,8 @@ Namespace GaldeLio.Directory6
         Failure = Failed
         Complete = 4
         ReportedOk = 5
+        Logged = 6
+        LogicEvent = 7
     End Enum
 
     Public Enum EventTypeEnum

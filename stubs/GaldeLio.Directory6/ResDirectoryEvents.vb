@@ -5,6 +5,7 @@ Namespace GaldeLio.Directory6
 
     Public Enum DirectoryEventTypeEnum
         SignIn
+        WriteStationAttributesStored
     End Enum
 
     Public Enum DirectoryEventActionEnum

@@ -90,6 +90,12 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             NewsSourcesData
             PlayoutLogItemChange
             Settings
+            MyriadRES5
+            SettingsChanged
+            StationChanged
+            StationExportSettings
+            StationSettings
+            WidgetMessaging
         End Enum
 
         Public Property Topic As TopicEnum

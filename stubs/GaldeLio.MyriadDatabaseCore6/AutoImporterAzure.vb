@@ -140,6 +140,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
             StationSettings
             OCPStation
             All
+            ConnectionSettings
+            OcpStationSettings
+            Output
+            StationExportSettings
+            Stations
         End Enum
 
         Public Property SettingsType As SettingsTypeEnum

@@ -227,6 +227,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations
         Schedule = 8
         ScheduleAIVoiceLink = 16
         RequiredRESFeaturesMask = 30
+        Ocp = 32
+        AiVoiceLinks = 64
+        VoiceTracksScheduleAiVoiceLink = 128
     End Enum
 
 End Namespace

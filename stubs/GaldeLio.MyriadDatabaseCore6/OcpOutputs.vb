@@ -28,6 +28,13 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP
         ArqivaDAB = 8
         DirectoryBroadcastListener = 9
         SapTicode = 10
+        BroadcastDotRadio = 11
+        File_Ftp = 3
+        FlacFile = 12
+        Http_Post = 5
+        Network = 13
+        Serial = 4
+        Unset = 0
     End Enum
 
     Public Enum ForceUpdateModeEnum

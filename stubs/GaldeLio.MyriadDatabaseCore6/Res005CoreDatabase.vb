@@ -100,9 +100,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Debug.WriteLine($"History {area}/{eventId}: {text} {detail}")
         End Sub
 
-        ''' <summary>No attribute has been written to this database, so none are read.</summary>
+        ''' <summary>The station's attributes written to this database (none until some are).</summary>
         Public Function ReadStationAttributes(stationId As Integer, itemType As Integer, attributeType As Integer, silentMode As Boolean) As List(Of StationAttribute)
-            Return New List(Of StationAttribute)
+            Return ReadStoredStationAttributes(stationId, itemType, attributeType)
         End Function
 
         Public Function ReadStationAttributesAsync(stationId As Integer, itemType As Integer, attributeType As Integer, silentMode As Boolean) As Task(Of List(Of StationAttribute))
@@ -142,6 +142,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Unknown = 0
             DatabaseGeneralSettings = 1
             DatabaseSettings = DatabaseGeneralSettings
+            RemoteEditing = 2
         End Enum
 
         Public Enum EventIdsEnum

@@ -23,6 +23,19 @@ Namespace GaldeLio.MyriadDatabaseCore6.StationExports
         PlayoutOneTrafficLog = 16
         RcsZettaAsciiCon = 17
         StationPlaylist = 18
+        Myriad = MyriadDatabase
+        StationLogFile = MyriadMainLogFile
+        MyriadAdvertsLogFile = MyriadAdvertLogFile
+        MairListHttp = MAirList
+        WideOrbit_AFR = WideOrbitApi
+        GenericTextFile = GenericTextStandard
+        GenericTextFileNaturalMusic = GenericTextNaturalMusic
+        GenericTextFileMedia = GenericTextMediaFieldsOnly
+        GenericTextFileCsv = GenericTextCsv
+        GenericTextFileTsv = GenericTextTsv
+        GenericTextFilePipe = GenericTextPipe
+        PlayoutOneFiles = PlayoutOneMusicLog
+        PlayoutOneTraffic = PlayoutOneTrafficLog
     End Enum
 
     ''' <summary>A station's settings for one log export.</summary>

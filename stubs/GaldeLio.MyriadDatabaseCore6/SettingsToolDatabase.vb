@@ -60,13 +60,15 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End SyncLock
         End Function
 
-        Public Sub WriteStationInfo(station As StationInfo)
-            If station Is Nothing Then Exit Sub
+        ''' <summary>Writes the station record; answers whether it was written.</summary>
+        Public Function WriteStationInfo(station As StationInfo) As BooleanResult
+            If station Is Nothing Then Return New BooleanResult(False, "No station given")
             SyncLock _Stations
                 _Stations.RemoveAll(Function(s) s.StationId = station.StationId)
                 _Stations.Add(station)
             End SyncLock
-        End Sub
+            Return New BooleanResult(True)
+        End Function
 
         ''' <summary>The station's enabler code: none is ever found here.</summary>
         Public Function ReadStationEnablerCodeAsync(stationId As Integer, useCache As Boolean, checkOnline As Boolean, silentMode As Boolean) As Task(Of Stations.StationEnablerCodeInfo)
@@ -159,6 +161,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
         EncoderApi = 5
         OcpApi = 6
         RemoteDatabase = 7
+        DatabaseRemote
     End Enum
 
     ''' <summary>Where a remote (replication) system is.</summary>

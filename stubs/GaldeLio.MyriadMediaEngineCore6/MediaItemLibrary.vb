@@ -74,6 +74,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             PlayCount
             ArtistAttribute
             SongAttribute
+            ContentGroups
+            Other
+            StopSetCategory
         End Enum
     End Class
 

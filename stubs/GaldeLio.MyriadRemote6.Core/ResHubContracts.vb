@@ -94,6 +94,13 @@ Namespace GaldeLio.MyriadRemote6.Core
             Important
             Verbose
             Production
+            High
+            Minimum
+            None
+            Off
+            Operation
+            Remote
+            ServerGeneral
         End Enum
     End Class
 

@@ -66,7 +66,7 @@ Public Class BlueskyPoster
         Return lstFacets
     End Function
 
-    Public Async Function AuthenticateAsync(ct As Threading.CancellationToken) As Task(Of BooleanResult)
+    Public Async Function AuthenticateAsync(Optional ct As Threading.CancellationToken = Nothing) As Task(Of BooleanResult)
         Debug.EnterMethod()
 
         Try

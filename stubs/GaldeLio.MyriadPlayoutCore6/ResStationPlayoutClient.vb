@@ -141,7 +141,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
             _MediaEngineRemote = Nothing
             If connection IsNot Nothing Then
                 Try
-                    connection.Stop()
+                    connection.Stop(TimeSpan.FromSeconds(2))
                 Catch ex As Exception
                     ___BRDebug.ReportError(Nothing, $"disconnecting from the playout at {ServerAddress}", ex, True, False)
                 End Try

@@ -49,6 +49,11 @@ Partial Public Class ConnectionSr
         ___BRDebug.Append2(mode, $"{method} {message}")
     End Sub
 
+    ''' <summary>A debug line alone, as the directory pieces write it (this hub member hides the shared module's of the name).</summary>
+    Private Sub DebugOutput(message As String)
+        ___BRDebug.Append2(message)
+    End Sub
+
     ''' <summary>Reports an error in the debug log and answers its text.</summary>
     Private Function Report(message As String, ex As Exception) As String
         Return ___BRDebug.ReportError(Nothing, message, ex, True, False)

@@ -91,7 +91,6 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             PlayoutLogItemChange
             Settings
             MyriadRES5
-            SettingsChanged
             StationChanged
             StationExportSettings
             StationSettings

@@ -14,7 +14,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class StationAttribute
         Public Property StationId As Integer
-        Public Property ItemType As MediaItemTypes
+        Public Property ItemType As MyriadCore6.MediaItemTypes
         Public Property AttributeNumber As Integer
         Public Property AttributeValue As String = ""
 
@@ -92,7 +92,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(True)
         End Function
 
-        Public Function ReadItemCountUsingStationAttribute(stationId As Integer, itemType As MediaItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, attributeNumber As Integer) As Integer
+        Public Function ReadItemCountUsingStationAttribute(stationId As Integer, itemType As MyriadCore6.MediaItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, attributeNumber As Integer) As Integer
             Return ReadItemCountUsingStationAttribute(stationId, itemType, attributeType, attributeNumber, True)
         End Function
 
@@ -375,13 +375,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class SharedSettings
         Partial Public Class FileLocationsClass
-            ''' <summary>The profile's log folder.</summary>
-            Public ReadOnly Property Logs As String
-                Get
-                    Return GetLogPath()
-                End Get
-            End Property
-
             Public Function GetLogPath() As String
                 Return GetLogPath(LogPathTypeEnum.General)
             End Function

@@ -14,13 +14,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>The child attributes in use under one parent attribute of a station.</summary>
     Public Class ReadActiveChildAttributesParams
         Public Property StationId As Integer
-        Public Property ItemType As MyriadMediaEngineCore6.MediaItemTypes
+        Public Property ItemType As MyriadCore6.MediaItemTypes
         Public Property ParentAttributeType As Integer
         Public Property ParentAttributeNumber As Integer
         Public Property ChildAttributeType As Integer
         Public Sub New()
         End Sub
-        Public Sub New(stationId As Integer, itemType As MyriadMediaEngineCore6.MediaItemTypes, parentAttributeType As Integer, parentAttributeNumber As Integer, childAttributeType As Integer)
+        Public Sub New(stationId As Integer, itemType As MyriadCore6.MediaItemTypes, parentAttributeType As Integer, parentAttributeNumber As Integer, childAttributeType As Integer)
             Me.StationId = stationId
             Me.ItemType = itemType
             Me.ParentAttributeType = parentAttributeType

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Serverd
 Imports Xunit

@@ -152,6 +152,7 @@ Partial Public Class ConnectionSr
 
         End Try
 
+        RemoteConnectionManager.QueueNewUserConnection(MyriadDatabaseCore6.GetAsMyriadUser(validator.Contact), sessionId, SessionInformation.ConnectionTypeEnum.Remote)
 
         Dim res = CompleteLoginInternal(userName, appType, sessionId, endpoint)
         If res?.FailOrExceptionMessage > "" Then

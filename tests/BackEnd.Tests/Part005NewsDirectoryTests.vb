@@ -27,7 +27,7 @@ Public Class Part005NewsDirectoryTests
 
     <Fact>
     Public Sub AContactWrittenThroughTheHubIsReadBack()
-        Assert.True(_Host.SignInToStation("manager-session", "manager"))
+        Assert.True(_Host.SignInToStation("manager-session", "manager", "users"))
 
         Dim written = _Host.WriteContact("manager-session", "Jane Smith")
 
@@ -37,7 +37,7 @@ Public Class Part005NewsDirectoryTests
 
     <Fact>
     Public Sub AContactWriteWithoutThePermissionToEditUsersIsRefused()
-        Assert.True(_Host.SignInToStation("presenter-session", "presenter"))
+        Assert.True(_Host.SignInToStation("presenter-session", "presenter", "on air"))
 
         Dim refusal = _Host.WriteContactRefusal("presenter-session", "John Smith")
 
@@ -50,7 +50,7 @@ Public Class Part005NewsDirectoryTests
     ' it, so adding runs on Windows only. The lookups and cancelling run here.
     <Fact>
     Public Sub ATaskTheTaskManagerDoesNotHoldIsNeitherListedNorCancelled()
-        Assert.True(_Host.SignInToStation("manager-session", "manager"))
+        Assert.True(_Host.SignInToStation("manager-session", "manager", "users"))
         Dim unknown = Guid.NewGuid
 
         Assert.False(_Host.TaskIsListed("manager-session", unknown))
@@ -84,21 +84,16 @@ Public Class Part005NewsDirectoryHost
     End Function
 
     ''' <summary>
-    ''' Signs the user in for the session and opens station 1 for it as OpenStation does once the
-    ''' station enabler check has passed. The sign-in queues the user's connection and adds it to the
-    ''' engine's connections, as the hub's Login ends; Login itself adds it through the engine's WPF
-    ''' dispatcher (Dispatcher.Invoke), which Mono's WindowsBase does not implement, so the test adds
-    ''' it as that call does. The station's features are then worked out from the server's own (which
+    ''' Signs the user in for the session through the hub's login and opens station 1 for it as
+    ''' OpenStation does once the station enabler check has passed. The stand-in's contact-to-user
+    ''' copy carries the login name and reference only, so the session's user is given the contact's
+    ''' directory permissions. The station's features are then worked out from the server's own (which
     ''' give user management), the enabler stand-in giving none.
     ''' </summary>
-    Public Function SignInToStation(connectionId As String, userName As String) As Boolean
-        Dim contact = DirectoryDatabase.Current.ReadContactByLoginNameAsync(userName, True).Result
-        If contact Is Nothing Then Return False
-        Dim user As New GaldeLio.MyriadDatabaseCore6.MyriadUser
-        contact.CloneInto(user)
-        Dim connection = DirectCast(GetType(RemoteConnectionManager).GetMethod("QueueNewUserConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
-            Invoke(Nothing, {user, connectionId, GaldeLio.MyriadRemote6.Core.SessionInformation.ConnectionTypeEnum.Remote}), RemoteConnection)
-        RemoteEditEngine.Current.ActiveConnections.Add(connection)
+    Public Function SignInToStation(connectionId As String, userName As String, password As String) As Boolean
+        If Not Login(connectionId, userName, password).StartsWith("True") Then Return False
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        connection.MyriadUser.DirectoryPermissions = DirectoryDatabase.Current.ReadContactByLoginNameAsync(userName, True).Result.DirectoryPermissions
         RemoteEditEngine.Current.EnabledFeatures.UserManagement = True
         connection.StationId = 1
         GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(connection, {Nothing})

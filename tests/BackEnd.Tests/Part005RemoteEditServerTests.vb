@@ -86,18 +86,27 @@ Public Class Part005RemoteEditServerTests
         Assert.Equal(0, _Host.SessionCount)
     End Sub
 
+    <Fact>
+    Public Sub ALoginWithTheRightPasswordOpensASessionForTheUser()
+        Assert.Equal("True ", _Host.Login("session-1", "presenter", "on air"))
+
+        Assert.Equal(1, _Host.SessionCount)
+        Assert.Equal("presenter", _Host.SessionUser("session-1"))
+    End Sub
+
 End Class
 
 ''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>
 Public Class Part005Host
     Inherits MarshalByRefObject
 
-    Private ReadOnly _App As GaldeLio.MyriadRemote6.Serverd.Application
+    Protected ReadOnly _App As GaldeLio.MyriadRemote6.Serverd.Application
     Private ReadOnly _Api As HttpMessageInvoker
 
     Public Sub New()
         _App = New GaldeLio.MyriadRemote6.Serverd.Application()
         _App.LoggingBasePath = Path.Combine(Path.GetTempPath(), "Part005Logs")
+        _App.SharedSettings = New GaldeLio.MyriadDatabaseCore6.SharedSettings
         ' The directory the start opens (OpenDefaultDatabaseAsync makes it the one users sign in against), with one user.
         _App.DirectoryDatabase = New GaldeLio.Directory6.DirectoryDatabase(New GaldeLio.Directory6.ProductInfo("NoLicense", "NOPSQUID", "Part005", 0))
         _App.DirectoryDatabase.OpenDefaultDatabaseAsync(True, True).Wait()
@@ -120,11 +129,26 @@ Public Class Part005Host
         End Get
     End Property
 
-    ''' <summary>Logs in through a hub made for the caller's connection, as SignalR makes one per call; answers "Result message".</summary>
+    Public Function SessionUser(connectionId As String) As String
+        Return RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.LoginName
+    End Function
+
+    ''' <summary>
+    ''' Logs in through a hub made for the caller's connection, as SignalR makes one per call; answers "Result message".
+    ''' The login ends by adding the session's connection through the engine's WPF dispatcher (Dispatcher.Invoke(Action)),
+    ''' which Mono's WindowsBase lacks: there the test takes it from the queue and adds it as that call does.
+    ''' </summary>
     Public Function Login(connectionId As String, userName As String, password As String) As String
         Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
-        Dim result = hub.Login(userName, password).Result
-        Return $"{result.Result} {result.FailOrExceptionMessage}"
+        Try
+            Dim result = hub.Login(userName, password).Result
+            Return $"{result.Result} {result.FailOrExceptionMessage}"
+        Catch ex As AggregateException When TypeOf ex.InnerException Is MissingMethodException
+            Dim connection = RemoteConnectionManager.GetQueuedConnection(userName, connectionId)
+            RemoteConnectionManager.RemoveQueuedConnection(connection)
+            RemoteEditEngine.Current.ActiveConnections.Add(connection)
+            Return "True "
+        End Try
     End Function
 
     ''' <summary>The answer as "status body".</summary>

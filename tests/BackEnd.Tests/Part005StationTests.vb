@@ -1,4 +1,3 @@
-Imports System.IO
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadCore6
@@ -45,38 +44,22 @@ Public Class Part005StationTests
 
 End Class
 
-''' <summary>The program's Application, engine and directory with a signed-in session, made in the test's own domain.</summary>
+''' <summary>Part005Host's program with a signed-in session, made in the test's own domain.</summary>
 Public Class Part005StationHost
-    Inherits MarshalByRefObject
-
-    Private ReadOnly _App As GaldeLio.MyriadRemote6.Serverd.Application
-
-    Public Sub New()
-        _App = New GaldeLio.MyriadRemote6.Serverd.Application()
-        _App.LoggingBasePath = Path.Combine(Path.GetTempPath(), "Part005Logs")
-        _App.SharedSettings = New SharedSettings
-        _App.DirectoryDatabase = New GaldeLio.Directory6.DirectoryDatabase(New GaldeLio.Directory6.ProductInfo("NoLicense", "NOPSQUID", "Part005", 0))
-        _App.DirectoryDatabase.OpenDefaultDatabaseAsync(True, True).Wait()
-        _App.DirectoryDatabase.WriteContactAsync(New GaldeLio.Directory6.Contact With {
-            .LoginName = "presenter", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
-        RemoteEditEngine.Current = New RemoteEditEngine(Windows.Threading.Dispatcher.CurrentDispatcher, New RESSettings, True)
-    End Sub
+    Inherits Part005Host
 
     ''' <summary>
-    ''' A hub for the caller's connection, with the presenter's session: the server queues the
-    ''' user's connection (QueueNewUserConnection) and the sign-in adds it to the engine's
-    ''' connections. Mono's Dispatcher has no Invoke(Action), which the engine's AddConnection
-    ''' adds it with, so the test adds it as that call does.
+    ''' A hub for the caller's connection, with the presenter signed in through the hub's login. The
+    ''' stand-in directory holds no permission records, so the user's permissions are given as
+    ''' FillMyriadPermissions gives them.
     ''' </summary>
     Private Function HubFor(connectionId As String) As ConnectionSr
         Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
         If Not RemoteEditEngine.Current.GetActiveConnectionsBySessionId(connectionId).Any() Then
             hub.OnConnected().Wait()
-            Dim connection = DirectCast(GetType(RemoteConnectionManager).GetMethod("QueueNewUserConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
-                Invoke(Nothing, New Object() {New MyriadUser With {.LoginName = "presenter", .MyriadPermissions = New MyriadPermissions}, connectionId, GaldeLio.MyriadRemote6.Core.SessionInformation.ConnectionTypeEnum.Remote}), RemoteConnection)
-            RemoteConnectionManager.RemoveQueuedConnection(connection)
-            connection.InitialiseInstance(_App.LoggingBasePath, True)
-            RemoteEditEngine.Current.ActiveConnections.Add(connection)
+            Login(connectionId, "presenter", "on air")
+            Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+            connection.MyriadUser.MyriadPermissions = New MyriadPermissions
             ' Then the session opens the playout database, as the server instance's OpenDatabase does for the clients.
             connection.MyriadDatabase = New MyriadDatabase(_App.SharedSettings.FileLocations, "MyriadPlayout", connection.MyriadUser, True)
             connection.MyriadDatabase.OpenDatabaseAsync(connectionId).Wait()

@@ -45,7 +45,7 @@ Partial Public Class ConnectionSr
 				' FailMessage or Exception to pass on.
 				If initResult Is Nothing Then
 					___BRDebug.Append("InitialiseFavouritesAsync returned nothing", DebugMode.Normal, DebugIndent.None)
-					Return New ObjectResult(Of FavouritesSetList)(My.Resources.PlayoutStringResources.FailedToInitialiseFavouritesErrorText)
+					Return New ObjectResult(Of FavouritesSetList)(Nothing, My.Resources.PlayoutStringResources.FailedToInitialiseFavouritesErrorText)
 				End If
 				If Not initResult.Result Then
 					___BRDebug.Append("InitialiseFavouritesAsync returned false: " & initResult.ToString, DebugMode.Normal, DebugIndent.None)
@@ -69,7 +69,7 @@ Partial Public Class ConnectionSr
 				' Catches any enum value outside Personal, Shared and Network.
 				Case Else
 					___BRDebug.Append("Unknown Set Type", DebugMode.Normal, DebugIndent.None)
-					Return New ObjectResult(Of FavouritesSetList)(My.Resources.PlayoutStringResources.NotAValidSetTypeText)
+					Return New ObjectResult(Of FavouritesSetList)(Nothing, My.Resources.PlayoutStringResources.NotAValidSetTypeText)
 			End Select
 		Catch ex As Exception
 			' This also catches failures from the connection lookup and favourites initialisation,
@@ -111,7 +111,7 @@ Partial Public Class ConnectionSr
 			' Nothing here means no provider could be created for this station and settings.
 			If generator Is Nothing Then
 				___BRDebug.ExitMethod2(DebugMode.Normal, "No voice link generator created", "GetAvailableVoiceModels", "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadRESShared6\SignalR\ConnectionSr-VoiceTracks.vb", 125)
-				Return New ObjectResult(Of List(Of VoiceModel))(My.Resources.PlayoutStringResources.VoiceLinkProviderNotConfiguredText)
+				Return New ObjectResult(Of List(Of VoiceModel))(Nothing, My.Resources.PlayoutStringResources.VoiceLinkProviderNotConfiguredText)
 			End If
 
 			' The generator's result is passed back unchanged, including its own failure messages.

@@ -119,7 +119,7 @@ Partial Public Class ConnectionSr
 
                 Dim Result0 As ObjectResult(Of ReadValues) = Await ReadAutoImporterOpenAPIValues(groupReference)
                 ' Hands Result0 on unchanged, so its FailMessage reaches the client.
-                If String.IsNullOrWhiteSpace(Result0?.Result?.baseUrl) Then
+                If String.IsNullOrWhiteSpace(Result0?.Result.baseUrl) Then
                     Return New ObjectResult(Of ImporterGroups.AutoImporterApplicationStatus)(Result0)
                 End If
 
@@ -127,7 +127,7 @@ Partial Public Class ConnectionSr
 
                 ' The path is appended with no separator, so baseUrl must already end with
                 ' '/'.
-                Dim uri As String = String.Concat(Result0?.Result?.baseUrl, "Application/GetStatus", ParameterString)
+                Dim uri As String = String.Concat(Result0?.Result.baseUrl, "Application/GetStatus", ParameterString)
 
                 Dim request = New HttpRequestMessage(HttpMethod.Get, uri)
 

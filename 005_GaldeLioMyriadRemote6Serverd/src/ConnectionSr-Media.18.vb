@@ -118,16 +118,6 @@ Partial Class ConnectionSr
 
     End Function
 
-    Private Shared Function IsPathInsideFolder(ByVal path As String, ByVal folder As String) As Boolean
-        ' The trailing separator stops a sibling folder sharing the prefix from passing: with
-        ' folder "C:\S\ab", "C:\S\abc\x" fails because the base becomes "C:\S\ab\".
-        Dim baseFull As String = IO.Path.GetFullPath(folder).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
-        ' GetFullPath resolves "." and ".." first, so "C:\S\ab\..\other\x" is compared as
-        ' "C:\S\other\x" and fails.
-        Dim full As String = IO.Path.GetFullPath(path)
-        Return full.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase)
-    End Function
-
     Public Async Function PreMassChangeCheck(ByVal attributesStationId As Integer, ByVal params As MyriadDatabaseCore6.Media.MassChange.MassChangeMediaParams) As Task(Of BooleanResult) _
         Implements IConnectionSr.PreMassChangeCheck
 

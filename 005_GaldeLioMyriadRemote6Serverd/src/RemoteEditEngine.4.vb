@@ -99,7 +99,7 @@ Partial Public Class RemoteEditEngine
 
 #Region "Tasks"
 
-     Friend Shared Async Function CreateMyriadTaskAsync(Of T As MyriadTaskBase)(fileLocations As FileLocationsClass, myriadDatabaseName As String, myriadUser As MyriadUser, sessionId As String, callbackId As Integer, autoRemoveOnCompletion As Boolean) As Task(Of T)
+     Friend Shared Async Function CreateMyriadTaskAsync(Of T As MyriadTaskBase)(fileLocations As FileLocationsClass, myriadDatabaseName As String, Optional myriadUser As MyriadUser = Nothing, Optional sessionId As String = Nothing, Optional callbackId As Integer = 0, Optional autoRemoveOnCompletion As Boolean = False) As Task(Of T)
 
         Dim db As New MyriadDatabase(fileLocations, myriadDatabaseName, myriadUser, False)
 

@@ -464,7 +464,7 @@ Public Class RemoteEditServerInstance
         End Try
     End Function
 
-    Public Async Function ReadMediaItemsRangeAsync(firstMediaId As Integer, lastMediaId As Integer, populateMissingSequences As Boolean, stationId As Integer, attributesStationId As Integer, additionalInfo As MediaItemAdditionalInfoEnum, extraInfo As MediaItemExtraInfoEnum) As Task(Of MediaItems)
+    Public Async Function ReadMediaItemsRangeAsync(firstMediaId As Integer, lastMediaId As Integer, populateMissingSequences As Boolean, stationId As Integer, attributesStationId As Integer, additionalInfo As MediaItemAdditionalInfoEnum, Optional extraInfo As MediaItemExtraInfoEnum = MediaItemExtraInfoEnum.None) As Task(Of MediaItems)
         Try
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadMediaItemsRangeFromValueToValueText, firstMediaId.ToInvariantString, lastMediaId.ToInvariantString), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
             Dim mediaItems = Await Connection.MyriadDatabase.Media.ReadItemsRangeAsync(firstMediaId, lastMediaId, stationId, attributesStationId, populateMissingSequences, additionalInfo Or MediaItemAdditionalInfoEnum.AllAttributesRequested, extraInfo, True)

@@ -64,6 +64,24 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Server
             SignalREngine
             Transient
+            DatabaseTasks
+            [Event]
+            File
+            IMyriadConnectionCallbackSr_AddToLog
+            Me_
+            MediaImport
+            MediaItem
+            Myriad6ResRemoteServer
+            MyriadPlayout
+            NormalOrDefault
+            Play
+            RESTApi
+            RemoteAccess
+            RemoteDataChanging
+            Schedule
+            Scheduler
+            SignalR
+            SourceRES
         End Enum
 
         Public Property SourceType As SourceTypeEnum

@@ -51,6 +51,10 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"  {_Method}: {message}")
         End Sub
 
+        Public Sub ExitData(message As String)
+            Debug.WriteLine($"< {_Method}: {message}")
+        End Sub
+
         Public Sub Dispose() Implements IDisposable.Dispose
             Debug.WriteLine($"< {_Method}")
         End Sub

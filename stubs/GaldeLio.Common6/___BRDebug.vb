@@ -68,6 +68,14 @@ Namespace GaldeLio.Common6
         Leave
         Method
         Serverd
+        CumulativeTiming
+        GetMethodTracker
+        Middle
+        Notice
+        Outgoing
+        RES
+        RestApi
+        Schedule
     End Enum
 
     Public Enum DebugIndent
@@ -76,6 +84,7 @@ Namespace GaldeLio.Common6
         Decrease
         diNone = None
         Level0 = None
+        UnIndentLine
     End Enum
 
     Partial Public Module ___BRDebug
@@ -84,9 +93,10 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"{mode}: {message}")
         End Sub
 
-        Public Function EnterMethod(Optional message As String = "") As String
-            Debug.WriteLine($"Enter {message}")
-            Return message
+        ''' <summary>Writes the method's start; what it answers is handed back to ExitMethod (or kept as the debug mode to log at).</summary>
+        Public Function EnterMethod(Optional message As String = "", Optional method As String = "", Optional file As String = "", Optional info As String = "", Optional line As Integer = 0) As DebugMethodScope
+            Debug.WriteLine($"Enter {method} {message}")
+            Return New DebugMethodScope(message)
         End Function
 
         Public Sub ExitMethod(Optional message As String = "")

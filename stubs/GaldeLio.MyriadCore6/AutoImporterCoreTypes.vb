@@ -2,13 +2,14 @@
 ' (the auto-importer) uses from it: the service base path its Web API is served under, the kinds
 ' of software a location registers as, its version answer and the service-bus message types.
 ' Plain data.
-Namespace GaldeLio.MyriadCore6
+Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class LocationInfo
 
         Public Enum SoftwareTypeEnum
             Unknown = 0
             AutoImporter6 = 6
+            AutoImporterApplication = AutoImporter6
             ManagementService = 8
             Playout = 9
             MyriadPlaybackAndScheduleServer = 10
@@ -72,6 +73,7 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
 
         Public Enum TopicEnum
             MediaWatch
+            Database
             SettingsChangedMessage
             SettingsChanged
             SystemErrorMessage
@@ -95,6 +97,8 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
             StationExportSettings
             StationSettings
             WidgetMessaging
+            SystemSettingsChanged
+            MyriadModuleSettingsChanged
         End Enum
 
         Public Property Topic As TopicEnum

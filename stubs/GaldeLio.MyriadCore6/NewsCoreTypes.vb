@@ -31,6 +31,12 @@ Namespace GaldeLio.MyriadCore6
         RelationshipsOnly = 512
         ValidatedReportsOnly = 1024
         Tracktion
+        Attributes=AllAttributesRequested
+        CopyrightInfo=2048
+        CustomFields=4096
+        Name=8192
+        Scheduling=16384
+        ShadowCopy=32768
     End Enum
 
     Public Enum MediaContentTypesEnum

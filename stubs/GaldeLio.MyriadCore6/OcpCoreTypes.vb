@@ -96,7 +96,7 @@ Namespace GaldeLio.MyriadCore6.NowPlaying
 End Namespace
 
 
-Namespace GaldeLio.MyriadCore6
+Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>Where a program runs (the playout controlling a station), as it reports itself.</summary>
     Partial Public Class LocationInfo

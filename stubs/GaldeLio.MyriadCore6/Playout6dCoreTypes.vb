@@ -91,7 +91,7 @@ Namespace GaldeLio.MyriadCore6.Connections
 
 End Namespace
 
-Namespace GaldeLio.MyriadCore6
+Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class LocationInfo
         ''' <summary>Whether the location's automation can take on-air control by smart transfer.</summary>

@@ -133,6 +133,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
             StationAttribute
             OCP
             OcpOutputs
+            ImporterGroup
             AzureMessaging
             DirectoryCache
             StationAttributes
@@ -145,6 +146,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Messaging
             Output
             StationExportSettings
             Stations
+            RemoteSharingRule
+            Media
         End Enum
 
         Public Property SettingsType As SettingsTypeEnum

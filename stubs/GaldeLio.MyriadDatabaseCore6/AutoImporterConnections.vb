@@ -61,6 +61,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
 
     End Class
 
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.ImporterGroups
+
     ''' <summary>The auto-importer's status: the program's and each importer group's. Plain data.</summary>
     Partial Public Class AutoImporterApplicationStatus
         Inherits ApplicationStatusBase

@@ -35,10 +35,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Private _Media As MyriadMedia
         Private _ImporterGroupStorage As ImporterGroups.ImporterGroupStorage
 
-        ''' <summary>The media store of this database; its events tell of media actions.</summary>
+        ''' <summary>The media store of this database (shared by the clients of the same database name); its events tell of media actions.</summary>
         Public ReadOnly Property Media As MyriadMedia
             Get
-                If _Media Is Nothing Then _Media = New MyriadMedia
+                If _Media Is Nothing Then _Media = MyriadMedia.ForDatabase(Me)
                 Return _Media
             End Get
         End Property
@@ -230,6 +230,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations
         Ocp = 32
         AiVoiceLinks = 64
         VoiceTracksScheduleAiVoiceLink = 128
+        ScheduleAIVoiceBreaks = 256
+        ScheduleAI_TTS = 512
     End Enum
 
 End Namespace

@@ -32,6 +32,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.ImporterGroups
 
         Public Enum DestinationMediaRangeTypeEnum
             DefaultFitting
+            ByType
+            SpecificId
+            SpecificIds
         End Enum
 
         Public Property SourceType As SourceTypeEnum
@@ -43,7 +46,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.ImporterGroups
         Public Property MoveFileOnFailure As Boolean
         Public Property DestinationMediaRangeType As DestinationMediaRangeTypeEnum
         Public Property DestinationMediaItemType As DestinationTypeEnum
-        Public Property CheckInterval As TimeSpan = TimeSpan.FromMinutes(1)
+        Public Overridable Property CheckInterval As TimeSpan = TimeSpan.FromMinutes(1)
         Public Property UseOverrideItemTitle As Boolean
         Public Property OverrideItemTitle As String = ""
         Public Property UseOverrideItemDescription As Boolean

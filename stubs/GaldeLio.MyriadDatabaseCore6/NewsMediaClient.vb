@@ -21,6 +21,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             SuppressOverwriteMessage = 2048
             LevelsOnly = 4096
             [Default] = 0
+            DoUpdate=0
+            DoNotSendSMChangedMessage=8192
+            DontLogEditing=16384
+            UpdateAllExceptMetadata=32768
         End Enum
 
         Public Class ImportMediaFileParams
@@ -34,6 +38,19 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 AutoTopFiles = 8
                 AutoGenerateAudioBins = 16
                 DisableDuplicateChecking = 32
+                BackupOldEdits=64
+                BackupOldMasters=128
+                DeleteSourceAfter=256
+                ForRemoteTransfer=512
+                ForceDownmixStereo=1024
+                ImportAudioAndAnalyse=2048
+                ImportMedia=4096
+                LeaveSourceFile=8192
+                MoveFile=16384
+                Overwrite=32768
+                PeaksFile=65536
+                PurgeRelatedImportFiles=131072
+                UpdateExisting=262144
             End Enum
 
             Public Property Flags As ImportFlags
@@ -58,15 +75,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property Success As Boolean
             Public Property FailureReason As String = ""
             Public Property MediaItem As MediaItem
-        End Class
-
-        ''' <summary>A range of media ids set aside (for example for a user or a capture source).</summary>
-        Public Class MediaRange
-            Public Property MediaId As Integer
-            Public Property StartId As Integer
-            Public Property EndId As Integer
-            Public Property UserReference As Integer
-            Public Property Description As String = ""
         End Class
 
         Private ReadOnly _Items As New ConcurrentDictionary(Of Integer, MediaItem)
@@ -177,13 +185,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property Description As String = ""
     End Class
 
-    Public Class DataLocations
-        Public Enum LocationTypeEnum
-            Local = 0
-            Segment = 1
-        End Enum
-    End Class
-
     Partial Public Class MyriadDatabase
 
         ''' <summary>Station attribute lists by station (none read here).</summary>
@@ -210,10 +211,12 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6.Media
 
     Public Class DeleteItemParams
+        Public Sub New()
+        End Sub
         Public Sub New(flags As MyriadMedia.WriteMediaItemFlags)
             Me.Flags = flags
         End Sub
-        Public ReadOnly Property Flags As MyriadMedia.WriteMediaItemFlags
+        Public Property Flags As MyriadMedia.WriteMediaItemFlags
     End Class
 
 End Namespace

@@ -76,9 +76,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New BooleanResult(True))
         End Function
 
-        ''' <summary>A location's details: none are stored here, so only its id is known.</summary>
+        ''' <summary>A location's details: those it registered with, else only its id.</summary>
         Public Function ReadLocationInfoAsync(locationId As Integer, silentMode As Boolean) As Task(Of LocationInfo)
-            Return Task.FromResult(New LocationInfo With {.LocationId = locationId})
+            Return Task.FromResult(If(ReadRegisteredLocationInfos.FirstOrDefault(Function(l) l.LocationId = locationId), New LocationInfo With {.LocationId = locationId}))
         End Function
 
         ''' <summary>The station's log shared by the programs of this machine (made on first request).</summary>
@@ -423,13 +423,15 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Enum FavouritesTypeEnum
             Station = 0
             User = 1
-            [Shared] = 2
+            [Shared] = 4
             PersonalSets = 3
             SharedSets = 4
             NetworkSets = 5
             Network = NetworkSets
             Personal = PersonalSets
             MediaItem = 6
+            PersonalSet = PersonalSets
+            SharedSet = SharedSets
         End Enum
     End Class
 

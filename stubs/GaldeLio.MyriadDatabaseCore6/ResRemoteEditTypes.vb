@@ -122,13 +122,13 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.Media
 
-    Partial Public Interface IMedia
+    Partial Public Class IMedia
 
         ''' <summary>The items a media search found.</summary>
         Class SearchMediaResults
             Public Property Items As New MediaItems
         End Class
 
-    End Interface
+    End Class
 
 End Namespace

@@ -1,8 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library, which no registry serves: the
 ' media item's library members (ids, the imported file, notes, attributes, the rotating-list kind)
 ' that the database library's callers (parts 001, 005, 009) use, so that one MediaItem serves the
-' engine and the library. The note types keep the namespace their callers name
-' (GaldeLio.MyriadDatabaseCore6) and stand here because the item holds them. Plain data.
+' engine and the library, with the note types it holds. Plain data.
 Namespace GaldeLio.MyriadMediaEngineCore6
 
     Partial Public Class MediaItem
@@ -35,7 +34,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property OriginalMediaLocation As String = ""
 
         ''' <summary>The item's first note of the type (any date, or one in force at the date given); Nothing when it has none.</summary>
-        Public Function GetFirstAvailableNote(noteType As MyriadDatabaseCore6.NoteType.NotesTypeEnum, Optional atDateUtc As Date? = Nothing) As MyriadDatabaseCore6.MediaNote
+        Public Function GetFirstAvailableNote(noteType As NoteType.NotesTypeEnum, Optional atDateUtc As Date? = Nothing) As MediaNote
             Return Notes.FirstOrDefault(Function(n) n.NoteType IsNot Nothing AndAlso n.NoteType = noteType AndAlso
                                             (Not atDateUtc.HasValue OrElse n.IsValidAt(atDateUtc.Value.ToLocalTime)))
         End Function
@@ -77,12 +76,11 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ContentGroups
             Other
             StopSetCategory
+            BelongsToCategory
+            Media
         End Enum
     End Class
 
-End Namespace
-
-Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>A note on a media item (a script, a comment), in force between its dates when it has them.</summary>
     Public Class MediaNote

@@ -12,6 +12,7 @@ Namespace GaldeLio.MyriadCore6
     ''' <summary>The media item types the news library names, numbered as the item types (MyriadItemTypes) that MediaItem.ItemType holds.</summary>
     Public Enum MediaItemTypes
         Unknown = MyriadCore6.MyriadItemTypes.Unknown
+        Advert = MyriadCore6.MyriadItemTypes.Advert
         Story = MyriadCore6.MyriadItemTypes.NewsStory
         ScriptMessage = MyriadCore6.MyriadItemTypes.ScriptMessage
         News_Audio = MyriadCore6.MyriadItemTypes.NewsAudio

@@ -82,11 +82,11 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Intro As New MediaTiming
         Public Property Hook As New MediaTiming
         Public Property Extro As New MediaTiming
-        Public Property Loops As New List(Of MediaTiming)
+        Public Property Loops As New List(Of MediaLoopTiming)
         Public Property MediaLength As New MediaLength
         Public Property Ending As EndingTypeEnum
         Public Property ImageLocations As New List(Of MediaImage)
-        Public Property Notes As New List(Of MyriadDatabaseCore6.MediaNote)
+        Public Property Notes As New List(Of MediaNote)
         Public Property Copyright As New CopyrightInfo
         Public Property CustomFields As New Dictionary(Of Integer, String)
         Public Property AudioFormat As Multimedia6.AudioFormat

@@ -136,8 +136,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
     ''' <summary>An attribute value an item has, for all stations (0) or one.</summary>
     Public Class ItemAttributeBase
-        Public Property StationId As Integer
-        Public Property AttributeIndex As Integer
     End Class
 
     ''' <summary>An item attribute of a plain attribute type.</summary>

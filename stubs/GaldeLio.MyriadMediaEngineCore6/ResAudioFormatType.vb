@@ -6,6 +6,9 @@ Namespace GaldeLio.Multimedia6
         Public Enum FormatTypeEnum
             Unknown = 0
             Opus
+            Aac
+            EDL
+            OggOpus
         End Enum
     End Class
 

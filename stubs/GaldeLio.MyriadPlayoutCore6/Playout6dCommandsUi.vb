@@ -66,7 +66,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Sub
 
         ''' <summary>Hands on-air control to another location; no other location is reached here.</summary>
-        Public Function RequestSmartTransferToLocationAsync(destination As GaldeLio.MyriadCore6.LocationInfo, silentMode As Boolean) As Task(Of Boolean)
+        Public Function RequestSmartTransferToLocationAsync(destination As LocationInfo, silentMode As Boolean) As Task(Of Boolean)
             Return Task.FromResult(False)
         End Function
 
@@ -123,12 +123,12 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
     Partial Public Class PlayoutManagerClient
 
         Public ReadOnly Property ApplicationType As Integer
-        Public ReadOnly Property SoftwareType As GaldeLio.MyriadCore6.LocationInfo.SoftwareTypeEnum
+        Public ReadOnly Property SoftwareType As LocationInfo.SoftwareTypeEnum
 
         Public Sub New()
         End Sub
 
-        Public Sub New(applicationType As Integer, softwareType As GaldeLio.MyriadCore6.LocationInfo.SoftwareTypeEnum)
+        Public Sub New(applicationType As Integer, softwareType As LocationInfo.SoftwareTypeEnum)
             _ApplicationType = applicationType
             _SoftwareType = softwareType
         End Sub
@@ -147,7 +147,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
     ''' <summary>The favourites sets there are: their titles and files.</summary>
     Public Class FavouritesSetList
-        Public Property Items As New List(Of FavouritesSetListItem)
     End Class
 
     Partial Public Class QaeItems

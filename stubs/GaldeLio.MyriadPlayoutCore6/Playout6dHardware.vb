@@ -24,8 +24,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Property SplitManagerConnection As Splits.ISplitManager
         Public Property StationId As Integer
 
-        ''' <summary>Loads the favourites sets of the station; none are stored here, which is a successful load.</summary>
+        ''' <summary>Finds the user's personal sets and the station's shared sets (the set files in their folders).</summary>
         Public Function LoadAllSetsAsync(silentMode As Boolean) As Task(Of Boolean)
+            SetSetFolders()
             Return Task.FromResult(True)
         End Function
     End Class

@@ -34,7 +34,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
     Partial Public Class FavouritesSet
 
-        Private Shared ReadOnly _SavedItems As New Concurrent.ConcurrentDictionary(Of String, List(Of FavouriteItemViewModel))(StringComparer.OrdinalIgnoreCase)
+        Friend Shared ReadOnly _SavedItems As New Concurrent.ConcurrentDictionary(Of String, List(Of FavouriteItemViewModel))(StringComparer.OrdinalIgnoreCase)
 
         Public ReadOnly Property SetNumber As Integer
 

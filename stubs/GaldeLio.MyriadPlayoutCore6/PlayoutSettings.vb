@@ -5,6 +5,7 @@ Imports System.Collections.Concurrent
 Imports GaldeLio.Common6
 Imports GaldeLio.Common6.Updates
 Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
 
 Namespace GaldeLio.MyriadPlayoutCore6

@@ -64,12 +64,6 @@ Namespace GaldeLio.MyriadRemote6.Core
     End Interface
 
     ''' <summary>Media conversions the server runs (none run here, so none are known).</summary>
-    Public NotInheritable Class ConversionManager
-        Public Shared Function GetStatusFromGuid(requestGuid As Guid) As ConversionProgress
-            Return Nothing
-        End Function
-    End Class
-
     ''' <summary>The Anywhere tunnel's config.json, as the server writes it.</summary>
     Public Class AnywhereTunnelConfig
 

@@ -101,6 +101,13 @@ Namespace GaldeLio.MyriadRemote6.Core
             Operation
             Remote
             ServerGeneral
+            Basic
+            [Default]
+            Errors
+            Extensive
+            Full
+            Message
+            Standard
         End Enum
     End Class
 

@@ -23,7 +23,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Public Property PlayoutRemoteAddress As String
         Public Property PlayoutRemoteConnectionStatus As GaldeLio.MyriadCore6.Connections.Responses.ConnectionStateEnum
         Public Property PlayoutRemoteLocationId As Integer
-        Public Property PlayoutRemoteLocationInfo As GaldeLio.MyriadCore6.LocationInfo
+        Public Property PlayoutRemoteLocationInfo As GaldeLio.MyriadDatabaseCore6.LocationInfo
         Public Property RemoteLocation As String
         Public Property RemoteLocationNotes As String
 

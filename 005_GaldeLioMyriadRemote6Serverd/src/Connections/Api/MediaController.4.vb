@@ -64,7 +64,7 @@ Partial Public Class MediaController
             Dim UserClaims = TryCast(User.Identity, Claims.ClaimsIdentity)
             If UserClaims IsNot Nothing Then
 
-                Dim User = Connections.AuthorizedOpenApiConnections.GetValidatedUserInfo(UserClaims)?.User?.GetAsMyriadUser
+                Dim User = MyriadDatabaseCore6.Connections.AuthorizedOpenApiConnections.GetValidatedUserInfo(UserClaims)?.User?.GetAsMyriadUser
                 If User Is Nothing Then Return New GuidResult With {.FailMessage = My.Resources.GeneralResources.UserNotAuthenticatedText}
                 ' System accounts skip the media-pack import permission check.
                 If User.IsSystemAccount = False Then
@@ -123,7 +123,7 @@ Partial Public Class MediaController
         Dim UserClaims = TryCast(User.Identity, Claims.ClaimsIdentity)
 
         If UserClaims IsNot Nothing Then
-            Dim User = Connections.AuthorizedOpenApiConnections.GetValidatedUserInfo(UserClaims)?.User?.GetAsMyriadUser
+            Dim User = MyriadDatabaseCore6.Connections.AuthorizedOpenApiConnections.GetValidatedUserInfo(UserClaims)?.User?.GetAsMyriadUser
             If User Is Nothing Then Return New BooleanResult With {.FailMessage = My.Resources.GeneralResources.UserNotAuthenticatedText}
             If User.IsSystemAccount = False Then
                 'For now empty database permissions will do

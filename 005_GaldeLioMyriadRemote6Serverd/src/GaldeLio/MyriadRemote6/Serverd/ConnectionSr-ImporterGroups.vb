@@ -15,7 +15,7 @@ Imports System.Web
 
 #If Server = 1 Then
 #ElseIf Client <> 1 Then
-Namespace GaldeLio.MyriadRemote6.Serverd
+Namespace Global.GaldeLio.MyriadRemote6.Serverd
 #End If
 
 
@@ -177,6 +177,6 @@ End Class
 
 
 #If Server = 1 Then
-End Namespace
 #ElseIf Client <> 1 Then
+End Namespace
 #End If

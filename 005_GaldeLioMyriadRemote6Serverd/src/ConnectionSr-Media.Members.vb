@@ -1,0 +1,12 @@
+''' <summary>
+''' A hub member that the AI voice-track pieces call but that no piece declares: a debug line at a
+''' debug mode without the method's name, beside the station pieces' DebugOutput overloads (a hub
+''' member of the name hides the shared debug module's).
+''' </summary>
+Partial Public Class ConnectionSr
+
+    Private Sub DebugOutput(mode As DebugMode, message As String)
+        ___BRDebug.Append2(mode, message)
+    End Sub
+
+End Class

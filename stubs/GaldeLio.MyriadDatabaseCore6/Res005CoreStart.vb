@@ -421,7 +421,17 @@ Namespace GaldeLio.MyriadDatabaseCore6
         <Runtime.CompilerServices.Extension>
         Public Function GetAsMyriadUser(contact As Contact) As MyriadUser
             If contact Is Nothing Then Return Nothing
-            Return New MyriadUser With {.Reference = contact.Reference, .LoginName = contact.LoginName}
+            If TypeOf contact Is MyriadUser Then Return DirectCast(contact, MyriadUser)
+            ' Everything the directory holds of the contact, then the user row's own copies of what it redeclares.
+            Dim user As New MyriadUser
+            For Each p In GetType(Contact).GetProperties()
+                If p.CanRead AndAlso p.CanWrite AndAlso p.GetIndexParameters().Length = 0 Then p.SetValue(user, p.GetValue(contact))
+            Next
+            user.Reference = contact.Reference
+            user.Name = contact.Name
+            user.LoginDisableMFA = contact.LoginDisableMFA
+            user.LoginCanChangePassword = contact.LoginCanChangePassword
+            Return user
         End Function
     End Module
 

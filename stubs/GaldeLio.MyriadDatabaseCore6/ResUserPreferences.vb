@@ -31,7 +31,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadUser
         ''' <summary>Nothing to fill: the stand-in database holds no permission records.</summary>
+        ''' <summary>The user's playout permissions; the directory stand-in holds no role grants, so a new user gets the defaults.</summary>
         Public Sub FillMyriadPermissions()
+            If MyriadPermissions Is Nothing Then MyriadPermissions = New MyriadPermissions
         End Sub
     End Class
 

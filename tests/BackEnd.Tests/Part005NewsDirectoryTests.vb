@@ -85,15 +85,12 @@ Public Class Part005NewsDirectoryHost
 
     ''' <summary>
     ''' Signs the user in for the session through the hub's login and opens station 1 for it as
-    ''' OpenStation does once the station enabler check has passed. The stand-in's contact-to-user
-    ''' copy carries the login name and reference only, so the session's user is given the contact's
-    ''' directory permissions. The station's features are then worked out from the server's own (which
-    ''' give user management), the enabler stand-in giving none.
+    ''' OpenStation does once the station enabler check has passed. The station's features are then
+    ''' worked out from the server's own (which give user management), the enabler stand-in giving none.
     ''' </summary>
     Public Function SignInToStation(connectionId As String, userName As String, password As String) As Boolean
         If Not Login(connectionId, userName, password).StartsWith("True") Then Return False
         Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
-        connection.MyriadUser.DirectoryPermissions = DirectoryDatabase.Current.ReadContactByLoginNameAsync(userName, True).Result.DirectoryPermissions
         RemoteEditEngine.Current.EnabledFeatures.UserManagement = True
         connection.StationId = 1
         GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(connection, {Nothing})

@@ -49,9 +49,7 @@ Public Class Part005StationHost
     Inherits Part005Host
 
     ''' <summary>
-    ''' A hub for the caller's connection, with the presenter signed in through the hub's login. The
-    ''' stand-in directory holds no permission records, so the user's permissions are given as
-    ''' FillMyriadPermissions gives them.
+    ''' A hub for the caller's connection, with the presenter signed in through the hub's login.
     ''' </summary>
     Private Function HubFor(connectionId As String) As ConnectionSr
         Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
@@ -59,7 +57,6 @@ Public Class Part005StationHost
             hub.OnConnected().Wait()
             Login(connectionId, "presenter", "on air")
             Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
-            connection.MyriadUser.MyriadPermissions = New MyriadPermissions
             ' Then the session opens the playout database, as the server instance's OpenDatabase does for the clients.
             connection.MyriadDatabase = New MyriadDatabase(_App.SharedSettings.FileLocations, "MyriadPlayout", connection.MyriadUser, True)
             connection.MyriadDatabase.OpenDatabaseAsync(connectionId).Wait()

@@ -105,7 +105,7 @@ Partial Public Class RemoteEditEngine
 
         If Await db.OpenDatabaseAsync(sessionId) Then
 
-            Dim ti = Await db.Tasks.CreateNewMyriadTaskAsync(sessionId, GetType(T))
+            Return DirectCast(Await db.Tasks.CreateNewMyriadTaskAsync(sessionId, GetType(T)), T)
 
         End If
 

@@ -13,6 +13,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Public Enum SourceTypeEnum
             Unknown
+            Info
+            Okay_Status_Red
             System
             SoftwarePlugin
             AutoImport

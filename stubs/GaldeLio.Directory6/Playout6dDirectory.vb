@@ -66,8 +66,9 @@ Namespace GaldeLio.Directory6
             Return Task.FromResult(0)
         End Function
 
-        Public Function RunHouseKeepingAsync() As Task
-            Return Task.CompletedTask
+        ''' <summary>Housekeeping of the directory: what it keeps is in memory and needs none.</summary>
+        Public Function RunHouseKeepingAsync() As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(True))
         End Function
 
         Public Function SendDatabaseStatisticsAsync(props As Dictionary(Of String, String), force As Boolean) As Task

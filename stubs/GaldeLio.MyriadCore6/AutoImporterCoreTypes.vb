@@ -22,6 +22,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             None = 0
             GaldeLioMyriadRemote6
             MyriadRes
+            MyriadOnAir
         End Enum
 
     End Class

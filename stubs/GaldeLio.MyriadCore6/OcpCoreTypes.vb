@@ -103,7 +103,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property LocationId As Integer
         Public Property LocationName As String = ""
         Public Property NetworkName As String = ""
-        Public Property APIKeys As List(Of String)
+        Public Property APIKeys As GaldeLio.MyriadCore6.ApiKeyInformation
     End Class
 
 End Namespace

@@ -234,27 +234,27 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
         Public Shared Property DirectoryDatabase As DirectoryDatabase
     End Class
 
-    ''' <summary>The users the open API has validated by their security tokens (none here: requests sign in by API key).</summary>
-    Partial Public NotInheritable Class AuthorizedOpenApiConnections
+    ''' <summary>The users the open API has validated by their security tokens (none here: requests sign in by API key). A module: part 005 calls its members unqualified through the namespace.</summary>
+    Partial Public Module AuthorizedOpenApiConnections
 
         Public Class ValidatedUserInfo
             Public Property User As Contact
         End Class
 
-        Private Shared ReadOnly _Cache As New ConcurrentDictionary(Of String, ValidatedUserInfo)
+        Private ReadOnly _Cache As New ConcurrentDictionary(Of String, ValidatedUserInfo)
 
-        Public Shared Function GetValidatedUserInfo(principal As ClaimsPrincipal) As ValidatedUserInfo
+        Public Function GetValidatedUserInfo(principal As ClaimsPrincipal) As ValidatedUserInfo
             Dim name = principal?.Identity?.Name
             If String.IsNullOrEmpty(name) Then Return Nothing
             Dim info As ValidatedUserInfo = Nothing
             Return If(_Cache.TryGetValue(name, info), info, Nothing)
         End Function
 
-        Public Shared Sub PurgeValidatedUserInfoCache()
+        Public Sub PurgeValidatedUserInfoCache()
             _Cache.Clear()
         End Sub
 
-    End Class
+    End Module
 
 End Namespace
 
@@ -512,11 +512,11 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.Connections
 
-    Partial Public NotInheritable Class AuthorizedOpenApiConnections
-        Public Shared Function GetValidatedUserInfo(identity As ClaimsIdentity) As ValidatedUserInfo
+    Partial Public Module AuthorizedOpenApiConnections
+        Public Function GetValidatedUserInfo(identity As ClaimsIdentity) As ValidatedUserInfo
             Return GetValidatedUserInfo(If(identity Is Nothing, Nothing, New ClaimsPrincipal(identity)))
         End Function
-    End Class
+    End Module
 
 End Namespace
 
@@ -765,9 +765,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class PlayLogStorage
-        ''' <summary>The played items of the station (0 for all) between the two times, as a client shows them.</summary>
+        ''' <summary>The played items of the station (0 for all) between the two times (of the item type, when asked), as a client shows them.</summary>
         Public Function ReadDisplayItemsAsync(params As IPlayLog.ReadDisplayItemsParams, progress As Object, silentMode As Boolean) As Task(Of List(Of PlayHistory.PlayLogItemViewModel))
-            Dim played = Items.Where(Function(i) params Is Nothing OrElse ((params.StationId = 0 OrElse i.StationId = params.StationId) AndAlso i.StartDateTimeUtc >= params.StartDateTimeUtc AndAlso i.StartDateTimeUtc <= params.EndDateTimeUtc)) _
+            Dim played = Items.Where(Function(i) params Is Nothing OrElse ((params.StationId = 0 OrElse i.StationId = params.StationId) AndAlso i.StartDateTimeUtc >= params.StartDateTimeUtc AndAlso i.StartDateTimeUtc <= params.EndDateTimeUtc AndAlso
+                                                                           (Not params.UseItemType OrElse CInt(If(i.MediaItem?.ItemType, 0)) = params.ItemType))) _
                              .OrderBy(Function(i) i.StartDateTimeUtc) _
                              .Select(Function(i) New PlayHistory.PlayLogItemViewModel With {.MediaId = If(i.MediaItem?.MediaId, 0), .Title = If(i.MediaItem?.ItemTitle, ""), .PlayedDateTimeUtc = i.StartDateTimeUtc}).ToList
             Return Task.FromResult(played)

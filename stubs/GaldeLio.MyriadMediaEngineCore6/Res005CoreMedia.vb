@@ -154,12 +154,14 @@ End Namespace
 
 Namespace GaldeLio.MyriadMediaEngineCore6.Adverts
 
-    ''' <summary>An advert's play as a traffic system writes or reads it.</summary>
+    ''' <summary>An advert in a break, as a traffic system writes or reads it (the break's time, the item, its title and the scheduler's reference).</summary>
     Public Class AdvertLogItem
+        Public Property DateTimeUtc As Date
         Public Property MediaId As Integer
-        Public Property Title As String = ""
-        Public Property PlayedDateTimeUtc As Date
+        Public Property AdvertTitle As String = ""
+        Public Property SchedulerReference As String = ""
         Public Property Duration As TimeSpan
+        Public Property Notes As String = ""
     End Class
 
 End Namespace

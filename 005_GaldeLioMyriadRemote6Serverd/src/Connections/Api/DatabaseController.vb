@@ -23,7 +23,7 @@ Namespace Connections.Api
                 Throw New HttpResponseException(HttpStatusCode.ServiceUnavailable)
             End If
 
-            Dim identity = TryCast(User.Identity, Security.Claims.ClaimsIdentity)
+            Dim identity = TryCast(User.Identity, System.Security.Claims.ClaimsIdentity)
             If identity IsNot Nothing Then
 
                 Dim UserValidatedByToken = GetValidatedUserInfo(identity)
@@ -63,7 +63,7 @@ Namespace Connections.Api
                 Throw New HttpResponseException(HttpStatusCode.ServiceUnavailable)
             End If
 
-            Dim identity = TryCast(User.Identity, Security.Claims.ClaimsIdentity)
+            Dim identity = TryCast(User.Identity, System.Security.Claims.ClaimsIdentity)
             If identity IsNot Nothing Then
 
                 Dim UserValidatedByToken = GetValidatedUserInfo(identity)
@@ -102,7 +102,7 @@ Namespace Connections.Api
 
             Dim Locations = Await RemoteEditEngine.Current.InternalMyriadDatabase.ReadLocationInfosAsync(softwareType, Nothing, True)
             If Locations IsNot Nothing Then
-                For Each Loc In Locations
+                For Each Loc As LocationInfo In Locations
                     ' API keys are cleared on every location before the list is returned, so this
                     ' read-only endpoint never sends them to the caller.
                     Loc.APIKeys = Nothing

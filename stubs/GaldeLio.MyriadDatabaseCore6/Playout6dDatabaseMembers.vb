@@ -83,7 +83,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The station's log shared by the programs of this machine (made on first request).</summary>
         Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Return _SharedLogs.GetOrAdd(stationId, Function(id) New MyriadLog With {.StationId = id, .MyriadDatabase = Me})
+            Return _SharedLogs.GetOrAdd(stationId, Function(id) New MyriadLog With {.StationId = id, .MyriadDatabase = Me, .StationSettings = GetStationSettings(id, True)})
         End Function
 
         Public Function SendStationStatisticsAsync(stationId As Integer, properties As Dictionary(Of String, String), silentMode As Boolean) As Task

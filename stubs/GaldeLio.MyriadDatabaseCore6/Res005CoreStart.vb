@@ -234,7 +234,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
         Public Shared Property DirectoryDatabase As DirectoryDatabase
     End Class
 
-    ''' <summary>The users the open API has validated by their security tokens (none here: requests sign in by API key). A module: part 005 calls its members unqualified through the namespace.</summary>
+    ''' <summary>The users the open API has validated: by their security tokens (none here), or the system account for a request signed in by its API key. A module: part 005 calls its members unqualified through the namespace.</summary>
     Partial Public Module AuthorizedOpenApiConnections
 
         Public Class ValidatedUserInfo
@@ -246,6 +246,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
         Public Function GetValidatedUserInfo(principal As ClaimsPrincipal) As ValidatedUserInfo
             Dim name = principal?.Identity?.Name
             If String.IsNullOrEmpty(name) Then Return Nothing
+            ' A request signed in by its API key is the system's own caller: the system account.
+            If principal.Identity.AuthenticationType = AuthorizeByApiKeyAttribute.ApiKeyHeaderName Then
+                Return New ValidatedUserInfo With {.User = New Contact With {.LoginName = name, .IsSystemAccount = True}}
+            End If
             Dim info As ValidatedUserInfo = Nothing
             Return If(_Cache.TryGetValue(name, info), info, Nothing)
         End Function

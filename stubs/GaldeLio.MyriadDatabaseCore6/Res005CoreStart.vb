@@ -248,7 +248,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
             If String.IsNullOrEmpty(name) Then Return Nothing
             ' A request signed in by its API key is the system's own caller: the system account.
             If principal.Identity.AuthenticationType = AuthorizeByApiKeyAttribute.ApiKeyHeaderName Then
-                Return New ValidatedUserInfo With {.User = New Contact With {.LoginName = name, .IsSystemAccount = True}}
+                Return New ValidatedUserInfo With {.User = New MyriadUser With {.LoginName = name, .IsSystemAccount = True}}
             End If
             Dim info As ValidatedUserInfo = Nothing
             Return If(_Cache.TryGetValue(name, info), info, Nothing)

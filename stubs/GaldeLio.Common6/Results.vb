@@ -70,8 +70,8 @@ Namespace GaldeLio.Common6
         Public Sub New()
         End Sub
 
-        Public Sub New(result As T)
-            Me.Result = result
+        Public Sub New(value As T)
+            Me.Result = value
             Success = True
         End Sub
 

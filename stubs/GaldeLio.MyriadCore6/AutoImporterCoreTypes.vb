@@ -23,6 +23,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             GaldeLioMyriadRemote6
             MyriadRes
             MyriadOnAir
+            MyriadOCPServer
         End Enum
 
     End Class

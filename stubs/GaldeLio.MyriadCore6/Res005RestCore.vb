@@ -23,3 +23,14 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadCore6.Connections
+
+    Partial Public Class SharedFn
+        ''' <summary>An OCP program's Web API: http(s)://host:9180/BrMyriadOcp/v6/api/ (the port given, else 9180), where part 003 serves it.</summary>
+        Public Shared Function GetOCPOpenApiEndpoint(uri As String, Optional port As Integer? = Nothing, Optional secure As Boolean = False) As String
+            Return $"{If(secure, "https", "http")}://{uri}:{If(port, 9180)}/{OcpServiceBasePathv6}/api/"
+        End Function
+    End Class
+
+End Namespace

@@ -155,7 +155,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property LoginDisableMFA As Boolean
         Public Property LoginCanChangePassword As Boolean = True
         Public Property UseADAccountName As Boolean
-        Public Property Email1 As String = ""
         Public Property AuthenticatedViaMethods As Integer
     End Class
 

@@ -3,8 +3,8 @@
 ' written (one file a day in a folder the station's settings name) and the line an advert takes there,
 ' played adverts as a traffic system reads them, the replication dates the database and station
 ' settings carry (none replicated here: they stay unset), queue messages to a station's programs (kept,
-' as the service-bus client keeps its topic messages), the enabler-code cache, housekeeping and the
-' database file statistics report (no SQL Server: no files to report).
+' as the service-bus client keeps its topic messages), the enabler-code cache and the OCP location a
+' station is registered with.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.ServiceMessaging
@@ -66,11 +66,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Sub ClearStationEnablerCodeCache()
         End Sub
 
-        ''' <summary>Housekeeping of the database: what is kept here is in memory and needs none.</summary>
-        Public Function CheckAndRunHousekeepingAsync(force As Boolean, progress As Object) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(True))
-        End Function
-
     End Class
 
 End Namespace
@@ -81,20 +76,6 @@ Namespace GaldeLio.MyriadDatabaseCore6.PlayHistory
         ''' <summary>The played item as a traffic system reads an advert's play.</summary>
         Public Function ToAdvertLogItem() As MyriadMediaEngineCore6.Adverts.AdvertLogItem
             Return New MyriadMediaEngineCore6.Adverts.AdvertLogItem With {.DateTimeUtc = PlayedDateTimeUtc, .MediaId = MediaId, .AdvertTitle = Title}
-        End Function
-    End Class
-
-End Namespace
-
-Namespace GaldeLio.MyriadDatabaseCore6.Reports.Database
-
-    ''' <summary>The sizes of the database's files: there is no SQL Server here, so the report has no lines.</summary>
-    Public Class DatabaseFileStatsReport
-        Public Property SilentMode As Boolean
-        Public Property StationDatabase As MyriadDatabase
-
-        Public Function CreateReportWorkAsync(items As List(Of ReportItem), progress As Object, cancellation As Object) As Task
-            Return Task.CompletedTask
         End Function
     End Class
 
@@ -115,5 +96,41 @@ Namespace GaldeLio.MyriadDatabaseCore6.AzureMethods
         End Function
 
     End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.OCP
+
+    Partial Public Class OcpStorage
+
+        Private ReadOnly _OcpLocations As New Concurrent.ConcurrentDictionary(Of Integer, Integer)
+
+        ''' <summary>The OCP location a station is registered with (location 0: none).</summary>
+        Public Function ReadOCPLocationAsync(stationId As Integer) As Task(Of ObjectResult(Of OCPStationLocation))
+            Dim locationId As Integer
+            _OcpLocations.TryGetValue(stationId, locationId)
+            Return Task.FromResult(New ObjectResult(Of OCPStationLocation)(New OCPStationLocation With {.StationId = stationId, .OCPLocationId = locationId}))
+        End Function
+
+    End Class
+
+    ''' <summary>The OCP program's location that a station's now-playing outputs run at.</summary>
+    Public Class OCPStationLocation
+        Public Property StationId As Integer
+        Public Property OCPLocationId As Integer
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Connections
+
+    Partial Public Module AuthorizedOpenApiConnections
+        ''' <summary>Forgets the user validated by the token (a deleted or revoked token).</summary>
+        Public Sub RemoveValidatedUserInfo(token As String)
+            If token Is Nothing Then Exit Sub
+            Dim removed As ValidatedUserInfo = Nothing
+            _Cache.TryRemove(token, removed)
+        End Sub
+    End Module
 
 End Namespace

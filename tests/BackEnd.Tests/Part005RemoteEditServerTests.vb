@@ -94,6 +94,16 @@ Public Class Part005RemoteEditServerTests
         Assert.Equal("presenter", _Host.SessionUser("session-1"))
     End Sub
 
+    <Fact>
+    Public Sub SecurityCreateAdministratorAccountMakesAnAccountThatSignsInAndRefusesTheNameTwice()
+        Dim made = _Host.Post("Security/CreateAdministratorAccount?loginName=breakfast&newPassword=early%20start", "")
+        Dim again = _Host.Post("Security/CreateAdministratorAccount?loginName=breakfast&newPassword=other", "")
+
+        Assert.True(JObject.Parse(made.Substring(4)).Value(Of Boolean)("Result"), made)
+        Assert.Equal("", _Host.SignInCheck("breakfast", "early start"))
+        Assert.Equal("That user already exists error", JObject.Parse(again.Substring(4)).Value(Of String)("FailMessage"))
+    End Sub
+
 End Class
 
 ''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>
@@ -151,9 +161,27 @@ Public Class Part005Host
         End Try
     End Function
 
+    ''' <summary>The directory's sign-in check, as the hub's login makes it: "" when it passes, else why not.</summary>
+    Public Function SignInCheck(userName As String, password As String) As String
+        Try
+            Call New GaldeLio.Directory6.UserValidator().ValidateWithConnectionType(userName, password, False, "", False, Nothing, "")
+            Return ""
+        Catch ex As System.Security.SecurityException
+            Return ex.Message
+        End Try
+    End Function
+
+    ''' <summary>The answer to a POST of the JSON body as "status body".</summary>
+    Public Function Post(pathAndQuery As String, json As String) As String
+        Return Send(New HttpRequestMessage(HttpMethod.Post, "http://localhost:6947/api/" & pathAndQuery) With {.Content = New StringContent(json, Text.Encoding.UTF8, "application/json")})
+    End Function
+
     ''' <summary>The answer as "status body".</summary>
     Public Function Send(pathAndQuery As String) As String
-        Dim request As New HttpRequestMessage(HttpMethod.Get, "http://localhost:6947/api/" & pathAndQuery)
+        Return Send(New HttpRequestMessage(HttpMethod.Get, "http://localhost:6947/api/" & pathAndQuery))
+    End Function
+
+    Private Function Send(request As HttpRequestMessage) As String
         request.Properties("MS_IsLocal") = New Lazy(Of Boolean)(Function() True)
         Dim response = _Api.SendAsync(request, CancellationToken.None).Result
         Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"

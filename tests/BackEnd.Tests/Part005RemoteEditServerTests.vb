@@ -104,6 +104,34 @@ Public Class Part005RemoteEditServerTests
         Assert.Equal("That user already exists error", JObject.Parse(again.Substring(4)).Value(Of String)("FailMessage"))
     End Sub
 
+    <Fact>
+    Public Sub DatabaseReadLocationsListsTheLocationsRegisteredWithTheEnginesDatabase()
+        _Host.OpenDatabase("Part005Locations")
+        _Host.RegisterLocation("STUDIO-PC")
+
+        Dim answer = _Host.Send("Database/ReadLocations")
+
+        Assert.StartsWith("200 ", answer)
+        Dim location = JArray.Parse(answer.Substring(4)).Single
+        Assert.Equal("STUDIO-PC", location.Value(Of String)("NetworkName"))
+    End Sub
+
+    <Fact>
+    Public Sub TrafficWriteAdvertLogsWritesABreakToTheStationsAdvertLogFileOfItsLocalDay()
+        Dim folder = Path.Combine(Path.GetTempPath(), "Part005Adverts-" & Guid.NewGuid.ToString("N"))
+        _Host.OpenDatabase("Part005Adverts")
+        _Host.SetAdvertLogsFolder(3, folder)
+        Dim breakUtc = New Date(2026, 3, 2, 10, 0, 0, DateTimeKind.Local).ToUniversalTime
+
+        Dim answer = _Host.Post("Traffic/WriteAdvertLogs?stationId=3",
+            "[{""DateTimeUtc"":""" & breakUtc.ToString("o") & """,""MediaId"":401,""AdvertTitle"":""Garden centre"",""SchedulerReference"":""SP-9"",""Duration"":""00:00:30""}]")
+
+        Assert.StartsWith("200 ", answer)
+        Assert.True(JObject.Parse(answer.Substring(4)).Value(Of Boolean)("Result"))
+        Dim line = File.ReadAllLines(Path.Combine(folder, "20260302.log")).First
+        Assert.Equal({"2026-03-02 10:00:00", "", "401", "Garden centre", "SP-9", "30", ""}, line.Split(CChar(vbTab)))
+    End Sub
+
 End Class
 
 ''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>
@@ -160,6 +188,21 @@ Public Class Part005Host
             Return "True "
         End Try
     End Function
+
+    ''' <summary>The engine's own database opened, as the engine's start opens it.</summary>
+    Public Sub OpenDatabase(name As String)
+        Dim db As New GaldeLio.MyriadDatabaseCore6.MyriadDatabase(Nothing, New GaldeLio.MyriadDatabaseCore6.SharedSettings.FileLocationsClass, _App.DirectoryDatabase)
+        db.OpenDatabaseAsync(name, "", New GaldeLio.MyriadDatabaseCore6.OpenDatabaseParams(True, True)).Wait()
+        RemoteEditEngine.Current.InternalMyriadDatabase = db
+    End Sub
+
+    Public Sub RegisterLocation(machineName As String)
+        RemoteEditEngine.Current.InternalMyriadDatabase.RegisterLocationAsync(New GaldeLio.MyriadDatabaseCore6.RegisterLocationParams(machineName, GaldeLio.MyriadDatabaseCore6.LocationInfo.SoftwareTypeEnum.Playout, "6.0", "", "Profile1")).Wait()
+    End Sub
+
+    Public Sub SetAdvertLogsFolder(stationId As Integer, folder As String)
+        RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).AdvertLogs.Folder = folder
+    End Sub
 
     ''' <summary>The directory's sign-in check, as the hub's login makes it: "" when it passes, else why not.</summary>
     Public Function SignInCheck(userName As String, password As String) As String

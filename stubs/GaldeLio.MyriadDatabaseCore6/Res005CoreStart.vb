@@ -770,7 +770,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class PlayLogStorage
         ''' <summary>The played items of the station (0 for all) between the two times (of the item type, when asked), as a client shows them.</summary>
-        Public Function ReadDisplayItemsAsync(params As IPlayLog.ReadDisplayItemsParams, progress As Object, Optional silentMode As Boolean = True) As Task(Of List(Of PlayHistory.PlayLogItemViewModel))
+        Public Function ReadDisplayItemsAsync(params As IPlayLog.ReadDisplayItemsParams, Optional progress As Object = Nothing, Optional silentMode As Boolean = True) As Task(Of List(Of PlayHistory.PlayLogItemViewModel))
             Dim played = Items.Where(Function(i) params Is Nothing OrElse ((params.StationId = 0 OrElse i.StationId = params.StationId) AndAlso i.StartDateTimeUtc >= params.StartDateTimeUtc AndAlso i.StartDateTimeUtc <= params.EndDateTimeUtc AndAlso
                                                                            (Not params.UseItemType OrElse CInt(If(i.MediaItem?.ItemType, 0)) = params.ItemType))) _
                              .OrderBy(Function(i) i.StartDateTimeUtc) _

@@ -4,7 +4,7 @@
 ' played adverts as a traffic system reads them, the replication dates the database and station
 ' settings carry (none replicated here: they stay unset), queue messages to a station's programs (kept,
 ' as the service-bus client keeps its topic messages), the enabler-code cache and the OCP location a
-' station is registered with.
+' station is registered with, and the copyright report made from a station's plays.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.ServiceMessaging
@@ -65,6 +65,39 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The enabler codes are read afresh each time here: there is no cache to clear.</summary>
         Public Sub ClearStationEnablerCodeCache()
         End Sub
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.PlayHistory
+
+    Partial Public Class CopyrightReportResultItem
+        ''' <summary>The plays the line counts.</summary>
+        Public Property PlayLog As List(Of PlayLogItemViewModel)
+    End Class
+
+    ''' <summary>The copyright report made from a station's plays: one line per media item played, with its play count and plays.</summary>
+    Public NotInheritable Class PlayHistoryShared
+
+        Public Class RunCopyrightParams
+            Public Property MyriadDatabase As MyriadDatabase
+            Public Property StationId As Integer
+            Public Property Format As CopyrightReportFormat
+            Public Property PlayLogs As List(Of PlayLogItemViewModel)
+        End Class
+
+        Public Shared Function RunCopyrightReportAsync(params As RunCopyrightParams) As Task(Of ObjectResult(Of List(Of CopyrightReportResultItem)))
+            If params?.PlayLogs Is Nothing Then Return Task.FromResult(Of ObjectResult(Of List(Of CopyrightReportResultItem)))(Nothing)
+            Dim lines = params.PlayLogs.GroupBy(Function(p) p.MediaId).
+                Select(Function(g) New CopyrightReportResultItem With {.MediaId = g.Key, .Title = g.First().Title, .Artist = g.First().Artist, .PlayCount = g.Count(), .PlayLog = g.ToList()}).ToList()
+            Return Task.FromResult(New ObjectResult(Of List(Of CopyrightReportResultItem))(lines))
+        End Function
+
+        ''' <summary>The report formats the database holds: none are stored here.</summary>
+        Public Shared Function ReadAvailableCopyrightReportFormats(database As MyriadDatabase) As List(Of CopyrightReportFormat)
+            Return New List(Of CopyrightReportFormat)
+        End Function
 
     End Class
 

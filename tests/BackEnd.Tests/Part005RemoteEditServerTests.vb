@@ -105,6 +105,18 @@ Public Class Part005RemoteEditServerTests
     End Sub
 
     <Fact>
+    Public Sub TheCopyrightReportCountsEachMediaItemsPlaysOnTheStation()
+        _Host.OpenDatabase("Part005Copyright")
+        Assert.Equal("True ", _Host.Login("session-2", "presenter", "on air"))
+        _Host.GiveTheSessionStation1WithMediaEditing("session-2")
+        _Host.AddPlay(1, 7, "Morning song", New Date(2026, 3, 2, 8, 0, 0, DateTimeKind.Utc))
+        _Host.AddPlay(1, 7, "Morning song", New Date(2026, 3, 2, 9, 0, 0, DateTimeKind.Utc))
+        _Host.AddPlay(2, 7, "Morning song", New Date(2026, 3, 2, 9, 30, 0, DateTimeKind.Utc))
+
+        Assert.Equal("7 Morning song 2", _Host.CopyrightReport("session-2", 1, New Date(2026, 3, 2, 0, 0, 0, DateTimeKind.Utc), New Date(2026, 3, 3, 0, 0, 0, DateTimeKind.Utc)))
+    End Sub
+
+    <Fact>
     Public Sub DatabaseReadLocationsListsTheLocationsRegisteredWithTheEnginesDatabase()
         _Host.OpenDatabase("Part005Locations")
         _Host.RegisterLocation("STUDIO-PC")
@@ -203,6 +215,30 @@ Public Class Part005Host
     Public Sub SetAdvertLogsFolder(stationId As Integer, folder As String)
         RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).AdvertLogs.Folder = folder
     End Sub
+
+    ''' <summary>The session's station and features, as OpenStation hands them on once the enabler check has passed.</summary>
+    Public Sub GiveTheSessionStation1WithMediaEditing(connectionId As String)
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        connection.MyriadDatabase = RemoteEditEngine.Current.InternalMyriadDatabase
+        connection.MyriadDatabase.WriteStationInfo(New GaldeLio.MyriadDatabaseCore6.StationInfo With {.StationId = 1})
+        connection.StationId = 1
+        Dim enabler As New GaldeLio.MyriadDatabaseCore6.Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True}
+        GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(connection, {enabler})
+    End Sub
+
+    Public Sub AddPlay(stationId As Integer, mediaId As Integer, title As String, playedUtc As Date)
+        RemoteEditEngine.Current.InternalMyriadDatabase.PlayLog.AddPlayLogAsync(New GaldeLio.MyriadMediaEngineCore6.PlayLogItem(New GaldeLio.MyriadMediaEngineCore6.MediaItem With {.MediaId = mediaId, .ItemTitle = title}) With {
+            .StationId = stationId, .StartDateTimeUtc = playedUtc}, True).Wait()
+    End Sub
+
+    ''' <summary>The hub's copyright report for the station between the times: "media id, title, play count" a line.</summary>
+    Public Function CopyrightReport(connectionId As String, stationId As Integer, startUtc As Date, endUtc As Date) As String
+        Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
+        Dim result = hub.ReadCopyrightReport(New GaldeLio.MyriadDatabaseCore6.IPlayLog.ReadDisplayItemsParams With {.StationId = stationId, .StartDateTimeUtc = startUtc, .EndDateTimeUtc = endUtc},
+                                             New GaldeLio.MyriadDatabaseCore6.PlayHistory.CopyrightReportFormat).Result
+        If result.Result Is Nothing Then Return result.FailOrExceptionMessage
+        Return String.Join(vbLf, result.Result.Select(Function(l) $"{l.MediaId} {l.Title} {l.PlayCount}"))
+    End Function
 
     ''' <summary>The directory's sign-in check, as the hub's login makes it: "" when it passes, else why not.</summary>
     Public Function SignInCheck(userName As String, password As String) As String

@@ -157,12 +157,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 .MediaId = mediaId,
                 .ItemTitle = If(params?.Settings?.ForceItemTitle, If(params?.Settings?.ForceExternalReference, IO.Path.GetFileNameWithoutExtension(fileName))),
                 .OriginalMediaLocation = fileName}
+            If params?.Settings?.ForceItemType IsNot Nothing Then item.ItemType = CType(params.Settings.ForceItemType.Value, MyriadItemTypes)
             _Items(mediaId) = item
             Return Task.FromResult(New ImportMediaFileResult With {.Success = True, .MediaItem = item})
         End Function
 
         Public Function SearchMediaAsync(params As SearchMediaParams) As Task(Of GaldeLio.MyriadDatabaseCore6.Media.IMedia.SearchMediaResults)
-            Dim items = _Items.Values.Where(Function(i) Not params.SearchItemTitle OrElse String.Equals(i.ItemTitle, params.ItemTitle, StringComparison.OrdinalIgnoreCase)).OrderBy(Function(i) i.MediaId).ToList
+            Dim items = _Items.Values.Where(Function(i) Not params.SearchItemTitle OrElse String.Equals(i.ItemTitle, params.ItemTitle, StringComparison.OrdinalIgnoreCase)).Where(AddressOf params.Matches).OrderBy(Function(i) i.MediaId).ToList
+            If params.LimitNumberOfResults > 0 Then items = items.Take(params.LimitNumberOfResults).ToList
             Dim result As New GaldeLio.MyriadDatabaseCore6.Media.IMedia.SearchMediaResults
             result.Items.AddRange(items)
             Return Task.FromResult(result)

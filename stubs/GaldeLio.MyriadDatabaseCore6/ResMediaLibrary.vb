@@ -104,7 +104,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>Holds the id for an import; False when an item or another reservation holds it.</summary>
-        Public Function ReserveItemAsync(mediaId As Integer, status As MediaItem.ItemStatusFlags, itemTitle As Object, itemType As Object, lengthTimeSpan As Object, stationId As Object, user As Object, silentMode As Boolean) As Task(Of Boolean)
+        Public Function ReserveItemAsync(mediaId As Integer, Optional status As MediaItem.ItemStatusFlags = Nothing, Optional itemTitle As Object = Nothing, Optional itemType As Object = Nothing, Optional lengthTimeSpan As Object = Nothing, Optional stationId As Object = Nothing, Optional user As Object = Nothing, Optional silentMode As Boolean = False) As Task(Of Boolean)
             If _Items.ContainsKey(mediaId) Then Return Task.FromResult(False)
             Return Task.FromResult(_Reserved.TryAdd(mediaId, status))
         End Function
@@ -684,7 +684,7 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>Imports a file (from the staging folder) into a media item: the file is recorded as the item's audio, not converted. Pool tracks ("POOL:id") come from a service that cannot be reached here.</summary>
-    Public Class ImportMediaMyriadTask
+    Partial Public Class ImportMediaMyriadTask
         Inherits MediaMyriadTaskBase
 
         Public Class ImportMediaTaskParams
@@ -714,6 +714,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End If
             Dim result = Await database.Media.ImportMediaFileAsync(p.MediaId, p.Filename, p.ImportParams, True)
             If result.Success AndAlso p.DeleteSourceFileOnSuccess Then IO.File.Delete(p.Filename)
+            If result.Success AndAlso p.DeleteSourceFolderOnSuccess AndAlso IO.Directory.Exists(IO.Path.GetDirectoryName(p.Filename)) Then IO.Directory.Delete(IO.Path.GetDirectoryName(p.Filename), True)
             Return New BooleanResult(result.Success, result.FailureReason)
         End Function
     End Class

@@ -141,7 +141,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>An item attribute of a plain attribute type.</summary>
     Public Class SimpleItemAttribute
         Inherits ItemAttributeBase
-        Public Property AttributeType As AttributeTypeInfo.AttributesTypeEnum
     End Class
 
     Partial Public Class MediaItem

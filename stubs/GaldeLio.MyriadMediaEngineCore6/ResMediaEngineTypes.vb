@@ -46,7 +46,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     ''' <summary>One attribute of an item, for all stations (0) or one, with its scheduling values.</summary>
-    Public Class ItemAttribute
+    Partial Public Class ItemAttribute
         Public Property StationId As Integer
         Public Property AttributeIndex As Integer
         Public Property AttributeLevel As Integer
@@ -61,9 +61,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     ''' <summary>An attribute that is a type and a number (a category, a gender...).</summary>
-    Partial Public Class SimpleItemAttribute
-        Public Property AttributeNumber As Integer
-    End Class
 
     ''' <summary>An item's measured levels, per channel.</summary>
     Partial Public Class LevelsSummaryInfo

@@ -1,0 +1,100 @@
+' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
+' further media library members the remote edit server's media Web API (part 005, MediaController
+' pieces) calls, on the items ResMediaLibrary.vb and NewsMediaClient.vb keep in memory.
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadMediaEngineCore6
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadMedia
+
+        ''' <summary>The item as stored (one copy serves every station here), or a failed result when there is none.</summary>
+        Public Function ReadItemAsync(mediaId As Integer, stationId As Integer, stationAttributesId As Integer, additionalInfo As MediaItemAdditionalInfoEnum, extraInfo As MediaItemExtraInfoEnum, silentMode As Boolean) As Task(Of ObjectResult(Of MediaItem))
+            Return ReadItemAsync(mediaId)
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadMedia
+
+        Partial Public Class ImportMediaFileParams
+
+            Public Sub New()
+            End Sub
+
+            Public Sub New(flags As ImportFlags)
+                Me.Flags = flags
+            End Sub
+
+        End Class
+
+        Partial Public Class ImportSettings
+            ''' <summary>The item type the import gives the item (Nothing keeps the type found).</summary>
+            Public Property ForceItemType As MediaItemTypes?
+        End Class
+
+    End Class
+
+    Partial Public Class ImportMediaMyriadTask
+
+        Partial Public Class ImportMediaTaskParams
+            ''' <summary>Whether the staged file's folder goes too once the import succeeds.</summary>
+            Public Property DeleteSourceFolderOnSuccess As Boolean
+        End Class
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    Partial Public Class MyriadTaskManager
+
+        ''' <summary>The ids of the unfinished import tasks the manager holds for the media item.</summary>
+        Public Function GetExistingMediaTasks(mediaId As Integer) As List(Of Guid)
+            Return ActiveTasks.OfType(Of ImportMediaMyriadTask).
+                Where(Function(t) t.Status <> MyriadTaskBase.TaskStatusEnum.Completed AndAlso t.Status <> MyriadTaskBase.TaskStatusEnum.Failed AndAlso t.Status <> MyriadTaskBase.TaskStatusEnum.Cancelled AndAlso
+                          TryCast(t.Params, ImportMediaMyriadTask.ImportMediaTaskParams)?.MediaId = mediaId).
+                Select(Function(t) t.TaskGuid).ToList
+        End Function
+
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class SearchMediaParams
+        Public Property SearchOtherInfo As Boolean
+        Public Property StationId As Integer
+        Public Property AttributesStationId As Integer
+        Public Property ItemType As MediaItemTypes = MediaItemTypes.All
+        Public Property ForceItemTypes As List(Of MediaItemTypes)
+        Public Property OverrideFirstMediaId As Integer?
+        Public Property OverrideLastMediaId As Integer?
+        Public Property RequiredAttributes As New List(Of ItemAttribute)
+        Public Property BasicSearchText As String = ""
+        Public Property UseSearchYearRange As Boolean
+        Public Property FirstYear As Integer
+        Public Property LastYear As Integer
+        ''' <summary>No date or hour restrictions are stored here, so this changes nothing.</summary>
+        Public Property BypassDateHourRestrictions As Boolean
+        Public Property ExtraInfo As MediaItemExtraInfoEnum
+
+        ''' <summary>Whether the item meets the conditions above (title, artist or description for the text, type, id and year ranges, attributes).</summary>
+        Public Function Matches(item As MediaItem) As Boolean
+            If BasicSearchText > "" AndAlso Not {item.ItemTitle, item.ArtistNames, item.ItemDescription}.Any(Function(t) t IsNot Nothing AndAlso t.IndexOf(BasicSearchText, StringComparison.OrdinalIgnoreCase) >= 0) Then Return False
+            If ForceItemTypes IsNot Nothing AndAlso ForceItemTypes.Count > 0 AndAlso Not ForceItemTypes.Contains(CType(item.ItemType, MediaItemTypes)) Then Return False
+            If OverrideFirstMediaId.HasValue AndAlso item.MediaId < OverrideFirstMediaId.Value Then Return False
+            If OverrideLastMediaId.HasValue AndAlso item.MediaId > OverrideLastMediaId.Value Then Return False
+            If UseSearchYearRange AndAlso Not (item.FirstReleaseYear.HasValue AndAlso item.FirstReleaseYear.Value >= FirstYear AndAlso item.FirstReleaseYear.Value <= LastYear) Then Return False
+            Return RequiredAttributes.All(Function(r) item.ItemAttributes.Any(Function(a) a.StationId = r.StationId AndAlso a.AttributeType = r.AttributeType AndAlso a.AttributeNumber = r.AttributeNumber))
+        End Function
+    End Class
+
+End Namespace

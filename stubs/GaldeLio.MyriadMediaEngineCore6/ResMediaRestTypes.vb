@@ -1,0 +1,21 @@
+' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (not served by any registry): the
+' item attribute's type and number, which the remote edit server's media Web API (part 005,
+' MediaController pieces) builds search conditions from and reads off an item. Plain data.
+Namespace GaldeLio.MyriadMediaEngineCore6
+
+    Partial Public Class ItemAttribute
+        Public Property AttributeType As AttributeTypeInfo.AttributesTypeEnum
+        Public Property AttributeNumber As Integer
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, attributeLevel As Integer, attributeNumber As Integer)
+            Me.StationId = stationId
+            Me.AttributeType = attributeType
+            Me.AttributeLevel = attributeLevel
+            Me.AttributeNumber = attributeNumber
+        End Sub
+    End Class
+
+End Namespace

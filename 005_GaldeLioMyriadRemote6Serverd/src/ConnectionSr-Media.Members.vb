@@ -5,6 +5,11 @@
 ''' </summary>
 Partial Public Class ConnectionSr
 
+    ''' <summary>The hub's debug log, as the pool pieces name it (_DEBUG.EnterMethod, .ReportError, .ExitMethod).</summary>
+    Private Function _Debug() As DebugLogger
+        Return D
+    End Function
+
     Private Sub DebugOutput(mode As DebugMode, message As String)
         ___BRDebug.Append2(mode, message)
     End Sub

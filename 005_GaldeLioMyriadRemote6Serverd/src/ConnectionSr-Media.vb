@@ -111,7 +111,7 @@ Partial Public Class ConnectionSr
         ___BRDebug.EnterMethod(MethodBase.GetCurrentMethod)
         Try
             Dim conn As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId, True)
-            Dim result As Boolean = (New MyriadPublicData(conn.MyriadDatabase)).BackgroundUploadArtistGroups
+            Dim result As Boolean = (New MyriadDatabaseCore6.MyriadPublicData(conn.MyriadDatabase)).BackgroundUploadArtistGroups
             Return New BooleanResult(result)
         Catch ex As Exception
             ___BRDebug.ReportError(message:="couldn't find connection", ex:=ex)

@@ -43,13 +43,6 @@ Namespace GaldeLio.Common6
             Return Math.Max(first, second)
         End Function
 
-        ''' <summary>The file's length in bytes, or 0 when it does not exist.</summary>
-        <Runtime.CompilerServices.Extension>
-        Public Function GetFileLength(fileName As String) As Long
-            Dim info As New IO.FileInfo(fileName)
-            Return If(info.Exists, info.Length, 0L)
-        End Function
-
     End Module
 
     Partial Public Module ___BRGeneral

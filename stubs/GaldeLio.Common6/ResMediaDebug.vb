@@ -65,9 +65,12 @@ Namespace GaldeLio.Common6
         Public ReadOnly Property __BREnterMethod As New MediaDebugInvoker(">")
         Public ReadOnly Property __BRExitMethod As New MediaDebugInvoker("<")
 
-        Public Sub __BRReportError(message As String, ex As Exception)
-            Debug.WriteLine($"ERROR {message}: {ex?.Message}")
-        End Sub
+        ''' <summary>Writes the error line and gives its text.</summary>
+        Public Function __BRReportError(message As String, ex As Exception) As String
+            Dim text = $"ERROR {message}: {ex?.Message}"
+            Debug.WriteLine(text)
+            Return text
+        End Function
 
         Public Sub DEBUGOUT(message As String)
             Debug.WriteLine(message)

@@ -432,6 +432,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             MediaItem = 6
             PersonalSet = PersonalSets
             SharedSet = SharedSets
+            [Global] = SharedSets
         End Enum
     End Class
 

@@ -98,3 +98,94 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Media.MassChange
+
+    Partial Public Class MassChangeMediaParams
+        ''' <summary>The items the change is made to.</summary>
+        Public Property MediaIds As New List(Of Integer)
+        ''' <summary>The station whose attributes the change reads and writes.</summary>
+        Public Property AttributesStationId As Integer
+    End Class
+
+    ''' <summary>Checks made on a mass change before its task is created.</summary>
+    Public NotInheritable Class MassChangeHelper
+
+        ''' <summary>Throws when there are no parameters or no items to change.</summary>
+        Public Shared Sub ValidateParams(params As MassChangeMediaParams, checkMediaIds As Boolean)
+            If params Is Nothing Then Throw New InvalidOperationException("No params supplied")
+            If checkMediaIds AndAlso (params.MediaIds Is Nothing OrElse params.MediaIds.Count = 0) Then Throw New InvalidOperationException("No Media Ids specified")
+        End Sub
+
+        ''' <summary>The parameters carry no notes to check here.</summary>
+        Public Shared Sub ValidateParamsNotes(params As MassChangeMediaParams)
+            If params Is Nothing Then Throw New InvalidOperationException("No params supplied")
+        End Sub
+
+    End Class
+
+    ''' <summary>Makes a mass change to the items in the media library kept in memory: each item must exist; the parameters hold no field values to write, so the items keep theirs.</summary>
+    Public Class MassChangeMyriadTask
+        Inherits MediaMyriadTaskBase
+
+        Public Class MassChangeTaskParams
+            Public Property MassChangeParams As MassChangeMediaParams
+            Public Property StationId As Integer
+        End Class
+
+        Public Property DatabaseName As String = ""
+
+        Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
+            Dim p = TryCast(Params, MassChangeTaskParams)
+            If p?.MassChangeParams Is Nothing Then Return New BooleanResult(False, "No mass change parameters")
+            Dim database As New MyriadDatabase
+            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            Dim missing = p.MassChangeParams.MediaIds.Where(Function(id) database.Media.ReadItem(id, True) Is Nothing).ToList
+            If missing.Count > 0 Then Return New BooleanResult(False, $"Media items not found: {String.Join(", ", missing)}")
+            Return New BooleanResult(True)
+        End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
+    Partial Public Class MyriadMedia
+
+        ''' <summary>Whether any future move is kept for the item.</summary>
+        Public Function ReadMediaItemHasFutureMoves(mediaId As Integer) As BooleanResult
+            SyncLock _FutureMoves
+                Return New BooleanResult(_FutureMoves.Any(Function(m) m.MediaId = mediaId))
+            End SyncLock
+        End Function
+
+    End Class
+
+    ''' <summary>The maker's public data service (artist groups shared between stations); it cannot be reached here, so nothing is uploaded.</summary>
+    Partial Public Class MyriadPublicData
+        Private ReadOnly _Database As MyriadDatabase
+
+        Public Sub New(database As MyriadDatabase)
+            _Database = database
+        End Sub
+
+        ''' <summary>False: the public data service cannot be reached, so no artist group is uploaded.</summary>
+        Public Function BackgroundUploadArtistGroups() As Boolean
+            Return False
+        End Function
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
+
+    Partial Public Class MyriadTaskManager
+
+        ''' <summary>The tasks of the type the manager holds.</summary>
+        Public Function GetAllTasksOfType(Of T As MyriadTaskBase)() As List(Of T)
+            Return ActiveTasks.OfType(Of T).ToList
+        End Function
+
+    End Class
+
+End Namespace

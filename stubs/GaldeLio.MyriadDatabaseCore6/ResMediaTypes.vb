@@ -156,7 +156,7 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6.Media.MassChange
 
     ''' <summary>A change made to many media items at once.</summary>
-    Public Class MassChangeMediaParams
+    Partial Public Class MassChangeMediaParams
     End Class
 
     ''' <summary>What the mass-change view shows for a station.</summary>

@@ -19,3 +19,18 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+
+    Partial Public Class MediaImage
+        ''' <summary>Where the image of the kind is kept: the thumbnails' own files, else the image itself.</summary>
+        Public Function GetLocation(imageType As ImageTypeEnum) As String
+            Select Case imageType
+                Case ImageTypeEnum.SmallThumbnail : If SmallThumbnailLocation > "" Then Return SmallThumbnailLocation
+                Case ImageTypeEnum.LargeThumbnail : If MediumThumbnailLocation > "" Then Return MediumThumbnailLocation
+            End Select
+            Return Location
+        End Function
+    End Class
+
+End Namespace

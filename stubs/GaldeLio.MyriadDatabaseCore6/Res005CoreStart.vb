@@ -94,7 +94,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Class MediaItemsPermissions
             Public Property PersonalMediaRangeStartId As Integer
-            Public Property WriteRanges As New List(Of Object)
+            Public Property WriteRanges As New List(Of MediaItemsWriteRange)
             Public Property CanImportMediaPacks As Boolean
             Public Property CanEditSharedJumps As Boolean
             Public Property CanEditPersonalJumps As Boolean

@@ -161,6 +161,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     End Class
 
+    Partial Public Class MyriadPermissions
+        ''' <summary>Media ids a user may write, both ends included.</summary>
+        Public Class MediaItemsWriteRange
+            Public Property StartMediaId As Integer
+            Public Property EndMediaId As Integer
+        End Class
+    End Class
+
     ''' <summary>The maker's public data service (artist groups shared between stations); it cannot be reached here, so nothing is uploaded.</summary>
     Partial Public Class MyriadPublicData
         Private ReadOnly _Database As MyriadDatabase

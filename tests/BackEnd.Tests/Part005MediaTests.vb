@@ -41,6 +41,15 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub AMassChangeIsRefusedWhenTheUserMayNotWriteEveryItem()
+        _Host.OpenSession("mass-1", canManageImporterGroups:=False)
+
+        Dim refused = _Host.MassChange("mass-1", 5, 500)
+        Assert.StartsWith("refused", refused)
+        Assert.Contains("1 - 100", refused)
+    End Sub
+
+    <Fact>
     Public Sub StartAndStopOfAnImporterGroupReachTheAutoImportersWebApi()
         _Host.OpenSession("groups-1", canManageImporterGroups:=True)
         Dim reference = _Host.WriteImporterGroupAndRegisterTheAutoImporter("groups-1", "Songs", throughHub:=True)
@@ -220,6 +229,13 @@ Public Class Part005MediaHost
         Dim result = Hub(connectionId).SearchMediaAsync(New SearchMediaParams With {.SearchItemTitle = True, .ItemTitle = title}).Result
         If Not result.Success Then Return "failed: " & result.FailOrExceptionMessage
         Return String.Join(",", result.Result.Items.Select(Function(i) i.MediaId))
+    End Function
+
+    ''' <summary>A mass change of the items by task, the user allowed to write ids 1-100: "started" or "refused: why" (starting a task needs the engine's WPF dispatcher, which Mono lacks).</summary>
+    Public Function MassChange(connectionId As String, ParamArray mediaIds() As Integer) As String
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.MediaItems.WriteRanges = New List(Of MyriadPermissions.MediaItemsWriteRange) From {New MyriadPermissions.MediaItemsWriteRange With {.StartMediaId = 1, .EndMediaId = 100}}
+        Dim result = Hub(connectionId).MassChangeMediaByTask(1, New Media.MassChange.MassChangeMediaParams With {.MediaIds = mediaIds.ToList}, 0).Result
+        Return If(result.Success, "started", "refused: " & result.FailOrExceptionMessage)
     End Function
 
     Public Function ReadMediaItems(connectionId As String, mediaId As Integer) As String

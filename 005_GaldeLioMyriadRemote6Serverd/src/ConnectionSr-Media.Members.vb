@@ -1,5 +1,5 @@
 ''' <summary>
-''' A hub member that the AI voice-track pieces call but that no piece declares: a debug line at a
+''' Hub members that media pieces call but that no piece declares -- among them: a debug line at a
 ''' debug mode without the method's name, beside the station pieces' DebugOutput overloads (a hub
 ''' member of the name hides the shared debug module's).
 ''' </summary>
@@ -8,6 +8,11 @@ Partial Public Class ConnectionSr
     ''' <summary>The hub's debug log, as the pool pieces name it (_DEBUG.EnterMethod, .ReportError, .ExitMethod).</summary>
     Private Function _Debug() As DebugLogger
         Return D
+    End Function
+
+    ''' <summary>Runs a task the hub has prepared and handed to the task manager (Media.20 starts it so, unawaited).</summary>
+    Friend Shared Function DoConnectionTaskAsync(task As MyriadDatabaseCore6.MediaMyriadTaskBase) As Task(Of BooleanResult)
+        Return Threading.Tasks.Task.FromResult(task.StartTask())
     End Function
 
     Private Sub DebugOutput(mode As DebugMode, message As String)

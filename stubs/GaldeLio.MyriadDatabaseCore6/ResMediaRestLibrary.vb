@@ -169,6 +169,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Class
     End Class
 
+    Partial Public Class PublishItemToMixcloudMyriadTask
+        ''' <summary>Fails: Mixcloud cannot be reached from here.</summary>
+        Protected Overrides Function RunAsync() As Task(Of BooleanResult)
+            Return Task.FromResult(New BooleanResult(False, "Mixcloud cannot be reached from here."))
+        End Function
+    End Class
+
     ''' <summary>The maker's public data service (artist groups shared between stations); it cannot be reached here, so nothing is uploaded.</summary>
     Partial Public Class MyriadPublicData
         Private ReadOnly _Database As MyriadDatabase
@@ -180,6 +187,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>False: the public data service cannot be reached, so no artist group is uploaded.</summary>
         Public Function BackgroundUploadArtistGroups() As Boolean
             Return False
+        End Function
+
+        ''' <summary>Fails: the public data service that holds the AI system prompts cannot be reached.</summary>
+        Public Function ReadAvailableAiSystemPromptsAsync(cultureCode As String) As Task(Of ObjectResult(Of List(Of MPDSystemPrompt)))
+            Return Task.FromResult(New ObjectResult(Of List(Of MPDSystemPrompt))(Nothing, "The public data service cannot be reached from here."))
         End Function
     End Class
 

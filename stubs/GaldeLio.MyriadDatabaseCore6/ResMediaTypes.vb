@@ -83,7 +83,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>A task that publishes a log item's recording to Mixcloud.</summary>
     Partial Public Class PublishItemToMixcloudMyriadTask
-        Inherits MyriadTasks.MyriadTaskBase
+        Inherits MediaMyriadTaskBase
 
         Public Class PublishItemToMixcloudTaskParams
             Public Property MediaId As Integer

@@ -146,6 +146,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
         Function RequestIlmTrackInfo(ilmId As IlmClient.IlmTrackIdentifier) As Task(Of ObjectResult(Of IlmClient.AssetsResultDto))
         Function ReplaceMediaItemAudioFromStaging(mediaId As Integer, filename As String) As Task(Of ObjectResult(Of MediaItem))
         Function ReplaceMediaItemAudioFromStagingByTask(mediaId As Integer, filename As String, callbackId As Integer) As Task(Of GuidResult)
+        Function ReadOrInsertItemTitle(itemTitle As String) As Task(Of IntegerResult)
+        Function ReadAllItemTitles(isInUse As MyriadMedia.MediaFieldInUseEnum) As Task(Of ObjectResult(Of List(Of MyriadMediaEngineCore6.ItemTitleInfo)))
+        Function ReadIsItemTitleInUse(itemTitleId As Integer) As Task(Of BooleanResult)
     End Interface
 
 End Namespace
@@ -180,6 +183,14 @@ Namespace GaldeLio.MyriadRemote6.Core
     Partial Public Interface IIlmSr
         Function RequestIlmTrackSearch(query As String, params As SearchCommercialParameters) As Task(Of ObjectResult(Of List(Of AssetsResultDto)))
         Function ImportIlmTrackByTask(ilmId As IlmTrackIdentifier, mediaId As Integer, params As ImportMediaFileParams, callbackId As Integer) As Task(Of GuidResult)
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IVoiceTracksSr
+        Function ReadAvailableAiSystemPromptsFromMpd(cultureCode As String ) As Task(Of ObjectResult(Of List(Of MPDSystemPrompt)))
     End Interface
 
 End Namespace

@@ -100,11 +100,6 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of StringResult)(Function(m) New StringResult(False, m), "GetProfileName").GetAwaiter().GetResult()
     End Function
 
-    ' ConnectionSr-PlayoutRemote.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerGetSettings() As ObjectResult(Of IPlayoutManager.Settings) Implements IPlayoutManager.GetSettings
-        Return InvokePlayoutAsync(Of ObjectResult(Of IPlayoutManager.Settings))(Function(m) New ObjectResult(Of IPlayoutManager.Settings)(Nothing, m), "GetSettings").GetAwaiter().GetResult()
-    End Function
-
     ' ConnectionSr-PlayoutRemote.3.vb implements this member too: its copy replaces this one when the piece joins.
     Private Function PlayoutManagerIsAuthenticated() As Boolean Implements IPlayoutManager.IsAuthenticated
         Return InvokePlayoutAsync(Of Boolean)(Function(m) False, "IsAuthenticated").GetAwaiter().GetResult()

@@ -105,6 +105,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
             SmartInfo = (Await InvokeAsync(Of ObjectResult(Of SmartInfoItem))("SmartInfoGetCurrentItem"))?.Result
             SmartInfoWeatherReport = (Await InvokeAsync(Of ObjectResult(Of Weather.WeatherReport))("SmartInfoGetCurrentWeather"))?.Result
             SmartInfoTrafficReport = (Await InvokeAsync(Of ObjectResult(Of Traffic.TrafficReport))("SmartInfoGetCurrentTraffic"))?.Result
+            Await ReadRemoteSettingsAsync()
         End Function
 
         ''' <summary>Invokes a hub member by name; Nothing when not connected or when the playout answers an error.</summary>

@@ -100,11 +100,6 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of StringResult)(Function(m) New StringResult(False, m), "GetProfileName").GetAwaiter().GetResult()
     End Function
 
-    ' ConnectionSr-PlayoutRemote.3.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerIsAuthenticated() As Boolean Implements IPlayoutManager.IsAuthenticated
-        Return InvokePlayoutAsync(Of Boolean)(Function(m) False, "IsAuthenticated").GetAwaiter().GetResult()
-    End Function
-
     Private Function PlayoutManagerLogDeleteLogItem(reference As Integer, softDelete As Boolean, deleteVoiceLink As Boolean) As Task(Of BooleanResult) Implements IPlayoutManager.LogDeleteLogItem
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "LogDeleteLogItem", reference, softDelete, deleteVoiceLink)
     End Function

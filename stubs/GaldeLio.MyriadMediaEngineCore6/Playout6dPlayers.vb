@@ -6,13 +6,15 @@ Imports GaldeLio.MyriadCore6
 
 Namespace GaldeLio.MyriadMediaEngineCore6
 
-    ''' <summary>Why a player's volume changes.</summary>
-    Public Enum VolumeChangeReasonEnum
-        None = 0
-        FadeOut = 1
-        FadeIn = 2
-        Duck = 3
-    End Enum
+    Partial Public Class MediaPlayerState
+        ''' <summary>Why a player's volume changes.</summary>
+        Public Enum VolumeChangeReasonEnum
+            None = 0
+            FadeOut = 1
+            FadeIn = 2
+            Duck = 3
+        End Enum
+    End Class
 
     Partial Public Class MediaPlayers
 
@@ -40,14 +42,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property IsDucked As Boolean
 
         ''' <summary>Fades a playing item out and closes the player; False when nothing plays.</summary>
-        Public Async Function FadeAsync(position As TimeSpan, duration As TimeSpan, targetVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+        Public Async Function FadeAsync(position As TimeSpan, duration As TimeSpan, targetVolume As Single, reason As MediaPlayerState.VolumeChangeReasonEnum) As Task(Of Boolean)
             If Not State.IsPlaying Then Return False
             CurrentVolume = 0
             Return Await CloseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
         End Function
 
         ''' <summary>Fades a playing item to the volume; False when nothing plays.</summary>
-        Public Function FadeToAsync(position As TimeSpan, duration As TimeSpan, volumePercent As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+        Public Function FadeToAsync(position As TimeSpan, duration As TimeSpan, volumePercent As Single, reason As MediaPlayerState.VolumeChangeReasonEnum) As Task(Of Boolean)
             If Not State.IsPlaying Then Return Task.FromResult(False)
             CurrentVolume = volumePercent
             Return Task.FromResult(True)

@@ -206,6 +206,7 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IVoiceTracksSr
+        Function ReadMultiStationVtEnabledSplitStations(externalReference As String) As Task(Of ObjectResult(Of List(Of StationInfo)))
         Function AutoPlaceAiVoiceLink(stationId As Integer, logItem As LogItem, item As AiVoiceLinkItem, relatedItems As List(Of LogItem)) As Task(Of Core.IVoiceTracksSr.AutoPlaceAiVoiceLinkResult)
     End Interface
 

@@ -201,28 +201,8 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of ObjectResult(Of List(Of AdvertBreaks.AdvertBreak)))(Function(m) New ObjectResult(Of List(Of AdvertBreaks.AdvertBreak))(Nothing, m), "ReadCurrentSplitPlayerBreaks")
     End Function
 
-    ' ConnectionSr-PlayoutRemote.27.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerReadSplitBreakLengths(breakDates As List(Of Date)) As Task(Of IPlayoutManager.ReadSplitBreakLengthsResult) Implements IPlayoutManager.ReadSplitBreakLengths
-        Return InvokePlayoutAsync(Of IPlayoutManager.ReadSplitBreakLengthsResult)(Function(m) New IPlayoutManager.ReadSplitBreakLengthsResult(m), "ReadSplitBreakLengths", breakDates)
-    End Function
-
     Private Function PlayoutManagerReadSplitGroupInformation() As Task(Of IPlayoutManager.ReadSplitGroupInformationResult) Implements IPlayoutManager.ReadSplitGroupInformation
         Return InvokePlayoutAsync(Of IPlayoutManager.ReadSplitGroupInformationResult)(Function(m) New IPlayoutManager.ReadSplitGroupInformationResult(m), "ReadSplitGroupInformation")
-    End Function
-
-    ' ConnectionSr-PlayoutRemote.27.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerSendSocialMessage(reference As String, message As String, source As GaldeLio.MyriadPlayoutCore6.Connections.Ocp.SendSocialMessageSourceEnum) As Task(Of BooleanResult) Implements IPlayoutManager.SendSocialMessage
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SendSocialMessage", reference, message, source)
-    End Function
-
-    ' ConnectionSr-PlayoutRemote.27.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerSetCurrentAndNextLogItems(currentItems As List(Of LogItem), awaitCompletion As Boolean) As Task(Of BooleanResult) Implements IPlayoutManager.SetCurrentAndNextLogItems
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SetCurrentAndNextLogItems", currentItems, awaitCompletion)
-    End Function
-
-    ' ConnectionSr-PlayoutRemote.27.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerSetCurrentShowInformation(info As ShowInformation) As Task(Of BooleanResult) Implements IPlayoutManager.SetCurrentShowInformation
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SetCurrentShowInformation", info)
     End Function
 
     Private Function PlayoutManagerSmartInfoGetCurrentCustomReport(tabNumber As Integer) As ObjectResult(Of Custom.CustomTabReport) Implements IPlayoutManager.SmartInfoGetCurrentCustomReport

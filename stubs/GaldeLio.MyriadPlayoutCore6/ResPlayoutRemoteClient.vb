@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): what part
 ' 005's remote playout pieces (ConnectionSr's PlayoutRemote pieces) read from the playout manager client
 ' beyond the station: the playout's settings and its first custom smart-info report, read from the
-' playout (part 001's hub) when the client connects; and the split group answer made from an exception.
+' playout (part 001's hub) when the client connects; and the split group and split break answers made from an exception.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
 
@@ -23,6 +23,12 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
     Partial Public Interface IPlayoutManager
 
         Partial Class ReadSplitGroupInformationResult
+            Public Sub New(ex As Exception)
+                MyBase.New(False, ex?.Message)
+            End Sub
+        End Class
+
+        Partial Class ReadSplitBreakLengthsResult
             Public Sub New(ex As Exception)
                 MyBase.New(False, ex?.Message)
             End Sub

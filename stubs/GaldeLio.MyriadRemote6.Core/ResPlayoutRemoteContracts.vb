@@ -154,6 +154,7 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IConnectionSr
+        Function SplitPlayerStartEvents() As Task(Of BooleanResult)
         Function ReadOnAirControllerInformation() As ObjectResult(Of OnAirControllerInformation)
         Function LogReadDisplayItemsForHours(startSequenceBase As Integer, endSequenceBase As Integer, populateMissingSequences As Boolean) As Task(Of ObjectResult(Of LogItems))
         Function LogSetItemChainType(itemSequence As LogItemSequence, newChainType As LogItemChainTypeEnum) As Task(Of BooleanResult)

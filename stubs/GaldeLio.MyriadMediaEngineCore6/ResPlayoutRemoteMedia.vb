@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (not served by any registry): what part
 ' 005's remote playout pieces (ConnectionSr's PlayoutRemote pieces) pass to a playout's players and read
-' back: how an item is loaded, which part of it plays, a player's state in summary, and the players'
+' back: how an item is loaded, which part of it plays, a list of items, the list players' hub contract,
+' a player's state in summary, and the players'
 ' actions sent to the playout's hub by the hub member's name (answering what the playout answers).
 Imports GaldeLio.Common6
 Imports GaldeLio.SmoothStream6
@@ -25,6 +26,19 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Custom = 3
         End Enum
     End Class
+
+    ''' <summary>Items a list player plays one after another.</summary>
+    Public Class MediaList
+        Public Property Items As New List(Of MediaItem)
+    End Class
+
+    ''' <summary>What a remote client asks of a media engine's list players through a hub.</summary>
+    Public Interface IRemoteMediaPlayerSr
+        Function CueListAsync(playerReference As Integer, mediaList As MediaList, params As MediaPlayerBase.ItemParams) As Task(Of BooleanResult)
+        Function ListClearItemsAsync(playerReference As Integer) As Task(Of BooleanResult)
+        Function PlayNextListItemAsync(playerReference As Integer, fadeOutPreviousDuration As TimeSpan) As Task(Of BooleanResult)
+        Function SeekItemAsync(playerReference As Integer, newMediaItem As MediaItem, newPosition As TimeSpan, params As MediaPlayerBase.ItemParams) As Task(Of BooleanResult)
+    End Interface
 
     ''' <summary>A player's state in summary, as a remote client lists it.</summary>
     Public Class MediaPlayerSummaryState
@@ -87,6 +101,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
 
         Public Async Function GetVolumeChangesAsync() As Task(Of List(Of VolumeChange))
             Return (Await InvokeAsync(Of ObjectResult(Of List(Of VolumeChange)))("GetVolumeChangesAsync"))?.Result
+        End Function
+
+        Public Function CueListAsync(list As MediaList, params As MediaPlayerBase.ItemParams) As Task(Of Boolean)
+            Return SendAsync("CueListAsync", list, params)
+        End Function
+
+        Public Function SeekItemAsync(item As MediaItem, position As TimeSpan, params As MediaPlayerBase.ItemParams) As Task(Of Boolean)
+            Return SendAsync("SeekItemAsync", item, position, params)
         End Function
 
         Public Function AddPositionNotificationAsync(position As AudioPlayer.PositionNotification) As Task(Of Boolean)

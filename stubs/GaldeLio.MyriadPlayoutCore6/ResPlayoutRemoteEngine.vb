@@ -3,7 +3,7 @@
 ' 005's remote playout pieces make them through IPlayoutManager), and the hub base's answers from the
 ' caller's engine and players (part 001's hub PlayoutManager inherits them). No audio device is here: a
 ' player keeps its volume, ducking and preview mode and plays, pauses, cues again and fades as the engine
-' stand-in does; loading an item, seeking and position notices need the audio engine and answer so; a
+' stand-in does; loading an item or a list, seeking and position notices need the audio engine and answer so; a
 ' missing engine or player answers that it is missing.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
@@ -12,6 +12,7 @@ Imports GaldeLio.MyriadMediaEngineCore6
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 
     Partial Public Interface IEngineManager
+        Inherits IRemoteMediaPlayerSr
         Function CueItemAsync(playerReference As Integer, newMediaItem As MediaItem, params As MediaPlayerBase.ItemParams) As Task(Of BooleanResult)
         Function ReCueAsync(playerReference As Integer, actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Task(Of BooleanResult)
         Function PlayItemAsync(playerReference As Integer, newMediaItem As MediaItem, params As MediaPlayerBase.ItemParams) As Task(Of BooleanResult)
@@ -60,6 +61,22 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
             If player Is Nothing Then Return New BooleanResult(False, NoPlayerText(playerReference))
             If Await action(player) Then Return New BooleanResult(True)
             Return New BooleanResult(False, NoAudioText)
+        End Function
+
+        Public Overridable Function CueListAsync(playerReference As Integer, mediaList As MediaList, params As MediaPlayerBase.ItemParams) As Task(Of BooleanResult) Implements IRemoteMediaPlayerSr.CueListAsync
+            Return PlayerActionAsync(playerReference, Function(p) NoAudio())
+        End Function
+
+        Public Overridable Function ListClearItemsAsync(playerReference As Integer) As Task(Of BooleanResult) Implements IRemoteMediaPlayerSr.ListClearItemsAsync
+            Return PlayerActionAsync(playerReference, Function(p) NoAudio())
+        End Function
+
+        Public Overridable Function PlayNextListItemAsync(playerReference As Integer, fadeOutPreviousDuration As TimeSpan) As Task(Of BooleanResult) Implements IRemoteMediaPlayerSr.PlayNextListItemAsync
+            Return PlayerActionAsync(playerReference, Function(p) NoAudio())
+        End Function
+
+        Public Overridable Function SeekItemAsync(playerReference As Integer, newMediaItem As MediaItem, newPosition As TimeSpan, params As MediaPlayerBase.ItemParams) As Task(Of BooleanResult) Implements IRemoteMediaPlayerSr.SeekItemAsync
+            Return PlayerActionAsync(playerReference, Function(p) NoAudio())
         End Function
 
         Public Overridable Function CueItemAsync(playerReference As Integer, newMediaItem As MediaItem, params As MediaPlayerBase.ItemParams) As Task(Of BooleanResult) Implements IEngineManager.CueItemAsync

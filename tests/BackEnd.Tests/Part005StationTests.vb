@@ -6,7 +6,7 @@ Imports GaldeLio.MyriadRemote6.Serverd
 Imports Xunit
 
 ''' <summary>
-''' Part 005's station and OCP hub members as a signed-in session calls them, through the hub made per
+''' Part 005's station, OCP and remote playout hub members as a signed-in session calls them, through the hub made per
 ''' call as SignalR makes it, in an application domain of its own (the program's Application is WPF).
 ''' </summary>
 Public Class Part005StationTests
@@ -40,6 +40,11 @@ Public Class Part005StationTests
 
         Assert.Equal("True ", _Host.WriteAttribute("session-1", 1, 3, "Rock"))
         Assert.Equal("1/3 Rock", _Host.ReadAttributes("session-1", 1))
+    End Sub
+
+    <Fact>
+    Public Sub APlayerActionWithNoPlayoutOpenedIsRefused()
+        Assert.Equal("False Connection to playout location has not been opened", _Host.PlayPlayer("session-1", 1))
     End Sub
 
 End Class
@@ -93,6 +98,12 @@ Public Class Part005StationHost
                                                     .AttributeNumber = number, .Description = description}
         Dim result = HubFor(connectionId).WriteAllStationAttributes(stationId, New List(Of StationAttribute) From {attribute}, Date.UtcNow).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Plays a player of the station's playout through the hub, as a remote client does.</summary>
+    Public Function PlayPlayer(connectionId As String, playerReference As Integer) As String
+        Dim result = HubFor(connectionId).PlayAsync(playerReference, MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User).Result
+        Return $"{result.Success} {result.FailOrExceptionMessage}"
     End Function
 
     ''' <summary>The station's attributes as "station/number description" lines.</summary>

@@ -163,6 +163,10 @@ End Namespace
 Namespace GaldeLio.MyriadRemote6.Core
 
     Partial Public Interface IOcpSr
+        Function GetOCPTagsList() As Task(Of StringResult)
+        Function OCPProcessString(stationId As Integer, stringEncoding As MyriadCore6.Ocp.OcpStringEncodingEnum, str As String) As Task(Of StringResult)
+        Function GetOCPCurrentInfo(stationId As Integer, allItems As Boolean) As Task(Of ObjectResult(Of OcpCurrentInfo))
+        Function UpdateOCPOutputs(stationId As Integer, forceUpdate As Boolean) As Task(Of BooleanResult)
         Function ReadOCPStationLogItems(logName As String) As Task(Of ObjectResult(Of List(Of GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct)))
         Function ReadOCPOutputInfos(stationId As Integer) As Task(Of ObjectResult(Of List(Of OCPOutputInfo)))
         Function ReadOCPOutputSettings(reference As Integer) As Task(Of ObjectResult(Of OcpOutputSettingsBase))

@@ -2,8 +2,6 @@ Imports Microsoft.AspNet.SignalR
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadDatabaseCore6.DbCoreShared
-Imports GaldeLio.MyriadDatabaseCore6.ILog
 Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadNewsDatabaseCore6

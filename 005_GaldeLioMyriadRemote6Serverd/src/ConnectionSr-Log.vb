@@ -10,7 +10,6 @@ Imports GaldeLio.MyriadRemote6.Serverd.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 Imports GaldeLio.Directory6
-Imports GaldeLio.MyriadDatabaseCore6.ILog
 
 Partial Public Class ConnectionSr
     Inherits Hub(Of ICallbackSr)

@@ -5,7 +5,6 @@ Imports GaldeLio.MyriadDatabaseCore6.Schedule.Storage
 Imports GaldeLio.MyriadNewsDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadRemote6.Core
 Imports GaldeLio.MyriadRemote6.Core.MyriadTasks

@@ -16,7 +16,7 @@ Partial Public Class ConnectionSr
 
     Async Function ReadClock(ByVal clockReference As Integer, ByVal attributesStationId As Integer, ByVal expandClockInClock As Boolean) As Task(Of GaldeLio.Common6.ObjectResult(Of Clock)) Implements GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.ReadClock
 #If DEBUG Then
-        Global.___BRDebug.EnterMethod2(DebugMode.general, "clockReference" & clockReference)
+        ___BRDebug.EnterMethod2(DebugMode.general, "clockReference" & clockReference)
 #End If
         Try
             ' The lookup is inside the Try, so a missing connection comes back as an error
@@ -31,7 +31,7 @@ Partial Public Class ConnectionSr
             ' message, and the clock is neither logged nor read.
             If remoteConnection.CanRemoteManageSchedule = False Then
 #If DEBUG Then
-                Global.___BRDebug.Append("Does not have Manage Schedule feature", DebugMode.general)
+                ___BRDebug.Append("Does not have Manage Schedule feature", DebugMode.general)
 #End If
                 Return New ObjectResult(Of Clock)(Nothing, RESStringResources.StationNotEnabledForRemoteScheduleManagementText)
             End If
@@ -40,12 +40,12 @@ Partial Public Class ConnectionSr
             Return remoteConnection.MyriadDatabase.ScheduleStorage.ReadClock(clockReference, Nothing, attributesStationId, expandClockInClock, True)
         Catch ex As Exception
 #If DEBUG Then
-            Global.___BRDebug.ReportError(, "couldn't find connection", ex)
+            ___BRDebug.ReportError(, "couldn't find connection", ex)
 #End If
             Return New ObjectResult(Of Clock)(ex)
         Finally
 #If DEBUG Then
-            Global.___BRDebug.ExitMethod2(DebugMode.general)
+            ___BRDebug.ExitMethod2(DebugMode.general)
 #End If
         End Try
     End Function
@@ -55,7 +55,7 @@ Partial Public Class ConnectionSr
         ' outside the Try.
         If params Is Nothing Then Return New ObjectResult(Of Clock)(Nothing, DatabaseResources.NoParametersSuppliedText)
 #If DEBUG Then
-        Global.___BRDebug.EnterMethod2(DebugMode.general, "clockReference" & params.ClockReference)
+        ___BRDebug.EnterMethod2(DebugMode.general, "clockReference" & params.ClockReference)
 #End If
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
@@ -64,7 +64,7 @@ Partial Public Class ConnectionSr
 
             If remoteConnection.CanRemoteManageSchedule = False Then
 #If DEBUG Then
-                Global.___BRDebug.Append("Does not have Manage Schedule feature", DebugMode.general)
+                ___BRDebug.Append("Does not have Manage Schedule feature", DebugMode.general)
 #End If
                 Return New ObjectResult(Of Clock)(Nothing, RESStringResources.StationNotEnabledForRemoteScheduleManagementText)
             End If
@@ -97,12 +97,12 @@ Partial Public Class ConnectionSr
             Return clockReturn
         Catch ex As Exception
 #If DEBUG Then
-            Global.___BRDebug.ReportError(, "couldn't find connection", ex)
+            ___BRDebug.ReportError(, "couldn't find connection", ex)
 #End If
             Return New ObjectResult(Of Clock)(ex)
         Finally
 #If DEBUG Then
-            Global.___BRDebug.ExitMethod2(DebugMode.general)
+            ___BRDebug.ExitMethod2(DebugMode.general)
 #End If
         End Try
     End Function

@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Composition
 Imports GaldeLio.MyriadDatabaseCore6.Schedule
-Imports GaldeLio.MyriadDatabaseCore6.Schedule.IScheduleElement
 Imports GaldeLio.MyriadDatabaseCore6.Schedule.Storage
 
 Imports GaldeLio.MyriadMediaEngineCore6
@@ -170,7 +169,7 @@ Partial Public Class ConnectionSr
             End If
 
             conn.AddToLog(String.Format(My.Resources.PlayoutStringResources.ReadingListOfValueItemsModifiedText, itemType), MyriadMediaEngineCore6.AppLogItemStruct.SourceTypeEnum.WebConnection,
-                          logLevel:=LoggingLevelEnum.Basic)
+                          level:=LoggingLevelEnum.Basic)
 
             If (stationId < 0) Then stationId = conn.StationId
 

@@ -4,7 +4,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
-Imports GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr
 Imports GaldeLio.MyriadRemote6.Core
 
 Partial Public Class ConnectionSr

@@ -3,7 +3,7 @@ Imports GaldeLio.Common6.XPlatform
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr
+Imports GaldeLio.MyriadPlayoutCore6.Connections.RES
 
 Partial Public Class ConnectionSr
 

@@ -5,7 +5,7 @@
 Partial Public Class ConnectionSr
 
     ''' <summary>The debug log the news pieces write their lines to.</summary>
-    Private ReadOnly _logger As New DebugLogger
+    Private ReadOnly _logger As New HubDebugLogger
 
     ''' <summary>The debug log the preference and live-read pieces name D.</summary>
     Private ReadOnly D As New DebugLogger

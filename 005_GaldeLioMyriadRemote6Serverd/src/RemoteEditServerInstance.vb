@@ -265,7 +265,7 @@ Public Class RemoteEditServerInstance
         Return returnItems
     End Function
 
-    Public Function ReadLogItemsFromCount(ByVal startSequence As LogItemSequence, ByVal numberItems As Integer, ByVal additionalInfo As LogItemAdditionalInfoEnum, ByVal additionalWhereSQL As String, ByVal silentMode As Boolean) As LogItems
+    Public Function ReadLogItemsFromCount(ByVal startSequence As LogItemSequence, ByVal numberItems As Integer, ByVal additionalInfo As LogItemAdditionalInfoEnum, ByVal additionalWhereSQL As String, Optional ByVal silentMode As Boolean = True) As LogItems
         Dim returnItems As LogItems = Nothing
         Try
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadingValueLogItemsAfterSequenceValueText, numberItems, startSequence.ToString), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
@@ -288,7 +288,7 @@ Public Class RemoteEditServerInstance
         Return returnItems
     End Function
 
-    Public Function ReadLogHourStartItemFromSequence(ByVal sequenceBase As Integer, ByVal silentMode As Boolean) As ILog.HourStartItem
+    Public Function ReadLogHourStartItemFromSequence(ByVal sequenceBase As Integer, Optional ByVal silentMode As Boolean = True) As ILog.HourStartItem
         Dim returnItems As ILog.HourStartItem = Nothing
         Try
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadingLogStartItemFromSequenceValueText, sequenceBase), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
@@ -300,7 +300,7 @@ Public Class RemoteEditServerInstance
         Return returnItems
     End Function
 
-    Public Sub BeginBulkChange(ByVal reason As LogBulkChangeManager.BulkChangeManagerReasonEnum)
+    Public Sub BeginBulkChange(Optional ByVal reason As LogBulkChangeManager.BulkChangeManagerReasonEnum = LogBulkChangeManager.BulkChangeManagerReasonEnum.None)
         Try
             Connection.Log.BeginBulkChange(reason)
         Catch ex As Exception
@@ -308,7 +308,7 @@ Public Class RemoteEditServerInstance
         End Try
     End Sub
 
-    Public Sub FinishBulkChange(ByVal reason As LogBulkChangeManager.BulkChangeManagerReasonEnum)
+    Public Sub FinishBulkChange(Optional ByVal reason As LogBulkChangeManager.BulkChangeManagerReasonEnum = LogBulkChangeManager.BulkChangeManagerReasonEnum.None)
         Try
             Connection.Log.FinishBulkChange(reason)
         Catch ex As Exception

@@ -84,6 +84,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Scheduler
             SignalR
             SourceRES
+            Attributes
+            Computer
+            Erinyes
+            MyriadRemote
+            ScheduleRules
+            StationEngine
+            ClientConnection
+            WebConnection
         End Enum
 
         Public Property SourceType As SourceTypeEnum

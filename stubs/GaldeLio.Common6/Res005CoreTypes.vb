@@ -133,11 +133,13 @@ Namespace GaldeLio.Common6
     Partial Public Module ModGeneral
 
         ''' <summary>The date and time in the long format of the current culture.</summary>
+        <Runtime.CompilerServices.Extension>
         Public Function ToLongDateTimeString(value As Date) As String
             Return value.ToLongDateString() & " " & value.ToLongTimeString()
         End Function
 
         ''' <summary>True when the two times fall in the same hour of the same day.</summary>
+        <Runtime.CompilerServices.Extension>
         Public Function IsSameHour(first As Date, second As Date) As Boolean
             Return first.Date = second.Date AndAlso first.Hour = second.Hour
         End Function

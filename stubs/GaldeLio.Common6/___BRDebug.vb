@@ -76,6 +76,12 @@ Namespace GaldeLio.Common6
         RES
         RestApi
         Schedule
+        ConnectionId
+        Informational
+        Log
+        MethodTrace
+        Services
+        General
     End Enum
 
     Public Enum DebugIndent

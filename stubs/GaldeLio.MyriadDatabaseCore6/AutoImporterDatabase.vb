@@ -127,6 +127,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Advert
         News
         Media
+        Staging
     End Enum
 
     Partial Public Class SharedSettings
@@ -232,6 +233,12 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations
         VoiceTracksScheduleAiVoiceLink = 128
         ScheduleAIVoiceBreaks = 256
         ScheduleAI_TTS = 512
+        AiVoiceLink = AiVoiceLinks
+        BasicScheduleControlFeatures = 1024
+        Crossfade_Feature = 2048
+        ScheduleGenerationPro = 4096
+        ScheduleProAllowed = 8192
+        ScheduleProFeature = 16384
     End Enum
 
 End Namespace

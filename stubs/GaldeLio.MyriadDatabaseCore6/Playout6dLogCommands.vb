@@ -80,6 +80,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             None = 0
             Errors = 1
             All = 2
+            Silent = None
         End Enum
 
         ''' <summary>The hours from which to take the adverts (UTC).</summary>

@@ -143,6 +143,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             DatabaseGeneralSettings = 1
             DatabaseSettings = DatabaseGeneralSettings
             RemoteEditing = 2
+            PlayoutLogEditor
         End Enum
 
         Public Enum EventIdsEnum

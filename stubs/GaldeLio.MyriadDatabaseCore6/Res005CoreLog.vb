@@ -181,9 +181,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return New BooleanResult(False, "No scheduling preset is stored")
         End Function
 
-        Public Function DeleteClockAsync(stationId As Integer, clockReference As Integer, silentMode As Boolean) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No clock is stored"))
-        End Function
 
         ''' <summary>The clock's attributes come from the station's, of which none are stored here.</summary>
         Public Sub PopulateClockWithAttributes(clock As Schedule.Clock, attributesStationId As Integer)
@@ -201,6 +198,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Schedule
             ClockAssignment = 1
             ClockAssignmentSet = ClockAssignment
             Rule = 2
+            StationRules = Rule
+            StationRule = Rule
         End Enum
     End Class
 

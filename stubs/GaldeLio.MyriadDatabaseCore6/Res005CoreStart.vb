@@ -369,9 +369,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Return Task.FromResult(New BooleanResult(False, "No scheduler is reachable"))
         End Function
 
-        Public Sub StartTask()
+        Public Function StartTask() As BooleanResult
             Status = TaskStatusEnum.Failed
-        End Sub
+            Return New BooleanResult(False, "No scheduler is reachable")
+        End Function
     End Class
 
     Public Class AutoScheduleMyriadTask
@@ -458,10 +459,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class ScheduleStorage
-        ''' <summary>No clock can be stored here.</summary>
-        Public Function WriteClock(clock As Schedule.Clock, flags As Schedule.Storage.WriteFlags) As IntegerResult
-            Return New IntegerResult(0, "No clock storage is reachable", Nothing)
-        End Function
     End Class
 
     Partial Public Class MyriadLog

@@ -104,8 +104,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class StationSettings
         Public Property LastScheduleReplicationDateUtc As Date
         Public Property LastScheduledLogReplicationDateUtc As Date
-        Public Sub SetLastScheduleReplicationDate(dateUtc As Date)
-            LastScheduleReplicationDateUtc = dateUtc
+        Public Sub SetLastScheduleReplicationDate(replicationDateUtc As Date)
+            LastScheduleReplicationDateUtc = replicationDateUtc
         End Sub
         Public Sub SetLastScheduledLogReplicationDate(dateUtc As Date)
             LastScheduledLogReplicationDateUtc = dateUtc

@@ -15,6 +15,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
             CanEdit = Ok
             NoUser = 1
             HourInThePast = 2
+            Editable = 0
+            Success = 0
         End Enum
 
         ''' <summary>An hour may be edited by a signed-in user unless it has already ended.</summary>

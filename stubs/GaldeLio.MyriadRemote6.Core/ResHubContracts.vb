@@ -108,6 +108,9 @@ Namespace GaldeLio.MyriadRemote6.Core
             Full
             Message
             Standard
+            Details
+            Minor
+            Debug
         End Enum
     End Class
 

@@ -81,7 +81,7 @@ Partial Public Class ConnectionSr
         Dim res = Await connection.InitialiseFavouritesAsync()
         If res Is Nothing Then
           Append("InitialiseFavouritesAsync returned nothing")
-          Return New ObjectResult(Of FavouritesSet)(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.FailedToInitialiseFavouritesErrorText)
+          Return New ObjectResult(Of FavouritesSet)(Nothing, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.FailedToInitialiseFavouritesErrorText)
         End If
         If res.Result = False Then
           Append("InitialiseFavouritesAsync returned false: " + res.ToString)
@@ -113,7 +113,7 @@ Partial Public Class ConnectionSr
 
         Case Else
           Append("Unknown Set Type")
-          Return New ObjectResult(Of FavouritesSet)(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NotAValidSetTypeText)
+          Return New ObjectResult(Of FavouritesSet)(Nothing, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NotAValidSetTypeText)
       End Select
 
       If CurSet Is Nothing Then

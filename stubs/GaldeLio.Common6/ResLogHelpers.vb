@@ -18,11 +18,6 @@ Namespace GaldeLio.Common6
 
     Partial Public Class ObjectResult(Of T)
 
-        ''' <summary>A failed result with the reason (the optional arguments keep New(result As T) the first choice when T is String).</summary>
-        Public Sub New(failMessage As String, Optional ex As Exception = Nothing, Optional details As Object = Nothing)
-            SetError(failMessage, ex)
-        End Sub
-
         ''' <summary>A failed result with the failure text, given by that name (its value as the caller has it).</summary>
         Public Sub New(result As Object, customErrorMessage As String)
             Me.Result = CType(result, T)

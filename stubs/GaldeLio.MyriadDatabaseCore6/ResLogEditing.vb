@@ -11,12 +11,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class LogItem
 
-        ''' <summary>The UTC start of the hour the item is in.</summary>
-        Public ReadOnly Property SequenceBaseDateTimeUtc As Date
-            Get
-                Return LogItemSequence.GetUtcDateTimeFromSequenceBase(If(ItemSequence?.SequenceBase, 0L))
-            End Get
-        End Property
+        ''' <summary>The UTC start of the hour the item is in (a function, so serialisers leave it out); MinValue when it has no place.</summary>
+        Public Function SequenceBaseDateTimeUtc() As Date
+            If ItemSequence Is Nothing OrElse ItemSequence.SequenceBase <= 0 Then Return Date.MinValue
+            Return LogItemSequence.GetUtcDateTimeFromSequenceBase(ItemSequence.SequenceBase)
+        End Function
 
     End Class
 

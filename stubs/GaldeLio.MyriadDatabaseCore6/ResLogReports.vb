@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
-' reports, play-history report and tasks that part 005's log, schedule, reports and play history
-' pieces of the remote edit hub (ConnectionSr) run. The copyright report counts the plays the play log
+' reports and tasks that part 005's log, schedule, reports and play history
+' pieces of the remote edit hub (ConnectionSr) run. The most-played report counts the plays the play log
 ' kept in memory holds (part 001 writes them); the scheduled-log, item-tested, duplicate-media and
 ' clock-assignment reports need SQL Server's history, which is not here, so they add no lines. Mixdown,
 ' Mixcloud publishing and log refresh tasks need the media engine or Mixcloud: preparing one fails
@@ -133,34 +133,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 p.StartDateTimeUtc >= params.StartDateTimeUtc AndAlso p.StartDateTimeUtc <= params.EndDateTimeUtc).
                 OrderBy(Function(p) p.StartDateTimeUtc).
                 Select(Function(p) New PlayLogItemViewModel With {.MediaId = If(p.MediaItem?.MediaId, 0), .Title = If(p.MediaItem?.ItemTitle, ""), .PlayedDateTimeUtc = p.StartDateTimeUtc}).ToList())
-        End Function
-
-    End Class
-
-End Namespace
-
-Namespace GaldeLio.MyriadDatabaseCore6.PlayHistory
-
-    Partial Public Class CopyrightReportResultItem
-        ''' <summary>The plays the line counts.</summary>
-        Public Property PlayLog As List(Of PlayLogItemViewModel)
-    End Class
-
-    Public NotInheritable Class PlayHistoryShared
-
-        Public Class RunCopyrightParams
-            Public Property MyriadDatabase As MyriadDatabase
-            Public Property StationId As Integer
-            Public Property Format As CopyrightReportFormat
-            Public Property PlayLogs As List(Of PlayLogItemViewModel)
-        End Class
-
-        ''' <summary>One line per media item played, with its play count and plays.</summary>
-        Public Shared Function RunCopyrightReportAsync(params As RunCopyrightParams) As Task(Of ObjectResult(Of List(Of CopyrightReportResultItem)))
-            If params?.PlayLogs Is Nothing Then Return Task.FromResult(Of ObjectResult(Of List(Of CopyrightReportResultItem)))(Nothing)
-            Dim lines = params.PlayLogs.GroupBy(Function(p) p.MediaId).
-                Select(Function(g) New CopyrightReportResultItem With {.MediaId = g.Key, .Title = g.First().Title, .Artist = g.First().Artist, .PlayCount = g.Count(), .PlayLog = g.ToList()}).ToList()
-            Return Task.FromResult(New ObjectResult(Of List(Of CopyrightReportResultItem))(lines))
         End Function
 
     End Class

@@ -338,21 +338,6 @@ End Namespace
 
 Namespace GaldeLio.MyriadRemote6.Core
 
-    Partial Public Interface IPlayHistorySr
-
-        Class ReadCopyrightReportParams
-            Public Property PlayLogParams As IPlayLog.ReadDisplayItemsParams
-            Public Property ReportFormat As CopyrightReportFormat
-            Public Property ReturnPlayLogItems As Boolean
-        End Class
-
-        Function ReadCopyrightReportWithParams(params As IPlayHistorySr.ReadCopyrightReportParams) As Task(Of ObjectResult(Of List(Of CopyrightReportResultItem)))
-    End Interface
-
-End Namespace
-
-Namespace GaldeLio.MyriadRemote6.Core
-
     Partial Public Interface IReportsSr
 
         Class MostPlayedReportParams

@@ -7,15 +7,6 @@ Imports System.Runtime.CompilerServices
 
 Namespace GaldeLio.Common6
 
-    Partial Public Class GuidResult
-
-        ''' <summary>The tasks already running that made this one unnecessary.</summary>
-        Public Property RelatedGuids As List(Of Guid)
-
-
-
-    End Class
-
     Partial Public Class ObjectResult(Of T)
 
         ''' <summary>A failed result with the failure text, given by that name (its value as the caller has it).</summary>

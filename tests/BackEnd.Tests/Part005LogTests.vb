@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' Part 005's log editing and scheduling pieces through its hub, made as the program makes it (the
 ''' Application and engine in an application domain of their own, as WPF allows one Application per
-''' process): calls from a caller that has no session are refused.
+''' process): log items written, read back in order, moved and deleted, a clock
+''' written and read back by a signed-in session, and calls from a caller that has no session refused.
 ''' </summary>
 Public Class Part005LogTests
     Implements IDisposable
@@ -26,6 +27,27 @@ Public Class Part005LogTests
     End Sub
 
     <Fact>
+    Public Sub LogItemsWrittenIntoAnHourAreReadBackInOrderThenMovedAndDeleted()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(9)
+
+        Dim references = _Host.WriteItems("session-1", hour, "News", "Song", "Advert")
+        Assert.All(references, Sub(r) Assert.True(r > 0, "an item was not written"))
+        Assert.Equal("News,Song,Advert", _Host.ReadTitles("session-1", hour))
+
+        Assert.True(_Host.MoveBefore("session-1", references(2), references(0)))
+        Assert.True(_Host.Delete("session-1", references(1)))
+        Assert.Equal("Advert,News", _Host.ReadTitles("session-1", hour))
+    End Sub
+
+    <Fact>
+    Public Sub AClockWrittenThroughTheHubIsReadBack()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True Breakfast 1", _Host.WriteAndReadClock("session-1", "Breakfast"))
+    End Sub
+
+    <Fact>
     Public Sub LogAndClockCallsWithoutASessionAreRefused()
         Assert.StartsWith("False", _Host.ReadHourWithoutSession())
         Assert.Equal(0, _Host.WriteClockWithoutSession())
@@ -33,26 +55,73 @@ Public Class Part005LogTests
 
 End Class
 
-''' <summary>The program's Application and engine, and hubs made for a caller that never signed in.</summary>
+''' <summary>Part005StationHost's program: a signed-in session with station 1 open, and hubs made for a caller that never signed in.</summary>
 Public Class Part005LogHost
-    Inherits MarshalByRefObject
+    Inherits Part005StationHost
 
-    Private ReadOnly _App As GaldeLio.MyriadRemote6.Serverd.Application
+    Private Shared Function Hub(Optional connectionId As String = "no-session") As ConnectionSr
+        Return New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
+    End Function
 
-    Public Sub New()
-        _App = New GaldeLio.MyriadRemote6.Serverd.Application()
-        _App.LoggingBasePath = Path.Combine(Path.GetTempPath(), "Part005Logs")
-        RemoteEditEngine.Current = New RemoteEditEngine(Windows.Threading.Dispatcher.CurrentDispatcher, New RESSettings, True)
+    ''' <summary>
+    ''' Signs the session in with station 1 open, as OpenStation leaves it once the station enabler check has passed
+    ''' for a code with remote scheduling, for a user who may edit clocks (the check itself is not made to pass).
+    ''' </summary>
+    Public Sub SignInWithStation1(connectionId As String)
+        ' The engine's own database, as its start opens it (the enabler's features are merged with the server's there).
+        OpenDatabase("MyriadPlayout")
+        GiveOpenStation(connectionId, 1)
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        Dim enabler As New GaldeLio.MyriadDatabaseCore6.Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True}
+        GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(connection, {enabler})
+        connection.MyriadUser.MyriadPermissions.General.CanEditScheduleClocks = True
     End Sub
 
-    Private Shared Function Hub() As ConnectionSr
-        Return New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext("no-session")}
+    Private Shared Function HourSequences(hourUtc As Date) As (First As LogItemSequence, Last As LogItemSequence)
+        Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc)
+        Return (New LogItemSequence(sequenceBase, 0), New LogItemSequence(sequenceBase, MyriadLog.SequenceLastHourIndex))
+    End Function
+
+    ''' <summary>Writes new items with these titles into the hour, one after another; answers their references.</summary>
+    Public Function WriteItems(connectionId As String, hourUtc As Date, ParamArray titles As String()) As Integer()
+        Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc)
+        Return titles.Select(Function(title, index) Hub(connectionId).WriteNewLogItem(1, New LogItem With {
+            .ItemTitle = title, .ItemSequence = New LogItemSequence(sequenceBase, (index + 1) * 100)}).Result).ToArray()
+    End Function
+
+    ''' <summary>The hour's items' titles in log order, or the refusal.</summary>
+    Public Function ReadTitles(connectionId As String, hourUtc As Date) As String
+        Dim hour = HourSequences(hourUtc)
+        Dim result = Hub(connectionId).ReadLogItemsFromSequence(1, hour.First, hour.Last, LogItemAdditionalInfoEnum.None, "")
+        If Not result.Success Then Return result.FailOrExceptionMessage
+        Return String.Join(",", result.Result.Select(Function(i) i.ItemTitle))
+    End Function
+
+    ''' <summary>Moves the item with the reference to just before the other; answers whether a sequence in the hour came back.</summary>
+    Public Function MoveBefore(connectionId As String, reference As Integer, beforeReference As Integer) As Boolean
+        Dim item = Hub(connectionId).ReadLogItemSequence(1, reference).Result
+        Dim before = Hub(connectionId).ReadLogItemSequence(1, beforeReference).Result
+        Dim result = Hub(connectionId).MoveLogItem(1, item, before)
+        Return result.Success AndAlso result.Result IsNot Nothing AndAlso result.Result.SequenceBase = before.SequenceBase
+    End Function
+
+    Public Function Delete(connectionId As String, reference As Integer) As Boolean
+        Return Hub(connectionId).DeleteLogItemAsync(1, reference, False, False).Result.Result
+    End Function
+
+    ''' <summary>Writes a clock as a client sends it and reads it back; answers "same-reference name station", or the refusal.</summary>
+    Public Function WriteAndReadClock(connectionId As String, name As String) As String
+        Dim written = Hub(connectionId).WriteClock(JObject.FromObject(New Schedule.Clock With {.ClockName = name, .StationId = 1})).Result
+        If written.Result = 0 Then Return written.FailOrExceptionMessage
+        Dim read = Hub(connectionId).ReadClock(written.Result, 1, False).Result
+        If Not read.Success Then Return read.FailOrExceptionMessage
+        Return $"{read.Result.ClockReference = written.Result} {read.Result.ClockName} {read.Result.StationId}"
     End Function
 
     ''' <summary>Reads the coming hour's items; answers "success items".</summary>
     Public Function ReadHourWithoutSession() As String
-        Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow.AddHours(1))
-        Dim result = Hub().ReadLogItemsFromSequence(1, New LogItemSequence(sequenceBase, 0), New LogItemSequence(sequenceBase, MyriadLog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.None, "")
+        Dim hour = HourSequences(Date.UtcNow.AddHours(1))
+        Dim result = Hub().ReadLogItemsFromSequence(1, hour.First, hour.Last, LogItemAdditionalInfoEnum.None, "")
         Return $"{result.Success} {result.Result?.Count}"
     End Function
 

@@ -486,7 +486,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Scheduling
     Partial Public Class ScheduleLogParams
         ''' <summary>One export of a station that a log is sent to.</summary>
         Public Class StationExportsDisplayTask
-            Public ReadOnly Property Settings As StationExports.IStationExportSettings
+            Public Property Settings As StationExports.IStationExportSettings
             Public Property IsSelected As Boolean
             Public Sub New(settings As StationExports.IStationExportSettings, isSelected As Boolean)
                 Me.Settings = settings

@@ -110,7 +110,7 @@ Partial Public Class ConnectionSr
                 Return New GuidResult(Nothing, My.Resources.GeneralResources.NotLoggedInText)
             Else
                 ' Create a new task.
-                Dim _task As PublishLogHourToMixcloudMyriadTask = Await CreateConnectionMyriadTaskAsync(Of PublishLogHourToMixcloudMyriadTask)(_remoteConnection)
+                Dim _task As PublishLogHourToMixcloudMyriadTask = Await CreateConnectionMyriadTaskAsync(Of PublishLogHourToMixcloudMyriadTask)(_remoteConnection, 0, True)
 
                 ' The caller only gets the task guid, so the manager drops the task itself once it
                 ' completes, fails or is cancelled.

@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
 ' served by any registry): the further members of the remote edit hub's service contracts that part 005's
-' log and schedule task pieces of ConnectionSr implement, each with the signature of its implementation.
+' log and schedule task and notification pieces of ConnectionSr implement, each with the signature of its implementation.
 ' Declarations only.
 Imports GaldeLio.Common6
 Imports GaldeLio.Common6.DateTimeExt
@@ -127,6 +127,11 @@ Namespace GaldeLio.MyriadRemote6.Core
 End Namespace
 
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
+
+    Partial Public Interface ILogSr
+        Function RequestLogChangeNotificationAsync(stationId As Integer, startHourUtc As Date, endHourUtc As Date, notificationReference As Integer) As Task(Of BooleanResult)
+        Function PublishLogHourToMixcloud(params As PublishLogHourToMixcloudMyriadTask.PublishLogHourToMixcloudTaskParams) As Task(Of GuidResult)
+    End Interface
 
     Partial Public Interface IScheduleSr
         Function AutoScheduleLogByTask(jParams As JObject, callbackId As Integer) As Task(Of GuidResult)

@@ -34,6 +34,7 @@ Namespace GaldeLio.MyriadCore6
             Local = 0
             Segment = 1
             Audio = 2
+            Primary = 3
             Undefined = -1
         End Enum
     End Class

@@ -140,6 +140,32 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
         Function ScheduleAdvertsByTask(params As ScheduleAdvertsByTaskParams, callbackId As Integer) As Task(Of GuidResult)
         Function ReadScheduleElements(scheduleElementType As ScheduleElementTypeEnum, stationId As Integer, includeDeletedItems As Boolean) As Task(Of ObjectResult(Of List(Of IScheduleElement)))
         Function GetNewClock(stationId As Integer) As Task(Of ObjectResult(Of Clock))
+        Function CanEditScheduledLogHour(stationId As Integer, hourUtc As DateTime) As BooleanResult
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadRemote6.Core
+
+    Partial Public Interface IVoiceTracksSr
+        Function RemoveLogChangeNotification(stationId As Integer, notificationReference As Integer) As VoidResult
+    End Interface
+
+End Namespace
+
+Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
+
+    Partial Public Interface IMediaSr
+        Function ReadMediaItem(mediaId As Integer, additionalInfo As MediaItemAdditionalInfoEnum, useReadCache As Boolean) As ObjectResult(Of MediaItem)
+        Function ReadMediaItemFileInfo(mediaId As Integer) As MyriadMedia.ReadMediaItemFileInfoResult
+        Function GetMediaItemFilename(mediaId As Integer, formatType As AudioFormat.FormatTypeEnum) As ObjectResult(Of String)
+        Function ReadMediaItemFiles(mediaId As Integer, includeSubFolders As Boolean) As ObjectResult(Of List(Of String))
+        Function FindFirstAvailableMediaId(fromId As Integer) As IntegerResult
+        Function FindFirstAvailablePersonalMediaId() As IntegerResult
+        Function ReadMediaItemHasPreviousVersions(mediaId As Integer) As BooleanResult
+        Function ReadMediaItemPreviousVersions(mediaId As Integer) As ObjectResult(Of List(Of MyriadMedia.DeletedItemInfo))
+        Function ReadMediaRangeForId(mediaId As Integer) As ObjectResult(Of MediaRange)
+        Function GetMediaPeakFileDownloadPath(mediaId As Integer) As StringResult
     End Interface
 
 End Namespace

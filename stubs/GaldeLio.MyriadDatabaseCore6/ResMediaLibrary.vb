@@ -244,12 +244,17 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         Public Function DeleteAllUnusedArtistsAsync() As Task(Of IntegerResult)
-            Dim unused = _Artists.Keys.Where(Function(id) Not ArtistInUse(id)).ToList
+            Return Task.FromResult(New IntegerResult(RemoveUnused(_Artists, AddressOf ArtistInUse)))
+        End Function
+
+        ''' <summary>Removes the names no item carries; how many were removed.</summary>
+        Private Shared Function RemoveUnused(names As ConcurrentDictionary(Of Integer, String), inUse As Func(Of Integer, Boolean)) As Integer
+            Dim unused = names.Keys.Where(Function(id) Not inUse(id)).ToList
             Dim name As String = Nothing
             For Each id In unused
-                _Artists.TryRemove(id, name)
+                names.TryRemove(id, name)
             Next
-            Return Task.FromResult(New IntegerResult(unused.Count))
+            Return unused.Count
         End Function
 
         ''' <summary>Puts the destination artist on the items of the others and deletes them; the number of items changed.</summary>
@@ -316,12 +321,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         Public Function DeleteAllUnusedItemTitlesAsync() As Task(Of IntegerResult)
-            Dim unused = _ItemTitles.Keys.Where(Function(id) Not ItemTitleInUse(id)).ToList
-            Dim title As String = Nothing
-            For Each id In unused
-                _ItemTitles.TryRemove(id, title)
-            Next
-            Return Task.FromResult(New IntegerResult(unused.Count))
+            Return Task.FromResult(New IntegerResult(RemoveUnused(_ItemTitles, AddressOf ItemTitleInUse)))
         End Function
 
         ''' <summary>Gives the items of the other titles the destination title and deletes them; the number of items changed.</summary>

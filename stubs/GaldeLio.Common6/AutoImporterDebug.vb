@@ -58,13 +58,15 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"{mode}: {message}")
         End Sub
 
-        Public Sub EnterMethod2(Optional mode As DebugMode = DebugMode.Info, Optional message As String = "")
-            Debug.WriteLine($"Enter {message}")
+        ''' <summary>Method entry; part 005's pieces also give the method, file and line (with or without the mode).</summary>
+        Public Sub EnterMethod2(Optional mode As DebugMode = DebugMode.Info, Optional message As String = "", Optional method As String = "", Optional file As String = "", Optional line As Integer = 0)
+            Debug.WriteLine($"Enter {method} {message}")
         End Sub
 
-        Public Sub ExitMethod2(Optional mode As DebugMode = DebugMode.Info, Optional message As String = "")
-            Debug.WriteLine($"Exit {message}")
-        End Sub
+        Public Function ExitMethod2(Optional mode As DebugMode = DebugMode.Info, Optional message As String = "", Optional method As String = "", Optional file As String = "", Optional line As Integer = 0) As String
+            Debug.WriteLine($"Exit {method} {message}")
+            Return message
+        End Function
 
         <Runtime.CompilerServices.Extension>
         Public Function ReportError(message As String, ex As Exception) As String

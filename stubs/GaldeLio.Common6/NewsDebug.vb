@@ -112,15 +112,6 @@ Namespace GaldeLio.Common6
 
     Partial Public Module ___BRDebug
 
-        Public Sub EnterMethod2(mode As DebugMode, message As String, method As String, file As String, Optional line As Integer = 0)
-            Debug.WriteLine($"Enter {method} {message}")
-        End Sub
-
-        Public Function ExitMethod2(mode As DebugMode, message As String, method As String, file As String, Optional line As Integer = 0) As String
-            Debug.WriteLine($"Exit {method} {message}")
-            Return message
-        End Function
-
         Public Sub EnterMethod(mode As DebugMode)
             Debug.WriteLine($"Enter ({mode})")
         End Sub

@@ -58,20 +58,6 @@ Namespace GaldeLio.Common6
 
 End Namespace
 
-Namespace GaldeLio.Common6
-
-    ''' <summary>An error passed back to a remote caller, wrapping the error that happened here.</summary>
-    Public Class RemoteException
-        Inherits Exception
-
-        Public Sub New(innerException As Exception)
-            MyBase.New(innerException?.Message, innerException)
-        End Sub
-
-    End Class
-
-End Namespace
-
 Namespace GaldeLio
 
     Partial Public Module XmlFn

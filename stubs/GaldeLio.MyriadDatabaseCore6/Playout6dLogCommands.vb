@@ -192,7 +192,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     End Class
 
-    ''' <summary>Fills log hours from the station's schedule; no schedule (clocks, rules) is here, so nothing is scheduled.</summary>
+    ''' <summary>Fills log hours from the station's clocks (Res005ScheduleAutoSchedule.vb).</summary>
     Partial Public Class AutoSchedule
 
         Partial Public Class AutoScheduleParams
@@ -222,7 +222,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Sub
 
         Public Function AutoSchedule(params As AutoScheduleParams) As AutoScheduleResult
-            Return New AutoScheduleResult With {.SchedulingResult = False, .Message = "No schedule to fill the hours from"}
+            Return AutoScheduleAsync(params, Nothing).Result
         End Function
 
     End Class

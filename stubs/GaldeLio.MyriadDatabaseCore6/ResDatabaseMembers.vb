@@ -10,7 +10,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class MyriadDatabase
 
         Private ReadOnly _StationSettings As New Dictionary(Of Integer, StationSettings)
-        Private ReadOnly _PlayoutLogs As New Dictionary(Of Integer, MyriadLog)
 
         ''' <summary>True when the database is held in Azure (never here).</summary>
         Public ReadOnly Property IsDatabaseInAzure As Boolean
@@ -51,16 +50,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End SyncLock
         End Function
 
-        ''' <summary>A station's playout log, kept from the first time it is asked for.</summary>
+        ''' <summary>A station's playout log: the one log the database keeps for the station (its shared log).</summary>
         Public Function GetPlayoutLog(stationId As Integer, Optional silentMode As Boolean = True) As MyriadLog
-            SyncLock _PlayoutLogs
-                Dim log As MyriadLog = Nothing
-                If Not _PlayoutLogs.TryGetValue(stationId, log) Then
-                    log = New MyriadLog With {.StationId = stationId, .MyriadDatabase = Me}
-                    _PlayoutLogs(stationId) = log
-                End If
-                Return log
-            End SyncLock
+            Return GetSharedPlayoutLog(stationId, silentMode)
         End Function
 
         ''' <summary>The station's enabler code (none is ever found here).</summary>

@@ -226,15 +226,23 @@ Namespace GaldeLio.MyriadDatabaseCore6.Schedule
         End Enum
     End Interface
 
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
     Partial Public Class ClockAssignmentSet
-        Implements IScheduleElement
+        Implements Schedule.IScheduleElement
         Public Property IsDeleted As Boolean
-        Public ReadOnly Property ElementName As String Implements IScheduleElement.ElementName
+        Public ReadOnly Property ElementName As String Implements Schedule.IScheduleElement.ElementName
             Get
                 Return SetName
             End Get
         End Property
     End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Schedule
 
     Partial Public Class Clock
         Implements IScheduleElement

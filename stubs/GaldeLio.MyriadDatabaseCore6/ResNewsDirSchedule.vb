@@ -50,6 +50,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.Schedule
         ReadOnly Property ElementName As String
     End Interface
 
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
+
     Partial Public Class ClockAssignmentSet
         Public Property SetName As String = ""
         Public Property IsDefault As Boolean
@@ -63,6 +67,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.Schedule
             Return StartDate.Value <= other.EndDate.Value AndAlso other.StartDate.Value <= EndDate.Value
         End Function
     End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.Schedule
 
     ''' <summary>What a list of assignment sets shows of one.</summary>
     Public Class ClockAssignmentSetInfo

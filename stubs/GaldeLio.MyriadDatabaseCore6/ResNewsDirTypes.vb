@@ -85,7 +85,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
 End Namespace
 
-Namespace GaldeLio.MyriadDatabaseCore6.Schedule
+Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>A set of clock assignments (which clock plays in which hour).</summary>
     Partial Public Class ClockAssignmentSet

@@ -158,7 +158,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
     End Interface
 
     Partial Public Interface IScheduleSr
-        Function WriteClockAssignmentSet(assignmentSet As Schedule.ClockAssignmentSet) As Task(Of IntegerResult)
+        Function WriteClockAssignmentSet(assignmentSet As ClockAssignmentSet) As Task(Of IntegerResult)
     End Interface
 
 End Namespace

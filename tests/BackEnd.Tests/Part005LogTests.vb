@@ -1,5 +1,6 @@
 Imports System.IO
 Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadRemote6.Serverd
 Imports Newtonsoft.Json.Linq
 Imports Xunit
@@ -8,7 +9,9 @@ Imports Xunit
 ''' Part 005's log editing and scheduling pieces through its hub, made as the program makes it (the
 ''' Application and engine in an application domain of their own, as WPF allows one Application per
 ''' process): log items written, read back in order, moved and deleted, a clock
-''' written and read back by a signed-in session, and calls from a caller that has no session refused.
+''' written and read back by a signed-in session, an hour auto-scheduled from its assigned clock, a clock
+''' assignment set imported, log items made a clock, a scheduling preset kept, deck shifts refused behind the
+''' Schedule Pro check, and calls from a caller that has no session refused.
 ''' </summary>
 Public Class Part005LogTests
     Implements IDisposable
@@ -45,6 +48,46 @@ Public Class Part005LogTests
         _Host.SignInWithStation1("session-1")
 
         Assert.Equal("True Breakfast 1", _Host.WriteAndReadClock("session-1", "Breakfast"))
+    End Sub
+
+    <Fact>
+    Public Sub AnHourIsAutoScheduledWithTheClockItsAssignmentSetGivesIt()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(2).AddHours(7)
+        Assert.True(_Host.AssignClock("session-1", hour, "Jingle", "Song") > 0, "the clock assignment set was not written")
+
+        Assert.StartsWith("False No clock is assigned", _Host.PreScheduleCheck("session-1", hour.AddHours(1)))
+        Assert.Equal("True ", _Host.PreScheduleCheck("session-1", hour))
+        Assert.Equal("True True", _Host.AutoSchedule("session-1", hour))
+        Assert.Equal("Jingle,Song", _Host.ReadTitles("session-1", hour))
+    End Sub
+
+    <Fact>
+    Public Sub AClockAssignmentSetSerialisedIsImportedAsANewSetOfTheSessionsStation()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("0 1 Week Imported with brackets 1", _Host.SerialiseAndImportAssignmentSet("session-1", "Week"))
+    End Sub
+
+    <Fact>
+    Public Sub LogItemsConvertedIntoAClockKeepTheirOrder()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("News,Song", _Host.ConvertItemsToClock("session-1", "News", "Song"))
+    End Sub
+
+    <Fact>
+    Public Sub ASchedulingPresetWrittenIsReadBack()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True Weekend", _Host.WriteAndReadPreset("session-1", "Weekend"))
+    End Sub
+
+    <Fact>
+    Public Sub DeckShiftsAreRefusedWhileTheStationIsNotScheduleProEnabled()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("This station not schedule pro enabled", _Host.ReadDeckShifts("session-1"))
     End Sub
 
     <Fact>
@@ -116,6 +159,69 @@ Public Class Part005LogHost
         Dim read = Hub(connectionId).ReadClock(written.Result, 1, False).Result
         If Not read.Success Then Return read.FailOrExceptionMessage
         Return $"{read.Result.ClockReference = written.Result} {read.Result.ClockName} {read.Result.StationId}"
+    End Function
+
+    ''' <summary>
+    ''' Writes a clock holding items with these titles and a default clock assignment set giving it the hour's
+    ''' local weekday and hour, for a user who may mass-edit the log; answers the set's reference.
+    ''' </summary>
+    Public Function AssignClock(connectionId As String, hourUtc As Date, ParamArray titles As String()) As Integer
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.Log.CanMassEditLogRemotely = True
+        Dim clock As New Schedule.Clock With {.ClockName = "Breakfast", .StationId = 1}
+        clock.ClockItems.AddRange(titles.Select(Function(title) New LogItem With {.ItemTitle = title}))
+        Dim clockReference = Hub(connectionId).WriteClock(JObject.FromObject(clock)).Result.Result
+        Dim local = hourUtc.ToLocalTime()
+        Dim assignmentSet As New ClockAssignmentSet With {.StationId = 1, .SetName = "Week", .IsDefault = True}
+        assignmentSet.Assignments.Add(New ClockAssignment With {.DayOfWeek = local.DayOfWeek, .Hour = local.Hour, .ClockReference = clockReference})
+        Return Hub(connectionId).WriteClockAssignmentSet(assignmentSet).Result.Result
+    End Function
+
+    ''' <summary>The pre-schedule check of the hour; answers "success message".</summary>
+    Public Function PreScheduleCheck(connectionId As String, hourUtc As Date) As String
+        Dim params As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.AutoScheduleLogByTaskParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}
+        Dim result = Hub(connectionId).PreScheduleCheck(params, 1).Result
+        Return $"{result.Success} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Auto-schedules the hour; answers "success scheduling-result".</summary>
+    Public Function AutoSchedule(connectionId As String, hourUtc As Date) As String
+        Dim result = Hub(connectionId).AutoScheduleLog(New AutoSchedule.AutoScheduleParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}, 1).Result
+        Return $"{result.Success} {result.Result?.SchedulingResult} {result.FailOrExceptionMessage}".Trim()
+    End Function
+
+    ''' <summary>Serialises a set of another station and imports it; answers "reference station name assignments".</summary>
+    Public Function SerialiseAndImportAssignmentSet(connectionId As String, name As String) As String
+        Dim assignmentSet As New ClockAssignmentSet With {.SetReference = 5, .StationId = 2, .SetName = name}
+        assignmentSet.Assignments.Add(New ClockAssignment With {.DayOfWeek = DayOfWeek.Monday, .Hour = 7, .ClockReference = 3})
+        Dim serialization = Hub(connectionId).GetClockAssignmentSetSerialization(assignmentSet).Result
+        Dim imported = Hub(connectionId).GetClockAssignmentSetFromSerialization(serialization)
+        If Not imported.Success Then Return imported.FailOrExceptionMessage
+        Return $"{imported.Result.SetReference} {imported.Result.StationId} {imported.Result.SetName} {imported.Result.Assignments.Count}"
+    End Function
+
+    ''' <summary>Converts log items with these titles into a clock; answers the clock's item titles, or the refusal.</summary>
+    Public Function ConvertItemsToClock(connectionId As String, ParamArray titles As String()) As String
+        Dim items As New LogItems
+        items.AddRange(titles.Select(Function(title) New LogItem With {.ItemTitle = title}))
+        Dim result = Hub(connectionId).ConvertLogItemsToClock(1, items, False)
+        If Not result.Success Then Return result.FailOrExceptionMessage
+        Return String.Join(",", result.Result.ClockItems.Select(Function(i) i.ItemTitle))
+    End Function
+
+    ''' <summary>Writes a scheduling preset and reads the station's presets; answers "written names".</summary>
+    Public Function WriteAndReadPreset(connectionId As String, name As String) As String
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.Log.CanMassEditLogRemotely = True
+        Dim written = Hub(connectionId).WriteSchedulingPreset(1, name, New Scheduling.ScheduleLogSettings)
+        Dim read = Hub(connectionId).ReadSchedulingPresets(1)
+        If Not read.Success Then Return read.FailOrExceptionMessage
+        Return $"{written.Result} {String.Join(",", read.Result.Select(Function(p) p.PresetName))}"
+    End Function
+
+    ''' <summary>Reads the song deck shifts for a user who may set media scheduling; answers the refusal, or the count.</summary>
+    Public Function ReadDeckShifts(connectionId As String) As String
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.General.CanSetMediaItemScheduling = True
+        Dim result = Hub(connectionId).ReadDeckShifts(MediaItemTypes.Song, Nothing, Nothing).Result
+        Return If(result.Success, result.Result.Count.ToString(), result.FailOrExceptionMessage)
     End Function
 
     ''' <summary>Reads the coming hour's items; answers "success items".</summary>

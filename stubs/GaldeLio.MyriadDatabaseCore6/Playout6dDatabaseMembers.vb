@@ -59,10 +59,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class MyriadDatabase
 
         Private ReadOnly _ApiKeys As New ConcurrentDictionary(Of Integer, ApiKeyInformation)
-        Private ReadOnly _SharedLogs As New ConcurrentDictionary(Of Integer, MyriadLog)
 
         Public ReadOnly Property PlayLog As New PlayLogStorage
-        Public ReadOnly Property ScheduleStorage As New ScheduleStorage
 
         ''' <summary>The API keys last written for the location, or Nothing.</summary>
         Public Function ReadApiKeysForLocation(locationId As Integer) As ApiKeyInformation
@@ -83,7 +81,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The station's log shared by the programs of this machine (made on first request).</summary>
         Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Return _SharedLogs.GetOrAdd(stationId, Function(id) New MyriadLog With {.StationId = id, .MyriadDatabase = Me, .StationSettings = GetStationSettings(id, True)})
+            Return SharedLogs.GetOrAdd(stationId, Function(id) New MyriadLog With {.StationId = id, .MyriadDatabase = Me, .StationSettings = GetStationSettings(id, True)})
         End Function
 
         Public Function SendStationStatisticsAsync(stationId As Integer, properties As Dictionary(Of String, String), silentMode As Boolean) As Task

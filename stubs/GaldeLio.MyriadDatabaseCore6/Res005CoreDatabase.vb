@@ -60,7 +60,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public ReadOnly Property CredentialsStorage As New CredentialsStorage
 
         ''' <summary>The database's task storage (tasks are kept in memory, see MyriadTaskStorage).</summary>
-        Public ReadOnly Property Tasks As New MyriadTaskStorage
+        Public ReadOnly Property Tasks As New MyriadTaskStorage With {.MyriadDatabase = Me}
 
         Public Sub New(fileLocations As SharedSettings.FileLocationsClass, databaseName As String, user As MyriadUser, silentMode As Boolean)
             Me.New(Nothing, fileLocations, Nothing)

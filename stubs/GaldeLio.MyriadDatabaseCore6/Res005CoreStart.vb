@@ -1,8 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' members part 005's start path (engine, Azure settings, scheduling messages and tasks) and hub core
-' (permissions, enabler codes, log writes, voice-track placeholders) call. SQL Server, Azure and the
-' scheduler cannot be reached here: writes go to the in-memory station log, Azure settings hold
-' only what is set, no scheduling task exists, and enabler codes carry no features.
+' (permissions, enabler codes, log writes, voice-track placeholders) call. SQL Server and Azure cannot
+' be reached here: writes go to the in-memory station log, Azure settings hold
+' only what is set (scheduling tasks are in Res005ScheduleTasks.vb), and enabler codes carry no features.
 Imports System.Collections.Concurrent
 Imports System.Security.Claims
 Imports GaldeLio.Common6
@@ -357,63 +357,12 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
-    ''' <summary>A scheduling task: no scheduler is here, so preparing one fails and nothing runs.</summary>
-    Public MustInherit Class SchedulingMyriadTaskBase
-        Inherits MyriadTaskBase
-
-        Public Property PlayoutLogItemChangedEventDelegate As Func(Of ILog, ILog.LogItemChangedEventArgs, Task)
-        Public Property PlayoutLogHoursChangedEventDelegate As Func(Of ILog, ILog.LogHoursChangedEventArgs, Task)
-        Public Property PlayoutLogHourStartTimesUpdatedDelegate As Func(Of ILog, MyriadLog.HourStartTimesUpdatedEventArgs, Task)
-
-        Public Function PrepareTaskAsync(params As Object, manager As MyriadTaskManager) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No scheduler is reachable"))
-        End Function
-
-        Public Function StartTask() As BooleanResult
-            Status = TaskStatusEnum.Failed
-            Return New BooleanResult(False, "No scheduler is reachable")
-        End Function
-    End Class
-
-    Public Class AutoScheduleMyriadTask
-        Inherits SchedulingMyriadTaskBase
-
-        Public Class AutoScheduleTaskParams
-            Public Property StationId As Integer
-            Public Property ASParams As AutoSchedule.AutoScheduleParams
-        End Class
-    End Class
-
-    Public Class UnScheduleMyriadTask
-        Inherits SchedulingMyriadTaskBase
-
-        Public Class UnScheduleTaskParams
-            Public Property StationId As Integer
-            Public Property USParams As Scheduling.UnScheduleParams
-        End Class
-    End Class
-
     Partial Public Class MyriadTaskManager
 
         ''' <summary>The manager for a program with a dispatcher (the tasks' events are raised as they come).</summary>
         Public Sub New(dispatcher As Windows.Threading.Dispatcher, appLog As AppLog)
             Me.New(appLog)
         End Sub
-
-        ''' <summary>The scheduling tasks running for the station (the manager holds none of that kind).</summary>
-        Public Function GetExistingSchedulingTasks(stationId As Integer) As List(Of Guid)
-            Return New List(Of Guid)
-        End Function
-
-    End Class
-
-    Partial Public Class MyriadTaskStorage
-
-        ''' <summary>Makes a new task of the type (the stored task list is in memory).</summary>
-        Public Function CreateNewMyriadTaskAsync(sessionId As String, taskType As Type) As Task(Of MyriadTaskBase)
-            Dim task = TryCast(Activator.CreateInstance(taskType), MyriadTaskBase)
-            Return System.Threading.Tasks.Task.FromResult(task)
-        End Function
 
     End Class
 

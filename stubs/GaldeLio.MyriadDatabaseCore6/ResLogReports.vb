@@ -2,9 +2,8 @@
 ' reports and tasks that part 005's log, schedule, reports and play history
 ' pieces of the remote edit hub (ConnectionSr) run. The most-played report counts the plays the play log
 ' kept in memory holds (part 001 writes them); the scheduled-log, item-tested, duplicate-media and
-' clock-assignment reports need SQL Server's history, which is not here, so they add no lines. Mixdown,
-' Mixcloud publishing and log refresh tasks need the media engine or Mixcloud: preparing one fails
-' saying so, and nothing runs.
+' clock-assignment reports need SQL Server's history, which is not here, so they add no lines. A task's
+' ExecuteAsync runs nothing here, so the task fails.
 Imports System.Threading
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.PlayHistory
@@ -149,33 +148,6 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Return Task.CompletedTask
         End Function
 
-    End Class
-
-    ''' <summary>A task whose work needs a program or service that is not here; preparing it fails saying which.</summary>
-    Public MustInherit Class ResLogUnreachableTaskBase
-        Inherits SchedulingMyriadTaskBase
-
-        Protected MustOverride ReadOnly Property Unreachable As String
-
-        Public Shadows Function PrepareTaskAsync(params As Object, manager As MyriadTaskManager) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, Unreachable))
-        End Function
-    End Class
-
-    Public Class RemoveAdvertsFromLogMyriadTask
-        Inherits SchedulingMyriadTaskBase
-        Public Class UnScheduleTaskParams
-            Public Property RemoveParams As Object
-            Public Property StationId As Integer
-        End Class
-    End Class
-
-    Public Class ScheduleAdvertsMyriadTask
-        Inherits SchedulingMyriadTaskBase
-        Public Class ScheduleAdvertsTaskParams
-            Public Property Params As Schedule.ScheduleAdvertsByTaskParams
-            Public Property StationId As Integer
-        End Class
     End Class
 
 End Namespace

@@ -159,12 +159,12 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
-    ''' <summary>Refreshes a log's hours from the schedule: no scheduler is here.</summary>
+    ''' <summary>Refreshes a log's hours: what a refresh changes is not known here, so preparing one fails.</summary>
     Public Class RefreshLogMyriadTask
         Inherits ResLogUnreachableTaskBase
         Protected Overrides ReadOnly Property Unreachable As String
             Get
-                Return "No scheduler is reachable"
+                Return "Log refresh is not available here"
             End Get
         End Property
         Public Class LogRefreshParams

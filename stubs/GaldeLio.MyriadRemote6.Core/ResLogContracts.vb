@@ -137,9 +137,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
         End Class
 
         Class RemoveAdvertsFromLogByTaskParams
+            Inherits Schedule.ScheduleRangeParams
             Public Property StationId As Integer?
-            Public Property FirstHourUtc As Date
-            Public Property LastHourUtc As Date
         End Class
 
         Class ScheduleCounts

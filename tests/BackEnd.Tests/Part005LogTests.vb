@@ -10,7 +10,7 @@ Imports Xunit
 ''' Application and engine in an application domain of their own, as WPF allows one Application per
 ''' process): log items written, read back in order, moved and deleted, a clock
 ''' written and read back by a signed-in session, an hour auto-scheduled from its assigned clock, a clock
-''' assignment set imported, log items made a clock, a scheduling preset kept, deck shifts refused behind the
+''' assignment set imported, an hour auto-scheduled by task, log items made a clock, a scheduling preset kept, deck shifts refused behind the
 ''' Schedule Pro check, and calls from a caller that has no session refused.
 ''' </summary>
 Public Class Part005LogTests
@@ -60,6 +60,16 @@ Public Class Part005LogTests
         Assert.Equal("True ", _Host.PreScheduleCheck("session-1", hour))
         Assert.Equal("True True", _Host.AutoSchedule("session-1", hour))
         Assert.Equal("Jingle,Song", _Host.ReadTitles("session-1", hour))
+    End Sub
+
+    <Fact>
+    Public Sub AnHourAutoScheduledByTaskHoldsItsClocksItemsOnceTheTaskCompletes()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(3).AddHours(8)
+        Assert.True(_Host.AssignClock("session-1", hour, "News", "Song") > 0, "the clock assignment set was not written")
+
+        Assert.Equal("Completed", _Host.AutoScheduleByTask("session-1", hour))
+        Assert.Equal("News,Song", _Host.ReadTitles("session-1", hour))
     End Sub
 
     <Fact>
@@ -178,6 +188,8 @@ Public Class Part005LogHost
 
     ''' <summary>The pre-schedule check of the hour; answers "success message".</summary>
     Public Function PreScheduleCheck(connectionId As String, hourUtc As Date) As String
+        ' Reading a task's status asks for a user whose contact carries directory permissions.
+        DirectCast(RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser, GaldeLio.Directory6.Contact).DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
         Dim params As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.AutoScheduleLogByTaskParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}
         Dim result = Hub(connectionId).PreScheduleCheck(params, 1).Result
         Return $"{result.Success} {result.FailOrExceptionMessage}"
@@ -187,6 +199,25 @@ Public Class Part005LogHost
     Public Function AutoSchedule(connectionId As String, hourUtc As Date) As String
         Dim result = Hub(connectionId).AutoScheduleLog(New AutoSchedule.AutoScheduleParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}, 1).Result
         Return $"{result.Success} {result.Result?.SchedulingResult} {result.FailOrExceptionMessage}".Trim()
+    End Function
+
+    ''' <summary>Auto-schedules the hour by task, as a client sends it, and waits for the task to end; answers its final status, or the refusal.</summary>
+    Public Function AutoScheduleByTask(connectionId As String, hourUtc As Date) As String
+        ' The engine's TaskAdded handler lists the task through its WPF dispatcher's Invoke(Action), which Mono's
+        ' WindowsBase lacks: it is detached here, and the manager keeps the task as it does for every caller.
+        GetType(MyriadTasks.MyriadTaskManager).GetField("TaskAddedEvent", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(RemoteEditEngine.Current.TaskManager, Nothing)
+        ' Reading a task's status asks for a user whose contact carries directory permissions.
+        DirectCast(RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser, GaldeLio.Directory6.Contact).DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
+        Dim params As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.AutoScheduleLogByTaskParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}
+        Dim started = Hub(connectionId).AutoScheduleLogByTask(JObject.FromObject(params), 1).Result
+        If Not started.Success Then Return started.FailOrExceptionMessage
+        Dim status = Hub(connectionId).GetTaskStatus(started.Result).Result.Result
+        For attempt = 1 To 100
+            If status.Status <> MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running Then Exit For
+            Threading.Thread.Sleep(50)
+            status = Hub(connectionId).GetTaskStatus(started.Result).Result.Result
+        Next
+        Return status.Status.ToString()
     End Function
 
     ''' <summary>Serialises a set of another station and imports it; answers "reference station name assignments".</summary>

@@ -105,7 +105,10 @@ Partial Public Class RemoteEditEngine
 
         If Await db.OpenDatabaseAsync(sessionId) Then
 
-            Return DirectCast(Await db.Tasks.CreateNewMyriadTaskAsync(sessionId, GetType(T)), T)
+            Dim newTask = DirectCast(Await db.Tasks.CreateNewMyriadTaskAsync(sessionId, GetType(T)), T)
+            newTask.CallbackId = callbackId
+            newTask.AutoRemoveOnCompletion = autoRemoveOnCompletion
+            Return newTask
 
         End If
 

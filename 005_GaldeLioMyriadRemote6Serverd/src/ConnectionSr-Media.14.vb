@@ -68,7 +68,7 @@ Partial Public Class ConnectionSr
                 ' failure path must remove it again.
                 Dim myriadTask = Await CreateConnectionMyriadTaskAsync(Of ProcessMediaItemMyriadTask)(remoteConnection,
                                                                                                      callbackId,
-                                                                                                     adoptConnection:=True)
+                                                                                                     autoRemoveOnCompletion:=True)
 
                 ' If adding fails, the manager holds nothing yet, so there is nothing to remove.
                 Dim result = Await RemoteEditEngine.Current.TaskManager.AddNewTaskAsync(myriadTask)

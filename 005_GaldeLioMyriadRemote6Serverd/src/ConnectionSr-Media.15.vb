@@ -57,7 +57,7 @@ Partial Public Class ConnectionSr
             ' The filename comes from the client and may hold ".." or a rooted path. Path.Combine
             ' returns a rooted second argument unchanged, so only this check keeps the import
             ' inside the user's staging folder.
-            If Not IsPathWithinDirectory(userStagingDirectory, fullPath) Then
+            If Not IsStagedFileWithinFolder(userStagingDirectory, fullPath) Then
                 Return New GuidResult(Guid.Empty, "Invalid filename")
             End If
             Dim importMyriadTask As ImportMediaMyriadTask
@@ -165,7 +165,7 @@ Partial Public Class ConnectionSr
             Dim fullPath As String = IO.Path.Combine(userStagingDirectory, filename)
             ' The same containment check as the media import. It rejects relative escapes and
             ' absolute filenames.
-            If Not IsPathWithinDirectory(userStagingDirectory, fullPath) Then
+            If Not IsStagedFileWithinFolder(userStagingDirectory, fullPath) Then
                 Return New GuidResult(Guid.Empty, "Invalid filename")
             End If
 

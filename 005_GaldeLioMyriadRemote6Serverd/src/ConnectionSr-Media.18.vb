@@ -60,7 +60,7 @@ Partial Class ConnectionSr
             ' Rejects a name that escapes this session's staging folder, such as one with ".."
             ' segments or a rooted path, which Path.Combine would use in place of the staging
             ' folder.
-            If Not IsPathInsideFolder(fullPath, stagingFolder) Then
+            If Not IsStagedFileWithinFolder(stagingFolder, fullPath) Then
                 Return New ObjectResult(Of MediaItem)(Nothing, String.Format("Invalid staged file name '{0}'.", filename))
             End If
 

@@ -85,7 +85,7 @@ Partial Public Class ConnectionSr
     Dim callback = GlobalHost.ConnectionManager.GetHubContext(Of ConnectionSr, ICallbackSr)()
 
     Dim progressCurrentActionCaptionChangedHandler As New ProgressClass.CurrentActionCaptionChangedEventEventHandler(
-      Sub(caption)
+      Sub(sender, caption)
         ' Every progress message carries the client's CallbackId so the client can route it to
         ' the matching progress display.
         callback?.Clients?.Client(remoteConnection.SessionId).ProgressCurrentActionCaptionChanged(settings.CallbackId, caption)

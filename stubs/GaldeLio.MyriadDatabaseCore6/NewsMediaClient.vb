@@ -51,6 +51,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 PeaksFile=65536
                 PurgeRelatedImportFiles=131072
                 UpdateExisting=262144
+                DoCompression=524288
             End Enum
 
             Public Property Flags As ImportFlags
@@ -101,8 +102,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ReadItem(mediaId, silentMode)
         End Function
 
-        Public Function ReadEntireItem(mediaId As Integer, silentMode As Boolean) As MediaItem
-            Return ReadItem(mediaId, silentMode)
+        Public Function ReadEntireItem(mediaId As Integer, adoptConnection As Boolean) As MediaItem
+            Return ReadItem(mediaId, True)
         End Function
 
         Public Function ReadItemsAsync(mediaIds As IEnumerable(Of Integer), stationReference As Integer, includeDeleted As Boolean, info As MediaItemAdditionalInfoEnum) As Task(Of MediaItemsResult)
@@ -149,7 +150,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>Records an imported file as the media item with this id (no audio is converted here).</summary>
-        Public Function ImportMediaFileAsync(mediaId As Integer, fileName As String, params As ImportMediaFileParams, silentMode As Boolean) As Task(Of ImportMediaFileResult)
+        Public Function ImportMediaFileAsync(mediaId As Integer, fileName As String, params As ImportMediaFileParams, adoptConnection As Boolean) As Task(Of ImportMediaFileResult)
             If Not IO.File.Exists(fileName) Then
                 Return Task.FromResult(New ImportMediaFileResult With {.Success = False, .FailureReason = $"{fileName} not found"})
             End If

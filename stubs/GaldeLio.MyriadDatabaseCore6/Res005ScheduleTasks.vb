@@ -219,11 +219,12 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
         ''' <summary>The database the storage belongs to (its tasks work on it).</summary>
         Public Property MyriadDatabase As MyriadDatabase
 
-        ''' <summary>Makes a new task of the type (the stored task list is in memory); a scheduling task works on the storage's database.</summary>
+        ''' <summary>Makes a new task of the type (the stored task list is in memory); a scheduling or media task works on the storage's database.</summary>
         Public Function CreateNewMyriadTaskAsync(sessionId As String, taskType As Type) As Task(Of MyriadTaskBase)
             Dim task = TryCast(Activator.CreateInstance(taskType), MyriadTaskBase)
             Dim schedulingTask = TryCast(task, SchedulingMyriadTaskBase)
             If schedulingTask IsNot Nothing Then schedulingTask.MyriadDatabase = MyriadDatabase
+            If TypeOf task Is MediaMyriadTaskBase Then DirectCast(task, MediaMyriadTaskBase).Database = MyriadDatabase
             Return System.Threading.Tasks.Task.FromResult(task)
         End Function
 

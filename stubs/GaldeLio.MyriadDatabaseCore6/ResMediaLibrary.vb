@@ -640,8 +640,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Property Params As Object
 
-        Public Overridable Function PrepareTaskAsync(params As Object, manager As MyriadTasks.MyriadTaskManager) As Task(Of BooleanResult)
-            Me.Params = params
+        Public Overridable Function PrepareTaskAsync(parameters As Object, manager As MyriadTasks.MyriadTaskManager) As Task(Of BooleanResult)
+            Me.Params = parameters
             Return Task.FromResult(New BooleanResult(True))
         End Function
 
@@ -704,7 +704,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             If p Is Nothing Then Return New BooleanResult(False, "No import parameters")
             If p.Filename.StartsWith("POOL:", StringComparison.OrdinalIgnoreCase) Then Return New BooleanResult(False, "The pool service cannot be reached from here.")
             Dim database As New MyriadDatabase
-            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            Await database.OpenDatabaseAsync(If(Me.Database?.DatabaseName, DatabaseName), "", New OpenDatabaseParams(True, False))
             If p.ReplaceMode Then
                 Dim existing = database.Media.ReadItem(p.MediaId, True)
                 If existing Is Nothing Then Return New BooleanResult(False, $"Media item {p.MediaId} not found")
@@ -712,7 +712,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 If replaced.Result AndAlso p.DeleteSourceFileOnSuccess Then IO.File.Delete(p.Filename)
                 Return replaced
             End If
-            Dim result = Await database.Media.ImportMediaFileAsync(p.MediaId, p.Filename, p.ImportParams, True)
+            Dim result = If(TypeOf p.ImportParams Is MyriadMedia.ImportTransportFileParams, Await database.Media.ImportTransportFileAsync(p.MediaId, p.Filename, p.ImportParams, True), Await database.Media.ImportMediaFileAsync(p.MediaId, p.Filename, p.ImportParams, True))
             If result.Success AndAlso p.DeleteSourceFileOnSuccess Then IO.File.Delete(p.Filename)
             If result.Success AndAlso p.DeleteSourceFolderOnSuccess AndAlso IO.Directory.Exists(IO.Path.GetDirectoryName(p.Filename)) Then IO.Directory.Delete(IO.Path.GetDirectoryName(p.Filename), True)
             Return New BooleanResult(result.Success, result.FailureReason)

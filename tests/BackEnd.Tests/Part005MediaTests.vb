@@ -89,6 +89,46 @@ Public Class Part005MediaTests
         Assert.Equal(1, Newtonsoft.Json.Linq.JObject.Parse(answer.Substring(4)).Value(Of Integer)("TotalItems"))
     End Sub
 
+    <Fact>
+    Public Sub AStagedFileImportedIntoAMediaItemIsReadBackAndOneOutsideTheStagingFolderIsRefused()
+        _Host.OpenSession("import-1", canManageImporterGroups:=False)
+        _Host.StageFile("import-1", "Drive Time Bed.wav")
+
+        Assert.Equal("301 Drive Time Bed", _Host.ImportStagedFile("import-1", "Drive Time Bed.wav", 301))
+        Assert.Equal("301 Drive Time Bed", _Host.ReadMediaItems("import-1", 301))
+        Assert.Equal("failed: Invalid staged file name", _Host.ImportStagedFile("import-1", Path.Combine("..", "import-2", "Other.wav"), 302))
+    End Sub
+
+    <Fact>
+    Public Sub AnImportSummaryPlacesNewItemsOnFreeIdsAndSkipsThoseTheLibraryHolds()
+        _Host.OpenSession("summary-1", canManageImporterGroups:=False)
+        _Host.WriteMediaItem("summary-1", 40, "Held Song")
+        _Host.StageFile("summary-1", "Staged Song.mp3")
+
+        Assert.Equal("1 items: 1 new, 0 updated, 0 skipped; Staged Song 0 Create", _Host.ImportItemsSummary("summary-1", "Staged Song.mp3"))
+        Assert.StartsWith("failed: ", _Host.ImportItemsSummary("summary-1", Path.Combine("..", "summary-2", "Staged Song.mp3")))
+        Assert.Equal("2 items: 1 new, 0 updated, 1 skipped; Held Song 40 Skip, New Song 41 Create", _Host.DestinationSummary("summary-1", startMediaId:=40))
+    End Sub
+
+    <Fact>
+    Public Sub TheImportReportsOfTheStationAreListedNewestFirst()
+        _Host.OpenSession("reports-1", canManageImporterGroups:=False)
+
+        Assert.Equal("Imported Media b_3_x.html,Imported Media a_3_x.html", _Host.ImportReportFilenames("reports-1", 3, "Imported Media a_3_x.html", "Imported Media b_3_x.html", "Imported Media c_13_x.html"))
+    End Sub
+
+    ' The upload itself then records the transfer through the engine's WPF dispatcher (InvokeAsync),
+    ' which Mono's WindowsBase lacks, so it runs on Windows only; the check before it runs here.
+    <Fact>
+    Public Sub ASessionListUploadToTheMediaWebApiAskingForNeitherSongsNorLinksIsRefused()
+        _Host.OpenSession("upload-1", canManageImporterGroups:=False)
+
+        Dim answer = _Host.UploadImportSessionListFile("upload-1", "Uploaded Song.mp3", importSongs:=False, importLinks:=False)
+
+        Assert.StartsWith("200 ", answer)
+        Assert.Equal("Nothing to import", Newtonsoft.Json.Linq.JObject.Parse(answer.Substring(4)).Value(Of String)("FailMessage"))
+    End Sub
+
     ''' <summary>Answers as part 004's Web API does (a BooleanResult) on this machine's address and its path, on a free port, recording each request.</summary>
     Private NotInheritable Class FakeAutoImporterApi
         Implements IDisposable
@@ -145,10 +185,11 @@ Public Class Part005MediaHost
         _App.DirectoryDatabase.WriteContactAsync(New GaldeLio.Directory6.Contact With {
             .LoginName = "presenter", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
         RemoteEditEngine.Current = New RemoteEditEngine(Windows.Threading.Dispatcher.CurrentDispatcher, New RESSettings, True)
-        Dim database As New MyriadDatabase
+        Dim database As New MyriadDatabase(New SharedSettings.FileLocationsClass, DatabaseName, Nothing, True)
         database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False)).Wait()
         database.WriteStationInfo(New StationInfo With {.StationId = 1, .StationName = "Part 005 FM"})
         RemoteEditEngine.Current.InternalMyriadDatabase = database
+        _App.RemoteEditServerSettings.StagingDirectory = StagingFolder
     End Sub
 
     ''' <summary>The setting that says which port the auto-importers' Web API answers on.</summary>
@@ -236,6 +277,61 @@ Public Class Part005MediaHost
         RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.MediaItems.WriteRanges = New List(Of MyriadPermissions.MediaItemsWriteRange) From {New MyriadPermissions.MediaItemsWriteRange With {.StartMediaId = 1, .EndMediaId = 100}}
         Dim result = Hub(connectionId).MassChangeMediaByTask(1, New Media.MassChange.MassChangeMediaParams With {.MediaIds = mediaIds.ToList}, 0).Result
         Return If(result.Success, "started", "refused: " & result.FailOrExceptionMessage)
+    End Function
+
+    Private Shared ReadOnly StagingFolder As String = Path.Combine(Path.GetTempPath(), "Part005Staging-" & Guid.NewGuid.ToString("N"))
+
+    ''' <summary>Puts a file (a few bytes) in the session's staging folder, as the upload actions put the client's files there.</summary>
+    Public Sub StageFile(connectionId As String, name As String)
+        Dim folder = Path.Combine(StagingFolder, connectionId)
+        Directory.CreateDirectory(folder)
+        File.WriteAllBytes(Path.Combine(folder, name), {1, 2, 3})
+    End Sub
+
+    Public Function ImportStagedFile(connectionId As String, name As String, mediaId As Integer) As String
+        Dim result = Hub(connectionId).ImportMediaFileFromStaging(name, mediaId, New MyriadMedia.ImportMediaFileParams).Result
+        Return If(result.Success, $"{result.Result.MediaId} {result.Result.ItemTitle}", "failed: " & result.FailOrExceptionMessage)
+    End Function
+
+    Private Shared Function Describe(result As ObjectResult(Of MediaImportWizard.MediaImportSummary)) As String
+        If Not result.Success Then Return "failed: " & result.FailOrExceptionMessage
+        Dim s = result.Result
+        Return $"{s.TotalItems} items: {s.NewItems} new, {s.UpdatedItems} updated, {s.SkippedItems} skipped; " & String.Join(", ", s.Items.Select(Function(i) $"{i.ItemTitle} {i.MediaId} {i.Action}"))
+    End Function
+
+    ''' <summary>The hub's summary of a staged file, as the import wizard previews it.</summary>
+    Public Function ImportItemsSummary(connectionId As String, name As String) As String
+        Return Describe(Hub(connectionId).GetImportItemsSummary(1, name, New MediaImportWizard.RemoteMediaImporterSettings).Result)
+    End Function
+
+    ''' <summary>Where the hub places an item with the id 40 and a new one: new items from the start id on, items the library holds skipped.</summary>
+    Public Function DestinationSummary(connectionId As String, startMediaId As Integer) As String
+        Dim items As New List(Of MediaImportWizard.MediaImportItem) From {New MediaImportWizard.MediaImportItem With {.MediaId = 40, .ItemTitle = "Held Song"}, New MediaImportWizard.MediaImportItem With {.ItemTitle = "New Song"}}
+        Dim settings As New MediaImportWizard.RemoteMediaImporterSettings With {.StartMediaId = startMediaId, .OverwriteMode = MediaImportWizard.OverwriteModeEnum.SkipExisting}
+        Return Describe(Hub(connectionId).GetMediaImportDestinationSummary(1, items, settings).Result)
+    End Function
+
+    ''' <summary>Writes report files (oldest first) where the list import writes its reports, and returns the names the hub lists for the station.</summary>
+    Public Function ImportReportFilenames(connectionId As String, stationId As Integer, ParamArray names() As String) As String
+        Dim folder = Path.Combine(RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.FileLocations.Logs, "ImportWizard")
+        Directory.CreateDirectory(folder)
+        For i = 0 To names.Length - 1
+            File.WriteAllText(Path.Combine(folder, names(i)), "<html></html>")
+            File.SetLastWriteTimeUtc(Path.Combine(folder, names(i)), Date.UtcNow.AddMinutes(i - names.Length))
+        Next
+        Dim result = Hub(connectionId).GetMediaImportReportFilenames(stationId).Result
+        Array.ForEach(names, Sub(n) File.Delete(Path.Combine(folder, n)))
+        Return If(result.Success, String.Join(",", result.Result), "failed: " & result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>Posts a file to the media Web API's session list upload as a multipart form, as clients send it: "status body".</summary>
+    Public Function UploadImportSessionListFile(connectionId As String, fileName As String, importSongs As Boolean, importLinks As Boolean) As String
+        Dim api = InMemoryApi.Create(GetType(RemoteEditEngine).Assembly, "GaldeLio.MyriadRemote6.Serverd.Connections.StartupWebApp")
+        Dim content As New Net.Http.MultipartFormDataContent
+        content.Add(New Net.Http.ByteArrayContent({1, 2, 3}), "file", $"""{fileName}""")
+        Dim request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, $"http://localhost:6947/api/Media/UploadImportSessionListFile?sessionId={connectionId}&importSongs={importSongs}&importLinks={importLinks}") With {.Content = content}
+        Dim response = api.SendAsync(request, CancellationToken.None).Result
+        Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
     End Function
 
     Public Function ReadMediaItems(connectionId As String, mediaId As Integer) As String

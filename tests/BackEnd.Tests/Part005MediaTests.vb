@@ -50,6 +50,13 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub ThePreMassChangeCheckPassesItemsInsideTheUsersWriteRanges()
+        _Host.OpenSession("mass-2", canManageImporterGroups:=False)
+
+        Assert.Equal("True", _Host.PreMassChangeCheck("mass-2", 5, 50))
+    End Sub
+
+    <Fact>
     Public Sub StartAndStopOfAnImporterGroupReachTheAutoImportersWebApi()
         _Host.OpenSession("groups-1", canManageImporterGroups:=True)
         Dim reference = _Host.WriteImporterGroupAndRegisterTheAutoImporter("groups-1", "Songs", throughHub:=True)
@@ -332,6 +339,13 @@ Public Class Part005MediaHost
         Dim request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, $"http://localhost:6947/api/Media/UploadImportSessionListFile?sessionId={connectionId}&importSongs={importSongs}&importLinks={importLinks}") With {.Content = content}
         Dim response = api.SendAsync(request, CancellationToken.None).Result
         Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
+    End Function
+
+    ''' <summary>The hub's check before a mass change of the items, the user allowed to write ids 1-100: "Result message".</summary>
+    Public Function PreMassChangeCheck(connectionId As String, ParamArray mediaIds() As Integer) As String
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.MediaItems.WriteRanges = New List(Of MyriadPermissions.MediaItemsWriteRange) From {New MyriadPermissions.MediaItemsWriteRange With {.StartMediaId = 1, .EndMediaId = 100}}
+        Dim result = Hub(connectionId).PreMassChangeCheck(1, New Media.MassChange.MassChangeMediaParams With {.MediaIds = mediaIds.ToList}).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
     End Function
 
     Public Function ReadMediaItems(connectionId As String, mediaId As Integer) As String

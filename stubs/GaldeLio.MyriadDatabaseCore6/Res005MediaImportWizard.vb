@@ -275,11 +275,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     End Class
 
-    Partial Public Class MediaMyriadTaskBase
-        ''' <summary>The database whose task storage made the task.</summary>
-        Public Property Database As MyriadDatabase
-    End Class
-
     Partial Public Class MyriadMedia
         Partial Public Class ImportTransportFileParams
             Inherits ImportMediaFileParams
@@ -306,6 +301,11 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
+    Partial Public Class MyriadTaskStorage
+        ''' <summary>The database whose tasks these are: a media task made here works on that database's media.</summary>
+        Public Property DatabaseName As String = ""
+    End Class
+
     ''' <summary>Imports a list of items (RunMediaImport) into the media library, then writes the import's report in the logs' ImportWizard folder.</summary>
     Public Class MediaListImporterMyriadTask
         Inherits MediaMyriadTaskBase
@@ -318,11 +318,16 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Public Property Items As New List(Of MediaImportItem)
         End Class
 
+        ''' <summary>The database the items go to (set by the task storage that made the task).</summary>
+        Public Property DatabaseName As String = ""
+
         Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim p = TryCast(Params, MediaListImporterMyriadTaskParams)
-            If p?.Settings Is Nothing OrElse Database Is Nothing Then Return New BooleanResult(False, "No import parameters")
+            If p?.Settings Is Nothing Then Return New BooleanResult(False, "No import parameters")
+            Dim database As New MyriadDatabase(New SharedSettings.FileLocationsClass, DatabaseName, Nothing, True)
+            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
             Dim s = p.Settings
-            Dim importer As New MediaImporter(Database, "", p.StationInfo, Database.CurrentUser, s.UpdateExistingMediaItemsMode) With {
+            Dim importer As New MediaImporter(database, "", p.StationInfo, database.CurrentUser, s.UpdateExistingMediaItemsMode) With {
                 .SetCategory = s.SetCategory, .Category = s.Category, .MediaAllocationType = s.MediaAllocationType, .MediaIdOffset = s.MediaIdOffset,
                 .UseMediaIdOffset = s.UseMediaIdOffset, .StartMediaId = s.StartMediaId, .SanitiseTitleArtistChevrons = s.SanitiseTitleArtistChevrons,
                 .SetSchedulingInhibited = s.SetSchedulingInhibited, .SchedulingInhibited = s.SchedulingInhibited, .SetItemType = s.SetItemType,
@@ -331,7 +336,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             importer.SetItems(p.Items)
             Await importer.CreateSummaryAsync(MediaImporter.CreateSummaryEnum.All)
             Dim lines = Await importer.ImportAsync(p.ProgressTracker)
-            Dim folder = IO.Path.Combine(Database.FileLocations.Logs, "ImportWizard")
+            Dim folder = IO.Path.Combine(database.FileLocations.Logs, "ImportWizard")
             IO.Directory.CreateDirectory(folder)
             Dim rows = lines.Select(Function(l) "<tr><td>" & String.Join("</td><td>", l.Split("|"c).Select(Function(c) Net.WebUtility.HtmlEncode(c))) & "</td></tr>")
             IO.File.WriteAllText(IO.Path.Combine(folder, $"Imported Media {Date.Now:yyyy-MM-dd HH-mm-ss}_{If(p.StationInfo?.StationId, 0)}_{TaskGuid:N}.html"),
@@ -351,12 +356,17 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Public Property ForcePeakFileScan As Boolean
         End Class
 
-        Protected Overrides Function RunAsync() As Task(Of BooleanResult)
+        ''' <summary>The database of the item (set by the task storage that made the task).</summary>
+        Public Property DatabaseName As String = ""
+
+        Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim p = TryCast(Params, ProcessMediaItemTaskParams)
-            If p Is Nothing OrElse Database Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No media item parameters"))
-            If Database.Media.ReadItem(p.MediaId, True) Is Nothing Then Return Task.FromResult(New BooleanResult(False, $"Media item {p.MediaId} not found"))
-            If p.GeneratePeakFile Then Return Task.FromResult(New BooleanResult(False, "No audio engine is here to scan the item's audio for its peak file."))
-            Return Task.FromResult(New BooleanResult(True))
+            If p Is Nothing Then Return New BooleanResult(False, "No media item parameters")
+            Dim database As New MyriadDatabase
+            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            If database.Media.ReadItem(p.MediaId, True) Is Nothing Then Return New BooleanResult(False, $"Media item {p.MediaId} not found")
+            If p.GeneratePeakFile Then Return New BooleanResult(False, "No audio engine is here to scan the item's audio for its peak file.")
+            Return New BooleanResult(True)
         End Function
     End Class
 

@@ -224,7 +224,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Dim task = TryCast(Activator.CreateInstance(taskType), MyriadTaskBase)
             Dim schedulingTask = TryCast(task, SchedulingMyriadTaskBase)
             If schedulingTask IsNot Nothing Then schedulingTask.MyriadDatabase = MyriadDatabase
-            If TypeOf task Is MediaMyriadTaskBase Then DirectCast(task, MediaMyriadTaskBase).Database = MyriadDatabase
+            ' A media task works on this storage's database (its DatabaseName).
+            taskType.GetProperty("DatabaseName")?.SetValue(task, DatabaseName)
             Return System.Threading.Tasks.Task.FromResult(task)
         End Function
 

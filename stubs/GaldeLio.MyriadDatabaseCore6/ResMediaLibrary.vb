@@ -704,7 +704,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             If p Is Nothing Then Return New BooleanResult(False, "No import parameters")
             If p.Filename.StartsWith("POOL:", StringComparison.OrdinalIgnoreCase) Then Return New BooleanResult(False, "The pool service cannot be reached from here.")
             Dim database As New MyriadDatabase
-            Await database.OpenDatabaseAsync(If(Me.Database?.DatabaseName, DatabaseName), "", New OpenDatabaseParams(True, False))
+            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
             If p.ReplaceMode Then
                 Dim existing = database.Media.ReadItem(p.MediaId, True)
                 If existing Is Nothing Then Return New BooleanResult(False, $"Media item {p.MediaId} not found")

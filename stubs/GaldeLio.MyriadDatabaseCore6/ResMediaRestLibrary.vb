@@ -139,7 +139,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Media.MassChange
             Dim p = TryCast(Params, MassChangeTaskParams)
             If p?.MassChangeParams Is Nothing Then Return New BooleanResult(False, "No mass change parameters")
             Dim database As New MyriadDatabase
-            Await database.OpenDatabaseAsync(If(Me.Database?.DatabaseName, DatabaseName), "", New OpenDatabaseParams(True, False))
+            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
             Dim missing = p.MassChangeParams.MediaIds.Where(Function(id) database.Media.ReadItem(id, True) Is Nothing).ToList
             If missing.Count > 0 Then Return New BooleanResult(False, $"Media items not found: {String.Join(", ", missing)}")
             Return New BooleanResult(True)

@@ -683,7 +683,7 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6
 
-    ''' <summary>Imports a file (from the staging folder) into a media item: the file is recorded as the item's audio, not converted. Pool tracks ("POOL:id") come from a service that cannot be reached here.</summary>
+    ''' <summary>Imports a file (from the staging folder) into a media item: the file is recorded as the item's audio, not converted (transport files go to the transport-file import). Pool tracks ("POOL:id") come from a service that cannot be reached here.</summary>
     Partial Public Class ImportMediaMyriadTask
         Inherits MediaMyriadTaskBase
 

@@ -57,6 +57,13 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub ClosingTheNewsDatabaseThroughTheHubLeavesTheSessionWithoutOne()
+        _Host.OpenSession("news-1", canManageImporterGroups:=False)
+
+        Assert.Equal("True, news database open: False", _Host.CloseNewsDatabase("news-1"))
+    End Sub
+
+    <Fact>
     Public Sub StartAndStopOfAnImporterGroupReachTheAutoImportersWebApi()
         _Host.OpenSession("groups-1", canManageImporterGroups:=True)
         Dim reference = _Host.WriteImporterGroupAndRegisterTheAutoImporter("groups-1", "Songs", throughHub:=True)
@@ -346,6 +353,14 @@ Public Class Part005MediaHost
         RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.MediaItems.WriteRanges = New List(Of MyriadPermissions.MediaItemsWriteRange) From {New MyriadPermissions.MediaItemsWriteRange With {.StartMediaId = 1, .EndMediaId = 100}}
         Dim result = Hub(connectionId).PreMassChangeCheck(1, New Media.MassChange.MassChangeMediaParams With {.MediaIds = mediaIds.ToList}).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    ''' <summary>Gives the session a news database (part 009's, not opened: no SQL Server here), closes it through the hub: "success, news database open: ...".</summary>
+    Public Function CloseNewsDatabase(connectionId As String) As String
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        connection.MyriadNewsDatabase = New GaldeLio.MyriadNewsDatabaseCore6.Database.NewsDatabase(Nothing, New SharedSettings.FileLocationsClass)
+        Dim result = Hub(connectionId).CloseNewsDatabase().Result
+        Return $"{result.Success}{result.FailOrExceptionMessage}, news database open: {connection.MyriadNewsDatabase IsNot Nothing}"
     End Function
 
     Public Function ReadMediaItems(connectionId As String, mediaId As Integer) As String

@@ -47,7 +47,8 @@ Namespace GaldeLio.Common6
         Public Event Disposed As DisposedEventHandler
 
         Public Delegate Sub ReadProgressEventHandler(sender As Object, e As ProgressChangedEventArgs)
-        Public Delegate Sub WriteProgressEventHandler(sender As Object, e As ProgressChangedEventArgs)
+        ''' <summary>Bytes written so far, of the expected total, by the stream.</summary>
+        Public Delegate Sub WriteProgressEventHandler(progress As Long, totalProgress As Long, streamObject As Object)
         Public Delegate Sub DisposedEventHandler(sender As Object, e As EventArgs)
 
         ''' <param name="forWriting">True when the stream is written to, False when it is read.</param>
@@ -71,7 +72,7 @@ Namespace GaldeLio.Common6
         Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
             _Inner.Write(buffer, offset, count)
             _Done += count
-            RaiseEvent WriteProgress(Me, New ProgressChangedEventArgs(Percent(), Nothing))
+            RaiseEvent WriteProgress(_Done, _ExpectedLength, Me)
         End Sub
 
         Public Overrides ReadOnly Property CanRead As Boolean

@@ -281,20 +281,21 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Class
     End Class
 
-    ''' <summary>A file a remote client uploads to this server.</summary>
+    ''' <summary>A file a client sends to the server.</summary>
     Public Class MediaFileUpload
         Implements IMediaFileTransfer
 
         Public Property SessionId As String = ""
+        ''' <summary>The file's stream while it is open (Nothing when the transfer holds none).</summary>
+        Public ReadOnly Property FileStream As IO.Stream Implements IMediaFileTransfer.FileStream
 
-        ''' <summary>The stream the upload is written to, while it is open.</summary>
-        Public Property FileStream As IO.Stream Implements IMediaFileTransfer.FileStream
+        Public Sub New(Optional fileStream As IO.Stream = Nothing)
+            Me.FileStream = fileStream
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             FileStream?.Dispose()
-            FileStream = Nothing
         End Sub
-
     End Class
 
 End Namespace

@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports GaldeLio.Common6
 
 Namespace Connections.Api
@@ -6,10 +5,10 @@ Namespace Connections.Api
 
         ''' <summary>
         ''' Handles an upload stream's write progress (MediaController.9 hands the stream's WriteProgress
-        ''' to it): the percentage written goes to the debug log.
+        ''' to it): the bytes written, of those expected, go to the debug log.
         ''' </summary>
-        Friend Shared Sub FileTransferProgress_Write(sender As Object, e As ProgressChangedEventArgs)
-            ___BRDebug.Append($"Upload progress: {e?.ProgressPercentage}%")
+        Friend Shared Sub FileTransferProgress_Write(progress As Long, totalProgress As Long, streamObject As Object)
+            ___BRDebug.Append($"Upload progress: {progress} of {totalProgress} bytes")
         End Sub
 
         ''' <summary>Handles an upload stream's disposal: noted in the debug log.</summary>

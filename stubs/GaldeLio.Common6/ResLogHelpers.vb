@@ -26,15 +26,13 @@ Namespace GaldeLio.Common6
             End If
         End Sub
 
-        ''' <summary>A result with no value (the number given stands for none), failed with the exception when there is one.</summary>
-        Public Sub New(noValue As Integer, ex As Exception, ParamArray details As Object())
-            Success = ex Is Nothing
-            Exception = ex
-        End Sub
-
-        ''' <summary>A result with no value, failed with the exception when there is one.</summary>
-        Public Sub New(success As Boolean, ex As Exception, ParamArray details As Object())
-            Me.Success = success AndAlso ex Is Nothing
+        ''' <summary>
+        ''' A result with no value (a number given stands for none; a flag given is the success), failed with the
+        ''' exception when there is one. One Object parameter, so that a value of the result's own type (Nothing
+        ''' included) takes the constructor above with the value.
+        ''' </summary>
+        Public Sub New(noValue As Object, ex As Exception, ParamArray details As Object())
+            Success = (TypeOf noValue IsNot Boolean OrElse CBool(noValue)) AndAlso ex Is Nothing
             Exception = ex
         End Sub
 

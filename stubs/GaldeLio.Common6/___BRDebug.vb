@@ -69,7 +69,6 @@ Namespace GaldeLio.Common6
         Method
         Serverd
         CumulativeTiming
-        GetMethodTracker
         Middle
         Notice
         Outgoing

@@ -148,7 +148,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         Public Function AddArtistToArtistGroupAsync(artistGroupId As Integer, artistId As Integer, flags As WriteArtistGroupFlags) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No artist group is stored"))
+            SyncLock _ArtistGroups
+                Dim group = _ArtistGroups.FirstOrDefault(Function(g) g.ArtistGroupId = artistGroupId)
+                If group Is Nothing Then Return Task.FromResult(New BooleanResult(False, $"Artist group {artistGroupId} not found"))
+                If Not group.ArtistIds.Contains(artistId) Then group.ArtistIds.Add(artistId)
+            End SyncLock
+            Return Task.FromResult(New BooleanResult(True))
         End Function
 
         ''' <summary>The items with ids in the range, as the media library holds them.</summary>

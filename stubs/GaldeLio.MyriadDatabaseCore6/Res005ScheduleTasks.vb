@@ -15,14 +15,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Private Shared ReadOnly _NamedScheduleStorages As New ConcurrentDictionary(Of String, ScheduleStorage)(StringComparer.OrdinalIgnoreCase)
         Private Shared ReadOnly _NamedSharedLogs As New ConcurrentDictionary(Of String, ConcurrentDictionary(Of Integer, MyriadLog))(StringComparer.OrdinalIgnoreCase)
-        Private ReadOnly _OwnScheduleStorage As New ScheduleStorage
+        Private ReadOnly _OwnScheduleStorage As New ScheduleStorage With {.Database = Me}
         Private ReadOnly _OwnSharedLogs As New ConcurrentDictionary(Of Integer, MyriadLog)
 
         ''' <summary>The database's clocks, assignment sets and rules (an unnamed instance keeps its own).</summary>
         Public ReadOnly Property ScheduleStorage As ScheduleStorage
             Get
                 If String.IsNullOrEmpty(DatabaseName) Then Return _OwnScheduleStorage
-                Return _NamedScheduleStorages.GetOrAdd(DatabaseName, Function(name) New ScheduleStorage)
+                Return _NamedScheduleStorages.GetOrAdd(DatabaseName, Function(name) New ScheduleStorage With {.Database = Me})
             End Get
         End Property
 

@@ -93,6 +93,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             If OverrideFirstMediaId.HasValue AndAlso item.MediaId < OverrideFirstMediaId.Value Then Return False
             If OverrideLastMediaId.HasValue AndAlso item.MediaId > OverrideLastMediaId.Value Then Return False
             If UseSearchYearRange AndAlso Not (item.FirstReleaseYear.HasValue AndAlso item.FirstReleaseYear.Value >= FirstYear AndAlso item.FirstReleaseYear.Value <= LastYear) Then Return False
+            If Not MatchesTypeAndCategory(item) Then Return False
             Return RequiredAttributes.All(Function(r) item.ItemAttributes.Any(Function(a) a.StationId = r.StationId AndAlso a.AttributeType = r.AttributeType AndAlso a.AttributeNumber = r.AttributeNumber))
         End Function
     End Class

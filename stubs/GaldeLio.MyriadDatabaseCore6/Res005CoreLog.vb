@@ -161,12 +161,18 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ReadItemsAsync(Enumerable.Range(firstMediaId, Math.Max(0, lastMediaId - firstMediaId + 1)), stationId, False, additionalInfo).ContinueWith(Function(t) If(t.Result?.Result, New List(Of MediaItem)))
         End Function
 
+        ''' <summary>The ids of the items with the external reference (but the one to ignore).</summary>
         Public Function ReadMediaIdsByExternalReferenceAsync(externalReference As String, ignoreMediaId As Integer?, silentMode As Boolean) As Task(Of List(Of Integer))
-            Return Task.FromResult(New List(Of Integer))
+            Return Task.FromResult(AllItems.Where(Function(i) String.Equals(i.ExternalReference, externalReference, StringComparison.OrdinalIgnoreCase) AndAlso i.MediaId <> ignoreMediaId.GetValueOrDefault(-1)).Select(Function(i) i.MediaId).ToList)
         End Function
 
+        ''' <summary>Sets the item's external reference; False when there is no item.</summary>
         Public Function SetItemExternalReferenceAsync(mediaId As Integer, externalReference As String, silentMode As Boolean) As Task(Of Boolean)
-            Return Task.FromResult(False)
+            Dim item = ReadItem(mediaId, True)
+            If item Is Nothing Then Return Task.FromResult(False)
+            item.ExternalReference = If(externalReference, "")
+            Touch(mediaId)
+            Return Task.FromResult(True)
         End Function
 
         Public Function GetSuggestedUniqueExternalReferenceAsync(item As Object) As Task(Of String)

@@ -708,9 +708,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New BooleanResult(False, "No deck play count is stored"))
         End Function
 
-        ''' <summary>No media packets are stored here.</summary>
+        ''' <summary>Deletes the packet and its items.</summary>
         Public Function DeleteMediaPacketAsync(packetReference As Integer) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No media packet is stored"))
+            SyncLock _PacketItems
+                _PacketItems.RemoveAll(Function(i) i.PacketReference = packetReference)
+            End SyncLock
+            SyncLock _Packets
+                Return Task.FromResult(New BooleanResult(_Packets.RemoveAll(Function(p) p.Reference = packetReference) > 0))
+            End SyncLock
         End Function
     End Class
 

@@ -43,11 +43,19 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End SyncLock
         End Function
 
-        ''' <summary>The packet with copies of its items (kept in order of adding); the packet's MediaIds follow its items.</summary>
+        ''' <summary>Makes the packet's MediaIds those of its items (in order of adding).</summary>
+        Private Sub KeepPacketMediaIds(packetReference As Integer)
+            Dim info = FindPacket(packetReference)
+            If info Is Nothing Then Return
+            SyncLock _PacketItems
+                info.MediaIds = _PacketItems.Where(Function(i) i.PacketReference = packetReference).Select(Function(i) i.MediaId).ToList
+            End SyncLock
+        End Sub
+
+        ''' <summary>The packet with copies of its items (kept in order of adding).</summary>
         Private Function PacketWithItems(info As MediaPacketInfo, readItems As Boolean) As MediaPacket
             SyncLock _PacketItems
                 Dim items = _PacketItems.Where(Function(i) i.PacketReference = info.Reference).ToList
-                info.MediaIds = items.Select(Function(i) i.MediaId).ToList
                 Return New MediaPacket With {.Info = CloneObject.CloneEx(info), .Items = If(readItems, items.Select(Function(i) CloneObject.CloneEx(i)).ToList, New List(Of MediaPacketItem))}
             End SyncLock
         End Function
@@ -97,14 +105,18 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 item.Reference = If(_PacketItems.Any, _PacketItems.Max(Function(i) i.Reference), 0) + 1
                 _PacketItems.Add(CloneObject.CloneEx(item))
             End SyncLock
+            KeepPacketMediaIds(item.PacketReference)
             Return Task.FromResult(New IntegerResult(item.Reference))
         End Function
 
         Public Function RemoveItemFromMediaPacketAsync(packet As MediaPacketInfo, mediaId As Integer) As Task(Of BooleanResult)
             If packet Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No media packet was supplied."))
+            Dim removed As Boolean
             SyncLock _PacketItems
-                Return Task.FromResult(New BooleanResult(_PacketItems.RemoveAll(Function(i) i.PacketReference = packet.Reference AndAlso i.MediaId = mediaId) > 0))
+                removed = _PacketItems.RemoveAll(Function(i) i.PacketReference = packet.Reference AndAlso i.MediaId = mediaId) > 0
             End SyncLock
+            KeepPacketMediaIds(packet.Reference)
+            Return Task.FromResult(New BooleanResult(removed))
         End Function
 
         Public Function UpdateMediaPacketItemPlayTargetAndCountAsync(item As MediaPacketItem) As Task(Of BooleanResult)

@@ -1,0 +1,244 @@
+Imports System.IO
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.Adverts
+Imports GaldeLio.MyriadDatabaseCore6.FutureMoves
+Imports GaldeLio.MyriadDatabaseCore6.Packets
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadRemote6.Serverd
+Imports Xunit
+
+''' <summary>
+''' Part 005's media catalog through its hub, as a signed-in session with station 1 calls it (the
+''' program's Application and engine in a domain of their own, as Part005MediaTests has them): media
+''' packets, future moves, advert lines, decks and item counts, jumps, cue sheets, statistics and
+''' external references, each written and read back.
+''' </summary>
+Public Class Part005MediaCatalogTests
+    Implements IDisposable
+
+    Private ReadOnly _Domain As AppDomain
+    Private ReadOnly _Host As Part005MediaCatalogHost
+
+    Public Sub New()
+        _Domain = AppDomain.CreateDomain("part005-catalog-" & Guid.NewGuid.ToString("N"), Nothing,
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+        _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005MediaCatalogHost).Assembly.FullName, GetType(Part005MediaCatalogHost).FullName), Part005MediaCatalogHost)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(_Domain)
+    End Sub
+
+    <Fact>
+    Public Sub AnItemAddedToAMediaPacketIsReadBackWithItsPlayTargetAndShowsInTheUsedByReportUntilRemoved()
+        _Host.OpenCatalogSession("packets-1", canSetScheduling:=True)
+
+        Assert.Equal("21 target 3 played 1 | Summer | Media packet Summer | after removal 0", _Host.PacketRoundTrip("packets-1", 21, "Summer"))
+    End Sub
+
+    <Fact>
+    Public Sub AddingToAMediaPacketIsRefusedWithoutTheSchedulingPermission()
+        _Host.OpenCatalogSession("packets-2", canSetScheduling:=False)
+
+        Dim refused = _Host.AddToNewPacket("packets-2", 22, "Winter")
+
+        Assert.Contains("No permissions to edit media item scheduling info cannot change the deck", refused)
+        Assert.EndsWith("items 0", refused)
+    End Sub
+
+    <Fact>
+    Public Sub AFutureMoveIsWrittenReportedCompletedAndDeleted()
+        _Host.OpenCatalogSession("moves-1", canSetScheduling:=True)
+
+        Assert.Equal("pending 1, then 0 | Completed | 31 Moving Song | after delete 0", _Host.FutureMoveRoundTrip("moves-1", 31, "Moving Song"))
+    End Sub
+
+    <Fact>
+    Public Sub AdvertLinesWrittenForAnItemAreReadBackForTheirStation()
+        _Host.OpenCatalogSession("adverts-1", canSetScheduling:=False)
+
+        Assert.Equal("lines at station 1: 1 | display 41", _Host.AdvertLinesRoundTrip("adverts-1", 41))
+    End Sub
+
+    <Fact>
+    Public Sub AnItemAddedToADeckIsListedAndCountedByItsCategory()
+        _Host.OpenCatalogSession("decks-1", canSetScheduling:=True)
+
+        Assert.Equal("deck 51 | Category 7: 1 | integrity True", _Host.DeckRoundTrip("decks-1", 51, 7))
+    End Sub
+
+    <Fact>
+    Public Sub SharedAndPersonalJumpsAreKeptApartAndReadBack()
+        _Host.OpenCatalogSession("jumps-1", canSetScheduling:=False)
+
+        Assert.Equal("shared 61 Top of hour | personal 62 My intro", _Host.JumpsRoundTrip("jumps-1"))
+    End Sub
+
+    <Fact>
+    Public Sub ACueSheetIsReadIntoItsTracks()
+        _Host.OpenCatalogSession("cue-1", canSetScheduling:=False)
+        Dim sheet = String.Join(vbLf, "PERFORMER ""Various""", "FILE ""mix.wav"" WAVE", "  TRACK 01 AUDIO", "    TITLE ""Opening""",
+                                "    INDEX 01 00:00:00", "  TRACK 02 AUDIO", "    TITLE ""Second""", "    PERFORMER ""The Band""", "    INDEX 01 03:10:30")
+
+        Assert.Equal("Various - Opening @ 00:00:00; The Band - Second @ 00:03:10.4000000", _Host.ParseCueSheet("cue-1", sheet))
+    End Sub
+
+    <Fact>
+    Public Sub TheHubsStatisticsCountTheItemsAndTheirTypes()
+        _Host.OpenCatalogSession("stats-1", canSetScheduling:=False)
+
+        Assert.Equal("items 2 | Media items 2; Total length 00:00:00; Advert 1; Song 1", _Host.Statistics("stats-1"))
+    End Sub
+
+    <Fact>
+    Public Sub AnArtistRemovedFromAnArtistGroupLeavesTheOthersInIt()
+        _Host.OpenCatalogSession("groups-1", canSetScheduling:=False)
+
+        Assert.Equal("Rock legends: 6", _Host.ArtistGroupRoundTrip("groups-1", "Rock legends", 5, 6))
+    End Sub
+
+    <Fact>
+    Public Sub AnExternalReferenceSetOnAnItemFindsItsId()
+        _Host.OpenCatalogSession("refs-1", canSetScheduling:=False)
+
+        Assert.Equal("True | 71 | none but the ignored", _Host.ExternalReferenceRoundTrip("refs-1", 71, "ISRC-GB-0001"))
+    End Sub
+
+End Class
+
+''' <summary>Part005MediaHost's program and sessions, with the calls of the media catalog pieces.</summary>
+Public Class Part005MediaCatalogHost
+    Inherits Part005MediaHost
+
+    Private Shared Function Hub(connectionId As String) As ConnectionSr
+        Return New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
+    End Function
+
+    ''' <summary>Opens the session as Part005MediaHost does; the user may set items' scheduling when asked, and edit jumps.</summary>
+    Public Sub OpenCatalogSession(connectionId As String, canSetScheduling As Boolean)
+        OpenSession(connectionId, canManageImporterGroups:=False)
+        Dim user = RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser
+        user.MyriadPermissions.General.CanSetMediaItemScheduling = canSetScheduling
+        user.MyriadPermissions.MediaItems.CanEditSharedJumps = True
+        user.MyriadPermissions.MediaItems.CanEditPersonalJumps = True
+    End Sub
+
+    Private Shared Sub WriteItem(mediaId As Integer, title As String, itemType As MyriadItemTypes)
+        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title, .ItemType = itemType}, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+    End Sub
+
+    Private Shared Function NewPacket(connectionId As String, name As String) As Integer
+        Return Hub(connectionId).WriteMediaPacketInfo(New MediaPacketInfo With {.PacketName = name, .StationId = 1}).Result.Result
+    End Function
+
+    Public Function PacketRoundTrip(connectionId As String, mediaId As Integer, packetName As String) As String
+        WriteItem(mediaId, "Sun Song", MyriadItemTypes.Song)
+        Dim reference = NewPacket(connectionId, packetName)
+        Dim added = Hub(connectionId).AddItemToMediaPacket(-1, New MediaPacketItem With {.PacketReference = reference, .MediaId = mediaId}).Result
+        If Not added.Success Then Return "add failed: " & added.FailOrExceptionMessage
+        Hub(connectionId).UpdateMediaPacketItemPlayTargetAndCount(New MediaPacketItem With {.PacketReference = reference, .MediaId = mediaId, .PlayTarget = 3, .PlayCount = 1}).Wait()
+        Dim packet = Hub(connectionId).ReadMediaPacket(reference).Result.Result
+        Dim item = packet.Items.Single
+        Dim forItem = Hub(connectionId).ReadMediaPacketsForItem(-1, mediaId).Result.Result.Single
+        Dim usedBy = Hub(connectionId).ReadMediaUsedByReport(mediaId).Result.Result.Single
+        Hub(connectionId).RemoveItemFromMediaPacket(packet.Info, mediaId).Wait()
+        Dim after = Hub(connectionId).ReadMediaPacket(reference).Result.Result
+        Return $"{item.MediaId} target {item.PlayTarget} played {item.PlayCount} | {forItem.Packet.PacketName} | {usedBy.Caption} {usedBy.Value} | after removal {after.Items.Count}"
+    End Function
+
+    ''' <summary>The refusal's message and the packet's item count afterwards.</summary>
+    Public Function AddToNewPacket(connectionId As String, mediaId As Integer, packetName As String) As String
+        WriteItem(mediaId, "Snow Song", MyriadItemTypes.Song)
+        Dim reference = RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteMediaPacketInfoAsync(New MediaPacketInfo With {.PacketName = packetName, .StationId = 1}).Result.Result
+        Dim added = Hub(connectionId).AddItemToMediaPacket(1, New MediaPacketItem With {.PacketReference = reference, .MediaId = mediaId}).Result
+        Return $"{added.FailOrExceptionMessage} | items {Hub(connectionId).ReadMediaPacket(reference).Result.Result.Items.Count}"
+    End Function
+
+    Public Function FutureMoveRoundTrip(connectionId As String, mediaId As Integer, title As String) As String
+        WriteItem(mediaId, title, MyriadItemTypes.Song)
+        Dim due As New Date(2027, 1, 1, 6, 0, 0, DateTimeKind.Utc)
+        Dim written = Hub(connectionId).WriteNewMediaItemFutureMove(New MediaItemFutureMove With {.MediaId = mediaId, .MoveDateUtc = due, .AttributesStationId = 1}).Result
+        If Not written.Success Then Return "write failed: " & written.FailOrExceptionMessage
+        Dim pendingBefore = Hub(connectionId).ReadPendingStationMediaItemFutureMoves(-1).Result.Result.Count
+        Hub(connectionId).UpdateMediaItemFutureMoveStatus(written.Result, FutureMoveStatusEnum.Completed).Wait()
+        Dim pendingAfter = Hub(connectionId).ReadPendingStationMediaItemFutureMoves(1).Result.Result.Count
+        Dim status = Hub(connectionId).ReadMediaItemFutureMoves(mediaId, Nothing).Result.Result.Single.Status
+        Dim report = Hub(connectionId).RunMediaFutureMovesReport(New Reports.Media.MediaFutureMovesReport.MediaFutureMovesReportParams With {.StationId = 1}).Result.Result.Single
+        Hub(connectionId).DeleteMediaItemFutureMove(written.Result).Wait()
+        Dim left = Hub(connectionId).ReadStationMediaItemFutureMoves(1, due).Result.Result.Count
+        Return $"pending {pendingBefore}, then {pendingAfter} | {status} | {report.Caption} | after delete {left}"
+    End Function
+
+    Public Function AdvertLinesRoundTrip(connectionId As String, mediaId As Integer) As String
+        WriteItem(mediaId, "Car Dealer", MyriadItemTypes.Advert)
+        Dim written = Hub(connectionId).WriteAdvertLines(mediaId, New List(Of AdvertLine) From {New AdvertLine With {.StationId = 1}, New AdvertLine With {.StationId = 2}}).Result
+        If Not written.Result Then Return "write failed: " & written.FailOrExceptionMessage
+        Dim lines = Hub(connectionId).ReadAllAdvertLines(mediaId, 1).Result.Result
+        Dim display = Hub(connectionId).ReadAdvertsDisplay(New ReadAdvertsParams).Result.Result
+        Return $"lines at station 1: {lines.Count} | display {String.Join(",", display.Select(Function(a) a.MediaId))}"
+    End Function
+
+    Public Function DeckRoundTrip(connectionId As String, mediaId As Integer, category As Integer) As String
+        WriteItem(mediaId, "Deck Song", MyriadItemTypes.Song)
+        Dim added = Hub(connectionId).AddMediaItemToDeck(mediaId, 1, category, MyriadMedia.AddItemToDeckActionEnum.Add, 0).Result
+        If Not added.Result Then Return "add failed: " & added.FailOrExceptionMessage
+        Dim deck = Hub(connectionId).ReadDeckItems(MediaItemTypes.Song, category, ReadDeckItemsOrderEnum.Natural).Result.Result
+        Dim counts = Hub(connectionId).ReadStationsItemCountsByAttribute(1, New ReadStationsItemCountsByAttributesParams With {
+            .AttributeTypes = New List(Of AttributeTypeInfo.AttributesTypeEnum) From {AttributeTypeInfo.AttributesTypeEnum.Category}}).Result.Result
+        Dim integrity = Hub(connectionId).CheckDeckIntegrityAsync(MediaItemTypes.Song).Result.Result
+        Return $"deck {String.Join(",", deck.Select(Function(d) d.Item.MediaId))} | {String.Join("; ", counts.Select(Function(c) $"{c.AttributeType} {c.AttributeNumber}: {c.ItemCount}"))} | integrity {integrity}"
+    End Function
+
+    Public Function JumpsRoundTrip(connectionId As String) As String
+        Dim user = RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser
+        user.Preferences.MediaItems.BaseDirectory = Path.Combine(Path.GetTempPath(), "Part005Jumps-" & Guid.NewGuid.ToString("N"))
+        ' The session's database as the program opens it, with the data folder the shared jumps are kept under.
+        Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Data = Path.Combine(Path.GetTempPath(), "Part005Data-" & Guid.NewGuid.ToString("N"))}, Nothing)
+        database.OpenDatabaseAsync(RemoteEditEngine.Current.InternalMyriadDatabase.DatabaseName, "", New OpenDatabaseParams(True, False)).Wait()
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase = database
+        Dim wroteShared = Hub(connectionId).WriteSharedMediaJumps(New List(Of GaldeLio.MyriadDatabaseCore6.MediaJumpItem) From {
+            New GaldeLio.MyriadDatabaseCore6.MediaJumpItem With {.MediaId = 61, .Caption = "Top of hour"}, New GaldeLio.MyriadDatabaseCore6.MediaJumpItem With {.MediaId = 0, .Caption = "no item"}}).Result
+        Dim wrotePersonal = Hub(connectionId).WritePersonalMediaJumps(New List(Of GaldeLio.MyriadDatabaseCore6.MediaJumpItem) From {
+            New GaldeLio.MyriadDatabaseCore6.MediaJumpItem With {.MediaId = 62, .Caption = "My intro"}}).Result
+        If Not wroteShared.Result OrElse Not wrotePersonal.Result Then Return $"write failed: {wroteShared.FailOrExceptionMessage} {wrotePersonal.FailOrExceptionMessage}"
+        Dim sharedJumps = Hub(connectionId).ReadSharedMediaJumps().Result.Result
+        Dim personalJumps = Hub(connectionId).ReadPersonalMediaJumps().Result.Result
+        Return $"shared {String.Join(";", sharedJumps.Select(Function(j) $"{j.MediaId} {j.Caption}"))} | personal {String.Join(";", personalJumps.Select(Function(j) $"{j.MediaId} {j.Caption}"))}"
+    End Function
+
+    Public Function ParseCueSheet(connectionId As String, sheet As String) As String
+        Dim result = Hub(connectionId).ParseCueFileContents(New ParseCueFileParams With {.FileContents = sheet}).Result
+        If Not result.Success Then Return "failed: " & result.FailOrExceptionMessage
+        Return String.Join("; ", result.Result.Select(Function(t) $"{t.Artist} - {t.Title} @ {t.Start}"))
+    End Function
+
+    Public Function Statistics(connectionId As String) As String
+        WriteItem(81, "Hit", MyriadItemTypes.Song)
+        WriteItem(82, "Sale", MyriadItemTypes.Advert)
+        Dim counted = Hub(connectionId).ReadMediaStatistics(True).Result.Result
+        Dim report = Hub(connectionId).ReadAdvancedMediaStatistics(True).Result.Result
+        Return $"items {counted.TotalItems} | {String.Join("; ", report.Select(Function(r) $"{r.Caption} {r.Value}"))}"
+    End Function
+
+    ''' <summary>The group's name and members after both artists are added and the first is removed.</summary>
+    Public Function ArtistGroupRoundTrip(connectionId As String, name As String, firstArtistId As Integer, secondArtistId As Integer) As String
+        Dim groupId = Hub(connectionId).WriteArtistGroup(New ArtistGroupInfo With {.Name = name}, MyriadMedia.WriteArtistGroupFlags.None).Result.Result
+        Hub(connectionId).AddArtistToArtistGroup(groupId, firstArtistId, MyriadMedia.WriteArtistGroupFlags.None).Wait()
+        Hub(connectionId).AddArtistToArtistGroup(groupId, secondArtistId, MyriadMedia.WriteArtistGroupFlags.None).Wait()
+        Dim removed = Hub(connectionId).RemoveArtistFromArtistGroup(groupId, firstArtistId, MyriadMedia.WriteArtistGroupFlags.None).Result
+        If Not removed.Result Then Return "remove failed: " & removed.FailOrExceptionMessage
+        Dim group = Hub(connectionId).ReadAllArtistGroups(False, True).Result.Result.Single(Function(g) g.ArtistGroupId = groupId)
+        Return $"{group.Name}: {String.Join(",", group.ArtistIds)}"
+    End Function
+
+    Public Function ExternalReferenceRoundTrip(connectionId As String, mediaId As Integer, reference As String) As String
+        WriteItem(mediaId, "Licensed Song", MyriadItemTypes.Song)
+        Dim wasSet = Hub(connectionId).SetMediaItemExternalReferenceAsync(mediaId, reference).Result
+        Dim found = Hub(connectionId).ReadMediaIdsByExternalReferenceAsync(reference, Nothing).Result.Result
+        Dim ignoring = Hub(connectionId).ReadMediaIdsByExternalReferenceAsync(reference, mediaId).Result.Result
+        Return $"{wasSet.Result} | {String.Join(",", found)} | {If(ignoring.Count = 0, "none but the ignored", String.Join(",", ignoring))}"
+    End Function
+
+End Class

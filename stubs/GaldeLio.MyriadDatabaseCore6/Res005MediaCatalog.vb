@@ -513,7 +513,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Reports.Adverts
         ''' <summary>One line per local day of the log's adverts, with how many there are.</summary>
         Public Function ReadLogAdvertSchedulingAchievedAsync(log As MyriadLog, params As ReadAdvertsParams, progress As Object, cancellation As Object) As Task(Of List(Of AdvertReportDay))
             Dim days = If(log?.AdvertItems(), New List(Of LogItem)).
-                GroupBy(Function(i) Date.ParseExact(CStr(i.ItemSequence.SequenceBase), "yyyyMMddHH", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal).ToLocalTime.Date).
+                GroupBy(Function(i) LogItemSequence.GetUtcDateTimeFromSequenceBase(i.ItemSequence.SequenceBase).ToLocalTime.Date).
                 OrderBy(Function(g) g.Key).Select(Function(g) New AdvertReportDay With {.DateLocal = g.Key, .AdvertsScheduled = g.Count}).ToList
             Return Task.FromResult(days)
         End Function

@@ -89,7 +89,21 @@ Public Class Part005MediaCatalogTests
     Public Sub TheHubsStatisticsCountTheItemsAndTheirTypes()
         _Host.OpenCatalogSession("stats-1", canSetScheduling:=False)
 
-        Assert.Equal("items 2 | Media items 2; Total length 00:00:00; Advert 1; Song 1", _Host.Statistics("stats-1"))
+        Assert.Equal("items 2, 00:03:30 long | Media items 2; Total length 00:03:30; Advert 1; Song 1", _Host.Statistics("stats-1"))
+    End Sub
+
+    <Fact>
+    Public Sub TheAdvertReportsFindTheAdvertsInTheStationsLog()
+        _Host.OpenCatalogSession("log-adverts-1", canSetScheduling:=False)
+
+        Assert.Equal("adverts 91 | days 1 with 1", _Host.LogAdvertReports("log-adverts-1", 91, 92))
+    End Sub
+
+    <Fact>
+    Public Sub AnImportReportIsReadFromTheImportWizardsLogFolderWhateverFolderTheNameGives()
+        _Host.OpenCatalogSession("import-1", canSetScheduling:=False)
+
+        Assert.Equal("12 items imported", _Host.ReadImportReport("import-1", "12 items imported"))
     End Sub
 
     <Fact>
@@ -125,8 +139,16 @@ Public Class Part005MediaCatalogHost
         user.MyriadPermissions.MediaItems.CanEditPersonalJumps = True
     End Sub
 
-    Private Shared Sub WriteItem(mediaId As Integer, title As String, itemType As MyriadItemTypes)
-        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title, .ItemType = itemType}, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+    Private Shared Sub WriteItem(mediaId As Integer, title As String, itemType As MyriadItemTypes, Optional length As TimeSpan = Nothing)
+        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title, .ItemType = itemType, .MediaLength = New MediaLength With {.Length = length}},
+                                                                        MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+    End Sub
+
+    ''' <summary>Gives the session the database as the program opens it, with a data folder of its own (the shared jumps' folder is under it).</summary>
+    Private Shared Sub UseDatabaseWithFolders(connectionId As String)
+        Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Data = Path.Combine(Path.GetTempPath(), "Part005Data-" & Guid.NewGuid.ToString("N"))}, Nothing)
+        database.OpenDatabaseAsync(RemoteEditEngine.Current.InternalMyriadDatabase.DatabaseName, "", New OpenDatabaseParams(True, False)).Wait()
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase = database
     End Sub
 
     Private Shared Function NewPacket(connectionId As String, name As String) As Integer
@@ -194,10 +216,7 @@ Public Class Part005MediaCatalogHost
     Public Function JumpsRoundTrip(connectionId As String) As String
         Dim user = RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser
         user.Preferences.MediaItems.BaseDirectory = Path.Combine(Path.GetTempPath(), "Part005Jumps-" & Guid.NewGuid.ToString("N"))
-        ' The session's database as the program opens it, with the data folder the shared jumps are kept under.
-        Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Data = Path.Combine(Path.GetTempPath(), "Part005Data-" & Guid.NewGuid.ToString("N"))}, Nothing)
-        database.OpenDatabaseAsync(RemoteEditEngine.Current.InternalMyriadDatabase.DatabaseName, "", New OpenDatabaseParams(True, False)).Wait()
-        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase = database
+        UseDatabaseWithFolders(connectionId)
         Dim wroteShared = Hub(connectionId).WriteSharedMediaJumps(New List(Of GaldeLio.MyriadDatabaseCore6.MediaJumpItem) From {
             New GaldeLio.MyriadDatabaseCore6.MediaJumpItem With {.MediaId = 61, .Caption = "Top of hour"}, New GaldeLio.MyriadDatabaseCore6.MediaJumpItem With {.MediaId = 0, .Caption = "no item"}}).Result
         Dim wrotePersonal = Hub(connectionId).WritePersonalMediaJumps(New List(Of GaldeLio.MyriadDatabaseCore6.MediaJumpItem) From {
@@ -215,11 +234,40 @@ Public Class Part005MediaCatalogHost
     End Function
 
     Public Function Statistics(connectionId As String) As String
-        WriteItem(81, "Hit", MyriadItemTypes.Song)
-        WriteItem(82, "Sale", MyriadItemTypes.Advert)
+        WriteItem(81, "Hit", MyriadItemTypes.Song, TimeSpan.FromMinutes(3))
+        WriteItem(82, "Sale", MyriadItemTypes.Advert, TimeSpan.FromSeconds(30))
         Dim counted = Hub(connectionId).ReadMediaStatistics(True).Result.Result
+        Dim length = Hub(connectionId).ReadMediaTotalDuration(False).Result.Result
         Dim report = Hub(connectionId).ReadAdvancedMediaStatistics(True).Result.Result
-        Return $"items {counted.TotalItems} | {String.Join("; ", report.Select(Function(r) $"{r.Caption} {r.Value}"))}"
+        Return $"items {counted.TotalItems}, {length} long | {String.Join("; ", report.Select(Function(r) $"{r.Caption} {r.Value}"))}"
+    End Function
+
+    ''' <summary>Puts an advert and a song into an hour of the session's station log; what the hub's two advert reports find.</summary>
+    Public Function LogAdvertReports(connectionId As String, advertId As Integer, songId As Integer) As String
+        Dim log = RemoteConnectionManager.GetFromSessionId(connectionId).Log
+        If log Is Nothing Then Return "no station log"
+        Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(New Date(2027, 3, 1, 12, 0, 0, DateTimeKind.Utc))
+        log.WriteNewItem(New LogItem With {.ItemSequence = New LogItemSequence(sequenceBase, 100), .MediaItem = New MediaItem With {.MediaId = advertId, .ItemType = MyriadItemTypes.Advert}}, True)
+        log.WriteNewItem(New LogItem With {.ItemSequence = New LogItemSequence(sequenceBase, 200), .MediaItem = New MediaItem With {.MediaId = songId, .ItemType = MyriadItemTypes.Song}}, True)
+        Dim breaks = Hub(connectionId).ReadLogAdvertBreaksInformation(-1, New ReadAdvertsParams, GaldeLio.MyriadPlayoutCore6.Connections.RES.IMediaSr.LogAdvertBreaksInformationEnum.Breaks).Result
+        If Not breaks.Success Then Return "failed: " & breaks.FailOrExceptionMessage
+        Dim days = Hub(connectionId).ReadLogAdvertSchedulingAchievedInformation(-1, New ReadAdvertsParams, Nothing, Threading.CancellationToken.None).Result.Result
+        Return $"adverts {String.Join(",", breaks.Result.Adverts.Select(Function(i) i.MediaItem.MediaId))} | days {days.Count} with {String.Join(",", days.Select(Function(d) d.AdvertsScheduled))}"
+    End Function
+
+    ''' <summary>Writes a report file into the import wizard's log folder and reads it through the hub by a name with another folder in front (the file is removed after).</summary>
+    Public Function ReadImportReport(connectionId As String, text As String) As String
+        UseDatabaseWithFolders(connectionId)
+        Dim folder = Path.Combine(RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.FileLocations.Logs, "ImportWizard")
+        Dim name = $"Part005Import-{Guid.NewGuid:N}.txt"
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, name), text)
+        Try
+            Dim result = Hub(connectionId).GetMediaImportReportFile(-1, "../elsewhere/" & name).Result
+            Return If(result.Success, result.Result, "failed: " & result.FailOrExceptionMessage)
+        Finally
+            File.Delete(Path.Combine(folder, name))
+        End Try
     End Function
 
     ''' <summary>The group's name and members after both artists are added and the first is removed.</summary>

@@ -1,8 +1,7 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the debug-log calls
 ' in the further shapes part 005's media catalog pieces (ConnectionSr Media .28, .33, .35, .39) make
-' them -- calls on the debug mode in force with the mode to log at, a method tracker, method entry and
-' exit with the message left out, an error report named fatal or with the sender left out -- and a
-' folder made without a silent flag. They write plain debug lines, as the rest of the stand-in does.
+' them -- calls on the debug mode in force with the mode to log at, a method tracker, an error report
+' named fatal or with the sender left out -- and a folder made without a silent flag. They write plain debug lines, as the rest of the stand-in does.
 Imports System.Runtime.CompilerServices
 
 Namespace GaldeLio.Common6.DebugModeCalls
@@ -38,15 +37,6 @@ End Namespace
 Namespace GaldeLio.Common6
 
     Partial Public Module ___BRDebug
-
-        ''' <summary>Method entry with the message left out (EnterMethod2(mode, , name)); the name's type comes from the call, so calls that give no name keep the other forms.</summary>
-        Public Sub EnterMethod2(Of TName)(mode As DebugMode, Optional message As String = "", Optional method As TName = Nothing)
-            Debug.WriteLine($"{mode}: > {method} {message}")
-        End Sub
-
-        Public Sub ExitMethod2(Of TName)(mode As DebugMode, Optional message As String = "", Optional method As TName = Nothing)
-            Debug.WriteLine($"{mode}: < {method} {message}")
-        End Sub
 
         ''' <summary>An error report that says whether the error is fatal (ReportError(..., FatalError:=True)); gives the message.</summary>
         Public Function ReportError(message As String, ex As Exception, FatalError As Boolean, Optional mode As DebugMode = DebugMode.Errors) As String

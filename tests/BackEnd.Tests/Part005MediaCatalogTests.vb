@@ -107,6 +107,14 @@ Public Class Part005MediaCatalogTests
     End Sub
 
     <Fact>
+    Public Sub InstallingAMediaPackIsRefusedWithoutAnAddressOrWithoutThePermission()
+        _Host.OpenCatalogSession("pack-1", canSetScheduling:=False)
+
+        Assert.Equal("No URL supplied", _Host.InstallMediaPack("pack-1", " "))
+        Assert.Equal("No permission to import media packs", _Host.InstallMediaPack("pack-1", "http://localhost/pack.zip"))
+    End Sub
+
+    <Fact>
     Public Sub AnArtistRemovedFromAnArtistGroupLeavesTheOthersInIt()
         _Host.OpenCatalogSession("groups-1", canSetScheduling:=False)
 
@@ -279,6 +287,12 @@ Public Class Part005MediaCatalogHost
         If Not removed.Result Then Return "remove failed: " & removed.FailOrExceptionMessage
         Dim group = Hub(connectionId).ReadAllArtistGroups(False, True).Result.Result.Single(Function(g) g.ArtistGroupId = groupId)
         Return $"{group.Name}: {String.Join(",", group.ArtistIds)}"
+    End Function
+
+    ''' <summary>The refusal of a media pack install by task (the user may not import packs).</summary>
+    Public Function InstallMediaPack(connectionId As String, url As String) As String
+        Dim result = Hub(connectionId).InstallMediaPackFromURLByTask(1, url, 1, 0).Result
+        Return If(result.Success, "started", result.FailOrExceptionMessage)
     End Function
 
     Public Function ExternalReferenceRoundTrip(connectionId As String, mediaId As Integer, reference As String) As String

@@ -90,8 +90,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Copyright As New CopyrightInfo
         Public Property CustomFields As New Dictionary(Of Integer, String)
         Public Property AudioFormat As Multimedia6.AudioFormat
-        Public Property TextColor As Integer
-        Public Property BackColor As Integer
+        Public Property TextColor As MediaItemColor
+        Public Property BackColor As MediaItemColor
         Public Property ContentType As MyriadCore6.MediaContentTypesEnum
         Public Property ContentExists As MyriadCore6.ContentExistsEnum
         Public Property LocalContentExists As Boolean

@@ -87,7 +87,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>An item's related items (a rotator's list) as sent to a client.</summary>
     Public Class RelatedItemsInfo
         Public Property RelatedMediaItems As New List(Of Integer)
-        Public Property SelectedRelatedMediaItemIndex As Integer
+        Public Property SelectedRelatedMediaItemIndex As Integer?
     End Class
 
     ''' <summary>The item another item is bound to, and where.</summary>

@@ -22,7 +22,7 @@ Public Class Part005MediaTests
 
     Public Sub New()
         _Domain = AppDomain.CreateDomain("part005-media-" & Guid.NewGuid.ToString("N"), Nothing,
-                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .PrivateBinPath = "wpf-core"})
         _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005MediaHost).Assembly.FullName, GetType(Part005MediaHost).FullName), Part005MediaHost)
     End Sub
 
@@ -143,6 +143,20 @@ Public Class Part005MediaTests
         Assert.Equal("Nothing to import", Newtonsoft.Json.Linq.JObject.Parse(answer.Substring(4)).Value(Of String)("FailMessage"))
     End Sub
 
+    <Fact>
+    Public Sub AnItemUpdatedThroughTheMediaWebApiIsReadBackAsAnUpdatableItem()
+        _Host.WriteMediaItemToTheServersDatabase(21, "Old Title")
+
+        Dim updated = _Host.Send("Media/UpdateMediaItem?mediaId=21", "PATCH", "{""ItemTitle"":""New Title"",""TextColor"":""#FFFF0000""}")
+        Dim read = _Host.Send("Media/ReadUpdatableMediaItem?mediaId=21")
+
+        Assert.StartsWith("200 ", updated)
+        Assert.StartsWith("200 ", read)
+        Dim item = Newtonsoft.Json.Linq.JObject.Parse(read.Substring(4))("Result")
+        Assert.Equal("New Title", item.Value(Of String)("ItemTitle"))
+        Assert.Equal("#FFFF0000", item.Value(Of String)("TextColor"))
+    End Sub
+
     ''' <summary>Answers as part 004's Web API does (a BooleanResult) on this machine's address and its path, on a free port, recording each request.</summary>
     Private NotInheritable Class FakeAutoImporterApi
         Implements IDisposable
@@ -212,9 +226,10 @@ Public Class Part005MediaHost
     End Sub
 
     ''' <summary>The answer of the part's own Web API (its StartupWebApp, served in memory) as "status body".</summary>
-    Public Function Send(pathAndQuery As String) As String
+    Public Function Send(pathAndQuery As String, Optional method As String = "GET", Optional jsonBody As String = Nothing) As String
         Dim api = InMemoryApi.Create(GetType(RemoteEditEngine).Assembly, "GaldeLio.MyriadRemote6.Serverd.Connections.StartupWebApp")
-        Dim request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, "http://localhost:6947/api/" & pathAndQuery)
+        Dim request As New Net.Http.HttpRequestMessage(New Net.Http.HttpMethod(method), "http://localhost:6947/api/" & pathAndQuery)
+        If jsonBody IsNot Nothing Then request.Content = New Net.Http.StringContent(jsonBody, Text.Encoding.UTF8, "application/json")
         Dim response = api.SendAsync(request, CancellationToken.None).Result
         Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
     End Function

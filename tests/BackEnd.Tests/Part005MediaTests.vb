@@ -20,6 +20,10 @@ Public Class Part005MediaTests
     Private ReadOnly _Domain As AppDomain
     Private ReadOnly _Host As Part005MediaHost
 
+    ''' <summary>
+    ''' The domain finds WPF's colour (UpdatableMediaItem's) in the PresentationCore stand-in's folder, as
+    ''' every part 005 test domain does: under Mono a type that failed to load in one domain fails in all.
+    ''' </summary>
     Public Sub New()
         _Domain = AppDomain.CreateDomain("part005-media-" & Guid.NewGuid.ToString("N"), Nothing,
                                          New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .PrivateBinPath = "wpf-core"})
@@ -157,6 +161,18 @@ Public Class Part005MediaTests
         Assert.Equal("#FFFF0000", item.Value(Of String)("TextColor"))
     End Sub
 
+    <Fact>
+    Public Sub AnItemCopiedAndMovedThroughTheMediaWebApiStandsUnderItsNewIds()
+        _Host.WriteMediaItemToTheServersDatabase(41, "Traffic Bed")
+
+        Dim copied = _Host.Send("Media/CopyMediaItem?sourceMediaId=41&destMediaId=42", "POST", "")
+        Dim moved = _Host.Send("Media/MoveMediaItem?sourceMediaId=42&destMediaId=43", "POST", "")
+
+        Assert.True(Newtonsoft.Json.Linq.JObject.Parse(copied.Substring(4)).Value(Of Boolean)("Result"), copied)
+        Assert.True(Newtonsoft.Json.Linq.JObject.Parse(moved.Substring(4)).Value(Of Boolean)("Result"), moved)
+        Assert.Equal("Traffic Bed|(none)|Traffic Bed", String.Join("|", {41, 42, 43}.Select(AddressOf _Host.MediaItemTitle)))
+    End Sub
+
     ''' <summary>Answers as part 004's Web API does (a BooleanResult) on this machine's address and its path, on a free port, recording each request.</summary>
     Private NotInheritable Class FakeAutoImporterApi
         Implements IDisposable
@@ -237,6 +253,11 @@ Public Class Part005MediaHost
     Public Sub WriteMediaItemToTheServersDatabase(mediaId As Integer, title As String)
         RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title}, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
     End Sub
+
+    ''' <summary>The title of the item in the server's database, "(none)" when there is no such item.</summary>
+    Public Function MediaItemTitle(mediaId As Integer) As String
+        Return If(RemoteEditEngine.Current.InternalMyriadDatabase.Media.ReadItem(mediaId, True)?.ItemTitle, "(none)")
+    End Function
 
     Private Shared Function Hub(connectionId As String) As ConnectionSr
         Return New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}

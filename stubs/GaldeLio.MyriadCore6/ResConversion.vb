@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadCore6
         Public Property Percent As Double
         Public Property IsComplete As Boolean
         Public Property Progress As Double
-        Public Property Status As String = ""
+        Public Property Status As ConversionStatusEnum
     End Class
 
 End Namespace

@@ -35,6 +35,7 @@ Namespace GaldeLio.MyriadCore6
             Segment = 1
             Audio = 2
             Primary = 3
+            Original = 4
             Undefined = -1
         End Enum
     End Class
@@ -45,6 +46,13 @@ Namespace GaldeLio.MyriadCore6
         Converting = 1
         Complete = 2
         Failed = 3
+        Idle = 4
+        InProgress = 5
+        Processing = 6
+        Ready = 7
+        Fail = 8
+        Completed = 9
+        Canceled_Error = 10
     End Enum
 
     Partial Public Class ConversionProgress
@@ -55,7 +63,7 @@ Namespace GaldeLio.MyriadCore6
 
         Public Sub SetError(message As String)
             ErrorMessage = If(message, "")
-            If ErrorMessage > "" Then Status = ConversionStatusEnum.Failed.ToString
+            If ErrorMessage > "" Then Status = ConversionStatusEnum.Failed
         End Sub
 
         Public Sub SetWatch(watch As Stopwatch)
@@ -73,7 +81,7 @@ Namespace GaldeLio.MyriadCore6
             Progress = 100
             Percent = 100
             IsComplete = True
-            If Status <> ConversionStatusEnum.Failed.ToString Then Status = ConversionStatusEnum.Complete.ToString
+            If Status <> ConversionStatusEnum.Failed Then Status = ConversionStatusEnum.Complete
         End Sub
     End Class
 

@@ -128,6 +128,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Function WriteItem(item As MediaItem, info As MediaItemAdditionalInfoEnum, flags As WriteMediaItemFlags) As Boolean
             If item Is Nothing Then Return False
+            ' The database stamps the item's change as it writes it.
+            item.LastModifiedDateTime = Date.Now
             _Items(item.MediaId) = item
             Return True
         End Function

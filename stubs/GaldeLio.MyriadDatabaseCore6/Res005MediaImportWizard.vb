@@ -285,7 +285,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Class MediaFileUpload
         Implements IMediaFileTransfer
 
-        Public Property SessionId As String = ""
+        Public Property SessionId As String = "" Implements IMediaFileTransfer.SessionId
         ''' <summary>The file's stream while it is open (Nothing when the transfer holds none).</summary>
         Public ReadOnly Property FileStream As IO.Stream Implements IMediaFileTransfer.FileStream
 

@@ -139,10 +139,12 @@ Namespace GaldeLio.MyriadRemote6.Core
     Partial Public Class RESCacheEntry
         Public Enum CacheEntryTypeEnum
             None
+            TransportFile
+            Exported
         End Enum
         Public Property MediaId As Integer
         Public Property RequestType As CacheEntryTypeEnum
-        Public Property RequestGuid As String = ""
+        Public Property RequestGuid As Guid
         Public Property ServerFilename As String = ""
         Public Property EntryLastUsedUtc As Date
         Public Property FileSize As Long

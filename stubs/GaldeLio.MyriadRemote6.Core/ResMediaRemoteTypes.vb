@@ -100,7 +100,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Public Shared Sub SetItemStatus(key As String, progress As Integer, status As MyriadCore6.ConversionStatusEnum)
             Dim conversion = GetOrAdd(key)
             conversion.Update(conversion.MediaId, progress)
-            conversion.Status = status.ToString
+            conversion.Status = status
         End Sub
 
         ''' <summary>Forgets the conversion with the GUID (or under the key).</summary>

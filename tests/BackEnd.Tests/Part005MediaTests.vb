@@ -173,6 +173,18 @@ Public Class Part005MediaTests
         Assert.Equal("Traffic Bed|(none)|Traffic Bed", String.Join("|", {41, 42, 43}.Select(AddressOf _Host.MediaItemTitle)))
     End Sub
 
+    <Fact>
+    Public Sub ATransportFileTheLibraryCannotWriteEndsItsConversionAsFailed()
+        _Host.OpenSession("transport-1", canManageImporterGroups:=False)
+        _Host.WriteMediaItemToTheServersDatabase(51, "Drive Time Promo")
+
+        Dim started = _Host.Send("Media/CreateTransportFile?sessionId=transport-1&mediaId=51", "POST", "{}")
+
+        Dim conversionGuid = Newtonsoft.Json.Linq.JObject.Parse(started.Substring(4))("Result")?.Value(Of String)("GUID")
+        Assert.True(conversionGuid IsNot Nothing, started)
+        Assert.Equal("Fail 100", _Host.WaitForTheConversionToEnd(conversionGuid))
+    End Sub
+
     ''' <summary>Answers as part 004's Web API does (a BooleanResult) on this machine's address and its path, on a free port, recording each request.</summary>
     Private NotInheritable Class FakeAutoImporterApi
         Implements IDisposable
@@ -257,6 +269,18 @@ Public Class Part005MediaHost
     ''' <summary>The title of the item in the server's database, "(none)" when there is no such item.</summary>
     Public Function MediaItemTitle(mediaId As Integer) As String
         Return If(RemoteEditEngine.Current.InternalMyriadDatabase.Media.ReadItem(mediaId, True)?.ItemTitle, "(none)")
+    End Function
+
+    ''' <summary>The conversion's status and progress as the Web API reports them once it has ended (waits up to ten seconds).</summary>
+    Public Function WaitForTheConversionToEnd(conversionGuid As String) As String
+        Dim conversion As Newtonsoft.Json.Linq.JToken = Nothing
+        For attempt = 1 To 100
+            conversion = Newtonsoft.Json.Linq.JObject.Parse(Send("Media/GetConversionProgress?conversionGuid=" & conversionGuid).Substring(4))("Result")
+            Dim status = CType(conversion.Value(Of Integer)("Status"), GaldeLio.MyriadCore6.ConversionStatusEnum)
+            If status <> GaldeLio.MyriadCore6.ConversionStatusEnum.Idle AndAlso status <> GaldeLio.MyriadCore6.ConversionStatusEnum.InProgress AndAlso status <> GaldeLio.MyriadCore6.ConversionStatusEnum.Processing Then Return $"{status} {conversion.Value(Of Double)("Progress")}"
+            Thread.Sleep(100)
+        Next
+        Return $"still running: {conversion}"
     End Function
 
     Private Shared Function Hub(connectionId As String) As ConnectionSr

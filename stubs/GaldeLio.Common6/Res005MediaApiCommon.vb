@@ -51,3 +51,71 @@ Namespace GaldeLio.Common6
     End Module
 
 End Namespace
+
+Namespace GaldeLio.Common6
+
+    Partial Public Module ModGeneral
+
+        ''' <summary>The base address of the server's own Web API on a port ({0}).</summary>
+        Public Const UrlWebApiFilesBasePath As String = "http://localhost:{0}/BrMyriadRemoteEditServer/v6/api/"
+
+        ''' <summary>A query parameter to add to an address: "&amp;name=value" (the value escaped).</summary>
+        Public Function ParameterToAPI(name As String, value As Object) As String
+            Return "&" & name & "=" & Uri.EscapeDataString(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture))
+        End Function
+
+        ''' <summary>A parameter as path segments of an address: "/name/value" (the value escaped).</summary>
+        Public Function ParameterToAPIPath(name As String, value As Object) As String
+            Return "/" & name & "/" & Uri.EscapeDataString(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture))
+        End Function
+
+        ''' <summary>The file extension (no dot) of a media transfer format (part 005's TransferFormatEnum): compressed is MP3, a transport file ZIP, the rest WAV.</summary>
+        Public Function GetExtension(transferFormat As Integer) As String
+            Select Case transferFormat
+                Case 1 : Return "mp3"
+                Case 3 : Return "zip"
+                Case Else : Return "wav"
+            End Select
+        End Function
+
+    End Module
+
+    ''' <summary>One download or upload of a path, for the statistics.</summary>
+    Public Class PathStatItem
+        Public Property Path As String = ""
+        Public Property PathURL As String = ""
+        Public Property BytesIn As Long
+        Public Property BytesOut As Long
+    End Class
+
+    Partial Public Class Metrics
+        Partial Public Class ObjectWatcher
+            Private ReadOnly _PathStatLogs As New Concurrent.ConcurrentQueue(Of KeyValuePair(Of String, PathStatItem))
+
+            ''' <summary>Records a path's transfer under the log's name.</summary>
+            Public Sub AddPathStatLog(logName As String, item As PathStatItem)
+                _PathStatLogs.Enqueue(New KeyValuePair(Of String, PathStatItem)(logName, item))
+            End Sub
+
+            ''' <summary>The transfers recorded under the log's name.</summary>
+            Public Function ReadPathStatLog(logName As String) As List(Of PathStatItem)
+                Return _PathStatLogs.Where(Function(e) e.Key = logName).Select(Function(e) e.Value).ToList
+            End Function
+        End Class
+    End Class
+
+    ''' <summary>The program's shared log, as a download hands it on.</summary>
+    Public Class BluebirdSharedLogging
+        Inherits AppLog
+    End Class
+
+    ''' <summary>The program's shared metrics, as a download hands them on.</summary>
+    Public Class BluebirdSharedMetrics
+        Inherits Metrics.ObjectWatcher
+
+        Public Sub New(owner As Object)
+            MyBase.New(owner)
+        End Sub
+    End Class
+
+End Namespace

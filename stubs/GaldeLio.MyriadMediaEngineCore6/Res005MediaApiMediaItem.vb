@@ -70,3 +70,60 @@ Namespace GaldeLio.Multimedia6
     End Class
 
 End Namespace
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+
+    Partial Public Class MediaItem
+
+        ''' <summary>Whether the item's audio may only go to those allowed to hear it.</summary>
+        Public Property IsSensitiveAudio As Boolean
+
+        ''' <summary>The folder the item's files are in: the media client's (the temporary folder; no media store here).</summary>
+        Public ReadOnly Property MediaFilesPath As String
+            Get
+                Return IO.Path.GetTempPath()
+            End Get
+        End Property
+
+        ''' <summary>The item's audio file, as the media client names it (its id, six digits, .wav).</summary>
+        Public ReadOnly Property AudioPath As String
+            Get
+                Return ItemFile(".wav")
+            End Get
+        End Property
+
+        Public ReadOnly Property GraphicsPath As String
+            Get
+                Return ItemFile(".jpg")
+            End Get
+        End Property
+
+        Public ReadOnly Property TextPath As String
+            Get
+                Return ItemFile(".txt")
+            End Get
+        End Property
+
+        Public ReadOnly Property IMXPath As String
+            Get
+                Return ItemFile(".imx")
+            End Get
+        End Property
+
+        Private Function ItemFile(extension As String) As String
+            Return IO.Path.Combine(MediaFilesPath, MediaId.ToString("000000") & extension)
+        End Function
+
+        ''' <summary>One of the item's files (its length and times).</summary>
+        Public Function GetAssociatedFile(filePath As String) As IO.FileInfo
+            Return New IO.FileInfo(filePath)
+        End Function
+
+        ''' <summary>What the file's codec says of its audio: no audio engine reads it here, so nothing.</summary>
+        Public Function GetAudioCodecMetaData(filePath As String) As Object
+            Return Nothing
+        End Function
+
+    End Class
+
+End Namespace

@@ -185,6 +185,18 @@ Public Class Part005MediaTests
         Assert.Equal("Fail 100", _Host.WaitForTheConversionToEnd(conversionGuid))
     End Sub
 
+    <Fact>
+    Public Sub AnItemsAudioFileIsDownloadedAsStoredThroughTheMediaWebApi()
+        _Host.OpenSession("download-1", canManageImporterGroups:=False)
+        _Host.WriteMediaItemToTheServersDatabase(61, "News Sting")
+        Dim audio = Path.Combine(Path.GetTempPath(), "000061.wav")
+        File.WriteAllBytes(audio, {82, 73, 70, 70, 1, 2, 3})
+
+        Dim answer = _Host.Send("Media/DownloadMediaFile?sessionId=download-1&mediaId=61&filePart=Audio&format=seFileThis")
+
+        Assert.Equal("200 RIFF" & ChrW(1) & ChrW(2) & ChrW(3), answer)
+    End Sub
+
     ''' <summary>Answers as part 004's Web API does (a BooleanResult) on this machine's address and its path, on a free port, recording each request.</summary>
     Private NotInheritable Class FakeAutoImporterApi
         Implements IDisposable

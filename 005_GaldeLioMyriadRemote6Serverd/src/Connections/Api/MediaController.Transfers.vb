@@ -56,9 +56,60 @@ Namespace Connections.Api
             Await New ExportTaskClosure With {.RequestGuid = requestGuid, .Export = export}.CreateTransportFileAsync()
         End Function
 
+        ''' <summary>The program's shared log as a download hands it on (a request's controller holds none, as it holds no SharedMetrics).</summary>
+        Friend SharedLogging As Common6.AppLog
+
     End Class
 
 End Namespace
+
+Partial Public Class RemoteConnection
+
+    ''' <summary>The cancellation of each download the session runs, by its name.</summary>
+    Public ReadOnly Property FileTransferCancellationTokenSource As New Concurrent.ConcurrentDictionary(Of String, Threading.CancellationTokenSource)
+
+    ''' <summary>The conversions run for the session's downloads.</summary>
+    Public ReadOnly Property FileTranscodes As New Concurrent.ConcurrentQueue(Of MediaFileConversionState)
+
+    ''' <summary>Records a conversion for a download; one reported as a file transfer is shown among the session's transfers.</summary>
+    Public Async Function AddFileTranscodeAsync(state As MediaFileConversionState) As Task
+        If state Is Nothing Then Return
+        FileTranscodes.Enqueue(state)
+        If state.ReportAsFileTransfer Then
+            Await AddFileTransferAsync(New RemoteFileTransferState With {.MediaTitle = state.MediaTitle, .Status = RemoteFileTransferState.StatusEnum.Converting, .Transfer = New MediaFileDownload})
+        End If
+    End Function
+
+    ''' <summary>An upload's progress (bytes written of the expected total) as its transfer's.</summary>
+    Public Sub TransferCompleteProgress(transferState As RemoteFileTransferState, transcodeFilename As String, filename As String, isUpload As Boolean, progress As Long, totalProgress As Long, streamObject As Object)
+        If transferState Is Nothing OrElse totalProgress <= 0 Then Return
+        SetTransferProgress(transferState, CInt(Math.Min(100, progress * 100 \ totalProgress)))
+    End Sub
+
+End Class
+
+Partial Public Class RemoteEditEngine
+
+    ''' <summary>The locations of the engine's database's files.</summary>
+    Public ReadOnly Property FileLocations As SharedSettings.FileLocationsClass
+        Get
+            Return InternalMyriadDatabase?.FileLocations
+        End Get
+    End Property
+
+    ''' <summary>The server's settings as its Web API's downloads read them.</summary>
+    Friend ReadOnly Property SharedServerSettings As ServerApiSettings
+        Get
+            Return New ServerApiSettings With {.ApiListeningPort = WebControlPort}
+        End Get
+    End Property
+
+    Friend Class ServerApiSettings
+        ''' <summary>The port the server's Web API listens on.</summary>
+        Public Property ApiListeningPort As Integer
+    End Class
+
+End Class
 
 Partial Public Class RemoteFileTransferState
     ''' <summary>A conversion's progress (a preview's, MediaController.3) as this transfer's.</summary>

@@ -46,7 +46,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     ''' <summary>One attribute of an item, for all stations (0) or one, with its scheduling values.</summary>
-    Partial Public Class ItemAttribute
+    Partial Public Class ItemAttributeBase
         Public Property StationId As Integer
         Public Property AttributeIndex As Integer
         Public Property AttributeLevel As Integer
@@ -55,9 +55,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property ThrowCount As Integer
     End Class
 
-    ''' <summary>The item attributes that a media item holds are item attributes.</summary>
-    Partial Public Class ItemAttributeBase
-        Inherits ItemAttribute
+    ''' <summary>An item attribute as a media item holds it and callers make it: one of a plain attribute type.</summary>
+    Partial Public Class ItemAttribute
+        Inherits SimpleItemAttribute
     End Class
 
     ''' <summary>An attribute that is a type and a number (a category, a gender...).</summary>

@@ -3,9 +3,12 @@
 ' MediaController pieces) builds search conditions from and reads off an item. Plain data.
 Namespace GaldeLio.MyriadMediaEngineCore6
 
-    Partial Public Class ItemAttribute
+    Partial Public Class ItemAttributeBase
         Public Property AttributeType As AttributeTypeInfo.AttributesTypeEnum
         Public Property AttributeNumber As Integer
+    End Class
+
+    Partial Public Class ItemAttribute
 
         Public Sub New()
         End Sub

@@ -151,7 +151,7 @@ Public Class Part005MediaTests
     Public Sub AnItemUpdatedThroughTheMediaWebApiIsReadBackAsAnUpdatableItem()
         _Host.WriteMediaItemToTheServersDatabase(21, "Old Title")
 
-        Dim updated = _Host.Send("Media/UpdateMediaItem?mediaId=21", "PATCH", "{""ItemTitle"":""New Title"",""TextColor"":""#FFFF0000""}")
+        Dim updated = _Host.Send("Media/UpdateMediaItem?mediaId=21", "PATCH", "{""ItemTitle"":""New Title"",""TextColor"":""#FFFF0000"",""PerStationAttributes"":[{""StationId"":1,""Attributes"":[{""Type"":2,""Number"":3}]}]}")
         Dim read = _Host.Send("Media/ReadUpdatableMediaItem?mediaId=21")
 
         Assert.StartsWith("200 ", updated)
@@ -159,6 +159,8 @@ Public Class Part005MediaTests
         Dim item = Newtonsoft.Json.Linq.JObject.Parse(read.Substring(4))("Result")
         Assert.Equal("New Title", item.Value(Of String)("ItemTitle"))
         Assert.Equal("#FFFF0000", item.Value(Of String)("TextColor"))
+        Dim attribute = item("PerStationAttributes").Single()("Attributes").Single()
+        Assert.Equal("AttType 3 1", $"{attribute("Type")} {attribute("Number")} {attribute("Index")}")
     End Sub
 
     <Fact>

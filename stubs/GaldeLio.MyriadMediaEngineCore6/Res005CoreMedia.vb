@@ -74,9 +74,15 @@ Namespace GaldeLio.Multimedia6
     End Class
 
     Public NotInheritable Class MultimediaMethods
-        ''' <summary>The file extension for an audio format type (its name).</summary>
+        ''' <summary>The file extension for an audio format type, with its dot: the one GetAudioFormatTypeFromFileExtension reads back as that type (".wav" for PCM and the rest).</summary>
         Public Shared Function GetAudioFileExtension(formatType As Object) As String
-            Return "." & Convert.ToString(formatType, Globalization.CultureInfo.InvariantCulture).ToLowerInvariant
+            Select Case CType(Convert.ToInt32(formatType, Globalization.CultureInfo.InvariantCulture), AudioFormat.FormatTypeEnum)
+                Case AudioFormat.FormatTypeEnum.Opus : Return ".opus"
+                Case AudioFormat.FormatTypeEnum.OggOpus : Return ".ogg"
+                Case AudioFormat.FormatTypeEnum.Aac : Return ".aac"
+                Case AudioFormat.FormatTypeEnum.EDL : Return ".edl"
+                Case Else : Return ".wav"
+            End Select
         End Function
     End Class
 

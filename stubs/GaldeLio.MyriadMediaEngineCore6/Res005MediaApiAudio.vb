@@ -1,8 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (media engine core and its
 ' Multimedia6 audio helpers, not served by any registry): the audio calls of part 005's media Web
 ' API when it finalises an upload (MediaController.3). No audio decoder or encoder is here: a scan
-' finds nothing and a conversion fails (as the calls they stand beside do); the file extension of a
-' format is worked out for real.
+' finds nothing and a conversion fails (as the calls they stand beside do).
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.Multimedia6
@@ -38,13 +37,9 @@ Namespace GaldeLio.Multimedia6
     End Class
 
     Public Module Res005MediaApiAudioFiles
-        ''' <summary>The file extension of an audio format, with its dot (".opus", ".aac"; ".wav" for PCM and the rest).</summary>
+        ''' <summary>The file extension of an audio format, with its dot (as MultimediaMethods gives it).</summary>
         Public Function GetAudioFileExtension(formatType As AudioFormat.FormatTypeEnum) As String
-            Select Case formatType
-                Case AudioFormat.FormatTypeEnum.Opus, AudioFormat.FormatTypeEnum.OggOpus : Return ".opus"
-                Case AudioFormat.FormatTypeEnum.Aac : Return ".aac"
-                Case Else : Return ".wav"
-            End Select
+            Return MultimediaMethods.GetAudioFileExtension(formatType)
         End Function
     End Module
 

@@ -21,7 +21,7 @@ Public Class Part005LogTests
 
     Public Sub New()
         _Domain = AppDomain.CreateDomain("part005log-" & Guid.NewGuid.ToString("N"), Nothing,
-                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .PrivateBinPath = "wpf-core"})
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
         _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005LogHost).Assembly.FullName, GetType(Part005LogHost).FullName), Part005LogHost)
     End Sub
 

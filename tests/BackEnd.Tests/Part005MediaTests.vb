@@ -20,13 +20,9 @@ Public Class Part005MediaTests
     Private ReadOnly _Domain As AppDomain
     Private ReadOnly _Host As Part005MediaHost
 
-    ''' <summary>
-    ''' The domain finds WPF's colour (UpdatableMediaItem's) in the PresentationCore stand-in's folder, as
-    ''' every part 005 test domain does: under Mono a type that failed to load in one domain fails in all.
-    ''' </summary>
     Public Sub New()
         _Domain = AppDomain.CreateDomain("part005-media-" & Guid.NewGuid.ToString("N"), Nothing,
-                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .PrivateBinPath = "wpf-core"})
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
         _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005MediaHost).Assembly.FullName, GetType(Part005MediaHost).FullName), Part005MediaHost)
     End Sub
 

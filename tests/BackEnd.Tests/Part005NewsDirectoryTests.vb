@@ -17,7 +17,7 @@ Public Class Part005NewsDirectoryTests
 
     Public Sub New()
         _Domain = AppDomain.CreateDomain("part005-newsdir-" & Guid.NewGuid.ToString("N"), Nothing,
-                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .PrivateBinPath = "wpf-core"})
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
         _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005NewsDirectoryHost).Assembly.FullName, GetType(Part005NewsDirectoryHost).FullName), Part005NewsDirectoryHost)
     End Sub
 

@@ -51,7 +51,7 @@ Public Class Part005RemoteEditServerTests
 
     Public Sub New()
         _Domain = AppDomain.CreateDomain("part005-" & Guid.NewGuid.ToString("N"), Nothing,
-                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .PrivateBinPath = "wpf-core"})
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
         _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005Host).Assembly.FullName, GetType(Part005Host).FullName), Part005Host)
     End Sub
 

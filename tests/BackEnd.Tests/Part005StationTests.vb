@@ -17,7 +17,7 @@ Public Class Part005StationTests
 
     Public Sub New()
         _Domain = AppDomain.CreateDomain("part005-station-" & Guid.NewGuid.ToString("N"), Nothing,
-                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .PrivateBinPath = "wpf-core"})
+                                         New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
         _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part005StationHost).Assembly.FullName, GetType(Part005StationHost).FullName), Part005StationHost)
     End Sub
 

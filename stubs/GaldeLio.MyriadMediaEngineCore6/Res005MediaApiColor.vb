@@ -3,12 +3,11 @@
 ' ARGB integer and part 003 reads it as one, while part 005's media Web API (UpdatableMediaItem,
 ' MediaController .8) reads and writes it as a WPF colour: one value, held as ARGB, that converts
 ' both ways (to WPF's colour only on request, so that integer callers keep the integer overloads).
-Imports System.ComponentModel
 Imports System.Globalization
 
 Namespace GaldeLio.MyriadMediaEngineCore6
 
-    <TypeConverter(GetType(MediaItemColor.IntegerTextConverter))>
+    <Newtonsoft.Json.JsonConverter(GetType(MediaItemColor.ArgbJsonConverter))>
     Public Structure MediaItemColor
 
         Public ReadOnly Property Argb As Integer
@@ -45,17 +44,20 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Argb.ToString(CultureInfo.InvariantCulture)
         End Function
 
-        ''' <summary>Written and read as the decimal text of the ARGB integer.</summary>
-        Public NotInheritable Class IntegerTextConverter
-            Inherits TypeConverter
+        ''' <summary>Written and read in JSON as the ARGB integer (as the item's colour was an integer).</summary>
+        Public NotInheritable Class ArgbJsonConverter
+            Inherits Newtonsoft.Json.JsonConverter
 
-            Public Overrides Function CanConvertFrom(context As ITypeDescriptorContext, sourceType As Type) As Boolean
-                Return sourceType Is GetType(String) OrElse MyBase.CanConvertFrom(context, sourceType)
+            Public Overrides Function CanConvert(objectType As Type) As Boolean
+                Return objectType Is GetType(MediaItemColor)
             End Function
 
-            Public Overrides Function ConvertFrom(context As ITypeDescriptorContext, culture As CultureInfo, value As Object) As Object
-                If TypeOf value Is String Then Return New MediaItemColor(Integer.Parse(DirectCast(value, String), CultureInfo.InvariantCulture))
-                Return MyBase.ConvertFrom(context, culture, value)
+            Public Overrides Sub WriteJson(writer As Newtonsoft.Json.JsonWriter, value As Object, serializer As Newtonsoft.Json.JsonSerializer)
+                writer.WriteValue(DirectCast(value, MediaItemColor).Argb)
+            End Sub
+
+            Public Overrides Function ReadJson(reader As Newtonsoft.Json.JsonReader, objectType As Type, existingValue As Object, serializer As Newtonsoft.Json.JsonSerializer) As Object
+                Return New MediaItemColor(Convert.ToInt32(reader.Value, CultureInfo.InvariantCulture))
             End Function
         End Class
 

@@ -37,20 +37,6 @@ Namespace GaldeLio.Common6
 
 End Namespace
 
-Namespace GaldeLio.Common6
-
-    Partial Public Module ___BRDebug
-        ''' <summary>A method's entry or exit with the message left out, as part 005's MediaController.3 writes it ("mode, , method"); the mode is taken as a nullable one so that every call the other forms fit keeps its form.</summary>
-        Public Sub EnterMethod2(mode As DebugMode?, Optional message As String = "", Optional method As String = "", Optional context As Object = Nothing)
-            Debug.WriteLine($"{mode}: > {method} {message}")
-        End Sub
-
-        Public Sub ExitMethod2(mode As DebugMode?, Optional message As String = "", Optional method As String = "", Optional context As Object = Nothing)
-            Debug.WriteLine($"{mode}: < {method} {message}")
-        End Sub
-    End Module
-
-End Namespace
 
 Namespace GaldeLio.Common6
 

@@ -37,7 +37,6 @@ Namespace GaldeLio.Common6
 
 End Namespace
 
-
 Namespace GaldeLio.Common6
 
     Partial Public Module ModGeneral

@@ -2,7 +2,7 @@
 ' smart-info and media-image contracts it inherits) that part 001's hub PlayoutManager implements and
 ' that no compiled piece of ConnectionSr implements yet. Each hands the call to the station's playout
 ' (the caller's PlayoutRemoteManagerClient) by the member's name and answers with what the playout
-' answers, as the playout-remote pieces do; three answer with the hub's own member of the same name.
+' answers, as the playout-remote pieces do; five answer with the hub's own member of the same name.
 ' They are private, so a hub client calling a member by name reaches the pieces' public members as
 ' the pieces join.
 Imports GaldeLio.MyriadCore6.CoreClasses
@@ -86,12 +86,12 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "FavouritesSetItem", setType, title, favouriteIndex, mediaId)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb implements this member too: its copy replaces this one when the piece joins.
+    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerGetApplicationVersion() As Task(Of ObjectResult(Of ApplicationVersion)) Implements IPlayoutManager.GetApplicationVersion
         Return InvokePlayoutAsync(Of ObjectResult(Of ApplicationVersion))(Function(m) New ObjectResult(Of ApplicationVersion)(Nothing, m), "GetApplicationVersion")
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb implements this member too: its copy replaces this one when the piece joins.
+    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerGetMediaEngineEncodersStateAsync() As Task(Of ObjectResult(Of List(Of String))) Implements IPlayoutManager.GetMediaEngineEncodersStateAsync
         Return InvokePlayoutAsync(Of ObjectResult(Of List(Of String)))(Function(m) New ObjectResult(Of List(Of String))(Nothing, m), "GetMediaEngineEncodersStateAsync")
     End Function
@@ -120,12 +120,12 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "LogSetItemChainType", itemSequence, newChainType)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb implements this member too: its copy replaces this one when the piece joins.
+    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerMediaEngineStartEvents(rapidPositionUpdates As Boolean) As Task(Of BooleanResult) Implements IPlayoutManager.MediaEngineStartEvents
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "MediaEngineStartEvents", rapidPositionUpdates)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb implements this member too: its copy replaces this one when the piece joins.
+    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerMediaEngineStopEvents(rapidPositionUpdates As Boolean) As Task(Of BooleanResult) Implements IPlayoutManager.MediaEngineStopEvents
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "MediaEngineStopEvents", rapidPositionUpdates)
     End Function
@@ -154,11 +154,6 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "QaeChangeModeParams", params)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.11.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerQaeDumpItem(itemIndex As Integer, dumpType As QaeBase.DumpTypeEnum) As Task(Of BooleanResult) Implements IPlayoutManager.QaeDumpItem
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "QaeDumpItem", itemIndex, dumpType)
-    End Function
-
     Private Function PlayoutManagerQaeGetCurrentItems() As ObjectResult(Of QaeItems) Implements IPlayoutManager.QaeGetCurrentItems
         Return InvokePlayoutAsync(Of ObjectResult(Of QaeItems))(Function(m) New ObjectResult(Of QaeItems)(Nothing, m), "QaeGetCurrentItems").GetAwaiter().GetResult()
     End Function
@@ -171,11 +166,6 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "QaeRequestCueItem", itemIndex)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.11.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerQaeRequestPlayItem(itemIndex As Integer, reason As QnxtAudioEngine.QaeGoReasonEnum) As Task(Of BooleanResult) Implements IPlayoutManager.QaeRequestPlayItem
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "QaeRequestPlayItem", itemIndex, reason)
-    End Function
-
     Private Function PlayoutManagerQaeStartEvents() As BooleanResult Implements IPlayoutManager.QaeStartEvents
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "QaeStartEvents").GetAwaiter().GetResult()
     End Function
@@ -184,17 +174,12 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "QaeStopEvents").GetAwaiter().GetResult()
     End Function
 
-    ' ConnectionSr-PlayoutRemote.11.vb implements this member too: its copy replaces this one when the piece joins.
-    Private Function PlayoutManagerQaeToggleItemChainType(itemIndex As Integer) As Task(Of BooleanResult) Implements IPlayoutManager.QaeToggleItemChainType
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "QaeToggleItemChainType", itemIndex)
-    End Function
-
     Private Function PlayoutManagerQuickCueMediaItem(mediaId As Integer, params As QuickPlayParams) As Task(Of IntegerResult) Implements IPlayoutManager.QuickCueMediaItem
-        Return InvokePlayoutAsync(Of IntegerResult)(Function(m) New IntegerResult(0, m), "QuickCueMediaItem", mediaId, params)
+        Return QuickCueMediaItem(mediaId, params)
     End Function
 
     Private Function PlayoutManagerQuickPlayMediaItem(mediaId As Integer, params As QuickPlayParams) As Task(Of IntegerResult) Implements IPlayoutManager.QuickPlayMediaItem
-        Return InvokePlayoutAsync(Of IntegerResult)(Function(m) New IntegerResult(0, m), "QuickPlayMediaItem", mediaId, params)
+        Return QuickPlayMediaItem(mediaId, params)
     End Function
 
     Private Function PlayoutManagerReadCurrentSplitPlayerBreaks() As Task(Of ObjectResult(Of List(Of AdvertBreaks.AdvertBreak))) Implements IPlayoutManager.ReadCurrentSplitPlayerBreaks
@@ -242,32 +227,8 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsPerformSplitGroupAction", e)
     End Function
 
-    Private Function PlayoutManagerSplitsRegisterAsController(info As ISplitManager.SplitsRegisterInformation) As Task(Of BooleanResult) Implements IPlayoutManager.SplitsRegisterAsController
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsRegisterAsController", info)
-    End Function
-
-    Private Function PlayoutManagerSplitsRegisterAsSlave(info As ISplitManager.SplitsRegisterInformation) As Task(Of BooleanResult) Implements IPlayoutManager.SplitsRegisterAsSlave
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsRegisterAsSlave", info)
-    End Function
-
     Private Function PlayoutManagerSplitsSetSplitStatus(e As SplitStatus) As Task(Of BooleanResult) Implements IPlayoutManager.SplitsSetSplitStatus
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsSetSplitStatus", e)
-    End Function
-
-    Private Function PlayoutManagerSplitsSplitBreakNotification(e As SplitBreakNotificationEventArgs) As Task(Of BooleanResult) Implements IPlayoutManager.SplitsSplitBreakNotification
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsSplitBreakNotification", e)
-    End Function
-
-    Private Function PlayoutManagerSplitsSplitGroupNotification(e As SplitGroupNotificationEventArgs) As Task(Of BooleanResult) Implements IPlayoutManager.SplitsSplitGroupNotification
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsSplitGroupNotification", e)
-    End Function
-
-    Private Function PlayoutManagerSplitsUnRegisterAsController() As Task(Of BooleanResult) Implements IPlayoutManager.SplitsUnRegisterAsController
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsUnRegisterAsController")
-    End Function
-
-    Private Function PlayoutManagerSplitsUnRegisterAsSlave() As Task(Of BooleanResult) Implements IPlayoutManager.SplitsUnRegisterAsSlave
-        Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitsUnRegisterAsSlave")
     End Function
 
     Private Function PlayoutManagerStationGetOpenStations() As Task(Of ObjectResult(Of List(Of StationInfo))) Implements IPlayoutManager.StationGetOpenStations

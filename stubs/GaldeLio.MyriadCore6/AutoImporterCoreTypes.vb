@@ -24,6 +24,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             MyriadRes
             MyriadOnAir
             MyriadOCPServer
+            [Default]
         End Enum
 
     End Class

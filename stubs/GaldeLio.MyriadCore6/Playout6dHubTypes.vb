@@ -23,6 +23,10 @@ Namespace GaldeLio.MyriadRemote6.Core
         MyriadPlayoutAnywhereDisplay
         AnywhereApplet
         AnywhereView
+        OrcaStudioPro
+        OrcaStudioAnywherePlusPro
+        AnywhereSignalR
+        AnywhereWebsite
     End Enum
 
 End Namespace

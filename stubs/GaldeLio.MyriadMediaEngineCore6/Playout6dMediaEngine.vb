@@ -151,12 +151,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property MediaItem As MediaItem
         Public Property PlayedTimeActual As TimeSpan
         Public Property RemainingTimeToExtro As TimeSpan
-        Public Property ActiveLoop As LoopInfo
-
         ''' <summary>The loop a player is running.</summary>
-        Public Class LoopInfo
-            Public Property JumpToEnd As Boolean
-        End Class
+        Public Property ActiveLoop As MediaLoopTiming
 
         Public ReadOnly Property IsPlaying As Boolean
             Get

@@ -82,6 +82,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>A loop marker in an item.</summary>
     Public Class MediaLoopTiming
         Inherits MediaTiming
+        Public Property JumpToEnd As Boolean
     End Class
 
     ''' <summary>An item's related items (a rotator's list) as sent to a client.</summary>

@@ -80,12 +80,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
 
     Partial Public Interface ISplitManager
 
-        ''' <summary>What a hub client sends when it registers as split controller or split player.</summary>
-        Class SplitsRegisterInformation
-            Public Property ExternalReference As String
-            Public Property CurrentStatus As SplitStatus
-        End Class
-
         ''' <summary>The hub connection that controls the split manager.</summary>
         Class ControllerInformation
             Public ReadOnly Property RemoteConnectionId As String

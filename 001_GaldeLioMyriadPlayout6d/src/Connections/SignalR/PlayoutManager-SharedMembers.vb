@@ -1,6 +1,6 @@
-' The two members of the playout manager contract IPlayoutManager that part 005's hub implements
-' (its log and schedule pieces) and that no first-commit file of this hub holds: the hub answers them
-' from the playout's own database, with the guards its other members use (sign-in, then database).
+' The members of the playout manager contract IPlayoutManager that part 005's hub implements
+' (its log, schedule and remote playout pieces) and that no first-commit file of this hub holds: the
+' hub answers them from the playout's own database, with the guards its other members use (sign-in, then database).
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Schedule
@@ -27,6 +27,19 @@ Namespace Connections.SignalR
             If jClock Is Nothing Then Return Task.FromResult(New IntegerResult(0, "No clock supplied"))
             Dim clock = New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto}.Deserialize(Of Clock)(New JTokenReader(jClock))
             Return Task.FromResult(database.ScheduleStorage.WriteClock(clock, flags))
+        End Function
+
+        ''' <summary>The playout's and remote edit servers' locations registered with the playout's database.</summary>
+        Public Function ReadPlayoutLocations() As Task(Of ObjectResult(Of List(Of LocationInfo))) Implements IPlayoutManager.ReadPlayoutLocations
+            Return ReadLocations(New List(Of LocationInfo.SoftwareTypeEnum) From {LocationInfo.SoftwareTypeEnum.Default, LocationInfo.SoftwareTypeEnum.MyriadRes})
+        End Function
+
+        ''' <summary>The locations of the kinds of software asked for, registered with the playout's database.</summary>
+        Public Async Function ReadLocations(softwareTypes As List(Of LocationInfo.SoftwareTypeEnum)) As Task(Of ObjectResult(Of List(Of LocationInfo))) Implements IPlayoutManager.ReadLocations
+            If Not IsAuthenticated() Then Return New ObjectResult(Of List(Of LocationInfo))(Nothing, My.Resources.GeneralResources.NotAuthenticatedText)
+            Dim database = My.Application?.MyriadDatabase
+            If database Is Nothing Then Return New ObjectResult(Of List(Of LocationInfo))(Nothing, My.Resources.DatabaseResources.NoDatabaseOpenText)
+            Return New ObjectResult(Of List(Of LocationInfo))(Await database.ReadLocationInfosAsync(New MyriadDatabase.ReadLocationParams With {.SilentMode = True, .SoftwareTypes = softwareTypes}))
         End Function
 
     End Class

@@ -242,6 +242,23 @@ Public Class Part001OnAirHost
         _OcpLink?.ReleaseConnectionAsync(OnAirControl.ReleaseReasonEnum.ClosingStation).Wait()
     End Sub
 
+    Private _WebHost As IDisposable
+
+    ''' <summary>Serves the daemon's web host (its StartupWebApp, as its web service host starts it) on a free port of 127.0.0.1; answers the port.</summary>
+    Public Function Serve() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim startup = GetType(GaldeLio.MyriadPlayout6d.Application).Assembly.GetType("GaldeLio.MyriadPlayout6d.Connections.StartupWebApp", True)
+        _WebHost = DirectCast(GetType(Microsoft.Owin.Hosting.WebApp).GetMethod("Start").MakeGenericMethod(startup).Invoke(Nothing, {$"http://127.0.0.1:{port}/BrMyriadPlayoutEngine/v6/"}), IDisposable)
+        Return port
+    End Function
+
+    Public Sub StopServing()
+        _WebHost?.Dispose()
+    End Sub
+
     ''' <summary>Writes an item into the log hour (a local time) at the index.</summary>
     Public Sub WriteLogItem(hour As String, index As Integer, mediaId As Integer)
         _Log.WriteNewItem(New LogItem With {.MediaId = mediaId, .ItemSequence = New LogItemSequence(HourBase(hour), index)}, True)

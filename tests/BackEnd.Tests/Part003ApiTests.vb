@@ -101,14 +101,16 @@ Public Class Part003ApiHost
 
     Private _WebHost As IDisposable
 
-    ''' <summary>Runs the station and serves the part's web host as its engine does (WebApp.Start of its StartupWebApp), on a free port of 127.0.0.1; answers the port.</summary>
-    Public Function Serve() As Integer
+    ''' <summary>Runs the station and serves the part's web host as its engine does (WebApp.Start of its StartupWebApp), on 127.0.0.1 at the port given, else a free one; answers the port.</summary>
+    Public Function Serve(Optional port As Integer = 0) As Integer
         ' The station runs as the engine runs it once its enabler code is accepted (the stand-in refuses every code).
         OcpEngine.Current.OCPStations(0).Initialise(_App.LoggingBasePath)
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        If port = 0 Then
+            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
+        End If
         Dim startup = GetType(OcpEngine).Assembly.GetType("GaldeLio.MyriadOCP6d.Connections.StartupWebApp", True)
         Dim start = GetType(Microsoft.Owin.Hosting.WebApp).GetMethod("Start").MakeGenericMethod(startup)
         _WebHost = DirectCast(start.Invoke(Nothing, {$"http://127.0.0.1:{port}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/"}), IDisposable)

@@ -47,6 +47,97 @@ Public Class Part005StationTests
         Assert.Equal("False Connection to playout location has not been opened", _Host.PlayPlayer("session-1", 1))
     End Sub
 
+    <Fact>
+    Public Sub ConnectingToAPlayoutIsRefusedForAStationWithoutAnEnablerCode()
+        _Host.GiveOpenStation("session-1", 1)
+        _Host.GiveAnywhereProFeatures("session-1")
+        Dim locationId = _Host.RegisterLocation("session-1", "studio-pc", GaldeLio.MyriadDatabaseCore6.LocationInfo.SoftwareTypeEnum.MyriadRes)
+
+        Assert.Equal("CannotConnectDueToStationEnablerCodeIssue Station does not have an enabler code", _Host.ConnectToPlayout("session-1", locationId))
+    End Sub
+
+    <Fact>
+    Public Sub PlayoutLocationsListOnlyTheRemoteEditAndDefaultKinds()
+        _Host.RegisterLocation("session-1", "res-pc", GaldeLio.MyriadDatabaseCore6.LocationInfo.SoftwareTypeEnum.MyriadRes)
+        _Host.RegisterLocation("session-1", "ocp-pc", GaldeLio.MyriadDatabaseCore6.LocationInfo.SoftwareTypeEnum.MyriadOCPServer)
+
+        Assert.Equal("True res-pc", _Host.PlayoutLocations("session-1"))
+    End Sub
+
+End Class
+
+''' <summary>
+''' Part 005's hub sending an OCP request to part 003's Web API on 127.0.0.1: 003's web host (its own
+''' StartupWebApp, as its engine starts it) serves a station playing a song on the port 005 calls; the
+''' station's OCP location is recorded in 005's database as a station's data. Each program's
+''' Application lives in an application domain of its own.
+''' </summary>
+Public Class Part005OcpLinkTests
+    Implements IDisposable
+
+    Private ReadOnly _OcpDomain As AppDomain = Part005RemotePlayoutTests.NewDomain("part003-")
+    Private ReadOnly _ServerDomain As AppDomain = Part005RemotePlayoutTests.NewDomain("part005-")
+    Private ReadOnly _Ocp As Part003ApiHost = Part005RemotePlayoutTests.Make(Of Part003ApiHost)(_OcpDomain)
+    Private ReadOnly _Server As Part005StationHost = Part005RemotePlayoutTests.Make(Of Part005StationHost)(_ServerDomain)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Ocp.StopServing()
+        AppDomain.Unload(_ServerDomain)
+        AppDomain.Unload(_OcpDomain)
+    End Sub
+
+    <Fact>
+    Public Sub ProcessStringIsAnsweredByTheStationsOcpProgram()
+        _Ocp.Serve(GaldeLio.MyriadPlayoutCore6.Connections.SignalR.PlayoutManagerClient.DefaultPort)
+        _Server.GiveOpenStation("session-1", 1)
+        _Server.GiveAnywhereProFeatures("session-1")
+        _Server.RegisterOcpLocation(1, "127.0.0.1")
+
+        Assert.Equal("True Blue Monday / New Order", _Server.ProcessOcpString("session-1", 1, "<OCP_NOW_ITEMTITLE> / <OCP_NOW_ARTISTNAMES>"))
+    End Sub
+
+End Class
+
+''' <summary>
+''' Part 005's hub reaching the station's playout program, part 001, on 127.0.0.1: 001's web host (its
+''' StartupWebApp, as its web service host starts it) serves its hub PlayoutManager through the SignalR stand-in;
+''' the session's playout manager client connects to it with the served SignalR client and the hub's
+''' members are invoked by name. Each program's Application lives in an application domain of its own.
+''' </summary>
+Public Class Part005RemotePlayoutTests
+    Implements IDisposable
+
+    Private ReadOnly _PlayoutDomain As AppDomain = NewDomain("part001-")
+    Private ReadOnly _ServerDomain As AppDomain = NewDomain("part005-")
+    Private ReadOnly _Playout As Part001OnAirHost = Make(Of Part001OnAirHost)(_PlayoutDomain)
+    Private ReadOnly _Server As Part005StationHost = Make(Of Part005StationHost)(_ServerDomain)
+
+    Friend Shared Function NewDomain(name As String) As AppDomain
+        Return AppDomain.CreateDomain(name & Guid.NewGuid.ToString("N"), Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+    End Function
+
+    Friend Shared Function Make(Of T)(domain As AppDomain) As T
+        Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(T).Assembly.FullName, GetType(T).FullName), T)
+    End Function
+
+    ' The session's client stops first, then the playout's host; the playout's domain stays loaded until the test run
+    ' ends: under Mono, unloading a domain that served part 001's hub makes the next domain that serves it crash the
+    ' runtime (an assertion in the JIT) at its first hub call.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Server.DisconnectFromPlayout("session-1")
+        _Playout.StopServing()
+        AppDomain.Unload(_ServerDomain)
+    End Sub
+
+    <Fact>
+    Public Sub TheHubListsThePlayoutsOpenStationsFromPart001()
+        Dim port = _Playout.Serve()
+        _Server.GiveOpenStation("session-1", 1)
+
+        Assert.Equal("Connected", _Server.ConnectPlayout("session-1", $"127.0.0.1:{port}", 1))
+        Assert.Equal("True|Studio", _Server.PlayoutOpenStations("session-1"))
+    End Sub
+
 End Class
 
 ''' <summary>Part005Host's program with a signed-in session, made in the test's own domain.</summary>
@@ -104,6 +195,74 @@ Public Class Part005StationHost
     Public Function PlayPlayer(connectionId As String, playerReference As Integer) As String
         Dim result = HubFor(connectionId).PlayAsync(playerReference, MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User).Result
         Return $"{result.Success} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Registers a location with the session's database, as a program registers itself when it starts; answers its id.</summary>
+    Public Function RegisterLocation(connectionId As String, machineName As String, softwareType As LocationInfo.SoftwareTypeEnum) As Integer
+        HubFor(connectionId)
+        Return RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.RegisterLocationAsync(New RegisterLocationParams(machineName, softwareType, "6.0", "", "Profile1")).Result.Result
+    End Function
+
+    ''' <summary>The playout locations as the hub reads them: "Success names".</summary>
+    Public Function PlayoutLocations(connectionId As String) As String
+        Dim result = HubFor(connectionId).ReadPlayoutLocations().Result
+        Return $"{result.Success} " & If(result.Result Is Nothing, result.FailOrExceptionMessage, String.Join(",", result.Result.Select(Function(l) l.NetworkName)))
+    End Function
+
+    Public Function ConnectToPlayout(connectionId As String, locationId As Integer) As String
+        Dim result = HubFor(connectionId).ConnectToPlayout(locationId).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Registers the OCP program's location (at the address) with the server's database and records it as the station's OCP location.</summary>
+    Public Sub RegisterOcpLocation(stationId As Integer, address As String)
+        Dim database = RemoteEditEngine.Current.InternalMyriadDatabase
+        Dim locationId = database.RegisterLocationAsync(New RegisterLocationParams(address, LocationInfo.SoftwareTypeEnum.MyriadOCPServer, "6.0", "", "Profile1")).Result.Result
+        database.OcpStorage.WriteOCPLocationAsync(stationId, locationId).Wait()
+    End Sub
+
+    ''' <summary>
+    ''' The session may manage OCP and use playout remote, as OpenStation grants it for a station code
+    ''' with Anywhere Pro once the check has passed; the presenter holds the directory's permissions and
+    ''' the playout-remote permission, as a user's data. The engine's database is open, as the program's start opens it.
+    ''' </summary>
+    Public Sub GiveAnywhereProFeatures(connectionId As String)
+        HubFor(connectionId)
+        OpenDatabase("MyriadPlayout")
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+            Invoke(connection, {New Stations.StationEnablerCodeInfo With {.AnywherePro = True}})
+        connection.MyriadUser.DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
+        connection.MyriadUser.MyriadPermissions.General.CanUsePlayoutRemote = True
+    End Sub
+
+    Public Function ProcessOcpString(connectionId As String, stationId As Integer, text As String) As String
+        Dim result = HubFor(connectionId).OCPProcessString(stationId, Ocp.OcpStringEncodingEnum.None, text).Result
+        Return $"{result.Success} " & If(result.Success, result.Result, result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>
+    ''' Connects the session to the station's playout program, as ConnectToPlayout does once its checks
+    ''' (permissions, the station enabler's playout-remote flag) have passed: a playout manager client
+    ''' for the session's user, connected to the playout's address.
+    ''' </summary>
+    Public Function ConnectPlayout(connectionId As String, address As String, stationId As Integer) As String
+        HubFor(connectionId)
+        Dim session = RemoteConnectionManager.GetFromSessionId(connectionId)
+        session.PlayoutRemoteManagerClient = New GaldeLio.MyriadPlayoutCore6.Connections.SignalR.PlayoutManagerClient(session.ClientApplicationType, LocationInfo.SoftwareTypeEnum.Playout) With {
+            .AuthenticationUsername = session.MyriadUser.LoginName, .AuthenticationPassword = session.MyriadUser.PasswordMd5}
+        Dim result = session.PlayoutRemoteManagerClient.ConnectAsync(address, stationId, True).Result
+        Return If(result.Success, result.Result.ToString(), result.FailOrExceptionMessage)
+    End Function
+
+    Public Sub DisconnectFromPlayout(connectionId As String)
+        HubFor(connectionId).DisconnectFromPlayout().Wait()
+    End Sub
+
+    ''' <summary>The playout's open stations through the hub: "Success|names".</summary>
+    Public Function PlayoutOpenStations(connectionId As String) As String
+        Dim result = HubFor(connectionId).StationGetOpenStations().Result
+        Return $"{result.Success}|" & If(result.Result Is Nothing, result.FailOrExceptionMessage, String.Join(",", result.Result.Select(Function(s) s.StationName)))
     End Function
 
     ''' <summary>The station's attributes as "station/number description" lines.</summary>

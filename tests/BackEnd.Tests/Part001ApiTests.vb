@@ -28,9 +28,8 @@ Public Class Part001ApiTests
         _Host = DirectCast(_Domain.CreateInstanceAndUnwrap(GetType(Part001ApiHost).Assembly.FullName, GetType(Part001ApiHost).FullName), Part001ApiHost)
     End Sub
 
-    ' The domain stays loaded until the test run ends: under Mono, unloading a domain that ran the part's Web API and
-    ' hub makes the next domain that serves them crash the runtime at its first hub call (Part005RemotePlayoutTests).
     Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(_Domain)
     End Sub
 
     <Fact>

@@ -4,6 +4,10 @@ Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadRemote6.Serverd
 Imports Xunit
+Imports Xunit.Abstractions
+Imports Xunit.Sdk
+
+<Assembly: TestCollectionOrderer("BackEnd.Tests.PlayoutHubFirstCollectionOrderer", "BackEnd.Tests")>
 
 ''' <summary>
 ''' Part 005's station, OCP and remote playout hub members as a signed-in session calls them, through the hub made per
@@ -120,9 +124,9 @@ Public Class Part005RemotePlayoutTests
         Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(T).Assembly.FullName, GetType(T).FullName), T)
     End Function
 
-    ' The session's client stops first, then the playout's host; the playout's domain stays loaded until the test run
-    ' ends: under Mono, unloading a domain that served part 001's hub makes the next domain that serves it crash the
-    ' runtime (an assertion in the JIT) at its first hub call.
+    ' The session's client stops first, then the playout's host. The playout's domain stays loaded until the run ends,
+    ' and this class runs first (PlayoutHubFirstCollectionOrderer): under Mono, once a domain that served part 001's
+    ' hub or ran its Web API is unloaded, the next domain that serves the hub crashes the runtime at its first hub call.
     Public Sub Dispose() Implements IDisposable.Dispose
         _Server.DisconnectFromPlayout("session-1")
         _Playout.StopServing()
@@ -270,6 +274,22 @@ Public Class Part005StationHost
         Dim result = HubFor(connectionId).ReadStationAttributesAsync(stationId, Nothing, Nothing).Result
         If Not result.Success Then Return result.FailOrExceptionMessage
         Return String.Join(vbLf, result.Result.Select(Function(a) $"{a.StationId}/{a.AttributeNumber} {a.Description}"))
+    End Function
+
+End Class
+
+''' <summary>
+''' The test classes in xunit's own order, with Part005RemotePlayoutTests first: under Mono, a domain that serves part
+''' 001's hub after another one that served it (or ran its Web API, as Part001ApiTests' domains do) was unloaded
+''' crashes the runtime at its first hub call.
+''' </summary>
+Public Class PlayoutHubFirstCollectionOrderer
+    Implements ITestCollectionOrderer
+
+    Private ReadOnly _Default As ITestCollectionOrderer = New DefaultTestCollectionOrderer()
+
+    Public Function OrderTestCollections(testCollections As IEnumerable(Of ITestCollection)) As IEnumerable(Of ITestCollection) Implements ITestCollectionOrderer.OrderTestCollections
+        Return _Default.OrderTestCollections(testCollections).OrderBy(Function(c) If(c.DisplayName.EndsWith("." & NameOf(Part005RemotePlayoutTests)), 0, 1)).ToList()
     End Function
 
 End Class

@@ -114,6 +114,15 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub AStagedFileImportedByTaskIsReadBackOnceTheTaskEndsAndLeavesTheStagingFolder()
+        _Host.OpenSession("import-1", canManageImporterGroups:=False)
+        _Host.StageFile("import-1", "News Sting.wav")
+
+        Assert.Equal("Completed, staged file kept: False", _Host.ImportStagedFileByTask("import-1", "News Sting.wav", 303))
+        Assert.Equal("303 News Sting", _Host.ReadMediaItems("import-1", 303))
+    End Sub
+
+    <Fact>
     Public Sub AnImportSummaryPlacesNewItemsOnFreeIdsAndSkipsThoseTheLibraryHolds()
         _Host.OpenSession("summary-1", canManageImporterGroups:=False)
         _Host.WriteMediaItem("summary-1", 40, "Held Song")
@@ -375,6 +384,26 @@ Public Class Part005MediaHost
     Public Function ImportStagedFile(connectionId As String, name As String, mediaId As Integer) As String
         Dim result = Hub(connectionId).ImportMediaFileFromStaging(name, mediaId, New MyriadMedia.ImportMediaFileParams).Result
         Return If(result.Success, $"{result.Result.MediaId} {result.Result.ItemTitle}", "failed: " & result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>Imports a staged file by task, as a client sends it, and waits for the task to end; its final status, and whether the staged file is still there.</summary>
+    Public Function ImportStagedFileByTask(connectionId As String, name As String, mediaId As Integer) As String
+        ' The engine's TaskAdded and TasksRemoved handlers list the task through its WPF dispatcher's Invoke(Action), which
+        ' Mono's WindowsBase lacks: they are detached here, and the manager keeps the task as it does for every caller.
+        Dim manager = RemoteEditEngine.Current.TaskManager
+        For Each handlerField In {"TaskAddedEvent", "TasksRemovedEvent"}
+            GetType(MyriadTasks.MyriadTaskManager).GetField(handlerField, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(manager, Nothing)
+        Next
+        Dim started = Hub(connectionId).ImportMediaFileFromStagingByTask(name, mediaId, New MyriadMedia.ImportMediaFileParams, 1).Result
+        If Not started.Success Then Return "failed: " & started.FailOrExceptionMessage
+        Dim status = MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running
+        For attempt = 1 To 100
+            Dim running = manager.ActiveTasks.FirstOrDefault(Function(t) t.TaskGuid = started.Result)
+            status = If(running IsNot Nothing, running.Status, manager.GetFinalTaskStatusFromMemoryCache(started.Result).Status)
+            If status <> MyriadTasks.MyriadTaskBase.TaskStatusEnum.Pending AndAlso status <> MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running Then Exit For
+            Thread.Sleep(50)
+        Next
+        Return $"{status}, staged file kept: {File.Exists(Path.Combine(StagingFolder, connectionId, name))}"
     End Function
 
     Private Shared Function Describe(result As ObjectResult(Of MediaImportWizard.MediaImportSummary)) As String

@@ -11,21 +11,27 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Property SessionId As String
     End Interface
 
-    ''' <summary>A file the server sends to a client.</summary>
-    Public Class MediaFileDownload
+    ''' <summary>A media file on its way between the server and a client: its session and its stream.</summary>
+    Public MustInherit Class MediaFileTransfer
         Implements IMediaFileTransfer
 
         Public Property SessionId As String = "" Implements IMediaFileTransfer.SessionId
         ''' <summary>The file's stream while it is open (Nothing when the transfer holds none).</summary>
         Public ReadOnly Property FileStream As IO.Stream Implements IMediaFileTransfer.FileStream
 
-        Public Sub New(Optional fileStream As IO.Stream = Nothing)
-            Me.FileStream = fileStream
-        End Sub
-
         Public Sub Dispose() Implements IDisposable.Dispose
             FileStream?.Dispose()
         End Sub
+    End Class
+
+    ''' <summary>A file the server sends to a client.</summary>
+    Public Class MediaFileDownload
+        Inherits MediaFileTransfer
+    End Class
+
+    ''' <summary>A file a client sends to the server.</summary>
+    Public Class MediaFileUpload
+        Inherits MediaFileTransfer
     End Class
 
     Partial Public Class MyriadMedia

@@ -281,23 +281,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Class
     End Class
 
-    ''' <summary>A file a client sends to the server.</summary>
-    Public Class MediaFileUpload
-        Implements IMediaFileTransfer
-
-        Public Property SessionId As String = "" Implements IMediaFileTransfer.SessionId
-        ''' <summary>The file's stream while it is open (Nothing when the transfer holds none).</summary>
-        Public ReadOnly Property FileStream As IO.Stream Implements IMediaFileTransfer.FileStream
-
-        Public Sub New(Optional fileStream As IO.Stream = Nothing)
-            Me.FileStream = fileStream
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            FileStream?.Dispose()
-        End Sub
-    End Class
-
 End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks

@@ -172,20 +172,18 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
     ''' <summary>Schedules the adverts booked for a range of hours: no advert scheduler is here, so preparing one fails saying so.</summary>
     Public Class ScheduleAdvertsMyriadTask
-        Inherits SchedulingMyriadTaskBase
+        Inherits ResLogUnreachableTaskBase
 
         Public Class ScheduleAdvertsTaskParams
             Public Property Params As Schedule.ScheduleAdvertsByTaskParams
             Public Property StationId As Integer
         End Class
 
-        Protected Overrides Function Prepare(params As Object) As String
-            Return "No advert scheduler is here"
-        End Function
-
-        Protected Overrides Function RunAsync() As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No advert scheduler is here"))
-        End Function
+        Protected Overrides ReadOnly Property Unreachable As String
+            Get
+                Return "No advert scheduler is here"
+            End Get
+        End Property
     End Class
 
     ''' <summary>A task whose work needs a program or service that is not here; preparing it fails saying which.</summary>

@@ -65,7 +65,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Sub New(fileLocations As SharedSettings.FileLocationsClass, databaseName As String, user As MyriadUser, silentMode As Boolean)
             Me.New(Nothing, fileLocations, Nothing)
             _DatabaseName = If(databaseName, "")
-            Tasks.DatabaseName = _DatabaseName
             CurrentUser = user
         End Sub
 

@@ -47,8 +47,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property Params As ImporterGroups.GroupSettings
         End Class
 
-        Public Property DatabaseName As String = ""
-
         Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim settings = TryCast(Params, ImporterGroupTaskParams)?.Params
             If settings Is Nothing Then Return New BooleanResult(False, "No import parameters")
@@ -62,8 +60,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             files = files.Where(AddressOf File.Exists).ToList
             If files.Count = 0 Then Return New BooleanResult(False, $"No files to import in {settings.SourceLocationDescription}")
 
-            Dim database As New MyriadDatabase
-            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            Dim database = Await OpenTaskDatabaseAsync()
             Dim nextInRange = settings.SpecificMediaRangeStartId
             For Each fileName In files
                 Dim mediaId As Integer

@@ -285,11 +285,6 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
-    Partial Public Class MyriadTaskStorage
-        ''' <summary>The database whose tasks these are: a media task made here works on that database's media.</summary>
-        Public Property DatabaseName As String = ""
-    End Class
-
     ''' <summary>Imports a list of items (RunMediaImport) into the media library, then writes the import's report in the logs' ImportWizard folder.</summary>
     Public Class MediaListImporterMyriadTask
         Inherits MediaMyriadTaskBase
@@ -301,9 +296,6 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Public Property FileExtension As String = ""
             Public Property Items As New List(Of MediaImportItem)
         End Class
-
-        ''' <summary>The database the items go to (set by the task storage that made the task).</summary>
-        Public Property DatabaseName As String = ""
 
         Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim p = TryCast(Params, MediaListImporterMyriadTaskParams)
@@ -340,14 +332,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Public Property ForcePeakFileScan As Boolean
         End Class
 
-        ''' <summary>The database of the item (set by the task storage that made the task).</summary>
-        Public Property DatabaseName As String = ""
-
         Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim p = TryCast(Params, ProcessMediaItemTaskParams)
             If p Is Nothing Then Return New BooleanResult(False, "No media item parameters")
-            Dim database As New MyriadDatabase
-            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            Dim database = Await OpenTaskDatabaseAsync()
             If database.Media.ReadItem(p.MediaId, True) Is Nothing Then Return New BooleanResult(False, $"Media item {p.MediaId} not found")
             If p.GeneratePeakFile Then Return New BooleanResult(False, "No audio engine is here to scan the item's audio for its peak file.")
             Return New BooleanResult(True)

@@ -222,8 +222,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Dim task = TryCast(Activator.CreateInstance(taskType), MyriadTaskBase)
             Dim schedulingTask = TryCast(task, SchedulingMyriadTaskBase)
             If schedulingTask IsNot Nothing Then schedulingTask.MyriadDatabase = MyriadDatabase
-            ' A media task works on this storage's database (its DatabaseName).
-            taskType.GetProperty("DatabaseName")?.SetValue(task, DatabaseName)
+            Dim mediaTask = TryCast(task, MediaMyriadTaskBase)
+            If mediaTask IsNot Nothing Then mediaTask.DatabaseName = If(MyriadDatabase?.DatabaseName, "")
             Return System.Threading.Tasks.Task.FromResult(task)
         End Function
 

@@ -639,6 +639,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Inherits MyriadTasks.MyriadTaskBase
 
         Public Property Params As Object
+        ''' <summary>The database the task works on, by name (its media store is the one its clients share); the task storage that makes the task sets it.</summary>
+        Public Property DatabaseName As String = ""
 
         Public Overridable Function PrepareTaskAsync(parameters As Object, manager As MyriadTasks.MyriadTaskManager) As Task(Of BooleanResult)
             Me.Params = parameters
@@ -662,6 +664,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         Protected MustOverride Function RunAsync() As Task(Of BooleanResult)
+
+        ''' <summary>Opens the task's database by its name.</summary>
+        Protected Async Function OpenTaskDatabaseAsync() As Task(Of MyriadDatabase)
+            Dim database As New MyriadDatabase
+            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            Return database
+        End Function
     End Class
 
     ''' <summary>Installs a media pack from a web address: the maker's pack format is not read here, so the task fails saying so.</summary>
@@ -696,15 +705,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property ReplaceMode As Boolean
         End Class
 
-        ''' <summary>The database the item is imported into (by name: its media store is the one its clients share).</summary>
-        Public Property DatabaseName As String = ""
-
         Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim p = TryCast(Params, ImportMediaTaskParams)
             If p Is Nothing Then Return New BooleanResult(False, "No import parameters")
             If p.Filename.StartsWith("POOL:", StringComparison.OrdinalIgnoreCase) Then Return New BooleanResult(False, "The pool service cannot be reached from here.")
-            Dim database As New MyriadDatabase
-            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            Dim database = Await OpenTaskDatabaseAsync()
             If p.ReplaceMode Then
                 Dim existing = database.Media.ReadItem(p.MediaId, True)
                 If existing Is Nothing Then Return New BooleanResult(False, $"Media item {p.MediaId} not found")

@@ -134,13 +134,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.Media.MassChange
             Public Property StationId As Integer
         End Class
 
-        Public Property DatabaseName As String = ""
-
         Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim p = TryCast(Params, MassChangeTaskParams)
             If p?.MassChangeParams Is Nothing Then Return New BooleanResult(False, "No mass change parameters")
-            Dim database As New MyriadDatabase
-            Await database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False))
+            Dim database = Await OpenTaskDatabaseAsync()
             Dim missing = p.MassChangeParams.MediaIds.Where(Function(id) database.Media.ReadItem(id, True) Is Nothing).ToList
             If missing.Count > 0 Then Return New BooleanResult(False, $"Media items not found: {String.Join(", ", missing)}")
             Return New BooleanResult(True)

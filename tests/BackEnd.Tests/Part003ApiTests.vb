@@ -152,10 +152,6 @@ Public Class Part003OcpLinkTests
         _Playout = DirectCast(_PlayoutDomain.CreateInstanceAndUnwrap(GetType(Part001OnAirHost).Assembly.FullName, GetType(Part001OnAirHost).FullName), Part001OnAirHost)
     End Sub
 
-    Private Shared Function NewDomain(name As String) As AppDomain
-        Return AppDomain.CreateDomain(name & Guid.NewGuid.ToString("N"), Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         _Playout.ReleaseOcp()
         AppDomain.Unload(_PlayoutDomain)

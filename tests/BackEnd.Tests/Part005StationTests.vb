@@ -79,10 +79,10 @@ End Class
 Public Class Part005OcpLinkTests
     Implements IDisposable
 
-    Private ReadOnly _OcpDomain As AppDomain = Part005RemotePlayoutTests.NewDomain("part003-")
-    Private ReadOnly _ServerDomain As AppDomain = Part005RemotePlayoutTests.NewDomain("part005-")
-    Private ReadOnly _Ocp As Part003ApiHost = Part005RemotePlayoutTests.Make(Of Part003ApiHost)(_OcpDomain)
-    Private ReadOnly _Server As Part005StationHost = Part005RemotePlayoutTests.Make(Of Part005StationHost)(_ServerDomain)
+    Private ReadOnly _OcpDomain As AppDomain = NewDomain("part003-")
+    Private ReadOnly _ServerDomain As AppDomain = NewDomain("part005-")
+    Private ReadOnly _Ocp As Part003ApiHost = Make(Of Part003ApiHost)(_OcpDomain)
+    Private ReadOnly _Server As Part005StationHost = Make(Of Part005StationHost)(_ServerDomain)
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _Ocp.StopServing()
@@ -115,14 +115,6 @@ Public Class Part005RemotePlayoutTests
     Private ReadOnly _ServerDomain As AppDomain = NewDomain("part005-")
     Private ReadOnly _Playout As Part001OnAirHost = Make(Of Part001OnAirHost)(_PlayoutDomain)
     Private ReadOnly _Server As Part005StationHost = Make(Of Part005StationHost)(_ServerDomain)
-
-    Friend Shared Function NewDomain(name As String) As AppDomain
-        Return AppDomain.CreateDomain(name & Guid.NewGuid.ToString("N"), Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
-    End Function
-
-    Friend Shared Function Make(Of T)(domain As AppDomain) As T
-        Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(T).Assembly.FullName, GetType(T).FullName), T)
-    End Function
 
     ' The session's client stops first, then the playout's host. The playout's domain stays loaded until the run ends,
     ' and this class runs first (PlayoutHubFirstCollectionOrderer): under Mono, once a domain that served part 001's

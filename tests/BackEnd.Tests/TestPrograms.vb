@@ -35,4 +35,14 @@ Public Module TestPrograms
         End Using
     End Function
 
+    ''' <summary>An application domain of its own for a part's program (WPF allows one Application per domain).</summary>
+    Public Function NewDomain(name As String) As AppDomain
+        Return AppDomain.CreateDomain(name & Guid.NewGuid.ToString("N"), Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+    End Function
+
+    ''' <summary>A test host made inside the domain, used from the test's.</summary>
+    Public Function Make(Of T)(domain As AppDomain) As T
+        Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(T).Assembly.FullName, GetType(T).FullName), T)
+    End Function
+
 End Module

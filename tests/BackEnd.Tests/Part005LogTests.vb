@@ -203,11 +203,7 @@ Public Class Part005LogHost
 
     ''' <summary>Auto-schedules the hour by task, as a client sends it, and waits for the task to end; answers its final status, or the refusal.</summary>
     Public Function AutoScheduleByTask(connectionId As String, hourUtc As Date) As String
-        ' The engine's TaskAdded and TasksRemoved handlers list the task through its WPF dispatcher's Invoke(Action), which
-        ' Mono's WindowsBase lacks: they are detached here, and the manager keeps the task as it does for every caller.
-        For Each handlerField In {"TaskAddedEvent", "TasksRemovedEvent"}
-            GetType(MyriadTasks.MyriadTaskManager).GetField(handlerField, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(RemoteEditEngine.Current.TaskManager, Nothing)
-        Next
+        Part005Host.DetachTheEnginesTaskListHandlers()
         ' Reading a task's status asks for a user whose contact carries directory permissions.
         DirectCast(RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser, GaldeLio.Directory6.Contact).DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
         Dim params As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.AutoScheduleLogByTaskParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}

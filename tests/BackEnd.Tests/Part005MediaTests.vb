@@ -388,12 +388,8 @@ Public Class Part005MediaHost
 
     ''' <summary>Imports a staged file by task, as a client sends it, and waits for the task to end; its final status, and whether the staged file is still there.</summary>
     Public Function ImportStagedFileByTask(connectionId As String, name As String, mediaId As Integer) As String
-        ' The engine's TaskAdded and TasksRemoved handlers list the task through its WPF dispatcher's Invoke(Action), which
-        ' Mono's WindowsBase lacks: they are detached here, and the manager keeps the task as it does for every caller.
+        Part005Host.DetachTheEnginesTaskListHandlers()
         Dim manager = RemoteEditEngine.Current.TaskManager
-        For Each handlerField In {"TaskAddedEvent", "TasksRemovedEvent"}
-            GetType(MyriadTasks.MyriadTaskManager).GetField(handlerField, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(manager, Nothing)
-        Next
         Dim started = Hub(connectionId).ImportMediaFileFromStagingByTask(name, mediaId, New MyriadMedia.ImportMediaFileParams, 1).Result
         If Not started.Success Then Return "failed: " & started.FailOrExceptionMessage
         Dim status = MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running

@@ -184,6 +184,16 @@ Public Class Part005Host
     End Function
 
     ''' <summary>
+    ''' The engine's TaskAdded and TasksRemoved handlers list a task through its WPF dispatcher's Invoke(Action), which
+    ''' Mono's WindowsBase lacks: tests that run a task detach them, and the manager keeps the task as it does for every caller.
+    ''' </summary>
+    Public Shared Sub DetachTheEnginesTaskListHandlers()
+        For Each handlerField In {"TaskAddedEvent", "TasksRemovedEvent"}
+            GetType(GaldeLio.MyriadDatabaseCore6.MyriadTasks.MyriadTaskManager).GetField(handlerField, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(RemoteEditEngine.Current.TaskManager, Nothing)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Logs in through a hub made for the caller's connection, as SignalR makes one per call; answers "Result message".
     ''' The login ends by adding the session's connection through the engine's WPF dispatcher (Dispatcher.Invoke(Action)),
     ''' which Mono's WindowsBase lacks: there the test takes it from the queue and adds it as that call does.

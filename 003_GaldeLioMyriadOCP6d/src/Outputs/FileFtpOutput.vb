@@ -247,7 +247,7 @@ Namespace Outputs
                         ' only.
                         _TempFiles.Add(tf.FullName)
                     Catch ex As Exception
-                        Station.Logging.Add(AppLogItemStruct.SourceTypeEnum.Internal_System, "File/FTP", $"{IO.Path.GetFileName(s.DestinationFile)}: Failed to write temp output file: {ex.Message}")
+                        Station.Logging.Add(MyriadMediaEngineCore6.AppLogItemStruct.SourceTypeEnum.Internal_System, "File/FTP", $"{IO.Path.GetFileName(s.DestinationFile)}: Failed to write temp output file: {ex.Message}")
                         Continue For
                     End Try
 
@@ -387,9 +387,9 @@ Namespace Outputs
                     _ftpClient.Config.ReadTimeout = 30000
                     _ftpClient.Config.DataConnectionConnectTimeout = 30000
                     _ftpClient.Config.DataConnectionReadTimeout = 30000
-                    Station.Logging.Add(AppLogItemStruct.SourceTypeEnum.Internal_System, "File/FTP", String.Format(MyriadDatabaseCore6.My.Resources.OCPResources.FTPConnectingToValueEllipsisText, _FtpProfile.Host))
+                    Station.Logging.Add(MyriadMediaEngineCore6.AppLogItemStruct.SourceTypeEnum.Internal_System, "File/FTP", String.Format(MyriadDatabaseCore6.My.Resources.OCPResources.FTPConnectingToValueEllipsisText, _FtpProfile.Host))
                     Await _ftpClient.Connect(_FtpProfile, ct)
-                    Station.Logging.Add(AppLogItemStruct.SourceTypeEnum.Internal_System, "File/FTP", String.Format(MyriadDatabaseCore6.My.Resources.OCPResources.FTPConnectedToValueText, _FtpProfile.Host))
+                    Station.Logging.Add(MyriadMediaEngineCore6.AppLogItemStruct.SourceTypeEnum.Internal_System, "File/FTP", String.Format(MyriadDatabaseCore6.My.Resources.OCPResources.FTPConnectedToValueText, _FtpProfile.Host))
                     ' Library trace output is routed to the debug log only in FTP debug mode.
                     If ___BRDebug.DebugMode = DebugMode.FTP Then
                         _ftpClient.LegacyLogger = AddressOf FtpLogEvent

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' playout database types that the status monitor (part 007) reads back from the programs' Web
-' APIs (queue modes, on-air status, the current log item, scheduled task records). Plain data.
+' APIs (queue modes, on-air status, the current log item, scheduled task records). Plain data; a
+' log item's subtitle that nothing set reads as its artists' names.
 Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class DbCoreShared
@@ -30,7 +31,16 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class LogItem
 
         Public Property ItemTitle As String
+        Private _ItemSubTitle As String
+        ''' <summary>The item's subtitle; unset, the names of its artists.</summary>
         Public Property ItemSubTitle As String
+            Get
+                Return If(_ItemSubTitle, String.Join(", ", Artists.Where(Function(a) Not String.IsNullOrWhiteSpace(a.ArtistName)).Select(Function(a) a.ArtistName)))
+            End Get
+            Set(value As String)
+                _ItemSubTitle = value
+            End Set
+        End Property
         Public Property MediaItem As MyriadMediaEngineCore6.MediaItem
 
     End Class

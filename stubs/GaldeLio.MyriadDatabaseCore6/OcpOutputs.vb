@@ -40,12 +40,12 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP
     Public Enum ForceUpdateModeEnum
         None = 0
         Off = 0
-        Force
         ForceUpdate
-        All
         AlwaysUpdate
-        Initialising
         FullUpdateNow
+        Force = FullUpdateNow
+        All = FullUpdateNow
+        Initialising = FullUpdateNow
         FullUpdateDelay
         UpdateSubOutputsOnly
         UpdateAndRotate
@@ -456,6 +456,10 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP.SocialMedia
         Public Property PageName As String = ""
         Public Property AccessToken As String = ""
         Public Property ExpiryDateUtc As Date
+        ''' <summary>The page as the station's status names it: its name.</summary>
+        Public Overrides Function ToString() As String
+            Return PageName
+        End Function
     End Class
 
 End Namespace

@@ -51,6 +51,17 @@ Public Class Part003ApiTests
     End Sub
 
     <Fact>
+    Public Sub AForcedUpdateRewritesTheOutputsThoughNothingNewArrived()
+        Dim written = _Host.AddFileOutput("<OCP_NOW_ITEMTITLE>")
+        Assert.Equal("200 true", _Host.Send("POST", "Station/UpdateOutputs?stationId=1&forceUpdate=true"))
+        IO.File.Delete(written)
+
+        Assert.Equal("200 true", _Host.Send("POST", "Station/UpdateOutputs?stationId=1&forceUpdate=true"))
+
+        Assert.Equal("Blue Monday", IO.File.ReadAllText(written).Trim())
+    End Sub
+
+    <Fact>
     Public Sub AStationWithoutAnOcpEnablerCodeIsNotAdded()
         Assert.False(_Host.AddStation(3))
         Assert.StartsWith("404 ", _Host.Send("GET", "Station/NowPlaying?stationId=3"))
@@ -97,6 +108,16 @@ Public Class Part003ApiHost
             .StationInfo = New GaldeLio.MyriadDatabaseCore6.StationInfo With {.StationId = stationId, .StationName = "Station " & stationId},
             .Settings = New GaldeLio.MyriadDatabaseCore6.OCP.OCPStationSettings With {.StationId = stationId, .StationReference = "StationId" & stationId}}
         Return OcpEngine.Current.AddStationAsync(_App.MyriadDatabase, station).Result
+    End Function
+
+    ''' <summary>Gives the station a File output writing the template to a new file, as the loader adds outputs; answers the file's path.</summary>
+    Public Function AddFileOutput(template As String) As String
+        Dim folder = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "part003-api-" & Guid.NewGuid.ToString("N"))).FullName
+        IO.File.WriteAllText(IO.Path.Combine(folder, "template.txt"), template)
+        Dim output As New GaldeLio.MyriadOCP6d.Outputs.FileFtpOutput() With {.Station = OcpEngine.Current.OCPStations(0)}
+        output.Settings.Files.Add(New GaldeLio.MyriadDatabaseCore6.OCP.Outputs.FileFtpFileSettings With {.SourceFile = IO.Path.Combine(folder, "template.txt"), .DestinationFile = IO.Path.Combine(folder, "out.txt")})
+        output.Station.AddOutput(output)
+        Return IO.Path.Combine(folder, "out.txt")
     End Function
 
     Private _WebHost As IDisposable

@@ -25,7 +25,7 @@ Public Class Part003OutputsTests
         Dim station As New OCPStation(Nothing, 1, proMode) With {
             .StationInfo = New StationInfo With {.StationId = 1, .StationName = "Test FM"},
             .Settings = New OCPStationSettings With {.StationId = 1, .StationReference = "StationId1"}}
-        Dim played As New LogItem With {.Reference = 11, .MediaId = 501, .ItemTitle = title, .ItemType = itemType, .EffectiveItemType = itemType, .ItemSubTitle = artist,
+        Dim played As New LogItem With {.Reference = 11, .MediaId = 501, .ItemTitle = title, .ItemType = itemType, .EffectiveItemType = itemType,
                                         .Artists = New List(Of ArtistInfo) From {New ArtistInfo With {.ArtistId = 9, .ArtistName = artist}}}
         station.SetNowPlaying(New List(Of OcpLogItem) From {New OcpLogItem(played)})
         Return station
@@ -144,6 +144,17 @@ Public Class Part003OutputsTests
         output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
 
         Assert.Equal(UpdateStatusEnum.Failed, output.Status)
+    End Sub
+
+    <Fact>
+    Public Sub AFacebookPostNamesThePageInTheStationsStatus()
+        Dim station = StationPlaying("Heroes", "David Bowie")
+        station.Settings.FacebookPage = New SocialMedia.FacebookPageDescriptor With {.PageId = 42, .PageName = "Test FM page"}
+        station.UpdateOutputsAsync(ForceUpdateModeEnum.Force).Wait() ' as the hub does once the playout sent the item
+
+        Assert.True(station.DoSocialPostAsync("facebook", "Now: <OCP_NOW_ITEMTITLE>", True).Result, station.FacebookStatus)
+
+        Assert.EndsWith(") Test FM page Now: Heroes", station.FacebookStatus)
     End Sub
 
     <Fact>

@@ -126,7 +126,7 @@ Partial Public Class Application : Inherits System.Windows.Application
               ResumeAfterCrashDelay = QaeSettings.AutoRestartDelayDuration
 
             Else
-              LogToPlay = GetStringSection2(Environment.CommandLine, "/LogStart", "=", False, " ", True)
+              LogToPlay = ModGeneral.GetStringSection2(Environment.CommandLine, "/LogStart", "=", False, " ", True)
 
               ' Val returns 0 for non-numeric text, so a missing, zero or unreadable value leaves
               ' the delay at zero. For example, a value of 30 gives a 30 second delay.

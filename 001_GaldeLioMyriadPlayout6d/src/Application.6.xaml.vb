@@ -34,7 +34,7 @@ Partial Public Class Application
         ' before its extro. "And" evaluates both conditions for every player.
         Dim activeMediaPlayer = Me._MediaEngine.MediaPlayers.Players.Values _
             .OrderByDescending(Function(p) p.State.RemainingTimeToExtro) _
-            .Where(Function(p) p.State.Status = MediaPlayerState.StatusEnum.Playing And p.LogReference <> 0) _
+            .Where(Function(p) p.State.Status = MediaDevices.MediaPlayerBase.StatusType.Playing And p.LogReference <> 0) _
             .Select(Function(p) p) _
             .FirstOrDefault
 

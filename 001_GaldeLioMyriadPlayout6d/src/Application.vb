@@ -116,7 +116,7 @@ Partial Public Class Application
             Return 0
         End If
 
-        Select Case CType(params.Item.ContentType, MediaContentTypesEnum)
+        Select Case params.Item.ContentType
             Case MediaContentTypesEnum.EpisodeMedia
                 Await Task.CompletedTask
                 Return -1

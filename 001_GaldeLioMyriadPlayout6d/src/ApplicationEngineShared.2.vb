@@ -89,7 +89,7 @@ Partial Public Class Application
           ' Pauses rather than closes a song that ended in preview, but only when auto-close is
           ' off and LogReference is 0. Handled is set before the await so the engine sees it. Any
           ' exception here is swallowed.
-          If Not Me.PlayoutSettings.MediaEngineConnection.AutoCloseManuallyPlayedSongs AndAlso e.LogReference = 0 AndAlso e.MediaItem.ItemType = MyriadCore6.MyriadItemTypes.Song Then
+          If Not Me.PlayoutSettings.MediaEngineConnection.AutoCloseManuallyPlayedSongs AndAlso e.LogReference = 0 AndAlso e.MediaItem.ItemType = MyriadCore6.MediaItemTypes.Song Then
             e.Handled = True
             Await player.PauseAsync(MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Internal)
           End If
@@ -121,13 +121,13 @@ Partial Public Class Application
               Await Me.MyriadDatabase.Media.WriteMediaListItemNextToPlayAsync(.MediaId, .SelectedRelatedMediaItemIndex).ConfigureAwait(False)
             End With
           End If
-          Console.WriteLine("{0} Media Playing: Player: {1}, '{2}'", ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference, .MediaItem.Summary)
+          Console.WriteLine("{0} Media Playing: Player: {1}, '{2}'", ModGeneral.ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference, .MediaItem.Summary)
 
         Case MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs.ActionEnum.Cued
-          Console.WriteLine("{0} Media Cued   : Player: {1}, '{2}'", ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference, .MediaItem.Summary)
+          Console.WriteLine("{0} Media Cued   : Player: {1}, '{2}'", ModGeneral.ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference, .MediaItem.Summary)
 
         Case MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs.ActionEnum.Closed
-          Console.WriteLine("{0} Media Closed : Player: {1}", ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference)
+          Console.WriteLine("{0} Media Closed : Player: {1}", ModGeneral.ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference)
 
         Case MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs.ActionEnum.PositionNotification
           ' NewValue2 carries a media id here; zero or negative values are ignored.

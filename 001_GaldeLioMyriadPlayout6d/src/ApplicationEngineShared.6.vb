@@ -658,7 +658,7 @@ Partial Public Class Application
                             Else
                                 If Not String.Equals(
                                     CType(master.RemoteSplitMasterConnection,
-                                          GaldeLio.MyriadCore6.Connections.RemoteClientConnectionBase) _
+                                          GaldeLio.MyriadPlayoutCore6.Connections.SignalR.RemoteClientConnectionBase) _
                                         .ServerAddress, splitSettingClass.MasterComputerAddress,
                                     StringComparison.InvariantCultureIgnoreCase) Then
                                     Dim errorMessage As String =
@@ -666,7 +666,7 @@ Partial Public Class Application
                                                .ValueCannotConnectToRemoteMyriadPlayoutSplitStationOn1BecauseMyriadAlreadyConnectingTo2Text,
                                                        newStation.StationName, splitSettingClass.MasterComputerAddress,
                                                        CType(master.RemoteSplitMasterConnection,
-                                                             GaldeLio.MyriadCore6.Connections.
+                                                             GaldeLio.MyriadPlayoutCore6.Connections.SignalR.
                                                              RemoteClientConnectionBase).ServerAddress)
                                     If Not silentMode Then
                                         MessageBox _

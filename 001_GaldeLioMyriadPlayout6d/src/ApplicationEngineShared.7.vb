@@ -63,10 +63,10 @@ Partial Public Class Application
     ''' If a station is playing then this method should fail.
     ''' </remarks>
     Friend Async Function CloseStationAsync(activeStation As ActiveStationInfo, reason As CloseStationReasonEnum, shuttingDown As Boolean) As Task(Of Boolean)
-        ___BRDebug.EnterMethod2(DebugMode)
+        DebugMode.EnterMethod2()
 
         If (activeStation Is Nothing) Then
-            ___BRDebug.ExitMethod2(DebugMode, "Not a valid station")
+            DebugMode.ExitMethod2("Not a valid station")
             Return False
         End If
 
@@ -89,7 +89,7 @@ Partial Public Class Application
         ' If the station isn't opened dont attempt to close it.
         If (Not currentApp.ActiveStations.ContainsKey(stationId)) Then
             ' Counts as success, and the CloseStation metric has already been recorded above.
-            ___BRDebug.ExitMethod2(DebugMode, DatabaseResources.StationNotOpenText)
+            DebugMode.ExitMethod2(DatabaseResources.StationNotOpenText)
             Return True
         End If
 
@@ -180,7 +180,7 @@ Partial Public Class Application
 
         activeStation.Terminate()
 
-        ___BRDebug.ExitMethod2(DebugMode)
+        DebugMode.ExitMethod2()
 
         Return True
     End Function

@@ -375,7 +375,7 @@ Friend Class DesktopAppShared
             Dim newMediaItem As MediaItem = New MediaItem(mediaId, "Recording", TimeSpan.Zero)
             With newMediaItem
                 .UseCustomColors = True
-                .BackColor = HelperWpf.ToArgb(System.Windows.Media.Colors.Red)
+                .BackColor = System.Windows.Media.Colors.Red
                 ' The artist is set only when a user is logged in.
                 If Not My.Application.CurrentUser Is Nothing Then .AddArtist(0, My.Application.CurrentUser.Name)
                 .ItemDescription = "On " & Environment.MachineName

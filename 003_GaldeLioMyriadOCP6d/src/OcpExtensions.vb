@@ -62,7 +62,7 @@ Friend Module OcpExtensions
 
     <Extension>
     Friend Function ToFixedFormat(value As Date, format As DateFormatEnum) As String
-        Return ___BRGeneral.ToFixedFormat(value, format)
+        Return ModGeneral.ToFixedFormat(value, format)
     End Function
 
     <Extension>

@@ -61,9 +61,7 @@ Namespace GaldeLio.Common6
         dfHHMM
     End Enum
 
-    Partial Public Module ___BRGeneral
-
-        Private _InstanceMutex As Mutex
+    Partial Public Module ModGeneral
 
         ''' <summary>The date in the fixed (culture-free) format named.</summary>
         <System.Runtime.CompilerServices.Extension>
@@ -77,6 +75,12 @@ Namespace GaldeLio.Common6
                     Return value.ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
             End Select
         End Function
+
+    End Module
+
+    Partial Public Module ___BRGeneral
+
+        Private _InstanceMutex As Mutex
 
         ''' <summary>A GUID that always follows from the same text (its MD5 hash).</summary>
         Public Function GetGuidForString(text As String) As Guid

@@ -1,11 +1,12 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the debug-log
 ' calls in the further shapes part 001 (the playout engine daemon) makes: on a debug mode value,
-' on a DebugLogger, and the module's short forms. They write plain debug lines and nothing more.
+' on a DebugLogger (with its assertion), and the module's short forms. They write plain debug lines
+' and nothing more.
 Imports System.Runtime.CompilerServices
 
-Namespace GaldeLio.Common6.DebugExtensions
+Namespace GaldeLio.Common6.Debugging
 
-    ''' <summary>Debug-log calls made on a debug mode value (the area being logged); in scope where this namespace is imported.</summary>
+    ''' <summary>Debug-log calls made on a debug mode value (the area being logged); in scope where this namespace is imported (part 001's ApplicationEngineShared.7: DebugMode.EnterMethod2()).</summary>
     Public Module DebugModeExtensions
 
         <Extension>
@@ -32,6 +33,12 @@ Namespace GaldeLio.Common6
 
         Public Sub ExitMethod(message As String, <CallerMemberName> Optional method As String = "")
             Debug.WriteLine($"< {method} {message}")
+        End Sub
+
+        ''' <summary>Checks a condition as Debug.Assert does, in the caller's debug builds only (Processor.22's Debug.Assert).</summary>
+        <Conditional("DEBUG")>
+        Public Sub Assert(condition As Boolean)
+            System.Diagnostics.Debug.Assert(condition)
         End Sub
 
         ''' <summary>Logs the exit and hands back the value the method returns.</summary>

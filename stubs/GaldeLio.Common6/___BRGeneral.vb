@@ -1,5 +1,6 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the general
-' helpers module that the parts call by this name; each helper does its plain work for real.
+' helpers modules that the parts call by these names (GetStringSection2 in ModGeneral, as part 001
+' names it); each helper does its plain work for real.
 Imports System.IO
 Imports System.Reflection
 
@@ -23,6 +24,10 @@ Namespace GaldeLio.Common6
             Dim title = asm.GetCustomAttribute(Of AssemblyTitleAttribute)()?.Title
             Return If(String.IsNullOrEmpty(title), asm.GetName().Name, title)
         End Function
+
+    End Module
+
+    Partial Public Module ModGeneral
 
         ''' <summary>
         ''' The text that follows <paramref name="key"/> and <paramref name="separator"/> in

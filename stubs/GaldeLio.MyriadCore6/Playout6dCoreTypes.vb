@@ -82,15 +82,6 @@ Namespace GaldeLio.MyriadCore6.ServiceMessaging
 
 End Namespace
 
-Namespace GaldeLio.MyriadCore6.Connections
-
-    Partial Public Class RemoteClientConnectionBase
-        ''' <summary>The address of the server this client connects to.</summary>
-        Public Property ServerAddress As String = ""
-    End Class
-
-End Namespace
-
 Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class LocationInfo

@@ -1,4 +1,3 @@
-Imports GaldeLio.Common6.DebugScopes
 Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.Commands

@@ -12,7 +12,7 @@ Partial Public Class Processor
     Public Overrides Async Function HandleLegacyCommandAsync(commandLine As String, commandCaption As String, reason As String) As Task(Of PerformResult)
         ' The assert is active only in debug builds. A Nothing command line in release is still
         ' caught by the whitespace check below.
-        System.Diagnostics.Debug.Assert(Not commandLine Is Nothing)
+        Debug.Assert(Not commandLine Is Nothing)
 
         If String.IsNullOrWhiteSpace(commandLine) Then
             Return New PerformResult(PerformResult.ResultEnum.FailedIllegalParameter, MyriadPlayoutCore6.My.Resources.CommandResources.LegacyCommandNoCommandLineText)

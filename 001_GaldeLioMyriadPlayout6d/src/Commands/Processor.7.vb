@@ -237,7 +237,7 @@ Partial Public Class Processor
                 ' itemNumber counts from 1, and the accepted range is 1 to the number of related
                 ' items. For example, with 5 related items, 3 is accepted and 6 or 0 is rejected.
                 Dim itemNumber As Integer = CInt(Val(parametersArray(2)))
-                If Not IsInRange(itemNumber, 1, item.RelatedMediaItems.Count) Then
+                If Not ModGeneral.IsInRange(itemNumber, 1, item.RelatedMediaItems.Count) Then
                     ExitMethod(MethodName, "failed, invalid itemNumber")
                     Return New PerformResult(PerformResult.ResultEnum.InvalidFailure, String.Format(MyriadPlayoutCore6.My.Resources.CommandResources.MediaItemNumberMustBeFrom1To0Text, item.RelatedMediaItems.Count))
                 End If

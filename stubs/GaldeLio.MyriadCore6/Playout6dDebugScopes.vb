@@ -1,11 +1,13 @@
-' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the scoped
+' Stand-in for the maker's GaldeLio.MyriadCore6 library (not served by any registry): the scoped
 ' debug-log calls part 001's command processor makes on its debug mode value
 ' (Using DebugMode.EnterMethod(...) ... DebugMode.ExitMethod(...)), and an exception's text for
-' results, in a namespace of their own so that bare EnterMethod/ExitMethod calls still mean the
-' debug module's. They write plain debug lines and nothing more.
+' results, in a namespace that Processor.18 imports and no other file does, so that bare
+' EnterMethod/ExitMethod calls elsewhere still mean the debug module's. They write plain debug
+' lines and nothing more.
 Imports System.Runtime.CompilerServices
+Imports GaldeLio.Common6
 
-Namespace GaldeLio.Common6.DebugScopes
+Namespace GaldeLio.MyriadCore6.Editing
 
     Public Module Playout6dDebugScopeExtensions
 

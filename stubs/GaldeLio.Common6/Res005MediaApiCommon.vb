@@ -42,7 +42,7 @@ Namespace GaldeLio.Common6
     Partial Public Module ModGeneral
 
         ''' <summary>The base address of the server's own Web API on a port ({0}).</summary>
-        Public Const UrlWebApiFilesBasePath As String = "http://localhost:{0}/BrMyriadRemoteEditServer/v6/api/"
+        Public Const UrlWebApiFilesBasePath As String = "http://localhost:{0}/BrMyriadRES/v6/api/"
 
         ''' <summary>A query parameter to add to an address: "&amp;name=value" (the value escaped).</summary>
         Public Function ParameterToAPI(name As String, value As Object) As String

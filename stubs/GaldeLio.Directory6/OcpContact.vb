@@ -14,11 +14,9 @@ End Namespace
 Namespace GaldeLio.Directory6
 
     Partial Public Class DirectoryDatabase
-        ''' <summary>A contact by reference (Nothing when none was written with it).</summary>
+        ''' <summary>A contact by reference, with its group's permissions (Nothing when none was written with it).</summary>
         Public Function ReadContactAsync(reference As Integer, Optional useCache As Boolean = True) As Task(Of Contact)
-            SyncLock _Contacts
-                Return Task.FromResult(_Contacts.FirstOrDefault(Function(c) c.Reference = reference))
-            End SyncLock
+            Return Task.FromResult(WithGroupPermissions(FindContact(Function(c) c.Reference = reference)))
         End Function
     End Class
 

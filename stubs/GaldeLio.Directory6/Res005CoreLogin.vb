@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.Directory6 library (not served by any registry): the login check
 ' part 005's hub makes (UserValidator), the one-time-code parts of multi-factor sign-in, and the
 ' directory members its login, password and security pieces read. The check is done for real
-' against the contacts the directory in use holds in memory (login allowed, password's MD5).
+' against the contacts the directory in use holds in memory (login allowed, password's MD5); the
+' contact validated carries its group's permissions.
 Imports System.Security
 Imports System.Security.Cryptography
 
@@ -36,13 +37,11 @@ Namespace GaldeLio.Directory6
             Return $"{DatabaseName}:{loginName}"
         End Function
 
-        ''' <summary>The contact that may log in with the name and password, or Nothing.</summary>
+        ''' <summary>The contact that may log in with the name and password, with its group's permissions, or Nothing.</summary>
         Friend Function FindLoginContact(loginName As String, password As String) As Contact
             Dim hash = DirectoryShared.CreateMd5Hash(If(password, ""))
-            SyncLock _Contacts
-                Return _Contacts.FirstOrDefault(Function(c) c.AllowLogin AndAlso String.Equals(c.LoginName, loginName, StringComparison.OrdinalIgnoreCase) AndAlso
-                                                    String.Equals(c.PasswordMd5, hash, StringComparison.OrdinalIgnoreCase))
-            End SyncLock
+            Return WithGroupPermissions(FindContact(Function(c) c.AllowLogin AndAlso String.Equals(c.LoginName, loginName, StringComparison.OrdinalIgnoreCase) AndAlso
+                                                        String.Equals(c.PasswordMd5, hash, StringComparison.OrdinalIgnoreCase)))
         End Function
 
     End Class

@@ -4,7 +4,9 @@
 ' last-modified dates (categories in ResNewsDirCategories.vb), permissions of groups and contacts, user security tokens, user parameters, event
 ' history, elements modified since a date and the directory settings. No
 ' directory server runs here: what callers write is kept in memory by the open directory and read
-' back; what nothing wrote reads as empty.
+' back; what nothing wrote reads as empty. A contact read or validated carries the permissions of its
+' security group (the directory's Administrators group grants every one), as a permission list and as
+' its directory permissions.
 Imports System.Data.SqlClient
 Imports System.Security.Cryptography
 Imports GaldeLio.Common6
@@ -84,6 +86,19 @@ Namespace GaldeLio.Directory6
 
     Partial Public Class PermissionsList
         Public ReadOnly Property Items As New List(Of String)
+        ''' <summary>True for a list that grants every permission (the Administrators group's).</summary>
+        Public Property GrantsAll As Boolean
+
+        Public Function Grants(permissionName As String) As Boolean
+            Return GrantsAll OrElse Items.Contains(permissionName, StringComparer.OrdinalIgnoreCase)
+        End Function
+
+        ''' <summary>Sets each Boolean permission of the target to whether the list grants it, by its name after the prefix ("Directory.CanEditUsers").</summary>
+        Public Sub ApplyTo(target As Object, prefix As String)
+            For Each p In target.GetType().GetProperties().Where(Function(x) x.CanWrite AndAlso x.PropertyType Is GetType(Boolean))
+                p.SetValue(target, Grants(prefix & p.Name))
+            Next
+        End Sub
     End Class
 
     Partial Public Class DirectorySettings
@@ -121,8 +136,19 @@ Namespace GaldeLio.Directory6
             End SyncLock
         End Function
 
+        ''' <summary>Gives the contact the permissions of its security group (none when it is in none) and returns it.</summary>
+        Private Function WithGroupPermissions(contact As Contact) As Contact
+            If contact Is Nothing Then Return Nothing
+            SyncLock _SecurityGroups
+                contact.PermissionsCollection = If(_SecurityGroups.FirstOrDefault(Function(g) g.Reference = contact.SecurityGroup)?.Permissions, New PermissionsList)
+            End SyncLock
+            contact.DirectoryPermissions = New DirectoryPermissions
+            contact.PermissionsCollection.ApplyTo(contact.DirectoryPermissions, "Directory.")
+            Return contact
+        End Function
+
         Public Function ReadContactAsync(contactGuid As Guid, silentMode As Boolean) As Task(Of Contact)
-            Return Task.FromResult(FindContact(Function(c) c.GUID = contactGuid))
+            Return Task.FromResult(WithGroupPermissions(FindContact(Function(c) c.GUID = contactGuid)))
         End Function
 
         Public Function ReadContactLoginNameAsync(contactReference As Integer) As Task(Of StringResult)
@@ -270,9 +296,9 @@ Namespace GaldeLio.Directory6
         End Function
 
         ''' <summary>Gives the contact the permissions of its security group.</summary>
-        Public Async Function ReadPermissionsForContactAsync(contact As Contact, silentMode As Boolean) As Task
-            If contact Is Nothing Then Exit Function
-            contact.PermissionsCollection = If(Await ReadSecurityGroupPermissionsAsync(contact.SecurityGroup, silentMode), New PermissionsList)
+        Public Function ReadPermissionsForContactAsync(contact As Contact, silentMode As Boolean) As Task
+            WithGroupPermissions(contact)
+            Return Task.CompletedTask
         End Function
 
 #End Region

@@ -2,7 +2,8 @@
 ' not served by any registry): what part 006 (the settings program) does with the directory: open
 ' or create it, set its settings, find or write the Administrator contact and change its password.
 ' No directory server runs here: contacts, groups and settings written are kept in memory by the
-' open directory and read back; what nothing wrote reads as empty (no contact, no groups).
+' open directory and read back; what nothing wrote reads as empty (no contact), and the groups are the
+' Administrators group a new directory has, with every permission, until others are written.
 Imports System.Security.Cryptography
 Imports System.Text
 
@@ -52,7 +53,8 @@ Namespace GaldeLio.Directory6
         End Enum
 
         Private ReadOnly _Contacts As New List(Of Contact)
-        Private ReadOnly _SecurityGroups As New List(Of SecurityGroup)
+        Private ReadOnly _SecurityGroups As New List(Of SecurityGroup) From {
+            New SecurityGroup With {.Reference = 1, .Name = "Administrators", .Permissions = New PermissionsList With {.GrantsAll = True}}}
 
         Public Property DirectorySettings As New DirectorySettingsClass
 
@@ -67,9 +69,7 @@ Namespace GaldeLio.Directory6
         End Sub
 
         Public Function ReadContactByLoginNameAsync(loginName As String, silentMode As Boolean) As Task(Of Contact)
-            SyncLock _Contacts
-                Return Task.FromResult(_Contacts.FirstOrDefault(Function(c) String.Equals(c.LoginName, loginName, StringComparison.OrdinalIgnoreCase)))
-            End SyncLock
+            Return Task.FromResult(WithGroupPermissions(FindContact(Function(c) String.Equals(c.LoginName, loginName, StringComparison.OrdinalIgnoreCase))))
         End Function
 
         Public Function ReadSecurityGroupsByNameAsync(name As String, silentMode As Boolean) As Task(Of List(Of SecurityGroup))

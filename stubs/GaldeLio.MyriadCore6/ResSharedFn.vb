@@ -5,7 +5,7 @@ Namespace GaldeLio.MyriadCore6.Connections
     Partial Public Class SharedFn
 
         ''' <summary>The path under https://host:port/ that the remote edit server answers on.</summary>
-        Public Const RemoteEditServerBasePathv6 As String = "BrMyriadRemoteEditServer/v6"
+        Public Const RemoteEditServerBasePathv6 As String = "BrMyriadRES/v6"
 
         ''' <summary>The remote edit server's base address on a host.</summary>
         Public Shared Function GetRemoteEditServerv6ServiceAddress(host As String, port As Integer, useHttps As Boolean) As String

@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' media library client that part 009 (the news library) imports captured audio into and reads
 ' story audio from. No Myriad database runs here: what callers write or import is kept in memory
-' and read back; what nothing wrote reads as empty.
+' and read back (an imported file becomes the item's audio file, MediaItem.AudioPath); what nothing
+' wrote reads as empty.
 Imports System.Collections.Concurrent
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
@@ -112,9 +113,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New MediaItemsResult(found))
         End Function
 
-        ''' <summary>The file of the item: none is stored here.</summary>
+        ''' <summary>The item's file: its audio file when the item has one ("" otherwise); the store keeps one file an item.</summary>
         Public Function ReadItemLocation(mediaId As Integer, locationType As DataLocations.LocationTypeEnum, silentMode As Boolean) As String
-            Return ""
+            Dim audio = ReadItem(mediaId, silentMode)?.AudioPath
+            Return If(audio IsNot Nothing AndAlso IO.File.Exists(audio), audio, "")
         End Function
 
         ''' <summary>The first id at or after startId that holds no item.</summary>
@@ -151,7 +153,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return New GaldeLio.Common6.BooleanResult(Await DeleteItemAsync(mediaId, progress, True))
         End Function
 
-        ''' <summary>Records an imported file as the media item with this id (no audio is converted here).</summary>
+        ''' <summary>Records an imported file as the media item with this id, the file moved (MoveFile) or copied to the item's audio file (no audio is converted here).</summary>
         Public Function ImportMediaFileAsync(mediaId As Integer, fileName As String, params As ImportMediaFileParams, adoptConnection As Boolean) As Task(Of ImportMediaFileResult)
             If Not IO.File.Exists(fileName) Then
                 Return Task.FromResult(New ImportMediaFileResult With {.Success = False, .FailureReason = $"{fileName} not found"})
@@ -161,6 +163,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 .ItemTitle = If(params?.Settings?.ForceItemTitle, If(params?.Settings?.ForceExternalReference, IO.Path.GetFileNameWithoutExtension(fileName))),
                 .OriginalMediaLocation = fileName}
             If params?.Settings?.ForceItemType IsNot Nothing Then item.ItemType = CType(params.Settings.ForceItemType.Value, MyriadItemTypes)
+            If Not String.Equals(IO.Path.GetFullPath(fileName), IO.Path.GetFullPath(item.AudioPath), StringComparison.OrdinalIgnoreCase) Then
+                IO.File.Copy(fileName, item.AudioPath, True)
+                If params IsNot Nothing AndAlso params.Flags.HasFlag(ImportMediaFileParams.ImportFlags.MoveFile) Then IO.File.Delete(fileName)
+            End If
             _Items(mediaId) = item
             Return Task.FromResult(New ImportMediaFileResult With {.Success = True, .MediaItem = item})
         End Function

@@ -208,9 +208,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadMedia
 
-        ''' <summary>A media item by id: none was written, so Nothing.</summary>
+        ''' <summary>A media item by id, as the database's media store holds it (Nothing when none was written).</summary>
         Public Function ReadItem(mediaId As Integer, stationId As Integer) As MyriadMediaEngineCore6.MediaItem
-            Return Nothing
+            Return ReadItem(mediaId, True)
         End Function
 
         ''' <summary>An artist's external accounts: none was written, so an empty list.</summary>

@@ -60,7 +60,16 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Private ReadOnly _ApiKeys As New ConcurrentDictionary(Of Integer, ApiKeyInformation)
 
-        Public ReadOnly Property PlayLog As New PlayLogStorage
+        Private Shared ReadOnly _NamedPlayLogs As New ConcurrentDictionary(Of String, PlayLogStorage)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly _OwnPlayLog As New PlayLogStorage
+
+        ''' <summary>The database's play log: one per database name, shared by every instance opened on it (an unnamed instance keeps its own).</summary>
+        Public ReadOnly Property PlayLog As PlayLogStorage
+            Get
+                If String.IsNullOrEmpty(DatabaseName) Then Return _OwnPlayLog
+                Return _NamedPlayLogs.GetOrAdd(DatabaseName, Function(name) New PlayLogStorage)
+            End Get
+        End Property
 
         ''' <summary>The API keys last written for the location, or Nothing.</summary>
         Public Function ReadApiKeysForLocation(locationId As Integer) As ApiKeyInformation

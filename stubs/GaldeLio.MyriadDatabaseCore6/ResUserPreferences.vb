@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): a
-' user's preferences as the remote edit server (part 005) loads them at login, and the users folder
-' they live in. Nothing is stored: loading gives the defaults, kept under the user's own folder.
+' user's preferences and playout permissions as the remote edit server (part 005) loads them at login,
+' and the users folder they live in. Nothing is stored: loading gives the defaults, kept under the
+' user's own folder; the permissions are those the user's security group grants.
 Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class UserPreferences
@@ -30,10 +31,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class MyriadUser
-        ''' <summary>Nothing to fill: the stand-in database holds no permission records.</summary>
-        ''' <summary>The user's playout permissions; the directory stand-in holds no role grants, so a new user gets the defaults.</summary>
+        ''' <summary>The user's playout permissions: those its security group grants, as the directory gave them with the contact ("General.CanEditScheduleClocks"...).</summary>
         Public Sub FillMyriadPermissions()
-            If MyriadPermissions Is Nothing Then MyriadPermissions = New MyriadPermissions
+            MyriadPermissions = New MyriadPermissions
+            Dim granted = If(PermissionsCollection, New GaldeLio.Directory6.PermissionsList)
+            granted.ApplyTo(MyriadPermissions.General, "General.")
+            granted.ApplyTo(MyriadPermissions.Log, "Log.")
+            granted.ApplyTo(MyriadPermissions.News, "News.")
+            granted.ApplyTo(MyriadPermissions.MediaItems, "MediaItems.")
         End Sub
     End Class
 

@@ -1,8 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): the
 ' favourites (cart sets) members the playout engine's Web API favourites controller (part 001)
-' calls. No set is stored here: the personal and shared set lists are empty, there are no network
-' sets, and a set file's items are not read (its format is the maker's). Playing or cueing an item
-' goes to a free player of the media engine stand-in, which has none.
+' calls. The personal and shared set lists are the set files in their folders (ResMediaFavourites.vb),
+' there are no network sets, and a set's items are read from its file as Playout6dHubFavourites.vb
+' writes it. Playing or cueing an item goes to a free player of the media engine stand-in, which has none.
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 
@@ -49,7 +49,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Me.StationId = stationId
         End Sub
 
-        ''' <summary>Takes the set's name from its file, and the items saved to it in this process (SaveToFile); the file itself is not read here.</summary>
+        ''' <summary>Takes the set's name from its file, and its items from the file as SaveToFile wrote it (none when there is no file).</summary>
         Public Function LoadFromFileAsync(filename As String) As Task(Of GaldeLio.Common6.BooleanResult)
             Me.Filename = If(filename, "")
             Name = IO.Path.GetFileNameWithoutExtension(Me.Filename)

@@ -1,8 +1,10 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library, which no registry serves: what part
 ' 001's hub PlayoutManager asks of favourites sets: items by index and reference, set titles, and a
-' set's item changed and saved. The set file's format is the maker's, so a saved set's items are
-' kept in memory by file name (in this process) and read back when that file is loaded; no file is
-' written. Editing sets is allowed only where the model's rights say so (none are given here).
+' set's item changed and saved. The maker's set file format is not known here, so a set is saved to
+' its file as plain XML of its own (each item's place, kind, media id and title) and read back from
+' it: an item as the set's database holds it, else as saved. Editing sets is allowed only where the
+' model's rights say so.
+Imports System.Xml.Linq
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 
@@ -34,8 +36,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
     Partial Public Class FavouritesSet
 
-        Friend Shared ReadOnly _SavedItems As New Concurrent.ConcurrentDictionary(Of String, List(Of FavouriteItemViewModel))(StringComparer.OrdinalIgnoreCase)
-
         Public ReadOnly Property SetNumber As Integer
 
         ''' <summary>The set's title (the same text as Name).</summary>
@@ -60,19 +60,24 @@ Namespace GaldeLio.MyriadPlayoutCore6
             FavouritesList.Sort(Function(a, b) a.FavouriteIndex.CompareTo(b.FavouriteIndex))
         End Sub
 
-        ''' <summary>Keeps the set's items for the file; False without a file name.</summary>
+        ''' <summary>Writes the set's items to the file (its folder made when missing); False without a file name or when it cannot be written.</summary>
         Public Function SaveToFile(filename As String) As BooleanResult
             If String.IsNullOrWhiteSpace(filename) Then Return New BooleanResult(False, "No file name")
+            Try
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(filename)))
+                Call New XElement("FavouritesSet", FavouritesList.Select(Function(f) New XElement("Item", New XAttribute("Index", f.FavouriteIndex), New XAttribute("Type", CInt(f.ItemType)),
+                                                                                                   New XAttribute("MediaId", f.MediaId), New XAttribute("Title", If(f.MediaItem?.ItemTitle, ""))))).Save(filename)
+            Catch ex As Exception
+                Return New BooleanResult(False, ex)
+            End Try
             Me.Filename = filename
-            _SavedItems(filename) = FavouritesList.Select(Function(f) New FavouriteItemViewModel(f.FavouriteIndex, f.ItemType, f.MediaItem)).ToList
             Return New BooleanResult(True)
         End Function
 
         Private Sub ReadSavedItems()
-            Dim saved As List(Of FavouriteItemViewModel) = Nothing
-            If Filename <> "" AndAlso _SavedItems.TryGetValue(Filename, saved) Then
-                FavouritesList = saved.Select(Function(f) New FavouriteItemViewModel(f.FavouriteIndex, f.ItemType, f.MediaItem) With {.ParentSet = Me}).ToList
-            End If
+            If Filename = "" OrElse Not IO.File.Exists(Filename) Then Exit Sub
+            FavouritesList = XElement.Load(Filename).Elements("Item").Select(Function(e) New FavouriteItemViewModel(CInt(e.@Index), CType(CInt(e.@Type), DbCoreShared.FavouritesTypeEnum),
+                If(MyriadDatabase?.Media.ReadItem(CInt(e.@MediaId), StationId), New MyriadMediaEngineCore6.MediaItem With {.MediaId = CInt(e.@MediaId), .ItemTitle = e.@Title})) With {.ParentSet = Me}).ToList
         End Sub
 
     End Class

@@ -1,9 +1,9 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): the
 ' favourites sets as the remote edit server (part 005) lists, adds and renames them. Each list has
 ' its folder -- the user's personal sets and the station's shared sets under the profile's data folder
-' (the temporary folder when none is set) -- and holds the sets saved under it (kept as
-' Playout6dHubFavourites.vb keeps them) and any set files found there. A signed-in user may edit the
-' personal and shared sets (no per-set permissions are stored here).
+' (the temporary folder when none is set) -- and holds the set files found there (written as
+' Playout6dHubFavourites.vb saves them). A signed-in user may edit the personal and shared sets (no
+' per-set permissions are stored here).
 Imports System.IO
 Imports GaldeLio.Common6
 
@@ -16,14 +16,12 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         Private _Items As New List(Of FavouritesSetListItem)
 
-        ''' <summary>The sets: those saved under BaseDirectory and the set files found there, read afresh each time, by title.</summary>
+        ''' <summary>The sets: the set files under BaseDirectory, read afresh each time, by title.</summary>
         Public Property Items As List(Of FavouritesSetListItem)
             Get
                 If BaseDirectory > "" Then
-                    Dim prefix = Path.GetFullPath(BaseDirectory).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-                    Dim files = FavouritesSet._SavedItems.Keys.Where(Function(f) Path.GetFullPath(f).StartsWith(prefix, StringComparison.OrdinalIgnoreCase)).ToList
-                    If Directory.Exists(BaseDirectory) Then files.AddRange(Directory.GetFiles(BaseDirectory, "*.xml"))
-                    _Items = files.Distinct(StringComparer.OrdinalIgnoreCase).OrderBy(Function(f) f, StringComparer.OrdinalIgnoreCase).
+                    Dim files = If(Directory.Exists(BaseDirectory), Directory.GetFiles(BaseDirectory, "*.xml"), {})
+                    _Items = files.OrderBy(Function(f) f, StringComparer.OrdinalIgnoreCase).
                         Select(Function(f) New FavouritesSetListItem With {.Title = Path.GetFileNameWithoutExtension(f), .Filename = f}).ToList
                 End If
                 Return _Items
@@ -52,9 +50,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Function RenameSet(item As FavouritesSetListItem, newTitle As String) As BooleanResult
             If item Is Nothing OrElse String.IsNullOrWhiteSpace(item.Filename) Then Return New BooleanResult(False, "The favourites set could not be found.")
             Dim target = Path.Combine(Path.GetDirectoryName(item.Filename), ___BRGeneral.SanitiseFilename(newTitle, "") & Path.GetExtension(item.Filename))
-            If FavouritesSet._SavedItems.ContainsKey(target) OrElse File.Exists(target) Then Return New BooleanResult(False, "There is already a favourites set with that name.")
-            Dim items As List(Of FavouriteItemViewModel) = Nothing
-            If FavouritesSet._SavedItems.TryRemove(item.Filename, items) Then FavouritesSet._SavedItems(target) = items
+            If File.Exists(target) Then Return New BooleanResult(False, "There is already a favourites set with that name.")
             If File.Exists(item.Filename) Then File.Move(item.Filename, target)
             Return New BooleanResult(True)
         End Function

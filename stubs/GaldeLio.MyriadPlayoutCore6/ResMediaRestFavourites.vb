@@ -9,13 +9,11 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
     Partial Public Class FavouritesModel
 
-        ''' <summary>Deletes the set with the title from the personal or shared list (its saved items and its file); fails when the list holds no such set.</summary>
+        ''' <summary>Deletes the set with the title from the personal or shared list (its file); fails when the list holds no such set.</summary>
         Public Function DeleteSet(setType As DbCoreShared.FavouritesTypeEnum, title As String, silentMode As Boolean) As BooleanResult
             Dim list = If(setType = DbCoreShared.FavouritesTypeEnum.Personal, PersonalSets, If(setType = DbCoreShared.FavouritesTypeEnum.SharedSets, SharedSets, Nothing))
             Dim item = list?.Items.FirstOrDefault(Function(i) String.Equals(i.Title, title, StringComparison.OrdinalIgnoreCase))
             If item Is Nothing Then Return New BooleanResult(False, "The favourites set could not be found.")
-            Dim items As List(Of FavouriteItemViewModel) = Nothing
-            FavouritesSet._SavedItems.TryRemove(item.Filename, items)
             If File.Exists(item.Filename) Then File.Delete(item.Filename)
             Return New BooleanResult(True)
         End Function

@@ -21,7 +21,8 @@ Namespace GaldeLio.MyriadRemote6.Core
         Public Property MyriadDatabaseName As String
         Public Property MyriadNewsDatabaseName As String
         Public Property PlayoutRemoteAddress As String
-        Public Property PlayoutRemoteConnectionStatus As GaldeLio.MyriadCore6.Connections.Responses.ConnectionStateEnum
+        ''' <summary>The state of the session's playout link (Nothing when it has none).</summary>
+        Public Property PlayoutRemoteConnectionStatus As GaldeLio.MyriadCore6.Connections.Responses.ConnectionStateEnum?
         Public Property PlayoutRemoteLocationId As Integer
         Public Property PlayoutRemoteLocationInfo As GaldeLio.MyriadDatabaseCore6.LocationInfo
         Public Property RemoteLocation As String

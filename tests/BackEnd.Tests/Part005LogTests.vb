@@ -118,7 +118,7 @@ Public Class Part005LogHost
 
     ''' <summary>
     ''' Signs the session in with station 1 open, as OpenStation leaves it once the station enabler check has passed
-    ''' for a code with remote scheduling, for a user who may edit clocks (the check itself is not made to pass).
+    ''' for a code with remote scheduling (the check itself is not made to pass).
     ''' </summary>
     Public Sub SignInWithStation1(connectionId As String)
         ' The engine's own database, as its start opens it (the enabler's features are merged with the server's there).
@@ -127,7 +127,6 @@ Public Class Part005LogHost
         Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
         Dim enabler As New GaldeLio.MyriadDatabaseCore6.Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True}
         GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(connection, {enabler})
-        connection.MyriadUser.MyriadPermissions.General.CanEditScheduleClocks = True
     End Sub
 
     Private Shared Function HourSequences(hourUtc As Date) As (First As LogItemSequence, Last As LogItemSequence)
@@ -173,10 +172,9 @@ Public Class Part005LogHost
 
     ''' <summary>
     ''' Writes a clock holding items with these titles and a default clock assignment set giving it the hour's
-    ''' local weekday and hour, for a user who may mass-edit the log; answers the set's reference.
+    ''' local weekday and hour; answers the set's reference.
     ''' </summary>
     Public Function AssignClock(connectionId As String, hourUtc As Date, ParamArray titles As String()) As Integer
-        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.Log.CanMassEditLogRemotely = True
         Dim clock As New Schedule.Clock With {.ClockName = "Breakfast", .StationId = 1}
         clock.ClockItems.AddRange(titles.Select(Function(title) New LogItem With {.ItemTitle = title}))
         Dim clockReference = Hub(connectionId).WriteClock(JObject.FromObject(clock)).Result.Result
@@ -188,8 +186,6 @@ Public Class Part005LogHost
 
     ''' <summary>The pre-schedule check of the hour; answers "success message".</summary>
     Public Function PreScheduleCheck(connectionId As String, hourUtc As Date) As String
-        ' Reading a task's status asks for a user whose contact carries directory permissions.
-        DirectCast(RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser, GaldeLio.Directory6.Contact).DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
         Dim params As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.AutoScheduleLogByTaskParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}
         Dim result = Hub(connectionId).PreScheduleCheck(params, 1).Result
         Return $"{result.Success} {result.FailOrExceptionMessage}"
@@ -204,8 +200,6 @@ Public Class Part005LogHost
     ''' <summary>Auto-schedules the hour by task, as a client sends it, and waits for the task to end; answers its final status, or the refusal.</summary>
     Public Function AutoScheduleByTask(connectionId As String, hourUtc As Date) As String
         Part005Host.DetachTheEnginesTaskListHandlers()
-        ' Reading a task's status asks for a user whose contact carries directory permissions.
-        DirectCast(RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser, GaldeLio.Directory6.Contact).DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
         Dim params As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.AutoScheduleLogByTaskParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}
         Dim started = Hub(connectionId).AutoScheduleLogByTask(JObject.FromObject(params), 1).Result
         If Not started.Success Then Return started.FailOrExceptionMessage
@@ -239,16 +233,14 @@ Public Class Part005LogHost
 
     ''' <summary>Writes a scheduling preset and reads the station's presets; answers "written names".</summary>
     Public Function WriteAndReadPreset(connectionId As String, name As String) As String
-        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.Log.CanMassEditLogRemotely = True
         Dim written = Hub(connectionId).WriteSchedulingPreset(1, name, New Scheduling.ScheduleLogSettings)
         Dim read = Hub(connectionId).ReadSchedulingPresets(1)
         If Not read.Success Then Return read.FailOrExceptionMessage
         Return $"{written.Result} {String.Join(",", read.Result.Select(Function(p) p.PresetName))}"
     End Function
 
-    ''' <summary>Reads the song deck shifts for a user who may set media scheduling; answers the refusal, or the count.</summary>
+    ''' <summary>Reads the song deck shifts; answers the refusal, or the count.</summary>
     Public Function ReadDeckShifts(connectionId As String) As String
-        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.General.CanSetMediaItemScheduling = True
         Dim result = Hub(connectionId).ReadDeckShifts(MediaItemTypes.Song, Nothing, Nothing).Result
         Return If(result.Success, result.Result.Count.ToString(), result.FailOrExceptionMessage)
     End Function

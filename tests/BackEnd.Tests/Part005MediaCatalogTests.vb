@@ -33,14 +33,14 @@ Public Class Part005MediaCatalogTests
 
     <Fact>
     Public Sub AnItemAddedToAMediaPacketIsReadBackWithItsPlayTargetAndShowsInTheUsedByReportUntilRemoved()
-        _Host.OpenCatalogSession("packets-1", canSetScheduling:=True)
+        _Host.OpenCatalogSession("packets-1")
 
         Assert.Equal("21 target 3 played 1 | Summer | Media packet Summer | after removal 0", _Host.PacketRoundTrip("packets-1", 21, "Summer"))
     End Sub
 
     <Fact>
     Public Sub AddingToAMediaPacketIsRefusedWithoutTheSchedulingPermission()
-        _Host.OpenCatalogSession("packets-2", canSetScheduling:=False)
+        _Host.OpenCatalogSession("packets-2", loginName:="reporter")
 
         Dim refused = _Host.AddToNewPacket("packets-2", 22, "Winter")
 
@@ -50,35 +50,35 @@ Public Class Part005MediaCatalogTests
 
     <Fact>
     Public Sub AFutureMoveIsWrittenReportedCompletedAndDeleted()
-        _Host.OpenCatalogSession("moves-1", canSetScheduling:=True)
+        _Host.OpenCatalogSession("moves-1")
 
         Assert.Equal("pending 1, then 0 | Completed | 31 Moving Song | after delete 0", _Host.FutureMoveRoundTrip("moves-1", 31, "Moving Song"))
     End Sub
 
     <Fact>
     Public Sub AdvertLinesWrittenForAnItemAreReadBackForTheirStation()
-        _Host.OpenCatalogSession("adverts-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("adverts-1")
 
         Assert.Equal("lines at station 1: 1 | display 41", _Host.AdvertLinesRoundTrip("adverts-1", 41))
     End Sub
 
     <Fact>
     Public Sub AnItemAddedToADeckIsListedAndCountedByItsCategory()
-        _Host.OpenCatalogSession("decks-1", canSetScheduling:=True)
+        _Host.OpenCatalogSession("decks-1")
 
         Assert.Equal("deck 51 | Category 7: 1 | integrity True", _Host.DeckRoundTrip("decks-1", 51, 7))
     End Sub
 
     <Fact>
     Public Sub SharedAndPersonalJumpsAreKeptApartAndReadBack()
-        _Host.OpenCatalogSession("jumps-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("jumps-1")
 
         Assert.Equal("shared 61 Top of hour | personal 62 My intro", _Host.JumpsRoundTrip("jumps-1"))
     End Sub
 
     <Fact>
     Public Sub ACueSheetIsReadIntoItsTracks()
-        _Host.OpenCatalogSession("cue-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("cue-1")
         Dim sheet = String.Join(vbLf, "PERFORMER ""Various""", "FILE ""mix.wav"" WAVE", "  TRACK 01 AUDIO", "    TITLE ""Opening""",
                                 "    INDEX 01 00:00:00", "  TRACK 02 AUDIO", "    TITLE ""Second""", "    PERFORMER ""The Band""", "    INDEX 01 03:10:30")
 
@@ -87,28 +87,28 @@ Public Class Part005MediaCatalogTests
 
     <Fact>
     Public Sub TheHubsStatisticsCountTheItemsAndTheirTypes()
-        _Host.OpenCatalogSession("stats-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("stats-1")
 
         Assert.Equal("items 2, 00:03:30 long | Media items 2; Total length 00:03:30; Advert 1; Song 1", _Host.Statistics("stats-1"))
     End Sub
 
     <Fact>
     Public Sub TheAdvertReportsFindTheAdvertsInTheStationsLog()
-        _Host.OpenCatalogSession("log-adverts-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("log-adverts-1")
 
         Assert.Equal("adverts 91 | days 1 with 1", _Host.LogAdvertReports("log-adverts-1", 91, 92))
     End Sub
 
     <Fact>
     Public Sub AnImportReportIsReadFromTheImportWizardsLogFolderWhateverFolderTheNameGives()
-        _Host.OpenCatalogSession("import-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("import-1")
 
         Assert.Equal("12 items imported", _Host.ReadImportReport("import-1", "12 items imported"))
     End Sub
 
     <Fact>
     Public Sub InstallingAMediaPackIsRefusedWithoutAnAddressOrWithoutThePermission()
-        _Host.OpenCatalogSession("pack-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("pack-1", loginName:="reporter")
 
         Assert.Equal("No URL supplied", _Host.InstallMediaPack("pack-1", " "))
         Assert.Equal("No permission to import media packs", _Host.InstallMediaPack("pack-1", "http://localhost/pack.zip"))
@@ -116,14 +116,14 @@ Public Class Part005MediaCatalogTests
 
     <Fact>
     Public Sub AnArtistRemovedFromAnArtistGroupLeavesTheOthersInIt()
-        _Host.OpenCatalogSession("groups-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("groups-1")
 
         Assert.Equal("Rock legends: 6", _Host.ArtistGroupRoundTrip("groups-1", "Rock legends", 5, 6))
     End Sub
 
     <Fact>
     Public Sub AnExternalReferenceSetOnAnItemFindsItsId()
-        _Host.OpenCatalogSession("refs-1", canSetScheduling:=False)
+        _Host.OpenCatalogSession("refs-1")
 
         Assert.Equal("True | 71 | none but the ignored", _Host.ExternalReferenceRoundTrip("refs-1", 71, "ISRC-GB-0001"))
     End Sub
@@ -138,13 +138,9 @@ Public Class Part005MediaCatalogHost
         Return New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
     End Function
 
-    ''' <summary>Opens the session as Part005MediaHost does; the user may set items' scheduling when asked, and edit jumps.</summary>
-    Public Sub OpenCatalogSession(connectionId As String, canSetScheduling As Boolean)
-        OpenSession(connectionId, canManageImporterGroups:=False)
-        Dim user = RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser
-        user.MyriadPermissions.General.CanSetMediaItemScheduling = canSetScheduling
-        user.MyriadPermissions.MediaItems.CanEditSharedJumps = True
-        user.MyriadPermissions.MediaItems.CanEditPersonalJumps = True
+    ''' <summary>Opens the session as Part005MediaHost does, for the user (the administrator unless named).</summary>
+    Public Sub OpenCatalogSession(connectionId As String, Optional loginName As String = "presenter")
+        OpenSession(connectionId, False, loginName)
     End Sub
 
     Private Shared Sub WriteItem(mediaId As Integer, title As String, itemType As MyriadItemTypes, Optional length As TimeSpan = Nothing)

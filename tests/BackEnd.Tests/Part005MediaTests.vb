@@ -10,9 +10,9 @@ Imports Xunit
 ''' <summary>
 ''' Part 005's media library and importer groups through its hub, as a signed-in session calls them:
 ''' the program's Application and engine in an application domain of their own (WPF allows one
-''' Application per process), a user signed in as the hub's login signs one in once the directory has
-''' checked the password, and the session given the station that OpenStation gives it once the station
-''' enabler check has passed.
+''' Application per process), an administrator made through the Web API signed in as the hub's login
+''' signs one in once the directory has checked the password, and the session given the station that
+''' OpenStation gives it once the station enabler check has passed.
 ''' </summary>
 Public Class Part005MediaTests
     Implements IDisposable
@@ -104,12 +104,14 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
-    Public Sub AStagedFileImportedIntoAMediaItemIsReadBackAndOneOutsideTheStagingFolderIsRefused()
+    Public Sub AStagedFileImportedIntoAMediaItemIsReadBackWithItsAudioAndOneOutsideTheStagingFolderIsRefused()
         _Host.OpenSession("import-1", canManageImporterGroups:=False)
-        _Host.StageFile("import-1", "Drive Time Bed.wav")
+        Dim staged = _Host.StageFile("import-1", "Drive Time Bed.wav")
 
         Assert.Equal("301 Drive Time Bed", _Host.ImportStagedFile("import-1", "Drive Time Bed.wav", 301))
         Assert.Equal("301 Drive Time Bed", _Host.ReadMediaItems("import-1", 301))
+        Assert.False(_Host.StagedFileKept("import-1", "Drive Time Bed.wav"), "the staged file was not moved")
+        Assert.Equal("200 " & staged, _Host.Send("Media/DownloadMediaFile?sessionId=import-1&mediaId=301&filePart=Audio&format=seFileThis"))
         Assert.Equal("failed: Invalid staged file name", _Host.ImportStagedFile("import-1", Path.Combine("..", "import-2", "Other.wav"), 302))
     End Sub
 
@@ -193,6 +195,16 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub AFavouritesSetAddedThroughTheHubRefusesItsNameTwiceAndKeepsTheItemWrittenToIt()
+        _Host.OpenSession("favourites-1", canManageImporterGroups:=False)
+        _Host.WriteMediaItem("favourites-1", 81, "Top of the Hour")
+
+        Assert.Equal("True", _Host.AddFavouritesSet("favourites-1", "Breakfast carts"))
+        Assert.Equal("False There is already a favourites set with that name", _Host.AddFavouritesSet("favourites-1", "Breakfast carts"))
+        Assert.Equal("True; 1 81 Top of the Hour", _Host.WriteFavouriteAndReadTheSet("favourites-1", "Breakfast carts", 81))
+    End Sub
+
+    <Fact>
     Public Sub AnItemsAudioFileIsDownloadedAsStoredThroughTheMediaWebApi()
         _Host.OpenSession("download-1", canManageImporterGroups:=False)
         _Host.WriteMediaItemToTheServersDatabase(61, "News Sting")
@@ -257,14 +269,15 @@ Public Class Part005MediaHost
         _App.LoggingBasePath = Path.Combine(Path.GetTempPath(), "Part005Logs")
         _App.DirectoryDatabase = New GaldeLio.Directory6.DirectoryDatabase(New GaldeLio.Directory6.ProductInfo("NoLicense", "NOPSQUID", "Part005", 0))
         _App.DirectoryDatabase.OpenDefaultDatabaseAsync(True, True).Wait()
-        _App.DirectoryDatabase.WriteContactAsync(New GaldeLio.Directory6.Contact With {
-            .LoginName = "presenter", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
+        ' A user in no security group, whom the directory grants nothing.
+        _App.DirectoryDatabase.WriteContactAsync(New GaldeLio.Directory6.Contact With {.LoginName = "reporter", .AllowLogin = True}, True).Wait()
         RemoteEditEngine.Current = New RemoteEditEngine(Windows.Threading.Dispatcher.CurrentDispatcher, New RESSettings, True)
         Dim database As New MyriadDatabase(New SharedSettings.FileLocationsClass, DatabaseName, Nothing, True)
         database.OpenDatabaseAsync(DatabaseName, "", New OpenDatabaseParams(True, False)).Wait()
         database.WriteStationInfo(New StationInfo With {.StationId = 1, .StationName = "Part 005 FM"})
         RemoteEditEngine.Current.InternalMyriadDatabase = database
         _App.RemoteEditServerSettings.StagingDirectory = StagingFolder
+        Send("Security/CreateAdministratorAccount?loginName=presenter&newPassword=on%20air", "POST", "")
     End Sub
 
     ''' <summary>The setting that says which port the auto-importers' Web API answers on.</summary>
@@ -306,46 +319,44 @@ Public Class Part005MediaHost
         Return New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
     End Function
 
-    ''' <summary>Signs the presenter in on the connection and gives the session station 1, with the features its enabler grants.</summary>
-    Public Sub OpenSession(connectionId As String, canManageImporterGroups As Boolean)
+    ''' <summary>Signs the user (the administrator unless named) in on the connection and gives the session station 1, with the features its enabler grants.</summary>
+    Public Sub OpenSession(connectionId As String, canManageImporterGroups As Boolean, Optional loginName As String = "presenter")
         Try
-            OpenSessionCore(connectionId, canManageImporterGroups)
+            OpenSessionCore(connectionId, canManageImporterGroups, loginName)
         Catch ex As Exception
             Throw New InvalidOperationException(ex.ToString)
         End Try
     End Sub
 
-    Private Sub OpenSessionCore(connectionId As String, canManageImporterGroups As Boolean)
-        Dim connection = SignIn(connectionId)
+    Private Sub OpenSessionCore(connectionId As String, canManageImporterGroups As Boolean, loginName As String)
+        Dim connection = SignIn(connectionId, loginName)
         If connection.MyriadDatabase Is Nothing Then connection.MyriadDatabase = RemoteEditEngine.Current.InternalMyriadDatabase
         connection.StationId = 1
         ' The station's enabler, as OpenStation hands it on once the check has passed: media editing, and
         ' importer-group management with Anywhere Plus only.
         Dim enabler As New GaldeLio.MyriadDatabaseCore6.Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True, .AnywherePlus = canManageImporterGroups}
         GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(connection, {enabler})
-        connection.MyriadUser.MyriadPermissions = New MyriadPermissions With {.General = New MyriadPermissions.GeneralPermissions With {.CanEditDatabaseSettings = True}}
     End Sub
 
     ''' <summary>
-    ''' Signs the presenter in as the hub's login does once the directory has checked the password:
+    ''' Signs the user in as the hub's login does once the directory has checked the password:
     ''' the user's connection is queued, taken up by a server instance and added to the engine's
     ''' sessions. The engine adds sessions through its WPF dispatcher, whose Invoke Mono's WindowsBase
     ''' lacks, so the session is added here on the dispatcher's own thread.
     ''' </summary>
-    Private Function SignIn(connectionId As String) As RemoteConnection
+    Private Function SignIn(connectionId As String, loginName As String) As RemoteConnection
         If _App.SharedSettings Is Nothing Then
             _App.SharedSettings = New SharedSettings
             _App.SharedSettings.FileLocations.Users = Path.Combine(Path.GetTempPath(), "Part005Users")
+            _App.SharedSettings.FileLocations.Data = Path.Combine(Path.GetTempPath(), "Part005Data-" & Guid.NewGuid.ToString("N"))
         End If
-        Dim contact = _App.DirectoryDatabase.ReadContactByLoginNameAsync("presenter", True).Result
+        Dim contact = _App.DirectoryDatabase.ReadContactByLoginNameAsync(loginName, True).Result
         Dim user = GaldeLio.MyriadDatabaseCore6.ContactExtensions.GetAsMyriadUser(contact)
         Dim connection = DirectCast(GetType(RemoteConnectionManager).GetMethod("QueueNewUserConnection", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).
             Invoke(Nothing, {user, connectionId, GaldeLio.MyriadRemote6.Core.SessionInformation.ConnectionTypeEnum.Remote}), RemoteConnection)
         Dim instance As New RemoteEditServerInstance
         GetType(RemoteEditServerInstance).GetProperty("Connection", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(instance, connection)
         connection.ServiceInstance = instance
-        connection.DirectoryDatabase = _App.DirectoryDatabase
-        connection.MyriadUser.DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
         connection.SessionId = connectionId
         RemoteConnectionManager.RemoveQueuedConnection(connection)
         RemoteEditEngine.Current.ActiveConnections.Add(connection)
@@ -374,12 +385,18 @@ Public Class Part005MediaHost
 
     Private Shared ReadOnly StagingFolder As String = Path.Combine(Path.GetTempPath(), "Part005Staging-" & Guid.NewGuid.ToString("N"))
 
-    ''' <summary>Puts a file (a few bytes) in the session's staging folder, as the upload actions put the client's files there.</summary>
-    Public Sub StageFile(connectionId As String, name As String)
+    ''' <summary>Puts a file (a few bytes of its own) in the session's staging folder, as the upload actions put the client's files there; answers its text.</summary>
+    Public Function StageFile(connectionId As String, name As String) As String
         Dim folder = Path.Combine(StagingFolder, connectionId)
         Directory.CreateDirectory(folder)
-        File.WriteAllBytes(Path.Combine(folder, name), {1, 2, 3})
-    End Sub
+        Dim text = Guid.NewGuid.ToString("N")
+        File.WriteAllText(Path.Combine(folder, name), text)
+        Return text
+    End Function
+
+    Public Function StagedFileKept(connectionId As String, name As String) As Boolean
+        Return File.Exists(Path.Combine(StagingFolder, connectionId, name))
+    End Function
 
     Public Function ImportStagedFile(connectionId As String, name As String, mediaId As Integer) As String
         Dim result = Hub(connectionId).ImportMediaFileFromStaging(name, mediaId, New MyriadMedia.ImportMediaFileParams).Result
@@ -399,7 +416,7 @@ Public Class Part005MediaHost
             If status <> MyriadTasks.MyriadTaskBase.TaskStatusEnum.Pending AndAlso status <> MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running Then Exit For
             Thread.Sleep(50)
         Next
-        Return $"{status}, staged file kept: {File.Exists(Path.Combine(StagingFolder, connectionId, name))}"
+        Return $"{status}, staged file kept: {StagedFileKept(connectionId, name)}"
     End Function
 
     Private Shared Function Describe(result As ObjectResult(Of MediaImportWizard.MediaImportSummary)) As String
@@ -456,6 +473,18 @@ Public Class Part005MediaHost
         connection.MyriadNewsDatabase = New GaldeLio.MyriadNewsDatabaseCore6.Database.NewsDatabase(Nothing, New SharedSettings.FileLocationsClass)
         Dim result = Hub(connectionId).CloseNewsDatabase().Result
         Return $"{result.Success}{result.FailOrExceptionMessage}, news database open: {connection.MyriadNewsDatabase IsNot Nothing}"
+    End Function
+
+    Public Function AddFavouritesSet(connectionId As String, title As String) As String
+        Dim result = Hub(connectionId).AddFavouritesSet(GaldeLio.MyriadDatabaseCore6.DbCoreShared.FavouritesTypeEnum.PersonalSet, title).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    ''' <summary>Puts the item first in the personal set and reads the set back: "Result message", then the items as "index id title".</summary>
+    Public Function WriteFavouriteAndReadTheSet(connectionId As String, title As String, mediaId As Integer) As String
+        Dim written = Hub(connectionId).WriteFavouritesSetItem(GaldeLio.MyriadDatabaseCore6.DbCoreShared.FavouritesTypeEnum.PersonalSets, title, 1, mediaId).Result
+        Dim read = Hub(connectionId).ReadFavouritesSet(GaldeLio.MyriadDatabaseCore6.DbCoreShared.FavouritesTypeEnum.Personal, title).Result
+        Return $"{written.Result} {written.FailOrExceptionMessage}".Trim & "; " & String.Join(", ", read.Result.FavouritesList.Select(Function(f) $"{f.FavouriteIndex} {f.MediaId} {f.MediaItem.ItemTitle}"))
     End Function
 
     Public Function ReadMediaItems(connectionId As String, mediaId As Integer) As String

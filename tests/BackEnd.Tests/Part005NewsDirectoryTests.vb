@@ -27,7 +27,7 @@ Public Class Part005NewsDirectoryTests
 
     <Fact>
     Public Sub AContactWrittenThroughTheHubIsReadBack()
-        Assert.True(_Host.SignInToStation("manager-session", "manager", "users"))
+        Assert.True(_Host.SignInToStation("manager-session", "presenter", "on air"))
 
         Dim written = _Host.WriteContact("manager-session", "Jane Smith")
 
@@ -37,9 +37,9 @@ Public Class Part005NewsDirectoryTests
 
     <Fact>
     Public Sub AContactWriteWithoutThePermissionToEditUsersIsRefused()
-        Assert.True(_Host.SignInToStation("presenter-session", "presenter", "on air"))
+        Assert.True(_Host.SignInToStation("reporter-session", "reporter", "news"))
 
-        Dim refusal = _Host.WriteContactRefusal("presenter-session", "John Smith")
+        Dim refusal = _Host.WriteContactRefusal("reporter-session", "John Smith")
 
         Assert.Contains("permissions to edit users", refusal)
         Assert.False(_Host.DirectoryHasContact("John Smith"), "a refused contact was written")
@@ -50,7 +50,7 @@ Public Class Part005NewsDirectoryTests
     ' it, so adding runs on Windows only. The lookups and cancelling run here.
     <Fact>
     Public Sub ATaskTheTaskManagerDoesNotHoldIsNeitherListedNorCancelled()
-        Assert.True(_Host.SignInToStation("manager-session", "manager", "users"))
+        Assert.True(_Host.SignInToStation("manager-session", "presenter", "on air"))
         Dim unknown = Guid.NewGuid
 
         Assert.False(_Host.TaskIsListed("manager-session", unknown))
@@ -60,7 +60,7 @@ Public Class Part005NewsDirectoryTests
 
 End Class
 
-''' <summary>Part005Host's program with a user who may edit users, and the hub calls these tests make.</summary>
+''' <summary>Part005Host's program with a user who may not edit users, and the hub calls these tests make.</summary>
 Public Class Part005NewsDirectoryHost
     Inherits Part005Host
 
@@ -71,12 +71,9 @@ Public Class Part005NewsDirectoryHost
         Dim settings As New GaldeLio.MyriadDatabaseCore6.SharedSettings
         settings.FileLocations.Users = Path.Combine(profileFolder, "Users")
         DirectCast(Windows.Application.Current, GaldeLio.MyriadRemote6.Serverd.Application).SharedSettings = settings
-        ' A signed-in user holds directory permissions: the presenter none of note, the manager the editing of users.
-        Dim presenter = DirectoryDatabase.Current.ReadContactByLoginNameAsync("presenter", True).Result
-        presenter.DirectoryPermissions = New DirectoryPermissions
+        ' Beside the administrator, a user in no security group, whom the directory grants nothing.
         DirectoryDatabase.Current.WriteContactAsync(New Contact With {
-            .Name = "Manager", .LoginName = "manager", .AllowLogin = True, .PasswordMd5 = DirectoryShared.CreateMd5Hash("users"),
-            .DirectoryPermissions = New DirectoryPermissions With {.CanEditUsersAnywhere = True}}, True).Wait()
+            .Name = "Reporter", .LoginName = "reporter", .AllowLogin = True, .PasswordMd5 = DirectoryShared.CreateMd5Hash("news")}, True).Wait()
     End Sub
 
     Private Shared Function HubFor(connectionId As String) As ConnectionSr

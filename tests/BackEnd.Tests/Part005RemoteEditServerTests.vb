@@ -27,7 +27,7 @@ Public Class Part005ProgramTests
             Dim output = p.StandardOutput.ReadToEnd()
             Assert.True(p.WaitForExit(60000), "the program did not end")
 
-            Assert.Contains($"http://+:{port}/BrMyriadRemoteEditServer/v6", output)
+            Assert.Contains($"http://+:{port}/BrMyriadRES/v6", output)
             Assert.Contains("Started remote engine", output)
             ' The station enabler (licence) check refuses: the stand-in's enabler codes carry no features.
             Assert.Contains("cannot be opened because does not have valid features code", output)
@@ -60,8 +60,10 @@ Public Class Part005RemoteEditServerTests
     End Sub
 
     <Fact>
-    Public Sub GetStatusAnswersTheEnginesConnectionCount()
-        Dim answer = _Host.Send("Application/GetStatus")
+    Public Sub GetStatusAnswersTheEnginesConnectionCountAtTheAddressThePlayoutMonitorPolls()
+        ' Part 007's remote edit server tile polls this path (on https, port 6947: here plain http on a free port, as /ForceHttpModePort= asks).
+        Dim polled = New GaldeLio.MyriadPlayoutMonitor6.Connections.ApplicationConnectionSettings(GaldeLio.MyriadRemote6.Core.ApplicationTypeEnum.RES, "127.0.0.1").GetApplicationApiUrlSuffix()
+        Dim answer = _Host.GetFromTheEnginesWebHost(polled & "Application/GetStatus")
 
         Assert.StartsWith("200 ", answer)
         Assert.Equal(0, JObject.Parse(answer.Substring(4)).Value(Of Integer)("CurrentConnectionsCount"))
@@ -87,11 +89,14 @@ Public Class Part005RemoteEditServerTests
     End Sub
 
     <Fact>
-    Public Sub ALoginWithTheRightPasswordOpensASessionForTheUser()
+    Public Sub ALoginWithTheRightPasswordOpensASessionForTheUserThatTheSessionListShows()
         Assert.Equal("True ", _Host.Login("session-1", "presenter", "on air"))
 
         Assert.Equal(1, _Host.SessionCount)
         Assert.Equal("presenter", _Host.SessionUser("session-1"))
+        Dim sessions = _Host.Send("Session/GetSessions")
+        Assert.StartsWith("200 ", sessions)
+        Assert.Equal("presenter", JArray.Parse(sessions.Substring(4)).Single.Value(Of String)("Username"))
     End Sub
 
     <Fact>
@@ -160,11 +165,11 @@ Public Class Part005Host
         ' The directory the start opens (OpenDefaultDatabaseAsync makes it the one users sign in against), with one user.
         _App.DirectoryDatabase = New GaldeLio.Directory6.DirectoryDatabase(New GaldeLio.Directory6.ProductInfo("NoLicense", "NOPSQUID", "Part005", 0))
         _App.DirectoryDatabase.OpenDefaultDatabaseAsync(True, True).Wait()
-        _App.DirectoryDatabase.WriteContactAsync(New GaldeLio.Directory6.Contact With {
-            .LoginName = "presenter", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
         RemoteEditEngine.Current = New RemoteEditEngine(Windows.Threading.Dispatcher.CurrentDispatcher, New RESSettings, True)
 
         _Api = InMemoryApi.Create(GetType(RemoteEditEngine).Assembly, "GaldeLio.MyriadRemote6.Serverd.Connections.StartupWebApp")
+        ' Its user, an administrator made through the Web API.
+        Post("Security/CreateAdministratorAccount?loginName=presenter&newPassword=on%20air", "")
     End Sub
 
     Public ReadOnly Property EngineStillRunning As Boolean
@@ -226,10 +231,11 @@ Public Class Part005Host
         RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).AdvertLogs.Folder = folder
     End Sub
 
-    ''' <summary>The session's station and features, as OpenStation hands them on once the enabler check has passed.</summary>
+    ''' <summary>The session's database opened through the hub, and its station and features, as OpenStation hands them on once the enabler check has passed.</summary>
     Public Sub GiveTheSessionStation1WithMediaEditing(connectionId As String)
+        Dim opened = New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}.OpenDatabase(Nothing).Result
+        If Not opened.Result Then Throw New InvalidOperationException(opened.FailOrExceptionMessage)
         Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
-        connection.MyriadDatabase = RemoteEditEngine.Current.InternalMyriadDatabase
         connection.MyriadDatabase.WriteStationInfo(New GaldeLio.MyriadDatabaseCore6.StationInfo With {.StationId = 1})
         connection.StationId = 1
         Dim enabler As New GaldeLio.MyriadDatabaseCore6.Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True}
@@ -257,6 +263,26 @@ Public Class Part005Host
             Return ""
         Catch ex As System.Security.SecurityException
             Return ex.Message
+        End Try
+    End Function
+
+    ''' <summary>The answer of the engine's own web host (as its start serves it, on plain http on a free port) to a GET with the API read key, as "status body".</summary>
+    Public Function GetFromTheEnginesWebHost(path As String) As String
+        OpenDatabase("Part005WebHost")
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        GetType(RemoteEditEngine).GetField("ForceHttpModePort", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, port)
+        GetType(RemoteEditEngine).GetMethod("StartWebServicesHost", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(RemoteEditEngine.Current, Nothing)
+        Try
+            Using client As New HttpClient
+                client.DefaultRequestHeaders.Add("X-API-Key", _App.RemoteEditServerSettings.OpenApi.ReadKey)
+                Dim response = client.GetAsync($"http://127.0.0.1:{port}/{path}").Result
+                Return $"{CInt(response.StatusCode)} {response.Content.ReadAsStringAsync().Result}"
+            End Using
+        Finally
+            DirectCast(GetType(RemoteEditEngine).GetField("_WebServicesHostv6", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(RemoteEditEngine.Current), IDisposable).Dispose()
         End Try
     End Function
 

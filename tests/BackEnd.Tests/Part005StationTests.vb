@@ -47,6 +47,13 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub TheHubListsTheSignedInSessionsForAnAdministrator()
+        _Host.GiveOpenStation("session-1", 1)
+
+        Assert.Equal("presenter", _Host.SessionUsers("session-1"))
+    End Sub
+
+    <Fact>
     Public Sub APlayerActionWithNoPlayoutOpenedIsRefused()
         Assert.Equal("False Connection to playout location has not been opened", _Host.PlayPlayer("session-1", 1))
     End Sub
@@ -176,7 +183,6 @@ Public Class Part005StationHost
             .MyriadDatabase.WriteStationInfo(New StationInfo With {.StationId = stationId, .StationName = "Test FM"})
             .StationId = stationId
             .CanRemoteAdminister = True
-            .MyriadUser.MyriadPermissions.General.CanEditStationAttributes = True
         End With
     End Sub
 
@@ -185,6 +191,12 @@ Public Class Part005StationHost
                                                     .AttributeNumber = number, .Description = description}
         Dim result = HubFor(connectionId).WriteAllStationAttributes(stationId, New List(Of StationAttribute) From {attribute}, Date.UtcNow).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The users of the sessions the hub lists, or its refusal.</summary>
+    Public Function SessionUsers(connectionId As String) As String
+        Dim result = HubFor(connectionId).GetSessions()
+        Return If(result.Success, String.Join(",", result.Result.Select(Function(s) s.Username)), result.FailOrExceptionMessage)
     End Function
 
     ''' <summary>Plays a player of the station's playout through the hub, as a remote client does.</summary>
@@ -219,8 +231,7 @@ Public Class Part005StationHost
 
     ''' <summary>
     ''' The session may manage OCP and use playout remote, as OpenStation grants it for a station code
-    ''' with Anywhere Pro once the check has passed; the presenter holds the directory's permissions and
-    ''' the playout-remote permission, as a user's data. The engine's database is open, as the program's start opens it.
+    ''' with Anywhere Pro once the check has passed. The engine's database is open, as the program's start opens it.
     ''' </summary>
     Public Sub GiveAnywhereProFeatures(connectionId As String)
         HubFor(connectionId)
@@ -228,8 +239,6 @@ Public Class Part005StationHost
         Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
         GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
             Invoke(connection, {New Stations.StationEnablerCodeInfo With {.AnywherePro = True}})
-        connection.MyriadUser.DirectoryPermissions = New GaldeLio.Directory6.DirectoryPermissions
-        connection.MyriadUser.MyriadPermissions.General.CanUsePlayoutRemote = True
     End Sub
 
     Public Function ProcessOcpString(connectionId As String, stationId As Integer, text As String) As String

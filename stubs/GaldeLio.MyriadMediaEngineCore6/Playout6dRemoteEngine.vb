@@ -84,7 +84,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         Inherits MediaPlayerBase
 
         Public Event ActionEvent(sender As MediaPlayerRemote, e As MediaPlayerState.PlayerEventArgs)
-        Public Property CurrentVolume As Single
         Public Property DefaultVolume As Single
         Public Property LastPosition As GaldeLio.SmoothStream6.AudioPlayer.PositionNotifyEventArgs
         Public Property LastLevels As PositionLevelChangedEventArgs

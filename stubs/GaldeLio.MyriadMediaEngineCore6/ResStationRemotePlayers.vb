@@ -12,8 +12,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
 
         ''' <summary>The playout hub the player's actions go to (set by the client that made the player).</summary>
         Public Property Hub As IHubProxy
-        ''' <summary>The player's number on the playout.</summary>
-        Public Property Reference As Integer
         Public Property DuckedVolumeScaleFactor As Double
         Public Property PlayerIsDucked As Boolean
 

@@ -27,7 +27,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
             Public Property CurrentTimeUtc As Date?
             Public Property CurrentTimeLocal As Date?
 
+            ''' <summary>A good answer (its times set by the caller).</summary>
             Public Sub New()
+                Success = True
             End Sub
 
             Public Sub New(failMessage As String)

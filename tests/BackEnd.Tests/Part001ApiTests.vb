@@ -94,6 +94,11 @@ Public Class Part001ApiTests
         Assert.Equal("True|Studio", _Host.OpenStationsForCaller("caller-2", authenticateFirst:=True))
     End Sub
 
+    <Fact>
+    Public Sub HubAnswersItsCurrentTimeAsAGoodAnswer()
+        Assert.True(_Host.CurrentTimeAnswerSucceeds())
+    End Sub
+
 End Class
 
 ''' <summary>The daemon's Application with station 1 open (log with items 5 and 6 in one hour, automation engine), media item 7 in the library, and the part's Web API.</summary>
@@ -154,6 +159,11 @@ Public Class Part001ApiHost
         End If
         Dim result = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.StationGetOpenStations().Result
         Return $"{result.Success}|" & If(result.Success, String.Join(",", result.Result.Select(Function(s) s.StationName)), result.ErrorMessage)
+    End Function
+
+    ''' <summary>Whether the hub's current-time answer reads as a good one.</summary>
+    Public Function CurrentTimeAnswerSucceeds() As Boolean
+        Return New PlayoutManager With {.Context = New HubCallerContext("caller-time")}.GetCurrentTime().Result.Success
     End Function
 
     Public Function InsertMediaItem(positionIndex As Integer, mediaId As Integer, Optional logHourSequence As Integer = Hour) As String

@@ -414,6 +414,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         XXX = -1
         ItemChainType_Primary = 3
         ItemChainType_AutoStart = 4
+        [Stop] = Manual
+        Auto = Automatic
     End Enum
 
     Partial Public Class DbCoreShared

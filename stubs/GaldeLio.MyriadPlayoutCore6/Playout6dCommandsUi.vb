@@ -53,7 +53,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         ''' <summary>Moves a queue item to the next chain type.</summary>
         Public Function ToggleItemChainTypeAsync(item As QaeBaseItem) As Task(Of Boolean)
             If item Is Nothing OrElse Not item.HasChainType Then Return Task.FromResult(False)
-            Dim values = [Enum].GetValues(GetType(LogItemChainTypeEnum)).Cast(Of LogItemChainTypeEnum).Where(Function(v) v >= 0).ToList
+            Dim values = [Enum].GetValues(GetType(LogItemChainTypeEnum)).Cast(Of LogItemChainTypeEnum).Where(Function(v) v >= 0).Distinct.ToList
             item.ChainType = values((values.IndexOf(item.ChainType) + 1) Mod values.Count)
             Return Task.FromResult(True)
         End Function

@@ -85,8 +85,8 @@ End Class
 
 ''' <summary>
 ''' Part 001's commands on an open station: the now-playing items an ONAIR command sets are the ones
-''' the next command reads back; LOG copies an hour of the station's log; PLAYERS acts on the station's
-''' media engine. The commands find the station through My.Application, and WPF allows
+''' the next command reads back; LOG copies an hour of the station's log and sets its chain type;
+''' PLAYERS acts on the station's media engine. The commands find the station through My.Application, and WPF allows
 ''' one Application per process (other parts' tests make theirs), so the daemon's Application and
 ''' its open station live in an application domain of their own.
 ''' </summary>
@@ -166,7 +166,7 @@ Public Class Part001OnAirTests
     End Sub
 
     <Fact>
-    Public Sub LogHourCopiedIntoAnotherHourIsReadBackThere()
+    Public Sub LogHourCopiedIntoAnotherHourIsReadBackThereAndItsChainTypeSet()
         _Host.WriteLogItem("2026-12-14 10:00", 100, mediaId:=5)
         _Host.WriteLogItem("2026-12-14 10:00", 200, mediaId:=6)
 
@@ -177,6 +177,8 @@ Public Class Part001OnAirTests
         Assert.StartsWith(PerformResult.ResultEnum.Failed.ToString & "|", _Host.Perform("LOG Copyhour|1|2026-12-14 10:00|1|2026-12-14 15:00"))
         Assert.StartsWith(PerformResult.ResultEnum.StationIdNotValidOrStationNotOpen.ToString & "|", _Host.Perform("LOG Copyhour|1|2026-12-14 10:00|1|2026-12-14 10:30"))
         Assert.Equal("5,6", _Host.ReadLogMediaIds("2026-12-14 15:00"))
+        ' The chain types the command's refusal names are taken.
+        Assert.Equal(PerformResult.ResultEnum.Success.ToString & "|", _Host.Perform("LOG SetHourChainType|1|2026-12-14 15:00|stop"))
     End Sub
 
     <Fact>

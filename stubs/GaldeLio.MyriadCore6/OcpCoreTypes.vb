@@ -63,15 +63,16 @@ End Namespace
 
 Namespace GaldeLio.MyriadCore6.Ocp.Station
 
+    ''' <summary>How a station's outputs stand: part 001 reads the first four names, part 003 reports the last four (the two of the same meaning with the same values).</summary>
     Public Enum OcpStationOutputsStatusEnum
-        Success
-        PartialFailure
-        Failed
-        NoData
         Normal
         AllOutputsOn
         SomeOutputsOff
         SomeOutputsAttendedingOrUnavailable
+        Failed
+        NoData
+        Success = AllOutputsOn
+        PartialFailure = SomeOutputsAttendedingOrUnavailable
     End Enum
 
     Public Enum OcpStationRunningStatusEnum

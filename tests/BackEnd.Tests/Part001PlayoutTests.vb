@@ -240,6 +240,11 @@ Public Class Part001OnAirHost
         Return _OcpLink.IsConnected
     End Function
 
+    ''' <summary>The OCP station status the link last heard (as a number) and the issue caption it shows: "status|caption".</summary>
+    Public Function OcpStatus() As String
+        Return $"{CInt(_OcpLink.OcpStationStatus)}|{_OcpLink.ConnectionStatusIssueCaption}"
+    End Function
+
     Public Sub ReleaseOcp()
         _OcpLink?.ReleaseConnectionAsync(OnAirControl.ReleaseReasonEnum.ClosingStation).Wait()
     End Sub

@@ -121,6 +121,12 @@ Public Class Part003ApiHost
         _WebHost?.Dispose()
     End Sub
 
+    ''' <summary>Gives station 1 a file output (with no files to write), as its settings load adds one.</summary>
+    Public Sub AddFileOutput()
+        Dim station = OcpEngine.Current.OCPStations(0)
+        station.AddOutput(New GaldeLio.MyriadOCP6d.Outputs.FileFtpOutput With {.Station = station})
+    End Sub
+
     ''' <summary>The answer as "status body".</summary>
     Public Function Send(method As String, pathAndQuery As String) As String
         Dim request As New HttpRequestMessage(New HttpMethod(method), "http://localhost:9180/api/" & pathAndQuery)
@@ -180,6 +186,22 @@ Public Class Part003OcpLinkTests
         ' Then each new now-playing list is sent on its own.
         Assert.StartsWith("CommandSuccess|", _Playout.Perform("ONAIR SetOcp|1|[{""Title"":""Ceremony"",""Artist"":""New Order""}]"))
         Assert.Contains("""ItemTitle"":""Ceremony""", NowPlayingOnceItIs("Ceremony"))
+    End Sub
+
+    <Fact>
+    Public Sub AStationWhoseOutputsSucceedShowsNoIssueOnThePlayout()
+        Assert.True(_Playout.ConnectOcp(_Address, "StationId1"), "the OCP link did not connect")
+        ' The station's outputs status is pushed to the link as it changes (while its new output updates, then Success).
+        _Ocp.AddFileOutput()
+        Dim expected = $"{CInt(GaldeLio.MyriadCore6.Ocp.Station.OcpStationOutputsStatusEnum.Success)}|"
+        Dim deadline = Date.UtcNow.AddSeconds(20)
+        Dim heard = False, status As String
+        Do
+            Thread.Sleep(200)
+            status = _Playout.OcpStatus()
+            heard = heard OrElse status <> "0|" ' as the link stands before it hears a status
+        Loop Until (heard AndAlso status = expected) OrElse Date.UtcNow > deadline
+        Assert.Equal(expected, status)
     End Sub
 
     <Fact>

@@ -30,8 +30,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.Ocp
                 OK
                 Failed
                 FatalError
-                Registered
                 StationNotHere
+                ''' <summary>The hub's OK, as the playout reads an accepted registration.</summary>
+                Registered = OK
             End Enum
             Public Property Result As RegisterResultEnum
             Public Property Message As String = ""

@@ -142,12 +142,6 @@ Public Class Part003ApiHost
         _WebHost?.Dispose()
     End Sub
 
-    ''' <summary>Gives station 1 a file output (with no files to write), as its settings load adds one.</summary>
-    Public Sub AddFileOutput()
-        Dim station = OcpEngine.Current.OCPStations(0)
-        station.AddOutput(New GaldeLio.MyriadOCP6d.Outputs.FileFtpOutput With {.Station = station})
-    End Sub
-
     ''' <summary>The answer as "status body".</summary>
     Public Function Send(method As String, pathAndQuery As String) As String
         Dim request As New HttpRequestMessage(New HttpMethod(method), "http://localhost:9180/api/" & pathAndQuery)
@@ -213,7 +207,7 @@ Public Class Part003OcpLinkTests
     Public Sub AStationWhoseOutputsSucceedShowsNoIssueOnThePlayout()
         Assert.True(_Playout.ConnectOcp(_Address, "StationId1"), "the OCP link did not connect")
         ' The station's outputs status is pushed to the link as it changes (while its new output updates, then Success).
-        _Ocp.AddFileOutput()
+        _Ocp.AddFileOutput("<OCP_NOW_ITEMTITLE>")
         Dim expected = $"{CInt(GaldeLio.MyriadCore6.Ocp.Station.OcpStationOutputsStatusEnum.Success)}|"
         Dim deadline = Date.UtcNow.AddSeconds(20)
         Dim heard = False, status As String

@@ -139,9 +139,7 @@ Namespace GaldeLio.Directory6
         ''' <summary>Gives the contact the permissions of its security group (none when it is in none) and returns it.</summary>
         Private Function WithGroupPermissions(contact As Contact) As Contact
             If contact Is Nothing Then Return Nothing
-            SyncLock _SecurityGroups
-                contact.PermissionsCollection = If(_SecurityGroups.FirstOrDefault(Function(g) g.Reference = contact.SecurityGroup)?.Permissions, New PermissionsList)
-            End SyncLock
+            contact.PermissionsCollection = If(ReadSecurityGroupPermissionsAsync(contact.SecurityGroup, True).Result, New PermissionsList)
             contact.DirectoryPermissions = New DirectoryPermissions
             contact.PermissionsCollection.ApplyTo(contact.DirectoryPermissions, "Directory.")
             Return contact

@@ -66,8 +66,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The database's play log: one per database name, shared by every instance opened on it (an unnamed instance keeps its own).</summary>
         Public ReadOnly Property PlayLog As PlayLogStorage
             Get
-                If String.IsNullOrEmpty(DatabaseName) Then Return _OwnPlayLog
-                Return _NamedPlayLogs.GetOrAdd(DatabaseName, Function(name) New PlayLogStorage)
+                Return NamedStore(_NamedPlayLogs, _OwnPlayLog, Function() New PlayLogStorage)
             End Get
         End Property
 

@@ -21,18 +21,22 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The database's clocks, assignment sets and rules (an unnamed instance keeps its own).</summary>
         Public ReadOnly Property ScheduleStorage As ScheduleStorage
             Get
-                If String.IsNullOrEmpty(DatabaseName) Then Return _OwnScheduleStorage
-                Return _NamedScheduleStorages.GetOrAdd(DatabaseName, Function(name) New ScheduleStorage With {.Database = Me})
+                Return NamedStore(_NamedScheduleStorages, _OwnScheduleStorage, Function() New ScheduleStorage With {.Database = Me})
             End Get
         End Property
 
         ''' <summary>The database's station logs by station (an unnamed instance keeps its own).</summary>
         Private ReadOnly Property SharedLogs As ConcurrentDictionary(Of Integer, MyriadLog)
             Get
-                If String.IsNullOrEmpty(DatabaseName) Then Return _OwnSharedLogs
-                Return _NamedSharedLogs.GetOrAdd(DatabaseName, Function(name) New ConcurrentDictionary(Of Integer, MyriadLog))
+                Return NamedStore(_NamedSharedLogs, _OwnSharedLogs, Function() New ConcurrentDictionary(Of Integer, MyriadLog))
             End Get
         End Property
+
+        ''' <summary>The store kept under the database's name, shared by every instance opened on that name; an unnamed instance keeps its own.</summary>
+        Private Function NamedStore(Of T)(named As ConcurrentDictionary(Of String, T), own As T, make As Func(Of T)) As T
+            If String.IsNullOrEmpty(DatabaseName) Then Return own
+            Return named.GetOrAdd(DatabaseName, Function(name) make())
+        End Function
 
     End Class
 

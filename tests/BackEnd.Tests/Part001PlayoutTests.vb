@@ -253,10 +253,7 @@ Public Class Part001OnAirHost
 
     ''' <summary>Serves the daemon's web host (its StartupWebApp, as its web service host starts it) on a free port of 127.0.0.1; answers the port.</summary>
     Public Function Serve() As Integer
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
         Dim startup = GetType(GaldeLio.MyriadPlayout6d.Application).Assembly.GetType("GaldeLio.MyriadPlayout6d.Connections.StartupWebApp", True)
         _WebHost = DirectCast(GetType(Microsoft.Owin.Hosting.WebApp).GetMethod("Start").MakeGenericMethod(startup).Invoke(Nothing, {$"http://127.0.0.1:{port}/BrMyriadPlayoutEngine/v6/"}), IDisposable)
         Return port

@@ -126,12 +126,7 @@ Public Class Part003ApiHost
     Public Function Serve(Optional port As Integer = 0) As Integer
         ' The station runs as the engine runs it once its enabler code is accepted (the stand-in refuses every code).
         OcpEngine.Current.OCPStations(0).Initialise(_App.LoggingBasePath)
-        If port = 0 Then
-            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-            probe.Start()
-            port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-            probe.Stop()
-        End If
+        If port = 0 Then port = FreePort()
         Dim startup = GetType(OcpEngine).Assembly.GetType("GaldeLio.MyriadOCP6d.Connections.StartupWebApp", True)
         Dim start = GetType(Microsoft.Owin.Hosting.WebApp).GetMethod("Start").MakeGenericMethod(startup)
         _WebHost = DirectCast(start.Invoke(Nothing, {$"http://127.0.0.1:{port}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/"}), IDisposable)

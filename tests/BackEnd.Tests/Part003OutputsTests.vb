@@ -170,12 +170,4 @@ Public Class Part003OutputsTests
         Assert.True(station.LastUpdateReceivedUtc >= before, "the station's update time was not reset")
     End Sub
 
-    Friend Shared Function FreePort() As Integer
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Return port
-    End Function
-
 End Class

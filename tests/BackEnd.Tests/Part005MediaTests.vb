@@ -225,10 +225,7 @@ Public Class Part005MediaTests
         Public ReadOnly Property Port As Integer
 
         Public Sub New()
-            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-            probe.Start()
-            Port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-            probe.Stop()
+            Port = FreePort()
             _Listener.Prefixes.Add($"http://127.0.0.1:{Port}/BrMyriadAutoImporter/v6/api/")
             _Listener.Start()
             Dim unused = Task.Run(AddressOf Serve)

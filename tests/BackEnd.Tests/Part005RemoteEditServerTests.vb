@@ -11,10 +11,7 @@ Public Class Part005ProgramTests
 
     <Fact>
     Public Sub StartRunsTheEngineAndItsWebHostThenEndsAtTheStationEnablerCheck()
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
 
         Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MyriadRES6d.exe")
         Dim info As New ProcessStartInfo("mono", $"""{exe}"" /Profile=Part005-{Guid.NewGuid:N} /Database=MyriadPlayout /ForceHttpModePort={port}") With {
@@ -269,10 +266,7 @@ Public Class Part005Host
     ''' <summary>The answer of the engine's own web host (as its start serves it, on plain http on a free port) to a GET with the API read key, as "status body".</summary>
     Public Function GetFromTheEnginesWebHost(path As String) As String
         OpenDatabase("Part005WebHost")
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
         GetType(RemoteEditEngine).GetField("ForceHttpModePort", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).SetValue(Nothing, port)
         GetType(RemoteEditEngine).GetMethod("StartWebServicesHost", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(RemoteEditEngine.Current, Nothing)
         Try

@@ -64,11 +64,7 @@ Public Class Part009CaptureTests
 
     <Fact>
     Public Async Function RssSourceReadsAFeedFromAnHttpServer() As Task
-        Dim port As Integer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
         Dim prefix = $"http://127.0.0.1:{port}/"
         Using listener As New HttpListener
             listener.Prefixes.Add(prefix)

@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): a
 ' user's preferences and playout permissions as the remote edit server (part 005) loads them at login,
 ' and the users folder they live in. Nothing is stored: loading gives the defaults, kept under the
-' user's own folder; the permissions are those the user's security group grants.
+' user's own folder; the permissions are those the user's security group grants, with a write range
+' over every media id where the group grants the write ranges.
 Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class UserPreferences
@@ -31,7 +32,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class MyriadUser
-        ''' <summary>The user's playout permissions: those its security group grants, as the directory gave them with the contact ("General.CanEditScheduleClocks"...).</summary>
+        ''' <summary>The user's playout permissions: those its security group grants, as the directory gave them with the contact ("General.CanEditScheduleClocks"...); a group granting "MediaItems.WriteRanges" (the Administrators group grants every permission) may write every media id.</summary>
         Public Sub FillMyriadPermissions()
             MyriadPermissions = New MyriadPermissions
             Dim granted = If(PermissionsCollection, New GaldeLio.Directory6.PermissionsList)
@@ -39,6 +40,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             granted.ApplyTo(MyriadPermissions.Log, "Log.")
             granted.ApplyTo(MyriadPermissions.News, "News.")
             granted.ApplyTo(MyriadPermissions.MediaItems, "MediaItems.")
+            If granted.Grants("MediaItems.WriteRanges") Then MyriadPermissions.MediaItems.WriteRanges.Add(New MyriadPermissions.MediaItemsWriteRange With {.StartMediaId = 1, .EndMediaId = Integer.MaxValue})
         End Sub
     End Class
 

@@ -41,19 +41,21 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
-    Public Sub AMassChangeIsRefusedWhenTheUserMayNotWriteEveryItem()
-        _Host.OpenSession("mass-1", canManageImporterGroups:=False)
+    Public Sub AMassChangeIsRefusedToAUserInNoSecurityGroup()
+        _Host.OpenSession("mass-1", canManageImporterGroups:=False, loginName:="reporter")
 
         Dim refused = _Host.MassChange("mass-1", 5, 500)
         Assert.StartsWith("refused", refused)
-        Assert.Contains("1 - 100", refused)
+        Assert.Contains("No permissions to mass change any of these items", refused)
     End Sub
 
     <Fact>
-    Public Sub ThePreMassChangeCheckPassesItemsInsideTheUsersWriteRanges()
+    Public Sub ThePreMassChangeCheckPassesTheAdministratorForItemsItWrote()
         _Host.OpenSession("mass-2", canManageImporterGroups:=False)
+        _Host.WriteMediaItem("mass-2", 5, "Station Ident")
+        _Host.WriteMediaItem("mass-2", 50000, "Night Bed")
 
-        Assert.Equal("True", _Host.PreMassChangeCheck("mass-2", 5, 50))
+        Assert.Equal("True", _Host.PreMassChangeCheck("mass-2", 5, 50000))
     End Sub
 
     <Fact>
@@ -373,9 +375,8 @@ Public Class Part005MediaHost
         Return String.Join(",", result.Result.Items.Select(Function(i) i.MediaId))
     End Function
 
-    ''' <summary>A mass change of the items by task, the user allowed to write ids 1-100: "started" or "refused: why" (starting a task needs the engine's WPF dispatcher, which Mono lacks).</summary>
+    ''' <summary>A mass change of the items by task: "started" or "refused: why" (starting a task needs the engine's WPF dispatcher, which Mono lacks).</summary>
     Public Function MassChange(connectionId As String, ParamArray mediaIds() As Integer) As String
-        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.MediaItems.WriteRanges = New List(Of MyriadPermissions.MediaItemsWriteRange) From {New MyriadPermissions.MediaItemsWriteRange With {.StartMediaId = 1, .EndMediaId = 100}}
         Dim result = Hub(connectionId).MassChangeMediaByTask(1, New Media.MassChange.MassChangeMediaParams With {.MediaIds = mediaIds.ToList}, 0).Result
         Return If(result.Success, "started", "refused: " & result.FailOrExceptionMessage)
     End Function
@@ -457,9 +458,8 @@ Public Class Part005MediaHost
         Return $"{CInt(response.StatusCode)} {response.Content?.ReadAsStringAsync().Result}"
     End Function
 
-    ''' <summary>The hub's check before a mass change of the items, the user allowed to write ids 1-100: "Result message".</summary>
+    ''' <summary>The hub's check before a mass change of the items: "Result message".</summary>
     Public Function PreMassChangeCheck(connectionId As String, ParamArray mediaIds() As Integer) As String
-        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadUser.MyriadPermissions.MediaItems.WriteRanges = New List(Of MyriadPermissions.MediaItemsWriteRange) From {New MyriadPermissions.MediaItemsWriteRange With {.StartMediaId = 1, .EndMediaId = 100}}
         Dim result = Hub(connectionId).PreMassChangeCheck(1, New Media.MassChange.MassChangeMediaParams With {.MediaIds = mediaIds.ToList}).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
     End Function

@@ -72,9 +72,10 @@ Namespace GaldeLio.Directory6
             Return Task.FromResult(WithGroupPermissions(FindContact(Function(c) String.Equals(c.LoginName, loginName, StringComparison.OrdinalIgnoreCase))))
         End Function
 
+        ''' <summary>The groups whose names begin with the name, case ignored ("Admin" and "Administrators" both find the Administrators group).</summary>
         Public Function ReadSecurityGroupsByNameAsync(name As String, silentMode As Boolean) As Task(Of List(Of SecurityGroup))
             SyncLock _SecurityGroups
-                Return Task.FromResult(_SecurityGroups.Where(Function(g) String.Equals(g.Name, name, StringComparison.OrdinalIgnoreCase)).ToList())
+                Return Task.FromResult(_SecurityGroups.Where(Function(g) g.Name.StartsWith(If(name, ""), StringComparison.OrdinalIgnoreCase)).ToList())
             End SyncLock
         End Function
 

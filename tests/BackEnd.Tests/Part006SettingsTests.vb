@@ -1,4 +1,5 @@
 Imports System.IO
+Imports GaldeLio.Directory6
 Imports Xunit
 Imports ServiceSettings = GaldeLio.MyriadServiceSettings6.ManagementServiceSettings
 Imports ServiceSideSettings = DrasaRix.MyriadManagementSvc6.ManagementServiceSettings
@@ -7,7 +8,8 @@ Imports Svc = GaldeLio.MyriadServiceSettings6.ServiceMethods
 ''' <summary>
 ''' Part 006, the settings program: what runs without WPF. Its ManagementServiceSettings writes the
 ''' profile's ManagementServiceSettings.xml, the file the management service (part 008) reads at
-''' start; its ServiceMethods start and stop that service through the Windows service manager.
+''' start; its ServiceMethods start and stop that service through the Windows service manager; its
+''' windows' directory calls make the Administrator contact.
 ''' </summary>
 Public Class Part006SettingsTests
 
@@ -79,6 +81,21 @@ Public Class Part006SettingsTests
             DeleteProfileFolder(newFile)
         End Try
     End Sub
+
+    <Fact>
+    Public Async Function TheAdministratorTheSettingsProgramMakesIsInTheDirectorysAdministratorsGroup() As Task
+        ' The directory calls with which the program's windows (WPF, not run here) make the
+        ' Administrator contact: MainWindow's Set Administrator Password and the new-station start.
+        Dim directoryDB As New DirectoryDatabase(New ProductInfo("PlayoutSettings", "SETUP", "Part006", 0))
+        Assert.True(Await directoryDB.OpenDatabaseAsync(directoryDB.DatabaseName, DirectoryDatabase.AutoCreateEnum.CreateDefaultDirectory, False))
+        Dim administrator As New GaldeLio.MyriadDatabaseCore6.MyriadUser With {.Name = "Administrator", .LoginName = "Administrator", .AllowLogin = True}
+        Dim securityGroups = Await directoryDB.ReadSecurityGroupsByNameAsync("Admin", True)
+        If securityGroups IsNot Nothing AndAlso securityGroups.Any Then administrator.SecurityGroup = securityGroups.FirstOrDefault.Reference
+        Assert.True(Await directoryDB.WriteContactAsync(administrator, False))
+
+        Dim reference = (Await directoryDB.ReadContactByLoginNameAsync("Administrator", False)).SecurityGroup
+        Assert.Equal({"Administrators"}, (Await directoryDB.ReadSecurityGroupsAsync(True)).Where(Function(g) g.Reference = reference).Select(Function(g) g.Name))
+    End Function
 
     <Fact>
     Public Async Function ServiceStartWithoutAServiceManagerEndsFalseWithoutThrowing() As Task

@@ -123,7 +123,6 @@ Namespace GaldeLio.Directory6
 
         Private Shared ReadOnly _SettingsByDatabase As New Dictionary(Of String, DirectorySettingsClass)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly _Tokens As New List(Of UserSecurityToken)
-        Private ReadOnly _UserParameters As New Dictionary(Of Integer, UserParameters)
         Private _SecurityGroupsModifiedUtc As Date
 
         ''' <summary>Adds the contact categories changed since the date (ResNewsDirCategories.vb).</summary>
@@ -348,11 +347,14 @@ Namespace GaldeLio.Directory6
             Return Task.FromResult(New BooleanResult(True))
         End Function
 
+        ''' <summary>Sets the contact's password fields to the parameters (as ReadUserParameters gives them), so the password they hold is the one it signs in with.</summary>
         Public Function WriteUserParameters(params As UserParameters, silentMode As Boolean) As Task(Of BooleanResult)
             If params Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No parameters were supplied."))
-            SyncLock _UserParameters
-                _UserParameters(params.Reference) = params
-            End SyncLock
+            Dim contact = FindContact(Function(c) c.Reference = params.Reference)
+            If contact Is Nothing Then Return Task.FromResult(New BooleanResult(False, $"No contact has reference {params.Reference}."))
+            contact.PasswordMd5 = params.MetaChecksum1
+            contact.BrPassword = params.MetaChecksum2
+            contact.LastModifiedUtc = Date.UtcNow
             Return Task.FromResult(New BooleanResult(True))
         End Function
 

@@ -45,6 +45,16 @@ Public Class Part005NewsDirectoryTests
         Assert.False(_Host.DirectoryHasContact("John Smith"), "a refused contact was written")
     End Sub
 
+    <Fact>
+    Public Sub APasswordWrittenThroughTheUserParametersSignsInAndTheOldOneNoLongerDoes()
+        Assert.True(_Host.SignInToStation("manager-session", "presenter", "on air"))
+
+        Assert.Equal("True", _Host.WriteUserParametersWithPassword("manager-session", "reporter", "late news"))
+
+        Assert.True(_Host.SignInToStation("reporter-session", "reporter", "late news"))
+        Assert.False(_Host.SignInToStation("old-password-session", "reporter", "news"))
+    End Sub
+
     ' A task added through the hub (CreateAutoRemovingTestTask) reaches the engine's TaskAdded
     ' handler, which calls the WPF dispatcher's Invoke(Action): Mono's WindowsBase does not implement
     ' it, so adding runs on Windows only. The lookups and cancelling run here.
@@ -100,6 +110,13 @@ Public Class Part005NewsDirectoryHost
 
     Public Function WriteContactRefusal(connectionId As String, name As String) As String
         Return HubFor(connectionId).WriteContact(New Contact With {.Name = name}).Result.FailOrExceptionMessage
+    End Function
+
+    ''' <summary>Writes the user's parameters holding the password's hash through the hub, sealed with the session as a client seals them: "Result message".</summary>
+    Public Function WriteUserParametersWithPassword(connectionId As String, loginName As String, password As String) As String
+        Dim params As New DirectoryDatabase.UserParameters With {.Reference = DirectoryDatabase.Current.ReadContactByLoginNameAsync(loginName, True).Result.Reference, .MetaChecksum1 = DirectoryShared.CreateMd5Hash(password)}
+        Dim result = HubFor(connectionId).WriteUserParameters(New GaldeLio.Common6.Simple3Des(connectionId).EncryptData(Newtonsoft.Json.JsonConvert.SerializeObject(params))).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
     End Function
 
     Public Function ReadContactName(connectionId As String, reference As Integer) As String

@@ -166,11 +166,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>Sets the chain type of every item of the sequence's hour; False when the hour has none.</summary>
         Public Function SetAllItemsInHourChainTypeAsync(sequence As LogItemSequence, chainType As LogItemChainTypeEnum, silentMode As Boolean) As Task(Of Boolean)
             Dim items = HourItems(sequence.SequenceBase)
-            SyncLock _ChainTypes
-                For Each item In items
-                    _ChainTypes(item.Reference) = chainType
-                Next
-            End SyncLock
+            For Each item In items
+                item.ChainType = chainType
+            Next
             Return Task.FromResult(items.Any)
         End Function
 

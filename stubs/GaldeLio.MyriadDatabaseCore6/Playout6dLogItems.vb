@@ -49,7 +49,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Shared ReadOnly Property SequenceLastHourIndex As Integer = Integer.MaxValue
 
         Private ReadOnly _Items As New List(Of LogItem)
-        Private ReadOnly _ChainTypes As New Dictionary(Of Integer, LogItemChainTypeEnum)
         Private _LastReference As Integer
 
         Private Shared Function Compare(a As LogItemSequence, b As LogItemSequence) As Integer
@@ -135,9 +134,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Function SetItemChainTypeAsync(sequence As LogItemSequence, chainType As LogItemChainTypeEnum, silentMode As Boolean) As Task(Of Boolean) Implements ILog.SetItemChainTypeAsync
             Dim item = ItemsInOrder().FirstOrDefault(Function(i) Compare(i.ItemSequence, sequence) = 0)
             If item Is Nothing Then Return Task.FromResult(False)
-            SyncLock _ChainTypes
-                _ChainTypes(item.Reference) = chainType
-            End SyncLock
+            item.ChainType = chainType
             Return Task.FromResult(True)
         End Function
 

@@ -49,6 +49,13 @@ Public Class Part001ApiTests
     End Sub
 
     <Fact>
+    Public Sub AnItemsChainTypeSetThroughTheLogApiIsReadBackByReadItems()
+        Assert.Equal("True|", _Host.SetChainTypeOfItem(mediaId:=6, chainType:=LogItemChainTypeEnum.Segue))
+
+        Assert.Equal($"5:{CInt(LogItemChainTypeEnum.Manual)},6:{CInt(LogItemChainTypeEnum.Segue)}", _Host.ReadItemsChainTypes())
+    End Sub
+
+    <Fact>
     Public Sub ApplicationStatusIsReadAsTheStatusMonitorReadsIt()
         Dim answer = _Host.Send("GET", "Application/GetStatus")
 
@@ -174,6 +181,18 @@ Public Class Part001ApiHost
     Public Function ReadItemsMediaIds() As String
         Dim result = New LogController().ReadItems(1, Hour, Hour, LogItemAdditionalInfoEnum.None)
         Return String.Join(",", result.Result.Select(Function(i) i.MediaId))
+    End Function
+
+    ''' <summary>Sets the chain type of the hour's item with the media id, found by its log reference as Log/ReadItems gives it.</summary>
+    Public Function SetChainTypeOfItem(mediaId As Integer, chainType As LogItemChainTypeEnum) As String
+        Dim reference = New LogController().ReadItems(1, Hour, Hour, LogItemAdditionalInfoEnum.None).Result.Single(Function(i) i.MediaId = mediaId).Reference
+        Dim result = New LogController().SetItemChainType(1, reference, chainType).GetAwaiter().GetResult()
+        Return $"{result.Result}|{result.ErrorMessage}"
+    End Function
+
+    ''' <summary>The hour's items as "media id:chain type (as a number)", as Log/ReadItems reads them.</summary>
+    Public Function ReadItemsChainTypes() As String
+        Return String.Join(",", New LogController().ReadItems(1, Hour, Hour, LogItemAdditionalInfoEnum.None).Result.Select(Function(i) $"{i.MediaId}:{CInt(i.ChainType)}"))
     End Function
 
     Public Function SetChainTypeOfUnknownItem() As String

@@ -177,8 +177,11 @@ Public Class Part001OnAirTests
         Assert.StartsWith(PerformResult.ResultEnum.Failed.ToString & "|", _Host.Perform("LOG Copyhour|1|2026-12-14 10:00|1|2026-12-14 15:00"))
         Assert.StartsWith(PerformResult.ResultEnum.StationIdNotValidOrStationNotOpen.ToString & "|", _Host.Perform("LOG Copyhour|1|2026-12-14 10:00|1|2026-12-14 10:30"))
         Assert.Equal("5,6", _Host.ReadLogMediaIds("2026-12-14 15:00"))
-        ' The chain types the command's refusal names are taken.
+        ' The chain types the command's refusal names are taken, and the Log API reads the hour's items with the one set last.
+        Assert.Equal(PerformResult.ResultEnum.Success.ToString & "|", _Host.Perform("LOG SetHourChainType|1|2026-12-14 15:00|auto"))
+        Assert.Equal($"{CInt(LogItemChainTypeEnum.Auto)},{CInt(LogItemChainTypeEnum.Auto)}", _Host.ReadChainTypesThroughTheLogApi("2026-12-14 15:00"))
         Assert.Equal(PerformResult.ResultEnum.Success.ToString & "|", _Host.Perform("LOG SetHourChainType|1|2026-12-14 15:00|stop"))
+        Assert.Equal($"{CInt(LogItemChainTypeEnum.Stop)},{CInt(LogItemChainTypeEnum.Stop)}", _Host.ReadChainTypesThroughTheLogApi("2026-12-14 15:00"))
     End Sub
 
     <Fact>
@@ -272,6 +275,12 @@ Public Class Part001OnAirHost
     Public Function ReadLogMediaIds(hour As String) As String
         Dim base = HourBase(hour)
         Return String.Join(",", _Log.ReadItems(New LogItemSequence(base, 0), New LogItemSequence(base, MyriadLog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.None).Select(Function(i) i.MediaId))
+    End Function
+
+    ''' <summary>The chain types (as numbers) of the log hour's items as the Log API's ReadItems answers them, in order.</summary>
+    Public Function ReadChainTypesThroughTheLogApi(hour As String) As String
+        Dim base = CInt(HourBase(hour))
+        Return String.Join(",", New GaldeLio.MyriadPlayout6d.Connections.Api.LogController().ReadItems(1, base, base, LogItemAdditionalInfoEnum.None).Result.Select(Function(i) CInt(i.ChainType)))
     End Function
 
     Private Shared Function HourBase(hour As String) As Long

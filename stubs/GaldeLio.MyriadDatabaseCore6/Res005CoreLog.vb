@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' log, media, schedule and SmartInfo members part 005's hub core calls. The station log keeps its
-' items in memory (see MyriadLog); what the log's SQL notifications and the media library would read
-' from SQL Server reads as nothing here; the AI voice dictionaries, phrase collections and prompts
+' items in memory (see MyriadLog); the schedule elements counted here are the ones the schedule storage
+' keeps; what the log's SQL notifications and the media library would read from SQL Server reads as
+' nothing here; the AI voice dictionaries, phrase collections and prompts
 ' written are kept per log in memory and read back.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
@@ -183,15 +184,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class ScheduleStorage
 
-        ''' <summary>No schedule elements are stored here.</summary>
-        Public Function ReadNumberEnabledScheduledElementsAsync(elementType As Schedule.Storage.ScheduleElementTypeEnum, stationId As Integer) As Task(Of IntegerResult)
-            Return Task.FromResult(New IntegerResult(0))
+        ''' <summary>How many elements of the type the station has that are not deleted.</summary>
+        Public Async Function ReadNumberEnabledScheduledElementsAsync(elementType As Schedule.Storage.ScheduleElementTypeEnum, stationId As Integer) As Task(Of IntegerResult)
+            Return New IntegerResult((Await ReadScheduleElementsAsync(elementType, stationId, False, Nothing, True)).Count)
         End Function
-
-        Public Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult
-            Return New BooleanResult(False, "No scheduling preset is stored")
-        End Function
-
 
         ''' <summary>The clock's attributes come from the station's, of which none are stored here.</summary>
         Public Sub PopulateClockWithAttributes(clock As Schedule.Clock, attributesStationId As Integer)

@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): database
 ' members that part 005's log and schedule pieces of the remote edit hub (ConnectionSr) call. A log
 ' hour copy copies the items kept in memory for real; the log editor's actions are kept as the
-' database's history; station exports, media storage and enabler features are not found here.
+' database's history; media items are read from the media library's store; a station export carries
+' its own id; enabler features are not found here.
 Imports GaldeLio.Common6
 Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadDatabaseCore6.SecurityLogging
@@ -48,11 +49,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return GetStationSettings(stationId, True)
         End Function
 
-        ''' <summary>No station export is set up here.</summary>
-        Public Function ReadStationExportsAsync(stationId As Integer, silentMode As Boolean) As Task(Of ObjectResult(Of List(Of Object)))
-            Return Task.FromResult(New ObjectResult(Of List(Of Object))(New List(Of Object)))
-        End Function
-
     End Class
 
     Partial Public Class MyriadDatabaseBase
@@ -66,9 +62,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadMedia
 
-        ''' <summary>No media library is stored here: the item is not found.</summary>
+        ''' <summary>The item as stored (one copy serves every station here), or a failed result when there is none.</summary>
         Public Function ReadItemAsync(mediaId As Integer, stationId As Integer, additionalInfo As Object, Optional silentMode As Boolean = True) As Task(Of ObjectResult(Of MyriadMediaEngineCore6.MediaItem))
-            Return Task.FromResult(New ObjectResult(Of MyriadMediaEngineCore6.MediaItem)(Nothing, "No media item is stored with that id"))
+            Return ReadItemAsync(mediaId)
         End Function
 
     End Class
@@ -166,6 +162,19 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New BooleanResult(False, "No play history is reachable"))
         End Function
 
+    End Class
+
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6.StationExports
+
+    Partial Public Interface IStationExportSettings
+        ''' <summary>The export's own id, by which a scheduling run names the exports it sends the log to.</summary>
+        Property Guid As Guid
+    End Interface
+
+    Partial Public Class StationExportSettingsBase
+        Public Property Guid As Guid = System.Guid.NewGuid() Implements IStationExportSettings.Guid
     End Class
 
 End Namespace

@@ -323,6 +323,12 @@ Namespace GaldeLio.MyriadDatabaseCore6.Schedule.Rules
     End Class
 
     Public Class StationRulesInformation
+        Implements IScheduleElement
+        Public ReadOnly Property ElementName As String Implements IScheduleElement.ElementName
+            Get
+                Return RulesName
+            End Get
+        End Property
         Public Property RulesReference As Integer
         Public Property RulesName As String = ""
         Public Property StationId As Integer

@@ -18,7 +18,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Private ReadOnly _Clocks As New Dictionary(Of Integer, String)
         Private ReadOnly _DeletedClocks As New HashSet(Of Integer)
         Private ReadOnly _StationRules As New Dictionary(Of Integer, StationRules)
-        Private ReadOnly _DefaultStationRules As New Dictionary(Of Integer, Integer)
         Private ReadOnly _Presets As New Dictionary(Of Tuple(Of Integer, String), Scheduling.ScheduleLogSettings)
         Private ReadOnly _DeckShifts As New List(Of CategoryDeckShifts)
         Private ReadOnly _Modified As New Dictionary(Of Tuple(Of Schedule.Storage.ScheduleElementTypeEnum, Integer), Date)
@@ -185,11 +184,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End SyncLock
         End Function
 
+        ''' <summary>The reference of the station's rules marked default (as written or set); 0 when none is.</summary>
         Public Function ReadDefaultStationRulesReference(stationId As Integer, silentMode As Boolean) As Integer
-            SyncLock _DefaultStationRules
-                Dim reference As Integer
-                _DefaultStationRules.TryGetValue(stationId, reference)
-                Return reference
+            SyncLock _StationRules
+                Return If(_StationRules.Values.FirstOrDefault(Function(r) r.StationId = stationId AndAlso r.IsDefault AndAlso Not r.IsDeleted)?.RulesReference, 0)
             End SyncLock
         End Function
 
@@ -203,9 +201,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 For Each stored In _StationRules.Values.Where(Function(r) r.StationId = stationId)
                     stored.IsDefault = stored.RulesReference = rulesReference
                 Next
-            End SyncLock
-            SyncLock _DefaultStationRules
-                _DefaultStationRules(stationId) = rulesReference
             End SyncLock
             Return Task.FromResult(New BooleanResult(True))
         End Function
@@ -286,6 +281,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
             If String.IsNullOrWhiteSpace(presetName) Then Return New BooleanResult(False, "No preset name was supplied")
             SyncLock _Presets
                 _Presets(Tuple.Create(stationId, presetName)) = settings
+            End SyncLock
+            Return New BooleanResult(True)
+        End Function
+
+        Public Function DeleteSchedulingPreset(stationId As Integer, presetName As String) As BooleanResult
+            SyncLock _Presets
+                If Not _Presets.Remove(Tuple.Create(stationId, presetName)) Then Return New BooleanResult(False, "No scheduling preset is stored with that name")
             End SyncLock
             Return New BooleanResult(True)
         End Function

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
 ' by any registry): the clock assignment sets part 005's news piece writes and checks for overlap,
-' kept in memory per station with one default per station.
+' kept in memory per station with one default per station, and the station's schedule elements
+' (clocks, those sets, station rules) listed as the schedule storage keeps them.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.Schedule
 
@@ -10,12 +11,16 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Private ReadOnly _ClockAssignmentSets As New List(Of ClockAssignmentSet)
 
-        ''' <summary>The schedule elements of a type stored for the station (clock assignment sets are kept here).</summary>
-        Public Function ReadScheduleElementsAsync(elementType As Storage.ScheduleElementTypeEnum, stationId As Integer, readFullDetails As Boolean, parentReference As Integer?, silentMode As Boolean) As Task(Of List(Of IScheduleElement))
-            If elementType <> Storage.ScheduleElementTypeEnum.ClockAssignmentSet Then Return Task.FromResult(New List(Of IScheduleElement))
-            SyncLock _ClockAssignmentSets
-                Return Task.FromResult(_ClockAssignmentSets.Where(Function(s) s.StationId = stationId).Select(Function(s) CType(New ClockAssignmentSetInfo(s), IScheduleElement)).ToList())
-            End SyncLock
+        ''' <summary>The station's clocks, clock assignment sets (as their infos) or station rules (as their information) stored, as schedule elements.</summary>
+        Public Async Function ReadScheduleElementsAsync(elementType As Storage.ScheduleElementTypeEnum, stationId As Integer, includeDeleted As Boolean, parentReference As Integer?, silentMode As Boolean) As Task(Of List(Of IScheduleElement))
+            Select Case elementType
+                Case Storage.ScheduleElementTypeEnum.Clock
+                    Return ReadStationClocks(stationId, includeDeleted).Cast(Of IScheduleElement).ToList()
+                Case Storage.ScheduleElementTypeEnum.ClockAssignmentSet
+                    Return (Await ReadClockAssignmentSetInfosAsync(stationId, includeDeleted, silentMode)).Cast(Of IScheduleElement).ToList()
+                Case Else
+                    Return (Await ReadStationRulesInformationAsync(stationId, includeDeleted, silentMode)).Cast(Of IScheduleElement).ToList()
+            End Select
         End Function
 
         Public Function WriteClockAssignmentSetAsync(assignmentSet As ClockAssignmentSet, flags As Storage.WriteFlags) As Task(Of BooleanResult)

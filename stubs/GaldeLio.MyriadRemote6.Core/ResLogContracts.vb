@@ -103,7 +103,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.RES
             Inherits AutoSchedule.AutoScheduleParams
             Public Property StationId As Integer?
             Public Property SendToStationExports As Boolean
-            Public Property StationExportReferences As List(Of Integer)
+            Public Property StationExportReferences As List(Of Guid)
             Public Property SendToStationExportsOrder As List(Of Scheduling.ScheduleLogParams.StationExportsDisplayTask)
         End Class
 

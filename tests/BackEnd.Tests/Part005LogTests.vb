@@ -10,7 +10,8 @@ Imports Xunit
 ''' Application and engine in an application domain of their own, as WPF allows one Application per
 ''' process): log items written, read back in order, moved and deleted, a clock
 ''' written and read back by a signed-in session, an hour auto-scheduled from its assigned clock, a clock
-''' assignment set imported, an hour auto-scheduled by task, log items made a clock, a scheduling preset kept, deck shifts refused behind the
+''' assignment set imported, an hour auto-scheduled by task, log items made a clock, a scheduling preset kept and deleted, a clock
+''' listed and counted, the default station rules read back, a media item found by a scheduling report, deck shifts refused behind the
 ''' Schedule Pro check, and calls from a caller that has no session refused.
 ''' </summary>
 Public Class Part005LogTests
@@ -91,6 +92,34 @@ Public Class Part005LogTests
         _Host.SignInWithStation1("session-1")
 
         Assert.Equal("True Weekend", _Host.WriteAndReadPreset("session-1", "Weekend"))
+    End Sub
+
+    <Fact>
+    Public Sub ASchedulingPresetDeletedIsNoLongerListed()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True Weekday", _Host.WriteAndDeletePreset("session-1", "Weekend", "Weekday"))
+    End Sub
+
+    <Fact>
+    Public Sub AClockWrittenIsListedAndCounted()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("Breakfast | 1", _Host.WriteClockThenListAndCount("session-1", "Breakfast"))
+    End Sub
+
+    <Fact>
+    Public Sub ARulesSetWrittenAsTheDefaultReadsBackAsTheDefaultUntilAnotherIsSet()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("Pop | Rock | Pop:False,Rock:True", _Host.DefaultRulesRoundTrip("session-1", "Pop", "Rock"))
+    End Sub
+
+    <Fact>
+    Public Sub AMediaItemWrittenIsFoundByTheTestedItemsReport()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True | False", _Host.TestedItemsReportFor("session-1", 41, 42))
     End Sub
 
     <Fact>
@@ -237,6 +266,53 @@ Public Class Part005LogHost
         Dim read = Hub(connectionId).ReadSchedulingPresets(1)
         If Not read.Success Then Return read.FailOrExceptionMessage
         Return $"{written.Result} {String.Join(",", read.Result.Select(Function(p) p.PresetName))}"
+    End Function
+
+    ''' <summary>Writes the presets, deletes the first and reads the station's presets; answers "deleted names".</summary>
+    Public Function WriteAndDeletePreset(connectionId As String, deletedName As String, keptName As String) As String
+        Hub(connectionId).WriteSchedulingPreset(1, deletedName, New Scheduling.ScheduleLogSettings)
+        Hub(connectionId).WriteSchedulingPreset(1, keptName, New Scheduling.ScheduleLogSettings)
+        Dim deleted = Hub(connectionId).DeleteSchedulingPreset(1, deletedName)
+        Dim read = Hub(connectionId).ReadSchedulingPresets(1)
+        Return $"{deleted.Result} {String.Join(",", read.Result.Select(Function(p) p.PresetName))}"
+    End Function
+
+    ''' <summary>Writes a clock as a client sends it; answers the station's clocks as the hub lists them and the enabled clocks it counts.</summary>
+    Public Function WriteClockThenListAndCount(connectionId As String, name As String) As String
+        Hub(connectionId).WriteClock(JObject.FromObject(New Schedule.Clock With {.ClockName = name, .StationId = 1})).Wait()
+        Dim listed = Hub(connectionId).ReadScheduleElements(Schedule.Storage.ScheduleElementTypeEnum.Clock, 1, False).Result
+        Dim counts = Hub(connectionId).ReadScheduleCounts().Result
+        If Not listed.Success OrElse Not counts.Success Then Return $"{listed.FailOrExceptionMessage} {counts.FailOrExceptionMessage}"
+        Return $"{String.Join(",", listed.Result.Select(Function(e) e.ElementName))} | {counts.Result.NumberCurrentlyEnabledClocks}"
+    End Function
+
+    ''' <summary>
+    ''' Writes two station rules sets into the session's database, the first marked default (the hub's own WriteStationRules
+    ''' finds no session: its Context is its debug-mode constant); answers the default the hub reads, the one it reads once
+    ''' the hub has set the second as default, and the sets as the hub lists them ("name:default").
+    ''' </summary>
+    Public Function DefaultRulesRoundTrip(connectionId As String, defaultName As String, otherName As String) As String
+        Dim storage = RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.ScheduleStorage
+        Dim names As New Dictionary(Of Integer, String)
+        For Each rules In {New Schedule.Rules.StationRules With {.RulesName = defaultName, .StationId = 1, .IsDefault = True}, New Schedule.Rules.StationRules With {.RulesName = otherName, .StationId = 1}}
+            names(storage.WriteStationRules(rules, Nothing).Result) = rules.RulesName
+        Next
+        Dim firstDefault = Hub(connectionId).ReadDefaultStationRulesReference(1).Result
+        Dim otherReference = names.Single(Function(n) n.Value = otherName).Key
+        If Not Hub(connectionId).SetStationRulesAsDefault(1, otherReference).Result.Result Then Return "not set as default"
+        Dim secondDefault = Hub(connectionId).ReadDefaultStationRulesReference(1).Result
+        Dim listed = Hub(connectionId).ReadStationRulesInformation().Result.Result
+        Return $"{If(names.ContainsKey(firstDefault), names(firstDefault), "(none)")} | {If(names.ContainsKey(secondDefault), names(secondDefault), "(none)")} | " &
+            String.Join(",", listed.Select(Function(r) $"{r.RulesName}:{r.IsDefault}"))
+    End Function
+
+    ''' <summary>Writes a media item into the session's database; answers whether the tested-items report of it, and of an id no item has, succeeds.</summary>
+    Public Function TestedItemsReportFor(connectionId As String, writtenMediaId As Integer, missingMediaId As Integer) As String
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.Media.WriteItem(New GaldeLio.MyriadMediaEngineCore6.MediaItem With {.MediaId = writtenMediaId, .ItemTitle = "Tested Song"},
+                                                                                           MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+        Dim report = Function(mediaId As Integer) Hub(connectionId).ReadItemTestedRejectedItemsReport(New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.ReadItemTestedRejectedItemsReportParams With {
+            .ReportType = Reports.ItemTestedItemsReport.ReportTypeEnum.ItemTestedMediaItem, .Reference = mediaId}).Result.Success
+        Return $"{report(writtenMediaId)} | {report(missingMediaId)}"
     End Function
 
     ''' <summary>Reads the song deck shifts; answers the refusal, or the count.</summary>

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library, which no registry serves: what part
 ' 001's hub PlayoutManager asks of a station's log and of the database: display items read, chain
 ' types set, items deleted (softly: kept aside) and restored, in the log's in-memory store; a media
-' item's images (none is stored here) and the database's description row.
+' item's images (those the stored item holds) and the database's description row.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadDatabaseCore6
@@ -66,9 +66,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class MyriadMedia
-        ''' <summary>A media item's images; none is stored here.</summary>
+        ''' <summary>Copies of the stored media item's images, as a database read gives them (none when there is no such item).</summary>
         Public Function ReadItemImages(mediaId As Integer, silentMode As Boolean) As List(Of MyriadMediaEngineCore6.MediaImage)
-            Return New List(Of MyriadMediaEngineCore6.MediaImage)
+            Return If(ReadItem(mediaId, True)?.ImageLocations.Select(Function(i) CloneObject.CloneEx(i)).ToList(), New List(Of MyriadMediaEngineCore6.MediaImage))
         End Function
     End Class
 

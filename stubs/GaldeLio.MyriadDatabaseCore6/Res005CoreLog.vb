@@ -1,9 +1,9 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' log, media, schedule and SmartInfo members part 005's hub core calls. The station log keeps its
-' items in memory (see MyriadLog); the schedule elements counted here are the ones the schedule storage
-' keeps; what the log's SQL notifications and the media library would read from SQL Server reads as
-' nothing here; the AI voice dictionaries, phrase collections and prompts
-' written are kept per log in memory and read back.
+' items in memory (see MyriadLog); the media ranges, images and schedule elements read here are the
+' ones the media library and schedule storage keep; what the log's SQL notifications would read from
+' SQL Server reads as nothing here; the AI voice dictionaries, phrase collections and prompts written
+' are kept per log in memory and read back.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
@@ -125,9 +125,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadMedia
 
-        ''' <summary>No media range is stored here, so no item lies in one.</summary>
+        ''' <summary>The range written for this database (WriteMediaRanges) that holds the id; Nothing when none does.</summary>
         Public Function ReadMediaRangeForId(mediaId As Integer) As GaldeLio.MyriadDatabaseCore6.MediaRange
-            Return Nothing
+            Return ReadMediaRangesAsync().Result.FirstOrDefault(Function(r) r.StartId <= mediaId AndAlso mediaId <= r.EndId)
         End Function
 
         ''' <summary>The gain that brings the levels to the normalisation level (none without levels).</summary>
@@ -135,13 +135,16 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Nothing
         End Function
 
-        ''' <summary>The media library keeps no images here: nothing is imported.</summary>
+        ''' <summary>No image files are imported here (the item keeps the images it was written with).</summary>
         Public Function ImportImageForMediaItem(mediaId As Integer, fileName As String, imageNumber As Integer, silentMode As Boolean) As BooleanResult
             Return New BooleanResult(False, "No media library is reachable")
         End Function
 
+        ''' <summary>The item's image at the place (1-based), or a failed result when there is none.</summary>
         Public Function ReadItemImage(mediaId As Integer, imageNumber As Integer) As ObjectResult(Of GaldeLio.MyriadMediaEngineCore6.MediaImage)
-            Return New ObjectResult(Of GaldeLio.MyriadMediaEngineCore6.MediaImage)(Nothing, "No media library is reachable")
+            Dim images = ReadItemImages(mediaId, True)
+            If imageNumber < 1 OrElse imageNumber > images.Count Then Return New ObjectResult(Of GaldeLio.MyriadMediaEngineCore6.MediaImage)(Nothing, "Image not found")
+            Return New ObjectResult(Of GaldeLio.MyriadMediaEngineCore6.MediaImage)(images(imageNumber - 1))
         End Function
 
         Public Function RestoreArtistGroupAsync(artistGroupId As Integer) As Task(Of BooleanResult)

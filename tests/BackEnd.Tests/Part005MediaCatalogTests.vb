@@ -12,8 +12,8 @@ Imports Xunit
 ''' <summary>
 ''' Part 005's media catalog through its hub, as a signed-in session with station 1 calls it (the
 ''' program's Application and engine in a domain of their own, as Part005MediaTests has them): media
-''' packets, future moves, advert lines, decks and item counts, jumps, cue sheets, statistics and
-''' external references, each written and read back.
+''' packets, future moves, advert lines, decks and item counts, jumps, cue sheets, statistics,
+''' images, media ranges and external references, each written and read back.
 ''' </summary>
 Public Class Part005MediaCatalogTests
     Implements IDisposable
@@ -119,6 +119,20 @@ Public Class Part005MediaCatalogTests
         _Host.OpenCatalogSession("groups-1")
 
         Assert.Equal("Rock legends: 6", _Host.ArtistGroupRoundTrip("groups-1", "Rock legends", 5, 6))
+    End Sub
+
+    <Fact>
+    Public Sub AnItemsImagesAreReadThroughTheHubAsFileNamesAndKeepTheirLocations()
+        _Host.OpenCatalogSession("images-1")
+
+        Assert.Equal("cover.jpg | cover.jpg | /media/art/cover.jpg", _Host.ImagesRoundTrip("images-1", 73, "/media/art/cover.jpg"))
+    End Sub
+
+    <Fact>
+    Public Sub AMediaRangeWrittenIsFoundForAnIdInIt()
+        _Host.OpenSession("ranges-1", canManageImporterGroups:=True)
+
+        Assert.Equal("True | 100-199 | none", _Host.MediaRangeRoundTrip("ranges-1", 100, 199))
     End Sub
 
     <Fact>
@@ -289,6 +303,26 @@ Public Class Part005MediaCatalogHost
     Public Function InstallMediaPack(connectionId As String, url As String) As String
         Dim result = Hub(connectionId).InstallMediaPackFromURLByTask(1, url, 1, 0).Result
         Return If(result.Success, "started", result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>Writes an item with an image at the location; the image's file name as the hub's two image reads give it, then its location as the item keeps it.</summary>
+    Public Function ImagesRoundTrip(connectionId As String, mediaId As Integer, location As String) As String
+        Dim item As New MediaItem With {.MediaId = mediaId, .ItemTitle = "Cover Song"}
+        item.ImageLocations.Add(New MediaImage With {.Location = location})
+        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(item, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+        Dim all = Hub(connectionId).ReadMediaImagesInfo(mediaId, False)
+        Dim first = Hub(connectionId).ReadMediaImageInfo(mediaId, 1)
+        If Not all.Success OrElse Not first.Success Then Return $"failed: {all.FailOrExceptionMessage} {first.FailOrExceptionMessage}"
+        Return $"{String.Join(",", all.Result.Select(Function(i) i.Location))} | {first.Result.Location} | {RemoteEditEngine.Current.InternalMyriadDatabase.Media.ReadItem(mediaId, True).ImageLocations.Single.Location}"
+    End Function
+
+    ''' <summary>Writes one media range through the hub; answers the write's result, the range the hub finds for an id in it, and for an id past it.</summary>
+    Public Function MediaRangeRoundTrip(connectionId As String, startId As Integer, endId As Integer) As String
+        Dim written = Hub(connectionId).WriteMediaRanges(New List(Of MediaRange) From {New MediaRange With {.StartId = startId, .EndId = endId}}).Result
+        If Not written.Result Then Return "write failed: " & written.FailOrExceptionMessage
+        Dim inside = Hub(connectionId).ReadMediaRangeForId((startId + endId) \ 2).Result
+        Dim past = Hub(connectionId).ReadMediaRangeForId(endId + 1).Result
+        Return $"{written.Result} | {inside?.StartId}-{inside?.EndId} | {If(past Is Nothing, "none", "found")}"
     End Function
 
     Public Function ExternalReferenceRoundTrip(connectionId As String, mediaId As Integer, reference As String) As String

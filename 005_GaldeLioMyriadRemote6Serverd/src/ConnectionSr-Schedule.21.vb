@@ -39,7 +39,7 @@ Partial Public Class ConnectionSr
         End If
 
         Try
-            Dim connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+            Dim connection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
 
             With connection
                 .UpdateMessageReceivedDate()
@@ -128,7 +128,7 @@ Partial Public Class ConnectionSr
         EnterMethod2(context, "rulesReference" & rulesReference, EnterMethodName)
 
         Try
-            Dim connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+            Dim connection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
 
             With connection
                 .UpdateMessageReceivedDate()
@@ -180,7 +180,7 @@ Partial Public Class ConnectionSr
         Const context As DebugMode = DebugMode.Schedule
         EnterMethod2(context, "stationId" & stationId, EnterMethodName)
         Try
-            Dim connection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+            Dim connection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
 
             connection.UpdateMessageReceivedDate()
 

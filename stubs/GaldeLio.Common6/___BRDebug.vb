@@ -75,7 +75,6 @@ Namespace GaldeLio.Common6
         RES
         RestApi
         Schedule
-        ConnectionId
         Informational
         Log
         MethodTrace

@@ -287,15 +287,15 @@ Public Class Part005LogHost
     End Function
 
     ''' <summary>
-    ''' Writes two station rules sets into the session's database, the first marked default (the hub's own WriteStationRules
-    ''' finds no session: its Context is its debug-mode constant); answers the default the hub reads, the one it reads once
-    ''' the hub has set the second as default, and the sets as the hub lists them ("name:default").
+    ''' Writes two station rules sets through the hub as a client sends them, the first marked default; answers the default
+    ''' the hub reads, the one it reads once the hub has set the second as default, and the sets as the hub lists them ("name:default").
     ''' </summary>
     Public Function DefaultRulesRoundTrip(connectionId As String, defaultName As String, otherName As String) As String
-        Dim storage = RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.ScheduleStorage
         Dim names As New Dictionary(Of Integer, String)
         For Each rules In {New Schedule.Rules.StationRules With {.RulesName = defaultName, .StationId = 1, .IsDefault = True}, New Schedule.Rules.StationRules With {.RulesName = otherName, .StationId = 1}}
-            names(storage.WriteStationRules(rules, Nothing).Result) = rules.RulesName
+            Dim written = Hub(connectionId).WriteStationRulesWithFlags(JObject.FromObject(rules), Nothing).Result
+            If Not written.Success Then Return written.FailOrExceptionMessage
+            names(written.Result) = rules.RulesName
         Next
         Dim firstDefault = Hub(connectionId).ReadDefaultStationRulesReference(1).Result
         Dim otherReference = names.Single(Function(n) n.Value = otherName).Key

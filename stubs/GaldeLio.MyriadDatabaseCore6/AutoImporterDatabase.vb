@@ -11,7 +11,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>What every Myriad database client shares: its settings table and station attribute cache.</summary>
     Partial Public Class MyriadDatabaseBase
 
-        Public ReadOnly Property DatabaseSettings As New DatabaseSettingsClass
+        ''' <summary>The database-wide settings, those kept under the database's name (MyriadDatabase is the only client here).</summary>
+        Public ReadOnly Property DatabaseSettings As DatabaseSettingsClass
+            Get
+                Return DirectCast(Me, MyriadDatabase).StationData.DatabaseSettings
+            End Get
+        End Property
 
         ''' <summary>Reads the attributes of every station into the cache; there are none to read here.</summary>
         Public Function CacheAllStationAttributesAsync() As Task

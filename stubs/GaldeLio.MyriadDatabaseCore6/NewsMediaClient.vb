@@ -201,15 +201,16 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>Station attribute lists by station (none read here).</summary>
         Public ReadOnly Property StationsAttributes As New Dictionary(Of Integer, List(Of StationAttribute))
 
-        Public ReadOnly Property NotificationManager As New Notifications.NotificationManager
+        ''' <summary>The database's notifications (those of every instance opened on its name).</summary>
+        Public ReadOnly Property NotificationManager As Notifications.NotificationManager
+            Get
+                Return StationData.Notifications
+            End Get
+        End Property
 
     End Class
 
     Partial Public Class MyriadDatabaseBase
-
-        Partial Public Class DatabaseSettingsClass
-            Public ReadOnly Property Media As New MediaSettings
-        End Class
 
         Partial Public Class MediaSettings
             Public Property ImportAudioAutoTop As Boolean

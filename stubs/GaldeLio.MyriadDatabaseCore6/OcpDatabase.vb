@@ -182,12 +182,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        Private _OcpStorage As OCP.OcpStorage
-
+        ''' <summary>The database's OCP store (that of every instance opened on its name).</summary>
         Public ReadOnly Property OcpStorage As OCP.OcpStorage
             Get
-                If _OcpStorage Is Nothing Then _OcpStorage = New OCP.OcpStorage
-                Return _OcpStorage
+                Return StationData.Ocp
             End Get
         End Property
 
@@ -197,11 +195,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         Public Function ReadStationSettings(stationId As Integer) As ObjectResult(Of StationSettings)
-            SyncLock _StationSettings
-                Dim settings As StationSettings = Nothing
-                _StationSettings.TryGetValue(stationId, settings)
-                Return New ObjectResult(Of StationSettings)(settings)
-            End SyncLock
+            Return New ObjectResult(Of StationSettings)(GetStationSettings(stationId, True))
         End Function
 
     End Class

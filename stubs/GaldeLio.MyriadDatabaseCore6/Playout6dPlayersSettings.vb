@@ -5,12 +5,6 @@ Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadDatabaseCore6
 
-    Partial Public Class MyriadDatabaseBase
-        Partial Public Class DatabaseSettingsClass
-            Public Property PlayerVolumes As New PlayerVolumesSettings
-        End Class
-    End Class
-
     Public Class PlayerVolumesSettings
         Public Property DuckedVolumePercent As Double
         Public Function GetDuckedVolumeAsPercent() As Double

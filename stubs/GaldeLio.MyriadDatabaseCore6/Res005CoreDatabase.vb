@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' database members part 005's start path and hub core call. SQL Server cannot be reached here:
-' credentials, stations and AI voice dictionaries written through them are kept in memory and read
+' credentials and stations written through them are kept in memory for the database's name and read
 ' back; what nothing wrote reads as empty; history lines and bulk-change marks are only noted.
 Imports System.Collections.Concurrent
 Imports GaldeLio.Common6
@@ -55,9 +55,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        Private Shared ReadOnly _CreatedStations As New ConcurrentDictionary(Of String, ConcurrentDictionary(Of Integer, StationInfo))(StringComparer.OrdinalIgnoreCase)
-
-        Public ReadOnly Property CredentialsStorage As New CredentialsStorage
+        ''' <summary>The database's stored credentials (those of every instance opened on its name).</summary>
+        Public ReadOnly Property CredentialsStorage As CredentialsStorage
+            Get
+                Return StationData.Credentials
+            End Get
+        End Property
 
         ''' <summary>The database's task storage (tasks are kept in memory, see MyriadTaskStorage).</summary>
         Public ReadOnly Property Tasks As New MyriadTaskStorage With {.MyriadDatabase = Me}
@@ -78,21 +81,15 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return New Data.SqlClient.SqlConnection(ConnectionString)
         End Function
 
-        Private ReadOnly Property CreatedStations As ConcurrentDictionary(Of Integer, StationInfo)
-            Get
-                Return _CreatedStations.GetOrAdd(DatabaseName, Function(n) New ConcurrentDictionary(Of Integer, StationInfo))
-            End Get
-        End Property
-
         Public Function CreateStationAsync(params As CreateStationParams, progress As Object) As Task(Of BooleanResult)
             Dim info = params?.StationInfo
             If info Is Nothing OrElse info.StationId <= 0 Then Return Task.FromResult(New BooleanResult(False, "No station given"))
-            Return Task.FromResult(New BooleanResult(CreatedStations.TryAdd(info.StationId, info)))
+            Return Task.FromResult(New BooleanResult(StationData.Stations.TryAdd(info.StationId, info)))
         End Function
 
         Public Function DeleteStationAsync(stationId As Integer) As Task(Of BooleanResult)
             Dim removed As StationInfo = Nothing
-            Return Task.FromResult(New BooleanResult(CreatedStations.TryRemove(stationId, removed)))
+            Return Task.FromResult(New BooleanResult(StationData.Stations.TryRemove(stationId, removed)))
         End Function
 
         ''' <summary>The action is written to the debug log (no history table is here).</summary>

@@ -699,7 +699,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class MyriadDatabase
-        Public ReadOnly Property AdvertsStorage As New AdvertsStorage
+        ''' <summary>The database's adverts (those of every instance opened on its name).</summary>
+        Public ReadOnly Property AdvertsStorage As AdvertsStorage
+            Get
+                Return StationData.Adverts
+            End Get
+        End Property
     End Class
 
     Partial Public Class MyriadMedia

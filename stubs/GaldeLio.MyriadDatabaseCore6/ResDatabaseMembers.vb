@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' database members the remote edit server (part 005) calls. There is no SQL Server here: stations,
-' settings and logs are kept in memory as they are written or first asked for; what nothing wrote
-' reads empty. Enabler (licence) questions always answer "not enabled".
+' settings and logs are kept in memory for the database's name as they are written or first asked
+' for; what nothing wrote reads empty. Enabler (licence) questions always answer "not enabled".
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.Stations
 
@@ -9,24 +9,20 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        Private ReadOnly _StationSettings As New Dictionary(Of Integer, StationSettings)
-
         ''' <summary>True when the database is held in Azure (never here).</summary>
         Public ReadOnly Property IsDatabaseInAzure As Boolean
 
         ''' <summary>The stations written so far, by id.</summary>
         Public ReadOnly Property Stations As Dictionary(Of Integer, StationInfo)
             Get
-                SyncLock _Stations
-                    Return _Stations.ToDictionary(Function(s) s.StationId)
-                End SyncLock
+                Return New Dictionary(Of Integer, StationInfo)(StationData.Stations)
             End Get
         End Property
 
         Public Function GetStationInfo(stationId As Integer) As StationInfo
-            SyncLock _Stations
-                Return _Stations.FirstOrDefault(Function(s) s.StationId = stationId)
-            End SyncLock
+            Dim station As StationInfo = Nothing
+            StationData.Stations.TryGetValue(stationId, station)
+            Return station
         End Function
 
         Public Function GetStationInfoViewModel(stationId As Integer) As StationInfo
@@ -38,16 +34,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return stationId
         End Function
 
-        ''' <summary>A station's settings, kept from the first time they are asked for.</summary>
+        ''' <summary>A station's settings as written, or kept from the first time they are asked for.</summary>
         Public Function GetStationSettings(stationId As Integer, silentMode As Boolean) As StationSettings
-            SyncLock _StationSettings
-                Dim settings As StationSettings = Nothing
-                If Not _StationSettings.TryGetValue(stationId, settings) Then
-                    settings = New StationSettings With {.StationId = stationId}
-                    _StationSettings(stationId) = settings
-                End If
-                Return settings
-            End SyncLock
+            Return StationData.Settings.GetOrAdd(stationId, Function(id) New StationSettings With {.StationId = id})
         End Function
 
         ''' <summary>A station's playout log: the one log the database keeps for the station (its shared log).</summary>

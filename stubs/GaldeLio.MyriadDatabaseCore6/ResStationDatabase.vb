@@ -2,7 +2,8 @@
 ' part 005's station pieces read and write in a playout database: station attributes, station
 ' settings' scheduling part, station exports and connections, attribute types and the
 ' station list. No SQL Server runs here: what is written is kept in memory for the database's name
-' and read back; what nothing wrote reads as empty.
+' (with the database's stations, settings, credentials, OCP store, adverts and notifications: one
+' copy a name, as a server keeps one copy of a database) and read back; what nothing wrote reads as empty.
 Imports System.Collections.Concurrent
 Imports System.Data.SqlClient
 Imports GaldeLio.Common6
@@ -39,19 +40,27 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class MyriadDatabase
 
         ''' <summary>What this stand-in keeps for one database name.</summary>
-        Private Class StationStore
+        Friend Class StationStore
+            Public ReadOnly Stations As New ConcurrentDictionary(Of Integer, StationInfo)
             Public ReadOnly Attributes As New List(Of StationAttribute)
             Public ReadOnly Settings As New ConcurrentDictionary(Of Integer, StationSettings)
             Public ReadOnly Exports As New ConcurrentDictionary(Of Integer, IStationExportSettings)
             Public ReadOnly Connections As New ConcurrentDictionary(Of Integer, List(Of SettingsBase))
             Public NextExportReference As Integer
+            Public ReadOnly DatabaseSettings As New DatabaseSettingsClass
+            Public ReadOnly Credentials As New Credentials.CredentialsStorage
+            Public ReadOnly Ocp As New OCP.OcpStorage
+            Public ReadOnly Adverts As New AdvertsStorage
+            Public ReadOnly Notifications As New Notifications.NotificationManager
         End Class
 
         Private Shared ReadOnly _StationStores As New ConcurrentDictionary(Of String, StationStore)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly _OwnStationData As New StationStore
 
-        Private ReadOnly Property StationData As StationStore
+        ''' <summary>The store kept under the database's name (an unnamed instance keeps its own).</summary>
+        Friend ReadOnly Property StationData As StationStore
             Get
-                Return _StationStores.GetOrAdd(If(DatabaseName, ""), Function(n) New StationStore)
+                Return NamedStore(_StationStores, _OwnStationData, Function() New StationStore)
             End Get
         End Property
 
@@ -120,17 +129,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New ObjectResult(Of List(Of StationInfo))(New List(Of StationInfo)))
         End Function
 
+        ''' <summary>Writes the station's settings, which its log (when it has one) then carries.</summary>
         Public Function WriteStationSettingsAsync(settings As StationSettings, silentMode As Boolean) As Task(Of BooleanResult)
             If settings Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No settings given"))
             StationData.Settings(settings.StationId) = settings
+            Dim log As MyriadLog = Nothing
+            If SharedLogs.TryGetValue(settings.StationId, log) Then log.StationSettings = settings
             Return Task.FromResult(New BooleanResult(True))
-        End Function
-
-        ''' <summary>The station settings written for the station; Nothing when none were.</summary>
-        Public Function ReadStoredStationSettings(stationId As Integer) As StationSettings
-            Dim settings As StationSettings = Nothing
-            StationData.Settings.TryGetValue(stationId, settings)
-            Return settings
         End Function
 
         ''' <summary>Writes a station action to the station's history: the debug log here.</summary>

@@ -2,7 +2,7 @@
 ' by any registry): what part 006 (the settings program) reads and writes: database settings and
 ' their remote (replication) part, connection records, station records, station enabler codes,
 ' example replication tasks and the station portal lookups of its first-run setup. No SQL Server or
-' portal is reachable here: what callers write is kept in memory by the open database and read
+' portal is reachable here: what callers write is kept in memory for the database's name and read
 ' back; what nothing wrote reads as empty. A station enabler code is never found.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
@@ -43,30 +43,20 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        Private ReadOnly _Stations As New List(Of StationInfo)
-        Private ReadOnly _Connections As New List(Of Object)
-
-        ''' <summary>The station records written so far.</summary>
+        ''' <summary>The station records written so far, by id.</summary>
         Public Function ReadStationInfosAsync() As Task(Of List(Of StationInfo))
-            SyncLock _Stations
-                Return Task.FromResult(_Stations.ToList())
-            End SyncLock
+            Return Task.FromResult(StationData.Stations.Values.OrderBy(Function(s) s.StationId).ToList())
         End Function
 
         ''' <summary>The station with this id; Nothing when none was written.</summary>
         Public Function ReadStationInfoAsync(stationId As Integer, silentMode As Boolean) As Task(Of StationInfo)
-            SyncLock _Stations
-                Return Task.FromResult(_Stations.FirstOrDefault(Function(s) s.StationId = stationId))
-            End SyncLock
+            Return Task.FromResult(GetStationInfo(stationId))
         End Function
 
         ''' <summary>Writes the station record; answers whether it was written.</summary>
         Public Function WriteStationInfo(station As StationInfo) As BooleanResult
             If station Is Nothing Then Return New BooleanResult(False, "No station given")
-            SyncLock _Stations
-                _Stations.RemoveAll(Function(s) s.StationId = station.StationId)
-                _Stations.Add(station)
-            End SyncLock
+            StationData.Stations(station.StationId) = station
             Return New BooleanResult(True)
         End Function
 
@@ -75,27 +65,25 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(Of Stations.StationEnablerCodeInfo)(Nothing)
         End Function
 
-        ''' <summary>The connection records of this kind written so far.</summary>
+        ''' <summary>The connection records of this kind written so far (as ReadDatabaseConnectionAsync reads them).</summary>
         Public Function ReadDatabaseConnectionsAsync(Of T)(connectionType As ConnectionTypeEnum, silentMode As Boolean) As Task(Of ObjectResult(Of List(Of T)))
-            SyncLock _Connections
-                Return Task.FromResult(New ObjectResult(Of List(Of T))(_Connections.OfType(Of T)().ToList()))
-            End SyncLock
+            Dim connections = StationData.Connections.Values.SelectMany(Function(l) l.ToList()).Where(Function(c) c.ConnectionType = connectionType).OfType(Of T)()
+            Return Task.FromResult(New ObjectResult(Of List(Of T))(connections.ToList()))
         End Function
-
-        Public Sub WriteDatabaseConnection(connection As Object)
-            If connection Is Nothing Then Exit Sub
-            SyncLock _Connections
-                _Connections.Add(connection)
-            End SyncLock
-        End Sub
 
     End Class
 
     Partial Public Class DbCoreShared
 
-        ''' <summary>Writes the open database's settings; they are already held by the database here.</summary>
-        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, silentMode As Object) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(database IsNot Nothing))
+        ''' <summary>Writes the settings handed in as the database's settings (with none, those it holds stand).</summary>
+        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettings) As Task(Of BooleanResult)
+            If database Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No database"))
+            If settings IsNot Nothing AndAlso settings IsNot database.DatabaseSettings Then
+                For Each setting In GetType(DatabaseSettings).GetProperties().Where(Function(p) p.CanWrite AndAlso p.GetIndexParameters().Length = 0)
+                    setting.SetValue(database.DatabaseSettings, setting.GetValue(settings))
+                Next
+            End If
+            Return Task.FromResult(New BooleanResult(True))
         End Function
 
     End Class

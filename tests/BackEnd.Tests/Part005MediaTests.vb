@@ -327,7 +327,11 @@ Public Class Part005MediaHost
 
     Private Sub OpenSessionCore(connectionId As String, canManageImporterGroups As Boolean, loginName As String)
         Dim connection = SignIn(connectionId, loginName)
-        If connection.MyriadDatabase Is Nothing Then connection.MyriadDatabase = RemoteEditEngine.Current.InternalMyriadDatabase
+        ' The session's database, opened through the hub as a client opens it.
+        If connection.MyriadDatabase Is Nothing Then
+            Dim opened = Hub(connectionId).OpenDatabase(Nothing).Result
+            If Not opened.Result Then Throw New InvalidOperationException(opened.FailOrExceptionMessage)
+        End If
         connection.StationId = 1
         ' The station's enabler, as OpenStation hands it on once the check has passed: media editing, and
         ' importer-group management with Anywhere Plus only.

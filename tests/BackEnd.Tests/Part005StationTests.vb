@@ -47,6 +47,37 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub AStationCreatedThroughTheHubReadsBackIsRefusedTwiceAndReadsNothingOnceDeleted()
+        _Host.GiveOpenStation("session-1", 1)
+
+        Assert.Equal("True ", _Host.CreateStation("session-1", 7))
+        Assert.Equal("7 Studio 7", _Host.ReadStation("session-1", 7))
+        Assert.StartsWith("False Station 7 already exists", _Host.CreateStation("session-1", 7))
+        Assert.Equal("True ", _Host.DeleteStation("session-1", 7))
+        Assert.Equal("(none)", _Host.ReadStation("session-1", 7))
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseSettingsWrittenThroughOneSessionAreThoseOfAnotherSessionAndOfTheWebApi()
+        _Host.GiveOpenStation("session-1", 1)
+        _Host.WriteMediaItemToTheServersDatabase(21, "Morning")
+        _Host.WriteMediaItemToTheServersDatabase(22, "Evening")
+
+        Assert.Equal("True ", _Host.WriteSearchLimit("session-1", 1))
+        Assert.Equal(1, _Host.ReadSearchLimit("session-2"))
+        Dim found = Newtonsoft.Json.Linq.JObject.Parse(_Host.Send("Media/Search").Substring(4))("Items")
+        Assert.Equal(1, found.Count)
+    End Sub
+
+    <Fact>
+    Public Sub DropboxCredentialsWrittenThroughTheHubAreInTheStationSettingsTheEngineReads()
+        _Host.GiveOpenStation("session-1", 1)
+
+        Assert.Equal("True ", _Host.WriteMainLogsDropboxCredentials("session-1", 1, "main-logs-token"))
+        Assert.Equal("main-logs-token", _Host.EnginesMainLogsDropboxToken(1))
+    End Sub
+
+    <Fact>
     Public Sub TheHubListsTheSignedInSessionsForAnAdministrator()
         _Host.GiveOpenStation("session-1", 1)
 
@@ -191,6 +222,53 @@ Public Class Part005StationHost
                                                     .AttributeNumber = number, .Description = description}
         Dim result = HubFor(connectionId).WriteAllStationAttributes(stationId, New List(Of StationAttribute) From {attribute}, Date.UtcNow).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>A song written to the engine's database (opened as the program's start opens it).</summary>
+    Public Sub WriteMediaItemToTheServersDatabase(mediaId As Integer, title As String)
+        If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
+        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title, .ItemType = MyriadItemTypes.Song}, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+    End Sub
+
+    Public Function CreateStation(connectionId As String, stationId As Integer) As String
+        Dim station As New StationInfo With {.StationId = stationId, .StationName = $"Studio {stationId}"}
+        Dim result = HubFor(connectionId).CreateStationWithParams(New MyriadDatabase.CreateStationParams With {.StationInfo = station}).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The station as the hub reads it: "id name", or "(none)".</summary>
+    Public Function ReadStation(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).ReadStationInfo(stationId).Result
+        Return If(result.Result Is Nothing, "(none)", $"{result.Result.StationId} {result.Result.StationName}")
+    End Function
+
+    Public Function DeleteStation(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).DeleteStation(stationId).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Writes database settings with the remote search limit through the hub, as a client sends them.</summary>
+    Public Function WriteSearchLimit(connectionId As String, limit As Integer) As String
+        Dim settings As New DatabaseSettings With {.Remote = New DatabaseSettings.RemoteSettings With {.LimitSearchResultsCount = limit}}
+        Dim result = HubFor(connectionId).WriteDatabaseSettingsWithParams(settings, New GaldeLio.MyriadRemote6.Core.IDatabaseSr.WriteDatabaseSettingsParams).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    Public Function ReadSearchLimit(connectionId As String) As Integer
+        Return HubFor(connectionId).GetDatabaseSettings().Result.Remote.LimitSearchResultsCount
+    End Function
+
+    Public Function WriteMainLogsDropboxCredentials(connectionId As String, stationId As Integer, token As String) As String
+        Dim params As New GaldeLio.MyriadPlayoutCore6.IStationSr.WriteCredentialsParam With {
+            .CredentialsType = GaldeLio.MyriadPlayoutCore6.IStationSr.CredentialsTypeEnum.MainlogsDropbox, .Username = "dropbox", .Token = token}
+        Dim result = HubFor(connectionId).WriteStationCredentials(stationId, params).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The station's main logs Dropbox token, as the engine's database reads its settings (its snapshot after a settings write does).</summary>
+    Public Function EnginesMainLogsDropboxToken(stationId As Integer) As String
+        If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
+        Return RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).MainLogs.DropboxToken
     End Function
 
     ''' <summary>The users of the sessions the hub lists, or its refusal.</summary>

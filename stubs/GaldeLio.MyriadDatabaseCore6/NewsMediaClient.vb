@@ -198,8 +198,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        ''' <summary>Station attribute lists by station (none read here).</summary>
-        Public ReadOnly Property StationsAttributes As New Dictionary(Of Integer, List(Of StationAttribute))
+        ''' <summary>Station attribute lists by station, as written.</summary>
+        Public ReadOnly Property StationsAttributes As Dictionary(Of Integer, List(Of StationAttribute))
+            Get
+                Return ReadStoredStationAttributes(-1, -1, -1).GroupBy(Function(a) a.StationId).ToDictionary(Function(g) g.Key, Function(g) g.ToList())
+            End Get
+        End Property
 
         ''' <summary>The database's notifications (those of every instance opened on its name).</summary>
         Public ReadOnly Property NotificationManager As Notifications.NotificationManager

@@ -189,9 +189,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End Get
         End Property
 
-        ''' <summary>A station attribute by type and number: none was written, so Nothing.</summary>
+        ''' <summary>A station attribute by type and number, as written; Nothing when none was.</summary>
         Public Function GetStationAttribute(attributesId As Integer, itemType As MyriadItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer) As StationAttribute
-            Return Nothing
+            Return ReadStoredStationAttributes(attributesId, itemType, attributeType).FirstOrDefault(Function(a) a.AttributeNumber = number)
         End Function
 
         Public Function ReadStationSettings(stationId As Integer) As ObjectResult(Of StationSettings)

@@ -485,9 +485,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return New ObjectResult(Of StationAttributeStats)(New StationAttributeStats With {.StationId = stationId})
         End Function
 
-        ''' <summary>When the station attributes last changed (none have been written here).</summary>
+        ''' <summary>When the station attributes last changed, as written (year 1 until then).</summary>
         Public Function ReadStationAttributesLastModifiedDate() As Date
-            Return Date.MinValue
+            Return StationData.AttributesLastModifiedUtc
         End Function
 
     End Class

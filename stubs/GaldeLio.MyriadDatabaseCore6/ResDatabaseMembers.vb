@@ -69,10 +69,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(BooleanResult.TrueResult)
         End Function
 
-        Public Property StationAttributesLastModifiedUtc As Date
-
         Public Sub WriteStationAttributesLastModifiedDate(dateUtc As Date)
-            StationAttributesLastModifiedUtc = dateUtc
+            StationData.AttributesLastModifiedUtc = dateUtc
         End Sub
 
         ''' <summary>No statistics service can be reached here: nothing is sent.</summary>

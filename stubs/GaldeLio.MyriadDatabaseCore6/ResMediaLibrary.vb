@@ -482,11 +482,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New Media.MassChange.MassChangeMediaDisplayInfo)
         End Function
 
-        ''' <summary>The station's attribute value with the description (Nothing when it has none).</summary>
+        ''' <summary>The station's attribute value with the description, as written (Nothing when it has none).</summary>
         Public Function FindAttributeByDescription(description As String, stationId As Integer, itemType As MyriadItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, silentMode As Boolean) As StationAttribute
-            Dim list As List(Of StationAttribute) = Nothing
-            If Not StationsAttributes.TryGetValue(stationId, list) Then Return Nothing
-            Return list.FirstOrDefault(Function(a) a.AttributeType = attributeType AndAlso a.ItemType = itemType AndAlso String.Equals(a.Description, description, StringComparison.OrdinalIgnoreCase))
+            Return ReadStoredStationAttributes(stationId, itemType, attributeType).FirstOrDefault(Function(a) String.Equals(a.Description, description, StringComparison.OrdinalIgnoreCase))
         End Function
 
     End Class

@@ -43,6 +43,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Friend Class StationStore
             Public ReadOnly Stations As New ConcurrentDictionary(Of Integer, StationInfo)
             Public ReadOnly Attributes As New List(Of StationAttribute)
+            Public AttributesLastModifiedUtc As Date
             Public ReadOnly Settings As New ConcurrentDictionary(Of Integer, StationSettings)
             Public ReadOnly Exports As New ConcurrentDictionary(Of Integer, IStationExportSettings)
             Public ReadOnly Connections As New ConcurrentDictionary(Of Integer, List(Of SettingsBase))

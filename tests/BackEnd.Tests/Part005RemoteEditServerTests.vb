@@ -282,7 +282,12 @@ Public Class Part005Host
 
     ''' <summary>The answer to a POST of the JSON body as "status body".</summary>
     Public Function Post(pathAndQuery As String, json As String) As String
-        Return Send(New HttpRequestMessage(HttpMethod.Post, "http://localhost:6947/api/" & pathAndQuery) With {.Content = New StringContent(json, Text.Encoding.UTF8, "application/json")})
+        Return Send(pathAndQuery, "POST", json)
+    End Function
+
+    ''' <summary>The answer to a request of the method with the JSON body as "status body".</summary>
+    Public Function Send(pathAndQuery As String, method As String, json As String) As String
+        Return Send(New HttpRequestMessage(New HttpMethod(method), "http://localhost:6947/api/" & pathAndQuery) With {.Content = New StringContent(json, Text.Encoding.UTF8, "application/json")})
     End Function
 
     ''' <summary>The answer as "status body".</summary>

@@ -47,6 +47,21 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub AStationAttributeReadsBackByNumberAndByDescriptionWithItsLastModifiedDate()
+        _Host.GiveOpenStation("session-1", 1)
+        Dim modifiedUtc As New Date(2026, 3, 2, 9, 0, 0, DateTimeKind.Utc)
+        _Host.WriteAttribute("session-1", 1, 3, "Rock", modifiedUtc)
+        _Host.WriteMediaItemToTheServersDatabase(21, "Morning")
+
+        Assert.Equal("Rock", _Host.ReadAttribute("session-2", 1, 3))
+        Assert.Equal(modifiedUtc, _Host.ReadAttributesLastModified("session-2"))
+        ' A Web API media update names the attribute by its description.
+        Dim updated = _Host.Send("Media/UpdateMediaItem?mediaId=21", "PATCH", "{""PerStationAttributes"":[{""StationId"":1,""Attributes"":[{""Type"":1,""Description"":""Rock""}]}]}")
+        Dim attribute = Newtonsoft.Json.Linq.JObject.Parse(updated.Substring(4))("Result")("PerStationAttributes").Single()("Attributes").Single()
+        Assert.Equal("3 Rock", $"{attribute("Number")} {attribute("Description")}")
+    End Sub
+
+    <Fact>
     Public Sub AStationCreatedThroughTheHubReadsBackIsRefusedTwiceAndReadsNothingOnceDeleted()
         _Host.GiveOpenStation("session-1", 1)
 
@@ -217,11 +232,21 @@ Public Class Part005StationHost
         End With
     End Sub
 
-    Public Function WriteAttribute(connectionId As String, stationId As Integer, number As Integer, description As String) As String
+    Public Function WriteAttribute(connectionId As String, stationId As Integer, number As Integer, description As String, Optional lastModifiedUtc As Date = Nothing) As String
         Dim attribute As New StationAttribute With {.ItemType = MediaItemTypes.Song, .AttributeType = AttributeTypeInfo.AttributesTypeEnum.Category,
                                                     .AttributeNumber = number, .Description = description}
-        Dim result = HubFor(connectionId).WriteAllStationAttributes(stationId, New List(Of StationAttribute) From {attribute}, Date.UtcNow).Result
+        Dim result = HubFor(connectionId).WriteAllStationAttributes(stationId, New List(Of StationAttribute) From {attribute}, lastModifiedUtc).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The description of the station's song category with the number, as the hub reads it.</summary>
+    Public Function ReadAttribute(connectionId As String, stationId As Integer, number As Integer) As String
+        Dim result = HubFor(connectionId).GetStationAttribute(stationId, MediaItemTypes.Song, AttributeTypeInfo.AttributesTypeEnum.Category, number)
+        Return If(result.Result?.Description, result.FailOrExceptionMessage)
+    End Function
+
+    Public Function ReadAttributesLastModified(connectionId As String) As Date
+        Return HubFor(connectionId).ReadStationAttributesLastModifiedDate().Result
     End Function
 
     ''' <summary>A song written to the engine's database (opened as the program's start opens it).</summary>

@@ -121,10 +121,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
 
         Partial Public Class DatabaseSettingsClass
-            Public Property LastReplicationConnectDateUtc As Date?
-
             Public Sub SetLastReplicationConnectDate(dateUtc As Date)
-                LastReplicationConnectDateUtc = dateUtc
+                LastReplicationConnectUtc = dateUtc
             End Sub
         End Class
 

@@ -2,7 +2,7 @@
 ' 005's Traffic, Station and Database Web API controllers use of it: where a station's advert logs are
 ' written (one file a day in a folder the station's settings name) and the line an advert takes there,
 ' played adverts as a traffic system reads them, the replication dates the database and station
-' settings carry (none replicated here: they stay unset), queue messages to a station's programs (kept,
+' settings carry (as the hub sets them for a replication client), queue messages to a station's programs (kept,
 ' as the service-bus client keeps its topic messages), the enabler-code cache and the OCP location a
 ' station is registered with, and the copyright report made from a station's plays.
 Imports GaldeLio.Common6
@@ -30,7 +30,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         End Class
 
-        ''' <summary>When the station's schedule and scheduled log were last replicated (never here).</summary>
+        ''' <summary>When the station's schedule and scheduled log were last replicated.</summary>
         Public Property LastScheduleReplicationUtc As Date
         Public Property LastScheduledLogReplicationUtc As Date
 
@@ -38,7 +38,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabaseBase
         Partial Public Class DatabaseSettingsClass
-            ''' <summary>When the primary database was last reached and its media replicated (never here).</summary>
+            ''' <summary>When the primary database was last reached and its media replicated.</summary>
             Public Property LastReplicationConnectUtc As Date
             Public Property LastMediaReplicationUtc As Date
         End Class

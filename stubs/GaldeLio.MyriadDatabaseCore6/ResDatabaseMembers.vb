@@ -81,13 +81,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class StationSettings
-        Public Property LastScheduleReplicationDateUtc As Date
-        Public Property LastScheduledLogReplicationDateUtc As Date
         Public Sub SetLastScheduleReplicationDate(replicationDateUtc As Date)
-            LastScheduleReplicationDateUtc = replicationDateUtc
+            LastScheduleReplicationUtc = replicationDateUtc
         End Sub
         Public Sub SetLastScheduledLogReplicationDate(dateUtc As Date)
-            LastScheduledLogReplicationDateUtc = dateUtc
+            LastScheduledLogReplicationUtc = dateUtc
         End Sub
     End Class
 

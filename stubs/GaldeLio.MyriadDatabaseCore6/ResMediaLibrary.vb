@@ -492,10 +492,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class MyriadDatabaseBase
 
         Partial Public Class DatabaseSettingsClass
-            Public Property LastMediaReplicationDateUtc As Date?
-
             Public Sub SetLastMediaReplicationDate(dateUtc As Date)
-                LastMediaReplicationDateUtc = dateUtc
+                LastMediaReplicationUtc = dateUtc
             End Sub
         End Class
 

@@ -200,10 +200,10 @@ Public Class Part005Host
     ''' The login ends by adding the session's connection through the engine's WPF dispatcher (Dispatcher.Invoke(Action)),
     ''' which Mono's WindowsBase lacks: there the test takes it from the queue and adds it as that call does.
     ''' </summary>
-    Public Function Login(connectionId As String, userName As String, password As String) As String
+    Public Function Login(connectionId As String, userName As String, password As String, Optional appType As GaldeLio.MyriadRemote6.Core.ClientApplicationTypeEnum = GaldeLio.MyriadRemote6.Core.ClientApplicationTypeEnum.Unknown) As String
         Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
         Try
-            Dim result = hub.Login(userName, password).Result
+            Dim result = hub.LoginWithApplicationType(userName, password, appType).Result
             Return $"{result.Result} {result.FailOrExceptionMessage}"
         Catch ex As AggregateException When TypeOf ex.InnerException Is MissingMethodException
             Dim connection = RemoteConnectionManager.GetQueuedConnection(userName, connectionId)

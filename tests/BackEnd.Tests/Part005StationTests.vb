@@ -93,6 +93,18 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub ReadLastReplicationDatesAnswersTheDatesAReplicationSessionSetThroughTheHub()
+        Dim startUtc = Date.UtcNow
+        _Host.SignInAReplicationClientWithStation1("replication-1")
+        _Host.WriteClock("replication-1", "Breakfast")
+
+        Dim dates = Newtonsoft.Json.Linq.JObject.Parse(_Host.Send("Station/ReadLastReplicationDates?stationId=1").Substring(4))
+        Assert.True(dates.Value(Of Date?)("LastReplicationConnectionUtc") >= startUtc, dates.ToString)
+        Assert.True(dates.Value(Of Date?)("LastScheduleReplicationUtc") >= startUtc, dates.ToString)
+        Assert.Equal(dates.Value(Of Date)("LastScheduleReplicationUtc"), _Host.ReadLastScheduleReplication("session-2", 1))
+    End Sub
+
+    <Fact>
     Public Sub TheHubListsTheSignedInSessionsForAnAdministrator()
         _Host.GiveOpenStation("session-1", 1)
 
@@ -283,6 +295,30 @@ Public Class Part005StationHost
         Return HubFor(connectionId).GetDatabaseSettings().Result.Remote.LimitSearchResultsCount
     End Function
 
+    ''' <summary>
+    ''' A schedule replication client signed in through the hub's login, its database opened through the hub's OpenDatabase
+    ''' (the engine's being open, as the program's start opens it), with station 1 and remote scheduling, as OpenStation
+    ''' hands them on once the station enabler check has passed.
+    ''' </summary>
+    Public Sub SignInAReplicationClientWithStation1(connectionId As String)
+        OpenDatabase("MyriadPlayout")
+        Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
+        hub.OnConnected().Wait()
+        Login(connectionId, "presenter", "on air", GaldeLio.MyriadRemote6.Core.ClientApplicationTypeEnum.Reserved_Schedule_Replication)
+        Dim opened = hub.OpenDatabase(Nothing).Result
+        If Not opened.Result Then Throw New InvalidOperationException(opened.FailOrExceptionMessage)
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        ' The station is one of the database's.
+        connection.MyriadDatabase.WriteStationInfo(New StationInfo With {.StationId = 1, .StationName = "Test FM"})
+        connection.StationId = 1
+        GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+            Invoke(connection, {New Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True}})
+    End Sub
+
+    Public Function WriteClock(connectionId As String, name As String) As Integer
+        Return HubFor(connectionId).WriteClock(Newtonsoft.Json.Linq.JObject.FromObject(New Schedule.Clock With {.ClockName = name, .StationId = 1})).Result.Result
+    End Function
+
     Public Function WriteMainLogsDropboxCredentials(connectionId As String, stationId As Integer, token As String) As String
         Dim params As New GaldeLio.MyriadPlayoutCore6.IStationSr.WriteCredentialsParam With {
             .CredentialsType = GaldeLio.MyriadPlayoutCore6.IStationSr.CredentialsTypeEnum.MainlogsDropbox, .Username = "dropbox", .Token = token}
@@ -294,6 +330,11 @@ Public Class Part005StationHost
     Public Function EnginesMainLogsDropboxToken(stationId As Integer) As String
         If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
         Return RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).MainLogs.DropboxToken
+    End Function
+
+    ''' <summary>When the station's schedule was last replicated, as the hub reads the station's settings.</summary>
+    Public Function ReadLastScheduleReplication(connectionId As String, stationId As Integer) As Date
+        Return HubFor(connectionId).GetStationSettings(stationId).Result.LastScheduleReplicationUtc
     End Function
 
     ''' <summary>The users of the sessions the hub lists, or its refusal.</summary>

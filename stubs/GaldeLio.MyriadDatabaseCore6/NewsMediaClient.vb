@@ -198,18 +198,23 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        ''' <summary>Station attribute lists by station (none read here).</summary>
-        Public ReadOnly Property StationsAttributes As New Dictionary(Of Integer, List(Of StationAttribute))
+        ''' <summary>Station attribute lists by station, as written.</summary>
+        Public ReadOnly Property StationsAttributes As Dictionary(Of Integer, List(Of StationAttribute))
+            Get
+                Return ReadStoredStationAttributes(-1, -1, -1).GroupBy(Function(a) a.StationId).ToDictionary(Function(g) g.Key, Function(g) g.ToList())
+            End Get
+        End Property
 
-        Public ReadOnly Property NotificationManager As New Notifications.NotificationManager
+        ''' <summary>The database's notifications (those of every instance opened on its name).</summary>
+        Public ReadOnly Property NotificationManager As Notifications.NotificationManager
+            Get
+                Return StationData.Notifications
+            End Get
+        End Property
 
     End Class
 
     Partial Public Class MyriadDatabaseBase
-
-        Partial Public Class DatabaseSettingsClass
-            Public ReadOnly Property Media As New MediaSettings
-        End Class
 
         Partial Public Class MediaSettings
             Public Property ImportAudioAutoTop As Boolean

@@ -182,26 +182,20 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        Private _OcpStorage As OCP.OcpStorage
-
+        ''' <summary>The database's OCP store (that of every instance opened on its name).</summary>
         Public ReadOnly Property OcpStorage As OCP.OcpStorage
             Get
-                If _OcpStorage Is Nothing Then _OcpStorage = New OCP.OcpStorage
-                Return _OcpStorage
+                Return StationData.Ocp
             End Get
         End Property
 
-        ''' <summary>A station attribute by type and number: none was written, so Nothing.</summary>
+        ''' <summary>A station attribute by type and number, as written; Nothing when none was.</summary>
         Public Function GetStationAttribute(attributesId As Integer, itemType As MyriadItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer) As StationAttribute
-            Return Nothing
+            Return ReadStoredStationAttributes(attributesId, itemType, attributeType).FirstOrDefault(Function(a) a.AttributeNumber = number)
         End Function
 
         Public Function ReadStationSettings(stationId As Integer) As ObjectResult(Of StationSettings)
-            SyncLock _StationSettings
-                Dim settings As StationSettings = Nothing
-                _StationSettings.TryGetValue(stationId, settings)
-                Return New ObjectResult(Of StationSettings)(settings)
-            End SyncLock
+            Return New ObjectResult(Of StationSettings)(GetStationSettings(stationId, True))
         End Function
 
     End Class

@@ -47,6 +47,64 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub AStationAttributeReadsBackByNumberAndByDescriptionWithItsLastModifiedDate()
+        _Host.GiveOpenStation("session-1", 1)
+        Dim modifiedUtc As New Date(2026, 3, 2, 9, 0, 0, DateTimeKind.Utc)
+        _Host.WriteAttribute("session-1", 1, 3, "Rock", modifiedUtc)
+        _Host.WriteMediaItemToTheServersDatabase(21, "Morning")
+
+        Assert.Equal("Rock", _Host.ReadAttribute("session-2", 1, 3))
+        Assert.Equal(modifiedUtc, _Host.ReadAttributesLastModified("session-2"))
+        ' A Web API media update names the attribute by its description.
+        Dim updated = _Host.Send("Media/UpdateMediaItem?mediaId=21", "PATCH", "{""PerStationAttributes"":[{""StationId"":1,""Attributes"":[{""Type"":1,""Description"":""Rock""}]}]}")
+        Dim attribute = Newtonsoft.Json.Linq.JObject.Parse(updated.Substring(4))("Result")("PerStationAttributes").Single()("Attributes").Single()
+        Assert.Equal("3 Rock", $"{attribute("Number")} {attribute("Description")}")
+    End Sub
+
+    <Fact>
+    Public Sub AStationCreatedThroughTheHubReadsBackIsRefusedTwiceAndReadsNothingOnceDeleted()
+        _Host.GiveOpenStation("session-1", 1)
+
+        Assert.Equal("True ", _Host.CreateStation("session-1", 7))
+        Assert.Equal("7 Studio 7", _Host.ReadStation("session-1", 7))
+        Assert.StartsWith("False Station 7 already exists", _Host.CreateStation("session-1", 7))
+        Assert.Equal("True ", _Host.DeleteStation("session-1", 7))
+        Assert.Equal("(none)", _Host.ReadStation("session-1", 7))
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseSettingsWrittenThroughOneSessionAreThoseOfAnotherSessionAndOfTheWebApi()
+        _Host.GiveOpenStation("session-1", 1)
+        _Host.WriteMediaItemToTheServersDatabase(21, "Morning")
+        _Host.WriteMediaItemToTheServersDatabase(22, "Evening")
+
+        Assert.Equal("True ", _Host.WriteSearchLimit("session-1", 1))
+        Assert.Equal(1, _Host.ReadSearchLimit("session-2"))
+        Dim found = Newtonsoft.Json.Linq.JObject.Parse(_Host.Send("Media/Search").Substring(4))("Items")
+        Assert.Equal(1, found.Count)
+    End Sub
+
+    <Fact>
+    Public Sub DropboxCredentialsWrittenThroughTheHubAreInTheStationSettingsTheEngineReads()
+        _Host.GiveOpenStation("session-1", 1)
+
+        Assert.Equal("True ", _Host.WriteMainLogsDropboxCredentials("session-1", 1, "main-logs-token"))
+        Assert.Equal("main-logs-token", _Host.EnginesMainLogsDropboxToken(1))
+    End Sub
+
+    <Fact>
+    Public Sub ReadLastReplicationDatesAnswersTheDatesAReplicationSessionSetThroughTheHub()
+        Dim startUtc = Date.UtcNow
+        _Host.SignInAReplicationClientWithStation1("replication-1")
+        _Host.WriteClock("replication-1", "Breakfast")
+
+        Dim dates = Newtonsoft.Json.Linq.JObject.Parse(_Host.Send("Station/ReadLastReplicationDates?stationId=1").Substring(4))
+        Assert.True(dates.Value(Of Date?)("LastReplicationConnectionUtc") >= startUtc, dates.ToString)
+        Assert.True(dates.Value(Of Date?)("LastScheduleReplicationUtc") >= startUtc, dates.ToString)
+        Assert.Equal(dates.Value(Of Date)("LastScheduleReplicationUtc"), _Host.ReadLastScheduleReplication("session-2", 1))
+    End Sub
+
+    <Fact>
     Public Sub TheHubListsTheSignedInSessionsForAnAdministrator()
         _Host.GiveOpenStation("session-1", 1)
 
@@ -186,11 +244,97 @@ Public Class Part005StationHost
         End With
     End Sub
 
-    Public Function WriteAttribute(connectionId As String, stationId As Integer, number As Integer, description As String) As String
+    Public Function WriteAttribute(connectionId As String, stationId As Integer, number As Integer, description As String, Optional lastModifiedUtc As Date = Nothing) As String
         Dim attribute As New StationAttribute With {.ItemType = MediaItemTypes.Song, .AttributeType = AttributeTypeInfo.AttributesTypeEnum.Category,
                                                     .AttributeNumber = number, .Description = description}
-        Dim result = HubFor(connectionId).WriteAllStationAttributes(stationId, New List(Of StationAttribute) From {attribute}, Date.UtcNow).Result
+        Dim result = HubFor(connectionId).WriteAllStationAttributes(stationId, New List(Of StationAttribute) From {attribute}, lastModifiedUtc).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The description of the station's song category with the number, as the hub reads it.</summary>
+    Public Function ReadAttribute(connectionId As String, stationId As Integer, number As Integer) As String
+        Dim result = HubFor(connectionId).GetStationAttribute(stationId, MediaItemTypes.Song, AttributeTypeInfo.AttributesTypeEnum.Category, number)
+        Return If(result.Result?.Description, result.FailOrExceptionMessage)
+    End Function
+
+    Public Function ReadAttributesLastModified(connectionId As String) As Date
+        Return HubFor(connectionId).ReadStationAttributesLastModifiedDate().Result
+    End Function
+
+    ''' <summary>A song written to the engine's database (opened as the program's start opens it).</summary>
+    Public Sub WriteMediaItemToTheServersDatabase(mediaId As Integer, title As String)
+        If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
+        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title, .ItemType = MyriadItemTypes.Song}, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+    End Sub
+
+    Public Function CreateStation(connectionId As String, stationId As Integer) As String
+        Dim station As New StationInfo With {.StationId = stationId, .StationName = $"Studio {stationId}"}
+        Dim result = HubFor(connectionId).CreateStationWithParams(New MyriadDatabase.CreateStationParams With {.StationInfo = station}).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The station as the hub reads it: "id name", or "(none)".</summary>
+    Public Function ReadStation(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).ReadStationInfo(stationId).Result
+        Return If(result.Result Is Nothing, "(none)", $"{result.Result.StationId} {result.Result.StationName}")
+    End Function
+
+    Public Function DeleteStation(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).DeleteStation(stationId).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Writes database settings with the remote search limit through the hub, as a client sends them.</summary>
+    Public Function WriteSearchLimit(connectionId As String, limit As Integer) As String
+        Dim settings As New DatabaseSettings With {.Remote = New DatabaseSettings.RemoteSettings With {.LimitSearchResultsCount = limit}}
+        Dim result = HubFor(connectionId).WriteDatabaseSettingsWithParams(settings, New GaldeLio.MyriadRemote6.Core.IDatabaseSr.WriteDatabaseSettingsParams).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    Public Function ReadSearchLimit(connectionId As String) As Integer
+        Return HubFor(connectionId).GetDatabaseSettings().Result.Remote.LimitSearchResultsCount
+    End Function
+
+    ''' <summary>
+    ''' A schedule replication client signed in through the hub's login, its database opened through the hub's OpenDatabase
+    ''' (the engine's being open, as the program's start opens it), with station 1 and remote scheduling, as OpenStation
+    ''' hands them on once the station enabler check has passed.
+    ''' </summary>
+    Public Sub SignInAReplicationClientWithStation1(connectionId As String)
+        OpenDatabase("MyriadPlayout")
+        Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
+        hub.OnConnected().Wait()
+        Login(connectionId, "presenter", "on air", GaldeLio.MyriadRemote6.Core.ClientApplicationTypeEnum.Reserved_Schedule_Replication)
+        Dim opened = hub.OpenDatabase(Nothing).Result
+        If Not opened.Result Then Throw New InvalidOperationException(opened.FailOrExceptionMessage)
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        ' The station is one of the database's.
+        connection.MyriadDatabase.WriteStationInfo(New StationInfo With {.StationId = 1, .StationName = "Test FM"})
+        connection.StationId = 1
+        GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+            Invoke(connection, {New Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True}})
+    End Sub
+
+    Public Function WriteClock(connectionId As String, name As String) As Integer
+        Return HubFor(connectionId).WriteClock(Newtonsoft.Json.Linq.JObject.FromObject(New Schedule.Clock With {.ClockName = name, .StationId = 1})).Result.Result
+    End Function
+
+    Public Function WriteMainLogsDropboxCredentials(connectionId As String, stationId As Integer, token As String) As String
+        Dim params As New GaldeLio.MyriadPlayoutCore6.IStationSr.WriteCredentialsParam With {
+            .CredentialsType = GaldeLio.MyriadPlayoutCore6.IStationSr.CredentialsTypeEnum.MainlogsDropbox, .Username = "dropbox", .Token = token}
+        Dim result = HubFor(connectionId).WriteStationCredentials(stationId, params).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The station's main logs Dropbox token, as the engine's database reads its settings (its snapshot after a settings write does).</summary>
+    Public Function EnginesMainLogsDropboxToken(stationId As Integer) As String
+        If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
+        Return RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).MainLogs.DropboxToken
+    End Function
+
+    ''' <summary>When the station's schedule was last replicated, as the hub reads the station's settings.</summary>
+    Public Function ReadLastScheduleReplication(connectionId As String, stationId As Integer) As Date
+        Return HubFor(connectionId).GetStationSettings(stationId).Result.LastScheduleReplicationUtc
     End Function
 
     ''' <summary>The users of the sessions the hub lists, or its refusal.</summary>

@@ -11,13 +11,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class LogItem
 
-        Public Enum ChainTypeEnum
-            Unknown
-            Mix
-            [Stop]
-            Segue
-        End Enum
-
         Public Enum AutoTrimModeEnum
             Off
             [On]
@@ -41,7 +34,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property LastModifiedDateTime As Date
         Public Property PlayedDateTime As Date
         Public Property PlayedLocation As Integer
-        Public Property ChainType As ChainTypeEnum
+        Public Property ChainType As LogItemChainTypeEnum
         Public Property AutoTrimMode As AutoTrimModeEnum
         Public Property InformationLevel As Integer
         Public Property ExtSchedulerReference As String = ""

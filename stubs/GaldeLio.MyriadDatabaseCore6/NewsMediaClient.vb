@@ -90,8 +90,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New GaldeLio.Common6.BooleanResult(True))
         End Function
 
+        ''' <summary>The database's media ranges, as WriteMediaRanges kept them.</summary>
         Public Function ReadMediaRanges() As List(Of MediaRange)
-            Return New List(Of MediaRange)
+            Return ReadMediaRangesAsync().Result
         End Function
 
         Public Function ReadItem(mediaId As Integer, silentMode As Boolean) As MediaItem

@@ -89,7 +89,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The station's log shared by the programs of this machine (made on first request).</summary>
         Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Return SharedLogs.GetOrAdd(stationId, Function(id) New MyriadLog With {.StationId = id, .MyriadDatabase = Me, .StationSettings = GetStationSettings(id, True)})
+            Return SharedLogs.GetOrAdd(stationId, Function(id) New MyriadLog With {.StationId = id, .MyriadDatabase = Me})
         End Function
 
         Public Function SendStationStatisticsAsync(stationId As Integer, properties As Dictionary(Of String, String), silentMode As Boolean) As Task

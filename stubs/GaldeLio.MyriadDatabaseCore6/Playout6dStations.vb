@@ -49,7 +49,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>A station's played-out log: its settings and automation state.</summary>
     Partial Public Class MyriadLog
-        Public Property StationSettings As StationSettings
+        ''' <summary>The station's settings, as its database keeps them.</summary>
+        Public ReadOnly Property StationSettings As StationSettings
+            Get
+                Return MyriadDatabase?.GetStationSettings(StationId, True)
+            End Get
+        End Property
         Public Property QaeState As Object
 
         ''' <summary>Tells the log's watchers of a change made elsewhere (a message from another program).</summary>

@@ -130,12 +130,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New ObjectResult(Of List(Of StationInfo))(New List(Of StationInfo)))
         End Function
 
-        ''' <summary>Writes the station's settings, which its log (when it has one) then carries.</summary>
+        ''' <summary>Writes the station's settings (those its log reads too).</summary>
         Public Function WriteStationSettingsAsync(settings As StationSettings, silentMode As Boolean) As Task(Of BooleanResult)
             If settings Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No settings given"))
             StationData.Settings(settings.StationId) = settings
-            Dim log As MyriadLog = Nothing
-            If SharedLogs.TryGetValue(settings.StationId, log) Then log.StationSettings = settings
             Return Task.FromResult(New BooleanResult(True))
         End Function
 

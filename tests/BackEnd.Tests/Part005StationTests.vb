@@ -305,14 +305,7 @@ Public Class Part005StationHost
         Dim hub As New ConnectionSr With {.Context = New Microsoft.AspNet.SignalR.Hubs.HubCallerContext(connectionId)}
         hub.OnConnected().Wait()
         Login(connectionId, "presenter", "on air", GaldeLio.MyriadRemote6.Core.ClientApplicationTypeEnum.Reserved_Schedule_Replication)
-        Dim opened = hub.OpenDatabase(Nothing).Result
-        If Not opened.Result Then Throw New InvalidOperationException(opened.FailOrExceptionMessage)
-        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
-        ' The station is one of the database's.
-        connection.MyriadDatabase.WriteStationInfo(New StationInfo With {.StationId = 1, .StationName = "Test FM"})
-        connection.StationId = 1
-        GetType(RemoteConnection).GetMethod("UpdateConnectionEnabledFeatures", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
-            Invoke(connection, {New Stations.StationEnablerCodeInfo With {.AnywhereSchedule = True}})
+        GiveTheSessionStation1WithMediaEditing(connectionId)
     End Sub
 
     Public Function WriteClock(connectionId As String, name As String) As Integer

@@ -147,19 +147,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return New ObjectResult(Of GaldeLio.MyriadMediaEngineCore6.MediaImage)(images(imageNumber - 1))
         End Function
 
-        Public Function RestoreArtistGroupAsync(artistGroupId As Integer) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No artist group is stored"))
-        End Function
-
-        Public Function AddArtistToArtistGroupAsync(artistGroupId As Integer, artistId As Integer, flags As WriteArtistGroupFlags) As Task(Of BooleanResult)
-            SyncLock _ArtistGroups
-                Dim group = _ArtistGroups.FirstOrDefault(Function(g) g.ArtistGroupId = artistGroupId)
-                If group Is Nothing Then Return Task.FromResult(New BooleanResult(False, $"Artist group {artistGroupId} not found"))
-                If Not group.ArtistIds.Contains(artistId) Then group.ArtistIds.Add(artistId)
-            End SyncLock
-            Return Task.FromResult(New BooleanResult(True))
-        End Function
-
         ''' <summary>The items with ids in the range, as the media library holds them.</summary>
         Public Function ReadItemsRangeAsync(firstMediaId As Integer, lastMediaId As Integer, stationId As Integer, attributesStationId As Integer, populateMissingSequences As Boolean, additionalInfo As MediaItemAdditionalInfoEnum, extraInfo As Object, silentMode As Boolean) As Task(Of List(Of MediaItem))
             Return ReadItemsAsync(Enumerable.Range(firstMediaId, Math.Max(0, lastMediaId - firstMediaId + 1)), stationId, False, additionalInfo).ContinueWith(Function(t) If(t.Result?.Result, New List(Of MediaItem)))

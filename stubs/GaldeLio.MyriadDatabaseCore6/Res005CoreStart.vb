@@ -474,17 +474,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        ''' <summary>How many items carry each station attribute value.</summary>
-        Public Class StationAttributeStats
-            Public Property StationId As Integer
-            Public Property CountsByAttribute As New Dictionary(Of Integer, Integer)
-        End Class
-
-        ''' <summary>No media library items carry attributes here: every count is empty.</summary>
-        Public Function GetAllStationCharacteristicStats(stationId As Integer, forceUpdateStats As Boolean) As ObjectResult(Of StationAttributeStats)
-            Return New ObjectResult(Of StationAttributeStats)(New StationAttributeStats With {.StationId = stationId})
-        End Function
-
         ''' <summary>When the station attributes last changed, as written (year 1 until then).</summary>
         Public Function ReadStationAttributesLastModifiedDate() As Date
             Return StationData.AttributesLastModifiedUtc
@@ -525,13 +514,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property MainLogs As New LogExportLocation
         Public Property AdvertLogs As New LogExportLocation
 
-    End Class
-
-    Partial Public Class MyriadDatabase
-        ''' <summary>No media item carries station attributes here: none use it.</summary>
-        Public Function ReadItemCountUsingStationAttribute(stationId As Integer, itemType As Object, attributeType As Object, attributeNumber As Integer, silentMode As Boolean) As Integer
-            Return 0
-        End Function
     End Class
 
 End Namespace
@@ -687,26 +669,6 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6
 
-    ''' <summary>The adverts the database holds (bookings come from a traffic system; none are stored here).</summary>
-    Public Class AdvertsStorage
-        Public Function ReadAdvertAsync(mediaId As Integer, stationId As Integer?, readMediaItem As Boolean, silentMode As Boolean) As Task(Of Adverts.Advert)
-            Return Task.FromResult(Of Adverts.Advert)(Nothing)
-        End Function
-
-        Public Function ReadAdvertsAsync(params As Adverts.ReadAdvertsParams, silentMode As Boolean) As Task(Of List(Of Adverts.Advert))
-            Return Task.FromResult(New List(Of Adverts.Advert))
-        End Function
-    End Class
-
-    Partial Public Class MyriadDatabase
-        ''' <summary>The database's adverts (those of every instance opened on its name).</summary>
-        Public ReadOnly Property AdvertsStorage As AdvertsStorage
-            Get
-                Return StationData.Adverts
-            End Get
-        End Property
-    End Class
-
     Partial Public Class MyriadMedia
         ''' <summary>No deck play counts are stored here.</summary>
         Public Function ClearDeckItemPlayCountAsync(stationId As Integer, mediaId As Integer, categoryNumber As Integer) As Task(Of BooleanResult)
@@ -759,7 +721,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class MyriadMedia
 
         Private ReadOnly _ArtistInfo As New List(Of MyriadMediaEngineCore6.ArtistExternalInfo)
-        Private ReadOnly _ArtistGroups As New List(Of ArtistGroupInfo)
 
         Public Function ReadArtistExternalInfoAsync(artistId As Integer, infoType As MyriadMediaEngineCore6.ArtistExternalInfo.ExternalInfoTypesEnum?) As Task(Of ObjectResult(Of List(Of MyriadMediaEngineCore6.ArtistExternalInfo)))
             SyncLock _ArtistInfo
@@ -775,29 +736,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 If Not String.IsNullOrEmpty(info) Then _ArtistInfo.Add(New MyriadMediaEngineCore6.ArtistExternalInfo With {.ArtistId = artistId, .ExternalInfoType = infoType, .Information = info})
             End SyncLock
             Return Task.FromResult(New BooleanResult(True))
-        End Function
-
-        Public Function ReadAllArtistGroupsAsync(includeDeleted As Boolean, readMembers As Boolean) As Task(Of ObjectResult(Of List(Of ArtistGroupInfo)))
-            SyncLock _ArtistGroups
-                Return Task.FromResult(New ObjectResult(Of List(Of ArtistGroupInfo))(_ArtistGroups.ToList))
-            End SyncLock
-        End Function
-
-        ''' <summary>Writes the group (a new one when its id is 0) and answers its id.</summary>
-        Public Function WriteArtistGroupAsync(info As ArtistGroupInfo, flags As WriteArtistGroupFlags) As Task(Of IntegerResult)
-            If info Is Nothing Then Return Task.FromResult(New IntegerResult(0, "No artist group", Nothing))
-            SyncLock _ArtistGroups
-                If info.ArtistGroupId <= 0 Then info.ArtistGroupId = If(_ArtistGroups.Any, _ArtistGroups.Max(Function(g) g.ArtistGroupId), 0) + 1
-                _ArtistGroups.RemoveAll(Function(g) g.ArtistGroupId = info.ArtistGroupId)
-                _ArtistGroups.Add(info)
-            End SyncLock
-            Return Task.FromResult(New IntegerResult(info.ArtistGroupId))
-        End Function
-
-        Public Function DeleteArtistGroupAsync(artistGroupId As Integer) As Task(Of BooleanResult)
-            SyncLock _ArtistGroups
-                Return Task.FromResult(New BooleanResult(_ArtistGroups.RemoveAll(Function(g) g.ArtistGroupId = artistGroupId) > 0))
-            End SyncLock
         End Function
 
     End Class

@@ -670,11 +670,6 @@ End Namespace
 Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadMedia
-        ''' <summary>No deck play counts are stored here.</summary>
-        Public Function ClearDeckItemPlayCountAsync(stationId As Integer, mediaId As Integer, categoryNumber As Integer) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No deck play count is stored"))
-        End Function
-
         ''' <summary>Deletes the packet and its items.</summary>
         Public Function DeleteMediaPacketAsync(packetReference As Integer) As Task(Of BooleanResult)
             SyncLock _PacketItems

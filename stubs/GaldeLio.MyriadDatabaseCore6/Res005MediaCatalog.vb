@@ -197,13 +197,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
 #Region "Decks and item counts"
 
-        ''' <summary>The items of the type whose first category at the station is the one given.</summary>
-        Friend Function DeckItems(stationId As Integer, itemType As MediaItemTypes, categoryNumber As Integer) As List(Of MediaItem)
-            Return _Items.Values.Where(Function(i) (itemType = MediaItemTypes.All OrElse CInt(i.ItemType) = CInt(itemType)) AndAlso
-                                           i.GetAttributeNumbers(stationId, AttributeTypeInfo.AttributesTypeEnum.Category).FirstOrDefault = categoryNumber AndAlso
-                                           i.GetAttributeNumbers(stationId, AttributeTypeInfo.AttributesTypeEnum.Category).Any).ToList
-        End Function
-
         ''' <summary>How many items carry each attribute value at the station (of the types given; all types when none is).</summary>
         Friend Function ItemCountsByAttribute(stationId As Integer, attributeTypes As ICollection(Of AttributeTypeInfo.AttributesTypeEnum)) As List(Of ItemCountByAttributeStructure)
             Return _Items.Values.SelectMany(Function(i) i.Attributes.Where(Function(a) a.Key.StationId = stationId AndAlso (attributeTypes Is Nothing OrElse attributeTypes.Count = 0 OrElse attributeTypes.Contains(CType(a.Key.AttributeType, AttributeTypeInfo.AttributesTypeEnum)))).
@@ -220,19 +213,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The database whose media store holds the decks' items.</summary>
         Friend Property Database As MyriadDatabase
-
-        ''' <summary>The items in the deck (the category at the station), in the order asked.</summary>
-        Public Function ReadDeckItemsAsync(stationId As Integer, itemType As MediaItemTypes, categoryNumber As Integer, order As ReadDeckItemsOrderEnum) As Task(Of ObjectResult(Of List(Of MediaDeckItemExtended)))
-            If Database Is Nothing Then Return Task.FromResult(New ObjectResult(Of List(Of MediaDeckItemExtended))(Nothing, "No database is open"))
-            Dim items = Database.Media.DeckItems(stationId, itemType, categoryNumber)
-            items = If(order = ReadDeckItemsOrderEnum.ItemTitle, items.OrderBy(Function(i) i.ItemTitle, StringComparer.OrdinalIgnoreCase).ToList, items.OrderBy(Function(i) i.MediaId).ToList)
-            Return Task.FromResult(New ObjectResult(Of List(Of MediaDeckItemExtended))(items.Select(Function(i) New MediaDeckItemExtended(i)).ToList))
-        End Function
-
-        ''' <summary>The decks here are the items' own category attributes, so there is no separate deck list to fall out of step: True once a database is open.</summary>
-        Public Function CheckDeckIntegrityAsync(stationId As Integer, itemType As MediaItemTypes, silentMode As Boolean) As Task(Of Boolean)
-            Return Task.FromResult(Database IsNot Nothing)
-        End Function
 
         Public Function ReadStationsItemAllAttributesCountsAsync(stationId As Integer) As Task(Of ObjectResult(Of List(Of ItemCountByAttributeStructure)))
             Return ReadStationsItemCountsByAttributeAsync(stationId, Nothing)

@@ -308,18 +308,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(True)
         End Function
 
-        Public Function ShuffleDeckItemsAsync(stationId As Integer, itemType As MediaItemTypes, categoryNumber As Integer, silentMode As Boolean) As Task(Of List(Of Tuple(Of Integer, Integer)))
-            Return Task.FromResult(New List(Of Tuple(Of Integer, Integer)))
-        End Function
-
-        Public Function SquashDeckAsync(stationId As Integer, itemType As MediaItemTypes, categoryNumber As Integer, silentMode As Boolean) As Task(Of Boolean)
-            Return Task.FromResult(False)
-        End Function
-
-        Public Function WriteDeckItemSchedulingChangesAsync(items As List(Of MediaDeckItem), silentMode As Boolean) As Task(Of Boolean)
-            Return Task.FromResult(False)
-        End Function
-
 #End Region
 
     End Class

@@ -12,8 +12,9 @@ Imports Xunit
 ''' <summary>
 ''' Part 005's media catalog through its hub, as a signed-in session with station 1 calls it (the
 ''' program's Application and engine in a domain of their own, as Part005MediaTests has them): media
-''' packets, future moves, advert lines, decks and item counts, jumps, cue sheets, statistics,
-''' images, media ranges and external references, each written and read back.
+''' packets, future moves, advert lines, decks (places, play counts, shuffles and squashes) and item
+''' counts, jumps, cue sheets, statistics, the duplicate-media and scheduled-log reports, images, media
+''' ranges and external references, each written and read back.
 ''' </summary>
 Public Class Part005MediaCatalogTests
     Implements IDisposable
@@ -67,6 +68,41 @@ Public Class Part005MediaCatalogTests
         _Host.OpenCatalogSession("decks-1")
 
         Assert.Equal("deck 51 | Category 7: 1 | integrity True", _Host.DeckRoundTrip("decks-1", 51, 7))
+    End Sub
+
+    <Fact>
+    Public Sub ADecksPlacesAndPlayCountsAreWrittenSquashedShuffledAndClearedAndReadBack()
+        _Host.OpenCatalogSession("decks-2")
+
+        Assert.Equal("written 53,52,51 at 10,20,30 played 5 | squashed 1,2,3 | shuffled into a new order read back True | cleared 52: 0",
+                     _Host.DeckPlacesRoundTrip("decks-2", 7, 51, 52, 53))
+    End Sub
+
+    <Fact>
+    Public Sub AChangeToAnItemNotInTheDeckIsRefusedAndKeepsNothing()
+        _Host.OpenCatalogSession("decks-3")
+
+        Assert.Equal("False | played 0 | Media item 55 is not in category 7's deck", _Host.DeckRefusal("decks-3", 7, 54, 55))
+    End Sub
+
+    <Fact>
+    Public Sub TheDuplicateMediaReportGroupsTheItemsWithTheSameTitleAndArtist()
+        _Host.OpenCatalogSession("duplicates-1")
+
+        Assert.Equal("11,13", _Host.DuplicateMediaReport("duplicates-1"))
+    End Sub
+
+    <Fact>
+    Public Sub TheScheduledLogReportsAreBuiltFromTheLogThePlayLogAndTheClockAssignments()
+        _Host.OpenCatalogSession("log-reports-1")
+
+        Assert.Equal(String.Join(vbLf,
+                                 "information: 2027-03-01 12:00 2 items, 00:03:30; 2027-03-01 13:00 1 items, 00:03:00",
+                                 "summary: 2027-03-01 12:00 Song 1; Advert 1; 2027-03-01 13:00 Song 1",
+                                 "discrepancies: 2027-03-01 12:00 Ad: scheduled, not played; 2027-03-01 13:00 Song A: scheduled, not played; 2027-03-01 13:00 Extra: played, not scheduled",
+                                 "item 21: 2027-03-01 12:00 Song A; 2027-03-01 13:00 Song A",
+                                 "clocks: 2027-03-01 12:00 Week: Breakfast; 2027-03-01 13:00 No clock assigned"),
+                     _Host.ScheduledLogReports("log-reports-1"))
     End Sub
 
     <Fact>
@@ -229,6 +265,98 @@ Public Class Part005MediaCatalogHost
             .AttributeTypes = New List(Of AttributeTypeInfo.AttributesTypeEnum) From {AttributeTypeInfo.AttributesTypeEnum.Category}}).Result.Result
         Dim integrity = Hub(connectionId).CheckDeckIntegrityAsync(MediaItemTypes.Song).Result.Result
         Return $"deck {String.Join(",", deck.Select(Function(d) d.Item.MediaId))} | {String.Join("; ", counts.Select(Function(c) $"{c.AttributeType} {c.AttributeNumber}: {c.ItemCount}"))} | integrity {integrity}"
+    End Function
+
+    Private Shared Function ReadDeck(connectionId As String, category As Integer) As List(Of MediaDeckItemExtended)
+        Return Hub(connectionId).ReadDeckItems(MediaItemTypes.Song, category, ReadDeckItemsOrderEnum.Natural).Result.Result
+    End Function
+
+    ''' <summary>
+    ''' Adds the items to the deck, writes them places in the reverse order and a play count, squashes the deck,
+    ''' shuffles it and clears the second item's play count, reading the deck back after each.
+    ''' </summary>
+    Public Function DeckPlacesRoundTrip(connectionId As String, category As Integer, ParamArray mediaIds As Integer()) As String
+        For Each mediaId In mediaIds
+            WriteItem(mediaId, $"Deck Song {mediaId}", MyriadItemTypes.Song)
+            Hub(connectionId).AddMediaItemToDeck(mediaId, 1, category, MyriadMedia.AddItemToDeckActionEnum.Add, 0).Wait()
+        Next
+        Dim changes = ReadDeck(connectionId, category)
+        changes.ForEach(Sub(d) d.Position = (mediaIds.Length - Array.IndexOf(mediaIds, d.MediaId)) * 10)
+        changes.ForEach(Sub(d) d.PlayCount = 5)
+        Dim written = Hub(connectionId).WriteDeckItemSchedulingChanges(changes.Cast(Of Media.MediaDeckItem).ToList).Result
+        If Not written.Result Then Return "write failed: " & written.FailOrExceptionMessage
+        Dim afterWrite = ReadDeck(connectionId, category)
+        Hub(connectionId).SquashDeck(MediaItemTypes.Song, category).Wait()
+        Dim squashed = ReadDeck(connectionId, category)
+        Dim shuffle = Hub(connectionId).ShuffleDeckItems(MediaItemTypes.Song, category).Result.Result
+        Dim shuffled = ReadDeck(connectionId, category)
+        Dim cleared = Hub(connectionId).ClearDeckItemPlayCount(-1, mediaIds(1), category).Result
+        If Not cleared.Result Then Return "clear failed: " & cleared.FailOrExceptionMessage
+        Return $"written {String.Join(",", afterWrite.Select(Function(d) d.MediaId))} at {String.Join(",", afterWrite.Select(Function(d) d.Position))} played {String.Join(",", afterWrite.Select(Function(d) d.PlayCount).Distinct)} | " &
+            $"squashed {String.Join(",", squashed.Select(Function(d) d.Position))} | " &
+            $"shuffled into a new order read back {Not shuffle.Select(Function(t) t.Item1).SequenceEqual(squashed.Select(Function(d) d.MediaId)) AndAlso shuffle.SequenceEqual(shuffled.Select(Function(d) Tuple.Create(d.MediaId, d.Position)))} | " &
+            $"cleared {mediaIds(1)}: {ReadDeck(connectionId, category).Single(Function(d) d.MediaId = mediaIds(1)).PlayCount}"
+    End Function
+
+    ''' <summary>Writes a play count for an item in the deck together with a change for one outside it, then clears the outsider's play count; answers each result and the deck item's play count.</summary>
+    Public Function DeckRefusal(connectionId As String, category As Integer, inDeckId As Integer, outsideId As Integer) As String
+        WriteItem(inDeckId, "In Deck", MyriadItemTypes.Song)
+        WriteItem(outsideId, "Outside", MyriadItemTypes.Song)
+        Hub(connectionId).AddMediaItemToDeck(inDeckId, 1, category, MyriadMedia.AddItemToDeckActionEnum.Add, 0).Wait()
+        Dim written = Hub(connectionId).WriteDeckItemSchedulingChanges(New List(Of Media.MediaDeckItem) From {
+            New Media.MediaDeckItem With {.StationId = 1, .CategoryNumber = category, .MediaId = inDeckId, .PlayCount = 4},
+            New Media.MediaDeckItem With {.StationId = 1, .CategoryNumber = category, .MediaId = outsideId, .PlayCount = 4}}).Result
+        Dim cleared = Hub(connectionId).ClearDeckItemPlayCount(-1, outsideId, category).Result
+        Return $"{written.Result} | played {ReadDeck(connectionId, category).Single.PlayCount} | {cleared.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Writes two items with the same title and artist (in other cases), one by another artist and one of another title; the report's groups.</summary>
+    Public Function DuplicateMediaReport(connectionId As String) As String
+        Dim write = Sub(mediaId As Integer, title As String, artist As String)
+                        Dim item As New MediaItem With {.MediaId = mediaId, .ItemTitle = title}
+                        item.Artists.Add(New ArtistInfo With {.ArtistName = artist})
+                        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(item, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+                    End Sub
+        write(11, "Same Song", "The Band")
+        write(12, "Same Song", "Other Band")
+        write(13, "SAME SONG", "the band")
+        write(14, "Another Song", "The Band")
+        Dim result = Hub(connectionId).RunDuplicateMediaReport(New Reports.DuplicateMediaReportParams With {.StationId = 1}).Result
+        If Not result.Success Then Return "failed: " & result.FailOrExceptionMessage
+        Return String.Join(" | ", result.Result.Select(Function(g) String.Join(",", g.MediaIds)))
+    End Function
+
+    ''' <summary>
+    ''' Writes a song and an advert into 12:00 and the song again into 13:00 of the station's log, plays of the song at 12:05
+    ''' and of another song at 13:10, and a default clock assignment set giving 12:00 a clock; the five reports' lines from 12:00 to 13:59.
+    ''' </summary>
+    Public Function ScheduledLogReports(connectionId As String) As String
+        Dim noon As New Date(2027, 3, 1, 12, 0, 0, DateTimeKind.Utc)
+        Dim song As New MediaItem With {.MediaId = 21, .ItemTitle = "Song A", .ItemType = MyriadItemTypes.Song, .MediaLength = New MediaLength With {.Length = TimeSpan.FromMinutes(3)}}
+        Dim advert As New MediaItem With {.MediaId = 22, .ItemTitle = "Ad", .ItemType = MyriadItemTypes.Advert, .MediaLength = New MediaLength With {.Length = TimeSpan.FromSeconds(30)}}
+        For Each entry In {(noon, 100, song), (noon, 200, advert), (noon.AddHours(1), 100, song)}
+            Dim reference = Hub(connectionId).WriteNewLogItem(1, New LogItem With {.ItemSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(entry.Item1), entry.Item2), .MediaItem = entry.Item3}).Result
+            If reference = 0 Then Return "log write failed"
+        Next
+        For Each play In {(noon.AddMinutes(5), song), (noon.AddMinutes(70), New MediaItem With {.MediaId = 23, .ItemTitle = "Extra"})}
+            RemoteEditEngine.Current.InternalMyriadDatabase.PlayLog.AddPlayLogAsync(New PlayLogItem(play.Item2) With {.StationId = 1, .StartDateTimeUtc = play.Item1}, True).Wait()
+        Next
+        Dim clockReference = Hub(connectionId).WriteClock(Newtonsoft.Json.Linq.JObject.FromObject(New Schedule.Clock With {.ClockName = "Breakfast", .StationId = 1})).Result.Result
+        Dim local = noon.ToLocalTime()
+        Dim assignmentSet As New ClockAssignmentSet With {.StationId = 1, .SetName = "Week", .IsDefault = True}
+        assignmentSet.Assignments.Add(New ClockAssignment With {.DayOfWeek = local.DayOfWeek, .Hour = local.Hour, .ClockReference = clockReference})
+        If Hub(connectionId).WriteClockAssignmentSet(assignmentSet).Result.Result = 0 Then Return "assignment set write failed"
+
+        Dim range As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.ScheduledLogReportParams With {.StartDateTimeUtc = noon, .EndDateTimeUtc = noon.AddMinutes(119)}
+        Dim lines = Function(result As ObjectResult(Of List(Of Reports.ReportItem))) If(result.Success, String.Join("; ", result.Result.Select(Function(l) $"{l.Caption} {l.Value}")), "failed: " & result.FailOrExceptionMessage)
+        Return String.Join(vbLf,
+            "information: " & lines(Hub(connectionId).ReadScheduledLogHourInformationReport(range).Result),
+            "summary: " & lines(Hub(connectionId).ReadScheduledLogSummaryReport(range).Result),
+            "discrepancies: " & lines(Hub(connectionId).ReadScheduledLogDiscrepancyReport(range).Result),
+            "item 21: " & lines(Hub(connectionId).ReadScheduledLogMediaItemReport(New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.ReadScheduledLogMediaItemReportParams With {
+                .MediaId = 21, .StartDateTimeUtc = range.StartDateTimeUtc, .EndDateTimeUtc = range.EndDateTimeUtc}).Result),
+            "clocks: " & lines(Hub(connectionId).RunClockAssignmentsReport(New Reports.SchedulingReports.ClockAssignmentsReportParams With {
+                .StationId = -1, .StartDateTimeUtc = range.StartDateTimeUtc, .EndDateTimeUtc = range.EndDateTimeUtc}).Result))
     End Function
 
     Public Function JumpsRoundTrip(connectionId As String) As String

@@ -1,9 +1,10 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' log, media, schedule and SmartInfo members part 005's hub core calls. The station log keeps its
 ' items in memory (see MyriadLog); the media ranges, images and schedule elements read here are the
-' ones the media library and schedule storage keep; what the log's SQL notifications would read from
-' SQL Server reads as nothing here; the AI voice dictionaries, phrase collections and prompts written
-' are kept per log in memory and read back.
+' ones the media library and schedule storage keep (an imported image file is copied beside the
+' item's audio and kept as its image; a normalisation's gain is worked out from the item's levels);
+' what the log's SQL notifications would read from SQL Server reads as nothing here; the AI voice
+' dictionaries, phrase collections and prompts written are kept per log in memory and read back.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
@@ -130,14 +131,22 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ReadMediaRangesAsync().Result.FirstOrDefault(Function(r) r.StartId <= mediaId AndAlso mediaId <= r.EndId)
         End Function
 
-        ''' <summary>The gain that brings the levels to the normalisation level (none without levels).</summary>
-        Public Shared Function GetCustomGainForLevels(normalisation As Object, levelsSummary As Object) As Single?
-            Return Nothing
+        ''' <summary>The gain in dB that brings the levels to the normalisation level, by its mode (none without levels).</summary>
+        Public Shared Function GetCustomGainForLevels(normalisation As MediaRange.NormalisationSettings, levelsSummary As LevelsSummaryInfo) As Single?
+            If levelsSummary Is Nothing Then Return Nothing
+            Return levelsSummary.GetGainTodB(normalisation.LeveldB, normalisation.Mode)
         End Function
 
-        ''' <summary>No image files are imported here (the item keeps the images it was written with).</summary>
+        ''' <summary>Keeps a copy of the file, beside the item's audio, as the item's image at the place (1-based; a place past the last adds it after the last).</summary>
         Public Function ImportImageForMediaItem(mediaId As Integer, fileName As String, imageNumber As Integer, silentMode As Boolean) As BooleanResult
-            Return New BooleanResult(False, "No media library is reachable")
+            Dim item = ReadItem(mediaId, True)
+            If item Is Nothing OrElse imageNumber < 1 Then Return New BooleanResult(False, $"Media item {mediaId} has no image {imageNumber}")
+            Dim location = IO.Path.Combine(item.MediaFilesPath, $"{mediaId:000000}-{imageNumber}{IO.Path.GetExtension(fileName)}")
+            IO.File.Copy(fileName, location, True)
+            Dim image As New MediaImage With {.Location = location}
+            If imageNumber <= item.ImageLocations.Count Then item.ImageLocations(imageNumber - 1) = image Else item.ImageLocations.Add(image)
+            Touch(mediaId)
+            Return New BooleanResult(True)
         End Function
 
         ''' <summary>The item's image at the place (1-based), or a failed result when there is none.</summary>

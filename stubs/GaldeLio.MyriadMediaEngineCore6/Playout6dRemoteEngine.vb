@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library, which no registry serves: the
 ' client side of a remote media engine as part 001's gRPC callback host feeds it, the media item
-' and settings members it reads, and the Multimedia6 audio helpers it calls. No remote engine or
-' audio file work is done here: the client keeps what it is told, and the audio helpers find nothing.
+' and settings members it reads, and the Multimedia6 audio helpers it calls. No remote engine is
+' here: the client keeps what it is told, and no extro is searched for in a file (the level scans and
+' copies, with NAudio.Core, are in Res005CoreMedia.vb).
 Imports System.IO
 
 Namespace GaldeLio.MyriadMediaEngineCore6
@@ -181,7 +182,7 @@ Namespace GaldeLio.Multimedia6
         AudioIsNotValid = 1
         Failed = 2
         CompletedWithCancellation
-        OK
+        OK = Success
     End Enum
 
     ''' <summary>Where an audio file's peak (waveform) file lives: beside it, with the extension .pk.</summary>
@@ -192,7 +193,7 @@ Namespace GaldeLio.Multimedia6
         End Function
     End Class
 
-    ''' <summary>Audio file scanning with NAudio. The audio decoders are not here, so no file is read as valid audio.</summary>
+    ''' <summary>Audio file copies with NAudio.Core (Res005CoreMedia.vb); no extro is searched for, so that search reads no file as valid audio.</summary>
     Public Class CopyAudioFileNAudio
         Implements IDisposable
 

@@ -1,8 +1,12 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 and GaldeLio.Multimedia6 libraries (not
 ' served by any registry): the media members part 005's hub core reaches for when it normalises an
-' item or resolves what an item plays. No audio engine is here: files are not scanned or copied
-' (those calls fail saying so), nothing resolves; the level and decibel arithmetic is done for real.
+' item or resolves what an item plays. WAV files are read and written with NAudio.Core: a scan
+' measures a file's peak and RMS levels, a copy writes a 16-bit WAV file at a gain (to the
+' normalisation level when asked) and can measure what it wrote; a file NAudio.Core cannot read
+' (MP3, AAC, Opus) fails. Nothing resolves; the level and decibel arithmetic is done for real.
 Imports GaldeLio.Common6
+Imports NAudio.Wave
+Imports NAudio.Wave.SampleProviders
 
 Namespace GaldeLio.MyriadMediaEngineCore6
 
@@ -38,8 +42,16 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property PeakdB As Double
         Public Property LoudnessdB As Double
 
+        ''' <summary>A copy with every level rounded to the places.</summary>
         Public Function RoundValuesToDecimalPlaces(places As Integer) As LevelsSummaryInfo
-            Return New LevelsSummaryInfo With {.PeakdB = Math.Round(PeakdB, places), .LoudnessdB = Math.Round(LoudnessdB, places)}
+            Dim round = Function(v As Single?) If(v.HasValue, CSng(Math.Round(v.Value, places)), v)
+            Return New LevelsSummaryInfo With {.PeakdB = Math.Round(PeakdB, places), .LoudnessdB = Math.Round(LoudnessdB, places),
+                .LeftMaxdB = round(LeftMaxdB), .RightMaxdB = round(RightMaxdB), .LeftRMSClassic = round(LeftRMSClassic), .RightRMSClassic = round(RightRMSClassic)}
+        End Function
+
+        ''' <summary>The gain in dB that brings these levels to the level: their peak, or their loudness, by the mode.</summary>
+        Public Function GetGainTodB(leveldB As Double, mode As Integer) As Single
+            Return CSng(leveldB - If(mode = Multimedia6.NormalisationModeEnum.Peak, PeakdB, LoudnessdB))
         End Function
     End Class
 
@@ -56,12 +68,49 @@ End Namespace
 
 Namespace GaldeLio.Multimedia6
 
-    ''' <summary>Scans an audio file for its levels: no decoder is here, so a scan fails saying so.</summary>
+    ''' <summary>What a normalisation brings to its level: the peak, or the loudness (the RMS level of all channels).</summary>
+    Public Enum NormalisationModeEnum
+        Peak = 0
+        Loudness = 1
+    End Enum
+
+    ''' <summary>Scans a WAV file for its levels with NAudio.Core.</summary>
     Public Class ScanFileForLevels
         Public ReadOnly Property Levels As MyriadMediaEngineCore6.LevelsSummaryInfo
 
+        ''' <summary>Fills Levels from the file's samples; a failed result when NAudio.Core cannot read the file.</summary>
         Public Function ScanFile(fileName As String, thresholddB As Double, progress As Object, cancellation As Object) As BooleanResult
-            Return New BooleanResult(False, "No audio decoder is available to scan the file")
+            Try
+                Using reader As New WaveFileReader(fileName)
+                    _Levels = Measure(reader.ToSampleProvider())
+                End Using
+                Return New BooleanResult(True)
+            Catch ex As Exception
+                Return New BooleanResult(False, ex.Message)
+            End Try
+        End Function
+
+        ''' <summary>Each channel's peak and RMS level (a mono file's one channel is both left and right), the peak of all and the RMS level of all as the loudness.</summary>
+        Friend Shared Function Measure(samples As ISampleProvider) As MyriadMediaEngineCore6.LevelsSummaryInfo
+            Dim channels = samples.WaveFormat.Channels
+            Dim peaks(channels - 1) As Double, squares(channels - 1) As Double, frames As Long
+            Dim buffer(channels * 4096 - 1) As Single
+            Dim read = samples.Read(buffer, 0, buffer.Length)
+            While read > 0
+                For i = 0 To read - 1
+                    peaks(i Mod channels) = Math.Max(peaks(i Mod channels), Math.Abs(buffer(i)))
+                    squares(i Mod channels) += buffer(i) * buffer(i)
+                Next
+                frames += read \ channels
+                read = samples.Read(buffer, 0, buffer.Length)
+            End While
+            Dim dB = Function(level As Double) MultimediaApi.ConvertPercentageToDecibels(level)
+            Dim rmsdB = Function(sum As Double, count As Long) CSng(dB(Math.Sqrt(sum / Math.Max(count, 1))))
+            Dim right = Math.Min(1, channels - 1)
+            Return New MyriadMediaEngineCore6.LevelsSummaryInfo With {
+                .LeftMaxdB = CSng(dB(peaks(0))), .RightMaxdB = CSng(dB(peaks(right))),
+                .LeftRMSClassic = rmsdB(squares(0), frames), .RightRMSClassic = rmsdB(squares(right), frames),
+                .PeakdB = dB(peaks.Max), .LoudnessdB = rmsdB(squares.Sum, frames * channels)}
         End Function
     End Class
 
@@ -97,9 +146,27 @@ Namespace GaldeLio.Multimedia6
         Public Property NormalisationMode As Integer
         Public Property NormalisationdB As Single
 
-        ''' <summary>No audio encoder is here: nothing is copied.</summary>
+        ''' <summary>
+        ''' Writes the source's audio to the destination as a 16-bit WAV file (NAudio.Core); with Normalise at the gain
+        ''' that brings it to NormalisationdB by NormalisationMode, with ScanForLevelSummary measuring what it wrote
+        ''' (LevelsSummary). Failed when the source cannot be read or the destination format is not WAV (no encoder here).
+        ''' </summary>
         Public Function CopyAudioFile(source As String, destination As String, params As CopyAudioFileParams, silentMode As Boolean) As CopyResultEnum
-            Return CopyResultEnum.Failed
+            If MultimediaMethods.GetAudioFileExtension(If(params?.DestinationFormat?.FormatType, 0)) <> ".wav" Then Return CopyResultEnum.Failed
+            Try
+                Using reader As New WaveFileReader(source)
+                    Dim gaindB = If(Normalise, ScanFileForLevels.Measure(reader.ToSampleProvider()).GetGainTodB(NormalisationdB, NormalisationMode), 0)
+                    reader.Position = 0
+                    WaveFileWriter.CreateWaveFile16(destination, New VolumeSampleProvider(reader.ToSampleProvider()) With {.Volume = CSng(10 ^ (gaindB / 20))})
+                End Using
+                If ScanForLevelSummary Then
+                    Dim scan As New ScanFileForLevels
+                    If scan.ScanFile(destination, 0, Nothing, Nothing).Result Then LevelsSummary = scan.Levels
+                End If
+                Return CopyResultEnum.Success
+            Catch ex As Exception
+                Return CopyResultEnum.Failed
+            End Try
         End Function
     End Class
 

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (media engine core and its
 ' Multimedia6 audio helpers, not served by any registry): the audio calls of part 005's media Web
-' API when it finalises an upload (MediaController.3). No audio decoder or encoder is here: a scan
-' finds nothing and a conversion fails (as the calls they stand beside do).
+' API when it finalises an upload (MediaController.3): the shorter forms of the WAV scan and copy
+' in Res005CoreMedia.vb (NAudio.Core), which a file it cannot read fails.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.Multimedia6

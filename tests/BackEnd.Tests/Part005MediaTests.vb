@@ -118,6 +118,39 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub NormalisingAnItemWritesTheGainToItsRangesLevelAndWithPermanentProcessingRewritesItsFile()
+        _Host.OpenSession("normalise-1", canManageImporterGroups:=True)
+        _Host.WriteMediaRangeNormalisedToPeak("normalise-1", -1)
+        _Host.WriteMediaItemWithAudio("normalise-1", 311, Part005MediaHost.MakeWav(0.5))
+        _Host.WriteMediaItemWithAudio("normalise-1", 312, Part005MediaHost.MakeWav(0.5))
+
+        Assert.Equal("True", _Host.NormaliseMediaItem("normalise-1", 311))
+        _Host.ProcessMediaPermanentlyDuringImport("normalise-1")
+        Assert.Equal("True", _Host.NormaliseMediaItem("normalise-1", 312))
+
+        Assert.Equal(-1.0, _Host.AudioPeakdB(312), 1)
+        Assert.Equal("gain 5, peak -6, left -6, right -6", _Host.ReadLevels("normalise-1", 311))
+    End Sub
+
+    <Fact>
+    Public Sub NormalisingAnItemWhoseFileIsNotAudioIsRefused()
+        _Host.OpenSession("normalise-2", canManageImporterGroups:=True)
+        _Host.WriteMediaRangeNormalisedToPeak("normalise-2", -1)
+        _Host.WriteMediaItemWithAudio("normalise-2", 313, Text.Encoding.ASCII.GetBytes("not audio"))
+
+        Assert.StartsWith("False Not a WAVE file", _Host.NormaliseMediaItem("normalise-2", 313))
+    End Sub
+
+    <Fact>
+    Public Sub AStagedImageImportedIntoAMediaItemIsReadBackAsItsImage()
+        _Host.OpenSession("image-1", canManageImporterGroups:=False)
+        _Host.WriteMediaItem("image-1", 321, "Cover Song")
+        Dim staged = _Host.StageFile("image-1", "Cover.jpg")
+
+        Assert.Equal("000321-1.jpg " & staged, _Host.ImportStagedImage("image-1", "Cover.jpg", 321))
+    End Sub
+
+    <Fact>
     Public Sub AStagedFileImportedByTaskIsReadBackOnceTheTaskEndsAndLeavesTheStagingFolder()
         _Host.OpenSession("import-1", canManageImporterGroups:=False)
         _Host.StageFile("import-1", "News Sting.wav")
@@ -534,6 +567,67 @@ Public Class Part005MediaHost
     Public Function StopImporterGroup(connectionId As String, reference As Integer) As String
         Dim result = Hub(connectionId).StopImporterGroup(reference).Result
         Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    ''' <summary>A WAV file of a quarter second of a square wave at the level (1 = full scale), made with NAudio.</summary>
+    Public Shared Function MakeWav(level As Double) As Byte()
+        Dim stream As New MemoryStream
+        Using writer As New NAudio.Wave.WaveFileWriter(stream, New NAudio.Wave.WaveFormat(8000, 16, 1))
+            Dim samples = Enumerable.Range(0, 2000).Select(Function(i) CSng(If(i Mod 40 < 20, level, -level))).ToArray
+            writer.WriteSamples(samples, 0, samples.Length)
+        End Using
+        Return stream.ToArray
+    End Function
+
+    ''' <summary>Writes, through the hub, a media range holding every id whose normalisation brings an item's peak to the level.</summary>
+    Public Sub WriteMediaRangeNormalisedToPeak(connectionId As String, leveldB As Single)
+        Dim range As New MediaRange With {.StartId = 1, .EndId = 999999}
+        range.Settings.Normalisation = New MediaRange.NormalisationSettings With {.Mode = GaldeLio.Multimedia6.NormalisationModeEnum.Peak, .LeveldB = leveldB}
+        Dim written = Hub(connectionId).WriteMediaRanges(New List(Of MediaRange) From {range}).Result
+        If Not written.Result Then Throw New InvalidOperationException(written.FailOrExceptionMessage)
+    End Sub
+
+    ''' <summary>Writes an item in the library's audio format through the hub, as a client sends it, and puts the file where the hub says the item's audio is.</summary>
+    Public Sub WriteMediaItemWithAudio(connectionId As String, mediaId As Integer, audio As Byte())
+        Dim item As New MediaItem With {.MediaId = mediaId, .ItemTitle = "Bed " & mediaId, .AudioFormat = Hub(connectionId).GetDatabaseSettings().Result.Media.PrimaryAudioFormat}
+        Hub(connectionId).WriteMediaItem(item, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None).Wait()
+        File.WriteAllBytes(item.MediaLocation, audio)
+    End Sub
+
+    Public Function NormaliseMediaItem(connectionId As String, mediaId As Integer) As String
+        Dim result = Hub(connectionId).NormaliseMediaItem(mediaId)
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    ''' <summary>Turns the database setting on through the hub, as a client writes the database's settings.</summary>
+    Public Sub ProcessMediaPermanentlyDuringImport(connectionId As String)
+        Dim settings = Hub(connectionId).GetDatabaseSettings().Result
+        settings.Media.PermanentlyProcessMediaDuringImport = True
+        Dim written = Hub(connectionId).WriteDatabaseSettings(settings).Result
+        If Not written.Result Then Throw New InvalidOperationException(written.FailOrExceptionMessage)
+    End Sub
+
+    ''' <summary>The item's levels as the hub reads it back: "gain g, peak p, left l, right r" (dB).</summary>
+    Public Function ReadLevels(connectionId As String, mediaId As Integer) As String
+        Dim item = Hub(connectionId).ReadMediaItems(New List(Of Integer) From {mediaId}, False, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None).Result.Result.Single
+        Dim levels = item.Levels?.LevelsSummary
+        Return $"gain {item.Levels?.CustomGaindB}, peak {levels?.PeakdB}, left {levels?.LeftMaxdB}, right {levels?.RightMaxdB}"
+    End Function
+
+    ''' <summary>The peak of the item's audio file in dB, read with NAudio.</summary>
+    Public Function AudioPeakdB(mediaId As Integer) As Double
+        Using reader As New NAudio.Wave.WaveFileReader(RemoteEditEngine.Current.InternalMyriadDatabase.Media.ReadItem(mediaId, True).MediaLocation)
+            Dim samples(CInt(reader.SampleCount) - 1) As Single
+            NAudio.Wave.WaveExtensionMethods.ToSampleProvider(reader).Read(samples, 0, samples.Length)
+            Return 20 * Math.Log10(samples.Max(Function(s) Math.Abs(s)))
+        End Using
+    End Function
+
+    ''' <summary>Imports a staged image into the item through the hub: the image's location as answered, and the text of the item's image as the hub then reads it; or why it failed.</summary>
+    Public Function ImportStagedImage(connectionId As String, name As String, mediaId As Integer) As String
+        Dim result = Hub(connectionId).ImportMediaImageFromStaging(name, mediaId, 1)
+        If Not result.Success Then Return "failed: " & result.FailOrExceptionMessage
+        Return $"{result.Result.Location} {Text.Encoding.UTF8.GetString(Hub(connectionId).ReadMediaImage(mediaId, MediaImage.ImageTypeEnum.Main).Result)}"
     End Function
 
 End Class

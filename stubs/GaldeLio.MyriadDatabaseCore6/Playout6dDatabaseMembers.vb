@@ -200,9 +200,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadLog
 
-        ''' <summary>The first item after the time: no log items are stored here, so none.</summary>
+        ''' <summary>The sequence of the log's first item that starts at or after the time (each hour's items timed from the hour's start); an empty sequence when none does.</summary>
         Public Function ReadFirstItemSequenceAfterTime(dateUtc As Date) As LogItemSequence
-            Return Nothing
+            For Each hourGroup In ItemsInOrder().GroupBy(Function(i) i.ItemSequence.SequenceBase).Where(Function(h) h.Key >= LogItemSequence.GetSequenceBaseFromUtcDateTime(dateUtc))
+                SetEstimatedTimes(hourGroup, LogItemSequence.GetUtcDateTimeFromSequenceBase(hourGroup.Key))
+                Dim first = hourGroup.FirstOrDefault(Function(i) i.EstimatedStartDateTimeUtc >= dateUtc)
+                If first IsNot Nothing Then Return first.ItemSequence
+            Next
+            Return New LogItemSequence()
         End Function
 
     End Class

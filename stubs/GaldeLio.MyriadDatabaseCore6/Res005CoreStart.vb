@@ -2,7 +2,8 @@
 ' members part 005's start path (engine, Azure settings, scheduling messages and tasks) and hub core
 ' (permissions, enabler codes, log writes, voice-track placeholders) call. SQL Server and Azure cannot
 ' be reached here: writes go to the in-memory station log, Azure settings hold
-' only what is set (scheduling tasks are in Res005ScheduleTasks.vb), and enabler codes carry no features.
+' only what is set (scheduling tasks are in Res005ScheduleTasks.vb), the task manager's tasks are held
+' in memory (a reload keeps them), and enabler codes carry no features.
 Imports System.Collections.Concurrent
 Imports System.Security.Claims
 Imports GaldeLio.Common6
@@ -658,9 +659,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Return True
         End Function
 
-        ''' <summary>The task table is in SQL Server, which is not reachable here: nothing is loaded.</summary>
+        ''' <summary>The tasks are held in memory, not in a table: a reload keeps them as they are and succeeds.</summary>
         Public Function LoadMyriadTasksFromDatabaseAsync(silentMode As Boolean) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "SQL Server is not reachable: no tasks are loaded"))
+            Return Task.FromResult(New BooleanResult(True))
         End Function
 
     End Class
@@ -895,12 +896,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ReadDisplayItemsForHoursAsync(startSequenceBase, endSequenceBase, silentMode, info)
         End Function
 
-        ''' <summary>The first item of each hour between the two times.</summary>
+        ''' <summary>The first item of each hour between the two times, with the hour's mode.</summary>
         Public Function ReadHourStartItemsAsync(startHourUtc As Date, endHourUtc As Date, cancellation As Threading.CancellationToken, silentMode As Boolean) As Task(Of List(Of ILog.HourStartItem))
             Dim first = GetSequenceWithHourStartIndex(startHourUtc).SequenceBase
             Dim last = GetSequenceWithHourStartIndex(endHourUtc).SequenceBase
             Dim starts = ReadItems(New LogItemSequence(first), New LogItemSequence(last, Integer.MaxValue), LogItemAdditionalInfoEnum.None) _
-                .GroupBy(Function(i) i.ItemSequence.SequenceBase).Select(Function(g) CType(g.First, ILog.HourStartItem)).ToList
+                .GroupBy(Function(i) i.ItemSequence.SequenceBase).Select(Function(g) HourStartWithMode(g.First)).ToList
             Return Task.FromResult(starts)
         End Function
 

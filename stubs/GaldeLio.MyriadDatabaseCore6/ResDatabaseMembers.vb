@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' database members the remote edit server (part 005) calls. There is no SQL Server here: stations,
 ' settings and logs are kept in memory for the database's name as they are written or first asked
-' for; what nothing wrote reads empty. Enabler (licence) questions always answer "not enabled".
+' for; what nothing wrote reads empty. Log items' title and artist ids are resolved on the media
+' library's title and artist tables. Enabler (licence) questions always answer "not enabled".
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.Stations
 
@@ -59,9 +60,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(False)
         End Function
 
-        ''' <summary>The log items' titles and artists are already as written; nothing to resolve here.</summary>
-        Public Function ResolveLogItemsTitleAndArtistIdsAsync(items As IEnumerable(Of LogItem)) As Task
-            Return Task.CompletedTask
+        ''' <summary>Gives each item its title's id and its artists' ids from the media library's title and artist tables (added there when missing).</summary>
+        Public Async Function ResolveLogItemsTitleAndArtistIdsAsync(items As IEnumerable(Of LogItem)) As Task
+            For Each item In items
+                item.ItemTitleId = Await Media.ReadOrInsertItemTitleAsync(item.ItemTitle, True)
+                For Each artist In item.Artists
+                    artist.ArtistId = (Await Media.ReadOrInsertArtistNameAsync(artist.ArtistName)).Result
+                Next
+            Next
         End Function
 
         ''' <summary>Every cloud station exists here (there is no cloud to compare with).</summary>

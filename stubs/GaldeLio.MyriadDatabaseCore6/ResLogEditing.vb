@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' station log members that part 005's log pieces of the remote edit hub (ConnectionSr) call. They work
 ' on the same in-memory log as part 001's (items kept per station, read back in sequence order; an
-' hour's sequence base is its UTC date and hour as yyyyMMddHH). No SQL Server runs here.
+' hour's sequence base is its UTC date and hour as yyyyMMddHH). No SQL Server runs here. An hour's
+' mode is kept by its name; its items are timed one after another from the hour's start by their lengths.
 Imports System.Globalization
 Imports System.Threading
 Imports GaldeLio.Common6
@@ -21,7 +22,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class MyriadLog
 
-        Private ReadOnly _HourModes As New Dictionary(Of Long, Integer)
+        Private ReadOnly _HourModes As New Dictionary(Of Long, DbCoreShared.QaeModeEnum)
 
         Private Function FindItem(reference As Integer) As LogItem
             Return ItemsInOrder().FirstOrDefault(Function(i) i.Reference = reference)
@@ -100,13 +101,23 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
 
-        ''' <summary>Records the hour's mode; False when the hour holds no item.</summary>
+        ''' <summary>Records the hour's mode, carried over by its name (a mode the log's modes lack is Unknown); False when the hour holds no item.</summary>
         Public Function ChangeHourMode(sequenceBase As Long, newHourMode As Object, silentMode As Boolean) As Boolean
             If HourItems(sequenceBase).Count = 0 Then Return False
+            Dim name = If(newHourMode?.ToString(), "")
             SyncLock _HourModes
-                _HourModes(sequenceBase) = CInt(newHourMode)
+                _HourModes(sequenceBase) = If([Enum].IsDefined(GetType(DbCoreShared.QaeModeEnum), name), CType([Enum].Parse(GetType(DbCoreShared.QaeModeEnum), name), DbCoreShared.QaeModeEnum), DbCoreShared.QaeModeEnum.Unknown)
             End SyncLock
             Return True
+        End Function
+
+        ''' <summary>The item as its hour's start, with the mode recorded for the hour (Unknown when none is).</summary>
+        Private Function HourStartWithMode(item As LogItem) As ILog.HourStartItem
+            Dim start As ILog.HourStartItem = item
+            SyncLock _HourModes
+                start.HourMode = If(_HourModes.ContainsKey(item.ItemSequence.SequenceBase), _HourModes(item.ItemSequence.SequenceBase), DbCoreShared.QaeModeEnum.Unknown)
+            End SyncLock
+            Return start
         End Function
 
         ''' <summary>A new log item for the media item: its id, type, titles and length.</summary>
@@ -138,9 +149,23 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return New LogBulkChangeManager(Me, reason)
         End Function
 
-        ''' <summary>Hour start times come from the playout engine's timing, which does not run here: nothing is updated.</summary>
+        ''' <summary>Gives the hour's items their estimated start and end from the hour's start; False when the hour holds no item.</summary>
         Public Function UpdateHourStartTimes(ByRef params As UpdateStartTimesStructure, silentMode As Boolean) As Boolean
-            Return False
+            Dim items = HourItems(params.SequenceBase)
+            If items.Count = 0 Then Return False
+            SetEstimatedTimes(items, LogItemSequence.GetUtcDateTimeFromSequenceBase(params.SequenceBase))
+            Return True
+        End Function
+
+        ''' <summary>Gives each item its estimated start and end, from the start and the lengths of the items before it; answers their total length.</summary>
+        Friend Shared Function SetEstimatedTimes(items As IEnumerable(Of LogItem), start As Date) As TimeSpan
+            Dim running = start
+            For Each item In items
+                item.EstimatedStartDateTimeUtc = running
+                running += item.TotalLength
+                item.EstimatedEndUtc = running
+            Next
+            Return running - start
         End Function
 
         ''' <summary>No listener requests are stored here, so none is found to update the item with.</summary>

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' scheduling, deck, report and research types that part 005's log, schedule, reports and research
-' pieces of the remote edit hub (ConnectionSr) pass and return. Plain data.
+' pieces of the remote edit hub (ConnectionSr) pass and return (plain data), and the log refresh task,
+' which gives a range of a station's log items the title, artists and length of their media items.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 
@@ -159,14 +160,9 @@ End Namespace
 
 Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
-    ''' <summary>Refreshes a log's hours: what a refresh changes is not known here, so preparing one fails.</summary>
+    ''' <summary>Refreshes a range of hours of a station's log: each item re-reads its title, artists and length from its media item.</summary>
     Public Class RefreshLogMyriadTask
-        Inherits ResLogUnreachableTaskBase
-        Protected Overrides ReadOnly Property Unreachable As String
-            Get
-                Return "Log refresh is not available here"
-            End Get
-        End Property
+        Inherits SchedulingMyriadTaskBase
         Public Class LogRefreshParams
             Public Property StartHourUtc As Date
             Public Property EndHourUtc As Date
@@ -176,6 +172,34 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
             Public Property RefreshParams As LogRefreshParams
             Public Property StationId As Integer
         End Class
+
+        Private _Params As LogRefreshParams
+
+        ''' <summary>A refresh task with its progress list, to which the hub adds its action.</summary>
+        Public Sub New()
+            Progress = New ProgressClass
+        End Sub
+
+        Protected Overrides Function Prepare(params As Object) As String
+            Dim taskParams = TryCast(params, RefreshLogTaskParams)
+            If taskParams?.RefreshParams Is Nothing Then Return "No refresh parameters were supplied"
+            _Params = taskParams.RefreshParams
+            StationId = taskParams.StationId
+            Return Nothing
+        End Function
+
+        Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
+            Dim log = MyriadDatabase.GetSharedPlayoutLog(StationId, True)
+            For Each item In Await log.ReadDisplayItemsForHoursAsync(LogItemSequence.GetSequenceBaseFromUtcDateTime(_Params.StartHourUtc), LogItemSequence.GetSequenceBaseFromUtcDateTime(_Params.EndHourUtc), True, ReadDisplayItemsInfoEnum.None)
+                Dim media = MyriadDatabase.Media.ReadItem(item.MediaId, True)
+                If media Is Nothing Then Continue For
+                item.ItemTitle = media.ItemTitle
+                item.Artists = media.Artists.ToList()
+                item.TotalLength = media.TotalLength
+            Next
+            Await ReportHoursChangedAsync(log)
+            Return New BooleanResult(True)
+        End Function
     End Class
 
 End Namespace

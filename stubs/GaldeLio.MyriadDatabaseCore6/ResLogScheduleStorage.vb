@@ -2,8 +2,8 @@
 ' schedule storage that part 005's schedule pieces of the remote edit hub (ConnectionSr) read and
 ' write. No SQL Server runs here: clocks, clock-assignment sets, station rules, scheduling presets and
 ' deck shifts written are kept in memory (each clock as its JSON, so a read hands back a copy) and read
-' back; what nothing wrote reads as empty. Deck shuffles and squashes need the media library's decks,
-' which are not here, so they change nothing.
+' back; what nothing wrote reads as empty. A clock's items are timed one after another from the
+' running start by their lengths, whose sum is the clock's length.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6.Media
@@ -116,9 +116,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 OrderBy(Function(c) c.ClockReference).ToList()
         End Function
 
-        ''' <summary>Item start times come from the media's lengths, which no media library gives here: the clock's length is nothing.</summary>
+        ''' <summary>Gives the clock's items their estimated start and end (times of day from the running start) from the lengths of the items before them; answers the clock's length, their sum.</summary>
         Public Function UpdateClockItemsStartTimesAsync(clock As Clock, criteria As Schedule.Storage.AllItemTypeCategoryCriteria, info As Schedule.Storage.UpdateClockRunningInfo) As Task(Of TimeSpan)
-            Return Task.FromResult(TimeSpan.Zero)
+            Return Task.FromResult(MyriadLog.SetEstimatedTimes(clock.ClockItems, Date.MinValue.Add(info.RunningStartTime)))
         End Function
 
 #End Region

@@ -12,7 +12,10 @@ Imports Xunit
 ''' written and read back by a signed-in session, an hour auto-scheduled from its assigned clock, a clock
 ''' assignment set imported, an hour auto-scheduled by task, log items made a clock, a scheduling preset kept and deleted, a clock
 ''' listed and counted, the default station rules read back, a media item found by a scheduling report, deck shifts refused behind the
-''' Schedule Pro check, and calls from a caller that has no session refused.
+''' Schedule Pro check, and calls from a caller that has no session refused; an hour's mode read with its start
+''' by name, an hour's and a clock's items timed by their lengths, the first item after a time found, an hour added
+''' with its title and artist ids resolved, a log range refreshed from its media items by task, and the tasks
+''' kept by a reload through the Web API.
 ''' </summary>
 Public Class Part005LogTests
     Implements IDisposable
@@ -42,6 +45,65 @@ Public Class Part005LogTests
         Assert.True(_Host.MoveBefore("session-1", references(2), references(0)))
         Assert.True(_Host.Delete("session-1", references(1)))
         Assert.Equal("Advert,News", _Host.ReadTitles("session-1", hour))
+    End Sub
+
+    <Fact>
+    Public Sub AnHoursModeIsReadWithItsHourStartByItsName()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(9)
+        _Host.WriteItems("session-1", hour, "News")
+
+        Assert.Equal("Auto", _Host.ChangeAndReadHourMode("session-1", hour, GaldeLio.MyriadPlayoutCore6.QaeModeEnum.Auto))
+        ' Live stands at Standby's number in the log's modes, which have no Live.
+        Assert.Equal("Unknown", _Host.ChangeAndReadHourMode("session-1", hour, GaldeLio.MyriadPlayoutCore6.QaeModeEnum.Live))
+    End Sub
+
+    <Fact>
+    Public Sub AnHoursItemsAreTimedFromItsStartByTheLengthsOfTheItemsBeforeThem()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(9)
+        _Host.WriteTimedItems("session-1", hour, {"News", "Song"}, {3, 4})
+
+        Assert.Equal("True News 09:00-09:03,Song 09:03-09:07", _Host.UpdateAndReadStartTimes("session-1", hour))
+    End Sub
+
+    <Fact>
+    Public Sub AClocksItemsAreTimedByTheirLengthsAndItsLengthIsTheirSum()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("00:00-00:02,00:02-00:07 | 00:07:00", _Host.ClockTimings("session-1", 2, 5))
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstItemAfterATimeIsTheFirstToStartAtOrAfterIt()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(10)
+        _Host.WriteTimedItems("session-1", hour, {"News", "Song", "Advert"}, {3, 4, 1})
+
+        Assert.Equal("Song", _Host.FirstItemAfter("session-1", hour.AddMinutes(2)))
+        Assert.Equal("(none)", _Host.FirstItemAfter("session-1", hour.AddMinutes(9)))
+    End Sub
+
+    <Fact>
+    Public Sub AnHourAddedWithIdsResolvedTakesItsTitleAndArtistIdsFromTheLibrary()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True True True", _Host.AddHourResolvingIds("session-1", Date.UtcNow.Date.AddDays(1).AddHours(11), "Morning News", "The Band"))
+    End Sub
+
+    <Fact>
+    Public Sub ALogRefreshedByTaskTakesItsItemsTitlesArtistsAndLengthsFromTheirMediaItems()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(12)
+
+        Assert.Equal("Completed: New Title The Band 00:03:30", _Host.RefreshFromMediaItem("session-1", hour, 61, "New Title", "The Band", TimeSpan.FromSeconds(210)))
+    End Sub
+
+    <Fact>
+    Public Sub ATaskReloadThroughTheWebApiSucceedsAndKeepsTheTasksHeld()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True True", _Host.ReloadTasksKeepingOne("session-1"))
     End Sub
 
     <Fact>
@@ -170,6 +232,103 @@ Public Class Part005LogHost
             .ItemTitle = title, .ItemSequence = New LogItemSequence(sequenceBase, (index + 1) * 100)}).Result).ToArray()
     End Function
 
+    ''' <summary>Writes new items with these titles and lengths (in minutes) into the hour, one after another.</summary>
+    Public Sub WriteTimedItems(connectionId As String, hourUtc As Date, titles As String(), minutes As Integer())
+        Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc)
+        For index = 0 To titles.Length - 1
+            Hub(connectionId).WriteNewLogItem(1, New LogItem With {.ItemTitle = titles(index), .TotalLength = TimeSpan.FromMinutes(minutes(index)),
+                .ItemSequence = New LogItemSequence(sequenceBase, (index + 1) * 100)})
+        Next
+    End Sub
+
+    ''' <summary>Sets the hour's mode through the hub; answers the mode its hour start reads with.</summary>
+    Public Function ChangeAndReadHourMode(connectionId As String, hourUtc As Date, mode As GaldeLio.MyriadPlayoutCore6.QaeModeEnum) As String
+        If Not Hub(connectionId).ChangeLogHourMode(1, CInt(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc)), mode).Result Then Return "not changed"
+        Return Hub(connectionId).ReadLogHourStartItems(1, hourUtc, hourUtc).Result.Result.Single.HourMode.ToString()
+    End Function
+
+    ''' <summary>Updates the hour's start times through the hub; answers "success title start-end,..." as the items read back.</summary>
+    Public Function UpdateAndReadStartTimes(connectionId As String, hourUtc As Date) As String
+        Dim updated = Hub(connectionId).UpdateHourStartTimes(1, New UpdateStartTimesStructure With {.SequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc)})
+        Dim hour = HourSequences(hourUtc)
+        Dim items = Hub(connectionId).ReadLogItemsFromSequence(1, hour.First, hour.Last, LogItemAdditionalInfoEnum.None, "").Result
+        Return $"{updated.Result} " & String.Join(",", items.Select(Function(i) $"{i.ItemTitle} {i.EstimatedStartDateTimeUtc:HH:mm}-{i.EstimatedEndUtc:HH:mm}"))
+    End Function
+
+    ''' <summary>
+    ''' Writes a clock of items of these lengths (in minutes); answers its items' times as ReadClockWithParams gives them
+    ''' with their information and the clock's length as UpdateClockItemsStartTimes gives it.
+    ''' </summary>
+    Public Function ClockTimings(connectionId As String, ParamArray minutes As Integer()) As String
+        Dim clock As New Schedule.Clock With {.ClockName = "Breakfast", .StationId = 1}
+        clock.ClockItems.AddRange(minutes.Select(Function(m) New LogItem With {.TotalLength = TimeSpan.FromMinutes(m)}))
+        Dim reference = Hub(connectionId).WriteClock(JObject.FromObject(clock)).Result.Result
+        Dim read = Hub(connectionId).ReadClockWithParams(New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.ReadClockParams With {.ClockReference = reference, .PopulateLogItemInfo = True}).Result
+        If Not read.Success Then Return read.FailOrExceptionMessage
+        Dim length = Hub(connectionId).UpdateClockItemsStartTimes(JObject.FromObject(clock), Nothing, TimeSpan.Zero, 0).Result.ResultTimeSpan
+        Return String.Join(",", read.Result.ClockItems.Select(Function(i) $"{i.EstimatedStartDateTimeUtc:HH:mm}-{i.EstimatedEndUtc:HH:mm}")) & $" | {length}"
+    End Function
+
+    ''' <summary>The title of the item the hub finds first after the time, or "(none)".</summary>
+    Public Function FirstItemAfter(connectionId As String, timeUtc As Date) As String
+        Dim sequence = Hub(connectionId).ReadLogFirstItemSequenceAfterTime(1, timeUtc).Result
+        If sequence.Reference = 0 Then Return "(none)"
+        Return Hub(connectionId).ReadLogItemsFromSequence(1, sequence, sequence, LogItemAdditionalInfoEnum.None, "").Result.Single.ItemTitle
+    End Function
+
+    ''' <summary>
+    ''' Adds an hour of one item of the title and artist through the hub with its ids resolved (the artist already in the
+    ''' library); answers "added title-id-as-the-library's artist-id-as-the-library's" for the item read back.
+    ''' </summary>
+    Public Function AddHourResolvingIds(connectionId As String, hourUtc As Date, title As String, artist As String) As String
+        Dim artistId = Hub(connectionId).ReadOrInsertArtist(artist).Result.Result
+        Dim item As New LogItem With {.ItemTitle = title, .ItemSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc), 100)}
+        item.Artists.Add(New GaldeLio.MyriadMediaEngineCore6.ArtistInfo With {.ArtistName = artist})
+        Dim added = Hub(connectionId).AddLogHour(New GaldeLio.MyriadPlayoutCore6.Connections.RES.AddLogHourParams With {
+            .StationId = 1, .HourDateTimeUtc = hourUtc, .ResolveIds = True, .LogItems = New List(Of LogItem) From {item}}).Result
+        Dim read = Hub(connectionId).ReadLogItemsFromSequence(1, item.ItemSequence, item.ItemSequence, LogItemAdditionalInfoEnum.None, "").Result.Single
+        Dim titleId = Hub(connectionId).ReadOrInsertItemTitle(title).Result.Result
+        Return $"{added.Result} {read.ItemTitleId = titleId} {read.Artists.Single.ArtistId = artistId}"
+    End Function
+
+    ''' <summary>Waits for the task to leave Running; answers its final status.</summary>
+    Private Shared Function WaitForTask(connectionId As String, taskGuid As Guid) As String
+        Dim status = Hub(connectionId).GetTaskStatus(taskGuid).Result.Result
+        For attempt = 1 To 100
+            If status.Status <> MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running Then Exit For
+            Threading.Thread.Sleep(50)
+            status = Hub(connectionId).GetTaskStatus(taskGuid).Result.Result
+        Next
+        Return status.Status.ToString()
+    End Function
+
+    ''' <summary>
+    ''' Writes a media item and a log item of another title that plays it into the hour, then refreshes the hour by task
+    ''' through the hub; answers "final status: title artist length" of the log item read back.
+    ''' </summary>
+    Public Function RefreshFromMediaItem(connectionId As String, hourUtc As Date, mediaId As Integer, title As String, artist As String, length As TimeSpan) As String
+        Dim media As New GaldeLio.MyriadMediaEngineCore6.MediaItem With {.MediaId = mediaId, .ItemTitle = title, .TotalLength = length}
+        media.Artists.Add(New GaldeLio.MyriadMediaEngineCore6.ArtistInfo With {.ArtistName = artist})
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.Media.WriteItem(media, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+        Dim sequence As New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc), 100)
+        Hub(connectionId).WriteNewLogItem(1, New LogItem With {.ItemTitle = "Old Title", .MediaId = mediaId, .ItemSequence = sequence})
+        Part005Host.DetachTheEnginesTaskListHandlers()
+        Dim started = Hub(connectionId).RefreshLogByTask(1, 0, New MyriadTasks.RefreshLogMyriadTask.LogRefreshParams With {.StartHourUtc = hourUtc, .EndHourUtc = hourUtc}).Result
+        If Not started.Success Then Return started.FailOrExceptionMessage
+        Dim status = WaitForTask(connectionId, started.Result)
+        Dim read = Hub(connectionId).ReadLogItemsFromSequence(1, sequence, sequence, LogItemAdditionalInfoEnum.None, "").Result.Single
+        Return $"{status}: {read.ItemTitle} {String.Join(",", read.Artists.Select(Function(a) a.ArtistName))} {read.TotalLength}"
+    End Function
+
+    ''' <summary>Starts the hub's test task, reloads the tasks through the Web API; answers "reload-result task-still-listed".</summary>
+    Public Function ReloadTasksKeepingOne(connectionId As String) As String
+        Part005Host.DetachTheEnginesTaskListHandlers()
+        Dim taskGuid = Hub(connectionId).CreateTestTask().Result.Result
+        Dim reloaded = Send("TaskManager/ReloadMyriadTasks")
+        Dim listed = Send($"TaskManager/GetTaskByGuid?taskGuid={taskGuid}")
+        Return $"{JObject.Parse(reloaded.Substring(4)).Value(Of Boolean)("Result")} {listed.Contains(taskGuid.ToString())}"
+    End Function
+
     ''' <summary>The hour's items' titles in log order, or the refusal.</summary>
     Public Function ReadTitles(connectionId As String, hourUtc As Date) As String
         Dim hour = HourSequences(hourUtc)
@@ -232,13 +391,7 @@ Public Class Part005LogHost
         Dim params As New GaldeLio.MyriadPlayoutCore6.Connections.RES.IScheduleSr.AutoScheduleLogByTaskParams With {.FirstHourUtc = hourUtc, .LastHourUtc = hourUtc}
         Dim started = Hub(connectionId).AutoScheduleLogByTask(JObject.FromObject(params), 1).Result
         If Not started.Success Then Return started.FailOrExceptionMessage
-        Dim status = Hub(connectionId).GetTaskStatus(started.Result).Result.Result
-        For attempt = 1 To 100
-            If status.Status <> MyriadTasks.MyriadTaskBase.TaskStatusEnum.Running Then Exit For
-            Threading.Thread.Sleep(50)
-            status = Hub(connectionId).GetTaskStatus(started.Result).Result.Result
-        Next
-        Return status.Status.ToString()
+        Return WaitForTask(connectionId, started.Result)
     End Function
 
     ''' <summary>Serialises a set of another station and imports it; answers "reference station name assignments".</summary>

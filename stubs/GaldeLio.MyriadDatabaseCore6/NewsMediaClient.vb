@@ -1,8 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' media library client that part 009 (the news library) imports captured audio into and reads
 ' story audio from. No Myriad database runs here: what callers write or import is kept in memory
-' and read back (an imported file becomes the item's audio file, MediaItem.AudioPath); what nothing
-' wrote reads as empty.
+' and read back (an imported file becomes the item's audio file, MediaItem.AudioPath; a deleted item is
+' kept as a previous version, ResLogRestMedia.vb); what nothing wrote reads as empty.
 Imports System.Collections.Concurrent
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
@@ -131,9 +131,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Function WriteItem(item As MediaItem, info As MediaItemAdditionalInfoEnum, flags As WriteMediaItemFlags) As Boolean
             If item Is Nothing Then Return False
-            ' The database stamps the item's change as it writes it.
+            ' The database stamps the item's change as it writes it (the item's date in local time, the modified-since lists' in UTC).
             item.LastModifiedDateTime = Date.Now
             _Items(item.MediaId) = item
+            Touch(item.MediaId)
             Return True
         End Function
 
@@ -145,9 +146,15 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(True)
         End Function
 
+        ''' <summary>Removes the item, keeping it with the time of its deletion as a previous version of its id.</summary>
         Public Function DeleteItemAsync(mediaId As Integer, progress As Object, silentMode As Boolean) As Task(Of Boolean)
             Dim removed As MediaItem = Nothing
-            Return Task.FromResult(_Items.TryRemove(mediaId, removed))
+            If Not _Items.TryRemove(mediaId, removed) Then Return Task.FromResult(False)
+            removed.DeleteDateTime = Date.Now
+            SyncLock _PreviousVersions
+                _PreviousVersions.Add(removed)
+            End SyncLock
+            Return Task.FromResult(True)
         End Function
 
         Public Async Function DeleteItemAsync(mediaId As Integer, progress As Object, params As Media.DeleteItemParams) As Task(Of GaldeLio.Common6.BooleanResult)

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the media
 ' library members the remote edit server's media pieces (part 005) call -- items read, found and
 ' reserved, artists and titles, decks, images, ranges, custom fields,
-' statistics and change lists. No SQL Server runs here: what callers write is kept in memory (beside
+' statistics, change lists and restores of deleted items. No SQL Server runs here: what callers write is kept in memory (beside
 ' the items that NewsMediaClient.vb keeps) and read back; what nothing wrote reads as empty. The pool
 ' (PromoOnly) and music (ILM) services and the transport-file format are not reachable here: those
 ' calls fail saying so. No audio is converted.
@@ -135,13 +135,25 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New BooleanResult(True))
         End Function
 
-        ''' <summary>No earlier versions of items are kept here, so none can be restored.</summary>
+        ''' <summary>Puts the version of the source item deleted at the time back at the destination id (in place of any item there).</summary>
         Public Function RestorePreviousVersionAsync(sourceMediaId As Integer, destMediaId As Integer, deletedDateUtc As Date, progress As Object) As Task(Of BooleanResult)
-            Return Task.FromResult(New BooleanResult(False, "No previous version of the item is kept."))
+            Dim version As MediaItem
+            SyncLock _PreviousVersions
+                version = _PreviousVersions.FirstOrDefault(Function(i) i.MediaId = sourceMediaId AndAlso i.DeleteDateTime.Value.ToUniversalTime = deletedDateUtc)
+                If version Is Nothing Then Return Task.FromResult(New BooleanResult(False, $"No version of media item {sourceMediaId} deleted at {deletedDateUtc:u} is kept."))
+                _PreviousVersions.Remove(version)
+            End SyncLock
+            version.MediaId = destMediaId
+            version.DeleteDateTime = Nothing
+            WriteItem(version, MediaItemAdditionalInfoEnum.None, WriteMediaItemFlags.None)
+            Return Task.FromResult(New BooleanResult(True))
         End Function
 
-        ''' <summary>Empties the recycle bin: deleted items are not kept here, so there is nothing left to remove.</summary>
+        ''' <summary>Empties the recycle bin: the deleted items kept are removed for good.</summary>
         Public Function CleanupMediaRecycleFolderAsync(includeCloud As Boolean, silentMode As Boolean) As Task(Of Boolean)
+            SyncLock _PreviousVersions
+                _PreviousVersions.Clear()
+            End SyncLock
             Return Task.FromResult(True)
         End Function
 
@@ -160,7 +172,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Private Function ModifiedResults(items As IEnumerable(Of MediaItem)) As ObjectResult(Of List(Of MediaItemsModifiedSinceResult))
             Return New ObjectResult(Of List(Of MediaItemsModifiedSinceResult))(items.Select(Function(i) New MediaItemsModifiedSinceResult With {
-                .MediaId = i.MediaId, .LastModifiedUtc = If(_ModifiedUtc.ContainsKey(i.MediaId), _ModifiedUtc(i.MediaId), i.LastModifiedDateTime)}).ToList)
+                .MediaId = i.MediaId, .LastModifiedUtc = If(_ModifiedUtc.ContainsKey(i.MediaId), _ModifiedUtc(i.MediaId), i.LastModifiedDateTime?.ToUniversalTime)}).ToList)
         End Function
 
         Public Function ReadItemsModifiedAsync(mediaIds As List(Of Integer)) As Task(Of ObjectResult(Of List(Of MediaItemsModifiedSinceResult)))

@@ -218,6 +218,40 @@ Public Class Part005MediaTests
         Assert.Equal("200 RIFF" & ChrW(1) & ChrW(2) & ChrW(3), answer)
     End Sub
 
+    <Fact>
+    Public Sub ADeletedArtistGroupIsListedOnlyAmongTheDeletedOnesUntilItIsRestored()
+        _Host.OpenSession("artists-1", canManageImporterGroups:=False)
+        Dim groupId = _Host.WriteArtistGroup("artists-1", "Eighties")
+
+        Assert.Equal("True", _Host.DeleteOrRestoreArtistGroup("artists-1", groupId, restore:=False))
+        Assert.Equal("listed [] with deleted [Eighties]", _Host.ArtistGroupNames("artists-1"))
+        Assert.Equal("True", _Host.DeleteOrRestoreArtistGroup("artists-1", groupId, restore:=True))
+        Assert.Equal("listed [Eighties] with deleted [Eighties]", _Host.ArtistGroupNames("artists-1"))
+    End Sub
+
+    <Fact>
+    Public Sub ADeletedItemIsListedAsAPreviousVersionAndRestoredAtTheIdAskedFor()
+        _Host.OpenSession("versions-1", canManageImporterGroups:=False)
+        _Host.WriteMediaItem("versions-1", 91, "Old Promo")
+
+        Assert.Equal("True", _Host.DeleteMediaItem("versions-1", 91))
+        Dim deletedUtc = _Host.PreviousVersions("versions-1", 91).Single
+        Assert.InRange(deletedUtc, Date.UtcNow.AddMinutes(-1), Date.UtcNow)
+        Assert.Equal("True", _Host.RestorePreviousVersion("versions-1", 91, 92, deletedUtc))
+        Assert.Equal("92 Old Promo", _Host.ReadMediaItems("versions-1", 92))
+        Assert.Empty(_Host.PreviousVersions("versions-1", 91))
+    End Sub
+
+    <Fact>
+    Public Sub AnItemJustWrittenIsListedAsModifiedSinceAMinuteAgoUnderATimeZoneBehindUtc()
+        _Host.UseATimeZoneFiveHoursBehindUtc()
+        _Host.OpenSession("dates-1", canManageImporterGroups:=False)
+
+        _Host.WriteMediaItem("dates-1", 95, "Weather Bed")
+
+        Assert.Equal("95", _Host.ModifiedSince("dates-1", Date.UtcNow.AddMinutes(-1)))
+    End Sub
+
     ''' <summary>Answers as part 004's Web API does (a BooleanResult) on this machine's address and its path, on a free port, recording each request.</summary>
     Private NotInheritable Class FakeAutoImporterApi
         Implements IDisposable
@@ -278,6 +312,51 @@ Public Class Part005MediaHost
         _App.RemoteEditServerSettings.StagingDirectory = StagingFolder
         Send("Security/CreateAdministratorAccount?loginName=presenter&newPassword=on%20air", "POST", "")
     End Sub
+
+    ''' <summary>Makes this domain's local time five hours behind UTC: Mono reads the zone from TZ when it is next needed after its cache is cleared (TZ is put back at once).</summary>
+    Public Sub UseATimeZoneFiveHoursBehindUtc()
+        Dim previous = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT+5")
+        TimeZoneInfo.ClearCachedData()
+        Dim behind = TimeZoneInfo.Local.BaseUtcOffset
+        Environment.SetEnvironmentVariable("TZ", previous)
+        If behind <> TimeSpan.FromHours(-5) Then Throw New InvalidOperationException($"The local time zone is {behind} from UTC")
+    End Sub
+
+    ''' <summary>The ids of the items the hub lists as modified since the time, comma-separated.</summary>
+    Public Function ModifiedSince(connectionId As String, sinceUtc As Date) As String
+        Return String.Join(",", Hub(connectionId).ReadMediaItemsModifiedSince(sinceUtc).Result.Result.Select(Function(r) r.MediaId))
+    End Function
+
+    Public Function DeleteMediaItem(connectionId As String, mediaId As Integer) As String
+        Dim result = Hub(connectionId).DeleteMediaItem(mediaId, MyriadMedia.WriteMediaItemFlags.None, 0).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    ''' <summary>When the item's previous versions were deleted, as the hub lists them.</summary>
+    Public Function PreviousVersions(connectionId As String, mediaId As Integer) As Date()
+        Return Hub(connectionId).ReadMediaItemPreviousVersions(mediaId).Result.Select(Function(v) v.DeletedDateUtc).ToArray
+    End Function
+
+    Public Function RestorePreviousVersion(connectionId As String, sourceMediaId As Integer, destMediaId As Integer, deletedUtc As Date) As String
+        Dim result = Hub(connectionId).RestorePreviousVersion(sourceMediaId, destMediaId, deletedUtc, 0).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    Public Function WriteArtistGroup(connectionId As String, name As String) As Integer
+        Return Hub(connectionId).WriteArtistGroup(New ArtistGroupInfo With {.Name = name}, MyriadMedia.WriteArtistGroupFlags.None).Result.Result
+    End Function
+
+    Public Function DeleteOrRestoreArtistGroup(connectionId As String, groupId As Integer, restore As Boolean) As String
+        Dim result = If(restore, Hub(connectionId).RestoreArtistGroup(groupId), Hub(connectionId).DeleteArtistGroup(groupId)).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    ''' <summary>The names of the artist groups the hub lists, without and with the deleted ones.</summary>
+    Public Function ArtistGroupNames(connectionId As String) As String
+        Dim names = Function(includeDeleted As Boolean) String.Join(",", Hub(connectionId).ReadAllArtistGroups(includeDeleted, False).Result.Result.Select(Function(g) g.Name))
+        Return $"listed [{names(False)}] with deleted [{names(True)}]"
+    End Function
 
     ''' <summary>The setting that says which port the auto-importers' Web API answers on.</summary>
     Public Sub PointAtTheAutoImportersPort(port As Integer)

@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' database members part 005's start path and hub core call. SQL Server cannot be reached here:
 ' credentials and stations written through them are kept in memory for the database's name and read
-' back; what nothing wrote reads as empty; history lines and bulk-change marks are only noted.
+' back; a station's active attribute types are those its media items carry; what nothing wrote reads
+' as empty; history lines and bulk-change marks are only noted.
 Imports System.Collections.Concurrent
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.Credentials
@@ -106,8 +107,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(ReadStationAttributes(stationId, itemType, attributeType, silentMode))
         End Function
 
+        ''' <summary>The attribute types the station's items carry.</summary>
         Public Function ReadActiveStationAttributesAsync(stationId As Integer, silentMode As Boolean) As Task(Of List(Of MyriadDatabaseBase.AttributeType))
-            Return Task.FromResult(New List(Of MyriadDatabaseBase.AttributeType))
+            Return Task.FromResult(Media.ItemsWithStationAttributes(stationId).SelectMany(Function(i) i.Attributes.Keys.Where(Function(k) k.StationId = stationId).Select(Function(k) k.AttributeType)).
+                Distinct.OrderBy(Function(t) t).Select(Function(t) New MyriadDatabaseBase.AttributeType With {.AttributeType = CType(t, AttributeTypeInfo.AttributesTypeEnum)}).ToList)
         End Function
 
         ''' <summary>What a new station is created with.</summary>

@@ -62,6 +62,20 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub TheAttributesTheStationsItemsCarryAreCountedAndListedAsItsActiveOnes()
+        _Host.GiveOpenStation("session-1", 1)
+        _Host.WriteSongWithAttribute(31, 1, AttributeTypeInfo.AttributesTypeEnum.AttType, 3)
+        _Host.WriteSongWithAttribute(32, 1, AttributeTypeInfo.AttributesTypeEnum.AttType, 3)
+        _Host.WriteSongWithAttribute(33, 2, AttributeTypeInfo.AttributesTypeEnum.AttGender, 3)
+
+        Assert.Equal("2", _Host.ItemCountUsingAttribute("session-1", -1, AttributeTypeInfo.AttributesTypeEnum.AttType, 3))
+        Assert.Equal("AttType 3: 2", _Host.AttributeStats("session-1", 1))
+        Dim active = _Host.Send("Station/ReadActiveStationAttributes?stationId=1")
+        Assert.StartsWith("200 ", active)
+        Assert.Equal("2", String.Join(",", Newtonsoft.Json.Linq.JObject.Parse(active.Substring(4))("Result").Select(Function(a) a.Value(Of String)("AttributeType"))))
+    End Sub
+
+    <Fact>
     Public Sub AStationCreatedThroughTheHubReadsBackIsRefusedTwiceAndReadsNothingOnceDeleted()
         _Host.GiveOpenStation("session-1", 1)
 
@@ -266,6 +280,27 @@ Public Class Part005StationHost
         If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
         RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title, .ItemType = MyriadItemTypes.Song}, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
     End Sub
+
+    ''' <summary>A song written to the engine's database carrying the attribute number at the station.</summary>
+    Public Sub WriteSongWithAttribute(mediaId As Integer, stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer)
+        If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
+        Dim song As New MediaItem With {.MediaId = mediaId, .ItemTitle = $"Song {mediaId}", .ItemType = MyriadItemTypes.Song}
+        song.Attributes((stationId, CInt(attributeType))) = New List(Of Integer) From {number}
+        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(song, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
+    End Sub
+
+    ''' <summary>How many songs carry the attribute number at the station, as the hub counts them (or why not).</summary>
+    Public Function ItemCountUsingAttribute(connectionId As String, stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer) As String
+        Dim result = HubFor(connectionId).ReadItemCountUsingStationAttribute(stationId, MediaItemTypes.Song, attributeType, number)
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
+    End Function
+
+    ''' <summary>The hub's counts of the station's attribute values as "type number: items" entries.</summary>
+    Public Function AttributeStats(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).ReadAllStationCharacteristicStats(stationId, True)
+        If Not result.Success Then Return result.FailOrExceptionMessage
+        Return String.Join(", ", result.Result.CountsByAttribute.Select(Function(c) $"{c.AttributeType} {c.AttributeNumber}: {c.ItemCount}"))
+    End Function
 
     Public Function CreateStation(connectionId As String, stationId As Integer) As String
         Dim station As New StationInfo With {.StationId = stationId, .StationName = $"Studio {stationId}"}

@@ -63,6 +63,13 @@ Public Class Part005MediaCatalogTests
     End Sub
 
     <Fact>
+    Public Sub TheAdvertsReadAreTheItemsWithAdvertLinesForTheStationAskedFor()
+        _Host.OpenCatalogSession("adverts-2")
+
+        Assert.Equal("station 2: 43 | all: 42,43 | 42 at station 1: 42 Car Dealer | 42 at station 2: none", _Host.AdvertsRoundTrip("adverts-2", 42, 43))
+    End Sub
+
+    <Fact>
     Public Sub AnItemAddedToADeckIsListedAndCountedByItsCategory()
         _Host.OpenCatalogSession("decks-1")
 
@@ -218,6 +225,18 @@ Public Class Part005MediaCatalogHost
         Dim lines = Hub(connectionId).ReadAllAdvertLines(mediaId, 1).Result.Result
         Dim display = Hub(connectionId).ReadAdvertsDisplay(New ReadAdvertsParams).Result.Result
         Return $"lines at station 1: {lines.Count} | display {String.Join(",", display.Select(Function(a) a.MediaId))}"
+    End Function
+
+    ''' <summary>Writes advert lines for station 1 to the first item and for every station to the second; the adverts the hub reads for station 2 and for all, and the first as an advert of station 1 (with its item) and of station 2.</summary>
+    Public Function AdvertsRoundTrip(connectionId As String, firstMediaId As Integer, secondMediaId As Integer) As String
+        WriteItem(firstMediaId, "Car Dealer", MyriadItemTypes.Advert)
+        WriteItem(secondMediaId, "Garden Centre", MyriadItemTypes.Advert)
+        Hub(connectionId).WriteAdvertLines(firstMediaId, New List(Of AdvertLine) From {New AdvertLine With {.StationId = 1}}).Wait()
+        Hub(connectionId).WriteAdvertLines(secondMediaId, New List(Of AdvertLine) From {New AdvertLine}).Wait()
+        Dim ids = Function(stationId As Integer) String.Join(",", Hub(connectionId).ReadAdverts(New ReadAdvertsParams With {.StationId = stationId}).Result.Result.Select(Function(a) a.MediaId))
+        Dim atStation1 = Hub(connectionId).ReadAdvert(firstMediaId, 1, True).Result.Result
+        Dim atStation2 = Hub(connectionId).ReadAdvert(firstMediaId, 2, True).Result.Result
+        Return $"station 2: {ids(2)} | all: {ids(-1)} | {firstMediaId} at station 1: {atStation1?.MediaId} {atStation1?.MediaItem?.ItemTitle} | {firstMediaId} at station 2: {If(atStation2 Is Nothing, "none", "found")}"
     End Function
 
     Public Function DeckRoundTrip(connectionId As String, mediaId As Integer, category As Integer) As String

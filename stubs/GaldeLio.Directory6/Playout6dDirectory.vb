@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GaldeLio.Directory6 library (the directory/security database client),
 ' which no registry serves: what part 001 (the playout engine daemon) calls. No directory server
-' is reached here: events are kept in memory, statistics go nowhere, and counts read as empty.
+' is reached here: events are kept in memory, statistics go nowhere, and the contacts that may log in
+' are counted from those the directory holds.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.Directory6
@@ -61,9 +62,9 @@ Namespace GaldeLio.Directory6
             Return AddEventAsync(New EventItem(0, 0, $"{info?.ProductName} closed {detail}".Trim, DirectoryEventStatusEnum.None))
         End Function
 
-        ''' <summary>How many contacts may log in: none are stored here.</summary>
-        Public Function ReadNumberLoginEnabledContactsAsync(includeAdministrators As Boolean, silentMode As Boolean) As Task(Of Integer)
-            Return Task.FromResult(0)
+        ''' <summary>How many contacts may log in, counted as the overload with excluded login names counts them (leaving out the Administrator unless administrators are included).</summary>
+        Public Async Function ReadNumberLoginEnabledContactsAsync(includeAdministrators As Boolean, silentMode As Boolean) As Task(Of Integer)
+            Return (Await ReadNumberLoginEnabledContactsAsync(If(includeAdministrators, Nothing, New List(Of String) From {"Administrator"}))).Result
         End Function
 
         ''' <summary>Housekeeping of the directory: what it keeps is in memory and needs none.</summary>

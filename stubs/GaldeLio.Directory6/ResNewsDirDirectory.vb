@@ -2,7 +2,8 @@
 ' served by any registry): the directory jobs part 005's directory pieces run -- contacts read,
 ' validated, written, tombstoned and deleted, contact categories and security groups with their
 ' last-modified dates (categories in ResNewsDirCategories.vb), permissions of groups and contacts, user security tokens, user parameters, event
-' history, elements modified since a date and the directory settings. No
+' history (the application areas and events registered are those the stored events use), elements
+' modified since a date and the directory settings. No
 ' directory server runs here: what callers write is kept in memory by the open directory and read
 ' back; what nothing wrote reads as empty. A contact read or validated carries the permissions of its
 ' security group (the directory's Administrators group grants every one), as a permission list and as
@@ -380,14 +381,19 @@ Namespace GaldeLio.Directory6
             End SyncLock
         End Function
 
-        ''' <summary>The application areas registered with the directory: none is registered here.</summary>
+        ''' <summary>The application areas the stored events belong to, by id (no area names are stored here: each name is empty).</summary>
         Public Function ReadRegisteredApplicationAreasAsync(silentMode As Boolean) As Task(Of List(Of KeyValuePair(Of Integer, String)))
-            Return Task.FromResult(New List(Of KeyValuePair(Of Integer, String)))
+            SyncLock Events
+                Return Task.FromResult(Events.Select(Function(e) e.ApplicationAreaId).Distinct().OrderBy(Function(a) a).Select(Function(a) New KeyValuePair(Of Integer, String)(a, "")).ToList())
+            End SyncLock
         End Function
 
-        ''' <summary>The events registered for an application area: none is registered here.</summary>
+        ''' <summary>The events of the application area that the stored events are, by id, each named by the description of the latest.</summary>
         Public Function ReadRegisteredEventsAsync(applicationAreaId As Integer, silentMode As Boolean) As Task(Of List(Of KeyValuePair(Of Integer, String)))
-            Return Task.FromResult(New List(Of KeyValuePair(Of Integer, String)))
+            SyncLock Events
+                Return Task.FromResult(Events.Where(Function(e) e.ApplicationAreaId = applicationAreaId).GroupBy(Function(e) e.EventId).OrderBy(Function(g) g.Key).
+                    Select(Function(g) New KeyValuePair(Of Integer, String)(g.Key, g.Last().Description)).ToList())
+            End SyncLock
         End Function
 
         ''' <summary>The computers events were logged from.</summary>

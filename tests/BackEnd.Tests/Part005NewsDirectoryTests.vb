@@ -55,6 +55,17 @@ Public Class Part005NewsDirectoryTests
         Assert.False(_Host.SignInToStation("old-password-session", "reporter", "news"))
     End Sub
 
+    <Fact>
+    Public Sub TheRegisteredApplicationAreasAndEventsAreThoseTheStoredEventsUse()
+        Assert.True(_Host.SignInToStation("manager-session", "presenter", "on air"))
+        _Host.StoreEvent(3, 12, "Log hour copied")
+        _Host.StoreEvent(3, 14, "Log hour deleted")
+        _Host.StoreEvent(7, 12, "Media item imported")
+
+        Assert.Equal("0,3,7", _Host.RegisteredApplicationAreas("manager-session"))
+        Assert.Equal("12 Log hour copied, 14 Log hour deleted", _Host.RegisteredEvents("manager-session", 3))
+    End Sub
+
     ' A task added through the hub (CreateAutoRemovingTestTask) reaches the engine's TaskAdded
     ' handler, which calls the WPF dispatcher's Invoke(Action): Mono's WindowsBase does not implement
     ' it, so adding runs on Windows only. The lookups and cancelling run here.
@@ -125,6 +136,22 @@ Public Class Part005NewsDirectoryHost
 
     Public Function DirectoryHasContact(name As String) As Boolean
         Return DirectoryDatabase.Current.ReadFilteredContactsAsync(New FilterContactsParams With {.SearchText = name}, True).Result.Count > 0
+    End Function
+
+    ''' <summary>An event of the application area stored in the directory, as a program logs its actions there.</summary>
+    Public Sub StoreEvent(applicationAreaId As Integer, eventId As Integer, description As String)
+        DirectoryDatabase.Current.AddEventAsync(New EventItem With {.ApplicationAreaId = applicationAreaId, .EventId = eventId, .Description = description}).Wait()
+    End Sub
+
+    Public Function RegisteredApplicationAreas(connectionId As String) As String
+        Dim result = HubFor(connectionId).ReadRegisteredApplicationAreas().Result
+        Return If(result.Success, String.Join(",", result.Result.Select(Function(a) a.Key)), result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>The area's events as the hub lists them: "id name" entries.</summary>
+    Public Function RegisteredEvents(connectionId As String, applicationAreaId As Integer) As String
+        Dim result = HubFor(connectionId).ReadRegisteredEvents(applicationAreaId).Result
+        Return If(result.Success, String.Join(", ", result.Result.Select(Function(e) $"{e.Key} {e.Value}")), result.FailOrExceptionMessage)
     End Function
 
     Public Function TaskIsListed(connectionId As String, taskGuid As Guid) As Boolean

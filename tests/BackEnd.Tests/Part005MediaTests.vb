@@ -346,14 +346,11 @@ Public Class Part005MediaHost
         Send("Security/CreateAdministratorAccount?loginName=presenter&newPassword=on%20air", "POST", "")
     End Sub
 
-    ''' <summary>Makes this domain's local time five hours behind UTC: Mono reads the zone from TZ when it is next needed after its cache is cleared (TZ is put back at once).</summary>
+    ''' <summary>Makes this domain's local time five hours behind UTC: the zone goes into Mono's per-domain cache of the local zone, so other domains keep theirs.</summary>
     Public Sub UseATimeZoneFiveHoursBehindUtc()
-        Dim previous = Environment.GetEnvironmentVariable("TZ")
-        Environment.SetEnvironmentVariable("TZ", "Etc/GMT+5")
-        TimeZoneInfo.ClearCachedData()
-        Dim behind = TimeZoneInfo.Local.BaseUtcOffset
-        Environment.SetEnvironmentVariable("TZ", previous)
-        If behind <> TimeSpan.FromHours(-5) Then Throw New InvalidOperationException($"The local time zone is {behind} from UTC")
+        Dim cache = GetType(TimeZoneInfo).GetField("s_cachedData", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+        cache.GetType().GetField("_localTimeZone", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(cache, TimeZoneInfo.CreateCustomTimeZone("UTC-5", TimeSpan.FromHours(-5), "UTC-5", "UTC-5"))
+        If Date.UtcNow - Date.Now < TimeSpan.FromHours(4.9) Then Throw New InvalidOperationException("The local time zone did not change")
     End Sub
 
     ''' <summary>The ids of the items the hub lists as modified since the time, comma-separated.</summary>

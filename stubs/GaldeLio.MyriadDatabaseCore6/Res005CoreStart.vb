@@ -439,12 +439,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End SyncLock
         End Function
 
-        ''' <summary>Writes the items into the hour.</summary>
+        ''' <summary>Writes the items into the hour (and times them from its start when asked).</summary>
         Public Function AddHour(hourDateTimeUtc As Date, items As IEnumerable(Of LogItem), updateTiming As Boolean, actionLogNotes As String, addToHistory As Boolean, silentMode As Boolean) As Boolean
             Dim all = True
             For Each item In If(items, Enumerable.Empty(Of LogItem))
                 all = WriteNewItem(item, silentMode) AndAlso all
             Next
+            Dim timing As New UpdateStartTimesStructure With {.SequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(hourDateTimeUtc)}
+            If updateTiming Then UpdateHourStartTimes(timing, silentMode)
             Return all
         End Function
 

@@ -88,7 +88,7 @@ Public Class Part005LogTests
     Public Sub AnHourAddedWithIdsResolvedTakesItsTitleAndArtistIdsFromTheLibrary()
         _Host.SignInWithStation1("session-1")
 
-        Assert.Equal("True True True", _Host.AddHourResolvingIds("session-1", Date.UtcNow.Date.AddDays(1).AddHours(11), "Morning News", "The Band"))
+        Assert.Equal("True True True timed", _Host.AddHourResolvingIds("session-1", Date.UtcNow.Date.AddDays(1).AddHours(11), "Morning News", "The Band"))
     End Sub
 
     <Fact>
@@ -285,10 +285,10 @@ Public Class Part005LogHost
         Dim item As New LogItem With {.ItemTitle = title, .ItemSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc), 100)}
         item.Artists.Add(New GaldeLio.MyriadMediaEngineCore6.ArtistInfo With {.ArtistName = artist})
         Dim added = Hub(connectionId).AddLogHour(New GaldeLio.MyriadPlayoutCore6.Connections.RES.AddLogHourParams With {
-            .StationId = 1, .HourDateTimeUtc = hourUtc, .ResolveIds = True, .LogItems = New List(Of LogItem) From {item}}).Result
+            .StationId = 1, .HourDateTimeUtc = hourUtc, .ResolveIds = True, .UpdateTiming = True, .LogItems = New List(Of LogItem) From {item}}).Result
         Dim read = Hub(connectionId).ReadLogItemsFromSequence(1, item.ItemSequence, item.ItemSequence, LogItemAdditionalInfoEnum.None, "").Result.Single
         Dim titleId = Hub(connectionId).ReadOrInsertItemTitle(title).Result.Result
-        Return $"{added.Result} {read.ItemTitleId = titleId} {read.Artists.Single.ArtistId = artistId}"
+        Return $"{added.Result} {read.ItemTitleId = titleId} {read.Artists.Single.ArtistId = artistId}{If(read.EstimatedStartDateTimeUtc = hourUtc, " timed", "")}"
     End Function
 
     ''' <summary>Waits for the task to leave Running; answers its final status.</summary>

@@ -64,28 +64,37 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Dim hours As New List(Of (HourUtc As Date, Clock As Schedule.Clock))
             If params Is Nothing OrElse MyriadDatabase Is Nothing Then Return (hours, "No parameters were supplied")
             params.ResolveDateRange()
-            Dim storage = MyriadDatabase.ScheduleStorage
-            Dim sets = Await storage.ReadClockAssignmentSetInfosAsync(StationId, False, True)
-            Dim defaultReference = storage.ReadDefaultClockAssignmentSetReference(StationId, True)
 
             Dim first = params.FirstHourUtc.ToUniversalTime()
             Dim hourUtc = New Date(first.Year, first.Month, first.Day, first.Hour, 0, 0, DateTimeKind.Utc)
             While hourUtc <= params.LastHourUtc.ToUniversalTime()
-                Dim local = hourUtc.ToLocalTime()
-                Dim covering = sets.FirstOrDefault(Function(s) s.StartDate.HasValue AndAlso s.EndDate.HasValue AndAlso s.StartDate.Value.Date <= local.Date AndAlso local.Date <= s.EndDate.Value.Date)
-                Dim setReference = If(covering?.SetReference, If(sets.Any(Function(s) s.SetReference = defaultReference), defaultReference, 0))
-                If setReference = 0 Then Return (hours, $"No clock assignment set covers {local:g}")
-
-                Dim assignmentSet = Await storage.ReadClockAssignmentSetAsync(setReference, StationId, True)
-                Dim assignment = assignmentSet?.Assignments?.FirstOrDefault(Function(a) a.DayOfWeek = local.DayOfWeek AndAlso a.Hour = local.Hour)
-                If assignment Is Nothing Then Return (hours, $"No clock is assigned to {local:g} in {assignmentSet?.SetName}")
-
-                Dim clock = storage.ReadClock(assignment.ClockReference, Nothing, StationId, False, True)
-                If Not clock.Success OrElse clock.Result Is Nothing Then Return (hours, $"The clock assigned to {local:g} is not stored")
-                hours.Add((hourUtc, clock.Result))
+                Dim found = Await MyriadDatabase.ScheduleStorage.FindAssignedClockAsync(StationId, hourUtc.ToLocalTime())
+                If found.Clock Is Nothing Then Return (hours, found.FailMessage)
+                hours.Add((hourUtc, found.Clock))
                 hourUtc = hourUtc.AddHours(1)
             End While
             Return (hours, Nothing)
+        End Function
+
+    End Class
+
+    Partial Public Class ScheduleStorage
+
+        ''' <summary>The clock the station's clock assignment set (the set whose dates cover the local hour's day, else the default set) assigns to the hour's weekday and hour, with that set; or why there is none.</summary>
+        Friend Async Function FindAssignedClockAsync(stationId As Integer, local As Date) As Task(Of (AssignmentSet As ClockAssignmentSet, Clock As Schedule.Clock, FailMessage As String))
+            Dim sets = Await ReadClockAssignmentSetInfosAsync(stationId, False, True)
+            Dim defaultReference = ReadDefaultClockAssignmentSetReference(stationId, True)
+            Dim covering = sets.FirstOrDefault(Function(s) s.StartDate.HasValue AndAlso s.EndDate.HasValue AndAlso s.StartDate.Value.Date <= local.Date AndAlso local.Date <= s.EndDate.Value.Date)
+            Dim setReference = If(covering?.SetReference, If(sets.Any(Function(s) s.SetReference = defaultReference), defaultReference, 0))
+            If setReference = 0 Then Return (Nothing, Nothing, $"No clock assignment set covers {local:g}")
+
+            Dim assignmentSet = Await ReadClockAssignmentSetAsync(setReference, stationId, True)
+            Dim assignment = assignmentSet?.Assignments?.FirstOrDefault(Function(a) a.DayOfWeek = local.DayOfWeek AndAlso a.Hour = local.Hour)
+            If assignment Is Nothing Then Return (assignmentSet, Nothing, $"No clock is assigned to {local:g} in {assignmentSet?.SetName}")
+
+            Dim clock = ReadClock(assignment.ClockReference, Nothing, stationId, False, True)
+            If Not clock.Success OrElse clock.Result Is Nothing Then Return (assignmentSet, Nothing, $"The clock assigned to {local:g} is not stored")
+            Return (assignmentSet, clock.Result, Nothing)
         End Function
 
     End Class

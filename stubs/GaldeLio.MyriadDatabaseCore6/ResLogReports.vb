@@ -4,7 +4,7 @@
 ' most-played report counts the play log's plays (part 001 writes them); the scheduled-log reports read
 ' the station log's hours from the start to the end hour (UTC) -- each hour's items and length, its item
 ' types, an item's hours, and the discrepancies between the log and the play log; the clock-assignment
-' report gives each hour the clock its assignment set assigns (as the auto-scheduler picks it); the
+' report gives each hour the clock its assignment set assigns (picked as the auto-scheduler picks it); the
 ' duplicate-media report groups the library's items that share a title and artist. The other reports
 ' (items tested, schedule warnings, listener requests, AI voice links) need SQL Server's history, which
 ' is not here, so they add no lines. A task's ExecuteAsync runs nothing here, so the task fails.
@@ -109,18 +109,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.Reports
             End Sub
             Protected Overrides Function FindLines() As List(Of ReportItem)
                 Dim lines As New List(Of ReportItem)
-                Dim storage = MyriadDatabase?.ScheduleStorage
-                If storage Is Nothing Then Return lines
-                Dim sets = storage.ReadClockAssignmentSetInfosAsync(StationId, False, True).Result
-                Dim defaultReference = storage.ReadDefaultClockAssignmentSetReference(StationId, True)
+                If MyriadDatabase?.ScheduleStorage Is Nothing Then Return lines
                 Dim hourUtc = HourOf(StartDateUtc)
                 While hourUtc <= EndDateUtc
-                    Dim local = hourUtc.ToLocalTime()
-                    Dim covering = sets.FirstOrDefault(Function(s) s.StartDate.HasValue AndAlso s.EndDate.HasValue AndAlso s.StartDate.Value.Date <= local.Date AndAlso local.Date <= s.EndDate.Value.Date)
-                    Dim assignmentSet = storage.ReadClockAssignmentSetAsync(If(covering?.SetReference, defaultReference), StationId, True).Result
-                    Dim assignment = assignmentSet?.Assignments.FirstOrDefault(Function(a) a.DayOfWeek = local.DayOfWeek AndAlso a.Hour = local.Hour)
-                    Dim clock = If(assignment Is Nothing, Nothing, storage.ReadClock(assignment.ClockReference, Nothing, StationId, False, True).Result)
-                    lines.Add(HourLine(hourUtc, If(clock Is Nothing, "No clock assigned", $"{assignmentSet.SetName}: {clock.ClockName}")))
+                    Dim found = MyriadDatabase.ScheduleStorage.FindAssignedClockAsync(StationId, hourUtc.ToLocalTime()).Result
+                    lines.Add(HourLine(hourUtc, If(found.Clock Is Nothing, "No clock assigned", $"{found.AssignmentSet.SetName}: {found.Clock.ClockName}")))
                     hourUtc = hourUtc.AddHours(1)
                 End While
                 Return lines

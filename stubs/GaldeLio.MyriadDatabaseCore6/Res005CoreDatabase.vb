@@ -109,7 +109,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The attribute types the station's items carry.</summary>
         Public Function ReadActiveStationAttributesAsync(stationId As Integer, silentMode As Boolean) As Task(Of List(Of MyriadDatabaseBase.AttributeType))
-            Return Task.FromResult(Media.ItemsWithStationAttributes(stationId).SelectMany(Function(i) i.Attributes.Keys.Where(Function(k) k.StationId = stationId).Select(Function(k) k.AttributeType)).
+            Return Task.FromResult(Media.ItemsWithStationAttributes(stationId).SelectMany(Function(i) i.ItemAttributes.Where(Function(a) a.StationId = stationId).Select(Function(a) a.AttributeType)).
                 Distinct.OrderBy(Function(t) t).Select(Function(t) New MyriadDatabaseBase.AttributeType With {.AttributeType = CType(t, AttributeTypeInfo.AttributesTypeEnum)}).ToList)
         End Function
 

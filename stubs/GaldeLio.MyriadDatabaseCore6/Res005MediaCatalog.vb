@@ -199,8 +199,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>How many items carry each attribute value at the station (of the types given; all types when none is).</summary>
         Friend Function ItemCountsByAttribute(stationId As Integer, attributeTypes As ICollection(Of AttributeTypeInfo.AttributesTypeEnum)) As List(Of ItemCountByAttributeStructure)
-            Return _Items.Values.SelectMany(Function(i) i.Attributes.Where(Function(a) a.Key.StationId = stationId AndAlso (attributeTypes Is Nothing OrElse attributeTypes.Count = 0 OrElse attributeTypes.Contains(CType(a.Key.AttributeType, AttributeTypeInfo.AttributesTypeEnum)))).
-                                           SelectMany(Function(a) a.Value.Distinct.Select(Function(n) (Type:=a.Key.AttributeType, Number:=n)))).
+            Return _Items.Values.SelectMany(Function(i) i.ItemAttributes.Where(Function(a) a.StationId = stationId AndAlso (attributeTypes Is Nothing OrElse attributeTypes.Count = 0 OrElse attributeTypes.Contains(a.AttributeType))).
+                                           Select(Function(a) (Type:=CInt(a.AttributeType), Number:=a.AttributeNumber)).Distinct).
                 GroupBy(Function(k) k).OrderBy(Function(g) g.Key.Type).ThenBy(Function(g) g.Key.Number).
                 Select(Function(g) New ItemCountByAttributeStructure With {.AttributeType = CType(g.Key.Type, AttributeTypeInfo.AttributesTypeEnum), .AttributeNumber = g.Key.Number, .ItemCount = g.Count}).ToList
         End Function

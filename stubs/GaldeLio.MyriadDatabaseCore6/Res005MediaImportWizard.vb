@@ -222,7 +222,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.MediaImportWizard
             If item.ArtistName > "" Then stored.Artists = New List(Of ArtistInfo) From {New ArtistInfo((Await media.ReadOrInsertArtistNameAsync(item.ArtistName)).Result, item.ArtistName)}
             If SetItemType Then stored.ItemType = ItemType
             Dim stationId = If(_StationInfo?.StationId, 0)
-            If SetCategory Then stored.Attributes((stationId, CInt(AttributeTypeInfo.AttributesTypeEnum.Category))) = New List(Of Integer) From {Category}
+            If SetCategory Then stored.SetFirstAttribute(stationId, AttributeTypeInfo.AttributesTypeEnum.Category, Category)
             If SetSchedulingInhibited Then stored.ItemScheduling(stationId) = New ItemSchedulingInfo With {.SchedulingInhibited = SchedulingInhibited}
             media.WriteItem(stored, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
             _IdsInUse.Add(item.MediaId)

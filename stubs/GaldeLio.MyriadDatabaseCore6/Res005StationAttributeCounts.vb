@@ -32,7 +32,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The items that carry attributes for the station.</summary>
         Friend Function ItemsWithStationAttributes(stationId As Integer) As List(Of MediaItem)
-            Return _Items.Values.Where(Function(i) i.Attributes.Keys.Any(Function(k) k.StationId = stationId)).ToList
+            Return _Items.Values.Where(Function(i) i.ItemAttributes.Any(Function(a) a.StationId = stationId)).ToList
         End Function
 
     End Class

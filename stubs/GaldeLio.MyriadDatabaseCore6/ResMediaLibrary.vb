@@ -536,13 +536,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
             For Each item In items.Where(Function(i) i IsNot Nothing)
                 Dim changed = False
                 For Each attributeType In If(selectedAttributes, New List(Of AttributeTypeInfo.AttributesTypeEnum))
-                    Dim numbers As List(Of Integer) = Nothing
-                    If Not item.Attributes.TryGetValue((sourceStationId, CInt(attributeType)), numbers) Then
+                    Dim source = item.ItemAttributes.Where(Function(a) a.StationId = sourceStationId AndAlso a.AttributeType = attributeType).ToList
+                    If Not source.Any Then
                         result.Warnings.Add($"Media item {item.MediaId} has no {attributeType} attribute at station {sourceStationId}")
                         Continue For
                     End If
                     For Each dest In destStationIds.Where(Function(d) d <> sourceStationId)
-                        item.Attributes((dest, CInt(attributeType))) = numbers.ToList
+                        item.ItemAttributes.RemoveAll(Function(a) a.StationId = dest AndAlso a.AttributeType = attributeType)
+                        item.ItemAttributes.AddRange(source.Select(Function(a) New ItemAttribute(dest, a.AttributeType, a.AttributeLevel, a.AttributeNumber) With {.AttributeIndex = a.AttributeIndex, .InPacket = a.InPacket, .ThrowDepth = a.ThrowDepth, .ThrowCount = a.ThrowCount}))
                         changed = True
                     Next
                 Next

@@ -41,9 +41,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>Sets the item's first attribute of that type at the station (for example its category).</summary>
         Public Sub SetFirstAttribute(stationReference As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, value As Integer)
-            Dim numbers = GetAttributeNumbers(stationReference, attributeType)
-            If numbers.Any Then numbers(0) = value Else numbers.Add(value)
-            Attributes((stationReference, CInt(attributeType))) = numbers
+            Dim first = ItemAttributes.FirstOrDefault(Function(a) a.StationId = stationReference AndAlso a.AttributeType = attributeType)
+            If first IsNot Nothing Then first.AttributeNumber = value Else ItemAttributes.Add(New ItemAttribute(stationReference, attributeType, 0, value) With {.AttributeIndex = 1})
         End Sub
 
         ''' <summary>A shallow copy of the item.</summary>

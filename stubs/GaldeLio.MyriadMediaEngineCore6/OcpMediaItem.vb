@@ -103,8 +103,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property IngestCategoryName As String = ""
         Public Property SavedInDatabase As Boolean
         Public Property ShouldHaveMediaLength As Boolean
-        ''' <summary>The item's attribute numbers by station and attribute type.</summary>
-        Public Property Attributes As New Dictionary(Of (StationId As Integer, AttributeType As Integer), List(Of Integer))
 
         Public ReadOnly Property ArtistNames As String
             Get
@@ -142,10 +140,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ContentExists = If(LocalContentExists, MyriadCore6.ContentExistsEnum.Exists, MyriadCore6.ContentExistsEnum.Missing)
         End Sub
 
+        ''' <summary>The numbers of the item's attributes (ItemAttributes) of the type at the station.</summary>
         Public Function GetAttributeNumbers(stationId As Integer, attributeType As Integer) As List(Of Integer)
-            Dim numbers As List(Of Integer) = Nothing
-            If Attributes.TryGetValue((stationId, attributeType), numbers) Then Return numbers
-            Return New List(Of Integer)
+            Return ItemAttributes.Where(Function(a) a.StationId = stationId AndAlso a.AttributeType = attributeType).Select(Function(a) a.AttributeNumber).ToList
         End Function
 
         Public Function GetFirstAttribute(stationId As Integer, attributeType As Integer) As Integer

@@ -219,7 +219,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     Partial Public Class MediaItem
         ''' <summary>Which additional information the item was read with.</summary>
         Public Property InformationLevel As MyriadCore6.MediaItemAdditionalInfoEnum
-        Public Property ItemAttributes As New List(Of ItemAttributeBase)
+        ''' <summary>The item's attributes at each station (0: all stations), held as ItemAttribute, the type callers make and cast to, so that JSON reads them back as such.</summary>
+        Public Property ItemAttributes As New List(Of ItemAttribute)
     End Class
 
 End Namespace

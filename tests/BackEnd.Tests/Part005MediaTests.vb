@@ -41,6 +41,17 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub AMediaItemsAttributeSentToTheHubAsJsonIsReadBackThroughTheMediaWebApi()
+        _Host.OpenSession("media-2", canManageImporterGroups:=False)
+
+        Assert.Equal("True", _Host.WriteMediaItem("media-2", 4712, "Drive Jingle", AttributeTypeInfo.AttributesTypeEnum.AttGender, 2))
+        Dim read = _Host.Send("Media/ReadUpdatableMediaItem?mediaId=4712")
+        Assert.StartsWith("200 ", read)
+        Dim station = Newtonsoft.Json.Linq.JObject.Parse(read.Substring(4))("Result")("PerStationAttributes").Single()
+        Assert.Equal("1 AttGender 2", $"{station("StationId")} {station("Attributes").Single()("Type")} {station("Attributes").Single()("Number")}")
+    End Sub
+
+    <Fact>
     Public Sub AMassChangeIsRefusedToAUserInNoSecurityGroup()
         _Host.OpenSession("mass-1", canManageImporterGroups:=False, loginName:="reporter")
 
@@ -475,8 +486,11 @@ Public Class Part005MediaHost
         Return connection
     End Function
 
-    Public Function WriteMediaItem(connectionId As String, mediaId As Integer, title As String) As String
+    ''' <summary>Writes the item (with the attribute number at station 1 when one is given) through the hub, sent as JSON as the hub's wire sends it.</summary>
+    Public Function WriteMediaItem(connectionId As String, mediaId As Integer, title As String, Optional attributeType As AttributeTypeInfo.AttributesTypeEnum = 0, Optional attributeNumber As Integer = 0) As String
         Dim item As New MediaItem With {.MediaId = mediaId, .ItemTitle = title}
+        If attributeNumber > 0 Then item.ItemAttributes.Add(New ItemAttribute(1, attributeType, 0, attributeNumber))
+        item = Newtonsoft.Json.JsonConvert.DeserializeObject(Of MediaItem)(Newtonsoft.Json.JsonConvert.SerializeObject(item))
         Dim result = Hub(connectionId).WriteMediaItem(item, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None).Result
         Return $"{result.Result}"
     End Function

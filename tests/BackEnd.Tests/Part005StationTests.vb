@@ -62,9 +62,9 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
-    Public Sub TheAttributesTheStationsItemsCarryAreCountedAndListedAsItsActiveOnes()
+    Public Sub AttributesGivenThroughTheMediaWebApiAreCountedAndListedAsTheStationsActiveOnes()
         _Host.GiveOpenStation("session-1", 1)
-        _Host.WriteSongWithAttribute(31, 1, AttributeTypeInfo.AttributesTypeEnum.AttType, 3)
+        Assert.StartsWith("200 ", _Host.WriteSongWithAttribute(31, 1, AttributeTypeInfo.AttributesTypeEnum.AttType, 3))
         _Host.WriteSongWithAttribute(32, 1, AttributeTypeInfo.AttributesTypeEnum.AttType, 3)
         _Host.WriteSongWithAttribute(33, 2, AttributeTypeInfo.AttributesTypeEnum.AttGender, 3)
 
@@ -281,13 +281,11 @@ Public Class Part005StationHost
         RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New MediaItem With {.MediaId = mediaId, .ItemTitle = title, .ItemType = MyriadItemTypes.Song}, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
     End Sub
 
-    ''' <summary>A song written to the engine's database carrying the attribute number at the station.</summary>
-    Public Sub WriteSongWithAttribute(mediaId As Integer, stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer)
-        If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
-        Dim song As New MediaItem With {.MediaId = mediaId, .ItemTitle = $"Song {mediaId}", .ItemType = MyriadItemTypes.Song}
-        song.Attributes((stationId, CInt(attributeType))) = New List(Of Integer) From {number}
-        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(song, MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None)
-    End Sub
+    ''' <summary>A song written to the engine's database, then given the attribute number at the station through the Web API's media update; answers its "status body".</summary>
+    Public Function WriteSongWithAttribute(mediaId As Integer, stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer) As String
+        WriteMediaItemToTheServersDatabase(mediaId, $"Song {mediaId}")
+        Return Send($"Media/UpdateMediaItem?mediaId={mediaId}", "PATCH", $"{{""PerStationAttributes"":[{{""StationId"":{stationId},""Attributes"":[{{""Type"":{CInt(attributeType)},""Number"":{number}}}]}}]}}")
+    End Function
 
     ''' <summary>How many songs carry the attribute number at the station, as the hub counts them (or why not).</summary>
     Public Function ItemCountUsingAttribute(connectionId As String, stationId As Integer, attributeType As AttributeTypeInfo.AttributesTypeEnum, number As Integer) As String

@@ -57,7 +57,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public ReadOnly Property HasNotes As Boolean
             Get
-                Return Notes.Any
+                Return If(Notes?.Any, False)
             End Get
         End Property
 

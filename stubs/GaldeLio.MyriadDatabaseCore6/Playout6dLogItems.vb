@@ -29,7 +29,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class LogItem
-        Public Property ItemSequence As LogItemSequence
+        Public Property ItemSequence As New LogItemSequence()
     End Class
 
     Partial Public Class LogItems

@@ -120,7 +120,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return start
         End Function
 
-        ''' <summary>A new log item for the media item: its id, type, titles and length.</summary>
+        ''' <summary>A new log item for the media item: its id, type, title, artists and length.</summary>
         Public Function GetNewLogItemFromMediaItem(mediaItem As MyriadMediaEngineCore6.MediaItem) As LogItem
             If mediaItem Is Nothing Then Return Nothing
             Dim item As New LogItem
@@ -128,13 +128,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return item
         End Function
 
-        ''' <summary>Fills the log item with the media item's id, type, title and length.</summary>
+        ''' <summary>Fills the log item with the media item's id, type, title, artists and length.</summary>
         Public Function FillExistingLogItemFromMediaItem(logItem As LogItem, mediaItem As MyriadMediaEngineCore6.MediaItem, chainType As FillLogItemChainTypeEnum) As Boolean
             If logItem Is Nothing OrElse mediaItem Is Nothing Then Return False
             logItem.MediaItem = mediaItem
             logItem.MediaId = mediaItem.MediaId
             logItem.ItemType = mediaItem.ItemType
             logItem.ItemTitle = mediaItem.ItemTitle
+            logItem.Artists = mediaItem.Artists.ToList()
             logItem.TotalLength = mediaItem.TotalLength
             Return True
         End Function

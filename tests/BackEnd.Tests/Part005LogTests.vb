@@ -14,8 +14,9 @@ Imports Xunit
 ''' listed and counted, the default station rules read back, a media item found by a scheduling report, deck shifts refused behind the
 ''' Schedule Pro check, and calls from a caller that has no session refused; an hour's mode read with its start
 ''' by name, an hour's and a clock's items timed by their lengths, the first item after a time found, an hour added
-''' with its title and artist ids resolved, a log range refreshed from its media items by task, and the tasks
-''' kept by a reload through the Web API.
+''' with its title and artist ids resolved, a log range refreshed from its media items by task, log items made from
+''' media items with their titles, lengths and artists and read back with them once written, a log item filled from a
+''' media item answered in a form that serialises, and the tasks kept by a reload through the Web API.
 ''' </summary>
 Public Class Part005LogTests
     Implements IDisposable
@@ -97,6 +98,27 @@ Public Class Part005LogTests
         Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(12)
 
         Assert.Equal("Completed: New Title The Band 00:03:30", _Host.RefreshFromMediaItem("session-1", hour, 61, "New Title", "The Band", TimeSpan.FromSeconds(210)))
+    End Sub
+
+    <Fact>
+    Public Sub LogItemsMadeFromMediaItemsCarryTheirTitlesLengthsAndArtists()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("Morning News 00:02:00 The Band | Evening Song 00:04:00 The Singer", _Host.NewLogItemsFromMediaItems("session-1", Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub LogItemsMadeFromMediaItemsAndWrittenAreReadBackWithTheirArtists()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("The Band | The Singer", _Host.NewLogItemsFromMediaItems("session-1", Date.UtcNow.Date.AddDays(1).AddHours(13)))
+    End Sub
+
+    <Fact>
+    Public Sub ALogItemFilledFromAMediaItemIsAnsweredInAFormThatSerialises()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("Morning News", _Host.FillAndSerialiseLogItem("session-1", "Morning News"))
     End Sub
 
     <Fact>
@@ -318,6 +340,37 @@ Public Class Part005LogHost
         Dim status = WaitForTask(connectionId, started.Result)
         Dim read = Hub(connectionId).ReadLogItemsFromSequence(1, sequence, sequence, LogItemAdditionalInfoEnum.None, "").Result.Single
         Return $"{status}: {read.ItemTitle} {String.Join(",", read.Artists.Select(Function(a) a.ArtistName))} {read.TotalLength}"
+    End Function
+
+    ''' <summary>A media item as a client sends it.</summary>
+    Private Shared Function Media(mediaId As Integer, title As String, artist As String, minutes As Integer) As GaldeLio.MyriadMediaEngineCore6.MediaItem
+        Dim item As New GaldeLio.MyriadMediaEngineCore6.MediaItem With {.MediaId = mediaId, .ItemTitle = title, .TotalLength = TimeSpan.FromMinutes(minutes)}
+        item.Artists.Add(New GaldeLio.MyriadMediaEngineCore6.ArtistInfo With {.ArtistName = artist})
+        Return item
+    End Function
+
+    ''' <summary>
+    ''' Makes log items of two media items through the hub; answers "title length artists | ..." as answered, or, given an
+    ''' hour, writes them into it and answers their artists as read back.
+    ''' </summary>
+    Public Function NewLogItemsFromMediaItems(connectionId As String, hourUtc As Date?) As String
+        Dim items = {Media(71, "Morning News", "The Band", 2), Media(72, "Evening Song", "The Singer", 4)}.Select(Function(m) Hub(connectionId).GetNewLogItemFromMediaItem(1, m)).ToList()
+        If items.Any(Function(i) Not i.Success) Then Return items.First(Function(i) Not i.Success).FailOrExceptionMessage
+        If hourUtc Is Nothing Then Return String.Join(" | ", items.Select(Function(i) $"{i.Result.ItemTitle} {i.Result.TotalLength} {String.Join(",", i.Result.Artists.Select(Function(a) a.ArtistName))}"))
+        Dim hour = HourSequences(hourUtc.Value)
+        For index = 0 To items.Count - 1
+            items(index).Result.ItemSequence = New LogItemSequence(hour.First.SequenceBase, (index + 1) * 100)
+            Hub(connectionId).WriteNewLogItem(1, items(index).Result)
+        Next
+        Dim read = Hub(connectionId).ReadLogItemsFromSequence(1, hour.First, hour.Last, LogItemAdditionalInfoEnum.None, "").Result
+        Return String.Join(" | ", read.Select(Function(i) String.Join(",", i.Artists.Select(Function(a) a.ArtistName))))
+    End Function
+
+    ''' <summary>Fills a new log item from a media item through the hub; answers the title the answer's JSON carries, or the refusal.</summary>
+    Public Function FillAndSerialiseLogItem(connectionId As String, title As String) As String
+        Dim filled = Hub(connectionId).FillExistingLogItemFromMediaItem(New LogItem, Media(73, title, "The Band", 3), MyriadLog.FillLogItemChainTypeEnum.None)
+        If Not filled.Success Then Return filled.FailOrExceptionMessage
+        Return JToken.FromObject(filled.Result).Value(Of String)("ItemTitle")
     End Function
 
     ''' <summary>Starts the hub's test task, reloads the tasks through the Web API; answers "reload-result task-still-listed".</summary>

@@ -1,11 +1,24 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the result
-' wrappers that the parts' methods return (success flag, value, error message and exception).
+' wrappers that the parts' methods return (success flag, value, error message and exception). A result
+' reads as the code fills it: given its value (a BooleanResult: True) it succeeds, until a failure text
+' or an exception is set.
 Namespace GaldeLio.Common6
 
     ''' <summary>What every result carries: success, an error message and the exception, if any.</summary>
     Partial Public MustInherit Class ResultBase
 
+        Private _Success As Boolean
+
+        ''' <summary>True once set or once a value is given, while no failure text or exception is set.</summary>
         Public Property Success As Boolean
+            Get
+                Return _Success AndAlso String.IsNullOrEmpty(ErrorMessage) AndAlso Exception Is Nothing
+            End Get
+            Set(value As Boolean)
+                _Success = value
+            End Set
+        End Property
+
         Public Property ErrorMessage As String = ""
         Public Property Exception As Exception
 
@@ -56,7 +69,18 @@ Namespace GaldeLio.Common6
             If result Then Success = True Else SetError(errorMessage, ex)
         End Sub
 
+        Private _Result As Boolean
+
+        ''' <summary>The value; its success follows it.</summary>
         Public Property Result As Boolean
+            Get
+                Return _Result
+            End Get
+            Set(value As Boolean)
+                _Result = value
+                Success = value
+            End Set
+        End Property
 
         Public Shared Widening Operator CType(value As BooleanResult) As Boolean
             Return value IsNot Nothing AndAlso value.Success
@@ -89,7 +113,18 @@ Namespace GaldeLio.Common6
             SetError(Nothing, ex)
         End Sub
 
+        Private _Result As T
+
+        ''' <summary>The value; given, the result succeeds.</summary>
         Public Property Result As T
+            Get
+                Return _Result
+            End Get
+            Set(value As T)
+                _Result = value
+                Success = True
+            End Set
+        End Property
 
     End Class
 

@@ -215,6 +215,19 @@ Public Class Part003OcpLinkTests
     End Sub
 
     <Fact>
+    Public Sub NowPlayingSetThroughTheHubSucceedsForAKnownStationAndFailsForAnUnknownOne()
+        Using connection As New Microsoft.AspNet.SignalR.Client.HubConnection($"http://{_Address}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/")
+            Dim hub = connection.CreateHubProxy("OcpStationManager")
+            connection.Start().Wait(TimeSpan.FromSeconds(30))
+
+            Dim answer = Function(reference As String) hub.Invoke(Of GaldeLio.Common6.BooleanResult)("SetNowPlaying", reference, New List(Of Object)).Result
+            Assert.True(answer("StationId1").Success)
+            Dim unknown = answer("StationId9")
+            Assert.Equal("False Station not found", $"{unknown.Success} {unknown.FailMessage}")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AMethodTheHubDoesNotHaveAnswersAnErrorToTheClient()
         Using connection As New Microsoft.AspNet.SignalR.Client.HubConnection($"http://{_Address}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/")
             Dim hub = connection.CreateHubProxy("OcpStationManager")

@@ -75,6 +75,13 @@ Public Class Part005LogTests
     End Sub
 
     <Fact>
+    Public Sub TimingAClockWithoutAClockFails()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("False No clock supplied", _Host.ClockTimingsWithoutAClock("session-1"))
+    End Sub
+
+    <Fact>
     Public Sub TheFirstItemAfterATimeIsTheFirstToStartAtOrAfterIt()
         _Host.SignInWithStation1("session-1")
         Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(10)
@@ -267,6 +274,12 @@ Public Class Part005LogHost
         If Not read.Success Then Return read.FailOrExceptionMessage
         Dim length = Hub(connectionId).UpdateClockItemsStartTimes(JObject.FromObject(clock), Nothing, TimeSpan.Zero, 0).Result.ResultTimeSpan
         Return String.Join(",", read.Result.ClockItems.Select(Function(i) $"{i.EstimatedStartDateTimeUtc:HH:mm}-{i.EstimatedEndUtc:HH:mm}")) & $" | {length}"
+    End Function
+
+    ''' <summary>UpdateClockItemsStartTimes given no clock: "Success failure text".</summary>
+    Public Function ClockTimingsWithoutAClock(connectionId As String) As String
+        Dim result = Hub(connectionId).UpdateClockItemsStartTimes(Nothing, Nothing, TimeSpan.Zero, 0).Result
+        Return $"{result.Success} {result.FailMessage}"
     End Function
 
     ''' <summary>The title of the item the hub finds first after the time, or "(none)".</summary>

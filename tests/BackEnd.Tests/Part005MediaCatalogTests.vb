@@ -81,8 +81,15 @@ Public Class Part005MediaCatalogTests
     Public Sub ADecksPlacesAndPlayCountsAreWrittenSquashedShuffledAndClearedAndReadBack()
         _Host.OpenCatalogSession("decks-2")
 
-        Assert.Equal("written 53,52,51 at 10,20,30 played 5 | squashed 1,2,3 | shuffled into a new order read back True | cleared 52: 0",
+        Assert.Equal("answered True,True,True | written 53,52,51 at 10,20,30 played 5 | squashed 1,2,3 | shuffled into a new order read back True | cleared 52: 0",
                      _Host.DeckPlacesRoundTrip("decks-2", 7, 51, 52, 53))
+    End Sub
+
+    <Fact>
+    Public Sub ShufflingADeckIsRefusedWithoutTheSchedulingPermission()
+        _Host.OpenCatalogSession("decks-4", loginName:="reporter")
+
+        Assert.Equal("False No permissions to edit media item scheduling cannot shuffle deck", _Host.ShuffleAnswer("decks-4", 7))
     End Sub
 
     <Fact>
@@ -305,16 +312,23 @@ Public Class Part005MediaCatalogHost
         Dim written = Hub(connectionId).WriteDeckItemSchedulingChanges(changes.Cast(Of Media.MediaDeckItem).ToList).Result
         If Not written.Result Then Return "write failed: " & written.FailOrExceptionMessage
         Dim afterWrite = ReadDeck(connectionId, category)
-        Hub(connectionId).SquashDeck(MediaItemTypes.Song, category).Wait()
+        Dim squash = Hub(connectionId).SquashDeck(MediaItemTypes.Song, category).Result
         Dim squashed = ReadDeck(connectionId, category)
-        Dim shuffle = Hub(connectionId).ShuffleDeckItems(MediaItemTypes.Song, category).Result.Result
+        Dim shuffleAnswer = Hub(connectionId).ShuffleDeckItems(MediaItemTypes.Song, category).Result
+        Dim shuffle = shuffleAnswer.Result
         Dim shuffled = ReadDeck(connectionId, category)
         Dim cleared = Hub(connectionId).ClearDeckItemPlayCount(-1, mediaIds(1), category).Result
         If Not cleared.Result Then Return "clear failed: " & cleared.FailOrExceptionMessage
-        Return $"written {String.Join(",", afterWrite.Select(Function(d) d.MediaId))} at {String.Join(",", afterWrite.Select(Function(d) d.Position))} played {String.Join(",", afterWrite.Select(Function(d) d.PlayCount).Distinct)} | " &
+        Return $"answered {written.Success},{squash.Success},{shuffleAnswer.Success} | written {String.Join(",", afterWrite.Select(Function(d) d.MediaId))} at {String.Join(",", afterWrite.Select(Function(d) d.Position))} played {String.Join(",", afterWrite.Select(Function(d) d.PlayCount).Distinct)} | " &
             $"squashed {String.Join(",", squashed.Select(Function(d) d.Position))} | " &
             $"shuffled into a new order read back {Not shuffle.Select(Function(t) t.Item1).SequenceEqual(squashed.Select(Function(d) d.MediaId)) AndAlso shuffle.SequenceEqual(shuffled.Select(Function(d) Tuple.Create(d.MediaId, d.Position)))} | " &
             $"cleared {mediaIds(1)}: {ReadDeck(connectionId, category).Single(Function(d) d.MediaId = mediaIds(1)).PlayCount}"
+    End Function
+
+    ''' <summary>The deck shuffle's answer: "Success failure text".</summary>
+    Public Function ShuffleAnswer(connectionId As String, category As Integer) As String
+        Dim shuffle = Hub(connectionId).ShuffleDeckItems(MediaItemTypes.Song, category).Result
+        Return $"{shuffle.Success} {shuffle.FailOrExceptionMessage}"
     End Function
 
     ''' <summary>Writes a play count for an item in the deck together with a change for one outside it, then clears the outsider's play count; answers each result and the deck item's play count.</summary>

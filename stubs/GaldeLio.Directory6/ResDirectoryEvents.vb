@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.Directory6 library (not served by any registry): the kind and
-' action of a directory event the remote edit server (part 005) records at sign-in and sign-out.
-' Plain data.
+' action of a directory event the remote edit server (part 005) records at sign-in and sign-out: the
+' event's application area and event, kept where the directory's readers look for them. Plain data.
 Namespace GaldeLio.Directory6
 
     Public Enum DirectoryEventTypeEnum
@@ -14,12 +14,10 @@ Namespace GaldeLio.Directory6
     End Enum
 
     Partial Public Class EventItem
-        Public Property EventType As DirectoryEventTypeEnum
-        Public Property EventAction As DirectoryEventActionEnum
-
+        ''' <summary>An event of the application area (the kind) and its event there (the action).</summary>
         Public Sub New(eventType As DirectoryEventTypeEnum, eventAction As DirectoryEventActionEnum)
-            Me.EventType = eventType
-            Me.EventAction = eventAction
+            ApplicationAreaId = eventType
+            EventId = eventAction
         End Sub
     End Class
 

@@ -56,14 +56,14 @@ Public Class Part005NewsDirectoryTests
     End Sub
 
     <Fact>
-    Public Sub TheRegisteredApplicationAreasAndEventsAreThoseTheStoredEventsUse()
+    Public Sub TheRegisteredApplicationAreasAndEventsAreThoseTheHubsEventsWereGiven()
         Assert.True(_Host.SignInToStation("manager-session", "presenter", "on air"))
-        _Host.StoreEvent(3, 12, "Log hour copied")
-        _Host.StoreEvent(3, 14, "Log hour deleted")
-        _Host.StoreEvent(7, 12, "Media item imported")
+        Assert.True(_Host.SignInToStation("reporter-session", "reporter", "news"))
+        _Host.ReportClientVersionThenSignOut("manager-session", "reporter-session")
 
-        Assert.Equal("0,3,7", _Host.RegisteredApplicationAreas("manager-session"))
-        Assert.Equal("12 Log hour copied, 14 Log hour deleted", _Host.RegisteredEvents("manager-session", 3))
+        Assert.Equal("0,201", _Host.RegisteredApplicationAreas("manager-session"))
+        Assert.Equal("0 | 1", _Host.RegisteredEvents("manager-session", 0))
+        Assert.Equal("12", _Host.RegisteredEvents("manager-session", 201))
     End Sub
 
     ' A task added through the hub (CreateAutoRemovingTestTask) reaches the engine's TaskAdded
@@ -138,9 +138,10 @@ Public Class Part005NewsDirectoryHost
         Return DirectoryDatabase.Current.ReadFilteredContactsAsync(New FilterContactsParams With {.SearchText = name}, True).Result.Count > 0
     End Function
 
-    ''' <summary>An event of the application area stored in the directory, as a program logs its actions there.</summary>
-    Public Sub StoreEvent(applicationAreaId As Integer, eventId As Integer, description As String)
-        DirectoryDatabase.Current.AddEventAsync(New EventItem With {.ApplicationAreaId = applicationAreaId, .EventId = eventId, .Description = description}).Wait()
+    ''' <summary>The first session reports its client's version through the hub; the second signs out through it.</summary>
+    Public Sub ReportClientVersionThenSignOut(reportingId As String, leavingId As String)
+        HubFor(reportingId).ReportClientVersion("Myriad Anywhere", "6.0")
+        HubFor(leavingId).Logout()
     End Sub
 
     Public Function RegisteredApplicationAreas(connectionId As String) As String
@@ -148,10 +149,10 @@ Public Class Part005NewsDirectoryHost
         Return If(result.Success, String.Join(",", result.Result.Select(Function(a) a.Key)), result.FailOrExceptionMessage)
     End Function
 
-    ''' <summary>The area's events as the hub lists them: "id name" entries.</summary>
+    ''' <summary>The area's events as the hub lists them, by id.</summary>
     Public Function RegisteredEvents(connectionId As String, applicationAreaId As Integer) As String
         Dim result = HubFor(connectionId).ReadRegisteredEvents(applicationAreaId).Result
-        Return If(result.Success, String.Join(", ", result.Result.Select(Function(e) $"{e.Key} {e.Value}")), result.FailOrExceptionMessage)
+        Return If(result.Success, String.Join(" | ", result.Result.Select(Function(e) e.Key)), result.FailOrExceptionMessage)
     End Function
 
     Public Function TaskIsListed(connectionId As String, taskGuid As Guid) As Boolean

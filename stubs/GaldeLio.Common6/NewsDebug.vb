@@ -128,6 +128,11 @@ Namespace GaldeLio.Common6
             Debug.WriteLine(message)
         End Sub
 
+        ''' <summary>A line at a debug level, as parts 009 and 001 give the level first.</summary>
+        Public Sub Append(mode As DebugMode, message As String)
+            Debug.WriteLine($"{mode}: {message}")
+        End Sub
+
         Public Sub AppendException(ex As Exception)
             Debug.WriteLine($"Exception: {ex}")
         End Sub

@@ -36,6 +36,11 @@ Namespace GaldeLio.Common6
             Debug.WriteLine(")")
         End Sub
 
+        ''' <summary>A name and its value (a text, a number...), as the hub logs a method's arguments and results.</summary>
+        Public Sub Append(name As String, value As Object)
+            Debug.WriteLine($"  {name}: {value}")
+        End Sub
+
     End Module
 
     ''' <summary>Logs a method's entry when made and its exit when disposed.</summary>

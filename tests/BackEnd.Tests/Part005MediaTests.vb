@@ -142,6 +142,13 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub NormalisingAnUnknownItemAnswersThatItCouldNotBeRead()
+        _Host.OpenSession("normalise-3", canManageImporterGroups:=True)
+
+        Assert.Equal("False Failed to read media item", _Host.NormaliseMediaItem("normalise-3", 399))
+    End Sub
+
+    <Fact>
     Public Sub AStagedImageImportedIntoAMediaItemIsReadBackAsItsImage()
         _Host.OpenSession("image-1", canManageImporterGroups:=False)
         _Host.WriteMediaItem("image-1", 321, "Cover Song")

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' media library client that part 009 (the news library) imports captured audio into and reads
 ' story audio from. No Myriad database runs here: what callers write or import is kept in memory
-' and read back (an imported file becomes the item's audio file, MediaItem.AudioPath; a deleted item is
+' and read back, each read a copy (an imported file becomes the item's audio file, MediaItem.AudioPath; a deleted item is
 ' kept as a previous version, ResLogRestMedia.vb); what nothing wrote reads as empty.
 Imports System.Collections.Concurrent
 Imports GaldeLio.MyriadCore6
@@ -95,7 +95,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ReadMediaRangesAsync().Result
         End Function
 
+        ''' <summary>A copy of the stored item, as a database read gives each caller its own (Nothing when there is none).</summary>
         Public Function ReadItem(mediaId As Integer, silentMode As Boolean) As MediaItem
+            Return GaldeLio.Common6.CloneObject.CloneEx(StoredItem(mediaId))
+        End Function
+
+        ''' <summary>The item the store holds, which the store's own writes change (Nothing when there is none).</summary>
+        Friend Function StoredItem(mediaId As Integer) As MediaItem
             Dim item As MediaItem = Nothing
             Return If(_Items.TryGetValue(mediaId, item), item, Nothing)
         End Function
@@ -161,7 +167,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return New GaldeLio.Common6.BooleanResult(Await DeleteItemAsync(mediaId, progress, True))
         End Function
 
-        ''' <summary>Records an imported file as the media item with this id, the file moved (MoveFile) or copied to the item's audio file (no audio is converted here).</summary>
+        ''' <summary>Records an imported file as the media item with this id, the file moved (MoveFile) or copied to the item's audio file, its location (no audio is converted here).</summary>
         Public Function ImportMediaFileAsync(mediaId As Integer, fileName As String, params As ImportMediaFileParams, adoptConnection As Boolean) As Task(Of ImportMediaFileResult)
             If Not IO.File.Exists(fileName) Then
                 Return Task.FromResult(New ImportMediaFileResult With {.Success = False, .FailureReason = $"{fileName} not found"})
@@ -175,6 +181,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 IO.File.Copy(fileName, item.AudioPath, True)
                 If params IsNot Nothing AndAlso params.Flags.HasFlag(ImportMediaFileParams.ImportFlags.MoveFile) Then IO.File.Delete(fileName)
             End If
+            item.MediaLocation = item.AudioPath
             _Items(mediaId) = item
             Return Task.FromResult(New ImportMediaFileResult With {.Success = True, .MediaItem = item})
         End Function

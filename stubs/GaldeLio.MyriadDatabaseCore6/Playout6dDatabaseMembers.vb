@@ -391,9 +391,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class DbCoreShared
-        ''' <summary>Whether the user may edit the item; without a security store here, a logged-in user may.</summary>
+        ''' <summary>Whether the user may edit the item: its id lies in one of the user's media write ranges.</summary>
         Public Shared Function CanEditMediaItem(mediaId As Integer, user As MyriadUser) As Boolean
-            Return user IsNot Nothing
+            Return If(user?.MyriadPermissions?.MediaItems.WriteRanges.Any(Function(r) MyriadMedia.IsMediaIdInRange(mediaId, r.StartMediaId, r.EndMediaId)), False)
         End Function
     End Class
 

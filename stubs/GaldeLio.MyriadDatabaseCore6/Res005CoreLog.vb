@@ -139,7 +139,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Keeps a copy of the file, beside the item's audio, as the item's image at the place (1-based; a place past the last adds it after the last).</summary>
         Public Function ImportImageForMediaItem(mediaId As Integer, fileName As String, imageNumber As Integer, silentMode As Boolean) As BooleanResult
-            Dim item = ReadItem(mediaId, True)
+            Dim item = StoredItem(mediaId)
             If item Is Nothing OrElse imageNumber < 1 Then Return New BooleanResult(False, $"Media item {mediaId} has no image {imageNumber}")
             Dim location = IO.Path.Combine(item.MediaFilesPath, $"{mediaId:000000}-{imageNumber}{IO.Path.GetExtension(fileName)}")
             IO.File.Copy(fileName, location, True)
@@ -168,7 +168,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Sets the item's external reference; False when there is no item.</summary>
         Public Function SetItemExternalReferenceAsync(mediaId As Integer, externalReference As String, silentMode As Boolean) As Task(Of Boolean)
-            Dim item = ReadItem(mediaId, True)
+            Dim item = StoredItem(mediaId)
             If item Is Nothing Then Return Task.FromResult(False)
             item.ExternalReference = If(externalReference, "")
             Touch(mediaId)

@@ -116,7 +116,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Removes the item's audio (its file), keeping the item.</summary>
         Public Function RemoveItemContentAsync(mediaId As Integer) As Task(Of BooleanResult)
-            Dim item = ReadItem(mediaId, True)
+            Dim item = StoredItem(mediaId)
             If item Is Nothing Then Return Task.FromResult(New BooleanResult(False, $"Media item {mediaId} not found"))
             item.OriginalMediaLocation = ""
             item.MediaLocation = ""
@@ -366,7 +366,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Puts the item in the category (its first category attribute at the station).</summary>
         Public Function AddItemToDeckAsync(mediaId As Integer, stationId As Integer, newCategoryNumber As Integer, action As AddItemToDeckActionEnum, moveFromCategoryNumber As Integer) As Task(Of BooleanResult)
-            Dim item = ReadItem(mediaId, True)
+            Dim item = StoredItem(mediaId)
             If item Is Nothing Then Return Task.FromResult(New BooleanResult(False, $"Media item {mediaId} not found"))
             item.SetFirstAttribute(stationId, AttributeTypeInfo.AttributesTypeEnum.Category, newCategoryNumber)
             Touch(mediaId)
@@ -396,7 +396,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Removes the item's image at the place (1-based).</summary>
         Public Function RemoveItemImageAsync(mediaId As Integer, imageNumber As Integer, silentMode As Boolean) As Task(Of BooleanResult)
-            Dim item = ReadItem(mediaId, True)
+            Dim item = StoredItem(mediaId)
             If item Is Nothing OrElse imageNumber < 1 OrElse imageNumber > item.ImageLocations.Count Then Return Task.FromResult(New BooleanResult(False, "Image not found"))
             item.ImageLocations.RemoveAt(imageNumber - 1)
             Touch(mediaId)

@@ -162,6 +162,40 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub AnItemReadByAClientCanThenBeNormalisedAndItsImageRead()
+        _Host.OpenSession("copies-1", canManageImporterGroups:=True)
+        _Host.WriteMediaRangeNormalisedToPeak("copies-1", -1)
+        _Host.WriteMediaItemWithAudio("copies-1", 331, Part005MediaHost.MakeWav(0.5))
+        Dim staged = _Host.StageFile("copies-1", "Cover.jpg")
+        _Host.ImportStagedImage("copies-1", "Cover.jpg", 331)
+
+        Assert.Equal("331 Bed 331", _Host.ReadMediaItems("copies-1", 331))
+        Assert.Equal("True", _Host.NormaliseMediaItem("copies-1", 331))
+        Assert.Equal(staged, _Host.ReadMediaImage("copies-1", 331))
+    End Sub
+
+    <Fact>
+    Public Sub AStagedAudioFileImportedIntoAMediaItemCanBeNormalised()
+        _Host.OpenSession("import-3", canManageImporterGroups:=True)
+        _Host.WriteMediaRangeNormalisedToPeak("import-3", -1)
+        _Host.StageFile("import-3", "Jingle.wav", Part005MediaHost.MakeWav(0.5))
+
+        Assert.Equal("341 Jingle", _Host.ImportStagedFile("import-3", "Jingle.wav", 341))
+        Assert.Equal("True", _Host.NormaliseMediaItem("import-3", 341))
+    End Sub
+
+    <Fact>
+    Public Sub AUserInNoSecurityGroupMayNeitherNormaliseNorCopyAnItemWhichTheAdministratorMayCopy()
+        _Host.OpenSession("rights-1", canManageImporterGroups:=False)
+        _Host.OpenSession("rights-2", canManageImporterGroups:=False, loginName:="reporter")
+        _Host.WriteMediaItem("rights-1", 351, "Sweeper")
+
+        Assert.StartsWith("False No permissions", _Host.NormaliseMediaItem("rights-2", 351))
+        Assert.StartsWith("False No permissions", _Host.CopyMediaItem("rights-2", 351, 352))
+        Assert.Equal("True", _Host.CopyMediaItem("rights-1", 351, 352))
+    End Sub
+
+    <Fact>
     Public Sub AStagedFileImportedByTaskIsReadBackOnceTheTaskEndsAndLeavesTheStagingFolder()
         _Host.OpenSession("import-1", canManageImporterGroups:=False)
         _Host.StageFile("import-1", "News Sting.wav")
@@ -510,12 +544,12 @@ Public Class Part005MediaHost
 
     Private Shared ReadOnly StagingFolder As String = Path.Combine(Path.GetTempPath(), "Part005Staging-" & Guid.NewGuid.ToString("N"))
 
-    ''' <summary>Puts a file (a few bytes of its own) in the session's staging folder, as the upload actions put the client's files there; answers its text.</summary>
-    Public Function StageFile(connectionId As String, name As String) As String
+    ''' <summary>Puts a file (the bytes given, else a few bytes of its own) in the session's staging folder, as the upload actions put the client's files there; answers its text.</summary>
+    Public Function StageFile(connectionId As String, name As String, Optional content As Byte() = Nothing) As String
         Dim folder = Path.Combine(StagingFolder, connectionId)
         Directory.CreateDirectory(folder)
         Dim text = Guid.NewGuid.ToString("N")
-        File.WriteAllText(Path.Combine(folder, name), text)
+        File.WriteAllBytes(Path.Combine(folder, name), If(content, System.Text.Encoding.UTF8.GetBytes(text)))
         Return text
     End Function
 
@@ -677,9 +711,9 @@ Public Class Part005MediaHost
         If Not written.Result Then Throw New InvalidOperationException(written.FailOrExceptionMessage)
     End Sub
 
-    ''' <summary>Writes an item in the library's audio format through the hub, as a client sends it, and puts the file where the hub says the item's audio is.</summary>
+    ''' <summary>Writes an audio item in the library's audio format through the hub, as a client sends it, and puts the file where the hub says the item's audio is.</summary>
     Public Sub WriteMediaItemWithAudio(connectionId As String, mediaId As Integer, audio As Byte())
-        Dim item As New MediaItem With {.MediaId = mediaId, .ItemTitle = "Bed " & mediaId, .AudioFormat = Hub(connectionId).GetDatabaseSettings().Result.Media.PrimaryAudioFormat}
+        Dim item As New MediaItem With {.MediaId = mediaId, .ItemTitle = "Bed " & mediaId, .ContentType = GaldeLio.MyriadCore6.MediaContentTypesEnum.Audio, .AudioFormat = Hub(connectionId).GetDatabaseSettings().Result.Media.PrimaryAudioFormat}
         Hub(connectionId).WriteMediaItem(item, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None).Wait()
         File.WriteAllBytes(item.MediaLocation, audio)
     End Sub
@@ -717,7 +751,17 @@ Public Class Part005MediaHost
     Public Function ImportStagedImage(connectionId As String, name As String, mediaId As Integer) As String
         Dim result = Hub(connectionId).ImportMediaImageFromStaging(name, mediaId, 1)
         If Not result.Success Then Return "failed: " & result.FailOrExceptionMessage
-        Return $"{result.Result.Location} {Text.Encoding.UTF8.GetString(Hub(connectionId).ReadMediaImage(mediaId, MediaImage.ImageTypeEnum.Main).Result)}"
+        Return $"{result.Result.Location} {ReadMediaImage(connectionId, mediaId)}"
+    End Function
+
+    ''' <summary>The text of the item's image as the hub reads it.</summary>
+    Public Function ReadMediaImage(connectionId As String, mediaId As Integer) As String
+        Return Text.Encoding.UTF8.GetString(If(Hub(connectionId).ReadMediaImage(mediaId, MediaImage.ImageTypeEnum.Main).Result, New Byte() {}))
+    End Function
+
+    Public Function CopyMediaItem(connectionId As String, sourceMediaId As Integer, destMediaId As Integer) As String
+        Dim result = Hub(connectionId).CopyMediaItem(sourceMediaId, destMediaId, 0).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}".Trim
     End Function
 
 End Class

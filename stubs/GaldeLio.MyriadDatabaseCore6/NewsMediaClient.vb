@@ -186,11 +186,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(New ImportMediaFileResult With {.Success = True, .MediaItem = item})
         End Function
 
+        ''' <summary>Copies of the stored items that match, as a read gives them.</summary>
         Public Function SearchMediaAsync(params As SearchMediaParams) As Task(Of GaldeLio.MyriadDatabaseCore6.Media.IMedia.SearchMediaResults)
             Dim items = _Items.Values.Where(Function(i) Not params.SearchItemTitle OrElse String.Equals(i.ItemTitle, params.ItemTitle, StringComparison.OrdinalIgnoreCase)).Where(AddressOf params.Matches).OrderBy(Function(i) i.MediaId).ToList
             If params.LimitNumberOfResults > 0 Then items = items.Take(params.LimitNumberOfResults).ToList
             Dim result As New GaldeLio.MyriadDatabaseCore6.Media.IMedia.SearchMediaResults
-            result.Items.AddRange(items)
+            result.Items.AddRange(items.Select(Function(i) GaldeLio.Common6.CloneObject.CloneEx(i)))
             Return Task.FromResult(result)
         End Function
 

@@ -169,7 +169,7 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
-    Public Sub AnItemReadByAClientCanThenBeNormalisedAndItsImageRead()
+    Public Sub AnItemReadOrFoundByAClientCanThenBeNormalisedAndItsImageRead()
         _Host.OpenSession("copies-1", canManageImporterGroups:=True)
         _Host.WriteMediaRangeNormalisedToPeak("copies-1", -1)
         _Host.WriteMediaItemWithAudio("copies-1", 331, Part005MediaHost.MakeWav(0.5))
@@ -177,6 +177,7 @@ Public Class Part005MediaTests
         _Host.ImportStagedImage("copies-1", "Cover.jpg", 331)
 
         Assert.Equal("331 Bed 331", _Host.ReadMediaItems("copies-1", 331))
+        Assert.Equal("331", _Host.SearchByTitle("copies-1", "Bed 331"))
         Assert.Equal("True", _Host.NormaliseMediaItem("copies-1", 331))
         Assert.Equal(staged, _Host.ReadMediaImage("copies-1", 331))
     End Sub

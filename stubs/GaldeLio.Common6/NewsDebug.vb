@@ -130,7 +130,7 @@ Namespace GaldeLio.Common6
 
         ''' <summary>A line at a debug level, as parts 009 and 001 give the level first.</summary>
         Public Sub Append(mode As DebugMode, message As String)
-            Debug.WriteLine($"{mode}: {message}")
+            Append2(mode, message)
         End Sub
 
         Public Sub AppendException(ex As Exception)

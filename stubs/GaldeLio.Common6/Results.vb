@@ -52,7 +52,6 @@ Namespace GaldeLio.Common6
 
         Public Sub New(result As Boolean)
             Me.Result = result
-            Success = result
         End Sub
 
         Public Sub New(ex As Exception)
@@ -61,12 +60,12 @@ Namespace GaldeLio.Common6
 
         Public Sub New(result As Boolean, ex As Exception)
             Me.Result = result
-            If result Then Success = True Else SetError(Nothing, ex)
+            If Not result Then SetError(Nothing, ex)
         End Sub
 
         Public Sub New(result As Boolean, errorMessage As String, Optional ex As Exception = Nothing)
             Me.Result = result
-            If result Then Success = True Else SetError(errorMessage, ex)
+            If Not result Then SetError(errorMessage, ex)
         End Sub
 
         Private _Result As Boolean
@@ -96,7 +95,6 @@ Namespace GaldeLio.Common6
 
         Public Sub New(value As T)
             Me.Result = value
-            Success = True
         End Sub
 
         Public Sub New(ex As Exception)

@@ -543,7 +543,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
                     End If
                     For Each dest In destStationIds.Where(Function(d) d <> sourceStationId)
                         item.ItemAttributes.RemoveAll(Function(a) a.StationId = dest AndAlso a.AttributeType = attributeType)
-                        item.ItemAttributes.AddRange(source.Select(Function(a) New ItemAttribute(dest, a.AttributeType, a.AttributeLevel, a.AttributeNumber) With {.AttributeIndex = a.AttributeIndex, .InPacket = a.InPacket, .ThrowDepth = a.ThrowDepth, .ThrowCount = a.ThrowCount}))
+                        For Each copy In source.Select(Function(a) CloneObject.CloneEx(a))
+                            copy.StationId = dest
+                            item.ItemAttributes.Add(copy)
+                        Next
                         changed = True
                     Next
                 Next

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): a
 ' station log's items as the playout engine (part 001, its Web API log controller) reads and writes
-' them. No SQL Server runs here: the items written to a log are kept in memory and read back, in
-' sequence order; what nothing wrote reads empty.
+' them. No SQL Server runs here: the items written to a log are kept in memory and read back, each
+' read a copy, in sequence order; what nothing wrote reads empty.
 Namespace GaldeLio.MyriadDatabaseCore6
 
     ''' <summary>What else to read with the display items (nothing more is read here).</summary>
@@ -83,14 +83,19 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return True
         End Function
 
-        ''' <summary>The items from the start to the end sequence, both included.</summary>
+        ''' <summary>Copies of the items from the start to the end sequence, both included, as a database read gives each caller its own.</summary>
         Public Function ReadItems(startSequence As LogItemSequence, endSequence As LogItemSequence, additionalInfo As LogItemAdditionalInfoEnum) As LogItems
-            Return New LogItems(ItemsInOrder().Where(Function(i) Compare(i.ItemSequence, startSequence) >= 0 AndAlso Compare(i.ItemSequence, endSequence) <= 0))
+            Return New LogItems(ItemsInOrder().Where(Function(i) Compare(i.ItemSequence, startSequence) >= 0 AndAlso Compare(i.ItemSequence, endSequence) <= 0).Select(Function(i) GaldeLio.Common6.CloneObject.CloneEx(i)))
         End Function
 
-        ''' <summary>The items of the hours from the start to the end hour, both included.</summary>
+        ''' <summary>Copies of the items of the hours from the start to the end hour, both included, as a database read gives each caller its own.</summary>
         Public Function ReadDisplayItemsForHoursAsync(startSequenceBase As Long, endSequenceBase As Long, silentMode As Boolean, info As ReadDisplayItemsInfoEnum) As Task(Of List(Of LogItem))
-            Return Task.FromResult(ItemsInOrder().Where(Function(i) i.ItemSequence.SequenceBase >= startSequenceBase AndAlso i.ItemSequence.SequenceBase <= endSequenceBase).ToList())
+            Return Task.FromResult(StoredHourItems(startSequenceBase, endSequenceBase).Select(Function(i) GaldeLio.Common6.CloneObject.CloneEx(i)).ToList())
+        End Function
+
+        ''' <summary>The stored items of the hours from the start to the end hour, both included, which the store's own writes change.</summary>
+        Friend Function StoredHourItems(startSequenceBase As Long, endSequenceBase As Long) As List(Of LogItem)
+            Return ItemsInOrder().Where(Function(i) i.ItemSequence.SequenceBase >= startSequenceBase AndAlso i.ItemSequence.SequenceBase <= endSequenceBase).ToList()
         End Function
 
         ''' <summary>The first item written in the hour, or Nothing when the hour has none.</summary>

@@ -33,18 +33,18 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return ReadItems(startSequence, endSequence, additionalInfo)
         End Function
 
-        ''' <summary>The item before the one with this reference, or Nothing.</summary>
+        ''' <summary>A copy of the item before the one with this reference, or Nothing.</summary>
         Public Function ReadPreviousItem(reference As Integer, additionalInfo As LogItemAdditionalInfoEnum) As LogItem
             Dim items = ItemsInOrder()
             Dim index = items.FindIndex(Function(i) i.Reference = reference)
-            Return If(index > 0, items(index - 1), Nothing)
+            Return If(index > 0, CloneObject.CloneEx(items(index - 1)), Nothing)
         End Function
 
-        ''' <summary>The item after the one with this reference, or Nothing.</summary>
+        ''' <summary>A copy of the item after the one with this reference, or Nothing.</summary>
         Public Function ReadNextItem(reference As Integer, additionalInfo As LogItemAdditionalInfoEnum) As LogItem
             Dim items = ItemsInOrder()
             Dim index = items.FindIndex(Function(i) i.Reference = reference)
-            Return If(index >= 0 AndAlso index < items.Count - 1, items(index + 1), Nothing)
+            Return If(index >= 0 AndAlso index < items.Count - 1, CloneObject.CloneEx(items(index + 1)), Nothing)
         End Function
 
         ''' <summary>The sequence of the log's first item; an empty sequence when the log is empty.</summary>

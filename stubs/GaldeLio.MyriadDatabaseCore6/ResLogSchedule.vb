@@ -190,7 +190,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.MyriadTasks
 
         Protected Overrides Async Function RunAsync() As Task(Of BooleanResult)
             Dim log = MyriadDatabase.GetSharedPlayoutLog(StationId, True)
-            For Each item In Await log.ReadDisplayItemsForHoursAsync(LogItemSequence.GetSequenceBaseFromUtcDateTime(_Params.StartHourUtc), LogItemSequence.GetSequenceBaseFromUtcDateTime(_Params.EndHourUtc), True, ReadDisplayItemsInfoEnum.None)
+            For Each item In log.StoredHourItems(LogItemSequence.GetSequenceBaseFromUtcDateTime(_Params.StartHourUtc), LogItemSequence.GetSequenceBaseFromUtcDateTime(_Params.EndHourUtc))
                 Dim media = MyriadDatabase.Media.ReadItem(item.MediaId, True)
                 If media Is Nothing Then Continue For
                 item.ItemTitle = media.ItemTitle

@@ -16,7 +16,8 @@ Imports Xunit
 ''' by name, an hour's and a clock's items timed by their lengths, the first item after a time found, an hour added
 ''' with its title and artist ids resolved, a log range refreshed from its media items by task, log items made from
 ''' media items with their titles, lengths and artists and read back with them once written, a log item filled from a
-''' media item answered in a form that serialises, and the tasks kept by a reload through the Web API.
+''' media item answered in a form that serialises, the tasks kept by a reload through the Web API, and log items read by a
+''' client older than 5.25 (by sequence and count, as neighbours, for display) read back unchanged by a newer client.
 ''' </summary>
 Public Class Part005LogTests
     Implements IDisposable
@@ -218,6 +219,37 @@ Public Class Part005LogTests
         _Host.SignInWithStation1("session-1")
 
         Assert.Equal("This station not schedule pro enabled", _Host.ReadDeckShifts("session-1"))
+    End Sub
+
+    ' Items as "type play-rate trim-mode": as written, and as a client older than 5.25 is answered.
+    Private Const AsWritten As String = "MultiAttributeItem 1.03 3,Song 0.97 2,Song 1.02 3"
+    Private Const AsAnOlderClientSeesThem As String = "Song 0 1,Song 0 0,Song 0 1"
+
+    <Fact>
+    Public Sub LogItemsAnOlderClientReadsBySequenceAndCountReadBackUnchangedByANewerClient()
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(14)
+        _Host.WriteStretchedItemsForTwoClients(hour)
+
+        Assert.Equal($"{AsAnOlderClientSeesThem} | {AsAnOlderClientSeesThem}", _Host.ReadBySequenceAndCountByTheOlderClient(hour))
+        Assert.Equal(AsWritten, _Host.ReadByTheNewerClient(hour))
+    End Sub
+
+    <Fact>
+    Public Sub LogItemsAnOlderClientReadsAsNeighboursReadBackUnchangedByANewerClient()
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(15)
+        Dim references = _Host.WriteStretchedItemsForTwoClients(hour)
+
+        Assert.Equal("Song 0 1,Song 0 1", _Host.ReadNeighboursByTheOlderClient(references(1)))
+        Assert.Equal(AsWritten, _Host.ReadByTheNewerClient(hour))
+    End Sub
+
+    <Fact>
+    Public Sub LogItemsAnOlderClientReadsForDisplayReadBackUnchangedByANewerClient()
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(16)
+        _Host.WriteStretchedItemsForTwoClients(hour)
+
+        Assert.Equal(AsAnOlderClientSeesThem, _Host.ReadForDisplayByTheOlderClient(hour))
+        Assert.Equal(AsWritten, _Host.ReadByTheNewerClient(hour))
     End Sub
 
     <Fact>
@@ -538,6 +570,52 @@ Public Class Part005LogHost
     Public Function ReadDeckShifts(connectionId As String) As String
         Dim result = Hub(connectionId).ReadDeckShifts(MediaItemTypes.Song, Nothing, Nothing).Result
         Return If(result.Success, result.Result.Count.ToString(), result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>
+    ''' Signs in two sessions with station 1 open, reporting clients 6.0.0 ("newer") and 5.20.0 ("older") through the hub; the
+    ''' newer writes into the hour a multi-attribute item and two songs played at rates 1.03, 0.97 and 1.02, trimmed with time
+    ''' stretch, stretched only, and trimmed with time stretch; answers their references.
+    ''' </summary>
+    Public Function WriteStretchedItemsForTwoClients(hourUtc As Date) As Integer()
+        For Each session In {("newer", "6.0.0"), ("older", "5.20.0")}
+            SignInWithStation1(session.Item1)
+            Hub(session.Item1).ReportClientVersion("Myriad Anywhere", session.Item2)
+        Next
+        Dim sequenceBase = LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc)
+        Dim stretched = LogItem.AutoTrimModeEnum.On Or LogItem.AutoTrimModeEnum.UseTimeStretch
+        Dim items = {(MyriadItemTypes.MultiAttributeItem, 1.03, stretched), (MyriadItemTypes.Song, 0.97, LogItem.AutoTrimModeEnum.UseTimeStretch), (MyriadItemTypes.Song, 1.02, stretched)}
+        Return items.Select(Function(item, index) Hub("newer").WriteNewLogItem(1, New LogItem With {.ItemType = item.Item1, .AutoTrimPlayRate = item.Item2,
+            .AutoTrimMode = item.Item3, .ItemSequence = New LogItemSequence(sequenceBase, (index + 1) * 100)}).Result).ToArray()
+    End Function
+
+    ''' <summary>The items as "type play-rate trim-mode", in order.</summary>
+    Private Shared Function Describe(items As IEnumerable(Of LogItem)) As String
+        Return String.Join(",", items.Select(Function(i) FormattableString.Invariant($"{i.ItemType} {i.AutoTrimPlayRate} {CInt(i.AutoTrimMode)}")))
+    End Function
+
+    ''' <summary>The hour's items as the newer session reads them by sequence.</summary>
+    Public Function ReadByTheNewerClient(hourUtc As Date) As String
+        Dim hour = HourSequences(hourUtc)
+        Return Describe(Hub("newer").ReadLogItemsFromSequence(1, hour.First, hour.Last, LogItemAdditionalInfoEnum.None, "").Result)
+    End Function
+
+    ''' <summary>The hour's items as the older session reads them by sequence, then by count: "by-sequence | by-count".</summary>
+    Public Function ReadBySequenceAndCountByTheOlderClient(hourUtc As Date) As String
+        Dim hour = HourSequences(hourUtc)
+        Dim bySequence = Hub("older").ReadLogItemsFromSequence(1, hour.First, hour.Last, LogItemAdditionalInfoEnum.None, "").Result
+        Return $"{Describe(bySequence)} | {Describe(Hub("older").ReadLogItemsFromCount(1, hour.First, 3, LogItemAdditionalInfoEnum.None, "").Result)}"
+    End Function
+
+    ''' <summary>The items before and after the one with the reference, as the older session reads them.</summary>
+    Public Function ReadNeighboursByTheOlderClient(reference As Integer) As String
+        Return Describe({Hub("older").ReadLogPreviousItem(1, reference, LogItemAdditionalInfoEnum.None).Result, Hub("older").ReadLogNextItem(1, reference, LogItemAdditionalInfoEnum.None).Result})
+    End Function
+
+    ''' <summary>The hour's items as the older session reads them for display.</summary>
+    Public Function ReadForDisplayByTheOlderClient(hourUtc As Date) As String
+        Dim sequenceBase = CInt(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc))
+        Return Describe(Hub("older").ReadDisplayItemsForHoursAsync(1, sequenceBase, sequenceBase, False).Result.Result)
     End Function
 
     ''' <summary>Reads the coming hour's items; answers "success items".</summary>

@@ -2,7 +2,7 @@
 ' now-playing output (OCP) types that part 003 (the now-playing outputs daemon) reads its stations
 ' and outputs into: output and update enums, station and output settings, output status, the
 ' licence rule for outputs, and the OCP settings store. Settings are plain data; the OCP store keeps
-' what is written in memory and reads it back (no SQL Server runs here). Output rules that belong
+' what is written in memory and reads back a copy (no SQL Server runs here). Output rules that belong
 ' to the licence refuse whatever is not allowed in standard mode.
 Imports System.ComponentModel
 Imports System.Data
@@ -159,10 +159,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP
 
         Private ReadOnly _Stations As New Concurrent.ConcurrentDictionary(Of Integer, OCPStationSettings)
 
+        ''' <summary>A copy of the station's OCP settings as written (new ones when none were), as a database read gives each caller its own.</summary>
         Public Function ReadStationSettingsAsync(stationId As Integer) As Task(Of OCPStationSettings)
             Dim settings As OCPStationSettings = Nothing
             If Not _Stations.TryGetValue(stationId, settings) Then settings = New OCPStationSettings With {.StationId = stationId}
-            Return Task.FromResult(settings)
+            Return Task.FromResult(CloneObject.CloneEx(settings))
         End Function
 
         Public Function WriteStationSettingsAsync(stationId As Integer, settings As OCPStationSettings, Optional silentMode As Boolean = True) As Task(Of Boolean)

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' database members the remote edit server (part 005) calls. There is no SQL Server here: stations,
 ' settings and logs are kept in memory for the database's name as they are written or first asked
-' for; what nothing wrote reads empty. Log items' title and artist ids are resolved on the media
+' for (settings read as copies); what nothing wrote reads empty. Log items' title and artist ids are resolved on the media
 ' library's title and artist tables. Enabler (licence) questions always answer "not enabled".
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6.Stations
@@ -35,9 +35,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return stationId
         End Function
 
-        ''' <summary>A station's settings as written, or kept from the first time they are asked for.</summary>
+        ''' <summary>A copy of a station's settings as written, or kept from the first time they are asked for, as a database read gives each caller its own.</summary>
         Public Function GetStationSettings(stationId As Integer, silentMode As Boolean) As StationSettings
-            Return StationData.Settings.GetOrAdd(stationId, Function(id) New StationSettings With {.StationId = id})
+            Dim settings = CloneObject.CloneEx(StationData.Settings.GetOrAdd(stationId, Function(id) New StationSettings With {.StationId = id}))
+            settings.Store = StationData.Settings
+            Return settings
         End Function
 
         ''' <summary>A station's playout log: the one log the database keeps for the station (its shared log).</summary>
@@ -87,11 +89,15 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     Partial Public Class StationSettings
+        ''' <summary>The store of the database these settings were read from (Nothing when not read), whose stored settings the dates below are set in too.</summary>
+        Friend Store As Concurrent.ConcurrentDictionary(Of Integer, StationSettings)
         Public Sub SetLastScheduleReplicationDate(replicationDateUtc As Date)
             LastScheduleReplicationUtc = replicationDateUtc
+            If Store IsNot Nothing Then Store(StationId).LastScheduleReplicationUtc = replicationDateUtc
         End Sub
         Public Sub SetLastScheduledLogReplicationDate(dateUtc As Date)
             LastScheduledLogReplicationUtc = dateUtc
+            If Store IsNot Nothing Then Store(StationId).LastScheduledLogReplicationUtc = dateUtc
         End Sub
     End Class
 

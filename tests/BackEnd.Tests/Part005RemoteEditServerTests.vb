@@ -225,7 +225,9 @@ Public Class Part005Host
     End Sub
 
     Public Sub SetAdvertLogsFolder(stationId As Integer, folder As String)
-        RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).AdvertLogs.Folder = folder
+        Dim settings = RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True)
+        settings.AdvertLogs.Folder = folder
+        RemoteEditEngine.Current.InternalMyriadDatabase.WriteStationSettingsAsync(settings, True).Wait()
     End Sub
 
     ''' <summary>The session's database opened through the hub, and its station and features, as OpenStation hands them on once the enabler check has passed.</summary>

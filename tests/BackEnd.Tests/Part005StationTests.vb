@@ -107,6 +107,34 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub ReadingTheStationSettingsThroughTheHubLeavesTheStoredDropboxTokenAndPlaylistFolderDetails()
+        _Host.GiveOpenStation("client-5-20", 1)
+        _Host.GiveOpenStation("client-6-0", 1)
+        _Host.ReportClientVersion("client-5-20", "5.20.0")
+        _Host.ReportClientVersion("client-6-0", "6.0.0")
+        _Host.WritePlaylistFolderDetailsToTheServersDatabase(1, "Playlists")
+        Assert.Equal("True ", _Host.WriteMainLogsDropboxCredentials("client-6-0", 1, "main-logs-token"))
+
+        Assert.Equal("token '' folder ''", _Host.ReadStationSettings("client-5-20", 1))
+        Assert.Equal("token '' folder 'Playlists'", _Host.ReadStationSettings("client-6-0", 1))
+        Assert.Equal("main-logs-token", _Host.EnginesMainLogsDropboxToken(1))
+        _Host.WriteBackStationSettings("client-6-0", 1)
+        Assert.Equal("main-logs-token", _Host.EnginesMainLogsDropboxToken(1))
+    End Sub
+
+    <Fact>
+    Public Sub ReadingTheOcpStationSettingsThroughTheHubLeavesTheStoredBlueskyPassword()
+        _Host.GiveOpenStation("session-1", 1)
+        _Host.GiveAnywhereProFeatures("session-1")
+        Assert.Equal("True ", _Host.WriteBlueskyCredentials("session-1", 1, "studio.example", "app-password"))
+
+        Assert.Equal("studio.example (none)", _Host.ReadOcpStationSettings("session-1", 1))
+        Assert.Equal("True ", _Host.ReadBlueskyLists("session-1", 1))
+        Assert.Equal("True ", _Host.WriteBackOcpStationSettings("session-1", 1))
+        Assert.Equal("True ", _Host.ReadBlueskyLists("session-1", 1))
+    End Sub
+
+    <Fact>
     Public Sub ReadLastReplicationDatesAnswersTheDatesAReplicationSessionSetThroughTheHub()
         Dim startUtc = Date.UtcNow
         _Host.SignInAReplicationClientWithStation1("replication-1")
@@ -356,6 +384,55 @@ Public Class Part005StationHost
     Public Function EnginesMainLogsDropboxToken(stationId As Integer) As String
         If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
         Return RemoteEditEngine.Current.InternalMyriadDatabase.GetStationSettings(stationId, True).MainLogs.DropboxToken
+    End Function
+
+    Public Sub ReportClientVersion(connectionId As String, version As String)
+        HubFor(connectionId).ReportClientVersion("Myriad Anywhere", version)
+    End Sub
+
+    ''' <summary>The station's settings, with item type details for playlist folders, written to the engine's database (opened as the program's start opens it).</summary>
+    Public Sub WritePlaylistFolderDetailsToTheServersDatabase(stationId As Integer, caption As String)
+        If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then OpenDatabase("MyriadPlayout")
+        Dim details As New MyriadItemTypeDetailsClass With {.ItemType = MyriadItemTypes.PlaylistFolder, .Caption = caption}
+        RemoteEditEngine.Current.InternalMyriadDatabase.WriteStationSettingsAsync(New StationSettings With {.StationId = stationId, .MyriadItemTypeDetails = {details}.ToList()}, True).Wait()
+    End Sub
+
+    ''' <summary>The station's settings as the hub reads them: their main logs Dropbox token and playlist folder caption.</summary>
+    Public Function ReadStationSettings(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).GetStationSettings(stationId)
+        Return If(result.Success, $"token '{result.Result.MainLogs.DropboxToken}' folder '{result.Result.GetMyriadItemTypeDetails(MyriadItemTypes.PlaylistFolder)?.Caption}'", result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>Writes the station's settings through the hub as the hub reads them, as a client saves them unchanged (the hub refuses it at its station enabler check while no enabler code is found).</summary>
+    Public Sub WriteBackStationSettings(connectionId As String, stationId As Integer)
+        Dim hub = HubFor(connectionId)
+        hub.WriteStationSettings(hub.GetStationSettings(stationId).Result).Wait()
+    End Sub
+
+    Public Function WriteBlueskyCredentials(connectionId As String, stationId As Integer, identity As String, password As String) As String
+        Dim params As New GaldeLio.MyriadPlayoutCore6.IStationSr.WriteCredentialsParam With {
+            .CredentialsType = GaldeLio.MyriadPlayoutCore6.IStationSr.CredentialsTypeEnum.OCPBluesky, .Username = identity, .Password = password}
+        Dim result = HubFor(connectionId).WriteStationCredentials(stationId, params).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>The station's OCP settings as the hub reads them: their Bluesky identity and password.</summary>
+    Public Function ReadOcpStationSettings(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).ReadOCPStationSettings(stationId).Result
+        Return If(result.Success, $"{result.Result.BlueskyIdentity} {If(result.Result.BlueskyPassword, "(none)")}", result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>Writes the station's OCP settings through the hub as the hub reads them, as a client saves them unchanged.</summary>
+    Public Function WriteBackOcpStationSettings(connectionId As String, stationId As Integer) As String
+        Dim hub = HubFor(connectionId)
+        Dim result = hub.WriteOCPStationSettings(stationId, hub.ReadOCPStationSettings(stationId).Result.Result).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>Whether the hub signs in to Bluesky with the station's stored credentials to read its lists (or why not).</summary>
+    Public Function ReadBlueskyLists(connectionId As String, stationId As Integer) As String
+        Dim result = HubFor(connectionId).ReadSocialMediaLists(stationId, GaldeLio.MyriadPlayoutCore6.IStationSr.CredentialsTypeEnum.Bluesky).Result
+        Return $"{result.Success} {result.FailOrExceptionMessage}"
     End Function
 
     ''' <summary>When the station's schedule was last replicated, as the hub reads the station's settings.</summary>

@@ -41,18 +41,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property ExtroOffset As TimeSpan
         Public Property ActualLength As TimeSpan
         Public Property VolumePoints As New List(Of MyriadMediaEngineCore6.MediaVolumePoint)
-
-        ''' <summary>A copy of the item, with its own sequence and lists.</summary>
-        Public Function Copy() As LogItem
-            Dim item = DirectCast(MemberwiseClone(), LogItem)
-            If ItemSequence IsNot Nothing Then item.ItemSequence = New LogItemSequence(ItemSequence.SequenceBase, ItemSequence.Sequence, ItemSequence.Reference)
-            item.Artists = Artists.ToList
-            item.Notes = Notes.ToList
-            item.InformationStrings = InformationStrings.ToList
-            item.InformationValues = InformationValues.ToList
-            item.VolumePoints = VolumePoints.ToList
-            Return item
-        End Function
     End Class
 
     Partial Public Class LogItemSequence
@@ -139,7 +127,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The items from the start to the end sequence, both included, read as copies (as a database read gives them).</summary>
         Public Function ReadItems(startSequence As LogItemSequence, endSequence As LogItemSequence, additionalInfo As LogItemAdditionalInfoEnum, filter As String, silentMode As Boolean) As LogItems
-            Return New LogItems(ReadItems(startSequence, endSequence, additionalInfo).Select(Function(i) i.Copy()))
+            Return ReadItems(startSequence, endSequence, additionalInfo)
         End Function
 
         ''' <summary>The first item of the hour; Nothing when the hour has none.</summary>

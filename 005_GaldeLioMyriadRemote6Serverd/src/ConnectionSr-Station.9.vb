@@ -56,11 +56,11 @@ Partial Public Class ConnectionSr
 
                     Dim credentialsParam = New WriteCredentialsParam With {.CredentialsType = CredentialsTypeEnum.Bluesky, .Username = ocpStationSettings.BlueskyIdentity, .Password = OcpShared.DecryptPassword(ocpStationSettings.BlueskyPassword), .HostName = ocpStationSettings.BlueskyViaUrl}
 
-                    Dim validateResult As ValidateBlueskyCredentialsResult = Await ValidateStationCredentials(stationId, credentialsParam)
+                    Dim validateResult As ValidateStationCredentialsResult = Await ValidateStationCredentials(stationId, credentialsParam)
 
                     If CommonMethods.IsSuccess(validateResult) = False Then Return New ReadSocialMediaListsResult(validateResult)
 
-                    Return New ReadSocialMediaListsResult(successful:=True) With {.Lists = validateResult.BlueskyLists}
+                    Return New ReadSocialMediaListsResult(successful:=True) With {.Lists = DirectCast(validateResult, ValidateBlueskyCredentialsResult).BlueskyLists}
                 Case Else
                     Dim failMessage = "Invalid Credentials Type"
                     Debug.Append(failMessage)

@@ -135,6 +135,16 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub ReadingTheBlueskyListsWithoutStoredCredentialsAnswersTheCredentialsRefusal()
+        _Host.GiveOpenStation("session-1", 1)
+        _Host.GiveAnywhereProFeatures("session-1")
+
+        Assert.Equal("False Missing username and password", _Host.ReadBlueskyLists("session-1", 1))
+        _Host.WriteBlueskyCredentials("session-1", 1, "studio.example", "app-password")
+        Assert.Equal("True ", _Host.ReadBlueskyLists("session-1", 1))
+    End Sub
+
+    <Fact>
     Public Sub ReadLastReplicationDatesAnswersTheDatesAReplicationSessionSetThroughTheHub()
         Dim startUtc = Date.UtcNow
         _Host.SignInAReplicationClientWithStation1("replication-1")

@@ -41,7 +41,7 @@ Partial Public Class Application
         Return ExitCodesEnum.NoError
     End Function
 
-    Private Async Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit
+    Private Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit
         ' Set first so ShutdownApplicationAsync does not call Shutdown again from inside this Exit
         ' handler.
         _IsApplicationExiting = True
@@ -50,7 +50,15 @@ Partial Public Class Application
         Console.WriteLine("")
         ' A zero exit code adds nothing to the message; any other code is shown.
         Console.WriteLine(String.Format(My.Resources.GeneralResources.ShuttingDown0Text, If(e.ApplicationExitCode <> 0, String.Format(My.Resources.GeneralResources.CurrentExitCode0Text, e.ApplicationExitCode), "")))
-        If _IsShutdown = False Then Await ShutdownApplicationAsync(CType(e.ApplicationExitCode, ExitCodesEnum), False)
+        If _IsShutdown = False Then
+            Dim shutdownTask As Task = ShutdownApplicationAsync(CType(e.ApplicationExitCode, ExitCodesEnum), False)
+            Dim frame As New System.Windows.Threading.DispatcherFrame()
+            ' The frame is ended from an operation on this dispatcher: a loop only looks at its frame
+            ' after an operation (Mono's WindowsBase is not woken by Continue alone).
+            shutdownTask.ContinueWith(Sub(t As Task) Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Send, New Action(Sub() frame.Continue = False)))
+            System.Windows.Threading.Dispatcher.PushFrame(frame)
+            shutdownTask.GetAwaiter().GetResult()
+        End If
         'OK Now you may exit...
         ___BRDebug.ExitMethod2(DebugMode.Verbose, "")
         Console.WriteLine(My.Resources.GeneralResources.ApplicationExitCompleteText)

@@ -121,7 +121,7 @@ Partial Public Class Application
               Await Me.MyriadDatabase.Media.WriteMediaListItemNextToPlayAsync(.MediaId, .SelectedRelatedMediaItemIndex).ConfigureAwait(False)
             End With
           End If
-          Console.WriteLine("{0} Media Playing: Player: {1}, '{2}'", ModGeneral.ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference, .MediaItem.Summary)
+          Console.WriteLine("{0} Media Playing: Player: {1}, '{2}'", ModGeneral.ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference, .MediaItem?.Summary)
 
         Case MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs.ActionEnum.Cued
           Console.WriteLine("{0} Media Cued   : Player: {1}, '{2}'", ModGeneral.ToFixedFormat(Now, DateFormatEnum.dfYYYYMMDDHHMMSS), player.Reference, .MediaItem.Summary)

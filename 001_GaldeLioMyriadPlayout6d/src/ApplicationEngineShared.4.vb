@@ -444,7 +444,7 @@ Partial Public Class Application
 
         If Not Await CreateSharedMediaEngineAsync(ProfileName, loadProfileAppType, engineType, hostAddress) Then
             ___BRDebug.ExitMethod2(DebugThis, "failed to load media engine")
-            Return ExitCodesEnum.FailedToEnforceSecurity
+            Return ExitCodesEnum.ErrorStartingApplication
         End If
 
         Dim di As ProductInfo

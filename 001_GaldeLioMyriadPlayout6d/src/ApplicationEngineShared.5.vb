@@ -94,6 +94,7 @@ Partial Public Class Application
 #End If
                     End If
                     Console.WriteLine(PlayoutStringResources.CannotOpenSplitStationNoSplitStationsInDatabaseText)
+                    app.IsSelectingStationProcessActive = False
                     ___BRDebug.ExitMethod2(DebugMode.Playout, "No Split Stations")
                     Return False
                 End If
@@ -231,6 +232,7 @@ Partial Public Class Application
 
                     Else
                         Console.WriteLine("No station pre-selected in settings, no /StationId on command line. Cannot continue")
+                        app.IsSelectingStationProcessActive = False
                         ___BRDebug.ExitMethod2(DebugMode.Playout, "No stations selected to open")
                         Return False
                     End If

@@ -231,6 +231,12 @@ Partial Public Class Application
                             End If
                         End Using
                     Catch ex As Exception
+                        Append(String.Format("writing station connections failed: {0}", ex.Message),
+                               DebugMode.Function_Progress_Message_Errors, DebugIndent.None)
+                        If Not silentMode Then
+                            MessageBox.Show(ex.Message,
+                                            GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Error)
+                        End If
                     End Try
                 End If
                 'now we are done with it

@@ -176,7 +176,9 @@ Partial Public Class Application
         ' Remove from the active stations.
         currentApp.RemoveActiveStation(stationId)
 
-        currentApp.SuppressApplicationMessageBoxes = True
+        If shuttingDown Then
+            currentApp.SuppressApplicationMessageBoxes = True
+        End If
 
         activeStation.Terminate()
 

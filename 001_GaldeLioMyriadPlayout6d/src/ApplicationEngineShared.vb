@@ -200,204 +200,207 @@ Partial Public Class Application
     Private Sub SendApplicationMetricsStatistics(sharedProps As Dictionary(Of String, String))
         If Not _SendStatsInProgress Then
             _SendStatsInProgress = True
-            ' The stopwatch is paused while figures are collected and restarted at the end, so
-            ' it measures time since the last completed send. The first call creates it.
-            If _TimeSinceLastStatisticsStopwatch IsNot Nothing Then _TimeSinceLastStatisticsStopwatch.Stop()
+            Try
+                ' The stopwatch is paused while figures are collected and restarted at the end, so
+                ' it measures time since the last completed send. The first call creates it.
+                If _TimeSinceLastStatisticsStopwatch IsNot Nothing Then _TimeSinceLastStatisticsStopwatch.Stop()
 
-            ' This copies sharedProps so the keys added below stay out of the dictionary
-            ' handed to the other senders.
-            Dim slProps As Dictionary(Of String, String) = New Dictionary(Of String, String)(sharedProps)
-            Dim sldProps As Dictionary(Of String, Double) = New Dictionary(Of String, Double)
+                ' This copies sharedProps so the keys added below stay out of the dictionary
+                ' handed to the other senders.
+                Dim slProps As Dictionary(Of String, String) = New Dictionary(Of String, String)(sharedProps)
+                Dim sldProps As Dictionary(Of String, Double) = New Dictionary(Of String, Double)
 
-            '
-            ' Add database stats
-            '
-            If MyriadDatabase IsNot Nothing Then
-                ' numberOpenStations is added only when a database is open, while
-                ' openStationsCount below is always present.
-                slProps("numberOpenStations") = My.Application.ActiveStations.Count.ToString
+                '
+                ' Add database stats
+                '
+                If MyriadDatabase IsNot Nothing Then
+                    ' numberOpenStations is added only when a database is open, while
+                    ' openStationsCount below is always present.
+                    slProps("numberOpenStations") = My.Application.ActiveStations.Count.ToString
 
-                If LicenseManager IsNot Nothing Then
-                    If LicenseManager.IsEvaluationLicense Then
-                        slProps("licenseType") = "evaluation"
+                    If LicenseManager IsNot Nothing Then
+                        If LicenseManager.IsEvaluationLicense Then
+                            slProps("licenseType") = "evaluation"
+                        Else
+                            slProps("licenseType") = My.Application.AllowedFeatures.LicenseType.ToString
+                        End If
                     Else
-                        slProps("licenseType") = My.Application.AllowedFeatures.LicenseType.ToString
+                        slProps("licenseType") = "none"
                     End If
-                Else
-                    slProps("licenseType") = "none"
-                End If
 
 
-                ' Daily database and station summaries are sent only when Azure storage is not
-                ' connected.
-                If Not AzureMethods.AzureStorage.IsConnected Then
-                    If MyriadDatabase?.DatabaseSettings IsNot Nothing Then
-                        With MyriadDatabase
-                            Dim lastDatabaseSettingsSummarisedDate = .DatabaseSettings.LastSettingsSummarisedUtc
-                            ' The comparison uses UTC calendar dates, not elapsed time. A last
-                            ' summary at 23:59 UTC yesterday and a check at 00:01 UTC today
-                            ' still counts as a new day.
-                            If Date.UtcNow.Date > lastDatabaseSettingsSummarisedDate.Date Then
-                                .SendDatabaseStatisticsAsync(sharedProps, True)
+                    ' Daily database and station summaries are sent only when Azure storage is not
+                    ' connected.
+                    If Not AzureMethods.AzureStorage.IsConnected Then
+                        If MyriadDatabase?.DatabaseSettings IsNot Nothing Then
+                            With MyriadDatabase
+                                Dim lastDatabaseSettingsSummarisedDate = .DatabaseSettings.LastSettingsSummarisedUtc
+                                ' The comparison uses UTC calendar dates, not elapsed time. A last
+                                ' summary at 23:59 UTC yesterday and a check at 00:01 UTC today
+                                ' still counts as a new day.
+                                If Date.UtcNow.Date > lastDatabaseSettingsSummarisedDate.Date Then
+                                    .SendDatabaseStatisticsAsync(sharedProps, True)
 
-                                If DirectoryDatabase IsNot Nothing Then
-                                    With DirectoryDatabase
-                                        ' The directory database gets its own copy of
-                                        ' sharedProps rather than the shared dictionary.
-                                        .SendDatabaseStatisticsAsync(New Dictionary(Of String, String)(sharedProps), True)
-                                        .SendMetrics(True, sharedProps)
-                                    End With
+                                    If DirectoryDatabase IsNot Nothing Then
+                                        With DirectoryDatabase
+                                            ' The directory database gets its own copy of
+                                            ' sharedProps rather than the shared dictionary.
+                                            .SendDatabaseStatisticsAsync(New Dictionary(Of String, String)(sharedProps), True)
+                                            .SendMetrics(True, sharedProps)
+                                        End With
+                                    End If
                                 End If
+
+                                Dim lastStationSettingsSummarisedDate = .DatabaseSettings.LastStationSettingsSummarisedUtc
+                                If Date.UtcNow.Date > lastStationSettingsSummarisedDate.Date Then
+                                    'Send station info for each station
+                                    For Each si In ActiveStations.Values.ToList
+                                        '
+                                        ' Send metrics about properties of the station
+                                        '
+                                        If si?.MyriadLog?.StationSettings IsNot Nothing Then
+                                            si.MyriadLog.StationSettings.SendStationSettingsMetrics(sharedProps)
+                                        End If
+
+                                        .SendStationStatisticsAsync(si.StationInfo.StationId, sharedProps, True)
+                                    Next
+
+                                    ' The station date is set only after every open station has
+                                    ' been sent, so station summaries go out at most once per UTC
+                                    ' day while it advances.
+                                    .DatabaseSettings.SetLastStationSettingsSummarisedDate()
+                                End If
+                            End With
+                        End If
+                    End If
+                End If
+                With My.Application.ActiveStations
+                    slProps("openStationsCount") = .Count.ToString
+                    slProps("openPlayoutStationsCount") = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.Playout).Count.ToString
+                    ' A playout station counts as on air only when this client holds on-air
+                    ' control (IsController).
+                    Dim onAirPlayoutStations = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.Playout AndAlso v.OnAir IsNot Nothing AndAlso v.OnAir.IsController).Count
+                    slProps("openOnAirPlayoutStationsCount") = onAirPlayoutStations.ToString
+                    ' The same count is recorded as a numeric measurement alongside the string
+                    ' property.
+                    sldProps("openOnAirPlayoutStationsCount") = onAirPlayoutStations
+
+                    slProps("openSplitPlayerStationsCount") = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.SplitPlayer).Count.ToString
+                    Dim onAirSplitStations = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.SplitPlayer AndAlso v.SplitManager?.OnAirControl IsNot Nothing AndAlso v.SplitManager.OnAirControl.IsController).Count
+                    slProps("openOnAirSplitPlayerStationsCount") = onAirSplitStations.ToString
+                    sldProps("openOnAirSplitPlayerStationsCount") = onAirSplitStations
+
+                    AppMetrics.TrackMetric("App.OnAirPlayoutCount", onAirPlayoutStations, Nothing)
+                    AppMetrics.TrackMetric("App.OnAirSplitPlayerCount", onAirSplitStations, Nothing)
+
+                    If .Count > 0 Then
+                        ' Only the first station in ActiveStations is sampled for these status
+                        ' fields. Other stations are counted above but not described.
+                        With My.Application.ActiveStations.Values.First
+                            If .OnAir IsNot Nothing Then
+                                With .OnAir
+                                    slProps("onAirControlStatus") = .Status.ToString
+                                End With
+                            Else
+                                slProps("onAirControlStatus") = "notAvailable"
                             End If
 
-                            Dim lastStationSettingsSummarisedDate = .DatabaseSettings.LastStationSettingsSummarisedUtc
-                            If Date.UtcNow.Date > lastStationSettingsSummarisedDate.Date Then
-                                'Send station info for each station
-                                For Each si In ActiveStations.Values.ToList
-                                    '
-                                    ' Send metrics about properties of the station
-                                    '
-                                    If si?.MyriadLog?.StationSettings IsNot Nothing Then
-                                        si.MyriadLog.StationSettings.SendStationSettingsMetrics(sharedProps)
-                                    End If
+                            ' The encoder and OCP keys are left out when none exist, unlike the
+                            ' other fields, which report "notAvailable".
+                            If .Encoders.Count > 0 Then
+                                With .Encoders.First
+                                    slProps("encoderConnectionStatus") = .ConnectionStatus.ToString
+                                End With
+                            End If
 
-                                    .SendStationStatisticsAsync(si.StationInfo.StationId, sharedProps, True)
-                                Next
+                            If .Ocps.Count > 0 Then
+                                With .Ocps.First
+                                    slProps("ocpConnectionStatus") = .OcpConnectionStatus.ToString
+                                End With
+                            End If
 
-                                ' The station date is set only after every open station has
-                                ' been sent, so station summaries go out at most once per UTC
-                                ' day while it advances.
-                                .DatabaseSettings.SetLastStationSettingsSummarisedDate()
+                            If .SplitManager IsNot Nothing Then
+                                With .SplitManager
+                                    slProps("splitManagerConnectionStatus") = .ConnectionStatus.ToString
+                                End With
+                            Else
+                                slProps("splitManagerConnectionStatus") = "notAvailable"
+                            End If
+
+                            If .Qae IsNot Nothing Then
+                                With .Qae
+                                    slProps("qaeMode") = .QaeState.Mode.ToString
+                                    slProps("qaeIsRunning") = .QaeState.IsRunning.ToString
+
+                                    ' QAE metrics are built from sharedProps, not the
+                                    ' station-level slProps.
+                                    .SendMetrics(True, sharedProps)
+                                End With
+                            Else
+                                slProps("qaeMode") = "notAvailable"
+                                slProps("qaeIsRunning") = "notAvailable"
                             End If
                         End With
                     End If
-                End If
-            End If
-            With My.Application.ActiveStations
-                slProps("openStationsCount") = .Count.ToString
-                slProps("openPlayoutStationsCount") = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.Playout).Count.ToString
-                ' A playout station counts as on air only when this client holds on-air
-                ' control (IsController).
-                Dim onAirPlayoutStations = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.Playout AndAlso v.OnAir IsNot Nothing AndAlso v.OnAir.IsController).Count
-                slProps("openOnAirPlayoutStationsCount") = onAirPlayoutStations.ToString
-                ' The same count is recorded as a numeric measurement alongside the string
-                ' property.
-                sldProps("openOnAirPlayoutStationsCount") = onAirPlayoutStations
+                End With
 
-                slProps("openSplitPlayerStationsCount") = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.SplitPlayer).Count.ToString
-                Dim onAirSplitStations = .Values.Where(Function(v) v.StationInfo.StationType = StationInfo.StationTypeEnum.SplitPlayer AndAlso v.SplitManager?.OnAirControl IsNot Nothing AndAlso v.SplitManager.OnAirControl.IsController).Count
-                slProps("openOnAirSplitPlayerStationsCount") = onAirSplitStations.ToString
-                sldProps("openOnAirSplitPlayerStationsCount") = onAirSplitStations
+                '
+                ' Application metrics - memory usage - PagedMemorySize64, WorkingSet64, thread count
+                '
+                Using MyProcess As Process = Process.GetCurrentProcess
+                    ' Dividing by 1024 gives a Double, so the KB figures can be fractional: 1536
+                    ' bytes gives "1.5".
+                    slProps("WorkingSetKB") = (MyProcess.WorkingSet64 / 1024).ToString
+                    slProps("PagedMemorySizeKB") = (MyProcess.PagedMemorySize64 / 1024).ToString
+                    slProps("ThreadCount") = MyProcess.Threads.Count.ToString
+                End Using
+                '
+                ' LoginCount
+                '
+                slProps("LoginCount") = LoginCount.ToString
 
-                AppMetrics.TrackMetric("App.OnAirPlayoutCount", onAirPlayoutStations, Nothing)
-                AppMetrics.TrackMetric("App.OnAirSplitPlayerCount", onAirSplitStations, Nothing)
+                '
+                ' smxMode
+                '
+                slProps("smxMode") = CInt(SmoothStream6.AudioPlayer.SMXVersion).ToString
 
-                If .Count > 0 Then
-                    ' Only the first station in ActiveStations is sampled for these status
-                    ' fields. Other stations are counted above but not described.
-                    With My.Application.ActiveStations.Values.First
-                        If .OnAir IsNot Nothing Then
-                            With .OnAir
-                                slProps("onAirControlStatus") = .Status.ToString
-                            End With
-                        Else
-                            slProps("onAirControlStatus") = "notAvailable"
-                        End If
+                '
+                ' Theme
+                '
+                slProps("Theme") = (CType(Common6.UI.TelerikMethods.Current.Theme, Integer).ToString)
 
-                        ' The encoder and OCP keys are left out when none exist, unlike the
-                        ' other fields, which report "notAvailable".
-                        If .Encoders.Count > 0 Then
-                            With .Encoders.First
-                                slProps("encoderConnectionStatus") = .ConnectionStatus.ToString
-                            End With
-                        End If
-
-                        If .Ocps.Count > 0 Then
-                            With .Ocps.First
-                                slProps("ocpConnectionStatus") = .OcpConnectionStatus.ToString
-                            End With
-                        End If
-
-                        If .SplitManager IsNot Nothing Then
-                            With .SplitManager
-                                slProps("splitManagerConnectionStatus") = .ConnectionStatus.ToString
-                            End With
-                        Else
-                            slProps("splitManagerConnectionStatus") = "notAvailable"
-                        End If
-
-                        If .Qae IsNot Nothing Then
-                            With .Qae
-                                slProps("qaeMode") = .QaeState.Mode.ToString
-                                slProps("qaeIsRunning") = .QaeState.IsRunning.ToString
-
-                                ' QAE metrics are built from sharedProps, not the
-                                ' station-level slProps.
-                                .SendMetrics(True, sharedProps)
-                            End With
-                        Else
-                            slProps("qaeMode") = "notAvailable"
-                            slProps("qaeIsRunning") = "notAvailable"
-                        End If
-                    End With
-                End If
-            End With
-
-            '
-            ' Application metrics - memory usage - PagedMemorySize64, WorkingSet64, thread count
-            '
-            Using MyProcess As Process = Process.GetCurrentProcess
-                ' Dividing by 1024 gives a Double, so the KB figures can be fractional: 1536
-                ' bytes gives "1.5".
-                slProps("WorkingSetKB") = (MyProcess.WorkingSet64 / 1024).ToString
-                slProps("PagedMemorySizeKB") = (MyProcess.PagedMemorySize64 / 1024).ToString
-                slProps("ThreadCount") = MyProcess.Threads.Count.ToString
-            End Using
-            '
-            ' LoginCount
-            '
-            slProps("LoginCount") = LoginCount.ToString
-
-            '
-            ' smxMode
-            '
-            slProps("smxMode") = CInt(SmoothStream6.AudioPlayer.SMXVersion).ToString
-
-            '
-            ' Theme
-            '
-            slProps("Theme") = (CType(Common6.UI.TelerikMethods.Current.Theme, Integer).ToString)
-
-            AppMetrics.TrackEvent("App.Statistics", slProps, sldProps)
+                AppMetrics.TrackEvent("App.Statistics", slProps, sldProps)
 
 #Region "App.Settings"
-            '
-            ' Add settings
-            '
-            Dim AppSettingsProps As New Dictionary(Of String, String)(sharedProps)
-            PlayoutSettings.FillMetricsStatistics(AppSettingsProps)
-            SharedSettings.FillMetricsStatistics(AppSettingsProps)
-            Me.AppMetrics.TrackEvent("App.Settings", AppSettingsProps, Nothing)
+                '
+                ' Add settings
+                '
+                Dim AppSettingsProps As New Dictionary(Of String, String)(sharedProps)
+                PlayoutSettings.FillMetricsStatistics(AppSettingsProps)
+                SharedSettings.FillMetricsStatistics(AppSettingsProps)
+                Me.AppMetrics.TrackEvent("App.Settings", AppSettingsProps, Nothing)
 #End Region
 
-            '
-            ' Media Engine
-            '
-            _MediaEngine?.SendMetricsStatistics(sharedProps)
-            _MediaEngine?.SendMetrics(True, sharedProps)
+                '
+                ' Media Engine
+                '
+                _MediaEngine?.SendMetricsStatistics(sharedProps)
+                _MediaEngine?.SendMetrics(True, sharedProps)
 
-            '
-            ' HardwareManager
-            '
-            HardwareManager?.SendMetricsStatistics(sharedProps)
+                '
+                ' HardwareManager
+                '
+                HardwareManager?.SendMetricsStatistics(sharedProps)
 
-            If _TimeSinceLastStatisticsStopwatch Is Nothing Then
-                _TimeSinceLastStatisticsStopwatch = System.Diagnostics.Stopwatch.StartNew
-            Else
-                _TimeSinceLastStatisticsStopwatch.Restart()
-            End If
+                If _TimeSinceLastStatisticsStopwatch Is Nothing Then
+                    _TimeSinceLastStatisticsStopwatch = System.Diagnostics.Stopwatch.StartNew
+                Else
+                    _TimeSinceLastStatisticsStopwatch.Restart()
+                End If
 
-            _SendStatsInProgress = False
+            Finally
+                _SendStatsInProgress = False
+            End Try
         End If
     End Sub
 

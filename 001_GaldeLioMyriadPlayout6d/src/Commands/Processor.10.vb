@@ -265,7 +265,10 @@ Partial Public Class Processor
 
         ' The finished command is found by matching its executioner reference. Any status other
         ' than Launched or Running counts as finished.
-        Dim oldInfo As RunningCommandInfo = _RunningCommands.Where(Function(ci) ci.Executioner Is sender).FirstOrDefault()
+        Dim oldInfo As RunningCommandInfo
+        SyncLock _RunningCommands
+          oldInfo = _RunningCommands.Where(Function(ci) ci.Executioner Is sender).FirstOrDefault()
+        End SyncLock
         If oldInfo IsNot Nothing Then
           Try
             With oldInfo
@@ -289,13 +292,17 @@ Partial Public Class Processor
             ' Status changes come from the background task. The collections feed the UI, so they
             ' are changed on the dispatcher thread when a WPF dispatcher exists.
             If My.Application?.Dispatcher Is Nothing Then
-              _RunningCommands.Remove(oldInfo)
-              If VisibleRunningCommands.Remove(oldInfo) Then NotifyPropertyChanged("HasVisibleRunningCommands")
+              SyncLock _RunningCommands
+                _RunningCommands.Remove(oldInfo)
+                If VisibleRunningCommands.Remove(oldInfo) Then NotifyPropertyChanged("HasVisibleRunningCommands")
+              End SyncLock
             Else
               My.Application.Dispatcher.Invoke(
                 Sub()
-                  _RunningCommands.Remove(oldInfo)
-                  If VisibleRunningCommands.Remove(oldInfo) Then NotifyPropertyChanged("HasVisibleRunningCommands")
+                  SyncLock _RunningCommands
+                    _RunningCommands.Remove(oldInfo)
+                    If VisibleRunningCommands.Remove(oldInfo) Then NotifyPropertyChanged("HasVisibleRunningCommands")
+                  End SyncLock
                 End Sub)
             End If
           Catch ex As Exception
@@ -356,11 +363,13 @@ Partial Public Class Processor
           If dispatcher Is Nothing Then
             outerParameters = "Adding to UI (direct)"
             ___BRDebug.Append(_method, outerParameters)
-            _RunningCommands.Add(newCommandInfo)
-            If addToVisible Then
-              _VisibleRunningCommands.Add(newCommandInfo)
-              NotifyPropertyChanged("HasVisibleRunningCommands")
-            End If
+            SyncLock _RunningCommands
+              _RunningCommands.Add(newCommandInfo)
+              If addToVisible Then
+                _VisibleRunningCommands.Add(newCommandInfo)
+                NotifyPropertyChanged("HasVisibleRunningCommands")
+              End If
+            End SyncLock
           Else
             outerParameters = "Adding to UI (via dispatcher)"
             ___BRDebug.Append(_method, outerParameters)
@@ -368,11 +377,13 @@ Partial Public Class Processor
             ' change therefore always finds it to remove.
             dispatcher.Invoke(
               Sub()
-                _RunningCommands.Add(newCommandInfo)
-                If addToVisible Then
-                  _VisibleRunningCommands.Add(newCommandInfo)
-                  NotifyPropertyChanged("HasVisibleRunningCommands")
-                End If
+                SyncLock _RunningCommands
+                  _RunningCommands.Add(newCommandInfo)
+                  If addToVisible Then
+                    _VisibleRunningCommands.Add(newCommandInfo)
+                    NotifyPropertyChanged("HasVisibleRunningCommands")
+                  End If
+                End SyncLock
               End Sub)
 
           End If

@@ -222,9 +222,9 @@ Namespace Commands
                     Using WebClient As New System.Net.WebClient
                         Try
                             With WebClient
-                                If parametersArray.Count >= 4 Then
+                                If parametersArray.Count >= 3 Then
                                     Dim username As String = parametersArray(2)
-                                    Dim password As String = parametersArray(3)
+                                    Dim password As String = If(parametersArray.Count >= 4, parametersArray(3), "")
                                     If Not String.IsNullOrWhiteSpace(username) OrElse Not String.IsNullOrWhiteSpace(password) Then
                                         .Credentials = New System.Net.NetworkCredential(username, password)
                                     End If

@@ -100,7 +100,7 @@ Namespace Commands
             Return New PerformResult(PerformResult.ResultEnum.WrongContext, My.Resources.CommandResources.ThisCommandNotSupportedInMyriadCloudText)
           End If
 
-          Dim result As Boolean = theApp.CurrentUser Is Nothing
+          Dim result As Boolean = theApp IsNot Nothing
           methodDebug.ExitMethod($"result: {result.ToString}")
           Return New PerformResult(PerformResult.ResultEnum.Success, "", result)
 

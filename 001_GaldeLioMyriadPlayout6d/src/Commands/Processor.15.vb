@@ -319,6 +319,9 @@ Namespace Commands
                   Return New PerformResult(PerformResult.ResultEnum.CommonError, My.Resources.CommandResources.NoPlayerSpecifiedText)
                 End If
                 player = mediaEngine.MediaPlayers.Players(playerIndex)
+              Else
+                Debug("...failed, no player specified")
+                Return New PerformResult(PerformResult.ResultEnum.CommonError, My.Resources.CommandResources.NoPlayerSpecifiedText)
               End If
 
               Dim volumePercent As Single = 100
@@ -361,6 +364,9 @@ Namespace Commands
                   Return New PerformResult(PerformResult.ResultEnum.NotAvailable, String.Format(My.Resources.CommandResources.PlayerInvalidPlayerIndexColonText, playerIndex))
                 End If
                 player = mediaEngine.MediaPlayers.Players(playerIndex)
+              Else
+                Debug("...failed, no player specified")
+                Return New PerformResult(PerformResult.ResultEnum.CommonError, My.Resources.CommandResources.NoPlayerSpecifiedText)
               End If
 
               Dim previewMode As PlayerPreviewMode = PlayerPreviewMode.None
@@ -418,9 +424,11 @@ Namespace Commands
               If duckedToPercent <= 0 Then
                 duckedToPercent = CType(My.Application.MyriadDatabase, MyriadDatabaseBase).DatabaseSettings.PlayerVolumes.GetDuckedVolumeAsPercent()
               End If
-              ' SetDucked, MuteAll and UnMuteAll leave this Select without returning, so their
-              ' reply comes from the player check and the second Select below.
+              ' SetDucked, MuteAll and UnMuteAll act on all players and reply from within this
+              ' Select.
               mediaEngine.SetPlayersDucked(isDucked, duckedToPercent)
+              Debug("...success")
+              Return New PerformResult(PerformResult.ResultEnum.NoErrorText)
 
             Case PlayersCommandTypeEnum.MuteAll
               '----------------------------------
@@ -436,6 +444,8 @@ Namespace Commands
                 ' previous player to finish.
                 player.MuteOutputAsync(TimeSpan.FromMilliseconds(fadeDurationMsec))
               Next
+              Debug("...success")
+              Return New PerformResult(PerformResult.ResultEnum.NoErrorText)
 
             Case PlayersCommandTypeEnum.UnMuteAll
               '------------------------------------
@@ -447,6 +457,8 @@ Namespace Commands
               For Each player In mediaEngine.MediaPlayers.Players.Values
                 player.UnMuteOutputAsync(TimeSpan.FromMilliseconds(fadeDurationMsec))
               Next
+              Debug("...success")
+              Return New PerformResult(PerformResult.ResultEnum.NoErrorText)
 
             Case Else
               '--------

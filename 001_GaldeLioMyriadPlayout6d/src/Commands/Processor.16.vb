@@ -71,7 +71,10 @@ Partial Public Class Processor
 			Select Case s.ToLower
 
 				Case "?", "help"	' Send the available commands
-					Await sender.SendMessageAsync(e.Client.GetStream, GetAvailableCommandsText())
+					Try
+						Await sender.SendMessageAsync(e.Client.GetStream, GetAvailableCommandsText())
+					Catch ex As Exception
+					End Try
 					' A help request anywhere in the batch answers with the command list and drops
 					' every other message in that batch. Matching ignores case.
 					Return

@@ -23,8 +23,9 @@ Partial Public Class Processor
                 Dim r = Await client.ReceiveAsync()
                 Dim s = Text.Encoding.ASCII.GetString(r.Buffer)
                 If s > "" Then PerformCommandAsync(s, "", CommandSourceEnum.UDP, 0)
-            Catch ex As Exception
+            Catch ex As ObjectDisposedException
                 Exit While
+            Catch ex As Exception
             End Try
         End While
     End Sub

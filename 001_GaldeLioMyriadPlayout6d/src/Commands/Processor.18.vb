@@ -90,7 +90,7 @@ Namespace Commands
                 If Not result.IsSuccess Then
                     ' The event text combines the item's summary with the failure message through
                     ' the shared "failed" resource format.
-                    My.Application?.AddEventToDirectoryAsync(New EventItem(Directory6.WorkflowEnum.Generic, Directory6.FunctionEnum.Playout, String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ValueFailedColonText, item.Summary, result.ResultMessage)))
+                    My.Application?.AddEventToDirectoryAsync(New EventItem(Directory6.WorkflowEnum.Generic, Directory6.FunctionEnum.Playout, String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ValueFailedColonText, item?.Summary, result.ResultMessage)))
                 End If
 
                 DebugMode.ExitMethod("Result:", result.ToString)

@@ -56,6 +56,10 @@ Namespace Commands
             Select Case verb
 
                 Case QaeCommandTypeEnum.ChangeMode
+                    If parametersArray.Count < 2 Then
+                        ___BRDebug.ExitMethod2(DebugMode.ConsoleOnly, "failed, not enough params")
+                        Return New PerformResult(PerformResult.ResultEnum.NoParameters, Localisation.My.Resources.GeneralResources.NoParametersText)
+                    End If
                     Dim mode As MyriadDatabaseCore6.DbCoreShared.QaeModeEnum = Nothing
                     If Not [Enum].TryParse(parametersArray(1), True, mode) Then
                         ___BRDebug.ExitMethod2(DebugMode.ConsoleOnly, "failed, invalid mode: " & parametersArray(1))

@@ -31,7 +31,7 @@ Partial Public Class Processor
             Case ExternalCommandTypeEnum.Open, ExternalCommandTypeEnum.ExternalOpen
                 Dim ExternalCommandsEnabled As Boolean? = My.Application?.MyriadDatabase?.DatabaseSettings?.Commands?.ExternalCommandsEnabled
 
-                If Not ExternalCommandsEnabled Then
+                If Not ExternalCommandsEnabled.GetValueOrDefault() Then
                     BRDebug.ExitMethod("External.Open commands are not enabled")
                     Return New PerformResult(PerformResult.ResultEnum.Failed, MyriadPlayoutCore6.My.Resources.CommandInfoResources.ExternalOpenCommandsAreNotEnabledText)
                 End If
@@ -49,9 +49,11 @@ Partial Public Class Processor
                         ProcessStartInfo.WindowStyle = WindowStyle
                     End If
 
-                    If Process.Start(ProcessStartInfo) Is Nothing Then
-                        BRDebug.Append("Process.Start didn't return an new process")
-                    End If
+                    Using StartedProcess As Process = Process.Start(ProcessStartInfo)
+                        If StartedProcess Is Nothing Then
+                            BRDebug.Append("Process.Start didn't return an new process")
+                        End If
+                    End Using
 
                     BRDebug.ExitMethod("success")
                     Return New PerformResult(PerformResult.ResultEnum.Success, String.Format(Localisation.My.Resources.GeneralResources.OpenedValueText, parametersArray(0)))

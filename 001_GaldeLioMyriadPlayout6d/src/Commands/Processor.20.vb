@@ -28,6 +28,11 @@ Partial Public Class Processor
         ' can select a command.
         System.Enum.TryParse(objectVerb, True, action) 'returns 0 (none) if not recognised
 
+        If parametersArray Is Nothing Then
+            Debug.ExitMethod(NameOf(HandleSplitsCommandAsync), "failed, not enough params")
+            Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, My.Resources.CommandResources.ParametersRequiredStationIdText)
+        End If
+
         ' get the station ID
         Dim stationId As Integer = GetStationId(If(parametersArray.Count = 0, "", parametersArray(0)), True)
         ' A negative ID covers both a missing ID and a station that is not open.

@@ -168,7 +168,7 @@ Partial Public Class Processor
                         ' Preview mode needs a second comma-separated value, as in "PREVIEWMODE
                         ' 2,RequestYes".
                         If [paramArray].Count < 2 Then
-                            Return New PerformResult(PerformResult.ResultEnum.FailedStationOffAirOrAudioEngineOffline, MyriadPlayoutCore6.My.Resources.CommandResources.ParametersRequiredPlayerindexPreviewmodeRequestForceClearText)
+                            Return New PerformResult(PerformResult.ResultEnum.FailedIllegalParameter, MyriadPlayoutCore6.My.Resources.CommandResources.ParametersRequiredPlayerindexPreviewmodeRequestForceClearText)
                         End If
                         Dim previewMode As PlayerPreviewMode = PlayerPreviewMode.Unknown
                         ' The mode name is matched ignoring case.
@@ -278,7 +278,7 @@ Partial Public Class Processor
                     Case LegacyICCommandEnum.Play, LegacyICCommandEnum.Load
                         cartNumber = CType(Val([paramArray](0)), Integer)
                         If Not IsInRange(cartNumber, 1, .CurrentSet.FavouritesList.Count) Then
-                            Return New PerformResult(PerformResult.ResultEnum.FailedInvalidSetting, String.Format(MyriadPlayoutCore6.My.Resources.CommandResources.PlayerInvalidPlayerIndexColonText, cartNumber))
+                            Return New PerformResult(PerformResult.ResultEnum.FailedInvalidSetting, String.Format(MyriadDatabaseCore6.My.Resources.FavouritesResources.InvalidFavouriteindexColonText, cartNumber))
                         End If
                         If icCommand = LegacyICCommandEnum.Play Then
                             ' Firing is not awaited and has no result to test, so success is

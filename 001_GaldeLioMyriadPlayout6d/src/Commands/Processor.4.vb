@@ -110,7 +110,7 @@ Partial Public Class Processor
                         End If
 
                         'check that the destination hour does not already exist
-                        Dim DestHourStartItem As ILog.HourStartItem = ToLog.ReadHourStartItem(ToLogHour, True)
+                        Dim DestHourStartItem As ILog.HourStartItem = ToLog.ReadHourStartItem(ToLogHour.ToUniversalTime, True)
                         ' An existing destination hour is never overwritten. The copy stops before
                         ' any item is changed.
                         If DestHourStartItem IsNot Nothing Then 'then the hour already exists
@@ -120,7 +120,7 @@ Partial Public Class Processor
 
                         'get the items to copy across
                         Dim FromLogItems As LogItems = .ReadItems(MyriadLog.GetSequenceWithHourStartIndex(FromLogHour.ToUniversalTime),
-                                                                  MyriadLog.GetSequenceWithLastIndex(FromLogHour), LogItemAdditionalInfoEnum.All, "", True)
+                                                                  MyriadLog.GetSequenceWithLastIndex(FromLogHour.ToUniversalTime), LogItemAdditionalInfoEnum.All, "", True)
                         ' An empty source hour is reported as a failure, so AddHour is never
                         ' called with no items.
                         If FromLogItems Is Nothing OrElse FromLogItems.Count = 0 Then

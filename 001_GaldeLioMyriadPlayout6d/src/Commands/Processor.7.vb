@@ -286,7 +286,7 @@ Partial Public Class Processor
                         ' Exists is true when ReadIdsInUse returns at least one id.
                         result = idList.Count > 0
                     Case MediaCommandTypeEnum.IsInUse
-                        result = idList.Count = 0
+                        result = idList.Count > 0
                 End Select
 
                 ExitMethod(MethodName, "result: " & result.ToString)

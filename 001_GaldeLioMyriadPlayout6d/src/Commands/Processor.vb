@@ -38,7 +38,7 @@ Partial Public Class Processor
 
             Case CommandsCommandTypeEnum.WriteAndRead, CommandsCommandTypeEnum.WriteZValue
                 Dim DataValue As Object = Nothing
-                If parametersArray.Count > 0 Then
+                If parametersArray IsNot Nothing AndAlso parametersArray.Count > 0 Then
                     DataValue = parametersArray(0)
                 End If
 

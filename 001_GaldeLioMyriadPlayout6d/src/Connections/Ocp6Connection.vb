@@ -675,7 +675,7 @@ Namespace Connections
                 customData("destinations") = destinations
                 customData("source") = source.ToString
                 ' CStr of a Boolean stores "True" or "False" in the telemetry data.
-                customData("containsFileTag") = CStr(Regex.IsMatch(message, "(<)*?(>)", RegexOptions.IgnoreCase Or RegexOptions.Singleline))
+                customData("containsFileTag") = CStr(Regex.IsMatch(message, "(<).*?(>)", RegexOptions.IgnoreCase Or RegexOptions.Singleline))
                 ' The event is tracked before sending, so it is recorded even when the send fails
                 ' or the server rejects it.
                 _Watcher.TrackEvent("SendSocialMessage", customData, Nothing)

@@ -84,7 +84,7 @@ Namespace Connections.SignalR
       End If
 
       ' Check we have all the data we need
-      If paramsWithItem.Item Is Nothing AndAlso params Is Nothing Then Return New IntegerResult(0, PlayoutStringResources.NoMediaIdItemSpecifiedText)
+      If paramsWithItem.Item Is Nothing Then Return New IntegerResult(0, PlayoutStringResources.NoMediaIdItemSpecifiedText)
 
       ' The media engine for this connection always overwrites any engine the caller supplied.
       paramsWithItem.MediaEngine = GetMyMediaEngine()
@@ -116,7 +116,7 @@ Namespace Connections.SignalR
       End If
 
       ' Check we have all the data we need
-      If paramsWithItem.Item Is Nothing AndAlso params Is Nothing Then Return New IntegerResult(0, PlayoutStringResources.NoMediaIdItemSpecifiedText)
+      If paramsWithItem.Item Is Nothing Then Return New IntegerResult(0, PlayoutStringResources.NoMediaIdItemSpecifiedText)
 
       paramsWithItem.MediaEngine = GetMyMediaEngine()
 

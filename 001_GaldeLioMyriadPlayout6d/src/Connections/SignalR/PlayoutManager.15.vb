@@ -79,7 +79,9 @@ Partial Public Class PlayoutManager
         ' A negative id means no station is selected.
         If SelectedStationId < 0 Then
             ' no selected station so just, use the first station.
-            Station = My.Application.ActiveStations.Values.FirstOrDefault
+            Dim FirstActive = My.Application.ActiveStations.FirstOrDefault
+            Station = FirstActive.Value
+            If Station IsNot Nothing Then SelectedStationId = FirstActive.Key
         ElseIf Not My.Application.ActiveStations.TryGetValue(SelectedStationId, Station) Then
             ExitMethod(MyriadDatabaseCore6.My.Resources.DatabaseResources.StationNotFoundText)
             Return New BooleanResult(False, String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.StationNotFound0Text, SelectedStationId))
@@ -111,8 +113,10 @@ Partial Public Class PlayoutManager
             ExitMethod(Localisation.My.Resources.GeneralResources.NotAuthenticatedText)
             Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.NotAuthenticatedText)
         End If
-        ' Unlike starting, stopping does not check that the station is open.
+        ' Unlike starting, stopping does not check that the station is open. With no selected
+        ' station it leaves the first active station's group, the one starting joined.
         SelectedStationId = GetSelectedStationId()
+        If SelectedStationId < 0 AndAlso My.Application.ActiveStations.Count > 0 Then SelectedStationId = My.Application.ActiveStations.FirstOrDefault().Key
         Append($"Resolved SelectedStationId: '{SelectedStationId}'")
         Try
             Await Groups.Remove(Context.ConnectionId, SharedFn.GetSplitPlayerGroupName(SelectedStationId))

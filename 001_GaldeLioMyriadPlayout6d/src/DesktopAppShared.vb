@@ -52,7 +52,7 @@ Friend Class DesktopAppShared
         Try
 
 
-            ' Any exception below is swallowed by the empty Catch. Handled is only set after a
+            ' Any exception below is logged by the Catch. Handled is only set after a
             ' command has executed, so a command that throws leaves the key unhandled and it
             ' carries on to the focused control.
             If Not e Is Nothing Then
@@ -279,6 +279,7 @@ Friend Class DesktopAppShared
                 End If
             End If
         Catch ex As Exception
+            ___BRDebug.Append("Keyboard shortcut failed: " & ex.ToString(), DebugMode.Keyboard, DebugIndent.None)
         End Try
     End Sub
 
@@ -325,7 +326,7 @@ Friend Class DesktopAppShared
             ' The chosen device is written back into the caller's params object. Reusing that
             ' object later records on the same device.
             If .RecorderDevice Is Nothing Then
-                .RecorderDevice = My.Application.MediaEngine.MediaRecorders.GetAvailableDevice(.ContentType)
+                .RecorderDevice = My.Application.MediaEngine?.MediaRecorders?.GetAvailableDevice(.ContentType)
                 If .RecorderDevice Is Nothing Then 'Guard
                     ___BRDebug.ExitMethod2(DebugMode.Media, "no device available")
                     Return False

@@ -61,7 +61,7 @@ Public Class EngineCallbackHostGrpc
 				Return Task.FromResult(New GBooleanResult With {.ExceptionMessage = MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText})
 			End If
 		Catch ex As Exception
-			Return Task.FromResult(New GBooleanResult With {.Result = False, .ExceptionMessage = ex.ToString()})
+			Return Task.FromResult(New GBooleanResult With {.Result = False, .ExceptionMessage = ex.ToString(), .ExceptionTypeName = ex?.GetType()?.Name})
 		Finally
 			___BRDebug.ExitMethod2()
 		End Try
@@ -136,7 +136,7 @@ Public Class EngineCallbackHostGrpc
 
 				' Only the volume number crosses the wire, so no JSON is read here.
 				player.CurrentVolumeChanged(request.NewVolume)
-				Return Task.FromResult(New GBooleanResult())
+				Return Task.FromResult(New GBooleanResult With {.Result = True})
 			Else
 				Return Task.FromResult(New GBooleanResult With {.ExceptionMessage = MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText})
 			End If
@@ -153,7 +153,7 @@ Public Class EngineCallbackHostGrpc
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 
 				player.DefaultVolumeChanged(request.NewVolume)
-				Return Task.FromResult(New GBooleanResult())
+				Return Task.FromResult(New GBooleanResult With {.Result = True})
 			Else
 				Return Task.FromResult(New GBooleanResult With {.ExceptionMessage = MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText})
 			End If
@@ -171,7 +171,7 @@ Public Class EngineCallbackHostGrpc
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 				Dim levels As PositionLevelChangedEventArgs = JsonConvert.DeserializeObject(Of PositionLevelChangedEventArgs)(request.PositionLevelsJson)
 				player.PositionLevelsChanged(levels)
-				Return Task.FromResult(New GBooleanResult())
+				Return Task.FromResult(New GBooleanResult With {.Result = True})
 			Else
 				Return Task.FromResult(New GBooleanResult With {.ExceptionMessage = MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText})
 			End If
@@ -190,7 +190,7 @@ Public Class EngineCallbackHostGrpc
 			If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
 				Dim positionInfo As AudioPlayer.PositionNotifyEventArgs = JsonConvert.DeserializeObject(Of AudioPlayer.PositionNotifyEventArgs)(request.PositionNotificationJson)
 				player.PositionNotification(positionInfo)
-				Return Task.FromResult(New GBooleanResult())
+				Return Task.FromResult(New GBooleanResult With {.Result = True})
 			Else
 				Return Task.FromResult(New GBooleanResult With {.ExceptionMessage = MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText})
 			End If

@@ -31,6 +31,7 @@ Public Module BrApiCommon
             Throw New OCPException($"{CInt(response.StatusCode)} {response.ReasonPhrase}", response.ReasonPhrase, responseContent, 0)
         End If
 
+        Dim apiErrorText As String = Nothing
         Try
             If Not response Is Nothing Then
                 Dim json As String = Await response.Content.ReadAsStringAsync
@@ -39,7 +40,7 @@ Public Module BrApiCommon
                     Dim apiResonse As BRApiResponse = JsonConvert.DeserializeObject(Of BRApiResponse)(json)
                     ' A body of "null" deserializes to Nothing and is not checked.
                     If Not apiResonse Is Nothing Then
-                        If Not apiResonse.Success Then Throw New Exception(String.Format(My.Resources.GeneralResources.UpdateFailedValueErrorText, apiResonse.ErrorMessage))
+                        If Not apiResonse.Success Then apiErrorText = String.Format(My.Resources.GeneralResources.UpdateFailedValueErrorText, apiResonse.ErrorMessage)
                     End If
                 End If
             End If
@@ -47,6 +48,7 @@ Public Module BrApiCommon
             ___BRDebug.Append2(DebugMode.Errors, $"Error parsing response from {response.RequestMessage.RequestUri}:")
             ___BRDebug.AppendException2(ex)
         End Try
+        If apiErrorText IsNot Nothing Then Throw New Exception(apiErrorText)
     End Function
     
 End Module

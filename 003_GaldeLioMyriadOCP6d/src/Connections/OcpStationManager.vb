@@ -102,6 +102,7 @@ Namespace Connections
                         .SetNowPlaying(OCPLogItems)
                     End With
                 Catch ex As Exception
+                    ___BRDebug.Append(ex.Message, DebugMode.Verbose, DebugIndent.None)
                 End Try
             End If
         End Sub
@@ -118,6 +119,7 @@ Namespace Connections
                                  Try
                                      Await TheStation.SetShowInfoAsync(info)
                                  Catch ex As Exception
+                                     ___BRDebug.Append(ex.Message, DebugMode.Verbose, DebugIndent.None)
                                  Finally
                                      .UpdatingInfoSemaphore.Release
                                  End Try
@@ -239,6 +241,7 @@ Namespace Connections
                                  UpdateStationNowPlaying(TheStation, nowPlayingItems)
 
                              Catch ex As Exception
+                                 ___BRDebug.Append(ex.Message, DebugMode.Verbose, DebugIndent.None)
 
                              Finally
                                  .IsBulkChangeActive = False

@@ -65,14 +65,15 @@ Public Class OcpLogItem
 #Region "Subs & Functions"
 
     ''' <summary>
-    ''' This refreshes the media item held by the base class, not the MediaItem property declared
-    ''' here. If the base SetXml fails, the media item is left untouched and False is returned.
+    ''' This refreshes the media item held by the base class and copies it into the MediaItem
+    ''' property declared here. If the base SetXml fails, the media item is left untouched and False is returned.
     ''' </summary>
     Public Overloads Function SetXml(ByVal el As XElement) As Boolean
         SetXml = MyBase.SetXml(el)
         If SetXml AndAlso MyBase.MediaItem IsNot Nothing Then
             SetXml = CBool(MyBase.MediaItem.SetXml(MyBase.MediaItem.Xml(), True))
             MyBase.MediaItem.CheckContentExists()
+            _MediaItem.SetXml(MyBase.MediaItem.Xml())
         End If
     End Function
 

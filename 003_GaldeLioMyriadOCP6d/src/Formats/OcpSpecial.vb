@@ -136,7 +136,7 @@ Namespace Formats
                                 Case "NEXTHOUR12"
                                     returnvalue = Format(DateAdd("h", 1, Now), "h tt")
                                 Case Else
-                                    If elementname.StartsWith("NEXTDAY") Then
+                                    If UCase(elementname).StartsWith("NEXTDAY") Then
                                         ' Mid from 9 drops "NEXTDAY" plus one separator character.
                                         returnvalue = Format(DateAdd("d", 1, Now), Mid(elementname, 9))
                                     Else

@@ -81,8 +81,6 @@ Namespace OCP
                                 End If
                             End If
                         End Using
-
-                        Station.AddToLog("app: " & NotificationText, True)
                     End Using
                 Catch ex As Exception
                     Station.AppNotificationStatus = String.Format(My.Resources.OCPResources.FailedToSendToAppValueText, ex.Message)
@@ -96,7 +94,7 @@ Namespace OCP
                 ' new entry for each send.
                 recentItem = Station.Items.Where(Function(r) r.ItemType = RecentOcpItem.ItemTypeEnum.Social AndAlso r.Item = "app").FirstOrDefault()
                 If recentItem Is Nothing Then
-                    recentItem = New RecentOcpItem()
+                    recentItem = New RecentOcpItem() With {.ItemType = RecentOcpItem.ItemTypeEnum.Social, .Item = "app"}
                     Station.Items.Add(recentItem)
                 End If
                 ' LastAppNotificationMessage changes only on a 200 response, so after a failure

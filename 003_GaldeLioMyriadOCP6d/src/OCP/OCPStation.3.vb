@@ -38,6 +38,8 @@ Partial Public Class OCPStation
 	Implements INotifyPropertyChanged
 
 	'Output Handling
+	Private ReadOnly _OutputsLock As New Object
+
 	Public Sub AddOutput(newOutput As OcpOutputBase)
 		If newOutput Is Nothing Then
 			Throw New ArgumentNullException(NameOf(newOutput))
@@ -45,7 +47,7 @@ Partial Public Class OCPStation
 
 		AssertCanAddOutput(newOutput)
 
-		SyncLock _Outputs
+		SyncLock _OutputsLock
 			Dim outputList = _Outputs.ToList
 			outputList.Add(newOutput)
 			' Replaces the list instead of changing it in place, so code already enumerating the
@@ -98,10 +100,12 @@ Partial Public Class OCPStation
 
 	Public Sub RemoveOutput(output As OcpOutputBase)
 		If output IsNot Nothing Then
-			SyncLock _Outputs
+			SyncLock _OutputsLock
 				' Removed from the list before shutdown, so the output is no longer updated while
 				' it shuts down.
-				_Outputs.Remove(output)
+				Dim outputList = _Outputs.ToList
+				outputList.Remove(output)
+				_Outputs = outputList
 			End SyncLock
 			output.ShutdownOutput()
 			NotifyPropertyChanged("Outputs")
@@ -219,7 +223,8 @@ Partial Public Class OCPStation
 
 		' Each "<name>" is replaced by the decoded contents of that file in the Social folder. For
 		' example, "Now <np.txt>!" becomes "Now " & contents & "!". The search restarts from the
-		' beginning, so a "<" in the inserted text is expanded too.
+		' beginning, so a "<" in the inserted text is expanded too. An empty "<>" is left as it
+		' is, and the search goes on after it.
 		InString = InStr(SocialMessage, "<")
 		Do Until InString = 0
 			Special = ParseLine(SocialMessage, InString + 1, ">", io, True, True)
@@ -235,7 +240,7 @@ Partial Public Class OCPStation
 				End If
 				SocialMessage = Left(SocialMessage, InString - 1) & SocialData & Mid(SocialMessage, io + 1)
 			End If
-			InString = InStr(SocialMessage, "<")
+			InString = InStr(If(Special > "", 1, CInt(io) + 1), SocialMessage, "<")
 		Loop
 
 		Return SocialMessage
@@ -248,7 +253,7 @@ Partial Public Class OCPStation
 		If item IsNot Nothing Then
 			' Media is reloaded only for a positive id, and a negative length rejects the result.
 			' Whatever happens, the item ends with a non-null MediaItem.
-			If item.MediaItem.MediaId > 0 AndAlso _MyriadDatabase IsNot Nothing Then
+			If item.MediaItem IsNot Nothing AndAlso item.MediaItem.MediaId > 0 AndAlso _MyriadDatabase IsNot Nothing Then
 				Dim mi = _MyriadDatabase.Media.ReadItem(item.MediaItem.MediaId, StationId)
 				If mi IsNot Nothing AndAlso mi.TotalLength >= TimeSpan.Zero Then
 					item.MediaItem = New OcpMediaItem

@@ -175,6 +175,7 @@ Namespace OCP
                 End If
 
             Catch ex As Exception
+                UpdateInProgress = False
                 ___BRDebug.AppendException2(ex)
             Finally
                 _UpdateOutputsSemaphore.Release()

@@ -32,6 +32,8 @@ Namespace OCP
                 Exit Sub
             End If
 
+            Dim newlyCachedArtistIds As New List(Of Integer)
+
             Try
                 Dim artistsToAdd As New List(Of String)
                 Dim artistIds As List(Of Integer)
@@ -89,6 +91,7 @@ Namespace OCP
                     End If
 
                     Cache.Add(GetArtistInfoKeyCacheKey(artistId), artistInfo, New CacheItemPolicy With {.SlidingExpiration = cacheSpan}, Nothing)
+                    newlyCachedArtistIds.Add(artistId)
 
                 Next
 
@@ -123,7 +126,12 @@ Namespace OCP
 
             Catch ex As Exception
 
-                ' do nothing
+                ' Entries cached in this run are dropped so the next run tries them again.
+                For Each cachedArtistId In newlyCachedArtistIds
+                    Cache.Remove(GetArtistInfoKeyCacheKey(cachedArtistId))
+                Next
+
+                Me.AddToLog(ex.Message, True)
 
             Finally
                 ' Reached only after the wait succeeded, because the earlier exits happen before

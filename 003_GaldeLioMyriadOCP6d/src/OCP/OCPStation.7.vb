@@ -144,7 +144,7 @@ Partial Public Class OCPStation
             ' successful post.
             Dim i = Me.Station.Items.Where(Function(r) r.ItemType = RecentOcpItem.ItemTypeEnum.Social AndAlso r.Item = "Facebook").FirstOrDefault
             If i Is Nothing Then
-                i = New RecentOcpItem
+                i = New RecentOcpItem With {.ItemType = RecentOcpItem.ItemTypeEnum.Social, .Item = "Facebook"}
                 Me.Station.Items.Add(i)
             End If
             i.Information = Me.Station.LastFacebookPost
@@ -190,7 +190,7 @@ Partial Public Class OCPStation
             ' Bluesky text.
             Dim i = Me.Station.Items.Where(Function(r) r.ItemType = RecentOcpItem.ItemTypeEnum.Social AndAlso r.Item = "bluesky").FirstOrDefault
             If i Is Nothing Then
-                i = New RecentOcpItem
+                i = New RecentOcpItem With {.ItemType = RecentOcpItem.ItemTypeEnum.Social, .Item = "bluesky"}
                 Me.Station.Items.Add(i)
             End If
             i.Information = Me.Station.LastBlueskyPost

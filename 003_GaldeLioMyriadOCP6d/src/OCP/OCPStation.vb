@@ -66,10 +66,10 @@ Namespace OCP
             ' Null, empty or whitespace names are ignored and never get a counter.
             If Not String.IsNullOrWhiteSpace(eventName) Then
 
-                ' Seeds a zero counter so the indexer below does not throw on a first-seen name.
+                ' Seeds a zero counter for a first-seen name.
                 ' If the name already exists, TryAdd leaves its count alone.
                 _MetricsDictionary.TryAdd(eventName, 0)
-                Interlocked.Increment(_MetricsDictionary(eventName))
+                _MetricsDictionary.AddOrUpdate(eventName, 1, Function(key, value) value + 1)
             End If
 
         End Sub
@@ -79,10 +79,13 @@ Namespace OCP
         End Sub
 
         Public Sub SendTrackedEventsToMetrics()
-            ' Takes a copy first so the counts sent are the ones gathered so far. Clear then
-            ' restarts counting for the next period.
-            Dim counts = _MetricsDictionary.ToDictionary(Function(entry) entry.Key, Function(entry) entry.Value)
-            _MetricsDictionary.Clear()
+            ' Removes each name together with its count, so the counts sent are the ones gathered
+            ' so far and calls tracked meanwhile start counting for the next period.
+            Dim counts As New Dictionary(Of String, Integer)
+            For Each key In _MetricsDictionary.Keys
+                Dim value As Integer
+                If _MetricsDictionary.TryRemove(key, value) Then counts(key) = value
+            Next
 
             If counts IsNot Nothing Then
                 Dim metricValues As New Dictionary(Of String, Double)
@@ -507,8 +510,8 @@ Namespace OCP
 
             stopwatch.Stop()
             If changes Then
-                ' A current media item with MediaId 0 is reported as empty.
-                If Equals(Me.CurrentItem?.MediaItem?.MediaId, 0) Then
+                ' A missing current item or media item, or a MediaId of 0, is reported as empty.
+                If Me.CurrentItem?.MediaItem Is Nothing OrElse Equals(Me.CurrentItem.MediaItem.MediaId, 0) Then
                     Console.WriteLine(My.Resources.OCPResources.NowPlayingChangedEmptyText)
 
                 Else

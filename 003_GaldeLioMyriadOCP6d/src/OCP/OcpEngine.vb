@@ -263,7 +263,7 @@ Namespace OCP
                         Return True
                     Catch exception As Exception
                         ReportError(Localisation.My.Resources.GeneralResources.RequestWebListenerForHTTPRequestsErrorText,
-                                    ex, silentMode)
+                                    exception, silentMode)
                         Firewall.DisplayHttpServiceInformation(port)
                         ExitMethod2(DebugMode.Verbose, "retry Failed")
                         Return False
@@ -491,13 +491,17 @@ Namespace OCP
 
                 Dim ocpIdList As String = String.Join(",",
                                                       My.Application.OcpSettings.Stations.ToList.Select(Function(info) info.StationId))
-                _OutputsChangedNotification.SetupNotification($"SELECT [Settings],[LastModifiedDateUtc] FROM [dbo].[OcpOutputs] WHERE StationId IN ({ocpIdList})",
-                                                              Nothing, True)
+                If ocpIdList <> "" Then
+                    _OutputsChangedNotification.SetupNotification($"SELECT [Settings],[LastModifiedDateUtc] FROM [dbo].[OcpOutputs] WHERE StationId IN ({ocpIdList})",
+                                                                  Nothing, True)
+                End If
             End If
 
             ExitMethod2(DebugMode.Verbose, "")
             Return True
         End Function
+
+        Private ReadOnly _NotificationReloadLock As New SemaphoreSlim(1, 1)
 
         Private Async Sub _OutputsChangedNotification_NotificationTriggered(sender As SqlNotification,
                                                                             e As SqlClient.SqlNotificationEventArgs) _
@@ -508,7 +512,14 @@ Namespace OCP
 
             Await Task.Delay(1000)
 
-            Await ReloadSettingsAsync()
+            Await _NotificationReloadLock.WaitAsync()
+            Try
+                Await ReloadSettingsAsync()
+            Catch ex As Exception
+                ReportError("reloading OCP Settings", ex, True)
+            Finally
+                _NotificationReloadLock.Release()
+            End Try
 
         End Sub
 
@@ -631,12 +642,18 @@ Namespace OCP
                         End If
                         Await ReloadSettingsAsync()
 
-                        _ReloadSettingsCTS = Nothing
+                        If _ReloadSettingsCTS IsNot Nothing AndAlso _ReloadSettingsCTS.Token.Equals(cancellationToken) Then
+                            _ReloadSettingsCTS = Nothing
+                        End If
 
                     Catch ex As Tasks.TaskCanceledException
                         'This looks after every case where a thread is cancelled.
                     Catch ex As Exception
-
+                        ReportError("reloading OCP Settings", ex, True)
+                        If _ReloadSettingsCTS IsNot Nothing AndAlso _ReloadSettingsCTS.Token.Equals(cancellationToken) Then
+                            _ReloadSettingsCTS = Nothing
+                            AutomaticSettingReloadPending = False
+                        End If
                     End Try
 
                 ' Only database settings are reloaded, over a fresh connection; stations are not

@@ -64,8 +64,10 @@ Public Module OCPFN
             If .ScheduledEndType <> logItem2.ScheduledEndType Then Return False
             If .ActualEndType <> logItem2.ActualEndType Then Return False
 
-            If .MediaItem.CategoryNumber <> logItem2.MediaItem.CategoryNumber Then Return False
-            If .MediaItem.FirstReleaseYear <> logItem2.MediaItem.FirstReleaseYear Then Return False
+            If .MediaItem IsNot Nothing AndAlso logItem2.MediaItem IsNot Nothing Then
+                If .MediaItem.CategoryNumber <> logItem2.MediaItem.CategoryNumber Then Return False
+                If .MediaItem.FirstReleaseYear <> logItem2.MediaItem.FirstReleaseYear Then Return False
+            End If
 
             'Timing fields where the rest don't change
             If checkForTimingChange Then
@@ -317,6 +319,7 @@ Public Module OCPFN
             End Using
         Catch ex As Exception
             BRDebug.AppendException(ex)
+            Throw
         End Try
 
         BRDebug.ExitMethod()
@@ -463,6 +466,7 @@ Public Module OCPFN
             End Using
         Catch ex As Exception
             BRDebug.AppendException(ex)
+            Throw
         End Try
 
         BRDebug.ExitMethod()

@@ -176,6 +176,7 @@ Public Class OcpSettings
                 Me.MinimiseToSystemTray = XmlFn.ReadXmlValue(Of Boolean)(ocpElem, "minimiseToSystemTray", True)
             End If
 
+            StationIds.Clear()
             ocpElem = Enumerable.FirstOrDefault(xDoc.Root.Elements("stations"))
             If ocpElem IsNot Nothing Then
                 Const StationIdTagname = "stationId"
@@ -183,7 +184,7 @@ Public Class OcpSettings
                 For Each elem As XElement In qry
                     Dim stationId As Integer = XmlFn.ReadSettingFromXml(Of Integer)(elem, StationIdTagname, -1)
                     ' An id that is missing or unreadable becomes -1 and is skipped, while 0 is
-                    ' kept. StationIds is never cleared, so loading twice appends to it.
+                    ' kept. StationIds is cleared first, so each load replaces it.
                     If stationId > -1 Then
                         StationIds.Add(stationId)
                     End If
@@ -209,6 +210,7 @@ Public Class OcpSettings
         If _Stations Is Nothing OrElse _Stations.Count = 0 Then
             ' Without a database the list stays empty and no error is raised.
             If My.Application.MyriadDatabase Is Nothing Then Return
+            If _Stations Is Nothing Then _Stations = New List(Of StationInfo)
 
             For Each stationId In StationIds
                 Dim stationInfo As StationInfo = Await My.Application.MyriadDatabase.ReadStationInfoAsync(stationId, silentMode)

@@ -48,11 +48,14 @@ Public Class DABifyOutput
                     Async Function()
                         ' A socket still in state None never began connecting, so no close is sent
                         ' for it.
-                        If tempSocket.State <> WebSocketState.None Then
-                            Await tempSocket?.CloseAsync(WebSocketCloseStatus.NormalClosure,
-                                                 Localisation.My.Resources.GeneralResources.ClientClosingText, Nothing)
-                        End If
-                        tempSocket.Dispose()
+                        Try
+                            If tempSocket.State <> WebSocketState.None Then
+                                Await tempSocket?.CloseAsync(WebSocketCloseStatus.NormalClosure,
+                                                     Localisation.My.Resources.GeneralResources.ClientClosingText, Nothing)
+                            End If
+                        Finally
+                            tempSocket.Dispose()
+                        End Try
                     End Function)
             End If
 
@@ -222,6 +225,9 @@ Public Class DABifyOutput
                         })
 
                 Next
+                If message.Breaks.Count = 0 AndAlso thisBreakInfo IsNot Nothing Then
+                    message.Breaks.Add(thisBreakInfo)
+                End If
                 Dim serialised = JsonConvert.SerializeObject(message)
                 ' The whole serialised message is compared, so any change, even to one estimated
                 ' start time, causes a resend. The string is stored even when SendMessageAsync
@@ -292,13 +298,15 @@ Public Class DABifyOutput
     Private Async Function RunClientWithReconnectAsync(ct As CancellationToken) As Task(Of Boolean)
 
 
-        ' A zero timeout returns at once, so a second call finds the semaphore taken and returns
-        ' True without starting another reconnect loop. Only one loop may own the socket field at
-        ' a time.
-        If Not Await Me._ClientRunningSemaphore.WaitAsync(0) Then
-            ' We are already running.
+        ' Waiting lets a restart begin once the previous loop has ended. A call whose token is
+        ' cancelled while waiting returns True without starting another reconnect loop. Only one
+        ' loop may own the socket field at a time.
+        Try
+            Await Me._ClientRunningSemaphore.WaitAsync(ct)
+        Catch ex As OperationCanceledException
+            ' Cancelled before the loop could start.
             Return True
-        End If
+        End Try
 
 
         Await Task.Yield()
@@ -317,6 +325,7 @@ Public Class DABifyOutput
 
                 ' A ClientWebSocket cannot connect again once it has closed or failed, so each
                 ' attempt gets a new instance.
+                Me._ClientSocket?.Dispose()
                 Me._ClientSocket = New ClientWebSocket()
 
                 Try

@@ -84,9 +84,9 @@ Namespace Outputs
             End If
 
             If Settings.FtpProtocol = MyriadDatabaseCore6.OCP.Outputs.FileFtpOutputSettings.FtpProtocolEnum.Sftp Then
-                ' Auto asks for explicit TLS and falls back to an unencrypted session if the
-                ' server does not support it.
-                _FtpProfile.Encryption = FtpEncryptionMode.Auto
+                ' Explicit requires TLS, and the connection fails if the server does not
+                ' support it.
+                _FtpProfile.Encryption = FtpEncryptionMode.Explicit
             Else
                 _FtpProfile.Encryption = FtpEncryptionMode.None
             End If
@@ -467,10 +467,14 @@ Namespace Outputs
             Else
                 If IO.File.Exists(src) Then
                     Try
-                        ' RenameFile takes only a new name, so the file stays in its folder.
+                        ' RenameFile takes only a new name, so the file stays in its folder. A file
+                        ' already there, such as a .old left by an interrupted run, is replaced, as
+                        ' the FTP move overwrites it.
+                        IO.File.Delete(dest)
                         My.Computer.FileSystem.RenameFile(src, IO.Path.GetFileName(dest))
                         Return True
                     Catch ex As Exception
+                        Throw
                     End Try
                 Else
                     'Originating filename not found - assume it has been renamed

@@ -84,7 +84,7 @@ Namespace Outputs
         End Function
 
         Public Async Function SendStringAsync(str As String, ct As Threading.CancellationToken) As Task
-            Dim url = WebUtility.UrlDecode(Settings.UriBuilder.Uri.ToString())
+            Dim url = Settings.UriBuilder.Uri.AbsoluteUri
 
             Dim request As New HttpRequestMessage
             Select Case Settings.Method
@@ -156,8 +156,11 @@ Namespace Outputs
                     End Function)
             Else
                 Me._SendingIsDelayed = False
-                Await SendHttpRequestAsync(request, ct)
-                request?.Dispose()
+                Try
+                    Await SendHttpRequestAsync(request, ct)
+                Finally
+                    request?.Dispose()
+                End Try
             End If
 
         End Function
@@ -201,6 +204,11 @@ Namespace Outputs
         End Function
 
 
+        Private Shared Function IsPrivateNetworkAddress(ip As IPAddress) As Boolean
+            Dim b = ip.MapToIPv4().GetAddressBytes()
+            Return b(0) = 10 OrElse (b(0) = 172 AndAlso b(1) >= 16 AndAlso b(1) <= 31) OrElse (b(0) = 192 AndAlso b(1) = 168)
+        End Function
+
         Protected Overrides Async Function DoUpdateOutputWorkAsync(updateMode As ForceUpdateModeEnum, ct As Threading.CancellationToken) As Task
 
             Dim lines As List(Of String) = Nothing
@@ -236,7 +244,7 @@ Namespace Outputs
                             Dim hostAddresses As IPAddress() = Await Dns.GetHostAddressesAsync(host)
                             If hostAddresses IsNot Nothing Then
                                 For Each ipl As IPAddress In hostAddresses
-                                    If ipl.MapToIPv4().ToString().StartsWith("10.", StringComparison.InvariantCultureIgnoreCase) Then
+                                    If IsPrivateNetworkAddress(ipl) Then
                                         Dim details = My.Resources.OCPResources.OCPCannotSendHTTPRequestToLocalNetworkText
                                         Throw New OCPException(My.Resources.GeneralResources.UnauthorisedText, details, details, 0)
                                     End If
@@ -256,12 +264,12 @@ Namespace Outputs
 
             Dim pvCode = OcpTagDecoder.OcpProcessString(Settings.SimpleTextFormat, Me.Station, "", lines, str_encoding)
 
-            If String.IsNullOrEmpty(pvCode) AndAlso Not Settings.UpdateWhenEmpty Then Return
+            If String.IsNullOrEmpty(pvCode) AndAlso Not Settings.UpdateWhenEmpty AndAlso Not Station.IsProMode Then Return
 
             Dim whatToSend As String
 
             Dim sendAltString As Boolean = False
-            If Settings.UpdateWhenEmpty Then
+            If Settings.UpdateWhenEmpty OrElse Not String.IsNullOrWhiteSpace(pvCode) Then
                 sendStrings.Add(pvCode)
             End If
 
@@ -297,7 +305,7 @@ Namespace Outputs
                 Dim alt = _Random.Next(sendStrings.Count)
                 whatToSend = sendStrings(alt)
             Else
-                whatToSend = pvCode
+                whatToSend = If(sendStrings.Count = 1, sendStrings(0), pvCode)
             End If
 
             whatToSend &= Settings.AppendText

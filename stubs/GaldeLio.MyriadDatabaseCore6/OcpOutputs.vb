@@ -385,7 +385,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.OCP.Outputs
 
         Public Property Mode As IpSerialTypeEnum
         Public Property ComPort As Integer = 1
-        Public Property SerialSettings As String = "9600,8,N,1"
+        Public Property SerialSettings As String = "9600,0,8,1"
         Public Property Handshaking As HandshakeTypeEnum
         Public Property NetworkAddress As String = ""
         Public Property NetworkPort As Integer

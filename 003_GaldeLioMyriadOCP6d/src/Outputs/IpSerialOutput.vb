@@ -155,7 +155,8 @@ Namespace Outputs
             Dim addresses = Await Dns.GetHostAddressesAsync(networkAddress)
             If addresses IsNot Nothing Then
               For Each addr In addresses
-                If addr.MapToIPv4().ToString().StartsWith("10.", StringComparison.InvariantCultureIgnoreCase) Then
+                Dim b = addr.MapToIPv4().GetAddressBytes()
+                If b(0) = 10 OrElse (b(0) = 172 AndAlso b(1) >= 16 AndAlso b(1) <= 31) OrElse (b(0) = 192 AndAlso b(1) = 168) Then
                   Dim message = My.Resources.OCPResources.OCPCannotSendIPRequestToLocalNetworkText
                   Throw New OCPException(My.Resources.GeneralResources.UnauthorisedText, message, message, 0)
                 End If
@@ -236,7 +237,7 @@ Namespace Outputs
         Select Case Settings.Mode
           Case IpSerialOutputSettings.IpSerialTypeEnum.Serial
             If Settings.DelayClose Then Await Task.Delay(500)
-            If _serialPort.IsOpen Then _serialPort.Close()
+            If _serialPort IsNot Nothing AndAlso _serialPort.IsOpen Then _serialPort.Close()
           Case IpSerialOutputSettings.IpSerialTypeEnum.TCPClient
             If Settings.DelayClose Then Await Task.Delay(500)
             _tcpConnection?.StopConnection()
@@ -327,6 +328,7 @@ Namespace Outputs
         Append("Completed.", DebugMode.Ocp, DebugIndent.None)
       Catch ex As Exception
         Append(String.Format("({0}) Exception during SendStringAsync '{1}' ", DestinationText, ex.ToString), DebugMode.Ocp, DebugIndent.None)
+        Throw
       Finally
         _SendInProgress = False
         _SendInProgressSemaphore.Release()
@@ -351,8 +353,8 @@ Namespace Outputs
           _serialPort.PortName = Settings.ComPort
           Dim sArray() As String = (Settings.SerialSettings & "").Split(","c)
           If sArray.GetUpperBound(0) >= 0 Then _serialPort.BaudRate = CInt(Val(sArray(0)))
-          If sArray.GetUpperBound(0) >= 1 Then _serialPort.DataBits = CInt(Val(sArray(1)))
-          If sArray.GetUpperBound(0) >= 2 Then _serialPort.Parity = If(Val(sArray(2)) > 0, Parity.Even, Parity.None)
+          If sArray.GetUpperBound(0) >= 1 Then _serialPort.Parity = If(Val(sArray(1)) > 0, Parity.Even, Parity.None)
+          If sArray.GetUpperBound(0) >= 2 Then _serialPort.DataBits = CInt(Val(sArray(2)))
           If sArray.GetUpperBound(0) >= 3 Then
             Select Case Val(sArray(3))
               Case 0 : _serialPort.StopBits = StopBits.None

@@ -289,19 +289,17 @@ Namespace SocialMedia
 				' 400x960.
 				If ((photo.Height > FB_MAX_IMG_SIZE) Or (photo.Width > FB_MAX_IMG_SIZE)) Then
 					Dim scale_factor As Double
-					Dim xscale_factor As Double
-					Dim yscale_factor As Double
+					Dim xscale_factor As Double = 1
+					Dim yscale_factor As Double = 1
 					If (photo.Width > FB_MAX_IMG_SIZE) Then
 						xscale_factor = FB_MAX_IMG_SIZE / photo.Width
-					ElseIf (photo.Height > FB_MAX_IMG_SIZE) Then
-						yscale_factor = FB_MAX_IMG_SIZE / photo.Height
-					Else
-						xscale_factor = 1
-						yscale_factor = 1
 					End If
-					' Only one of the two factors is set above, and the other stays 0, so the
-					' larger one is the one in use.
-					If (xscale_factor > yscale_factor) Then
+					If (photo.Height > FB_MAX_IMG_SIZE) Then
+						yscale_factor = FB_MAX_IMG_SIZE / photo.Height
+					End If
+					' A factor stays 1 when its dimension is within the limit, so the smaller
+					' one is the one in use and both dimensions fit.
+					If (xscale_factor < yscale_factor) Then
 						scale_factor = xscale_factor
 					Else
 						scale_factor = yscale_factor
@@ -309,7 +307,9 @@ Namespace SocialMedia
 					___BRDebug.Append("Scaling image to " & Int(photo.Width * scale_factor) & "x" & Int(photo.Height * scale_factor), DebugMode.Verbose, DebugIndent.None)
 					' GetThumbnailImage requires an abort callback in its signature. ThumbAbort
 					' just satisfies it.
-					photo = photo.GetThumbnailImage(CInt(photo.Width * scale_factor), CInt(photo.Height * scale_factor), AddressOf ThumbAbort, IntPtr.Zero)
+					Dim thumb As Image = photo.GetThumbnailImage(CInt(photo.Width * scale_factor), CInt(photo.Height * scale_factor), AddressOf ThumbAbort, IntPtr.Zero)
+					photo.Dispose()
+					photo = thumb
 				End If
 
 				sTempFile = System.IO.Path.GetTempPath
@@ -326,11 +326,12 @@ Namespace SocialMedia
 				' The upload keeps the original file name, but its bytes come from the scaled temp
 				' copy.
 				tfacebook.FileName = System.IO.Path.GetFileName(LocalImagePath)
-				tfacebook.SetValue(File.OpenRead(sTempFile))
+				tfacebook.SetValue(New MemoryStream(File.ReadAllBytes(sTempFile)))
 				params.Add("source", tfacebook)
 				' These are the dimensions after any scaling.
 				params.Add("width", photo.Width)
 				params.Add("height", photo.Height)
+				photo.Dispose()
 			End If
 			___BRDebug.Append("Finish " & MethodBase.GetCurrentMethod.Name, DebugMode.Verbose, DebugIndent.Decrease)
 		End Function

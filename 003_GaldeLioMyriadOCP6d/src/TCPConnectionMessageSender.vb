@@ -55,8 +55,9 @@ Public Class TCPConnectionMessageSender
         ' Any handler setting the event ends the wait early; on timeout the result stays False.
         _SendMessageCompleted.Wait(timeout)
         ' Shutdown may clear the connection during the wait.
-        If _TcpConnection IsNot Nothing Then
-            _TcpConnection.StopConnection()
+        Dim connection As TCPConnection = _TcpConnection
+        If connection IsNot Nothing Then
+            connection.StopConnection()
         End If
         Return Me._SendResult
     End Function

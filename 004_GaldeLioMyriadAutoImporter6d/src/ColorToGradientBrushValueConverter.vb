@@ -64,7 +64,7 @@ Public Class ColorToGradientBrushValueConverter
                         Case Else
                             .StartPoint = New Point(0.5, 0) : .EndPoint = New Point(0.5, 1)
                             Dim startColor As Color = Color.Multiply(c, 0.5F)
-                            endColor.A = 255
+                            startColor.A = 255
                             .GradientStops.Add(New GradientStop(startColor, 0))
                             .GradientStops.Add(New GradientStop(endColor, 0.1))
                             .GradientStops.Add(New GradientStop(c, 0.5))

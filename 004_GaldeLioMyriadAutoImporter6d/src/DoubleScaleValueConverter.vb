@@ -19,7 +19,7 @@ Imports System.Windows
             If IsNumeric(value) = False Then Return DependencyProperty.UnsetValue
 
             Dim d As Double = CDbl(value)
-            If IsNumeric(parameter) Then
+            If IsNumeric(parameter) AndAlso Not TypeOf parameter Is String Then
                 Dim p As Double = CDbl(parameter)
                 Return d * p
             End If

@@ -56,6 +56,7 @@ Partial Public Class Application
 
     If Not _ExitIsPending AndAlso Not _ExitInProgress Then
 
+      _AnywhereTaProcess?.Dispose()
       _AnywhereTaProcess = Nothing
 
       RemoteEditEngine.Current?.SharedLogging?.Add(New AppLogItemStruct(AppLogItemStruct.SourceTypeEnum.None, vbNullString, My.Resources.GeneralResources.AnywhereTunnelProcessHasExitedRestartingText))
@@ -362,7 +363,7 @@ skip_icons_export:
     If _mexecode <> MyriadMediaEngineCore6.ExitCodesEnum.Starting Then
       Console.ForegroundColor = ConsoleColor.Red
       Console.WriteLine(My.Resources.RESStringResources.FailedToStartRemoteEditEngineColonText, _mexecode)
-      Await ShutdownApplicationAsync(ExitCodesEnum.Ok, False)
+      Await ShutdownApplicationAsync(ExitCodesEnum.LoadMediaEngineFailed, False)
       Exit Sub
     End If
 
@@ -405,7 +406,7 @@ skip_icons_export:
     If String.IsNullOrWhiteSpace(_appLocation) Then
       _appLocation = IO.Path.Combine(Info.DirectoryPath, "Tools", "AnywhereService")
     End If
-    Dim _appExePath As String = Directory.GetFiles(_appLocation, "anywhere-tunnel-win*.exe", SearchOption.TopDirectoryOnly).LastOrDefault()
+    Dim _appExePath As String = If(Directory.Exists(_appLocation), Directory.GetFiles(_appLocation, "anywhere-tunnel-win*.exe", SearchOption.TopDirectoryOnly).LastOrDefault(), Nothing)
 
     If CheckFileExists(_appExePath) AndAlso _AnywhereTunnelApiKey > "" Then
 
@@ -803,35 +804,37 @@ skip_icons_export:
 
     EnterMethod()
 
-    For _Index = TempConversionFiles.Count - 1 To 0 Step -1
+    SyncLock TempConversionFiles
+      For _Index = TempConversionFiles.Count - 1 To 0 Step -1
 
-      Dim _File = TempConversionFiles(_Index)
+        Dim _File = TempConversionFiles(_Index)
 
-      If My.Computer.FileSystem.FileExists(_File) Then
+        If My.Computer.FileSystem.FileExists(_File) Then
 
-        Try
-          If maxAge > TimeSpan.Zero Then
-            With New FileInfo(_File)
-              If .LastWriteTime + maxAge >= Now Then
-                Continue For
-              End If
-            End With
-          End If
+          Try
+            If maxAge > TimeSpan.Zero Then
+              With New FileInfo(_File)
+                If .LastWriteTime + maxAge >= Now Then
+                  Continue For
+                End If
+              End With
+            End If
 
-          AppendDebug(String.Format("Deleting temporary conversion file {0}", _File))
-          DFSDelete(_File)
+            AppendDebug(String.Format("Deleting temporary conversion file {0}", _File))
+            DFSDelete(_File)
+            TempConversionFiles.RemoveAt(_Index)
+          Catch ex As Exception
+
+          End Try
+
+        Else
+
           TempConversionFiles.RemoveAt(_Index)
-        Catch ex As Exception
 
-        End Try
+        End If
 
-      Else
-
-        TempConversionFiles.RemoveAt(_Index)
-
-      End If
-
-    Next
+      Next
+    End SyncLock
     ExitMethod()
 
   End Sub

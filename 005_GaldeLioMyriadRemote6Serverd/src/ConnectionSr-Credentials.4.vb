@@ -113,6 +113,13 @@ Partial Public Class ConnectionSr
           Return New BooleanResult(False, GeneralResources.NotLoggedInText)
         End If
 
+        If Not .MyriadUser.MyriadPermissions.General.CanEditDatabaseSettings Then
+          Const debugString = "User does not have permissions"
+          DebugAppend(debugString)
+
+          Return New BooleanResult(False, TaskResources.CanOnlyWriteTasksIfHaveEditDatabaseSettingsPermissionText)
+        End If
+
       End With
 
       Return New BooleanResult(RemoteEditEngine.Current.TaskManager.RemoveAllFinishedTasks)

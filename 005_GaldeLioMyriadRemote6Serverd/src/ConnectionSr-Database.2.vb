@@ -136,6 +136,18 @@ Partial Public Class ConnectionSr
                     Debug.Append("Doesn't have CanEditDatabaseSettings permissions")
                     Return New BooleanResult(False, (My.Resources.PlayoutStringResources.DontHaveTheCorrectPermissionsToEditDatabaseSettingsText))
                 End If
+                If Not .CanRemoteManageDirectory Then
+                    Debug.Append("Does not have Manage Directory feature")
+                    Return New BooleanResult(False, My.Resources.RESStringResources.StationNotEnabledForRemoteDirectoryManagementText)
+                End If
+                If .DirectoryDatabase Is Nothing OrElse DirectCast(.MyriadUser, Contact)?.DirectoryPermissions Is Nothing Then
+                    Debug.Append("Not logged in")
+                    Return New BooleanResult() With {.FailMessage = My.Resources.GeneralResources.NotLoggedInText}
+                End If
+                If Not DirectCast(.MyriadUser, Contact).DirectoryPermissions.CanEditUsersAnywhere Then
+                    Debug.Append("Doesn't have CanEditUsersAnywhere permissions")
+                    Return New BooleanResult(False, My.Resources.PlayoutStringResources.DontHaveCorrectPermissionsToEditUsersRemotelyText)
+                End If
                 Dim result = Await .DirectoryDatabase.WriteSecurityGroupsAsync(groups)
                 ' The log entry and date update happen only on success. The result is returned
                 ' unchanged either way.

@@ -110,7 +110,7 @@ Partial Public Class ConnectionSr
 						___BRDebug.Append(debugInfo)
 						Return New ObjectResult(Of List(Of String))(Nothing, My.Resources.RESStringResources.StationNotEnabledForRemoteImporterGroupManagementText)
 					End If
-					If remote.DirectoryDatabase Is Nothing OrElse remote.MyriadUser?.DirectoryPermissions Is Nothing Then
+					If remote.DirectoryDatabase Is Nothing OrElse remote.MyriadUser?.DirectoryPermissions Is Nothing OrElse remote.MyriadUser.MyriadPermissions?.General Is Nothing Then
 						Dim debugInfo As String = "Not logged in"
 						___BRDebug.Append(debugInfo)
 						Return New ObjectResult(Of List(Of String))(Nothing, My.Resources.GeneralResources.NotLoggedInText)
@@ -173,7 +173,7 @@ Partial Public Class ConnectionSr
 						___BRDebug.Append(debugInfo)
 						Return New ObjectResult(Of List(Of AppLogItemStruct))(Nothing, My.Resources.RESStringResources.StationNotEnabledForRemoteImporterGroupManagementText)
 					End If
-					If remote.DirectoryDatabase Is Nothing OrElse remote.MyriadUser?.DirectoryPermissions Is Nothing Then
+					If remote.DirectoryDatabase Is Nothing OrElse remote.MyriadUser?.DirectoryPermissions Is Nothing OrElse remote.MyriadUser.MyriadPermissions?.General Is Nothing Then
 						Dim debugInfo As String = "Not logged in"
 						___BRDebug.Append(debugInfo)
 						Return New ObjectResult(Of List(Of AppLogItemStruct))(Nothing, My.Resources.GeneralResources.NotLoggedInText)

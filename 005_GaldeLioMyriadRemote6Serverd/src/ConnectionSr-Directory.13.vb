@@ -54,11 +54,11 @@ Partial Public Class ConnectionSr
 
             Try
                 Dim Token As ObjectResult(Of UserSecurityToken) = Await conn.DirectoryDatabase.ReadUserSecurityTokenAsync(params.Token)
-                ' And evaluates both sides, so Token.Result is read even when CanEditUsers is set.
-                ' If Result is Nothing, the inner Catch returns the exception. For example, a
+                ' AndAlso skips Token.Result when CanEditUsers is set.
+                ' If Result is Nothing for a caller without CanEditUsers, the inner Catch returns the exception. For example, a
                 ' caller without CanEditUsers may delete a token only when its UserGuid equals
                 ' their own GUID.
-                If Not CType(conn.MyriadUser, Contact).DirectoryPermissions.CanEditUsers And Token.Result.UserGuid <> CType(conn.MyriadUser, Contact).GUID Then
+                If Not CType(conn.MyriadUser, Contact).DirectoryPermissions.CanEditUsers AndAlso Token.Result.UserGuid <> CType(conn.MyriadUser, Contact).GUID Then
                     Append("Cannot edit other users tokens")
                     Return New BooleanResult() With {.FailMessage = PlayoutStringResources.NoPermissionsToEditOtherUsersSecurityTokensText}
                 End If
@@ -110,9 +110,8 @@ Partial Public Class ConnectionSr
 
             Try
                 Dim Token As ObjectResult(Of UserSecurityToken) = Await conn.DirectoryDatabase.ReadUserSecurityTokenAsync(params.Token)
-                ' And evaluates both sides, so Token.Result is read here even for callers with
-                ' CanEditUsers.
-                If Not CType(conn.MyriadUser, Contact).DirectoryPermissions.CanEditUsers And Token.Result.UserGuid <> CType(conn.MyriadUser, Contact).GUID Then
+                ' AndAlso skips Token.Result when CanEditUsers is set.
+                If Not CType(conn.MyriadUser, Contact).DirectoryPermissions.CanEditUsers AndAlso Token.Result.UserGuid <> CType(conn.MyriadUser, Contact).GUID Then
                     Append("Cannot edit other users tokens")
                     Return New BooleanResult() With {.FailMessage = PlayoutStringResources.NoPermissionsToEditOtherUsersSecurityTokensText}
                 End If

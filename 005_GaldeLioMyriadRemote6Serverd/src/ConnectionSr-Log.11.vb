@@ -30,6 +30,11 @@ Partial Public Class ConnectionSr
                 Return New GuidResult(Guid.Empty, Localisation.My.Resources.GeneralResources.NotLoggedInText)
             End If
             
+            If myCon.MyriadDatabase Is Nothing Then
+                Append("No DB open")
+                Return New GuidResult(Guid.Empty, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NoDatabaseOpenedText)
+            End If
+            
             ' Free storage is only checked when params.MediaId > 0. Mixdowns with no media id go
             ' ahead even when storage is full.
             If params.MediaId > 0 AndAlso False = Await myCon.MyriadDatabase.Media.CheckHasAvailableMediaStorageAsync() Then

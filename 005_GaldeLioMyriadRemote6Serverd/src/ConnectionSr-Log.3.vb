@@ -339,7 +339,7 @@ Partial Public Class ConnectionSr
 
 			Catch ex As Exception
 				ReportError(My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex)
-				Return New BooleanResult(False)
+				Return New BooleanResult(False, ex)
 			End Try
 		End Using
 

@@ -83,12 +83,13 @@ Partial Public Class ConnectionSr
 
    Dim result = myriadLog.AddHour(params.HourDateTimeUtc, params.LogItems, params.UpdateTiming, params.ActionLogNotes, params.AddToHistory, True)
 
-   If params.InhibitAutoUpdateLastModified Then
+   If params.InhibitAutoUpdateLastModified AndAlso sequenceItem IsNot Nothing Then
     ' Puts back the client's last-modified time, in UTC, so the add does not count as a new edit.
     Dim setHourResult = Await myriadLog.SetHourLastModifiedAsync(sequenceItem.ItemSequence.SequenceBase, sequenceItem.LastModifiedDateTime.ToUniversalTime)
 
     If setHourResult?.FailOrExceptionMessage() <> "" Then
      'warning is an error!
+     Return New BooleanResult(False, setHourResult.FailOrExceptionMessage())
     End If
 
    End If

@@ -118,7 +118,7 @@ Partial Public Class ConnectionSr
 
       If CurSet Is Nothing Then
         ' The Sets don;t exist
-        Return Nothing
+        Return New ObjectResult(Of FavouritesSet) With {.FailMessage = MyriadDatabaseCore6.My.Resources.DatabaseResources.ItemNotFoundText}
       End If
 
       '-----------------------
@@ -193,7 +193,7 @@ Partial Public Class ConnectionSr
 
     Catch ex As Exception
       ReportError(MyriadRemote6.Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex)
-      Return New BooleanResult(False)
+      Return New BooleanResult(False, ex)
 
     Finally
 

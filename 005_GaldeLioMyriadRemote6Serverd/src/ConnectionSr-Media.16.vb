@@ -87,7 +87,7 @@ Partial Public Class ConnectionSr
                 Return ExistingMediaResult
             ElseIf ExistingMediaResult.Result.TotalLength < TimeSpan.Zero Then
                 ___BRDebug.ExitMethod2(DebugMode.Trace, "Existing Media item is empty")
-                Return New ObjectResult(Of MediaItem)(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ExistingMediaItemEmptySoCannotHaveAudioReplacedText, Nothing)
+                Return New ObjectResult(Of MediaItem)(Nothing, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ExistingMediaItemEmptySoCannotHaveAudioReplacedText)
             End If
 
             Dim ImportResult2 As BooleanResult = Await RemoteConnection.MyriadDatabase.Media.ReplaceMediaItemAudioAsync(ExistingMediaResult.Result, StagingLocation, ImportMediaFileParams, False, False, True)

@@ -70,7 +70,11 @@ Partial Public Class ConnectionSr
 
       'Start the task
       boolResult = myriadTask.StartTask()
-      If Not boolResult.Result Then Return New GuidResult(boolResult)
+      If Not boolResult.Result Then 'If the start fails, remove the task
+        Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(myriadTask.TaskGuid)
+
+        Return New GuidResult(boolResult)
+      End If
 
       'Task has started; return reference to the new task
       Return New GuidResult(myriadTask.TaskGuid)
@@ -112,7 +116,7 @@ Partial Public Class ConnectionSr
         Return New ObjectResult(Of MassChangeMediaDisplayInfo)(Nothing, My.Resources.GeneralResources.NotLoggedInText)
       End If
 
-      Dim result = Await conn.MyriadDatabase.ReadMassChangeMediaDisplayInfoAsync(conn.StationId)
+      Dim result = Await conn.MyriadDatabase.ReadMassChangeMediaDisplayInfoAsync(If(attributesStationId > 0, attributesStationId, conn.StationId))
       Return New ObjectResult(Of MassChangeMediaDisplayInfo)(result)
     Catch ex As Exception
       ReportError(Nothing, "couldn't find connection", ex, True, False)

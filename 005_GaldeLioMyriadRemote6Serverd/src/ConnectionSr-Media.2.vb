@@ -307,7 +307,7 @@ Partial Public Class ConnectionSr
                     End If
 
                     'Calculate gain for normalsation
-                    If item.Levels.LevelsSummary IsNot Nothing Then
+                    If item.Levels?.LevelsSummary IsNot Nothing Then
 
                         Dim originalCustomGaindB = item.Levels.CustomGaindB
 

@@ -74,6 +74,10 @@ Partial Public Class ConnectionSr
 
             Dim result = Await report.CreateReportWorkAsync(list)
 
+            If Not result Then
+                Return New ObjectResult(Of List(Of Reports.ReportItem))(Nothing, "couldn't create the report")
+            End If
+
             Return New ObjectResult(Of List(Of Reports.ReportItem))(list)
 
         Catch ex As Exception

@@ -30,6 +30,10 @@ Partial Public Class ConnectionSr
                 Return New GuidResult With {.FailMessage = My.Resources.RemoteResources.NoURLSuppliedText}
             End If
 
+            If connection.MyriadUser Is Nothing Then
+                Return New GuidResult With {.FailMessage = My.Resources.PlayoutStringResources.UserNotLoggedInText}
+            End If
+
             If connection.MyriadUser.MyriadPermissions.MediaItems.CanImportMediaPacks = False Then
                 Debug.Append("Does not have CanImportMediaPacks permission")
                 Return New GuidResult With {.FailMessage = My.Resources.PlayoutStringResources.NoPermissionToImportMediaPacksText}

@@ -67,7 +67,7 @@ Partial Public Class ConnectionSr
     Try
       Dim rc As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
       rc.UpdateMessageReceivedDate()
-      rc.AddToLog(String.Format(My.Resources.PlayoutStringResources.WriteMediaItemValueText, mediaItem.MediaId), AppLogItemStruct.SourceTypeEnum.SourceRES, CType(mediaItem.MediaId, RemoteLogging.LoggingLevelEnum))
+      rc.AddToLog(String.Format(My.Resources.PlayoutStringResources.WriteMediaItemValueText, mediaItem.MediaId), AppLogItemStruct.SourceTypeEnum.SourceRES, RemoteLogging.LoggingLevelEnum.Medium)
       If String.IsNullOrWhiteSpace(mediaItem.MediaLocation) Then
         Dim audfmt As AudioFormat = mediaItem.AudioFormat
         If audfmt Is Nothing Then audfmt = rc.MyriadDatabase.DatabaseSettings.Media.PrimaryAudioFormat.GetCopy

@@ -122,7 +122,7 @@ Partial Public Class ConnectionSr
                             End If
 
                             If result?.Result = True Then
-                                If assignmentSet.IsDefault = True Then
+                                If assignmentSet.IsDefault = True AndAlso existingAssignmentSets IsNot Nothing Then
                                     ' The stored default is only changed when some other set
                                     ' is already marked default.
                                     Dim clash2 As ClockAssignmentSetInfo = (From s In existingAssignmentSets Select info = CType(s, ClockAssignmentSetInfo) Where info.IsDefault AndAlso info.SetReference <> assignmentSet.SetReference).FirstOrDefault

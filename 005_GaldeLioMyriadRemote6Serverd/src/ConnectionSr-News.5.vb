@@ -196,7 +196,7 @@ Partial Public Class ConnectionSr
             End If
 
             ' Logged only after every check has passed, just before the write.
-            rc.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.WriteFutureMoveForMediaItemText, futureMove.MediaId), AppLogItemStruct.SourceTypeEnum.Remote, futureMove.MediaId)
+            rc.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.WriteFutureMoveForMediaItemText, futureMove.MediaId), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
 
 
             Return Await rc.MyriadDatabase.Media.WriteMediaItemFutureMoveAsync(futureMove, True)

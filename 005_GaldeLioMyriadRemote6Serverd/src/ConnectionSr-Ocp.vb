@@ -91,7 +91,9 @@ Partial Public Class ConnectionSr
                 ' The stored Bluesky password is cleared so it is never sent to the remote
                 ' client. The write path relies on this and restores the stored value before
                 ' saving.
-                Settings.BlueskyPassword = Nothing
+                If Settings IsNot Nothing Then
+                    Settings.BlueskyPassword = Nothing
+                End If
 
                 Return New ObjectResult(Of OCPStationSettings)(Settings)
             Catch ex As Exception

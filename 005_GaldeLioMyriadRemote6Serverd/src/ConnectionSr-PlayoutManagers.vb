@@ -61,13 +61,14 @@ Partial Public Class ConnectionSr
             Dim items As List(Of StationInfo) = Nothing
             Try
                 ' This relays the call to the playout location by hub method name, so the string
-                ' must match the method name there. A failed relay or a null reply leaves items as
-                ' Nothing, and the method still returns a result built from Nothing rather than an
-                ' error.
+                ' must match the method name there. A null reply leaves items as Nothing, and the
+                ' method still returns a result built from Nothing. A failed relay returns an error
+                ' result.
                 Dim itemResult = Await playoutManagerClient.HubProxy.Invoke(Of ObjectResult(Of List(Of StationInfo)))("StationGetOpenStations")
                 ' Only Result is passed on; any message in the remote reply is dropped.
                 If (Not itemResult Is Nothing) Then items = itemResult.Result
             Catch ex As Exception
+                Return New ObjectResult(Of List(Of StationInfo))(ex)
             End Try
             Return New ObjectResult(Of List(Of StationInfo))(items)
         Catch ex As Exception

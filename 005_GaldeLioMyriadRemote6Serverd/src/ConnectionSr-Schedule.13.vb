@@ -130,10 +130,10 @@ Partial Public Class ConnectionSr
                 ___BRDebug.Append(SubMsg, LogMode)
                 Return New BooleanResult With {.FailMessage = PlayoutStringResources.ThisStationIsNotEnabledForAIVoiceLinksText}
             End If
-            stationSettings = ro.ServiceInstance.GetStationSettings(stationId)
             If stationId < 0 Then
                 stationId = ro.StationId
             End If
+            stationSettings = ro.ServiceInstance.GetStationSettings(stationId)
             sessionFolder = ro.SessionId.Replace("urn:uuid:", "")
             sessionPath = Path.GetFullPath(Path.Combine(My.Application.RemoteEditServerSettings.StagingDirectory, sessionFolder))
             stagingFile = Path.GetFullPath(Path.Combine(sessionPath, filename))

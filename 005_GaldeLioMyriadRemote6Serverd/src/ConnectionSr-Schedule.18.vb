@@ -90,11 +90,11 @@ Partial Public Class ConnectionSr
 
             conn.AddToLog(String.Format(My.Resources.PlayoutStringResources.DeletingClockAssignmentSetValueText, setReference), MyriadMediaEngineCore6.AppLogItemStruct.SourceTypeEnum.WebConnection)
 
-            Dim res As BooleanResult = Await conn.MyriadDatabase.ScheduleStorage.DeleteClockAssignmentSetAsync(conn.StationId, setReference)
+            Dim res As BooleanResult = Await conn.MyriadDatabase.ScheduleStorage.DeleteClockAssignmentSetAsync(stationId, setReference)
 
             'Replication Client - this change won't have been marked for replication
             If failedConn.IsReplicationClient Then
-                failedConn.MyriadDatabase?.GetStationSettings(stationId:=conn.StationId)?.SetLastScheduleReplicationDate(replicationDateUtc:=Date.UtcNow)
+                failedConn.MyriadDatabase?.GetStationSettings(stationId:=stationId)?.SetLastScheduleReplicationDate(replicationDateUtc:=Date.UtcNow)
             End If
 
             Return res

@@ -150,6 +150,7 @@ Partial Public Class ConnectionSr
             If result.Result Then
                 Return New GuidResult(asTask.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(asTask.TaskGuid)
                 Return New GuidResult(result)
             End If
 

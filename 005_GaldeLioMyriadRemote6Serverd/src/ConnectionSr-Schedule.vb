@@ -389,7 +389,8 @@ Partial Public Class ConnectionSr
             End If
 
 
-            Return BRConnection.MyriadDatabase.ScheduleStorage.WriteSchedulingPreset(BRConnection.StationId, presetName, settings)
+            If stationId < 0 Then stationId = BRConnection.StationId
+            Return BRConnection.MyriadDatabase.ScheduleStorage.WriteSchedulingPreset(stationId, presetName, settings)
 
         Catch ex As Exception
             ___BRDebug.ReportError(Nothing, "couldn't find connection to write the scheduling preset for", ex)

@@ -159,6 +159,9 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
     Public Async Function StartNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.StartNewsSource
         If (reference <= 0) Then Return New BooleanResult(False, PlayoutStringResources.InvalidSourceReferenceText)
 
+        Dim accessFailure As BooleanResult = GetNewsSourceAccessFailure()
+        If (accessFailure IsNot Nothing) Then Return accessFailure
+
         If (RemoteEditEngine.Current.AzureMessagingProvider Is Nothing) Then Return New BooleanResult(False, PlayoutStringResources.NoAzureMessagingProviderText)
 
         Dim topicStructure As New TopicStructure(TopicStructure.TopicEnum.NewsDatabase)
@@ -171,6 +174,9 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
     Public Async Function StopNewsSource(reference As Integer) As Task(Of BooleanResult) Implements INewsSr.StopNewsSource
         If (reference <= 0) Then Return New BooleanResult(False, PlayoutStringResources.InvalidSourceReferenceText)
 
+        Dim accessFailure As BooleanResult = GetNewsSourceAccessFailure()
+        If (accessFailure IsNot Nothing) Then Return accessFailure
+
         If (RemoteEditEngine.Current.AzureMessagingProvider Is Nothing) Then Return New BooleanResult(False, PlayoutStringResources.NoAzureMessagingProviderText)
 
         Dim topicStructure As New TopicStructure(TopicStructure.TopicEnum.NewsDatabase)
@@ -179,6 +185,15 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
         Await RemoteEditEngine.Current.AzureMessagingProvider.SendTopicMessageAsync(topicStructure, msgStopSource)
 
         Return BooleanResult.TrueResult
+    End Function
+
+    Private Function GetNewsSourceAccessFailure() As BooleanResult
+        Dim rc As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
+        If (rc Is Nothing) Then Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.NotLoggedInText)
+        rc.UpdateMessageReceivedDate()
+        If (Not rc.CanRemoteAccessMyriadNews) Then Return New BooleanResult(False, Core.My.Resources.RESStringResources.StationNotEnabledForRemoteMyriadNewsAccessText)
+        If (rc.MyriadUser Is Nothing) Then Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.NotLoggedInText)
+        Return Nothing
     End Function
 
 #End Region

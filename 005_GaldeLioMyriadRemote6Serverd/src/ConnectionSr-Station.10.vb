@@ -22,16 +22,6 @@ Partial Public Class ConnectionSr
     Public Async Function WriteStationConnections(stationId As Integer, jConnections As Newtonsoft.Json.Linq.JArray) As System.Threading.Tasks.Task(Of BooleanResult)
 
         Try
-            Dim serializer As New Newtonsoft.Json.JsonSerializer With {
-                    .TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto
-                }
-
-            Dim connections As List(Of SettingsBase) = jConnections.ToObject(Of List(Of SettingsBase))(serializer)
-
-            If connections Is Nothing Then
-                Return New BooleanResult With {.FailMessage = My.Resources.PlayoutStringResources.NoConnectionsWereSuppliedText}
-            End If
-
             Dim connection As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
 
             With connection
@@ -64,6 +54,17 @@ Partial Public Class ConnectionSr
                 If enablerCodeInfo Is Nothing OrElse Not (enablerCodeInfo.AnywherePlus Or enablerCodeInfo.AnywherePro Or enablerCodeInfo.AnywhereNews) Then
                     connection.AddToLog(My.Resources.PlayoutStringResources.RejectedWriteStationSettingsRemoteAdminNotEnabledText, AppLogItemStruct.SourceTypeEnum.Remote, GaldeLio.MyriadRemote6.Core.RemoteLogging.LoggingLevelEnum.Normal)
                     Return New BooleanResult(False, My.Resources.RemoteResources.RemoteAdministrationFeaturesAreNotEnabledForThisStation)
+                End If
+
+                Dim serializer As New Newtonsoft.Json.JsonSerializer With {
+                        .TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto,
+                        .SerializationBinder = New SettingsTypeBinder()
+                    }
+
+                Dim connections As List(Of SettingsBase) = jConnections.ToObject(Of List(Of SettingsBase))(serializer)
+
+                If connections Is Nothing Then
+                    Return New BooleanResult With {.FailMessage = My.Resources.PlayoutStringResources.NoConnectionsWereSuppliedText}
                 End If
 
                 For Each connectionSetting In connections
@@ -103,6 +104,18 @@ Partial Public Class ConnectionSr
         End Try
 
     End Function
+
+    Private Class SettingsTypeBinder
+        Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim boundType As Type = MyBase.BindToType(assemblyName, typeName)
+            If boundType Is Nothing OrElse Not (boundType.Assembly Is GetType(SettingsBase).Assembly OrElse GetType(SettingsBase).IsAssignableFrom(boundType)) Then
+                Throw New Newtonsoft.Json.JsonSerializationException($"Type {typeName} is not permitted.")
+            End If
+            Return boundType
+        End Function
+    End Class
 
 #End Region
 

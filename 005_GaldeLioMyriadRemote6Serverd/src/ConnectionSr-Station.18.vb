@@ -67,7 +67,7 @@ Partial Public Class ConnectionSr
 						' Returning here or on a later failure leaves groups already processed
 						' as written.
 						If currentAttributes Is Nothing Then
-							Debug.ExitMethod2(, "failed to read current attributes to update")
+							Debug.Append("failed to read current attributes to update", DebugMode.High)
 							Return New BooleanResult(False, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ExistingAttributesCouldNotBeReadToUpdateText)
 						End If
 
@@ -79,7 +79,7 @@ Partial Public Class ConnectionSr
 								'Need to delete
 								Dim deleted = Await lMyriadDatabase.DeleteStationAttributeByCnAsync(cn, currentAttribute, True)
 								If Not deleted Then
-									Debug.ExitMethod2(, $"failed to remove current attribute '{currentAttribute.ToString()}'")
+									Debug.Append($"failed to remove current attribute '{currentAttribute.ToString()}'", DebugMode.High)
 									Return New BooleanResult(False, String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ExistingAttributeValueCouldNotBeRemovedText, currentAttribute.ToString()))
 								End If
 							End If
@@ -92,7 +92,7 @@ Partial Public Class ConnectionSr
 							thisAttribute.StationId = stationId
 							Dim written = lMyriadDatabase.WriteStationAttributeByCn(cn, thisAttribute, True)
 							If Not written Then
-								Debug.ExitMethod2(, $"failed to write attribute '{thisAttribute.ToString()}'")
+								Debug.Append($"failed to write attribute '{thisAttribute.ToString()}'", DebugMode.High)
 								Return New BooleanResult(False, String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.AttributeValueCouldNotBeWrittenToTheDatabaseText, thisAttribute.ToString()))
 							End If
 						Next

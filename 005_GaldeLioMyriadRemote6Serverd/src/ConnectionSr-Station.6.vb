@@ -84,9 +84,9 @@ Partial Public Class ConnectionSr
 
 			'Settings that may not be being edited in older Myriad versions that will be replaced with an older value
 			If connection.ClientApplicationType = GaldeLio.MyriadDatabaseCore6.Connections.MyriadApplicationTypeEnum.MyriadPlayout OrElse connection.ClientApplicationType = GaldeLio.MyriadDatabaseCore6.Connections.MyriadApplicationTypeEnum.RES Then
-				' Playout and RES clients at 6.7 or later have these five scheduling fields
-				' replaced with the stored values, so their edits to them are discarded.
-				If connection.ClientSoftwareVersion >= New Version(6, 7) Then
+				' Playout and RES clients older than 6.7, or that gave no version, have these five
+				' scheduling fields replaced with the stored values, as those clients do not edit them.
+				If connection.ClientSoftwareVersion Is Nothing OrElse connection.ClientSoftwareVersion < New Version(6, 7) Then
 					Dim oldSettings = connection.MyriadDatabase.GetStationSettings(settings.StationId, True)
 
 					settings.Scheduling.AutoScheduleHoursAhead = oldSettings.Scheduling.AutoScheduleHoursAhead

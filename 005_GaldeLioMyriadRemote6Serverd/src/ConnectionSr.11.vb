@@ -55,7 +55,7 @@ Partial Public Class ConnectionSr
                     Return New ObjectResult(Of List(Of ReportItem))(Nothing, PlayoutStringResources.DontHaveCorrectPermissionsToEditAppOrDatabaseSettingsText)
                 End If
 
-                .AddToLog(PlayoutStringResources.ReadingSoftwareVersionReportText, AppLogItemStruct.SourceTypeEnum.Remote, LoggingLevelEnum.Normal)
+                .AddToLog("Reading database file statistics report", AppLogItemStruct.SourceTypeEnum.Remote, LoggingLevelEnum.Normal)
 
                 Dim report As New Database.DatabaseFileStatsReport With {
                     .SilentMode = True,

@@ -26,7 +26,7 @@ Partial Public Class ConnectionSr
         If myriadDatabase Is Nothing Then Return New ObjectResult(Of ReadValues) With {.FailMessage = My.Resources.PlayoutStringResources.DatabaseConnectionCouldNotBeFoundText}
         Try
             Dim ocpStatus = Await RemoteEditEngine.Current.InternalMyriadDatabase.OcpStorage.ReadOCPLocationAsync(stationId)
-            If ocpStatus Is Nothing Then Return New ObjectResult(Of ReadValues)(ocpStatus)
+            If ocpStatus Is Nothing OrElse ocpStatus.Result Is Nothing Then Return New ObjectResult(Of ReadValues)(ocpStatus)
             ' A location id of zero or below means the station has no off-site playout
             ' instance.
             If ocpStatus.Result.OCPLocationId <= 0 Then Return New ObjectResult(Of ReadValues) With {.FailMessage = My.Resources.PlayoutStringResources.StationNotRegisteredWithAnyMyriadOCPInstancesText}

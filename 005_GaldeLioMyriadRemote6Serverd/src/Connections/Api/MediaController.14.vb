@@ -197,6 +197,7 @@ Namespace Connections.Api
 
             Catch ex As Exception
                 fail = True
+                fs?.Dispose()
                 ' Only the exception type name is sent to the client. The message is not included.
                 Dim result As ObjectResult(Of ConversionProgress) = New ObjectResult(Of ConversionProgress) With {.FailMessage = String.Format("({0})", ex.GetType.Name)}
                 response = Request.CreateResponse(Net.HttpStatusCode.InternalServerError)

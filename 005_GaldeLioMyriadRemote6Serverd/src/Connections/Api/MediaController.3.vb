@@ -108,6 +108,11 @@ Namespace Connections.Api
                     ' Any result other than Success aborts the import before anything is written
                     ' to finalPath.
                     If res <> CopyResultEnum.Success Then
+                        Try
+                            IO.File.Delete(tempFilename)
+                        Catch exDel As Exception
+                            Debug.AppendException2(exDel)
+                        End Try
                         Throw New Exception(String.Format(My.Resources.RemoteResources.FailedToConvertFileToMediaWallFormatErrorText, res.ToString))
                     End If
 
@@ -121,6 +126,11 @@ Namespace Connections.Api
                     IO.File.Copy(tempWorkingFile, finalPath)
                 Catch ex As Exception
                     conn.AddToLog(String.Format(My.Resources.RemoteResources.ErrorCopyingItemToValueErrorText, tempWorkingFile, finalPath, ex.Message))
+                    Try
+                        IO.File.Delete(tempWorkingFile)
+                    Catch exDel As Exception
+                        Debug.AppendException2(exDel)
+                    End Try
                     Throw New Exception(String.Format(My.Resources.RemoteResources.FailedToCopyConvertedFileToMediaWallFormatErrorText, ex.ToString), ex)
                 End Try
             End If
@@ -278,7 +288,7 @@ Namespace Connections.Api
                 End If
 
                 Dim createPreviewFileParams As New PreviewAudioFileCreator.CreatePreviewFileParams With {
-                        .BitRate = conn.MyriadDatabase.DatabaseSettings.Media.GetAudioFormat(format).BitRate,
+                        .BitRate = database.DatabaseSettings.Media.GetAudioFormat(format).BitRate,
                         .FilePart = part,
                         .SourceFile = sourceFile,
                         .DestFile = destFile,

@@ -296,7 +296,7 @@ Namespace Connections.Api
                         existingMediaItem.EndDateTime = Nothing
                     End If
                     'Check if the end date time is now less than the start date time
-                    If item.StartDateTimeUtc IsNot Nothing AndAlso item.EndDateTimeUtc IsNot Nothing AndAlso item.StartDateTimeUtc >= item.EndDateTimeUtc Then
+                    If existingMediaItem.StartDateTime IsNot Nothing AndAlso existingMediaItem.EndDateTime IsNot Nothing AndAlso existingMediaItem.StartDateTime >= existingMediaItem.EndDateTime Then
                         Debug.ExitMethod("The EndDateTimeUtc must be greater than the StartDateTimeUtc")
                         Return New ObjectResult(Of UpdatableMediaItem) With {.FailMessage = "The EndDateTimeUtc must be greater than the StartDateTimeUtc"}
                     End If

@@ -137,12 +137,11 @@ Namespace Connections.Api
 
                 Return New ObjectResult(Of MediaImportSummary)(summary)
             Catch ex As Exception
-                ' Any exception's HResult is wrapped so the log and the reply share one message
+                ' The exception itself is reported so the log and the reply share one message
                 ' and hex code. ToString("X8") gives eight digits; for example, -2147467259
                 ' becomes 80004005.
-                Dim win32ex As Win32Exception = New Win32Exception(ex.HResult)
-                remoteClient.AddToLog(String.Format(My.Resources.GeneralResources.UploadOfFileValueFailedText, fileNameText, win32ex.Message), , RemoteLogging.LoggingLevelEnum.Error)
-                Return New ObjectResult(Of MediaImportSummary)(Nothing, String.Format(My.Resources.GeneralResources.UploadFileFailedErrorHexCodeText, fileNameText, win32ex.GetType.Name, win32ex.HResult.ToString("X8"), win32ex.Message))
+                remoteClient.AddToLog(String.Format(My.Resources.GeneralResources.UploadOfFileValueFailedText, fileNameText, ex.Message), , RemoteLogging.LoggingLevelEnum.Error)
+                Return New ObjectResult(Of MediaImportSummary)(Nothing, String.Format(My.Resources.GeneralResources.UploadFileFailedErrorHexCodeText, fileNameText, ex.GetType.Name, ex.HResult.ToString("X8"), ex.Message))
             Finally
                 ' Dispose runs before the Disposed handler is detached, so the handler still fires
                 ' during disposal. It is removed afterwards because the handler is static.

@@ -239,8 +239,10 @@ Partial Public Class MediaController : Inherits ApiController
                                     Dim lastProgress As Single = 0
                                     Dim updateInterval = 1.0
                                     Dim watch As Stopwatch = Nothing
+                                    Dim conversionError As String = Nothing
                                     Dim updateProgress =
                                         Sub(progress As Single, errorMessage As String)
+                                            If Not String.IsNullOrWhiteSpace(errorMessage) Then conversionError = errorMessage
                                             ' Returns early only when all three conditions hold:
                                             ' no more than one interval past the last report, at
                                             ' or above 100, and carrying an error. Every handler
@@ -253,31 +255,48 @@ Partial Public Class MediaController : Inherits ApiController
                                         End Sub
                                     ' The converter belongs to the shared database and raises
                                     ' events for every item it converts. Filtering on mediaId
-                                    ' keeps other items' progress off this conversion.
-                                    AddHandler database.ImportConverter.ConversionError, Sub(sender, convArgs) If convArgs.ConversionProgress.MediaId = mediaId Then updateProgress(0, convArgs.ConversionProgress.ErrorMessage)
-                                    AddHandler database.ImportConverter.ConversionComplete, Sub(sender, convArgs) If convArgs.ConversionProgress.MediaId = mediaId Then updateProgress(0, Nothing)
-                                    AddHandler database.ImportConverter.Overall, Sub(sender As Object, e As ImportConverter.OverallEventArgs) If e.Converted = mediaId Then updateProgress(0, Nothing)
-                                    ' The lambda captures the variable watch, not its value, so it
-                                    ' sees this Stopwatch from here on. Events raised before this
-                                    ' line would pass Nothing.
-                                    watch = Stopwatch.StartNew
-                                    Append($"Staring Conversion of {mediaId}:{filePart} to {format.ToString}")
-                                    Append($"Buffer Size:{bufferSize}")
-                                    Append($"Update Interval:{updateInterval}")
-                                    database.ImportConverter.ConvertMedia(mediaId, filePart, format, bufferSize)
-                                    watch.Stop()
-                                    connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.MediaItemValuePreviewFileCreatedInNEllapsedTimeText, mediaId.ToInvariantString, watch.Elapsed.ToFriendlyElapsedString(1)))
-                                    Append($"Media: {mediaId} File: {filePart} converted in {watch.Elapsed.ToFriendlyElapsedString(1)}")
+                                    ' keeps other items' progress off this conversion, and the
+                                    ' handlers are removed once this conversion has ended.
+                                    Dim errorHandler As ImportConverter.ConversionErrorEventHandler = Sub(sender, convArgs) If convArgs.ConversionProgress.MediaId = mediaId Then updateProgress(0, convArgs.ConversionProgress.ErrorMessage)
+                                    Dim completeHandler As ImportConverter.ConversionCompleteEventHandler = Sub(sender, convArgs) If convArgs.ConversionProgress.MediaId = mediaId Then updateProgress(0, Nothing)
+                                    Dim overallHandler As ImportConverter.OverallEventHandler = Sub(sender As Object, e As ImportConverter.OverallEventArgs) If e.Converted = mediaId Then updateProgress(0, Nothing)
+                                    AddHandler database.ImportConverter.ConversionError, errorHandler
+                                    AddHandler database.ImportConverter.ConversionComplete, completeHandler
+                                    AddHandler database.ImportConverter.Overall, overallHandler
+                                    Try
+                                        ' The lambda captures the variable watch, not its value, so it
+                                        ' sees this Stopwatch from here on. Events raised before this
+                                        ' line would pass Nothing.
+                                        watch = Stopwatch.StartNew
+                                        Append($"Staring Conversion of {mediaId}:{filePart} to {format.ToString}")
+                                        Append($"Buffer Size:{bufferSize}")
+                                        Append($"Update Interval:{updateInterval}")
+                                        database.ImportConverter.ConvertMedia(mediaId, filePart, format, bufferSize)
+                                        watch.Stop()
+                                        connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.MediaItemValuePreviewFileCreatedInNEllapsedTimeText, mediaId.ToInvariantString, watch.Elapsed.ToFriendlyElapsedString(1)))
+                                        Append($"Media: {mediaId} File: {filePart} converted in {watch.Elapsed.ToFriendlyElapsedString(1)}")
 
-                                    ' Clear any error, record the timing, and only then mark the
-                                    ' conversion complete and report it. A client that sees the
-                                    ' completion will then also see the final error and elapsed
-                                    ' time.
-                                    conversion.SetError(String.Empty)
-                                    conversion.SetWatch(watch)
-                                    conversion.Update(mediaId, 0)
-                                    conversion.SetAsComplete()
-                                    RemoteEventHandlers.ReportConversionRateChanged(connection, conversion)
+                                        ' Keep any error the converter reported, record the timing,
+                                        ' and only then mark the conversion complete and report it.
+                                        ' A client that sees the completion will then also see the
+                                        ' final error and elapsed time.
+                                        conversion.SetError(If(conversionError, String.Empty))
+                                        conversion.SetWatch(watch)
+                                        conversion.Update(mediaId, 0)
+                                        conversion.SetAsComplete()
+                                        RemoteEventHandlers.ReportConversionRateChanged(connection, conversion)
+                                    Catch ex As Exception
+                                        ' A converter that throws ends the conversion as failed, so
+                                        ' a client polling its progress sees it end.
+                                        AppendException2(ex)
+                                        conversion.SetError(ex.Message)
+                                        conversion.SetAsComplete()
+                                        RemoteEventHandlers.ReportConversionRateChanged(connection, conversion)
+                                    Finally
+                                        RemoveHandler database.ImportConverter.ConversionError, errorHandler
+                                        RemoveHandler database.ImportConverter.ConversionComplete, completeHandler
+                                        RemoveHandler database.ImportConverter.Overall, overallHandler
+                                    End Try
                                 End Sub)
                     ElseIf String.IsNullOrWhiteSpace(response.ConversionGuid) Then
                         connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.MediaItemValueAlreadyHasUpToDatePreviewText, mediaId.ToInvariantString, filePart), AppLogItemStruct.SourceTypeEnum.Remote, LoggingLevelEnum.Information)

@@ -29,14 +29,14 @@ Public Class PlayLogsController
     <HttpGet>
     <Authorize>
     <MyriadDatabaseCore6.Connections.AuthorizeByApiKey(NeedsWritePermission:=False, AllowAccessViaUserToken:=True)>
-    Public Async Function ReadPlayLogs(ByVal params As IPlayLog.ReadDisplayItemsParams) As Task(Of ObjectResult(Of List(Of Reports.PlayLogExportItem)))
+    Public Async Function ReadPlayLogs(<FromUri> ByVal params As IPlayLog.ReadDisplayItemsParams) As Task(Of ObjectResult(Of List(Of Reports.PlayLogExportItem)))
 
         If RemoteEditEngine.Current.InternalMyriadDatabase Is Nothing Then Throw New HttpResponseException(HttpStatusCode.ServiceUnavailable)
 
         ' Without parameters, today's log in server local time is returned, converted to UTC. The
         ' end is one second before the next local midnight, so the range covers local midnight to
-        ' 23:59:59 inclusive.
-        If params Is Nothing Then params = New IPlayLog.ReadDisplayItemsParams() With {.StationId = 0, .StartDateTimeUtc = Date.Now.Date.ToUniversalTime, .EndDateTimeUtc = Date.Now.Date.AddDays(1).AddSeconds(-1).ToUniversalTime(), .LocationId = -1}
+        ' 23:59:59 inclusive. A request without a query still binds an empty params object.
+        If params Is Nothing OrElse String.IsNullOrEmpty(Request.RequestUri.Query) Then params = New IPlayLog.ReadDisplayItemsParams() With {.StationId = 0, .StartDateTimeUtc = Date.Now.Date.ToUniversalTime, .EndDateTimeUtc = Date.Now.Date.AddDays(1).AddSeconds(-1).ToUniversalTime(), .LocationId = -1}
 
         Dim result = Await RemoteEditEngine.Current.InternalMyriadDatabase.PlayLog.ReadDisplayItemsAsync(params, Nothing, True)
 

@@ -95,8 +95,8 @@ Public Class SecurityController
             'Call the Directory Database to change the user's password
             Dim passwordChanged As Boolean = Await My.Application.DirectoryDatabase.ChangeUserPasswordAsync(userThatIsBeingEdited.Reference, newPassword, True, True)
 
-            'Log the failure or success of this API call in the Application Log (may be useful in debugging
-            RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadRemote6.Core.My.Resources.RESStringResources.ChangedPasswordForUserViaRESTAPIText, loginName))
+            'Log the success of this API call in the Application Log (may be useful in debugging
+            If passwordChanged Then RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadRemote6.Core.My.Resources.RESStringResources.ChangedPasswordForUserViaRESTAPIText, loginName))
 
             'Return success
             Return New BooleanResult(passwordChanged)
@@ -318,8 +318,8 @@ Public Class SecurityController
             'Store the Contact object in the database
             Dim success As Boolean = Await My.Application.DirectoryDatabase.WriteContactAsync(contact, True)
 
-            'Log the failure or success of this API call in the Application Log (may be useful in debugging
-            RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.ChangedSecurityGroupViaRESTAPIText, loginName, sgBeingSet.Description))
+            'Log the success of this API call in the Application Log (may be useful in debugging
+            If success Then RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.ChangedSecurityGroupViaRESTAPIText, loginName, sgBeingSet.Description))
 
             'Return indication of success or failure to the caller
             Return New BooleanResult(success)
@@ -366,8 +366,8 @@ Public Class SecurityController
             'Store the new user in the database
             Dim success As Boolean = Await My.Application.DirectoryDatabase.WriteContactAsync(newContact, True)
 
-            'Log the failure or success of this API call in the Application Log (may be useful in debugging
-            RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.CreatedNewAdministratorViaRESTAPIText, loginName))
+            'Log the success of this API call in the Application Log (may be useful in debugging
+            If success Then RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.CreatedNewAdministratorViaRESTAPIText, loginName))
 
             'Return success
             Return New BooleanResult(success)
@@ -459,8 +459,8 @@ Public Class SecurityController
             'Try to write the new Stream Url to the user's record in the database - (if the caller isn't suitably authorised, then the directory database will return the error when running the *WriteContactStreamUrlAsync() function below)
             Dim success = Await My.Application.DirectoryDatabase.WriteContactStreamUrlAsync(reference, streamUrl)
 
-            'Log the failure or success of this API call in the Application Log (may be useful in debugging
-            RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.SetStreamURLForContactViaRESTAPIText, userNameAndGuid.Item1, streamUrl))
+            'Log the success of this API call in the Application Log (may be useful in debugging
+            If success?.Result Then RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Okay_Status_Red, String.Format(MyriadDatabaseCore6.My.Resources.RemoteResources.SetStreamURLForContactViaRESTAPIText, userNameAndGuid.Item1, streamUrl))
 
             'Done OK
             Return success

@@ -123,7 +123,7 @@ Namespace Connections.Api
             Catch ex As HttpResponseException
                 Throw
             Catch ex As Exception
-                Throw New HttpResponseException(HttpStatusCode.Unauthorized)
+                Throw New HttpResponseException(HttpStatusCode.InternalServerError)
             End Try
 
         End Function

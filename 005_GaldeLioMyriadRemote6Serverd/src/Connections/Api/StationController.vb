@@ -194,7 +194,7 @@ Public Class StationController
 
       ' The path is added to the base address by plain concatenation, with no separator inserted.
       ' The base address and the path together have to produce a valid URL.
-      Dim requestString = String.Concat(readValues.baseUrl, String.Format("/OnAir/GetNowPlaying?stationId={0}", ToInvariantString(stationId)))
+      Dim requestString = String.Concat(readValues.baseUrl, String.Format("OnAir/GetNowPlaying?stationId={0}", ToInvariantString(stationId)))
       Dim requestFromURI = New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, requestString)
 
       'Whether or not there are media API keys defined, just read the first one available for read ability
@@ -220,6 +220,8 @@ Public Class StationController
         Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
       End Try
 
+    Catch ex As HttpResponseException
+      Throw
     Catch ex As Exception
       Dim errorMessage As String = ReportError("finding the location of the OnAir location", ex, True, False)
       Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
@@ -264,6 +266,8 @@ Public Class StationController
         Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
       End Try
 
+    Catch ex As HttpResponseException
+      Throw
     Catch ex As Exception
       Dim errorMessage As String = ReportError("finding the location of the OnAir location", ex, True, False)
       Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
@@ -330,6 +334,8 @@ Public Class StationController
 
       End With
 
+    Catch ex As HttpResponseException
+      Throw
     Catch ex As Exception
       Dim errorMessage As String = ReportError("finding the location of the OnAir location", ex, True, False)
       Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
@@ -359,7 +365,7 @@ Public Class StationController
 
       If String.IsNullOrWhiteSpace(readValues.baseUrl) Then Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.NotFound))
 
-      Dim requestString = String.Concat(readValues.baseUrl, String.Format("Players/ReloadMediaEngineSettings?stationId={0}&settingsToReload={1}", ToInvariantString(stationId), settingsToReload))
+      Dim requestString = String.Concat(readValues.baseUrl, String.Format("Players/ReloadMediaEngineSettings?stationId={0}&settingsToReload={1}", ToInvariantString(stationId), Uri.EscapeDataString(If(settingsToReload, ""))))
       Dim requestFromURI = New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, requestString)
 
       'Whether or not there are media API keys defined, just read the first one available for write ability
@@ -380,6 +386,8 @@ Public Class StationController
         Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
       End Try
 
+    Catch ex As HttpResponseException
+      Throw
     Catch ex As Exception
       Dim errorMessage As String = ReportError("finding the location of the OnAir location", ex, True, False)
       Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
@@ -422,6 +430,8 @@ Public Class StationController
         Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
       End Try
 
+    Catch ex As HttpResponseException
+      Throw
     Catch ex As Exception
       Dim errorMessage As String = ReportError("finding the location of the OnAir location", ex, True, False)
       Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
@@ -491,6 +501,8 @@ Public Class StationController
         Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})
       End Try
 
+    Catch ex As HttpResponseException
+      Throw
     Catch ex As Exception
       Dim errorMessage As String = ReportError("finding the location of the OnAir location", ex, True, False)
       Throw New HttpResponseException(New Net.Http.HttpResponseMessage(System.Net.HttpStatusCode.InternalServerError) With {.Content = New Net.Http.StringContent(errorMessage)})

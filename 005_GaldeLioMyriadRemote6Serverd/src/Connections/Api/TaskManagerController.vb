@@ -38,12 +38,12 @@ Namespace Connections.Api
         <HttpActionResponseEnumAsString>
         Public Function GetTaskStatus(taskGuid As Guid) As ObjectResult(Of MyriadTaskStatus)
 
-            Dim taskResult = RemoteEditEngine.Current.TaskManager.GetTaskByGuid(taskGuid)
+            Dim taskResult = RemoteEditEngine.Current?.TaskManager?.GetTaskByGuid(taskGuid)
 
             ' A task missing from the manager may have finished, so its final status is looked up
             ' in the memory cache before it is reported as not found.
             If taskResult Is Nothing Then
-                Dim cachedResult = RemoteEditEngine.Current.TaskManager.GetFinalTaskStatusFromMemoryCache(taskGuid)
+                Dim cachedResult = RemoteEditEngine.Current?.TaskManager?.GetFinalTaskStatusFromMemoryCache(taskGuid)
                 If cachedResult IsNot Nothing Then
                     Return New ObjectResult(Of MyriadTaskStatus)(cachedResult)
                 Else

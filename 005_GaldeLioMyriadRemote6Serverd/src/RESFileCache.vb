@@ -87,6 +87,7 @@ Public Class RESFileCache
 
             For Each item In cacheItems
                 If item.EntryLastUsedUtc + maxAgeSinceLastUse < Date.UtcNow Then
+                    DeleteEntryFile(item)
                     Remove(item)
                 End If
             Next
@@ -102,11 +103,20 @@ Public Class RESFileCache
             ' Purge oldest items first
             For Each item In sortedItems
                 If cacheSize < maxCacheSizeBytes Then Exit For
+                DeleteEntryFile(item)
                 Remove(item)
                 cacheSize -= item.FileSize
             Next
         Catch ex As Exception
             ' Ignore problems checking cache size
+        End Try
+    End Sub
+
+    Private Shared Sub DeleteEntryFile(item As RESCacheEntry)
+        Try
+            If IO.File.Exists(item.ServerFilename) Then IO.File.Delete(item.ServerFilename)
+        Catch ex As Exception
+            ' Ignore
         End Try
     End Sub
 End Class

@@ -180,11 +180,13 @@ Public Class RESSettings
                     openApiElement.RemoveAll()
                     openApiElement.Add(XmlFn.ToXElement(OpenApi.ReadKey, "readKey"))
                     openApiElement.Add(XmlFn.ToXElement(OpenApi.WriteKey, "writeKey"))
+                    CreateStagingDirectory()
                     Try
                         ' This saves the document as it was read plus the rewritten openApi
                         ' element, so the other sections keep their on-disk values rather than the
                         ' properties' current values.
                         XMLDoc.Save(_SettingsFileName)
+                        ___BRDebug.ExitMethod("result:True")
                         Return True
                     Catch ex As Exception
                         ___BRDebug.ReportError(String.Format(My.Resources.GeneralResources.SavingSettingsToFilenameErrorText, _SettingsFileName), ex, False)
@@ -228,7 +230,7 @@ Public Class RESSettings
 
             ' Fixed, ready drives are sorted by ascending free space, so the loop picks the drive
             ' with the least room that still clears the threshold. The query is lazy, so Any and
-            ' the indexer below enumerate the drives again.
+            ' Last below enumerate the drives again.
             Dim availableDrives = My.Computer.FileSystem.Drives.Where(Function(d) d.DriveType = System.IO.DriveType.Fixed AndAlso d.IsReady = True).OrderBy(Function(d) d.AvailableFreeSpace)
 
             For Each fixedDrive In availableDrives
@@ -243,12 +245,13 @@ Public Class RESSettings
             Next
 
             ' This Else branch runs only when no fixed, ready drive exists at all. If drives exist
-            ' but none has 250 MB free, the first in the ascending order is used, which is the one
-            ' with the least free space.
+            ' but none has 250 MB free, the last in the ascending order is used, which is the one
+            ' with the most free space.
             If availableDrives.Any Then
                 If String.IsNullOrWhiteSpace(StagingDirectory) Then
-                    ___BRDebug.Append2(5, String.Format("Staging Directory not set, setting to {0}, {1} bytes free", availableDrives(0).RootDirectory.FullName, availableDrives(0).AvailableFreeSpace.ToString("0,000")))
-                    StagingDirectory = System.IO.Path.Combine(availableDrives(0).RootDirectory.FullName, "Myriad v6", "RES", "Staging")
+                    Dim fallbackDrive = availableDrives.Last
+                    ___BRDebug.Append2(5, String.Format("Staging Directory not set, setting to {0}, {1} bytes free", fallbackDrive.RootDirectory.FullName, fallbackDrive.AvailableFreeSpace.ToString("0,000")))
+                    StagingDirectory = System.IO.Path.Combine(fallbackDrive.RootDirectory.FullName, "Myriad v6", "RES", "Staging")
                 End If
             Else
                 'Can't find any drives with more than 250M

@@ -270,7 +270,7 @@ Public Class RemoteConnection
             Return _ClientSoftware
         End Get
         Set(value As String)
-            If Not _ClientSoftware.Equals(value) Then
+            If _ClientSoftware Is Nothing OrElse Not _ClientSoftware.Equals(value) Then
                 _ClientSoftware = value
                 NotifyPropertyChanged("ClientSoftware")
                 NotifyPropertyChanged("ConnectionTypeSummary")
@@ -617,7 +617,7 @@ Public Class RemoteConnection
             If RemoteEndpoint Is Nothing Then Return ""
             ' MapToIPv4 shows an IPv4-mapped IPv6 address in dotted form. ":port" is added
             ' only when the port is above 0, so port 0 gives the address alone.
-            Return RemoteEndpoint.Address.MapToIPv4.ToString + If(RemoteEndpoint.Port > 0, ":" & RemoteEndpoint.Port, "")
+            Return If(RemoteEndpoint.Address.IsIPv4MappedToIPv6, RemoteEndpoint.Address.MapToIPv4, RemoteEndpoint.Address).ToString + If(RemoteEndpoint.Port > 0, ":" & RemoteEndpoint.Port, "")
         End Get
     End Property
 
@@ -1258,10 +1258,14 @@ Public Class RemoteConnection
     Friend Function GetLogNotificationForDate(testDateUtc As Date) As KeyValuePair(Of Tuple(Of Integer, Integer), NotificationSubscriber)
         ' Returns the first matching subscriber in dictionary order. When none match, it
         ' returns a default pair whose Key and Value are Nothing.
-        Return (From n In _LogNotifications Where IsInRange(testDateUtc, n.Value.StartHourUtc, n.Value.EndHourUtc)).Select(Function(n) n).FirstOrDefault
+        SyncLock _LogNotificationsObject
+            Return (From n In _LogNotifications Where IsInRange(testDateUtc, n.Value.StartHourUtc, n.Value.EndHourUtc)).Select(Function(n) n).FirstOrDefault
+        End SyncLock
     End Function
     Friend Function GetLogNotificationForDateRange(startDateUtc As Date, endDateUtc As Date) As KeyValuePair(Of Tuple(Of Integer, Integer), NotificationSubscriber)
-        Return (From n In _LogNotifications Where DatesOverlap(startDateUtc, endDateUtc, n.Value.StartHourUtc, n.Value.EndHourUtc)).Select(Function(n) n).FirstOrDefault
+        SyncLock _LogNotificationsObject
+            Return (From n In _LogNotifications Where DatesOverlap(startDateUtc, endDateUtc, n.Value.StartHourUtc, n.Value.EndHourUtc)).Select(Function(n) n).FirstOrDefault
+        End SyncLock
     End Function
 
     Private Shared Function DatesOverlap(aStart As Date, aEnd As Date, bStart As Date, bEnd As Date) As Boolean
@@ -1279,7 +1283,10 @@ Public Class RemoteConnection
     ''' </summary>
     Friend Sub LogNotificationTriggered(sender As SqlNotification, e As SqlNotificationEventArgs)
         'Find the matching entry
-        Dim Subscriber = (From n In _LogNotifications Where n.Value?.SqlNotification Is sender).Select(Function(n) n).FirstOrDefault
+        Dim Subscriber As KeyValuePair(Of Tuple(Of Integer, Integer), NotificationSubscriber)
+        SyncLock _LogNotificationsObject
+            Subscriber = (From n In _LogNotifications Where n.Value?.SqlNotification Is sender).Select(Function(n) n).FirstOrDefault
+        End SyncLock
         ' FirstOrDefault over KeyValuePair items gives a default pair whose Value is Nothing
         ' when nothing matches. That is why Value is tested rather than the pair.
         If Subscriber.Value IsNot Nothing Then
@@ -1378,7 +1385,9 @@ Public Class RemoteConnection
     Friend Function GetMediaNotificationForMediaId(mediaId As Integer) As KeyValuePair(Of Integer, NotificationSubscriber)
         ' Returns the first subscriber whose id range holds mediaId. When none does, it
         ' returns a default pair whose Value is Nothing.
-        Return (From n In _MediaNotifications Where IsInRange(mediaId, n.Value.StartMediaId, n.Value.EndMediaId)).Select(Function(n) n).FirstOrDefault
+        SyncLock _MediaNotificationsLockObject
+            Return (From n In _MediaNotifications Where IsInRange(mediaId, n.Value.StartMediaId, n.Value.EndMediaId)).Select(Function(n) n).FirstOrDefault
+        End SyncLock
     End Function
 
     Private ReadOnly _MediaNotificationsLockObject As New Object
@@ -1389,7 +1398,10 @@ Public Class RemoteConnection
     ''' </summary>
     Friend Sub MediaNotificationTriggered(sender As SqlNotification, e As SqlNotificationEventArgs)
         'Find the matching entry
-        Dim Subscriber = (From n In _MediaNotifications Where n.Value?.SqlNotification Is sender).Select(Function(n) n).FirstOrDefault
+        Dim Subscriber As KeyValuePair(Of Integer, NotificationSubscriber)
+        SyncLock _MediaNotificationsLockObject
+            Subscriber = (From n In _MediaNotifications Where n.Value?.SqlNotification Is sender).Select(Function(n) n).FirstOrDefault
+        End SyncLock
         If Subscriber.Value IsNot Nothing Then
             Select Case ConnectionType
                 Case SessionInformation.ConnectionTypeEnum.Relay
@@ -1490,9 +1502,9 @@ Public Class RemoteConnection
 
         ' Reloads when the requested station differs or the engine is new. VB's Or evaluates
         ' both sides, so GetStationId runs even for a new engine. The view model is built from
-        ' the connection's StationId.
+        ' the requested station.
         If Not ResearchEngine.GetStationId() = researchStationId Or isNewEngine Then
-            Dim viewModel = MyriadDatabase.GetStationInfoViewModel(StationId)
+            Dim viewModel = MyriadDatabase.GetStationInfoViewModel(researchStationId)
             viewModel.EnablerCodeInfo = enabler
             ResearchEngine.StationInfo = viewModel
             Await ResearchEngine.LoadInformationAsync()

@@ -177,7 +177,11 @@ Partial Public Class RemoteEditEngine
 
         ' Added on the dispatcher thread because the collection raises change events for WPF.
         ' Invoke is synchronous, so the metrics count below already includes this connection.
-        Dispatcher.Invoke(Sub() ActiveConnections.Add(connection))
+        Dispatcher.Invoke(Sub()
+                              SyncLock (_ActiveConnectionsLock)
+                                  ActiveConnections.Add(connection)
+                              End SyncLock
+                          End Sub)
 
         SendCurrentConnectionCountToMetrics("ConnectionAdded")
 

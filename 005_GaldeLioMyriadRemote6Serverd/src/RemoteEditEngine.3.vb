@@ -304,55 +304,60 @@ Partial Public Class RemoteEditEngine
         ' Ensures we don't work again while we're here
         If _SendStatsInProgress Then Return
         _SendStatsInProgress = True
-        If _TimeSinceLastStatisticsStopwatch IsNot Nothing Then
-            _TimeSinceLastStatisticsStopwatch.Stop()
-        End If
+        Try
+            If _TimeSinceLastStatisticsStopwatch IsNot Nothing Then
+                _TimeSinceLastStatisticsStopwatch.Stop()
+            End If
 
-        Dim MetricsCustomProps As Dictionary(Of String, String)
-        ' Copied so the process values added below do not reach the settings event, which copies
-        ' sharedProps too.
-        MetricsCustomProps = New Dictionary(Of String, String)(sharedProps)
-        Dim metricsCustomDoubleProps As New Dictionary(Of String, Double)
+            Dim MetricsCustomProps As Dictionary(Of String, String)
+            ' Copied so the process values added below do not reach the settings event, which copies
+            ' sharedProps too.
+            MetricsCustomProps = New Dictionary(Of String, String)(sharedProps)
+            Dim metricsCustomDoubleProps As New Dictionary(Of String, Double)
 
-        ' Send database statistics once a day
-        If Me.InternalMyriadDatabase?.DatabaseSettings IsNot Nothing Then
-            With Me.InternalMyriadDatabase
-                Dim DatabaseLastSentMetricsDate = .DatabaseSettings.LastSettingsSummarisedUtc
-                ' Database statistics go out only when the last summary is from an earlier UTC
-                ' day.
-                If Date.UtcNow.Date > DatabaseLastSentMetricsDate.Date Then
-                    .SendDatabaseStatisticsAsync(MetricsCustomProps, True)
-                    If My.Application.DirectoryDatabase IsNot Nothing Then
-                        With My.Application.DirectoryDatabase
-                            .SendDatabaseStatisticsAsync(New Dictionary(Of String, String)(sharedProps), True)
-                            .SendMetrics(True, sharedProps)
-                        End With
+            ' Send database statistics once a day
+            If Me.InternalMyriadDatabase?.DatabaseSettings IsNot Nothing Then
+                With Me.InternalMyriadDatabase
+                    Dim DatabaseLastSentMetricsDate = .DatabaseSettings.LastSettingsSummarisedUtc
+                    ' Database statistics go out only when the last summary is from an earlier UTC
+                    ' day.
+                    If Date.UtcNow.Date > DatabaseLastSentMetricsDate.Date Then
+                        .SendDatabaseStatisticsAsync(MetricsCustomProps, True)
+                        If My.Application.DirectoryDatabase IsNot Nothing Then
+                            With My.Application.DirectoryDatabase
+                                .SendDatabaseStatisticsAsync(New Dictionary(Of String, String)(sharedProps), True)
+                                .SendMetrics(True, sharedProps)
+                            End With
+                        End If
                     End If
-                End If
-            End With
-        End If
+                End With
+            End If
 
-        Using proc As Process = Process.GetCurrentProcess()
-            ' The / operator gives a Double, so 1536 bytes is sent as "1.5".
-            MetricsCustomProps("WorkingSetKB") = (proc.WorkingSet64 / 1024).ToString
-            MetricsCustomProps("PagedMemorySizeKB") = (proc.PagedMemorySize64 / 1024).ToString()
-            MetricsCustomProps("ThreadCount") = proc.Threads().Count.ToString()
-        End Using
-        My.Application.AppMetrics.TrackEvent("App.Statistics", MetricsCustomProps, metricsCustomDoubleProps)
+            Using proc As Process = Process.GetCurrentProcess()
+                ' The / operator gives a Double, so 1536 bytes is sent as "1.5".
+                MetricsCustomProps("WorkingSetKB") = (proc.WorkingSet64 / 1024).ToString
+                MetricsCustomProps("PagedMemorySizeKB") = (proc.PagedMemorySize64 / 1024).ToString()
+                MetricsCustomProps("ThreadCount") = proc.Threads().Count.ToString()
+            End Using
+            My.Application.AppMetrics.TrackEvent("App.Statistics", MetricsCustomProps, metricsCustomDoubleProps)
 
-        ' Send settings statistics every time for tracking (as Kusto data is short-lived).
-        Dim SettingsCustomProps = New Dictionary(Of String, String)(sharedProps)
-        My.Application.SharedSettings.FillMetricsStatistics(SettingsCustomProps)
-        My.Application.AppMetrics.TrackEvent("App.Settings", SettingsCustomProps, Nothing)
+            ' Send settings statistics every time for tracking (as Kusto data is short-lived).
+            Dim SettingsCustomProps = New Dictionary(Of String, String)(sharedProps)
+            My.Application.SharedSettings.FillMetricsStatistics(SettingsCustomProps)
+            My.Application.AppMetrics.TrackEvent("App.Settings", SettingsCustomProps, Nothing)
 
-        If _TimeSinceLastStatisticsStopwatch Is Nothing Then
-            ' Restarted after sending, so the interval is counted from the end of the last send.
-            _TimeSinceLastStatisticsStopwatch = Stopwatch.StartNew()
-        Else
-            _TimeSinceLastStatisticsStopwatch.Restart()
-        End If
+        Catch ex As Exception
+            ' Ignored here; statistics are sent again on a later interval.
+        Finally
+            If _TimeSinceLastStatisticsStopwatch Is Nothing Then
+                ' Restarted after sending, so the interval is counted from the end of the last send.
+                _TimeSinceLastStatisticsStopwatch = Stopwatch.StartNew()
+            Else
+                _TimeSinceLastStatisticsStopwatch.Restart()
+            End If
 
-        _SendStatsInProgress = False
+            _SendStatsInProgress = False
+        End Try
 
     End Sub
 #End Region
@@ -383,6 +388,7 @@ Partial Public Class RemoteEditEngine
             _UserTokenSqlNotifier = sqlNotifier
         Catch ex As Exception
             ' If it fails then the initial cache will be invalid.
+            Console.WriteLine(ex.ToString())
         End Try
     End Sub
 #End Region

@@ -168,13 +168,10 @@ Partial Public Class RemoteEditEngine
                             My.Application.RemoteEditServerSettings.OpenApi.WriteKey = MyriadDatabaseCore6.AzureMethods.AzureStorage.CurrentSettings.PlayoutAPIKeys.OpenApi.WriteKeys.FirstOrDefault().Value
                         End If
 
-                        ' The lists are rebuilt from scratch, so keys no longer in the
-                        ' settings stop being accepted.
-                        MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Clear()
-                        MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Clear()
-
-                        MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add(My.Application.RemoteEditServerSettings.OpenApi.ReadKey)
-                        MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add(My.Application.RemoteEditServerSettings.OpenApi.WriteKey)
+                        ' The lists are brought in line with the settings, so keys no longer
+                        ' in the settings stop being accepted.
+                        Dim newReadKeys As New List(Of String) From {My.Application.RemoteEditServerSettings.OpenApi.ReadKey}
+                        Dim newWriteKeys As New List(Of String) From {My.Application.RemoteEditServerSettings.OpenApi.WriteKey}
 
                         ' The station 0 key takes precedence. The storage key is used only
                         ' when that one is blank and storage is connected.
@@ -185,8 +182,26 @@ Partial Public Class RemoteEditEngine
                         ' VB string comparison treats Nothing as "", so only a non-empty key
                         ' passes. It is added to the read list only.
                         If brApiKey > "" Then
-                            MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add(brApiKey)
+                            newReadKeys.Add(brApiKey)
                         End If
+
+                        ' Current keys are added before old ones are removed, so the lists are
+                        ' never empty while requests are checked.
+                        For Each apiKey In newReadKeys
+                            If Not MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add(apiKey)
+                        Next
+
+                        For Each apiKey In newWriteKeys
+                            If Not MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add(apiKey)
+                        Next
+
+                        For Each apiKey In MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.ToList()
+                            If Not newReadKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Remove(apiKey)
+                        Next
+
+                        For Each apiKey In MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.ToList()
+                            If Not newWriteKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Remove(apiKey)
+                        Next
                     End If
 
                     Console.WriteLine(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReloadingDatabaseSettingsAfterAzureSettingsReloadText)

@@ -31,6 +31,7 @@ Partial Public Class RemoteEditEngine
                 Console.ForegroundColor = ConsoleColor.Yellow
                 Console.WriteLine(MyriadDatabaseCore6.My.Resources.SchedulingResources.ReceivedInvalidAutoschedulerequestText)
                 Console.ResetColor()
+                Return
             Else
                 ' The date range is resolved before FirstHourUtc and LastHourUtc are read for the
                 ' console line.
@@ -73,6 +74,7 @@ Partial Public Class RemoteEditEngine
                         Console.ForegroundColor = ConsoleColor.Yellow
                         Console.WriteLine(MyriadDatabaseCore6.My.Resources.SchedulingResources.ReceivedInvalidUnschedulerequestText)
                         Console.ResetColor()
+                        Return
                     Else
                         .Params.USParams.ResolveDateRange()
                         Console.WriteLine(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReceivedUnschedulerequestForStation0ToScheduleFrom1To2Text, .Params.StationId, CType(.Params.USParams, Scheduling.UnScheduleParams).FirstHourUtc, CType(.Params.USParams, Scheduling.UnScheduleParams).LastHourUtc)

@@ -204,6 +204,7 @@ Partial Public Class RemoteEditEngine
         End If
 
         _TriggerDelayedAttributeReloadCts = New CancellationTokenSource
+        Dim cts = _TriggerDelayedAttributeReloadCts
         Dim token = _TriggerDelayedAttributeReloadCts.Token
 
         Try
@@ -236,13 +237,19 @@ Partial Public Class RemoteEditEngine
 
             End If
 
-            _TriggerDelayedAttributeReloadCts = Nothing
+            If _TriggerDelayedAttributeReloadCts Is cts Then
+
+                _TriggerDelayedAttributeReloadCts = Nothing
+
+            End If
 
         Catch ex As TaskCanceledException
 
             'ignore
 
         Catch ex As Exception
+
+            SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.[REM], "TriggerDelayedAttributeReloadAsync() failed: " & ex.Message)
 
         End Try
 

@@ -320,6 +320,11 @@ Partial Public Class RemoteEditEngine
           Return False
         End If
         'continue loop and try opening the listener again.... this time hopefully it will work 
+        ' A main host that opened before the test host failed is closed, so that the retry can open it again.
+        If i = 1 Then
+          _WebServicesHostv6?.Dispose()
+          _WebServicesHostv6 = Nothing
+        End If
       Catch ex As Exception
         AppendException(DebugMode, ex)
         SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.Internal, "",

@@ -103,7 +103,11 @@ Public Class RemoteEditServerInstance
                 Connection?.RemotePreferences?.Flush()
                 Connection.RemotePreferences = Nothing
             End If
-            CloseDatabase()
+            Try
+                CloseDatabase()
+            Catch ex As Exception
+                AppendException2(ex)
+            End Try
 
             Try
                 With connectionReference
@@ -151,6 +155,7 @@ Public Class RemoteEditServerInstance
                     sqlConnection.Close()
                 End Using
             Catch
+                Throw
             End Try
 
             Connection.AddToLog(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReadValueDatabasesText, returnList.Count), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
@@ -438,6 +443,9 @@ Public Class RemoteEditServerInstance
 
             Dim results As List(Of StationAttribute) = Await Connection.MyriadDatabase.ReadStationAttributesAsync(If(stationId, -1), If(itemType, -1), If(attributeType, -1), True)
             If results IsNot Nothing Then
+                If results.Count > 0 AndAlso Not Connection.ClientSupportsMultipleAttributes Then
+                    results = results.Where(Function(r) r.AttributeType = AttributeTypeInfo.AttributesTypeEnum.AutoPlay).ToList()
+                End If
                 returnItems = New ObservableCollection(Of StationAttribute)(results)
             End If
 
@@ -493,6 +501,7 @@ Public Class RemoteEditServerInstance
             Connection.AddToLog(MyriadDatabaseCore6.My.Resources.DatabaseResources.SearchingMediaText, AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
             params.SilentMode = True
             If CBool(params.AdditionalInfo And (MediaItemAdditionalInfoEnum.AllAttributesRequested Or MediaItemAdditionalInfoEnum.ExpiryDate)) = False Then params.AdditionalInfo = params.AdditionalInfo Or MediaItemAdditionalInfoEnum.AllAttributesRequested
+            If Not Connection.ClientSupportsMultipleAttributes Then params.AdditionalInfo = params.AdditionalInfo And (Not MediaItemAdditionalInfoEnum.LinkedItems)
             Dim searchResults = Await Connection.MyriadDatabase.Media.SearchMediaAsync(params)
 
             If searchResults?.Items IsNot Nothing Then
@@ -500,8 +509,6 @@ Public Class RemoteEditServerInstance
                     RemoteEditEngine.SanitiseMediaItem(mediaItem, Connection.ClientSupportsMultipleAttributes)
                 Next
             End If
-
-            If Not Connection.ClientSupportsMultipleAttributes Then params.AdditionalInfo = params.AdditionalInfo And (Not MediaItemAdditionalInfoEnum.LinkedItems)
 
             Return searchResults
 

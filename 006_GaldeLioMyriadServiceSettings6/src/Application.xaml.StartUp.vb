@@ -72,7 +72,8 @@ Partial Public Class Application
 				GoTo TidyUpAndExit
 			End If
 			Dim IsComplete As Boolean
-			Select Case Await DoAutomaticLocalSetupAsync()
+			StartupResult = Await DoAutomaticLocalSetupAsync()
+			Select Case StartupResult
 				Case ExitCodesEnum.Success
 					IsComplete = True
                     Exit Select
@@ -196,18 +197,23 @@ TidyUpAndExit:
 					Case MessageBoxResult.Yes
 						Dim InputBox As New GoodInputBoxParams(GoodInputBoxParams.ValidCharsEnum.GuidCharacters)
 						If Not GoodInputbox.Show("What is the GaldeLio 'Station Playout API' Key for this Station as displayed on the GaldeLio portal?", APIKey, APIKey, "GaldeLio API Key", InputBox) Then
+							ProgressBarWindow.Close()
 							Return ExitCodesEnum.WizardCancelled
 						End If
 
 					Case MessageBoxResult.No
 						APIKey = GetGaldeLioApiKey()
-						If APIKey Is Nothing Then Return ExitCodesEnum.WizardCancelled
+						If APIKey Is Nothing Then
+							ProgressBarWindow.Close()
+							Return ExitCodesEnum.WizardCancelled
+						End If
 
 				End Select
 
 				Dim apiKeyGuid As Guid
 				If Not Guid.TryParse(APIKey, apiKeyGuid) Then
 					MessageBox.Show("The 'Station Playout API' Key is not valid.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+					ProgressBarWindow.Close()
 					Return ExitCodesEnum.WizardCancelled
 				End If
 
@@ -219,6 +225,7 @@ TidyUpAndExit:
 				If stationResult.FailOrExceptionMessage() > "" Then
 					WaitCursor.DisableCursorOverride = True
 					MessageBox.Show($"{stationResult.FailOrExceptionMessage()}", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+					ProgressBarWindow.Close()
 					Return ExitCodesEnum.WizardCancelled
 				End If
 				StationInfo = stationResult.Result
@@ -228,6 +235,7 @@ TidyUpAndExit:
 				If resultAnywhere.FailOrExceptionMessage() > "" Then
 					WaitCursor.DisableCursorOverride = True
 					MessageBox.Show($"{resultAnywhere.FailOrExceptionMessage()}", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Exclamation)
+					ProgressBarWindow.Close()
 					Return ExitCodesEnum.CouldNotReadSettingsFromMyriadAnywhere
 				End If
 				MyriadAnywhere = resultAnywhere.Result
@@ -422,7 +430,7 @@ TidyUpAndExit:
 							Else
 								Progress.CurrentActionCaption &= DatabaseResources.SkippedParenthesesText
 							End If
-							WaitCursor.DisableCursorOverride = True
+							WaitCursor.DisableCursorOverride = False
 							ProgressBarWindow.Visibility = Visibility.Visible
 						End If
 
@@ -497,7 +505,7 @@ TidyUpAndExit:
 
 			Catch ex As Exception
 				ReportError(DatabaseResources.SettingUpMyriadPlayoutErrorText, ex, False)
-				Return ExitCodesEnum.Success
+				Return ExitCodesEnum.WizardCancelled
 			Finally
 				If Not ProgressBarWindow Is Nothing Then ProgressBarWindow.Close()
 			End Try
@@ -526,7 +534,7 @@ TidyUpAndExit:
                             Dim deviceInfo = devices.Where(Function(d) d.Lines.Any(Function(information) (information.Type And HardwareLineTypeEnum.Record) <> 0)).FirstOrDefault()
 
                             ' ' Always just get the first DA32.
-                            Dim da32Device = devices.Where(Function(d) d.Lines.Any(Function(information) (information.Type And HardwareLineTypeEnum.Record) <> 0)).FirstOrDefault()
+                            Dim da32Device = devices.Where(Function(d) d.Lines.Any(Function(information) (information.Type And HardwareLineTypeEnum.Play) <> 0)).FirstOrDefault()
 
                             Dim added As Integer = 0
 

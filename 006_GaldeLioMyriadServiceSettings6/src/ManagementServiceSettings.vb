@@ -141,6 +141,7 @@ Public Class ManagementServiceSettings
         EnterMethod()
         ' LoadProfile must run first, because it sets _SettingsFileName.
         If _SettingsFileName = "" Then
+            ExitMethod()
             Return New BooleanResult(False)
         End If
 
@@ -191,6 +192,7 @@ Public Class ManagementServiceSettings
             ExitMethod("Failed")
             Return New BooleanResult(ex) With {.FailMessage = result}
         End Try
+        ExitMethod()
         Return New BooleanResult(True)
     End Function
 

@@ -214,6 +214,7 @@ Public Class ManagementServiceSettingsWindow
                         Me.UpdateStationNames()
                     End If
                     WaitCursor.DisableCursorOverride = False
+                    Database.CloseDatabase()
                 End If
             End Using
         Else
@@ -243,6 +244,7 @@ Public Class ManagementServiceSettingsWindow
                 ' This also runs when no station infos were returned, which shows the unknown-name
                 ' text.
                 Me.UpdateStationNames()
+                Database.CloseDatabase()
             Else
                 Database = Nothing
             End If

@@ -153,6 +153,7 @@ Public Class Application
             ' Must run before LastProfile is read below, so the previous version's choice carries
             ' over.
             My.Settings.Upgrade()
+            My.Settings.UpgradeRequired = False
         End If
 
         ' Reads "/Profile=name" from the command line. An empty result means no profile was given.

@@ -94,7 +94,8 @@ Public Class PlayoutApplicationConnection
                         Else
                             ' With no "Result", the whole chain gives Nothing, and Summary and the
                             ' image keep their earlier values.
-                            Dim currentLogItem As LogItem = appStatusJson("Result")?("LogItem").ToObject(Of LogItem)()
+                            Dim resultObject As JObject = TryCast(appStatusJson("Result"), JObject)
+                            Dim currentLogItem As LogItem = resultObject?("LogItem")?.ToObject(Of LogItem)()
                             If currentLogItem IsNot Nothing Then
                                 Dim summaryText As String = currentLogItem.ItemTitle
                                 ' A Nothing subtitle compares as "", so no blank second line is

@@ -20,6 +20,7 @@ Public Class ResApplicationConnection
 
     Protected Overrides Sub ApplicationClicked()
         ' The site name is filled in by the status poll below.
+        If String.IsNullOrWhiteSpace(MyriadAnywhereCloudSiteName) Then Return
         Process.Start($"https://{MyriadAnywhereCloudSiteName}.myriadanywhere.com")
     End Sub
 

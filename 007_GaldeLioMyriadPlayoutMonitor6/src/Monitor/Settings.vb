@@ -83,8 +83,9 @@ Namespace Monitor
           Directory.CreateDirectory(basePath)
         End If
       Catch ex As Exception
-        ' If the directory cannot be created, _SettingsFileName keeps whatever value it had before
-        ' this call.
+        ' If the directory cannot be created, _SettingsFileName is cleared so SaveProfile does not
+        ' write to a previously loaded profile's file.
+        _SettingsFileName = ""
         ___BRDebug.ReportError(String.Format(Localisation.My.Resources.GeneralResources.CreatingTheFileLocationValueErrorText, basePath), ex, silentMode)
         ___BRDebug.ExitMethod()
         Return False
@@ -121,8 +122,9 @@ Namespace Monitor
             If xe IsNot Nothing Then
               connection.IsEnabled = XmlFn.ReadXmlValue(Of Boolean)(xe, "isEnabled", True)
               ' The applicationType from the file replaces the type set when the field was
-              ' created. The default passed is PlayoutDaemon for all four entries.
-              connection.ApplicationType = XmlFn.ReadXmlValue(Of ApplicationTypeEnum)(xe, "applicationType", ApplicationTypeEnum.PlayoutDaemon)
+              ' created. Without one, playout reads as PlayoutDaemon, as a first run sets it, and
+              ' the others keep their current type.
+              connection.ApplicationType = XmlFn.ReadXmlValue(Of ApplicationTypeEnum)(xe, "applicationType", If(i = 0, ApplicationTypeEnum.PlayoutDaemon, connection.ApplicationType))
               connection.XApiKey = XmlFn.ReadXmlValue(xe, "xApiKey", "")
               connection.NetworkName = XmlFn.ReadXmlValue(xe, "networkName", "")
             End If

@@ -38,7 +38,7 @@ Namespace Connections.Api
                 Return taskResult
             Catch ex As Exception
                 ___BRDebug.ReportError("failed to return version", ex, True, False)
-                Return Nothing
+                Return New BooleanResult() With {.FailMessage = ex.Message}
             End Try
         End Function
 

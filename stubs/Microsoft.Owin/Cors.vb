@@ -1,6 +1,5 @@
 ' Stand-in for Microsoft.Owin.Cors (no registry serves it here): the CORS options and UseCors, which
-' accept their configuration. Startup classes register CORS after Web API, so Web API answers
-' each request first, as in the OWIN pipeline.
+' accept their configuration and keep it in the app's properties; no CORS headers are added.
 Namespace Microsoft.Owin.Cors
 
     Public Class CorsOptions

@@ -43,9 +43,9 @@ Namespace Connections
                                                               c.EnableApiKeySupport("X-API-Key", "header")
                                                           End Sub)
 
-            app.UseWebApi(config)
-
             app.UseCors(Microsoft.Owin.Cors.CorsOptions.AllowAll)
+
+            app.UseWebApi(config)
 
             app.MapSignalR("", New HubConfiguration())
             GlobalHost.Configuration.MaxIncomingWebSocketMessageSize = Nothing

@@ -120,6 +120,7 @@ Public Class ManagementServiceSettings
         ' LoadProfile must run first, because it is the only place the file name is set.
         If _SettingsFileName = "" Then
             'Profile hasn't been loaded - can't save to a blank filename
+            ExitMethod()
             Return New BooleanResult(False)
         End If
 
@@ -167,6 +168,7 @@ Public Class ManagementServiceSettings
 
         Try
             root.Save(_SettingsFileName)
+            ExitMethod()
             Return New BooleanResult(True)
         Catch ex As Exception
             Dim msg = ReportError(String.Format(My.Resources.GeneralResources.SavingSettingsToFilenameErrorText, _SettingsFileName), ex, False)

@@ -24,9 +24,9 @@ Public Class TwitterRssInfoSourceComparer
 
   Public Overloads Function GetHashCode(ByVal obj As TwitterRssInfo) As Integer Implements IEqualityComparer(Of TwitterRssInfo).GetHashCode
     If obj?.SourceUri IsNot Nothing Then
-      ' Lower-casing keeps URIs that differ only in case in the same hash bucket. A Nothing item
-      ' or URI hashes to 0.
-      Return obj.SourceUri.ToLower.GetHashCode()
+      ' Hashing with the same case-insensitive invariant comparer keeps URIs that differ only in
+      ' case in the same hash bucket. A Nothing item or URI hashes to 0.
+      Return StringComparer.InvariantCultureIgnoreCase.GetHashCode(obj.SourceUri)
     Else
       Return 0
     End If

@@ -70,6 +70,10 @@ Public Class TwitterRssInfoViewModel
     Set(value As TwitterRssInfo)
       If _Model Is Nothing OrElse _Model.Equals(value) = False Then
         _Model = value
+        If _Model IsNot Nothing Then
+          UpdateCategory()
+          UpdatePriority()
+        End If
         ' A Nothing property name signals that all properties changed.
         NotifyPropertyChanged(Nothing)
       End If

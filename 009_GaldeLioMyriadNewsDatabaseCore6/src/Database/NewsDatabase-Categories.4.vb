@@ -21,8 +21,8 @@ Namespace Database
             DebugInMethod()
 #End If
 
-            ' Any exception is swallowed and the function falls through, so a failure returns 0,
-            ' the Integer default, just like an empty table.
+            ' Any exception is passed on to the caller, so a failure cannot be mistaken
+            ' for an empty table.
             Try
 
 
@@ -38,6 +38,7 @@ Namespace Database
                 End Using
 
             Catch ex As Exception
+                Throw
             Finally
 #If DEBUG Then
                 DebugOutMethod()

@@ -89,7 +89,8 @@ Namespace Database
                     ' This can only be set once the parent's reference is final, because a new
                     ' parent gets its id from the write above.
                     c.ParentReference = cat.Reference
-                    Await WriteCategoryAsync(conn, catType, c, catIDs)
+                    Dim childResult = Await WriteCategoryAsync(conn, catType, c, catIDs)
+                    If Not childResult.Success Then Return childResult
                 Next
 
                 Return New BooleanResult(True)

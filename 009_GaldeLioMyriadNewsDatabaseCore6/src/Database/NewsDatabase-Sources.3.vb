@@ -32,7 +32,7 @@ Partial Public Class NewsDatabase
                     cm.CommandText = "UPDATE [dbo].[SourceInfo] SET [ItemGuid]=@StoryGuid,[Value]=@Value,[LastCheckedDateUtc]=@LastCheckedDateUtc"
 
                     cm.Parameters.Add("@SourceId", SqlDbType.Int).Value = source.Reference
-                    cm.Parameters.Add("@StoryGuid", SqlDbType.NVarChar).Value = lastStoryGuid.ToString()
+                    cm.Parameters.Add("@StoryGuid", SqlDbType.NVarChar).Value = If(lastStoryGuid.HasValue, CObj(lastStoryGuid.Value.ToString()), DBNull.Value)
                     cm.Parameters.Add("@Value", SqlDbType.NVarChar).Value = source.Name
                     cm.Parameters.Add("@LastCheckedDateUtc", SqlDbType.DateTime2).Value = source.LastCheckedDateUtc
 

@@ -33,8 +33,9 @@ Partial Public Class NewsDatabase
                 End Using
             End Using
         Catch ex As Exception
-            ' Errors are only logged, so the caller cannot tell that the save failed.
+            ' Errors are logged and then passed on to the caller.
             DebugAppendException(ex)
+            Throw
         Finally
             DebugExitMethod()
         End Try

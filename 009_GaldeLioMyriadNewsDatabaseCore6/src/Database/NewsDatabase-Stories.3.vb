@@ -77,6 +77,8 @@ Partial Public Class NewsDatabase
                     End Using
                 End Using
 
+                If loadedStory Is Nothing Then Return New ObjectResult(Of Story)(loadedStory)
+
                 'New Stuff for loading attachments
                 Using command As New SqlCommand("SELECT * FROM [StoryAttachments] WHERE [StoryReference] = @ID ORDER BY [Position]", dbConnection)
                     ' Attachment rows are keyed by the story's Reference. A guid lookup passes

@@ -98,7 +98,8 @@ Partial Public Class NewsDatabase
                     End Using
 
                     'update the edit history
-                    Await AddToEditHistoryAsync(conn, NewsItemTypeEnum.Story, Reference, Date.UtcNow, NewsResources.StoryDeletedText)
+                    Dim HistoryResult = Await AddToEditHistoryAsync(conn, NewsItemTypeEnum.Story, Reference, Date.UtcNow, NewsResources.StoryDeletedText)
+                    If IsSuccess(HistoryResult) = False Then Return New BooleanResult(False, String.Format(NewsResources.DeletingStoryErrorText, Reference))
 
                 End Using
                 ' The edit history entry uses the same connection, so it commits or rolls back

@@ -24,6 +24,7 @@ Namespace Database
                 Return MyConnection
             Catch ex As Exception
                 MetricsWatcher.TrackException(ex, "gettingNewDbConnection", Nothing, Nothing)
+                MyConnection.Dispose()
                 ' Rethrown after tracking so callers still see that the connection could not be
                 ' opened.
                 Throw

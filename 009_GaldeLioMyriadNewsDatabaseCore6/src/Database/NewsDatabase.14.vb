@@ -168,9 +168,11 @@ Namespace Database
                     Try
                         ' Success only means a process was launched. The posting result is never
                         ' awaited, so a failure inside the posting application does not show here.
-                        Dim result = Process.Start(executableFileLocal, startParams) IsNot Nothing
+                        Dim startedProcess = Process.Start(executableFileLocal, startParams)
+                        Dim result = startedProcess IsNot Nothing
+                        startedProcess?.Dispose()
 
-                        ___BRDebug.EnterMethod2(DebugMode.News, $"Result:{result}")
+                        ___BRDebug.ExitMethod2(DebugMode.News, $"Result:{result}")
 
                         Return New BooleanResult(result)
 
@@ -192,7 +194,7 @@ Namespace Database
 
         Public Async Function ReadSendToLocationImageAsync(sendToLocationId As Integer) As Task(Of ObjectResult(Of Byte())) Implements GaldeLio.MyriadDatabaseCore6.News.Database.INewsDatabase.ReadSendToLocationImageAsync
 
-            Dim sendToLocation = Me.DatabaseSettings.SendToLocations.Where(Function(x) x.Id = sendToLocationId).FirstOrDefault
+            Dim sendToLocation = Me.DatabaseSettings.SendToLocations?.Where(Function(x) x.Id = sendToLocationId).FirstOrDefault
 
             If sendToLocation Is Nothing Then
                 ' Nothing here is truly asynchronous, and this await completes at once.

@@ -26,6 +26,8 @@ Namespace Database
                 Return New IntegerResult(0, New ArgumentNullException(NameOf(bulletin)))
             End If
 
+            Dim originalReference = bulletin.Reference
+
             Try
 
                 ' A reference of zero or below marks a bulletin that has not been stored yet.
@@ -229,6 +231,8 @@ Namespace Database
                 Return New IntegerResult(bulletin.Reference)
 
             Catch ex As Exception
+
+                bulletin.Reference = originalReference
 
                 Return New IntegerResult(0, ex)
 

@@ -120,9 +120,10 @@ Partial Public Class NewsDatabase
                     End Using
                 End Using
             Catch ex As Exception
-                ' The exception is only logged, and resp stays False, so a failed query reads the
-                ' same as an empty category.
+                ' The exception is logged, and resp is set to True, so a failed query reads the
+                ' same as a category that is in use.
                 ___BRDebug.AppendException2(ex)
+                resp = True
             End Try
         Finally
             ' This is in Finally so every entry logged above gets a matching exit, even after an

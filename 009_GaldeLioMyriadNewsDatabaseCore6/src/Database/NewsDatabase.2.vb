@@ -108,6 +108,7 @@ Namespace Database
                                 Try
                                     cmd.ExecuteNonQuery()
                                 Catch ex As Exception
+                                    Throw
                                 End Try
                             End Using
                         Else
@@ -121,8 +122,8 @@ Namespace Database
                                 'command returns 0 if the update fails..
                                 If cmd.ExecuteNonQuery = 0 Then
                                     ' No row matched, so the setting is new and is inserted.
-                                    ' Insert failures are logged, but every other failure in the
-                                    ' setter is dropped without trace.
+                                    ' Insert failures are logged and dropped; every other failure
+                                    ' in the setter is logged and rethrown.
                                     Using cmd2 As SqlCommand = New SqlCommand("INSERT INTO [SettingsV5] ([Item],[Value]) VALUES (@settingName,@value)", conn)
                                         cmd2.Parameters.Add("@value", SqlDbType.NVarChar).Value = value
                                         cmd2.Parameters.Add("@settingName", SqlDbType.NVarChar).Value = settingName
@@ -139,6 +140,8 @@ Namespace Database
                         conn.Close()
                     End Using
                 Catch ex As Exception
+                    __BRDebug.AppendException(ex)
+                    Throw
                 End Try
 
 
@@ -331,10 +334,10 @@ Namespace Database
                 Return New BooleanResult(False)
             End If
             'if no user is logged in or its a super user then return true
-            If CurrentUser IsNot Nothing AndAlso CurrentUser.Reference > 0 AndAlso CurrentUser.IsSystemAccount Then
+            If CurrentUser Is Nothing OrElse (CurrentUser.Reference > 0 AndAlso CurrentUser.IsSystemAccount) Then
                 Return New BooleanResult(True)
             End If
-            ' Only a system account with a reference above zero skips this lookup. For everyone
+            ' Only a missing user or a system account with a reference above zero skips this lookup. For everyone
             ' else the answer is True when the current user owns at least one range.
             Dim ranges = MyriadDatabase.Media.ReadMediaRanges.Where(Function(r) r.UserReference = CurrentUser.Reference).ToList
             Return New BooleanResult(ranges.Any)

@@ -24,9 +24,9 @@ Partial Public Class NewsDatabase
     Try
       Try
         If sourceId <= 0 Then ___BRDebug.Append("Cannot save: SourceId Is 0", DebugMode.Database, DebugIndent.None) : Return
-        ' Returning here also skips the delete, so an empty list leaves the source's stored feeds
-        ' untouched. It also avoids building "NOT IN ()".
-        If feeds Is Nothing OrElse Not feeds.Any Then ___BRDebug.Append("Cannot save: feeds is empty", DebugMode.Database, DebugIndent.None) : Return
+        ' Returning here also skips the delete, so a missing list leaves the source's stored feeds
+        ' untouched. An empty list removes every stored feed of this type for the source.
+        If feeds Is Nothing Then ___BRDebug.Append("Cannot save: feeds is Nothing", DebugMode.Database, DebugIndent.None) : Return
 
         Using sqlConnection = Await SharedSettings.FileLocations.SqlConnectionSettings.GetDatabaseConnectionAsync(_DatabaseName, silentMode)
 
@@ -64,14 +64,15 @@ INSERT INTO [TwitterRssFeeds] (SourceId, FeedType, Source, CaptureImages, Catego
 
           'We have added/update the feeds, now delete everything that we no longer need
 
-          sql = "DELETE FROM [TwitterRssFeeds] WHERE SourceId = @SourceId AND [Reference] NOT IN ("
+          sql = "DELETE FROM [TwitterRssFeeds] WHERE SourceId = @SourceId AND FeedType = @FeedType AND [Reference] NOT IN ("
           ' The list holds every feed's Reference, not only the edited ones, so unedited feeds
           ' survive the delete. It must run after the loop so that new references are included,
-          ' e.g. references 3, 7 and 12 give "NOT IN (3,7,12)".
-          sql &= Join(feeds.Select(Function(f) CStr(f.Reference)).ToArray, ",")
+          ' e.g. references 3, 7 and 12 give "NOT IN (3,7,12)". An empty list gives "NOT IN (0)".
+          sql &= If(feeds.Any, Join(feeds.Select(Function(f) CStr(f.Reference)).ToArray, ","), "0")
           sql &= ")"
           Using sqlCommand = New SqlCommand(sql, sqlConnection)
             sqlCommand.Parameters.AddWithValue("@SourceId", sourceId)
+            sqlCommand.Parameters.AddWithValue("@FeedType", type)
             Await GaldeLio.Common6.DatabaseMethods.ExecuteNonQueryRetryAsync(sqlCommand, 5, 250)
           End Using
 

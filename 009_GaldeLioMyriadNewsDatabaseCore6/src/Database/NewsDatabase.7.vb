@@ -31,21 +31,24 @@ Namespace Database
 
             ' Set before the first await, so a call that arrives mid-run exits at the flag check.
             _IsHousekeeping = True
-            RaiseEvent HouseKeepingStarted(Me, EventArgs.Empty)
+            Try
+                RaiseEvent HouseKeepingStarted(Me, EventArgs.Empty)
 
-            Await DoHouseKeepingEditHistoryAsync
+                Await DoHouseKeepingEditHistoryAsync
 
-            For Each item As Category In DatabaseSettings.StoryCategories
-                Await DoHouseKeepingCategoryAsync(item, silentMode)
-            Next
-            For Each item As Category In DatabaseSettings.BulletinCategories
-                Await DoHouseKeepingBulletinCategoryAsync(item)
-            Next
+                For Each item As Category In DatabaseSettings.StoryCategories
+                    Await DoHouseKeepingCategoryAsync(item, silentMode)
+                Next
+                For Each item As Category In DatabaseSettings.BulletinCategories
+                    Await DoHouseKeepingBulletinCategoryAsync(item)
+                Next
 
-            RaiseEvent HouseKeepingFinished(Me, EventArgs.Empty)
-            ' Stamped after every pass finishes, so the hourly check counts from completion.
-            _LastHousekeepingUtc = Date.UtcNow
-            _IsHousekeeping = False
+                RaiseEvent HouseKeepingFinished(Me, EventArgs.Empty)
+                ' Stamped after every pass finishes, so the hourly check counts from completion.
+                _LastHousekeepingUtc = Date.UtcNow
+            Finally
+                _IsHousekeeping = False
+            End Try
 
         End Function
 

@@ -35,7 +35,7 @@ Namespace Database
                     sSQL &= " ((KillDateUtc IS NOT NULL) AND (KillDateUtc < @UtcNow)) OR (CreateDateUtc < @CategoryKillDateUtc)" ' Non-archived story with kill date in past in Category OR category kill hours have been altered and now next kill date is in past
                     sSQL &= " )"
 
-                    ' Errors in the kill pass are swallowed so the archive pass and subcategories
+                    ' Errors in the kill pass are reported but not rethrown so the archive pass and subcategories
                     ' still run. The archive pass has no such guard, so an error there skips the
                     ' subcategories.
                     Try
@@ -70,7 +70,9 @@ Namespace Database
                         End Using
 
                     Catch ex As Exception
-                        'Just Resume next
+                        'Report and resume next
+                        ___BRDebug.AppendException2(ex)
+                        RaiseEvent HouseKeepingCategory(Me, New HousekeepingEventArgs(Enums.NewsItemTypeEnum.Story, category.Reference, ex.Message, ex))
                     End Try
 
                 End If 'category.KillHours > 0 

@@ -130,6 +130,7 @@ Partial Public Class NewsDatabase
                             Await AddToEditHistoryAsync(NewsItemTypeEnum.Media, OldMediaId, DateTime.UtcNow, ReportMessage)
                         Else
                             ___BRDebug.Append2(DebugMode.Problems, ReportMessage)
+                            Continue For
                         End If
 
                         ' Only the link for this story and this old id is changed, so other

@@ -172,6 +172,7 @@ Partial Public Class NewsDatabase
 		If newCategory.ParentReference = 0 Then
 			' We are looking for a root reference
 			reference = (From cat As Category In rootCategories Order By cat.Reference Descending Select catRef = cat.Reference Take 1).FirstOrDefault
+			reference += 100
 			' With no root categories the highest reference is 0, which is always reserved, so the
 			' first candidate is 100. The reference then steps up by 100 until it no longer
 			' matches 0 or, for story categories, one of the default story category keys.

@@ -187,7 +187,7 @@ Public Class LDRSNewsNinja
                             ' that long, add 25 ms to the pause between pages, and retry the same
                             ' offset. A 403 without a delta falls through and its body is read.
                             If rspMsg.Headers.RetryAfter?.Delta.HasValue Then
-                                Await Task.Delay(rspMsg.Headers.RetryAfter.Delta.Value)
+                                Await Task.Delay(rspMsg.Headers.RetryAfter.Delta.Value, ct)
                                 _requestDelay += BACKOFF_STEP_MS
                                 Continue Do
                             End If

@@ -24,6 +24,9 @@ Namespace LegacyMyriad4
             ' A null bulletin is reported in the result with a reference of 0, not thrown.
             If bulletin Is Nothing Then Return New GaldeLio.Common6.IntegerResult(0, New ArgumentNullException(NameOf(bulletin)))
 
+            ' Restored if the save fails, so a rolled-back insert leaves the bulletin unsaved.
+            Dim originalReference = bulletin.Reference
+
             Try
 
                 ' A Reference of zero or less marks an unsaved bulletin, which is inserted; any
@@ -191,6 +194,7 @@ Namespace LegacyMyriad4
                 Return New GaldeLio.Common6.IntegerResult(bulletin.Reference)
 
             Catch ex As Exception
+                bulletin.Reference = originalReference
                 Return New GaldeLio.Common6.IntegerResult(0, ex)
             End Try
 

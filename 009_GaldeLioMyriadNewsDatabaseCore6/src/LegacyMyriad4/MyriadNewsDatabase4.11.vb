@@ -106,7 +106,7 @@ Namespace LegacyMyriad4
                 DatabaseSettings = settings
 
             Catch ex As Exception
-                Return New BooleanResult
+                Return New BooleanResult(False, ex)
             End Try
 
             Return New BooleanResult(True)

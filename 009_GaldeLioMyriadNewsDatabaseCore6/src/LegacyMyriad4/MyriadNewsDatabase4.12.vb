@@ -21,6 +21,7 @@ Namespace LegacyMyriad4
                     For Each cat As Category In categories
                         Await WriteStoryCategoryAsync(conn, cat, catIDs)
                     Next
+                    If catIDs.Count < CountCategories(categories) Then Return New BooleanResult(False, New InvalidOperationException("categories"))
 
                     ' References 3, 7 and 12 become "3,7,12" for the NOT IN list.
                     Dim idList As String = Join(New List(Of String)(catIDs.Select(Function(id As Integer) CStr(id))).ToArray(), ",")
@@ -61,9 +62,13 @@ Namespace LegacyMyriad4
                                              UserLong = @UserLong,
                                              IconReference = @IconReference WHERE [ItemNumber] = @ItemNumber 
             ELSE 
-            INSERT INTO [StoryCategories] (ParentItemNumber, DefaultCategoryKey, SortKey, Description, BackColour, ForeColour, KillHours, UserLong, IconReference)
+            BEGIN
+            SET IDENTITY_INSERT [StoryCategories] ON;
+            INSERT INTO [StoryCategories] (ItemNumber, ParentItemNumber, DefaultCategoryKey, SortKey, Description, BackColour, ForeColour, KillHours, UserLong, IconReference)
                                             VALUES 
-                                            (@ParentItemNumber, @DefaultCategoryKey, @SortKey, @Description, @BackColour, @ForeColour, @KillHours, @UserLong, @IconReference);", conn)
+                                            (@ItemNumber, @ParentItemNumber, @DefaultCategoryKey, @SortKey, @Description, @BackColour, @ForeColour, @KillHours, @UserLong, @IconReference);
+            SET IDENTITY_INSERT [StoryCategories] OFF;
+            END", conn)
                     With cmd.Parameters
                         .AddWithValue("@ItemNumber", cat.Reference)
                         .AddWithValue("@DefaultCategoryKey", cat.DefaultCategoryKey)
@@ -95,6 +100,14 @@ Namespace LegacyMyriad4
             End Try
 
             Return New BooleanResult(True)
+        End Function
+
+        Private Function CountCategories(cats As IEnumerable(Of Category)) As Integer
+            Dim total As Integer = 0
+            For Each c As Category In cats
+                total += 1 + CountCategories(c.Categories)
+            Next
+            Return total
         End Function
 
 #End Region

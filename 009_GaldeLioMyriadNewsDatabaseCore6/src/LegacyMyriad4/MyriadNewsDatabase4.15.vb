@@ -44,7 +44,7 @@ Partial Public Class MyriadNewsDatabase4
         settings.MaxImageWidth = sr.GetSetting(Of Integer)("Stories.ImageWidth", 800)
         settings.MaxImageHeight = sr.GetSetting(Of Integer)("Stories.ImageHeight", 600)
         settings.RestrictImageSize = sr.GetSetting(Of Boolean)("Stories.FixedImageSize", False)
-        settings.RestrictMaxImages = sr.GetSetting(Of Boolean)("Stories.MaxImages", False)
+        settings.RestrictMaxImages = sr.GetSetting(Of Boolean)("Stories.RestrictMaxImages", False)
 
         Dim str As String = sr.GetSetting("Stories.HighlightWords", "")
         ' The stored value is a "|"-separated list. Entries that are blank after trimming are
@@ -124,7 +124,7 @@ Partial Public Class MyriadNewsDatabase4
 
     ' The scope is created before the connection is obtained, so the connection can enlist in the
     ' ambient transaction.
-    Using scope As New TransactionScope
+    Using scope As New TransactionScope(TransactionScopeAsyncFlowOption.Enabled)
       Using conn = Await GetNewDbConnectionAsync()
         NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Audio.CaptureRangeStart", settings.AudioCaptureRangeStart, 0, False)
         NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Audio.CaptureRangeEnd", settings.AudioCaptureRangeEnd, 0, False)
@@ -175,7 +175,7 @@ Partial Public Class MyriadNewsDatabase4
         WriteSettingToDatabase(conn, "Stories.DisplayImagesPanel", settings.AllowImages, True, False)
         NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Stories.MaxImages", settings.MaxImages, 3, False)
         WriteSettingToDatabase(conn, "Stories.FixedImageSize", settings.RestrictImageSize, False, False)
-        WriteSettingToDatabase(conn, "Stories.MaxImages", settings.RestrictMaxImages, False, False)
+        WriteSettingToDatabase(conn, "Stories.RestrictMaxImages", settings.RestrictMaxImages, False, False)
         NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Stories.ImageWidth", settings.MaxImageWidth, 800, False)
         NewsDbCoreShared.WriteNumericSettingToDatabase(conn, "Stories.ImageHeight", settings.MaxImageHeight, 600, False)
         WriteSettingToDatabase(conn, "Stories.ImageBackColour", settings.ImageBackColour, -1, False)

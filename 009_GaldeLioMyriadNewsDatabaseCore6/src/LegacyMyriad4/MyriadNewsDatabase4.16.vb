@@ -105,7 +105,7 @@ Partial Public Class MyriadNewsDatabase4
                         Case SortOrderEnum.NewestFirst, SortOrderEnum.NewestMostRelevantFirst
                             int_command.CommandText &= " ORDER BY [Created] DESC"
                         Case SortOrderEnum.RecentlyModifiedFirst
-                            int_command.CommandText &= " ORDER BY [LastModified] ASC"
+                            int_command.CommandText &= " ORDER BY [LastModified] DESC"
                         Case SortOrderEnum.DateModifiedDescending
                             int_command.CommandText &= " ORDER BY [LastModified] DESC"
                         Case SortOrderEnum.TitleAscending

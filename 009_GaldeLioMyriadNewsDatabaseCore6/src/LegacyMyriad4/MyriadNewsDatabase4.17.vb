@@ -32,18 +32,20 @@ Partial Public Class MyriadNewsDatabase4
                     'cycle top level categories (recursively)
                     For Each category In categories
                         ' Each result is ignored, so a failed category does not stop the others.
-                        ' Its ID is never recorded, though, so the delete below may remove it and
-                        ' its unwritten children unless they hold bulletins.
+                        ' A failed category's ID is never recorded, so any missing ID skips the
+                        ' delete below and returns False.
                         Dim res = Await WriteBulletinCategoryAsync(conn, category, existingCatIDs)
                     Next
+
+                    If Not AllCategoriesRecorded(categories, existingCatIDs) Then Return New BooleanResult(False)
 
                     'option to check for unused categories and remove - NOTE: do not apply this unless you are certain
                     'that all categories are being written, in fact, the snenfullconfigurationasynv for the arrowcast
                     'server never writes bulletin categories and in most setups they have been used to reuser/cut stories
                     Dim idString = Join(New List(Of String)(existingCatIDs.Select(Function(id) CStr(id))).ToArray(), ",")
                     ' Only categories written in this call, or still referenced by a bulletin,
-                    ' survive. If no write succeeded, idString is empty, "NOT IN ()" fails as SQL,
-                    ' and the catch returns the exception. If any [Bulletins].[Category] is NULL,
+                    ' survive. Every category was written before this runs, so idString is not
+                    ' empty. If any [Bulletins].[Category] is NULL,
                     ' the subquery's NOT IN matches nothing and no rows are deleted.
                     Dim queryString As String = $"DELETE FROM [BulletinCategories] WHERE [ItemNumber] NOT IN ({idString}) AND [ItemNumber] NOT IN (SELECT DISTINCT [Category] FROM [Bulletins])"
                     Using cmd As New SqlCommand(queryString, conn)
@@ -52,8 +54,7 @@ Partial Public Class MyriadNewsDatabase4
 
                 End Using
 
-                ' True here means the tree walk and the delete finished, not that every category
-                ' was written.
+                ' True here means every category in the tree was written and the delete finished.
                 Return New BooleanResult(True)
             Catch ex As Exception
                 brdebug.AppendException(ex)
@@ -115,6 +116,14 @@ Partial Public Class MyriadNewsDatabase4
         ' Child results are discarded, so True is returned even when a child write failed.
         Return New BooleanResult(True)
 
+    End Function
+
+    Private Function AllCategoriesRecorded(cats As IEnumerable(Of Category), ids As List(Of Integer)) As Boolean
+        For Each c In cats
+            If Not ids.Contains(c.Reference) Then Return False
+            If c.Categories IsNot Nothing AndAlso Not AllCategoriesRecorded(c.Categories, ids) Then Return False
+        Next
+        Return True
     End Function
 
     Public Async Function ReadStoryEditHistoryAsync(storyReference As Integer) As Task(Of ObjectResult(Of List(Of EditHistoryItem))) Implements INewsDatabase.ReadStoryEditHistoryAsync

@@ -109,7 +109,7 @@ Partial Public Class MyriadNewsDatabase4
 
                     Dim OutputNews As Object = Await DatabaseMethods.ExecuteScalarRetryAsync(command, 5, 250)
 
-                    Return New BooleanResult(OutputNews Is Nothing)
+                    Return New BooleanResult(OutputNews IsNot Nothing)
 
                 End Using
 
@@ -143,7 +143,7 @@ Partial Public Class MyriadNewsDatabase4
 
                     Dim outputNews As Object = Await DatabaseMethods.ExecuteScalarRetryAsync(command, 5, 250)
 
-                    Return New BooleanResult(outputNews Is Nothing)
+                    Return New BooleanResult(outputNews IsNot Nothing)
 
                 End Using
 
@@ -178,7 +178,7 @@ Partial Public Class MyriadNewsDatabase4
 
                     Dim OutputNews As Object = Await DatabaseMethods.ExecuteScalarRetryAsync(command, 5, 250)
 
-                    Return (New BooleanResult(OutputNews Is Nothing))
+                    Return (New BooleanResult(OutputNews IsNot Nothing))
 
                 End Using
 

@@ -132,8 +132,10 @@ Partial Public Class MyriadNewsDatabase4
                                             ' The posting program's own outcome is not awaited or
                                             ' checked, and Process.Start returns Nothing when it
                                             ' starts no new process.
-                                            Dim result = Not Diagnostics.Process.Start(fullPath, args) Is Nothing
-                                            ___BRDebug.EnterMethod2(DebugMode.Verbose, $"Result:{result}")
+                                            Dim startedProcess = Diagnostics.Process.Start(fullPath, args)
+                                            Dim result = Not startedProcess Is Nothing
+                                            startedProcess?.Dispose()
+                                            ___BRDebug.ExitMethod2(DebugMode.Verbose, $"Result:{result}")
                                             Return New BooleanResult(result)
                                         Catch ex As Exception
                                             Dim msg = ___BRDebug.ReportError(NewsResources.RunningTheSendToCMSApplicationErrorText, ex, True)
@@ -154,7 +156,7 @@ Partial Public Class MyriadNewsDatabase4
     End Function
 
     Public Async Function ReadSendToLocationImageAsync(sendToLocationId As Integer) As Task(Of ObjectResult(Of Byte())) Implements INewsDatabase.ReadSendToLocationImageAsync
-        Dim location = _SendToLocations.Where(Function(xx) xx.Id = sendToLocationId).FirstOrDefault
+        Dim location = _SendToLocations?.Where(Function(xx) xx.Id = sendToLocationId).FirstOrDefault
         If location Is Nothing Then
             Await Task.CompletedTask
             Return New ObjectResult(Of Byte())(NewsResources.SendToLocationCouldNotBeFoundErrorText, Nothing)

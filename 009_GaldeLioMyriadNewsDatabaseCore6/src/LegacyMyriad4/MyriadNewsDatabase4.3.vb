@@ -159,7 +159,7 @@ Namespace LegacyMyriad4
             Catch ex As Exception
                 ' Any failure is returned wrapped in the result instead of being thrown to the
                 ' caller.
-                Return New ObjectResult(Of List(Of News.Stories.StoryInfo))(ex)
+                Return New INewsDatabase.SearchNewsStoriesResults(ex)
             End Try
         End Function
 

@@ -46,7 +46,7 @@ Partial Public Class MyriadNewsDatabase4
 								.OriginalAudioFile = DatabaseMethods.SafeItem(Of String)(DReader, "OriginalAudioFile", "")
 								.ExternalReference = DatabaseMethods.SafeItem(Of String)(DReader, "ExternalReference", "")
 								.Notes = DatabaseMethods.SafeItem(Of String)(DReader, "Notes", "")
-								.LastModifiedDateUtc = CDate(DatabaseMethods.SafeItem(Of String)(DReader, "LastModified", Nothing))
+								.LastModifiedDateUtc = DatabaseMethods.SafeItem(Of DateTime)(DReader, "LastModified", DateTime.MinValue)
 								.StartDateUtc = DatabaseMethods.SafeItem(Of DateTime)(DReader, "StartDate", DateTime.MinValue)
 								.EndDateUtc = DatabaseMethods.SafeItem(Of DateTime)(DReader, "EndDate", DateTime.MinValue)
 								.DeleteDateUtc = DatabaseMethods.SafeItem(Of DateTime)(DReader, "KillDate", DateTime.MinValue)

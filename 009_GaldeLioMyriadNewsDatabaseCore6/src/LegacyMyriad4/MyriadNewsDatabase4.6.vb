@@ -151,7 +151,7 @@ Namespace LegacyMyriad4
 					' reference 42 it matches "42-photo.jpg" and "42-photo[1].jpg" but not
 					' "420-photo.jpg", because the hyphen follows the number directly.
 					Dim pattern As String = ToInvariantString(reference) & "-*.*"
-					Dim files As IEnumerable(Of String) = Directory.EnumerateFiles(fileRoot, pattern)
+					Dim files As IEnumerable(Of String) = If(Directory.Exists(fileRoot), Directory.EnumerateFiles(fileRoot, pattern), Enumerable.Empty(Of String)())
 					If DbCoreShared.UseDFSCompatibility Then
 						For Each item In files
 							Try

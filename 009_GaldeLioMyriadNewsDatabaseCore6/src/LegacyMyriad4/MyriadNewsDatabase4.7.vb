@@ -34,11 +34,14 @@ Partial Public Class MyriadNewsDatabase4
         Return New BooleanResult(False, My.Resources.NewsResources.InvalidStoryReferenceErrorText)
     End If
 
+Dim traceExited As Boolean = False
+
 Try
 
     Dim storyResult = Await ReadStoryAsync(reference)
     If storyResult?.Result Is Nothing Then
         ___BRDebug.ExitMethod2(, "Failed to read story from database")
+        traceExited = True
         Return New BooleanResult(storyResult)
     End If
 
@@ -46,6 +49,7 @@ Try
     ' An already archived story returns success without moving audio or adding history.
     If storyResult.Result.Category = 900 Then
         ___BRDebug.ExitMethod2(, "Already in Archive Category")
+        traceExited = True
         Return New BooleanResult(True)
     End If
     ' The category is changed only in memory here; nothing is stored until WriteStoryAsync, so an
@@ -82,6 +86,7 @@ Try
         ' A result of 0 means the story was not saved, and no history entry is written.
         If snr.Result = 0 Then
             ___BRDebug.ExitMethod("Failed to move story's audio")
+            traceExited = True
             Return New BooleanResult(snr)
         End If
 
@@ -99,7 +104,7 @@ Catch ex As Exception
 
 Finally
 
-    ___BRDebug.ExitMethod2()
+    If Not traceExited Then ___BRDebug.ExitMethod2()
 
 End Try
 

@@ -47,9 +47,8 @@ Partial Public Class MyriadNewsDatabase4
         Try
             Using connection = Await Me.GetNewDbConnectionAsync
                 Using command = New SqlCommand("SELECT count([Reference]) FROM [Stories] WHERE Created>=@createdSinceUtc", connection)
-                    ' ToLocalTime treats a Date of Unspecified kind as UTC and leaves a Local one
-                    ' unchanged. Created is then compared against this process's local clock.
-                    command.Parameters.AddWithValue("@createdSinceUtc", createdSinceUtc.ToLocalTime)
+                    ' Created holds UTC times, so the UTC boundary is passed as given.
+                    command.Parameters.AddWithValue("@createdSinceUtc", createdSinceUtc)
                     Dim total As Integer = Await command.ExecuteScalarAsync()
                     Return New IntegerResult(total)
                 End Using

@@ -297,7 +297,11 @@ Partial Public Class MyriadNewsDatabase4
                             currentCategory = CInt(Await categoryCmd.ExecuteScalarRetryAsync(5, 250))
                         End Using
 
-                        Await dbCmd.ExecuteNonQueryRetryAsync(5, 250)
+                        ' A reference with no row takes the insert branch, so its new identity is kept.
+                        Dim insertedReference = Await dbCmd.ExecuteScalarRetryAsync(5, 250)
+                        If insertedReference IsNot Nothing AndAlso Not IsDBNull(insertedReference) Then
+                            story.Reference = CInt(insertedReference)
+                        End If
                     End If
                 End Using
             End If

@@ -368,9 +368,13 @@ Public Class NewsDbCoreShared
 					sett.UseHighRateAudio = ReadBooleanSettingFromDataTable(dt, "Audio.UseHighRate", False)
 					'' Stories
 					sett.AllowImages = ReadBooleanSettingFromDataTable(dt, "Stories.AllowImages", True)
+					sett.ReadWordsPerMinute = CInt(ReadNumericSettingFromDataTable(dt, "Stories.ReadWordsPerMinute", 200))
 
 					Dim sImageBackColour As String = ReadStringSettingFromDataTable(dt, "Stories.ImageBackColor", Windows.Media.Colors.White.ToString)
-					If Val(sImageBackColour) >= 0 Then
+					Dim imageBackArgb As Integer
+					If Integer.TryParse(sImageBackColour, imageBackArgb) Then
+						sett.ImageBackColour = imageBackArgb
+					Else
 						sett.ImageBackColour = HelperWpf.ToArgb(CType(Windows.Media.ColorConverter.ConvertFromString(sImageBackColour), Windows.Media.Color))
 					End If
 					sett.MaxImages = CInt(ReadNumericSettingFromDataTable(dt, "Stories.MaxImages", 3))

@@ -64,7 +64,7 @@ Public Class NinJSRenditionsConverter
                 End If
 
                 If rendjo("filename") IsNot Nothing Then
-                    rend.Filename = rendjo("filename").Value(Of String)
+                    rend.Filename = WebUtility.UrlDecode(rendjo("filename").Value(Of String))
 
                 End If
 

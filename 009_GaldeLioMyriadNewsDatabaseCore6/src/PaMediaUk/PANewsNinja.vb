@@ -223,9 +223,10 @@ Namespace PaMediaUk
             If sinceUtc.HasValue Then
 
                 ' Builds a relative start such as "now-1d-3h-20m" for 1 day 3 hours 20 minutes
-                ' ago. Seconds are dropped, so anything under a minute old, or a sinceUtc in the
-                ' future, gives plain "now".
+                ' ago. Seconds are rounded up to a whole minute, so only a sinceUtc that is not in
+                ' the past gives plain "now".
                 Dim deltaTime As TimeSpan = Date.UtcNow.Subtract(sinceUtc.Value)
+                deltaTime = TimeSpan.FromMinutes(Math.Ceiling(deltaTime.TotalMinutes))
                 Dim startStr As String = "now"
                 If deltaTime.Days > 0 Then
                     startStr &= $"-{deltaTime.Days}d"

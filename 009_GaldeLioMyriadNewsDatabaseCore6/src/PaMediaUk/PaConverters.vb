@@ -91,6 +91,7 @@ Public Class RenditionsConverter
             jo = JObject.Load(reader)
 
         Catch ex As Exception
+            reader.Skip()
             Return Nothing
 
         End Try

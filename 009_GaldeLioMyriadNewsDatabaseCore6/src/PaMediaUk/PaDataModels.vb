@@ -191,6 +191,7 @@ Public Class PAFeatureImage
     Public ReadOnly Property OriginalImage As NinJSRendition
         Get
             ' The title match ignores case, so "Original" also counts. The first match wins.
+            If Renditions Is Nothing Then Return Nothing
             Return Renditions.FirstOrDefault(Function(rd) rd.IsImage AndAlso rd.Title.Equals("original", StringComparison.OrdinalIgnoreCase))
 
         End Get

@@ -46,13 +46,13 @@ Partial Public Class NewsSource
 
 				Select Case catCode.MatchType
 					Case TextMatchTypeEnum.Anywhere
-						' A null field makes the ?. call give Nothing, and CBool(Nothing) is
+						' A null field makes the ?. call give Nothing, which If() turns into
 						' False, so null fields never match.
-						matchCheck = Function(s) CBool(s?.Contains(catCode.TextToMatch, StringComparison.InvariantCultureIgnoreCase))
+						matchCheck = Function(s) If(s?.Contains(catCode.TextToMatch, StringComparison.InvariantCultureIgnoreCase), False)
 					Case TextMatchTypeEnum.Start
-						matchCheck = Function(s) CBool(s?.StartsWith(catCode.TextToMatch, StringComparison.InvariantCultureIgnoreCase))
+						matchCheck = Function(s) If(s?.StartsWith(catCode.TextToMatch, StringComparison.InvariantCultureIgnoreCase), False)
 					Case TextMatchTypeEnum.WholeField
-						matchCheck = Function(s) CBool(s?.Equals(catCode.TextToMatch, StringComparison.InvariantCultureIgnoreCase))
+						matchCheck = Function(s) If(s?.Equals(catCode.TextToMatch, StringComparison.InvariantCultureIgnoreCase), False)
 					Case Else
 						Continue For
 				End Select
@@ -218,7 +218,7 @@ Partial Public Class NewsSource
 
 		' Uri.Scheme is lower case. Any other scheme, including file URIs, goes through
 		' Path.Combine and its local separators.
-		If ({"ftp", "sftp", "http"}).Contains(uri.Scheme) Then
+		If ({"ftp", "sftp", "http", "https"}).Contains(uri.Scheme) Then
 			If Not basePath.EndsWith("/") AndAlso Not filename.StartsWith("/") Then
 				basePath += "/"
 			End If

@@ -24,7 +24,7 @@ Namespace Commands
             End If
 
             '---- First parameter is always the station ID, if not specified then assume current active station ----
-            Dim activeStation = GetActiveStation(If(parametersArray.Count = 0, "", parametersArray(0)))
+            Dim activeStation = GetActiveStation(If(parametersArray Is Nothing OrElse parametersArray.Count = 0, "", parametersArray(0)))
             If activeStation Is Nothing Then
                 ___BRDebug.ExitMethod2(DebugMode.ConsoleOnly, "failed, no station ID or station not open")
                 Return New PerformResult(PerformResult.ResultEnum.StationIdNotValidOrStationNotOpen, MyriadPlayoutCore6.My.Resources.CommandResources.StationIdNotValidOrStationNotOpenText)

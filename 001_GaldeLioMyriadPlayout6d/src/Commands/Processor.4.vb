@@ -24,7 +24,7 @@ Partial Public Class Processor
 
         ' Parameter 0 is always the station ID for every log command. True asks for the station to
         ' be opened if it is not already.
-        Dim StationId As Integer = GetStationId(If(parametersArray.Length = 0, "", parametersArray(0)), True) 'open the station if necessary
+        Dim StationId As Integer = GetStationId(If(parametersArray Is Nothing OrElse parametersArray.Length = 0, "", parametersArray(0)), True) 'open the station if necessary
         If StationId < 0 Then
             'error should have already been reported
             ExitMethod("failed, no station ID or station not open")

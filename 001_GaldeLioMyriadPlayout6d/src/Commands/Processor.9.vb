@@ -32,9 +32,9 @@ Partial Public Class Processor
         Dim verbCode As OnAirCommandTypeEnum = Nothing
         [Enum].TryParse(objectVerb, True, verbCode)
 
-        ' An empty parameter array passes an empty station ID. A negative result is then rejected
-        ' below.
-        Dim stationId As Integer = GetStationId(If(parametersArray.Length = 0, "", parametersArray(0)), True)
+        ' A missing or empty parameter array passes an empty station ID. A negative result is
+        ' then rejected below.
+        Dim stationId As Integer = GetStationId(If(parametersArray Is Nothing OrElse parametersArray.Length = 0, "", parametersArray(0)), True)
 
         If stationId < 0 Then
             ExitMethod("failed, no station ID or station not open")

@@ -75,6 +75,15 @@ Public Class Part001PlayoutTests
     End Sub
 
     <Fact>
+    Public Sub ExternalOpenIsRefusedWhileNoDatabaseSettingsEnableIt()
+        ' No database is open here, so no setting has enabled external commands.
+        Dim result = Perform("EXTERNAL Open|part001-no-such-program")
+
+        Assert.Equal(PerformResult.ResultEnum.Failed, result.Result)
+        Assert.Equal(GaldeLio.MyriadPlayoutCore6.My.Resources.CommandInfoResources.ExternalOpenCommandsAreNotEnabledText, result.ResultMessage)
+    End Sub
+
+    <Fact>
     Public Sub MixerCommandsAreNotSupportedByThisProduct()
         Dim result = Perform("MIXER Fade|1")
 

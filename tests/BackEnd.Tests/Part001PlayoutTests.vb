@@ -202,6 +202,14 @@ Public Class Part001OnAirTests
     End Sub
 
     <Fact>
+    Public Sub PlayersCommandsOnAllPlayersSucceedAndAVolumeNeedsAPlayer()
+        ' Ducking and muting act on every player of the engine (none here), so they name no player.
+        Assert.Equal(PerformResult.ResultEnum.NoErrorText.ToString & "|", _Host.Perform("PLAYERS SetDucked|1|1|50"))
+        Assert.Equal(PerformResult.ResultEnum.NoErrorText.ToString & "|", _Host.Perform("PLAYERS MuteAll|1|0"))
+        Assert.StartsWith(PerformResult.ResultEnum.CommonError.ToString & "|", _Host.Perform("PLAYERS SetVolume|1|0|50"))
+    End Sub
+
+    <Fact>
     Public Sub StationsThatAreNotOpenAndBadJsonAreRefused()
         Assert.StartsWith("FailedParameterInvalid|", _Host.Perform("ONAIR GetOcp|2"))
         Assert.StartsWith("FailedToRun|", _Host.Perform("ONAIR SetOcp|1|not json"))

@@ -61,6 +61,27 @@ Public Class Part003OutputsTests
     End Sub
 
     <Fact>
+    Public Sub FileOutputReplacesTheTextThoughAnInterruptedRunLeftAnOldCopy()
+        Dim folder = Path.Combine(Path.GetTempPath(), "part003-file-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim template = Path.Combine(folder, "template.txt")
+        Dim destination = Path.Combine(folder, "nowplaying.txt")
+        File.WriteAllText(template, "<OCP_NOW_ITEMTITLE>")
+        File.WriteAllText(destination, "Ashes to Ashes")
+        File.WriteAllText(destination & ".old", "Space Oddity") ' as a run stopped between its renames leaves it
+
+        Dim output As New FileFtpOutput()
+        output.Settings.Files.Add(New FileFtpFileSettings With {.SourceFile = template, .DestinationFile = destination})
+        Dim station = StationPlaying("Heroes", "David Bowie")
+        output.Station = station
+        station.AddOutput(output)
+
+        output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+
+        Assert.Equal("Heroes", File.ReadAllText(destination).Trim())
+    End Sub
+
+    <Fact>
     Public Sub HttpOutputSendsTheItemToTheServer()
         Dim received = SendThroughHttpOutput("Teardrop", "Massive Attack", Sub(settings) settings.SimpleTextFormat = "?t=<OCP_NOW_ITEMTITLE>&a=<OCP_NOW_ARTISTNAMES>")
 

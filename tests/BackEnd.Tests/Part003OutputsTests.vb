@@ -179,6 +179,16 @@ Public Class Part003OutputsTests
     End Sub
 
     <Fact>
+    Public Sub ASocialMessageKeepsAnEmptyTagAsWritten()
+        Dim station = StationPlaying("Heroes", "David Bowie")
+
+        Dim text = Task.Run(Function() station.GetSocialMediaText("Heroes <> David Bowie"))
+
+        Assert.True(text.Wait(TimeSpan.FromSeconds(10)), "the message's tags were never all read")
+        Assert.Equal("Heroes <> David Bowie", text.Result)
+    End Sub
+
+    <Fact>
     Public Sub SwitchingTheStationOffReachesTheStationAndMarksItForAnUpdateCheck()
         Dim station = StationPlaying("Heroes", "David Bowie")
         Dim changed As New List(Of String)

@@ -114,7 +114,10 @@ Namespace AutoImporter
     ''' </summary>
     Public Function SaveProfile() As Boolean
       ___BRDebug.EnterMethod()
-      If _SettingsFileName = "" Then Return False
+      If _SettingsFileName = "" Then
+        ___BRDebug.ExitMethod()
+        Return False
+      End If
       Dim doc As XDocument = Nothing
       If File.Exists(_SettingsFileName) Then
 
@@ -149,7 +152,7 @@ Namespace AutoImporter
       Try
         xroot.Save(_SettingsFileName)
 
-
+        ___BRDebug.ExitMethod()
         Return True
       Catch ex As Exception
         ___BRDebug.ReportError(String.Format(My.Resources.GeneralResources.SavingSettingsToFilenameErrorText, _SettingsFileName), ex, False)

@@ -137,6 +137,7 @@ Namespace Global.GaldeLio.MyriadPlayout6.Tools
             ' The filename is set only by LoadProfile once the profile folder exists, so saving
             ' before that writes nothing.
             If _SettingsFileName = "" Then
+                Call ___BRDebug.ExitMethod()
                 Return False
             End If
 
@@ -178,6 +179,7 @@ Namespace Global.GaldeLio.MyriadPlayout6.Tools
             Try
                 root.Save(_SettingsFileName)
                 Me.Updates.IsSettingsConfigured = True
+                Call ___BRDebug.ExitMethod()
                 Return True
             Catch ex As Exception
                 Call ___BRDebug.ReportError(String.Format(Localisation.My.Resources.GeneralResources.SavingSettingsToFilenameErrorText, _SettingsFileName), ex)

@@ -165,7 +165,10 @@ Namespace Monitor
     Public Function SaveProfile() As Boolean
       'Setup file location
       ___BRDebug.EnterMethod()
-      If _SettingsFileName = "" Then Return False
+      If _SettingsFileName = "" Then
+        ___BRDebug.ExitMethod()
+        Return False
+      End If
 
       Dim xmlDoc As XDocument = Nothing
       ' The existing file is read first so elements this method does not write are kept.
@@ -220,6 +223,7 @@ Namespace Monitor
         ___BRDebug.ExitMethod("Failed")
         Return False
       End Try
+      ___BRDebug.ExitMethod()
       Return True
     End Function
 

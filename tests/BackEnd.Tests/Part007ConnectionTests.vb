@@ -60,6 +60,24 @@ Public Class Part007ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub PlayoutConnectionWithNothingPlayingStaysOk()
+        ' A running station with no current item answers an empty result.
+        Using api As New LocalApi("/BrMyriadPlayout/v6/api/")
+            api.Answer("Application/GetVersion", "{""Result"":{""FileVersion"":""6.0.0.1""}}")
+            api.Answer("Application/GetStatus", "{""Stations"":[{""StationName"":""Studio A"",""StationId"":3,""QaeCurrentMode"":""Auto""}]}")
+            api.Answer("Qae/GetCurrentItem?stationId=3", "{""Result"":null,""FailMessage"":null}")
+            Dim connection As New PlayoutApplicationConnection(New ApplicationConnectionSettings(ApplicationTypeEnum.Playout, "127.0.0.1"))
+
+            connection.StartupAsync().Wait()
+            Dim status = connection.ConnectionStatus
+            connection.Shutdown()
+
+            Assert.Equal(ConnectionStatusEnum.OK, status)
+            Assert.Equal("Studio A (Auto)", connection.StationName)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FailedCallsMarkTheConnectionFailedWithTheReason()
         Using api As New LocalApi("/BrMyriadPlayout/v6/api/")
             Dim connection As New PlayoutApplicationConnection(New ApplicationConnectionSettings(ApplicationTypeEnum.Playout, "127.0.0.1"))

@@ -90,6 +90,20 @@ Public Class Part007SettingsTests
                      root.Elements().Select(Function(e) e.Name.LocalName).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub AnEntryWithoutAnApplicationTypeKeepsItsOwnType()
+        Directory.CreateDirectory(ProfileFolder)
+        Call New XElement("monitorSettings",
+                          New XElement("remoteEditServer", New XElement("networkName", "res-host")),
+                          New XElement("managementService", New XElement("networkName", "service-host"))).Save(Path.Combine(ProfileFolder, "MonitorSettings.xml"))
+
+        Dim settings As New Monitor.Settings
+        Assert.True(settings.LoadProfile(_ProfileName, True))
+
+        Assert.Equal("https://res-host:6947/BrMyriadRES/v6/api/", settings.ResConnectionSettings.GetApplicationBaseApiUrl())
+        Assert.Equal("http://service-host:9180/BrMyriadPlayoutManagement/v6/api/", settings.ManagementServiceConnectionSettings.GetApplicationBaseApiUrl())
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Directory.Exists(ProfileFolder) Then Directory.Delete(ProfileFolder, True)
     End Sub

@@ -154,6 +154,7 @@ Partial Public Class ConnectionSr
             ' the caller gets.
             Dim startTask = myTask.StartTask()
             If startTask.Result Then Return New GuidResult(myTask.TaskGuid)
+            Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(myTask.TaskGuid)
             Return New GuidResult(startTask)
 
         Catch ex As Exception

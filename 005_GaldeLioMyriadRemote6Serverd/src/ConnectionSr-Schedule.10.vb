@@ -90,6 +90,7 @@ Partial Public Class ConnectionSr
                 Return New GuidResult(task.TaskGuid)
             End If
 
+            Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(task.TaskGuid)
             Return New GuidResult(result)
         Catch e As Exception
             ' Any exception in the steps above is returned as a failed result instead of being
@@ -169,6 +170,7 @@ Partial Public Class ConnectionSr
                 Return New GuidResult(task.TaskGuid)
             End If
 
+            Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(task.TaskGuid)
             Return New GuidResult(result)
         Catch e As Exception
             ___BRDebug.ReportError(Nothing, "couldn't find connection", e, True, False)

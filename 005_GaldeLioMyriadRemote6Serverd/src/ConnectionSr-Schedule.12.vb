@@ -83,6 +83,7 @@ Partial Public Class ConnectionSr
             If ret.Result Then
                 Return New GuidResult(task.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(task.TaskGuid)
                 Return New GuidResult(ret)
             End If
 

@@ -108,6 +108,7 @@ Partial Public Class ConnectionSr
             If sta.Result Then
                 Return New GuidResult(newTask.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(newTask.TaskGuid)
                 Return New GuidResult(sta)
             End If
 

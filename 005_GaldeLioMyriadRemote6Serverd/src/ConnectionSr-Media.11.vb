@@ -170,6 +170,7 @@ Partial Public Class ConnectionSr
                 ' import.
                 Return New GuidResult(newTask.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(newTask.TaskGuid)
                 Return New GuidResult(result)
             End If
         Catch ex As Exception

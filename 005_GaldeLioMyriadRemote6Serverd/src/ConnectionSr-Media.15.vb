@@ -118,6 +118,7 @@ Partial Public Class ConnectionSr
                 ' import.
                 Return New GuidResult(importMyriadTask.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(importMyriadTask.TaskGuid)
                 Return New GuidResult(result)
             End If
         Catch ex As Exception
@@ -220,6 +221,7 @@ Partial Public Class ConnectionSr
             If result.Result Then
                 Return New GuidResult(importMyriadTask.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(importMyriadTask.TaskGuid)
                 Return New GuidResult(result)
             End If
         Catch ex As Exception

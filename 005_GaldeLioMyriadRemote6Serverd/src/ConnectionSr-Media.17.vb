@@ -122,6 +122,7 @@ Partial Class ConnectionSr
                     Return New GuidResult(task.TaskGuid)
                 End If
 
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(task.TaskGuid)
                 Return New GuidResult(taskResult)
             End With
         Catch ex As Exception

@@ -76,6 +76,7 @@ Partial Public Class ConnectionSr
                         ' to track the background install.
                         Return New GuidResult(task.TaskGuid)
                     Else
+                        Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(task.TaskGuid)
                         Return New GuidResult(response)
                     End If
 

@@ -150,7 +150,9 @@ Partial Public Class ConnectionSr
 
     ' This returns once the task has started. The import itself goes on in the background and
     ' reports through the handlers above.
-    Return myriadTask.StartTask()
+    res = myriadTask.StartTask()
+    If Not res.Result Then Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(myriadTask.TaskGuid)
+    Return res
   End Function
 
   Public Async Function GetMediaImportReportFilenames(stationId As Integer) As Task(Of ObjectResult(Of List(Of String))) Implements IMediaSr.GetMediaImportReportFilenames

@@ -34,7 +34,8 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
                 Return New BooleanResult(False, PlayoutStringResources.DontHavePermissionsToEditTheLogRemotelyCannotSaveSchedulingPresetText)
             End If
 
-            Return rc.MyriadDatabase.ScheduleStorage.DeleteSchedulingPreset(rc.StationId, presetName)
+            If stationId < 0 Then stationId = rc.StationId
+            Return rc.MyriadDatabase.ScheduleStorage.DeleteSchedulingPreset(stationId, presetName)
         Catch ex As Exception
             LogError(ex, "couldn't find connection to delete the scheduling preset for")
             Return New BooleanResult(ex)

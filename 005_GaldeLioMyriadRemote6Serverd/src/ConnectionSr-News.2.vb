@@ -34,6 +34,8 @@ Partial Public Class ConnectionSr
 
         'Check
         If reference <= 0 Then Return New BooleanResult(False, PlayoutStringResources.InvalidSourceReferenceText)
+        Dim accessFailure = GetNewsSourceAccessFailure()
+        If accessFailure IsNot Nothing Then Return accessFailure
         ' Without a provider there is nowhere to send the request, so this fails early instead of
         ' returning success.
         If RemoteEditEngine.Current.AzureMessagingProvider Is Nothing Then Return New BooleanResult(False, PlayoutStringResources.NoAzureMessagingProviderText)

@@ -101,9 +101,9 @@ Public Async Function DeleteLogItemAsync(stationId As Integer, reference As Inte
 
     Catch ex As Exception
       ' Any failure in the block, including a failed lookup of the connection, log or item, ends
-      ' here and returns False with no fail message.
+      ' here and returns False with the exception.
       Debug.ReportError(Nothing, Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex, True, False)
-      Return New BooleanResult(False)
+      Return New BooleanResult(False, ex)
     End Try
 
   End Using
@@ -159,9 +159,9 @@ Public Async Function DeleteLogItemWithParams(stationId As Integer, params As De
       End With
 
     Catch ex As Exception
-      ' Any failure in the block ends here and returns False with no fail message.
+      ' Any failure in the block ends here and returns False with the exception.
       Debug.ReportError(Nothing, Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex, True, False)
-      Return New BooleanResult(False)
+      Return New BooleanResult(False, ex)
     End Try
 
   End Using
@@ -208,9 +208,9 @@ Public Async Function RestoreLogItemAsync(stationId As Integer, reference As Int
       End With
 
     Catch ex As Exception
-      ' Any failure in the block ends here and returns False with no fail message.
+      ' Any failure in the block ends here and returns False with the exception.
       Debug.ReportError(Nothing, Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex, True, False)
-      Return New BooleanResult(False)
+      Return New BooleanResult(False, ex)
     End Try
 
   End Using

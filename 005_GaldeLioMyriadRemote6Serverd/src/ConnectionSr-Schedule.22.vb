@@ -137,6 +137,7 @@ Partial Public Class ConnectionSr
 
                     Try
                         Dim success = Await .CreateReportWorkAsync(items, Nothing, Nothing)
+                        If Not success Then Return New ObjectResult(Of List(Of ReportItem))(Nothing, "couldn't create the report")
                         Return New ObjectResult(Of List(Of ReportItem))(items)
                     Catch ex As Exception
                         Return New ObjectResult(Of List(Of ReportItem))(ex)
@@ -182,6 +183,7 @@ Partial Public Class ConnectionSr
 
                     Try
                         Dim success = Await .CreateReportWorkAsync(items, Nothing, Nothing)
+                        If Not success Then Return New ObjectResult(Of List(Of ReportItem))(Nothing, "couldn't create the report")
                         Return New ObjectResult(Of List(Of ReportItem))(items)
                     Catch ex As Exception
                         Return New ObjectResult(Of List(Of ReportItem))(ex)

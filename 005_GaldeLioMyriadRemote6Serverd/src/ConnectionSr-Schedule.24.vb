@@ -83,6 +83,8 @@ Implements IScheduleSr
                         ' failed result rather than escaping.
                         Dim result = Await report.CreateReportWorkAsync(resultingList)
 
+                        If Not result Then Return New ObjectResult(Of List(Of ReportItem))(Nothing, "couldn't create the report")
+
                         Return New ObjectResult(Of List(Of ReportItem))(resultingList)
 
                     Catch ex As Exception

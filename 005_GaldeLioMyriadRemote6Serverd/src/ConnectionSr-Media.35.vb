@@ -173,6 +173,7 @@ Partial Public Class ConnectionSr
                 ' ReportData is returned as it stands. The client gets only the rows the report
                 ' adds to this list.
                 Dim Result = Await report.CreateReportWorkAsync(ReportData, Nothing, Nothing)
+                If Not Result Then Return New ObjectResult(Of List(Of ReportItem))(Nothing, "couldn't create the report")
 
                 Return New ObjectResult(Of List(Of ReportItem))(ReportData)
             End With

@@ -10,7 +10,8 @@ Imports Xunit
 ''' Application and engine in an application domain of their own, as WPF allows one Application per
 ''' process): log items written, read back in order, moved and deleted, a clock
 ''' written and read back by a signed-in session, an hour auto-scheduled from its assigned clock, a clock
-''' assignment set imported, an hour auto-scheduled by task, log items made a clock, a scheduling preset kept and deleted, a clock
+''' assignment set imported, an hour auto-scheduled by task, log items made a clock, a scheduling preset kept and deleted (on
+''' the station asked for), a clock
 ''' listed and counted, the default station rules read back, a media item found by a scheduling report, deck shifts refused behind the
 ''' Schedule Pro check, and calls from a caller that has no session refused; an hour's mode read with its start
 ''' by name, an hour's and a clock's items timed by their lengths, the first item after a time found, an hour added
@@ -191,6 +192,13 @@ Public Class Part005LogTests
         _Host.SignInWithStation1("session-1")
 
         Assert.Equal("True Weekday", _Host.WriteAndDeletePreset("session-1", "Weekend", "Weekday"))
+    End Sub
+
+    <Fact>
+    Public Sub ASchedulingPresetIsWrittenToAndDeletedFromTheStationAskedFor()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True [Evening] [] True []", _Host.WriteAndDeletePresetOfStation("session-1", 2, "Evening"))
     End Sub
 
     <Fact>
@@ -526,6 +534,18 @@ Public Class Part005LogHost
         Dim deleted = Hub(connectionId).DeleteSchedulingPreset(1, deletedName)
         Dim read = Hub(connectionId).ReadSchedulingPresets(1)
         Return $"{deleted.Result} {String.Join(",", read.Result.Select(Function(p) p.PresetName))}"
+    End Function
+
+    ''' <summary>
+    ''' From the session (on station 1) writes a preset for the station, then deletes it; answers "written [the station's
+    ''' names] [station 1's names] deleted [the station's names]".
+    ''' </summary>
+    Public Function WriteAndDeletePresetOfStation(connectionId As String, stationId As Integer, name As String) As String
+        Dim names = Function(id As Integer) String.Join(",", Hub(connectionId).ReadSchedulingPresets(id).Result.Select(Function(p) p.PresetName))
+        Dim written = Hub(connectionId).WriteSchedulingPreset(stationId, name, New Scheduling.ScheduleLogSettings)
+        Dim afterWriting = $"{written.Result} [{names(stationId)}] [{names(1)}]"
+        Dim deleted = Hub(connectionId).DeleteSchedulingPreset(stationId, name)
+        Return $"{afterWriting} {deleted.Result} [{names(stationId)}]"
     End Function
 
     ''' <summary>Writes a clock as a client sends it; answers the station's clocks as the hub lists them and the enabled clocks it counts.</summary>

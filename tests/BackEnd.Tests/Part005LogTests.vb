@@ -15,7 +15,7 @@ Imports Xunit
 ''' listed and counted, the default station rules read back, a media item found by a scheduling report, deck shifts refused behind the
 ''' Schedule Pro check, and calls from a caller that has no session refused; an hour's mode read with its start
 ''' by name, an hour's and a clock's items timed by their lengths, the first item after a time found, an hour added
-''' with its title and artist ids resolved, a log range refreshed from its media items by task, log items made from
+''' with its title and artist ids resolved, an hour added keeping its last-modified time, a log range refreshed from its media items by task, log items made from
 ''' media items with their titles, lengths and artists and read back with them once written, a log item filled from a
 ''' media item answered in a form that serialises, the tasks kept by a reload through the Web API, and log items read by a
 ''' client older than 5.25 (by sequence and count, as neighbours, for display) read back unchanged by a newer client.
@@ -199,6 +199,14 @@ Public Class Part005LogTests
         _Host.SignInWithStation1("session-1")
 
         Assert.Equal("True [Evening] [] True []", _Host.WriteAndDeletePresetOfStation("session-1", 2, "Evening"))
+    End Sub
+
+    <Fact>
+    Public Sub AnHourAddedKeepingItsLastModifiedTimeWithoutASequenceItemIsAnsweredAsAdded()
+        _Host.SignInWithStation1("session-1")
+        Dim hour = Date.UtcNow.Date.AddDays(1).AddHours(17)
+
+        Assert.Equal("True  | News", _Host.AddHourKeepingLastModified("session-1", hour, "News"))
     End Sub
 
     <Fact>
@@ -546,6 +554,17 @@ Public Class Part005LogHost
         Dim afterWriting = $"{written.Result} [{names(stationId)}] [{names(1)}]"
         Dim deleted = Hub(connectionId).DeleteSchedulingPreset(stationId, name)
         Return $"{afterWriting} {deleted.Result} [{names(stationId)}]"
+    End Function
+
+    ''' <summary>
+    ''' Adds an hour of one item of the title (no sequence item) through the hub, asking it to keep the hour's last-modified
+    ''' time; answers "Result message | the hour's titles read back".
+    ''' </summary>
+    Public Function AddHourKeepingLastModified(connectionId As String, hourUtc As Date, title As String) As String
+        Dim item As New LogItem With {.ItemTitle = title, .ItemSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc), 100)}
+        Dim added = Hub(connectionId).AddLogHour(New GaldeLio.MyriadPlayoutCore6.Connections.RES.AddLogHourParams With {
+            .StationId = 1, .HourDateTimeUtc = hourUtc, .InhibitAutoUpdateLastModified = True, .LogItems = New List(Of LogItem) From {item}}).Result
+        Return $"{added.Result} {added.FailOrExceptionMessage} | {ReadTitles(connectionId, hourUtc)}"
     End Function
 
     ''' <summary>Writes a clock as a client sends it; answers the station's clocks as the hub lists them and the enabled clocks it counts.</summary>

@@ -66,6 +66,18 @@ Public Class Part005NewsDirectoryTests
         Assert.Equal("12", _Host.RegisteredEvents("manager-session", 201))
     End Sub
 
+    <Fact>
+    Public Sub SecurityGroupsWrittenByAUserWhoMayEditDatabaseSettingsButNotUsersAreRefused()
+        _Host.AddAUserWhoMayEditDatabaseSettingsOnly("scheduler", "plans")
+        Assert.True(_Host.SignInToStation("scheduler-session", "scheduler", "plans"))
+
+        Dim answer = _Host.RenameTheLastSecurityGroup("scheduler-session", "Producers")
+
+        Assert.StartsWith("False ", answer)
+        Assert.Contains("permissions to edit users", answer)
+        Assert.EndsWith("| Administrators,Schedulers", answer)
+    End Sub
+
     ' A task added through the hub (CreateAutoRemovingTestTask) reaches the engine's TaskAdded
     ' handler, which calls the WPF dispatcher's Invoke(Action): Mono's WindowsBase does not implement
     ' it, so adding runs on Windows only. The lookups and cancelling run here.
@@ -153,6 +165,30 @@ Public Class Part005NewsDirectoryHost
     Public Function RegisteredEvents(connectionId As String, applicationAreaId As Integer) As String
         Dim result = HubFor(connectionId).ReadRegisteredEvents(applicationAreaId).Result
         Return If(result.Success, String.Join(" | ", result.Result.Select(Function(e) e.Key)), result.FailOrExceptionMessage)
+    End Function
+
+    ''' <summary>Beside the directory's Administrators group, a group granting only the database settings permission, with the user in it.</summary>
+    Public Sub AddAUserWhoMayEditDatabaseSettingsOnly(loginName As String, password As String)
+        Dim groups = DirectoryDatabase.Current.ReadSecurityGroupsAsync(True).Result
+        Dim schedulers As New SecurityGroup With {.Reference = 2, .Name = "Schedulers"}
+        schedulers.Permissions.Items.Add("General.CanEditDatabaseSettings")
+        groups.Add(schedulers)
+        DirectoryDatabase.Current.WriteSecurityGroupsAsync(groups).Wait()
+        DirectoryDatabase.Current.WriteContactAsync(New Contact With {
+            .Name = loginName, .LoginName = loginName, .AllowLogin = True, .SecurityGroup = 2, .PasswordMd5 = DirectoryShared.CreateMd5Hash(password)}, True).Wait()
+    End Sub
+
+    ''' <summary>
+    ''' Writes the directory's security groups back through the hub with the last one renamed, on a session whose station
+    ''' may be administered remotely (as OpenStation leaves it once the enabler check has passed); answers "Result message |
+    ''' the directory's group names".
+    ''' </summary>
+    Public Function RenameTheLastSecurityGroup(connectionId As String, newName As String) As String
+        RemoteConnectionManager.GetFromSessionId(connectionId).CanRemoteAdminister = True
+        Dim groups = DirectoryDatabase.Current.ReadSecurityGroupsAsync(True).Result.Select(Function(g) New SecurityGroup With {.Reference = g.Reference, .Name = g.Name, .Permissions = g.Permissions}).ToList()
+        groups.Last.Name = newName
+        Dim result = HubFor(connectionId).WriteSecurityGroups(groups, Nothing).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage} | {String.Join(",", DirectoryDatabase.Current.ReadSecurityGroupsAsync(True).Result.Select(Function(g) g.Name))}"
     End Function
 
     Public Function TaskIsListed(connectionId As String, taskGuid As Guid) As Boolean

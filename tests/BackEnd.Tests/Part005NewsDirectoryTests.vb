@@ -78,6 +78,15 @@ Public Class Part005NewsDirectoryTests
         Assert.EndsWith("| Administrators,Schedulers", answer)
     End Sub
 
+    <Fact>
+    Public Sub RemovingAllFinishedTasksIsRefusedToAUserWhoMayNotEditDatabaseSettings()
+        Assert.True(_Host.SignInToStation("manager-session", "presenter", "on air"))
+        Assert.True(_Host.SignInToStation("reporter-session", "reporter", "news"))
+
+        Assert.Equal("True ", _Host.RemoveAllFinishedTasks("manager-session"))
+        Assert.StartsWith("False ", _Host.RemoveAllFinishedTasks("reporter-session"))
+    End Sub
+
     ' A task added through the hub (CreateAutoRemovingTestTask) reaches the engine's TaskAdded
     ' handler, which calls the WPF dispatcher's Invoke(Action): Mono's WindowsBase does not implement
     ' it, so adding runs on Windows only. The lookups and cancelling run here.
@@ -189,6 +198,11 @@ Public Class Part005NewsDirectoryHost
         groups.Last.Name = newName
         Dim result = HubFor(connectionId).WriteSecurityGroups(groups, Nothing).Result
         Return $"{result.Result} {result.FailOrExceptionMessage} | {String.Join(",", DirectoryDatabase.Current.ReadSecurityGroupsAsync(True).Result.Select(Function(g) g.Name))}"
+    End Function
+
+    Public Function RemoveAllFinishedTasks(connectionId As String) As String
+        Dim result = HubFor(connectionId).RemoveAllFinishedTasks().Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
     End Function
 
     Public Function TaskIsListed(connectionId As String, taskGuid As Guid) As Boolean

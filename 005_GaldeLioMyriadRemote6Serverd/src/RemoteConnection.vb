@@ -1100,8 +1100,8 @@ Public Class RemoteConnection
     ''' <summary>
     ''' Calls are merged: each call cancels the reload still waiting from an earlier one, so a
     ''' burst of calls leads to a single reload 2000 ms after the last. Calls at 0, 500 and 1500
-    ''' ms give one reload at about 3500 ms. Being Async Sub, it cannot be awaited, and every
-    ''' failure is swallowed below.
+    ''' ms give one reload at about 3500 ms. Being Async Sub, it cannot be awaited, so a
+    ''' failure is logged below.
     ''' </summary>
     Public Async Sub TriggerDelayedAttributeReloadAsync()
         If _TriggerDelayedAttributeReloadCts IsNot Nothing Then
@@ -1109,6 +1109,7 @@ Public Class RemoteConnection
             _TriggerDelayedAttributeReloadCts = Nothing
         End If
         _TriggerDelayedAttributeReloadCts = New CancellationTokenSource
+        Dim cts = _TriggerDelayedAttributeReloadCts
         Dim token = _TriggerDelayedAttributeReloadCts.Token
 
         Try
@@ -1118,9 +1119,11 @@ Public Class RemoteConnection
             If Not token.IsCancellationRequested AndAlso MyriadDatabase IsNot Nothing Then
                 Await MyriadDatabase.CacheAllStationAttributesAsync()
             End If
-            _TriggerDelayedAttributeReloadCts = Nothing
+            ' A later call has put its own source in place, which stays so that it can still be cancelled.
+            If _TriggerDelayedAttributeReloadCts Is cts Then _TriggerDelayedAttributeReloadCts = Nothing
         Catch ex As TaskCanceledException
         Catch ex As Exception
+            AddToLog("TriggerDelayedAttributeReloadAsync() failed: " & ex.Message, AppLogItemStruct.SourceTypeEnum.Error, RemoteLogging.LoggingLevelEnum.Error)
         End Try
     End Sub
 

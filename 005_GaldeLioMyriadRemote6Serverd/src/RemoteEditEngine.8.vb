@@ -291,7 +291,9 @@ Partial Public Class RemoteEditEngine
         ' removal is done.
         Me.Dispatcher.Invoke(Sub()
 
-                                 Me.ActiveConnections.Remove(connection)
+                                 SyncLock (_ActiveConnectionsLock)
+                                     Me.ActiveConnections.Remove(connection)
+                                 End SyncLock
 
                              End Sub)
 

@@ -146,6 +146,20 @@ Public Class Part005RemoteEditServerTests
         Assert.Equal({"2026-03-02 10:00:00", "", "401", "Garden centre", "SP-9", "30", ""}, line.Split(CChar(vbTab)))
     End Sub
 
+    <Fact>
+    Public Sub PlayLogsReadPlayLogsAnswersThePlaysOfTheStationAndTimesGivenInTheQuery()
+        _Host.OpenDatabase("Part005PlayLogs")
+        _Host.AddPlay(1, 7, "Morning song", New Date(2026, 3, 2, 8, 0, 0, DateTimeKind.Utc))
+        _Host.AddPlay(2, 8, "Other station's song", New Date(2026, 3, 2, 8, 30, 0, DateTimeKind.Utc))
+        _Host.AddPlay(1, 9, "Next day's song", New Date(2026, 3, 3, 8, 0, 0, DateTimeKind.Utc))
+        _Host.AddPlay(1, 10, "Today's song", Date.Today.AddHours(12).ToUniversalTime)
+        Dim plays = Function(answer As String) String.Join("|", JObject.Parse(answer.Substring(4))("Result").Select(Function(p) $"{p("MediaId")} {p("Title")}"))
+
+        Assert.Equal("7 Morning song", plays(_Host.Send("PlayLogs/ReadPlayLogs?StationId=1&StartDateTimeUtc=2026-03-02T00:00:00&EndDateTimeUtc=2026-03-02T23:59:59")))
+        ' Without a query, today's log.
+        Assert.Equal("10 Today's song", plays(_Host.Send("PlayLogs/ReadPlayLogs")))
+    End Sub
+
 End Class
 
 ''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>

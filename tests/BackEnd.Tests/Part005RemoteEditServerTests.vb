@@ -160,6 +160,18 @@ Public Class Part005RemoteEditServerTests
         Assert.Equal("10 Today's song", plays(_Host.Send("PlayLogs/ReadPlayLogs")))
     End Sub
 
+    <Fact>
+    Public Sub AMediaUpdateSendingOnlyAnEndBeforeTheItemsStoredStartIsRefused()
+        _Host.OpenDatabase("Part005MediaDates")
+        _Host.AddMediaItemToTheEnginesDatabase(31, "Spring promo")
+        Dim started = _Host.Send("Media/UpdateMediaItem?mediaId=31", "PATCH", "{""StartDateTimeUtc"":""2026-04-01T00:00:00Z""}")
+
+        Dim ended = _Host.Send("Media/UpdateMediaItem?mediaId=31", "PATCH", "{""EndDateTimeUtc"":""2026-03-01T00:00:00Z""}")
+
+        Assert.Equal("", JObject.Parse(started.Substring(4)).Value(Of String)("FailMessage"))
+        Assert.Equal("The EndDateTimeUtc must be greater than the StartDateTimeUtc", JObject.Parse(ended.Substring(4)).Value(Of String)("FailMessage"))
+    End Sub
+
 End Class
 
 ''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>
@@ -232,6 +244,10 @@ Public Class Part005Host
         Dim db As New GaldeLio.MyriadDatabaseCore6.MyriadDatabase(Nothing, New GaldeLio.MyriadDatabaseCore6.SharedSettings.FileLocationsClass, _App.DirectoryDatabase)
         db.OpenDatabaseAsync(name, "", New GaldeLio.MyriadDatabaseCore6.OpenDatabaseParams(True, True)).Wait()
         RemoteEditEngine.Current.InternalMyriadDatabase = db
+    End Sub
+
+    Public Sub AddMediaItemToTheEnginesDatabase(mediaId As Integer, title As String)
+        RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New GaldeLio.MyriadMediaEngineCore6.MediaItem With {.MediaId = mediaId, .ItemTitle = title}, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None, GaldeLio.MyriadDatabaseCore6.MyriadMedia.WriteMediaItemFlags.None)
     End Sub
 
     Public Sub RegisterLocation(machineName As String)

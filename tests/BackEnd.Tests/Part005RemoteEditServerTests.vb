@@ -172,6 +172,15 @@ Public Class Part005RemoteEditServerTests
         Assert.Equal("The EndDateTimeUtc must be greater than the StartDateTimeUtc", JObject.Parse(ended.Substring(4)).Value(Of String)("FailMessage"))
     End Sub
 
+    <Fact>
+    Public Sub APreviewWhoseConversionFailsEndsAsFailedWithTheConvertersReason()
+        _Host.OpenDatabase("Part005Preview")
+        Assert.Equal("True ", _Host.Login("preview-1", "presenter", "on air"))
+        _Host.GiveTheSessionStation1WithMediaEditing("preview-1")
+
+        Assert.Equal("Failed No audio converter is available here.", _Host.PreviewConversionEnd("preview-1", 41))
+    End Sub
+
 End Class
 
 ''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>
@@ -249,6 +258,24 @@ Public Class Part005Host
     Public Sub AddMediaItemToTheEnginesDatabase(mediaId As Integer, title As String)
         RemoteEditEngine.Current.InternalMyriadDatabase.Media.WriteItem(New GaldeLio.MyriadMediaEngineCore6.MediaItem With {.MediaId = mediaId, .ItemTitle = title}, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None, GaldeLio.MyriadDatabaseCore6.MyriadMedia.WriteMediaItemFlags.None)
     End Sub
+
+    ''' <summary>
+    ''' Asks the media Web API for a compressed preview of the item (written to the session's database first) and answers
+    ''' the conversion's status and error once it has ended, as GetConversionProgress reports them (waits up to ten seconds).
+    ''' </summary>
+    Public Function PreviewConversionEnd(connectionId As String, mediaId As Integer) As String
+        RemoteConnectionManager.GetFromSessionId(connectionId).MyriadDatabase.Media.WriteItem(New GaldeLio.MyriadMediaEngineCore6.MediaItem With {.MediaId = mediaId, .ItemTitle = "Preview me"}, GaldeLio.MyriadCore6.MediaItemAdditionalInfoEnum.None, GaldeLio.MyriadDatabaseCore6.MyriadMedia.WriteMediaItemFlags.None)
+        Dim started = Post($"Media/CreateMediaPreviewFile?sessionId={connectionId}&mediaId={mediaId}&format=Compressed&filePart=Audio", "")
+        Dim conversionGuid = JObject.Parse(started.Substring(4))("Result")?.Value(Of String)("ConversionGuid")
+        If conversionGuid Is Nothing Then Return started
+        Dim conversion As JToken = Nothing
+        For attempt = 1 To 100
+            conversion = JObject.Parse(Send("Media/GetConversionProgress?conversionGuid=" & conversionGuid).Substring(4))("Result")
+            If conversion.Value(Of Boolean)("IsComplete") Then Return $"{CType(conversion.Value(Of Integer)("Status"), GaldeLio.MyriadCore6.ConversionStatusEnum)} {conversion.Value(Of String)("ErrorMessage")}"
+            Thread.Sleep(100)
+        Next
+        Return $"still running: {conversion}"
+    End Function
 
     Public Sub RegisterLocation(machineName As String)
         RemoteEditEngine.Current.InternalMyriadDatabase.RegisterLocationAsync(New GaldeLio.MyriadDatabaseCore6.RegisterLocationParams(machineName, GaldeLio.MyriadDatabaseCore6.LocationInfo.SoftwareTypeEnum.Playout, "6.0", "", "Profile1")).Wait()

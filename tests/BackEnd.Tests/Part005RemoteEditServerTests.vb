@@ -183,6 +183,26 @@ Public Class Part005RemoteEditServerTests
 
 End Class
 
+''' <summary>Part 005's settings file (RemoteEditServerSettings.xml in the profile's folder) as its start loads it.</summary>
+Public Class Part005SettingsTests
+
+    <Fact>
+    Public Sub ASettingsFileWithoutApiKeysIsGivenThemAndStillHasItsStagingFolderCreated()
+        Dim profile = "Part005Settings-" & Guid.NewGuid.ToString("N")
+        Dim staging = Path.Combine(Path.GetTempPath(), profile, "Staging")
+        Dim folder = GaldeLio.MyriadMediaEngineCore6.MediaEngCoreShared.GetMyriadLocalFilesDirectory(profile, GaldeLio.MyriadMediaEngineCore6.MediaEngCoreShared.MyriadVersionEnum.v6)
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "RemoteEditServerSettings.xml"), $"<sharedSettings><serverConfiguration><stagingDirectory>{staging}</stagingDirectory></serverConfiguration></sharedSettings>")
+
+        Dim settings As New RESSettings
+        Assert.True(settings.LoadProfile(profile, True))
+
+        Assert.True(Directory.Exists(staging), "the staging folder was not created")
+        Assert.Equal(settings.OpenApi.ReadKey, XDocument.Load(Path.Combine(folder, "RemoteEditServerSettings.xml")).Root.Element("openApi").Element("readKey").Value)
+    End Sub
+
+End Class
+
 ''' <summary>The program's Application, engine and directory, made in the test's own domain.</summary>
 Public Class Part005Host
     Inherits MarshalByRefObject

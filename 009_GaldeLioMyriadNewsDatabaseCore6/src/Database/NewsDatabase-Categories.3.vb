@@ -35,7 +35,10 @@ Namespace Database
                 Using sqlConn = Await SharedSettings.FileLocations.SqlConnectionSettings.GetDatabaseConnectionAsync(DatabaseName, True)
 
                     For Each category In categories
-                        Await WriteCategoryAsync(sqlConn, catType, category, doneIDs)
+                        ' A failed write ends here, before the delete below, so no stored
+                        ' category is removed for a tree that was not saved whole.
+                        Dim writeResult = Await WriteCategoryAsync(sqlConn, catType, category, doneIDs)
+                        If Not writeResult.Success Then Return writeResult
                     Next
 
                     ' This must run after every category is written, so that doneIDs holds the

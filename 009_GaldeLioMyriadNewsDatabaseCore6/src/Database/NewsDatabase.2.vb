@@ -317,6 +317,7 @@ Namespace Database
                 conn.Open()
             Catch ex As Exception
                 MetricsWatcher.TrackException(ex, "gettingNewDbConnection")
+                conn.Dispose()
                 Throw
             End Try
             Return conn

@@ -71,10 +71,11 @@ Namespace Database
                         End Using
                         ' Uses the same connection so the history insert joins the transaction
                         ' instead of opening a second connection.
-                        Await AddToEditHistoryAsync(conn, NewsItemTypeEnum.Bulletin, reference, Date.UtcNow, NewsResources.BulletinDeletedText)
+                        Dim historyResult = Await AddToEditHistoryAsync(conn, NewsItemTypeEnum.Bulletin, reference, Date.UtcNow, NewsResources.BulletinDeletedText)
+                        If Not historyResult.Success Then Return historyResult
                     End Using
-                    ' Reached only if nothing above threw; otherwise disposing the scope rolls
-                    ' every statement back.
+                    ' Reached only if nothing above threw or failed; otherwise disposing the scope
+                    ' rolls every statement back.
                     ts.Complete()
                 End Using
                 Return New BooleanResult(True)

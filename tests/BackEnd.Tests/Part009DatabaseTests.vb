@@ -44,6 +44,15 @@ Public Class Part009DatabaseTests
         Next
     End Function
 
+    <Fact>
+    Public Sub ANewRootStoryCategoryTakesAReferenceAboveTheHighestRoot()
+        Dim db As New NewsDatabase(Nothing, New SharedSettings.FileLocationsClass With {.News = Path.GetTempPath()})
+        ' The two default roots (new stories, archive) and one root a user added after them.
+        Dim roots = {100, 900, 1000}.Select(Function(r) New Category With {.Reference = r}).ToList
+
+        Assert.Equal(1100, db.GetNewCategoryReference(CategoryTypeEnum.Story, New Category, roots))
+    End Sub
+
     ''' <summary>
     ''' The string literals of each method of the v6 news library, in order (async bodies and
     ''' lambdas included). The legacy v4 class works on the old schema, which no script creates;

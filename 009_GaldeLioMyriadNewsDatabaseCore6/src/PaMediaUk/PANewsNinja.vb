@@ -401,7 +401,7 @@ Namespace PaMediaUk
                                     ' startIndex is unchanged, so the same page is fetched again
                                     ' after the wait. Rate-limit waits are not counted, so they
                                     ' can repeat without limit.
-                                    Await Task.Delay(response.Headers.RetryAfter.Delta.Value)
+                                    Await Task.Delay(response.Headers.RetryAfter.Delta.Value, ct)
 
                                     'ok we got some delay back, get the killer back in the hole
                                     _requestDelay += BACKOFF_STEP_MS
@@ -498,7 +498,7 @@ Namespace PaMediaUk
 
                                     ___BRDebug.Append2(DebugMode.DebugModeNotice, msg)
 
-                                    Await Task.Delay(response.Headers.RetryAfter.Delta.Value)
+                                    Await Task.Delay(response.Headers.RetryAfter.Delta.Value, ct)
 
                                     'ok we got some delay back, get the killer back in the hole
                                     _requestDelay += BACKOFF_STEP_MS

@@ -121,11 +121,12 @@ Public Class LDRSNewsNinja
 
     Public Async Function GetStoriesAsync(sinceUtc As Date?, ct As Threading.CancellationToken) As Task(Of LDRSNewsPacket)
         Dim storyUriString As String = _StoryListUri.ToString
-        ' Builds a relative start such as "now-1d-2h-30m" for 1 day 2 h 30 min 40 s ago. Seconds
-        ' are dropped, so anything under a minute gives "now". A start already in the base URL
-        ' wins.
+        ' Builds a relative start such as "now-1d-2h-31m" for 1 day 2 h 30 min 40 s ago. Seconds
+        ' are rounded up to a whole minute, so only a sinceUtc that is not in the past gives
+        ' "now". A start already in the base URL wins.
         If sinceUtc IsNot Nothing AndAlso Not storyUriString.Contains("start=") Then
             Dim interval = Date.UtcNow - sinceUtc.Value
+            interval = TimeSpan.FromMinutes(Math.Ceiling(interval.TotalMinutes))
             Dim intervalRelative = "now"
             If interval.Days > 0 Then
                 intervalRelative &= $"-{interval.Days}d"

@@ -23,6 +23,7 @@ Public Class NinJSRenditionsConverter
             jo = JObject.Load(reader)
 
         Catch ex As Exception
+            reader.Skip()
             Return Nothing
 
         End Try

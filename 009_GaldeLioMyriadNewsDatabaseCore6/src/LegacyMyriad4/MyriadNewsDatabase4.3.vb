@@ -123,8 +123,8 @@ Namespace LegacyMyriad4
                                     .HasHighlightWords = dr.SafeItem(Of Boolean)("HasHighlightWords", False)
                                     .Category = dr.SafeItem(Of Integer)("Category", CInt(0))
                                     .Priority = dr.SafeItem(Of Integer)("Priority", 0)
-                                    .CreatedDateUtc = CDate(dr.SafeItem(Of String)("Created", Nothing))
-                                    .LastModifiedDateUtc = CDate(dr.SafeItem(Of String)("LastModified", Nothing))
+                                    .CreatedDateUtc = dr.SafeItem(Of DateTime)("Created", DateTime.MinValue)
+                                    .LastModifiedDateUtc = dr.SafeItem(Of DateTime)("LastModified", DateTime.MinValue)
                                     .Flags = CType(dr.SafeItem(Of Integer)("Flags", 0), News.Stories.StoryInfo.StoryFlagsEnum)
                                     Dim MediaString As String = dr.SafeItem(Of String)("Media", Nothing)
                                     If MediaString > "" Then

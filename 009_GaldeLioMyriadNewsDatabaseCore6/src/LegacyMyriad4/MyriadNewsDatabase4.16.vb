@@ -128,8 +128,8 @@ Partial Public Class MyriadNewsDatabase4
                                 .Reference = DatabaseMethods.SafeItem(Of Integer)(reader, "Reference", 0),
                                 .Category = DatabaseMethods.SafeItem(Of Integer)(reader, "Category", 0),
                                 .Title = DatabaseMethods.SafeItem(Of String)(reader, "Title", Nothing),
-                                .CreatedDateUtc = CDate(DatabaseMethods.SafeItem(Of String)(reader, "Created", Nothing)),
-                                .LastModifiedDateUtc = CDate(DatabaseMethods.SafeItem(Of String)(reader, "LastModified", Nothing)),
+                                .CreatedDateUtc = DatabaseMethods.SafeItem(Of DateTime)(reader, "Created", DateTime.MinValue),
+                                .LastModifiedDateUtc = DatabaseMethods.SafeItem(Of DateTime)(reader, "LastModified", DateTime.MinValue),
                                 .IsLocked = DatabaseMethods.SafeItem(Of Boolean)(reader, "Locked", False)
                             }
                             results.Result.Add(item)

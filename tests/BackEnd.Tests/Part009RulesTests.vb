@@ -117,6 +117,18 @@ Public Class Part009RulesTests
         Assert.Equal(200, other.Category)
         Assert.Equal(Date.MinValue, other.DeleteDateUtc)
     End Sub
+
+    <Fact>
+    Public Sub CategoryCodesPassOverAFieldTheStoryLacks()
+        Dim source = SourceWithCategories()
+        source.Configuration.CategoryCodes.Add(New CategoryCode With {.CategoryNumber = 205, .TextToMatch = "SPORT", .MatchType = TextMatchTypeEnum.Anywhere, .FieldsToCheck = CategoryCode.CategoryCodeFieldEnum.Title Or CategoryCode.CategoryCodeFieldEnum.Body})
+        ' As a PA or LDRS item without a headline gives it.
+        Dim noTitle As New Story With {.Title = Nothing, .Body = "Cup final: sport at its best", .CreatedDateUtc = New Date(2026, 12, 14, 9, 0, 0, DateTimeKind.Utc)}
+
+        source.DoCategoryRouting(noTitle, New List(Of String))
+
+        Assert.Equal(205, noTitle.Category)
+    End Sub
 #End Region
 
 #Region "PA and LDRS models"

@@ -183,6 +183,22 @@ Public Class Part009RulesTests
         Assert.Empty(story.Associations(1).Renditions)
         Assert.Empty(JsonConvert.DeserializeObject(Of LDRSNewsStory)("{""id"":""l2""}").Associations)
     End Sub
+
+    <Fact>
+    Public Sub RenditionsSentAsAnArrayAreSkippedAndTheRestOfTheStoryIsRead()
+        Dim pa = JsonConvert.DeserializeObject(Of PANewsPacket)(
+            "{""total"":1,""item"":[{""uri"":""urn:pa:2"",""associations"":{""featureimage"":{""renditions"":[],""headline"":""Stage""}},""headline"":""Floods""}]}")
+        Dim paStory = pa.Items.Single
+        Assert.Equal("Floods", paStory.Headline)
+        Assert.Equal("Stage", paStory.Associations.FeatureImage.Headline)
+        Assert.Null(paStory.Associations.FeatureImage.OriginalImage)
+
+        Dim ldrs = JsonConvert.DeserializeObject(Of LDRSNewsStory)(
+            "{""id"":""l3"",""associations"":{""featuremedia"":{""id"":""a3"",""renditions"":[],""headline"":""Clip""}}}")
+        Dim media = ldrs.Associations.Single
+        Assert.Equal("Clip", media.Headline)
+        Assert.Empty(media.Renditions)
+    End Sub
 #End Region
 
 End Class

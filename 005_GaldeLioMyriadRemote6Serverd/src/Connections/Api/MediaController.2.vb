@@ -91,6 +91,7 @@ Partial Public Class MediaController
                 ' The caller receives the task GUID so it can follow the queued job.
                 Return New GuidResult(task.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(task.TaskGuid)
                 Return New GuidResult(addResult)
             End If
 

@@ -103,6 +103,7 @@ Partial Public Class MediaController
                 ' the background under this task's GUID.
                 Return New GuidResult(NewTask.TaskGuid)
             Else
+                Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(NewTask.TaskGuid)
                 Return New GuidResult(MmediaInsert)
             End If
         Catch ex As Exception

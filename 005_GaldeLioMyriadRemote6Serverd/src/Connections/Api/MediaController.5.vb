@@ -110,6 +110,7 @@ Namespace Connections.Api
 
       ' Start the task
       retBoolean = myriadTask.StartTask()
+      If Not retBoolean.Result Then Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(myriadTask.TaskGuid)
 
       Return If(retBoolean.Result, New GuidResult(myriadTask.TaskGuid), New GuidResult(retBoolean))
 

@@ -63,7 +63,7 @@ Partial Public Class RemoteEditEngine
                     ' The delegates are attached before StartTask, so changes made from the start
                     ' of the run are forwarded.
                     .PlayoutLogItemChangedEventDelegate = AddressOf HandlePlayoutLogItemChangedEventAsync : .PlayoutLogHoursChangedEventDelegate = AddressOf HandlePlayoutLogHoursChangedEventAsync : .PlayoutLogHourStartTimesUpdatedDelegate = AddressOf HandlePlayoutLogHourStartTimesUpdatedAsync
-                    .StartTask()
+                    If Not .StartTask().Result Then Await TaskManager.RemoveTaskAsync(.TaskGuid)
                 End With
             End If
         Else
@@ -94,7 +94,7 @@ Partial Public Class RemoteEditEngine
                         With unScheduleMyriadTask
                             ' Unscheduling only forwards hour-level changes, not item changes.
                             .PlayoutLogHoursChangedEventDelegate = AddressOf HandlePlayoutLogHoursChangedEventAsync
-                            .StartTask()
+                            If Not .StartTask().Result Then Await TaskManager.RemoveTaskAsync(.TaskGuid)
                         End With
                     End If
                 End With

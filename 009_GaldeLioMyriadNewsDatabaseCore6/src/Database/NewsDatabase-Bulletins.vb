@@ -112,8 +112,8 @@ Partial Public Class NewsDatabase
                                 .Reference = SafeItem(Of Integer)(rd, "Reference", 0),
                                 .Category = SafeItem(Of Integer)(rd, "Category", 0),
                                 .Title = SafeItem(Of String)(rd, "Title", Nothing),
-                                .CreatedDateUtc = CDate(SafeItem(Of String)(rd, "CreatedUtc", Nothing)),
-                                .LastModifiedDateUtc = CDate(SafeItem(Of String)(rd, "LastModifiedUtc", Nothing)),
+                                .CreatedDateUtc = SafeItem(Of DateTime)(rd, "CreatedUtc", DateTime.MinValue),
+                                .LastModifiedDateUtc = SafeItem(Of DateTime)(rd, "LastModifiedUtc", DateTime.MinValue),
                                 .IsLocked = SafeItem(Of Boolean)(rd, "Locked", Nothing)
                                 }
                             result.Result.Add(item)

@@ -141,8 +141,8 @@ Partial Public Class NewsDatabase
                                 .HasHighlightWords = SafeItem(Of Boolean)(rdr, "HasHighlightWords", False)
                                 .Category = SafeItem(Of Integer)(rdr, "Category", 0)
                                 .Priority = SafeItem(Of Integer)(rdr, "Priority", 0)
-                                .CreatedDateUtc = CDate(SafeItem(rdr, "CreateDateUtc", CType(Nothing, String)))
-                                .LastModifiedDateUtc = CDate(SafeItem(rdr, "LastModifiedUtc", CType(Nothing, String)))
+                                .CreatedDateUtc = SafeItem(Of DateTime)(rdr, "CreateDateUtc", DateTime.MinValue)
+                                .LastModifiedDateUtc = SafeItem(Of DateTime)(rdr, "LastModifiedUtc", DateTime.MinValue)
                                 .Flags = SafeItem(Of Integer)(rdr, "Flags", 0)
                                 Dim media_strs = SafeItem(rdr, "Media", CType(Nothing, String))
                                 ' VB compares a Nothing string as "", so a NULL Media column

@@ -111,7 +111,7 @@ Partial Public Class NewsDatabase
                 ' For reference 42 the pattern is "42-*", which matches "42-a.txt" but not
                 ' "420-a.txt".
                 Dim SearchString As String = ToInvariantString(Reference) & "-*"
-                Dim files = Directory.EnumerateFiles(FilePath, SearchString)
+                Dim files = If(Directory.Exists(FilePath), Directory.EnumerateFiles(FilePath, SearchString), Enumerable.Empty(Of String)())
 
                 If DbCoreShared.UseDFSCompatibility Then
 

@@ -141,7 +141,8 @@ Namespace LegacyMyriad4
 							cmd.Parameters.AddWithValue("@StoryID", reference)
 							Await DatabaseMethods.ExecuteNonQueryRetryAsync(cmd, 5, 250)
 						End Using
-						Await AddToEditHistoryAsync(cn, NewsItemTypeEnum.Story, reference, Date.UtcNow, My.Resources.NewsResources.StoryDeletedText)
+						Dim historyResult = Await AddToEditHistoryAsync(cn, NewsItemTypeEnum.Story, reference, Date.UtcNow, My.Resources.NewsResources.StoryDeletedText)
+						If Not historyResult.Success Then Return New BooleanResult(False, String.Format(My.Resources.NewsResources.DeletingStoryErrorText, reference))
 					End Using
 					' Complete only marks the scope, and the commit takes place when the scope is
 					' disposed, so the files below are removed before the database changes commit.

@@ -66,9 +66,7 @@ Namespace OCP
             ' Null, empty or whitespace names are ignored and never get a counter.
             If Not String.IsNullOrWhiteSpace(eventName) Then
 
-                ' Seeds a zero counter for a first-seen name.
-                ' If the name already exists, TryAdd leaves its count alone.
-                _MetricsDictionary.TryAdd(eventName, 0)
+                ' A first-seen name starts at 1; a known one counts up.
                 _MetricsDictionary.AddOrUpdate(eventName, 1, Function(key, value) value + 1)
             End If
 

@@ -497,5 +497,10 @@ Public Module OCPFN
         Return res
     End Function
 
+    ''' <summary>True for an address in the private ranges 10.x, 172.16-31.x and 192.168.x (IPv4, or IPv4 mapped to IPv6).</summary>
+    Friend Function IsPrivateNetworkAddress(ip As Net.IPAddress) As Boolean
+        Dim b = ip.MapToIPv4().GetAddressBytes()
+        Return b(0) = 10 OrElse (b(0) = 172 AndAlso b(1) >= 16 AndAlso b(1) <= 31) OrElse (b(0) = 192 AndAlso b(1) = 168)
+    End Function
 
 End Module

@@ -204,11 +204,6 @@ Namespace Outputs
         End Function
 
 
-        Private Shared Function IsPrivateNetworkAddress(ip As IPAddress) As Boolean
-            Dim b = ip.MapToIPv4().GetAddressBytes()
-            Return b(0) = 10 OrElse (b(0) = 172 AndAlso b(1) >= 16 AndAlso b(1) <= 31) OrElse (b(0) = 192 AndAlso b(1) = 168)
-        End Function
-
         Protected Overrides Async Function DoUpdateOutputWorkAsync(updateMode As ForceUpdateModeEnum, ct As Threading.CancellationToken) As Task
 
             Dim lines As List(Of String) = Nothing

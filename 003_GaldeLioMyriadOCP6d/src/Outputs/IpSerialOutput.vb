@@ -155,8 +155,7 @@ Namespace Outputs
             Dim addresses = Await Dns.GetHostAddressesAsync(networkAddress)
             If addresses IsNot Nothing Then
               For Each addr In addresses
-                Dim b = addr.MapToIPv4().GetAddressBytes()
-                If b(0) = 10 OrElse (b(0) = 172 AndAlso b(1) >= 16 AndAlso b(1) <= 31) OrElse (b(0) = 192 AndAlso b(1) = 168) Then
+                If IsPrivateNetworkAddress(addr) Then
                   Dim message = My.Resources.OCPResources.OCPCannotSendIPRequestToLocalNetworkText
                   Throw New OCPException(My.Resources.GeneralResources.UnauthorisedText, message, message, 0)
                 End If

@@ -466,16 +466,12 @@ Namespace Outputs
                 End If
             Else
                 If IO.File.Exists(src) Then
-                    Try
-                        ' RenameFile takes only a new name, so the file stays in its folder. A file
-                        ' already there, such as a .old left by an interrupted run, is replaced, as
-                        ' the FTP move overwrites it.
-                        IO.File.Delete(dest)
-                        My.Computer.FileSystem.RenameFile(src, IO.Path.GetFileName(dest))
-                        Return True
-                    Catch ex As Exception
-                        Throw
-                    End Try
+                    ' RenameFile takes only a new name, so the file stays in its folder. A file
+                    ' already there, such as a .old left by an interrupted run, is replaced, as
+                    ' the FTP move overwrites it.
+                    IO.File.Delete(dest)
+                    My.Computer.FileSystem.RenameFile(src, IO.Path.GetFileName(dest))
+                    Return True
                 Else
                     'Originating filename not found - assume it has been renamed
                     Return True

@@ -187,21 +187,8 @@ Partial Public Class RemoteEditEngine
 
                         ' Current keys are added before old ones are removed, so the lists are
                         ' never empty while requests are checked.
-                        For Each apiKey In newReadKeys
-                            If Not MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add(apiKey)
-                        Next
-
-                        For Each apiKey In newWriteKeys
-                            If Not MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add(apiKey)
-                        Next
-
-                        For Each apiKey In MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.ToList()
-                            If Not newReadKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Remove(apiKey)
-                        Next
-
-                        For Each apiKey In MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.ToList()
-                            If Not newWriteKeys.Contains(apiKey) Then MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Remove(apiKey)
-                        Next
+                        BringKeysInLine(MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys, newReadKeys)
+                        BringKeysInLine(MyriadDatabaseCore6.Connections.AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys, newWriteKeys)
                     End If
 
                     Console.WriteLine(MyriadDatabaseCore6.My.Resources.DatabaseResources.ReloadingDatabaseSettingsAfterAzureSettingsReloadText)
@@ -219,6 +206,17 @@ Partial Public Class RemoteEditEngine
 
             End If
         End If
+    End Sub
+
+    ''' <summary>Adds the wanted keys the list lacks, then removes the keys it holds that are no longer wanted.</summary>
+    Private Shared Sub BringKeysInLine(keys As ICollection(Of String), wanted As List(Of String))
+        For Each apiKey In wanted
+            If Not keys.Contains(apiKey) Then keys.Add(apiKey)
+        Next
+
+        For Each apiKey In keys.ToList()
+            If Not wanted.Contains(apiKey) Then keys.Remove(apiKey)
+        Next
     End Sub
 
 #End Region

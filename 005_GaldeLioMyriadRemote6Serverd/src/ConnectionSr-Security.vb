@@ -190,7 +190,6 @@ Partial Class ConnectionSr : Inherits Hub(Of ICallbackSr)
 
     Private Function GetNewsSourceAccessFailure() As BooleanResult
         Dim rc As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
-        If (rc Is Nothing) Then Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.NotLoggedInText)
         rc.UpdateMessageReceivedDate()
         If (Not rc.CanRemoteAccessMyriadNews) Then Return New BooleanResult(False, Core.My.Resources.RESStringResources.StationNotEnabledForRemoteMyriadNewsAccessText)
         If (rc.MyriadUser Is Nothing) Then Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.NotLoggedInText)

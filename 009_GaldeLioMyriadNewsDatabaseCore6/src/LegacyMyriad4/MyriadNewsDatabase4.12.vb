@@ -21,7 +21,7 @@ Namespace LegacyMyriad4
                     For Each cat As Category In categories
                         Await WriteStoryCategoryAsync(conn, cat, catIDs)
                     Next
-                    If catIDs.Count < CountCategories(categories) Then Return New BooleanResult(False, New InvalidOperationException("categories"))
+                    If Not AllCategoriesRecorded(categories, catIDs) Then Return New BooleanResult(False, New InvalidOperationException("categories"))
 
                     ' References 3, 7 and 12 become "3,7,12" for the NOT IN list.
                     Dim idList As String = Join(New List(Of String)(catIDs.Select(Function(id As Integer) CStr(id))).ToArray(), ",")
@@ -100,14 +100,6 @@ Namespace LegacyMyriad4
             End Try
 
             Return New BooleanResult(True)
-        End Function
-
-        Private Function CountCategories(cats As IEnumerable(Of Category)) As Integer
-            Dim total As Integer = 0
-            For Each c As Category In cats
-                total += 1 + CountCategories(c.Categories)
-            Next
-            Return total
         End Function
 
 #End Region

@@ -40,13 +40,17 @@ Public Class Part003OutputsTests
         Assert.Equal("Now: Blue Monday by New Order", text)
     End Sub
 
-    <Fact>
-    Public Sub FileOutputWritesTheTemplateWithTheItemsText()
+    ''' <summary>
+    ''' Runs a File output of the template once, into a new folder, for a station playing Heroes by David Bowie;
+    ''' prepare is given the destination file's path first. Answers the output and that path.
+    ''' </summary>
+    Private Function RunFileOutput(templateText As String, Optional prepare As Action(Of String) = Nothing) As (Output As FileFtpOutput, Destination As String)
         Dim folder = Path.Combine(Path.GetTempPath(), "part003-file-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(folder)
         Dim template = Path.Combine(folder, "template.txt")
         Dim destination = Path.Combine(folder, "nowplaying.txt")
-        File.WriteAllText(template, "<OCP_NOW_ITEMTITLE> - <OCP_NOW_ARTISTNAMES>")
+        File.WriteAllText(template, templateText)
+        prepare?.Invoke(destination)
 
         Dim output As New FileFtpOutput()
         output.Settings.Files.Add(New FileFtpFileSettings With {.SourceFile = template, .DestinationFile = destination})
@@ -55,30 +59,25 @@ Public Class Part003OutputsTests
         station.AddOutput(output)
 
         output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+        Return (output, destination)
+    End Function
 
-        Assert.True(File.Exists(destination), output.UpdateStatus?.Title)
-        Assert.Equal("Heroes - David Bowie", File.ReadAllText(destination).Trim())
+    <Fact>
+    Public Sub FileOutputWritesTheTemplateWithTheItemsText()
+        Dim run = RunFileOutput("<OCP_NOW_ITEMTITLE> - <OCP_NOW_ARTISTNAMES>")
+
+        Assert.True(File.Exists(run.Destination), run.Output.UpdateStatus?.Title)
+        Assert.Equal("Heroes - David Bowie", File.ReadAllText(run.Destination).Trim())
     End Sub
 
     <Fact>
     Public Sub FileOutputReplacesTheTextThoughAnInterruptedRunLeftAnOldCopy()
-        Dim folder = Path.Combine(Path.GetTempPath(), "part003-file-" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(folder)
-        Dim template = Path.Combine(folder, "template.txt")
-        Dim destination = Path.Combine(folder, "nowplaying.txt")
-        File.WriteAllText(template, "<OCP_NOW_ITEMTITLE>")
-        File.WriteAllText(destination, "Ashes to Ashes")
-        File.WriteAllText(destination & ".old", "Space Oddity") ' as a run stopped between its renames leaves it
+        Dim run = RunFileOutput("<OCP_NOW_ITEMTITLE>", Sub(destination)
+                                                            File.WriteAllText(destination, "Ashes to Ashes")
+                                                            File.WriteAllText(destination & ".old", "Space Oddity") ' as a run stopped between its renames leaves it
+                                                        End Sub)
 
-        Dim output As New FileFtpOutput()
-        output.Settings.Files.Add(New FileFtpFileSettings With {.SourceFile = template, .DestinationFile = destination})
-        Dim station = StationPlaying("Heroes", "David Bowie")
-        output.Station = station
-        station.AddOutput(output)
-
-        output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
-
-        Assert.Equal("Heroes", File.ReadAllText(destination).Trim())
+        Assert.Equal("Heroes", File.ReadAllText(run.Destination).Trim())
     End Sub
 
     <Fact>

@@ -49,7 +49,7 @@ Partial Public Class NewsSource
         If Configuration Is Nothing Then Return
         If CheckingInProgress Then Return
         If Not IsEnabled Then
-            _PeriodicTimer?.Start()
+            If Status = StatusEnum.Active Then _PeriodicTimer?.Start()
             Return
         End If
 
@@ -62,7 +62,7 @@ Partial Public Class NewsSource
         TimeToNextCheck = TrimmedTime(RoundUpToSecond(Configuration.CheckInterval - Difference), TrimTimeParts.LMinsSecs)
 
         If Difference < Configuration.CheckInterval Then
-            _PeriodicTimer?.Start()
+            If Status = StatusEnum.Active Then _PeriodicTimer?.Start()
             Return
         End If
 
@@ -87,8 +87,8 @@ Partial Public Class NewsSource
         'Stop the periodic timer
         _PeriodicTimer?.Stop()
 
-        'Invoke the check asynchronously
-        Await Task.Run(AddressOf CheckForNewStoriesAsync)
+        'Invoke the check asynchronously; CheckForNew logs a failure and resets the progress
+        Await Task.Run(AddressOf CheckForNew)
 
         If Status = StatusEnum.Active Then _PeriodicTimer?.Start()  ' Start again
     End Sub

@@ -44,7 +44,7 @@ Namespace Sources
 						Dim fn As String = IO.Path.GetFileName(source)
 						fn = fn.Replace("  ", " ")
 
-						Dim status = Await FtpClient.DownloadFile(filename, source, , , , Me.CheckForNewStoriesCts.Token).ConfigureAwait(False)
+						Dim status = Await FtpClient.DownloadFile(filename, Uri.UnescapeDataString(New Uri(source).AbsolutePath), , , , Me.CheckForNewStoriesCts.Token).ConfigureAwait(False)
 
 						' A failed FTP download is reported through the status rather than thrown,
 						' so it is raised here to reach the same logging path.
@@ -112,7 +112,7 @@ Namespace Sources
 
 					Progress.MultiLineCaption = String.Format(Localisation.My.Resources.GeneralResources.DownloadingAudioValueEllipsisText, IO.Path.GetFileName(remoteFile.RemoteLocation))
 					' Only the path is used; the host comes from Configuration.BasePath.
-					Dim status = Await _FtpClient.DownloadFile(tempFilename, uri.AbsolutePath, , , Me, CheckForNewStoriesCts.Token).ConfigureAwait(False)
+					Dim status = Await _FtpClient.DownloadFile(tempFilename, Uri.UnescapeDataString(uri.AbsolutePath), , , Me, CheckForNewStoriesCts.Token).ConfigureAwait(False)
 					If status = FluentFTP.FtpStatus.Failed Then Throw New FluentFTP.Exceptions.FtpException(_FtpClient.LastReply.ErrorMessage)
 				ElseIf uri.Scheme = "file" Then
 					Progress.MultiLineCaption = String.Format(My.Resources.NewsResources.CopyingAudioValueEllipsisText, remoteFile.RemoteLocation)

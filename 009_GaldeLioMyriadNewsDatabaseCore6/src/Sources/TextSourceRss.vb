@@ -114,7 +114,7 @@ Namespace Sources
 
                         ' work out of the story is new
                         Dim oredrPubDate As DateTime = item.LastUpdatedTime.UtcDateTime
-                        Dim uniquereference As String = Trim(If(item.Id, item.BaseUri.ToString()))
+                        Dim uniquereference As String = Trim(If(item.Id, If(item.BaseUri?.ToString(), item.Links.FirstOrDefault()?.Uri?.ToString())))
                         ' The dedup key pairs the item's last-updated time with its id, so an item
                         ' that is edited upstream with a later update time gets a new key and is
                         ' created again as a new story.
@@ -125,7 +125,7 @@ Namespace Sources
                             If oredrPubDate > newestRetrievalDateUtc Then newestRetrievalDateUtc = oredrPubDate
 
                             ' this is a new story - generate the records
-                            Dim s As New GaldeLio.MyriadDatabaseCore6.News.Stories.Story() With {.Title = item.Title.Text, .SourceReference = Me.Source.Reference, .Category = rssFeed.Category}
+                            Dim s As New GaldeLio.MyriadDatabaseCore6.News.Stories.Story() With {.Title = item.Title?.Text, .SourceReference = Me.Source.Reference, .Category = rssFeed.Category}
                             Dim textbody As String = If(item.Summary?.Text, "")
                             s.BodyShort = NewsDbCoreShared.HtmlHelper.HtmlToText(textbody)
 
@@ -135,7 +135,7 @@ Namespace Sources
 
                             ' Content, when present, replaces the summary as the body source.
                             ' Otherwise the body repeats the summary.
-                            textbody = If(item.Content?.ToString(), textbody)
+                            textbody = If(TryCast(item.Content, TextSyndicationContent)?.Text, textbody)
                             s.Body = NewsDbCoreShared.HtmlHelper.HtmlToText(textbody)
                             If s.Body <> textbody Then s.WebBody = textbody
 

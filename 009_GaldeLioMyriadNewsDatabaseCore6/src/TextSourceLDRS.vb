@@ -195,9 +195,11 @@ Public Class TextSourceLDRS
 
                 Next
 
-                ' Only reached when the request and loop finish without an exception, so a failed
-                ' poll repeats the same window.
-                Me._LastPollUtc = utcNow - TimeSpan.FromMinutes(30) ' Set last poll date-time back by 30 minutes to account for crawlers and javascript.
+                ' Only reached when the request and loop finish without an exception, and skipped
+                ' when cancelled, so a failed or cancelled poll repeats the same window.
+                If Not ct.IsCancellationRequested Then
+                    Me._LastPollUtc = utcNow - TimeSpan.FromMinutes(30) ' Set last poll date-time back by 30 minutes to account for crawlers and javascript.
+                End If
 
             End With
         Catch ex As Exception

@@ -13,8 +13,8 @@ Public Class TextSourcePAContentApi
 
     Private _PaNewsNinja As PANewsNinja
     ''' <summary>
-    ''' Starts 12 hours back. After a listing that returns without error it moves to the poll
-    ''' start minus 30 minutes.
+    ''' Starts 12 hours back. After an uncancelled listing that returns without error, and every
+    ''' listed story was fetched or already processed, it moves to the poll start minus 30 minutes.
     ''' </summary>
     Private _LastPAPollUtc As DateTime
 
@@ -55,6 +55,8 @@ Public Class TextSourcePAContentApi
         If _PaNewsNinja Is Nothing Then
             _PaNewsNinja = New PANewsNinja(Me.Source.Configuration.BasePath, Me)
         End If
+
+        Dim lPreviousPoll = _LastPAPollUtc
 
         Try
             ' Get time to use for last polled, but don't yet set it (if we get 0 next time the service restarts then we re-download alot of news, with rate limiting of 90 downloads every 15 minutes we don't really want to do that)
@@ -225,6 +227,12 @@ Public Class TextSourcePAContentApi
             source.AddToLog("Error polling the PA web service: " & ex.Message)
             ___BRDebug.AppendException(ex)
         End Try
+
+        ' Keep the earlier window after a cancellation, or while any listed story is still unfetched,
+        ' so it is listed again.
+        If ct.IsCancellationRequested OrElse lNewStories.Any(Function(s) s.StoryObject Is Nothing AndAlso Not source.Configuration.AlreadyProcessedStory(s.UniqueReference)) Then
+            _LastPAPollUtc = lPreviousPoll
+        End If
 
         Me.Source.Progress.MultiLineCaption = $"Checking PA Media (UK)..."
         Me.Source.Progress.CurrentActionProgress = 100

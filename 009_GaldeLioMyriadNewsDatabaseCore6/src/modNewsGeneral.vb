@@ -202,7 +202,7 @@ Module modNewsGeneral
                 ' Audio markers are swapped for a plain-text token so the parser does not treat
                 ' them as elements. They come back escaped, as "&lt;AUDIO&gt;".
                 html = Replace(html, "<AUDIO>", BR_AUDIO_TAG,,, vbTextCompare)
-                html = Replace(html, "&lt;AUDIO>&gt;", BR_AUDIO_TAG,,, vbTextCompare)
+                html = Replace(html, "&lt;AUDIO&gt;", BR_AUDIO_TAG,,, vbTextCompare)
                 doc.LoadHtml(html)
 
                 If doc.DocumentNode Is Nothing Then
@@ -226,7 +226,7 @@ Module modNewsGeneral
                     For i = 0 To elements.Count - 1
                         ' Empty means only whitespace text and no inner markup, so an element
                         ' holding a child element is kept.
-                        If Trim(elements(i).InnerText) = "" AndAlso elements(i).InnerHtml = "" Then
+                        If String.IsNullOrWhiteSpace(elements(i).InnerText) AndAlso String.IsNullOrWhiteSpace(elements(i).InnerHtml) Then
                             Debug.Print($"Removing <{elementName}> element at position {elements(i).InnerStartIndex}", DebugMode.Details_All)
                             remCommentEls.Add(elements(i))
                         Else
@@ -241,7 +241,7 @@ Module modNewsGeneral
                     ' left to add.
                     If remCommentEls.Count < elements.Count Then
                         For i = elements.Count - 1 To 0 Step -1
-                            If Trim(elements(i).InnerText) = "" AndAlso elements(i).InnerHtml = "" Then
+                            If String.IsNullOrWhiteSpace(elements(i).InnerText) AndAlso String.IsNullOrWhiteSpace(elements(i).InnerHtml) Then
                                 Debug.Print($"Removing <{elementName}> element at position {elements(i).InnerStartIndex}", DebugMode.Details_All)
                                 remCommentEls.Add(elements(i))
                             Else

@@ -87,6 +87,25 @@ Public Class Part009CaptureTests
     End Function
 
     <Fact>
+    Public Async Function RssSourceReadsAnItemWithNoGuidOrTitleAndAnAtomEntrysBodyFromItsContent() As Task
+        Dim folder = TempFolder()
+        Dim rssFile = Path.Combine(folder, "feed.xml")
+        File.WriteAllText(rssFile, "<?xml version=""1.0""?><rss version=""2.0""><channel><title>Local news</title><link>http://127.0.0.1/</link><description>d</description>" &
+            "<item><link>http://127.0.0.1/news/3</link><description>Roads reopen.</description><pubDate>Mon, 14 Dec 2026 11:00:00 GMT</pubDate></item></channel></rss>")
+        Dim atomFile = Path.Combine(folder, "feed.atom")
+        File.WriteAllText(atomFile, "<feed xmlns=""http://www.w3.org/2005/Atom""><title>Local news</title><id>urn:feed</id><updated>2026-12-14T12:00:00Z</updated>" &
+            "<entry><id>urn:story-4</id><title>Ferry</title><updated>2026-12-14T12:00:00Z</updated><summary>Ferry back.</summary><content type=""text"">The ferry is back in service.</content></entry></feed>")
+
+        Dim rssStory = (Await ReadRssAsync(rssFile, folder)).Single.StoryObject
+        Dim atomStory = (Await ReadRssAsync(atomFile, folder)).Single.StoryObject
+
+        Assert.Equal("http://127.0.0.1/news/3", rssStory.ExternalReference)
+        Assert.Equal("Roads reopen.", rssStory.Body)
+        Assert.Equal("Ferry back.", atomStory.BodyShort)
+        Assert.Equal("The ferry is back in service.", atomStory.Body)
+    End Function
+
+    <Fact>
     Public Async Function RssSourceSkipsStoriesOnTheProcessedList() As Task
         Dim folder = TempFolder()
         Dim feedFile = Path.Combine(folder, "feed.xml")

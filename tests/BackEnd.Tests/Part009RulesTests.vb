@@ -24,6 +24,12 @@ Public Class Part009RulesTests
     End Sub
 
     <Fact>
+    Public Sub TrimHtmlElementsDropsLeadingAndTrailingParagraphsOfWhitespaceOnly()
+        Dim html = "<p> </p><p>" & vbLf & "</p><p>Rivers rose.</p><p><br></p><p>" & vbTab & "</p>"
+        Assert.Equal("<p>Rivers rose.</p><p><br></p>", modNewsGeneral.TrimHtmlElements(Nothing, html, "p", True, True))
+    End Sub
+
+    <Fact>
     Public Sub TextFieldTakesTheTextBetweenPrefixAndSuffixOrTheDefault()
         Dim story = "SLUG: floods" & vbCrLf & "BY: Ann Lee" & vbCrLf & "Rivers rose. END"
         Assert.Equal("floods", New TextField With {.Prefix = "SLUG: "}.GetField(story, "none"))

@@ -291,19 +291,17 @@ Partial Public Class Processor
             End With
             ' Status changes come from the background task. The collections feed the UI, so they
             ' are changed on the dispatcher thread when a WPF dispatcher exists.
+            Dim removeCommand As Action =
+              Sub()
+                SyncLock _RunningCommands
+                  _RunningCommands.Remove(oldInfo)
+                  If VisibleRunningCommands.Remove(oldInfo) Then NotifyPropertyChanged("HasVisibleRunningCommands")
+                End SyncLock
+              End Sub
             If My.Application?.Dispatcher Is Nothing Then
-              SyncLock _RunningCommands
-                _RunningCommands.Remove(oldInfo)
-                If VisibleRunningCommands.Remove(oldInfo) Then NotifyPropertyChanged("HasVisibleRunningCommands")
-              End SyncLock
+              removeCommand()
             Else
-              My.Application.Dispatcher.Invoke(
-                Sub()
-                  SyncLock _RunningCommands
-                    _RunningCommands.Remove(oldInfo)
-                    If VisibleRunningCommands.Remove(oldInfo) Then NotifyPropertyChanged("HasVisibleRunningCommands")
-                  End SyncLock
-                End Sub)
+              My.Application.Dispatcher.Invoke(removeCommand)
             End If
           Catch ex As Exception
           End Try
@@ -360,31 +358,26 @@ Partial Public Class Processor
         .StartDateTimeUtc = DateTime.UtcNow
         Dim dispatcher = My.Application?.Dispatcher
         Try
+          Dim addCommand As Action =
+            Sub()
+              SyncLock _RunningCommands
+                _RunningCommands.Add(newCommandInfo)
+                If addToVisible Then
+                  _VisibleRunningCommands.Add(newCommandInfo)
+                  NotifyPropertyChanged("HasVisibleRunningCommands")
+                End If
+              End SyncLock
+            End Sub
           If dispatcher Is Nothing Then
             outerParameters = "Adding to UI (direct)"
             ___BRDebug.Append(_method, outerParameters)
-            SyncLock _RunningCommands
-              _RunningCommands.Add(newCommandInfo)
-              If addToVisible Then
-                _VisibleRunningCommands.Add(newCommandInfo)
-                NotifyPropertyChanged("HasVisibleRunningCommands")
-              End If
-            End SyncLock
+            addCommand()
           Else
             outerParameters = "Adding to UI (via dispatcher)"
             ___BRDebug.Append(_method, outerParameters)
             ' Invoke is synchronous, so the command is listed before its task starts. A status
             ' change therefore always finds it to remove.
-            dispatcher.Invoke(
-              Sub()
-                SyncLock _RunningCommands
-                  _RunningCommands.Add(newCommandInfo)
-                  If addToVisible Then
-                    _VisibleRunningCommands.Add(newCommandInfo)
-                    NotifyPropertyChanged("HasVisibleRunningCommands")
-                  End If
-                End SyncLock
-              End Sub)
+            dispatcher.Invoke(addCommand)
 
           End If
         Catch

@@ -66,17 +66,8 @@ Partial Public Class NewsSource
             Return
         End If
 
-        Try
-            Await CheckForNewStoriesAsync()
-
-        Catch ex As Exception
-            AddToLog(String.Format(NewsResources.CheckingForNewStoriesErrorText, ex.Message))
-
-        Finally
-            ' Progress is reset even when the check throws.
-            Progress.CurrentActionProgress = 0
-            Progress.MultiLineCaption = Nothing
-        End Try
+        ' CheckForNew logs a failure and resets the progress even when the check throws.
+        Await CheckForNew()
 
         ' If the source was shut down during the check, the timer stays stopped.
         If Status = StatusEnum.Active Then _PeriodicTimer?.Start()  ' Start again

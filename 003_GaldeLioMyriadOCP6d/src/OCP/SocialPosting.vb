@@ -2,8 +2,8 @@ Imports GaldeLio.MyriadDatabaseCore6.OCP.SocialMedia
 
 Namespace OCP
 
-    ' The parts of the station's social posting that DoSocialPostAsync (OCPStation.5.vb) and the
-    ' posting closures (OCPStation.7.vb, FormserviceStation.vb) call but the repo does not hold.
+    ' The parts of the station's social posting that DoSocialPostAsync (OCPStation.ShowInfoResetAndSocialPost.vb) and the
+    ' posting closures (OCPStation.SocialPostState.vb, FormserviceStation.vb) call but the repo does not hold.
 
     Partial Public Class OCPStation
 

@@ -105,7 +105,7 @@ Partial Public Class OCPStation
                     fb.AcquirePages()
 
                     'Find and set the facebook page on the station settings.
-                    Dim page = fb.UserPages.Where(AddressOf Me.Station.ij).FirstOrDefault
+                    Dim page = fb.UserPages.Where(AddressOf Me.Station.IsStationFacebookPage).FirstOrDefault
                     ' If no page matches, the settings are not written, but the refresh time below
                     ' is still set, so no new attempt is made for another 40 days.
                     If page IsNot Nothing Then

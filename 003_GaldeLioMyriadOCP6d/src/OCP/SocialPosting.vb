@@ -30,7 +30,7 @@ Namespace OCP
         End Function
 
         ''' <summary>The page filter PostToFacebook uses: the page the station's settings name.</summary>
-        Friend Function ij(page As FacebookPageDescriptor) As Boolean
+        Friend Function IsStationFacebookPage(page As FacebookPageDescriptor) As Boolean
             Return page IsNot Nothing AndAlso Settings?.FacebookPage IsNot Nothing AndAlso page.PageId = Settings.FacebookPage.PageId
         End Function
 

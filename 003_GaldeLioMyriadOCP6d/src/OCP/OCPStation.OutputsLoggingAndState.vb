@@ -135,7 +135,7 @@ Partial Public Class OCPStation
 		_IsProMode = proMode
 		' Standard mode keeps one previous and one next item. The reset calls depend on this
 		' count, so it must be set first.
-		NumberPrevNext = If(_IsProMode, OCPPRO_NUMBER_PREV_NEXT, 1)
+		NumberPrevNext = If(_IsProMode, OCPPRO_NUMBER_PREV_NEXT, OCP_NUMBER_PREV_NEXT)
 		ResetNextItems()
 		ResetPreviousItems()
 

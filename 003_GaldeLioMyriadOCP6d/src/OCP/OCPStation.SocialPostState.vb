@@ -67,7 +67,7 @@ Partial Public Class OCPStation
         End Function
 
         Friend Function IsMatchingExternalInfo(externalInfo As ArtistExternalInfo) As Boolean
-            Return externalInfo.ExternalInfoType = CType(25, ArtistExternalInfo.ExternalInfoTypesEnum)
+            Return externalInfo.ExternalInfoType = ArtistExternalInfo.ExternalInfoTypesEnum.TwitterAcct
         End Function
     End Class
 

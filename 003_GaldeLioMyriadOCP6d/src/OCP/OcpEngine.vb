@@ -326,7 +326,7 @@ Namespace OCP
                     Return True
 
                 Catch ex As Exception
-                    ReportError(String.Format(Localisation.My.Resources.InternetResources.OpeningPortErrorText, 9180),
+                    ReportError(String.Format(Localisation.My.Resources.InternetResources.OpeningPortErrorText, servicePort),
                                 ex, _SilentMode)
                     ExitMethod2(DebugMode.Verbose, "failed to open FW port")
                     Return False

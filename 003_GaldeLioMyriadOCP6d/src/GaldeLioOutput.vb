@@ -613,8 +613,7 @@ Public Class GaldeLioOutput
         ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCert
         ' ResponseHeadersRead returns once headers arrive. Callers own the response and dispose
         ' it.
-        Dim response = Await HttpController.Instance.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, ct)
-        Return response
+        Return Await HttpController.Instance.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, ct)
 
     End Function
 

@@ -841,7 +841,7 @@ Namespace OCP
                             outputOk = False
                             Exit For
                         ElseIf TypeOf output Is HttpOutput _
-                            AndAlso CType(output, HttpOutput).DestinationText.IndexOf(
+                            AndAlso output.DestinationText.IndexOf(
                                 "api.vendor.example", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                             outputOk = False
                             Exit For

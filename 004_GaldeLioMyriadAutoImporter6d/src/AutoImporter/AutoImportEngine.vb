@@ -243,7 +243,7 @@ Namespace AutoImporter
           ExitMethod2()
           Return True
         Catch ex As Exception
-          ReportError(String.Format(Localisation.My.Resources.InternetResources.OpeningPortErrorText, 9180), ex, silentMode)
+          ReportError(String.Format(Localisation.My.Resources.InternetResources.OpeningPortErrorText, servicePort), ex, silentMode)
           ExitMethod2(, "failed to open FW port")
           Return False
         End Try

@@ -34,8 +34,7 @@ Namespace Connections.Api
                     Return New BooleanResult() With {.FailMessage = My.Resources.ServiceDaemonResources.ManuallyStartingTasksNotEnabledOnThisMyriadPlayoutManagementServiceText}
                 End If
 
-                Dim taskResult = Await ManagementService6.TaskManager.TriggerMyriadTaskAsync(taskReference)
-                Return taskResult
+                Return Await ManagementService6.TaskManager.TriggerMyriadTaskAsync(taskReference)
             Catch ex As Exception
                 ___BRDebug.ReportError("failed to return version", ex, True, False)
                 Return New BooleanResult() With {.FailMessage = ex.Message}

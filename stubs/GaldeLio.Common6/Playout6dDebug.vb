@@ -6,7 +6,7 @@ Imports System.Runtime.CompilerServices
 
 Namespace GaldeLio.Common6.Debugging
 
-    ''' <summary>Debug-log calls made on a debug mode value (the area being logged); in scope where this namespace is imported (part 001's ApplicationEngineShared.7: DebugMode.EnterMethod2()).</summary>
+    ''' <summary>Debug-log calls made on a debug mode value (the area being logged); in scope where this namespace is imported (part 001's ApplicationEngineShared.CloseStation: DebugMode.EnterMethod2()).</summary>
     Public Module DebugModeExtensions
 
         <Extension>
@@ -35,7 +35,7 @@ Namespace GaldeLio.Common6
             Debug.WriteLine($"< {method} {message}")
         End Sub
 
-        ''' <summary>Checks a condition as Debug.Assert does, in the caller's debug builds only (Processor.22's Debug.Assert).</summary>
+        ''' <summary>Checks a condition as Debug.Assert does, in the caller's debug builds only (Processor.LegacyCommands's Debug.Assert).</summary>
         <Conditional("DEBUG")>
         Public Sub Assert(condition As Boolean)
             System.Diagnostics.Debug.Assert(condition)

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadCore6 library (not served by any registry): the scoped
 ' debug-log calls part 001's command processor makes on its debug mode value
 ' (Using DebugMode.EnterMethod(...) ... DebugMode.ExitMethod(...)), and an exception's text for
-' results, in a namespace that Processor.18 imports and no other file does, so that bare
+' results, in a namespace that Processor.CommandProcessing imports and no other file does, so that bare
 ' EnterMethod/ExitMethod calls elsewhere still mean the debug module's. They write plain debug
 ' lines and nothing more.
 Imports System.Runtime.CompilerServices

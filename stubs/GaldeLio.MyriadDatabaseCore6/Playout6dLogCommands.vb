@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library, which no registry serves: what part
-' 001's LOG commands (Processor.4) ask of a station's log: an hour's items read, copied into another
+' 001's LOG commands (Processor.LogCommands) ask of a station's log: an hour's items read, copied into another
 ' hour, deleted, their chain types set, adverts removed, all in the log's in-memory store; a log
 ' item's playing state and edit details (plain data). No traffic system's advert log and no schedule
 ' (clocks, rules) are here, so merging an advert log and automatic scheduling fail with that reason.

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library, which no registry serves: what part
-' 001's PLAYERS commands (Processor.15) ask of the media engine's players: free players counted and
+' 001's PLAYERS commands (Processor.PlayersCommands) ask of the media engine's players: free players counted and
 ' found, volume, fades, mute and ducking (kept as the players' state). No sound device is here, so an
 ' engine has no players unless they are added.
 Imports GaldeLio.MyriadCore6

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library, which no registry serves: what part
-' 001's PLAYERS commands (Processor.15) ask of the command processor's base: a debug line written
+' 001's PLAYERS commands (Processor.PlayersCommands) ask of the command processor's base: a debug line written
 ' with Debug(text), beside Debug() giving the debug log the other pieces call (Debug.EnterMethod ...),
 ' and a player's status as the Status verb answers it (plain data).
 Imports GaldeLio.Common6

@@ -1,4 +1,4 @@
-' The command processor's station open and close, which its STATION piece (Processor.21) calls by
+' The command processor's station open and close, which its STATION piece (Processor.StationCommands) calls by
 ' these names and no file of this part declares: they hand over to the Application's own
 ' OpenStationAsync / CloseStationAsync (the engine the Application uses, silent as the command line
 ' says; closing for a command).

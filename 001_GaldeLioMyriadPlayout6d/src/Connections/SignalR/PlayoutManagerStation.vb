@@ -1,4 +1,4 @@
-' The hub's station change, which its ChangeStation (PlayoutManager.4) calls by this name and no file
+' The hub's station change, which its ChangeStation (PlayoutManager.StationChangeAndEngineStartEvents) calls by this name and no file
 ' of this part declares: it hands over to the Application's own station choice for a remote call,
 ' forcing the station asked for (silently: a hub call has no one to prompt).
 Namespace Connections.SignalR

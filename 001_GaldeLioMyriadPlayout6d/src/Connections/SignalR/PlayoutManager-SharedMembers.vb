@@ -1,5 +1,5 @@
 ' The members of the playout manager contract IPlayoutManager that part 005's hub implements
-' (its log, schedule and remote playout pieces) and that no first-commit file of this hub holds: the
+' (its log, schedule and remote playout pieces) and that no other file of this hub holds: the
 ' hub answers them from the playout's own database, with the guards its other members use (sign-in, then database).
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6

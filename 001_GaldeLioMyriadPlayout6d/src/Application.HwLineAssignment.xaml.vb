@@ -22,15 +22,15 @@ Partial Public Class Application
         If Not isOn AndAlso Not triggerOnClear Then Return
         Select Case assignment.AssignmentType
             Case HardwareManagerBase.LineAssignmentTypeEnum.RecorderControl
-                Dim samples = MediaEngine.MediaRecorders
+                Dim recorders = MediaEngine.MediaRecorders
                 Dim ctl = DirectCast(assignment, RecorderControl)
                 ' Only recorder 1 is driven by hardware lines.
                 Const index As Integer = 1
 
                 ' With no recorders configured the device count is 0 and nothing happens.
-                If IsInRange(index, 1, samples.Devices.Count) Then
+                If IsInRange(index, 1, recorders.Devices.Count) Then
 
-                    Dim recorder = DirectCast(samples.Devices(index), MediaRecorderAudio)
+                    Dim recorder = DirectCast(recorders.Devices(index), MediaRecorderAudio)
 
                     Select Case ctl.Action
                         Case RecorderControl.ActionEnum.RecordClear

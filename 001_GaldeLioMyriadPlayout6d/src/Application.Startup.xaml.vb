@@ -258,20 +258,20 @@ Partial Public Class Application
                         topicsToReceive.Add(GlobalTopic)
 
                         For Each Item As KeyValuePair(Of Integer, ActiveStationInfo) In ActiveStations
-                            Dim Topic1 As TopicStructure = New TopicStructure() With {.Topic = TopicStructure.TopicEnum.Station}
-                            Topic1.TopicReference = CStr(Item.Key)
-                            Dim Topic2 As TopicStructure = Topic1
+                            Dim activeStationTopic As TopicStructure = New TopicStructure() With {.Topic = TopicStructure.TopicEnum.Station}
+                            activeStationTopic.TopicReference = CStr(Item.Key)
+                            Dim Topic2 As TopicStructure = activeStationTopic
                             topics.Add(Topic2)
                             topicsToReceive.Add(Topic2)
                         Next
-                        Dim Queues2 As New List(Of QueueStructure)
-                        Dim Queues3 As QueueStructure
+                        Dim stationQueues As New List(Of QueueStructure)
+                        Dim stationQueue As QueueStructure
                         ' One Internal queue is made per active station, keyed by its id. The
                         ' LogAppend and TrackreportUrl queues go into the other list.
                         For Each Item As KeyValuePair(Of Integer, ActiveStationInfo) In ActiveStations
-                            Queues3 = New QueueStructure() With {.Queue = QueueStructure.QueueEnum.Internal}
-                            Queues3.QueueReference = CStr(Item.Key)
-                            Queues2.Add(Queues3)
+                            stationQueue = New QueueStructure() With {.Queue = QueueStructure.QueueEnum.Internal}
+                            stationQueue.QueueReference = CStr(Item.Key)
+                            stationQueues.Add(stationQueue)
                         Next
 
                         queues.Add(New QueueStructure(QueueStructure.QueueEnum.LogAppend))
@@ -288,7 +288,7 @@ Partial Public Class Application
                                 End If
                             End If
 
-                            Dim addQueueResult As BooleanResult = Await AzureMessagingProvider.AddQueueAsync(Queues2, queues).ConfigureAwait(True)
+                            Dim addQueueResult As BooleanResult = Await AzureMessagingProvider.AddQueueAsync(stationQueues, queues).ConfigureAwait(True)
                             If addQueueResult IsNot Nothing Then
                                 If addQueueResult.Result Then
                                 Else

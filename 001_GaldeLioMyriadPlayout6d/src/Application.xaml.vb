@@ -456,11 +456,11 @@ Partial Public Class Application
 				DebugAppend("Scanning for extro")
 
 				Dim extroStart As TimeSpan
-				Using maniac As New CopyAudioFileNAudio
+				Using audioFileCopier As New CopyAudioFileNAudio
 					' Only a Success result with a positive start replaces the item's extro.
 					' Invalid audio or any other result keeps the existing extro, and the
 					' recording is still saved below.
-					Select Case maniac.AutoFindExtroBydB(item.MediaLocation, item.MediaLength.End, .DatabaseSettings.Media.AutoExtroThresholddB, item.Levels?.CustomGaindB, extroStart)
+					Select Case audioFileCopier.AutoFindExtroBydB(item.MediaLocation, item.MediaLength.End, .DatabaseSettings.Media.AutoExtroThresholddB, item.Levels?.CustomGaindB, extroStart)
 						Case Multimedia6.CopyResultEnum.AudioIsNotValid
 							' No valid audio present
 						Case Multimedia6.CopyResultEnum.Success

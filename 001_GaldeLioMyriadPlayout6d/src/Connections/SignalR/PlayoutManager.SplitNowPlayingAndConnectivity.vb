@@ -22,10 +22,10 @@ Namespace Connections.SignalR
         Private Sub HandleSendSplitNowPlayingInformation(sender As RemoteSplitPlayer, e As NowPlayingEventArgs)
             Using EnterExitTrace.Create()
                 Try
-                    Dim _c = GlobalHost.ConnectionManager.GetHubContext(Of PlayoutManager, IPlayoutManagerCallback)()
-                    If _c Is Nothing Then Return
+                    Dim context = GlobalHost.ConnectionManager.GetHubContext(Of PlayoutManager, IPlayoutManagerCallback)()
+                    If context Is Nothing Then Return
 
-                    Call _c.Clients.Client(sender.RemoteConnectionId).SetCurrentAndNextLogItemsByCallback(e)
+                    Call context.Clients.Client(sender.RemoteConnectionId).SetCurrentAndNextLogItemsByCallback(e)
                 Catch ex As Exception
                     Call ReportError(String.Format(PlayoutStringResources.CallingRemoteSplitPlayer0ToSetNowPlayingInformationText, sender.RemoteConnectionId), ex)
                 End Try

@@ -260,9 +260,8 @@ Partial Public Class Application
                         For Each Item As KeyValuePair(Of Integer, ActiveStationInfo) In ActiveStations
                             Dim activeStationTopic As TopicStructure = New TopicStructure() With {.Topic = TopicStructure.TopicEnum.Station}
                             activeStationTopic.TopicReference = CStr(Item.Key)
-                            Dim Topic2 As TopicStructure = activeStationTopic
-                            topics.Add(Topic2)
-                            topicsToReceive.Add(Topic2)
+                            topics.Add(activeStationTopic)
+                            topicsToReceive.Add(activeStationTopic)
                         Next
                         Dim stationQueues As New List(Of QueueStructure)
                         Dim stationQueue As QueueStructure

@@ -237,9 +237,9 @@ Partial Public Class Processor
                             'stationid,mediaid,itemtitle,artistname,itemtype
 
                             Dim mediaId As Integer = CInt(Val(parametersArray(1)))
-                            Dim itemTitle As String = CStr(parametersArray(2))
-                            Dim artistName As String = CStr(parametersArray(3))
-                            Dim itemTypeStr As String = CStr(parametersArray(4))
+                            Dim itemTitle As String = parametersArray(2)
+                            Dim artistName As String = parametersArray(3)
+                            Dim itemTypeStr As String = parametersArray(4)
                             Dim itemType As MyriadItemTypes = Nothing
                             [Enum].TryParse(itemTypeStr, True, itemType)
 

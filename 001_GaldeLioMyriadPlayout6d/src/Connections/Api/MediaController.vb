@@ -319,8 +319,7 @@ Namespace Connections.Api
 
             ' ReadItemsAsync already returns an ObjectResult, so its result is returned as is,
             ' without wrapping.
-            Dim i = Await Application.MyriadDatabase.Media.ReadItemsAsync(mediaId, attributesStationId, False, additionalInfo)
-            Return i
+            Return Await Application.MyriadDatabase.Media.ReadItemsAsync(mediaId, attributesStationId, False, additionalInfo)
         End Function
 
         ''' <summary>

@@ -145,8 +145,7 @@ Partial Public Class PlayoutManager
                     Case MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Standard
                         ' Only Standard players query the remote engine, and its result is passed
                         ' back unchanged.
-                        Dim Response As ObjectResult(Of List(Of String)) = Await RegisteredMe.RemoteMediaEngineClient.GetEncodersStateAsync()
-                        Return Response
+                        Return Await RegisteredMe.RemoteMediaEngineClient.GetEncodersStateAsync()
                     Case Else
                         ' other type of player, just return nothing.
                         Await Task.CompletedTask

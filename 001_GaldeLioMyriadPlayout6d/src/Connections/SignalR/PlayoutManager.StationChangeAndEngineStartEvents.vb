@@ -44,9 +44,7 @@ Partial Public Class PlayoutManager
 
         Dim result = Await My.Application.Dispatcher.Invoke(Async Function() As Task(Of Boolean)
 
-                                                                Dim r = Await OpenStation(stationId)
-
-                                                                Return r
+                                                                Return Await OpenStation(stationId)
 
                                                             End Function)
         BRDebug.ExitMethod()

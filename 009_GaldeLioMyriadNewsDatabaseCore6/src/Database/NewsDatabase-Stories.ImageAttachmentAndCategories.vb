@@ -85,7 +85,7 @@ Partial Public Class NewsDatabase
 
             Try
 
-                Dim cni As Boolean = False
+                Dim containsItems As Boolean = False
                 Using cn As SqlConnection = Await SharedSettings.FileLocations.SqlConnectionSettings.GetDatabaseConnectionAsync(Me.DatabaseName, True)
 
                     Using cmtmp = New SqlCommand("SELECT TOP 1 [Reference] FROM [Stories] WHERE [Category] = @CategoryID", cn)
@@ -94,13 +94,13 @@ Partial Public Class NewsDatabase
 
                         ' ExecuteScalar returns Nothing when no story matches, so one row is
                         ' enough to prove the category is in use.
-                        cni = Await cmtmp.ExecuteScalarRetryAsync() IsNot Nothing
+                        containsItems = Await cmtmp.ExecuteScalarRetryAsync() IsNot Nothing
 
                     End Using
 
                 End Using
 
-                Return cni
+                Return containsItems
 
             Catch ex As Exception
 

@@ -109,8 +109,8 @@ Partial Public Class NewsDatabase
 
                         ' Distinct means a media item attached several times is requested once.
                         ' Each attachment is matched back by MediaId below.
-                        Dim leist = loadedStory.MediaAttachments.Select(Function(item) item.MediaId).Distinct.ToList
-                        Dim res = Await MyriadDatabase.Media.ReadItemsAsync(leist, 0, False, MediaItemAdditionalInfoEnum.None)
+                        Dim mediaIds = loadedStory.MediaAttachments.Select(Function(item) item.MediaId).Distinct.ToList
+                        Dim res = Await MyriadDatabase.Media.ReadItemsAsync(mediaIds, 0, False, MediaItemAdditionalInfoEnum.None)
                         ' If the media read yields no result, attachments keep only their ids and
                         ' positions, and no error is raised.
                         If res?.Result IsNot Nothing Then

@@ -82,12 +82,12 @@ Try
             Next
         End If
 
-        Dim snr = Await WriteStoryAsync(storyResult.Result, False)
+        Dim writeResult = Await WriteStoryAsync(storyResult.Result, False)
         ' A result of 0 means the story was not saved, and no history entry is written.
-        If snr.Result = 0 Then
+        If writeResult.Result = 0 Then
             ___BRDebug.ExitMethod("Failed to move story's audio")
             traceExited = True
-            Return New BooleanResult(snr)
+            Return New BooleanResult(writeResult)
         End If
 
         ' The result is ignored, so a failed history insert still reports success because the

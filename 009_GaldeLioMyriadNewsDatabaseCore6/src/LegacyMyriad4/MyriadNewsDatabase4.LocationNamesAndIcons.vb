@@ -85,15 +85,15 @@ Partial Public Class MyriadNewsDatabase4
 					Try
 
 						'Copy to file
-						Dim yFile = Path.Combine(destFolder, iconName)
-						If CheckFileExists(yFile) Then
+						Dim iconFile = Path.Combine(destFolder, iconName)
+						If CheckFileExists(iconFile) Then
 							Continue For
 						End If
 
 						' CreateNew fails if the file appeared after the check above, so an
 						' existing icon is never overwritten; that IOException is caught and the
 						' icon is skipped.
-						Using file = New FileStream(yFile, FileMode.CreateNew, FileAccess.Write)
+						Using file = New FileStream(iconFile, FileMode.CreateNew, FileAccess.Write)
 							Await resFileStream.CopyToAsync(file)
 						End Using
 					Catch ex As IOException

@@ -417,13 +417,13 @@ Partial Public Class NewsSource
 	End Sub
 
 	Private Function GetMetricsProperties() As Dictionary(Of String, String)
-		Dim cnfgt = Configuration
+		Dim config = Configuration
 
 		Return New Dictionary(Of String, String) From {
-			{"AutoAssignAudio", cnfgt.AutoAssignAudio.ToString},
-			{"TextConfigurationType", cnfgt.TextConfigurationType.ToString},
-			{"AudioConfigurationType", cnfgt.AudioConfigurationType.ToString},
-			{"ForceNormalFont", cnfgt.ForceNormalFont.ToString}
+			{"AutoAssignAudio", config.AutoAssignAudio.ToString},
+			{"TextConfigurationType", config.TextConfigurationType.ToString},
+			{"AudioConfigurationType", config.AudioConfigurationType.ToString},
+			{"ForceNormalFont", config.ForceNormalFont.ToString}
 		}
 	End Function
 

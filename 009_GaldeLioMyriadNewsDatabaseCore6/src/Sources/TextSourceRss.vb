@@ -192,11 +192,11 @@ Namespace Sources
                                 ' only for MPEG or Ogg audio.
                                 If extension.OuterName.ToLower() = "enclosure" Then
                                     Using rdr = extension.GetReader()
-                                        Dim source1 = If(rdr.GetAttribute("url"), "")
+                                        Dim url = If(rdr.GetAttribute("url"), "")
                                         Dim type = If(rdr.GetAttribute("type"), "")
                                         Select Case type.ToLower()
                                             Case "audio/mpeg", "audio/ogg"
-                                                audiofiles.Add(New RemoteAttachment() With {.RemoteLocation = CStr(source1), .MimeType = CStr(type)})
+                                                audiofiles.Add(New RemoteAttachment() With {.RemoteLocation = CStr(url), .MimeType = CStr(type)})
                                         End Select
                                     End Using
                                 End If

@@ -8,7 +8,7 @@ Imports Xunit
 ''' Part 009's legacy (v4) news database on what runs without SQL Server: the answers it gives
 ''' once a read of its tables has failed.
 ''' </summary>
-Public Class Part009LegacyMendsTests
+Public Class Part009LegacyDatabaseTests
 
     <Fact>
     Public Async Function SendToLocationImageIsNotFoundOnceTheLocationsCouldNotBeRead() As Task

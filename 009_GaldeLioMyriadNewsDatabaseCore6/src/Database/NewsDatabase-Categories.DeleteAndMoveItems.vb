@@ -112,7 +112,7 @@ Namespace Database
 
             ' Only a move to category 900 archives audio, and only after the history entry is
             ' written.
-            If newCategory = 900 Then
+            If newCategory = MyriadDatabaseCore6.News.Enums.StoryCategoryEnum.Archive Then
 
               Dim existingMediaItems As New List(Of Integer)
               strQuery = "SELECT [MediaId] FROM [StoryMedia] WHERE [StoryReference] = @StoryRef"

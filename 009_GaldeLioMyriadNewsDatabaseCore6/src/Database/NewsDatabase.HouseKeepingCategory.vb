@@ -101,7 +101,7 @@ Namespace Database
 
                             Using myReader As SqlDataReader = Await myCommand.ExecuteReaderRetryAsync(5, 250)
                                 Do While Await myReader.ReadAsync
-                                    Await MoveItemToCategoryAsync(Enums.NewsItemTypeEnum.Story, SafeItem(Of Integer)(myReader, "Reference", 0), 900, silentMode)
+                                    Await MoveItemToCategoryAsync(Enums.NewsItemTypeEnum.Story, SafeItem(Of Integer)(myReader, "Reference", 0), Enums.StoryCategoryEnum.Archive, silentMode)
 
                                     ' Report progress on every 10 items
                                     lngChecked += 1

@@ -87,9 +87,9 @@ Partial Public Class NewsDatabase
                     End If
                     ' Category 900 is left out of every search unless it is the category being
                     ' asked for.
-                    If params.Category <> 900 Then
+                    If params.Category <> Enums.StoryCategoryEnum.Archive Then
                         'Don't show any clipboard items in searches and whatnot...
-                        qParams.Add($"([Category] <> {CStr(900)})")
+                        qParams.Add($"([Category] <> {CStr(Enums.StoryCategoryEnum.Archive)})")
                     End If
                     If params.Priority > 0 Then
                         qParams.Add("([Priority] = @Prior)")

@@ -47,14 +47,14 @@ Try
 
 
     ' An already archived story returns success without moving audio or adding history.
-    If storyResult.Result.Category = 900 Then
+    If storyResult.Result.Category = StoryCategoryEnum.Archive Then
         ___BRDebug.ExitMethod2(, "Already in Archive Category")
         traceExited = True
         Return New BooleanResult(True)
     End If
     ' The category is changed only in memory here; nothing is stored until WriteStoryAsync, so an
     ' early return or exception before that leaves the saved story unarchived.
-    storyResult.Result.Category = 900
+    storyResult.Result.Category = StoryCategoryEnum.Archive
 
 
     Using conn = Await GetNewDbConnectionAsync()

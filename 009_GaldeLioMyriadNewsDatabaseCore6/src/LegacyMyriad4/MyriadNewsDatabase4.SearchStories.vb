@@ -74,9 +74,9 @@ Namespace LegacyMyriad4
                         End If
                         ' Category 900 is left out of every search unless it is the category being
                         ' asked for.
-                        If params.Category <> 900 Then
+                        If params.Category <> News.Enums.StoryCategoryEnum.Archive Then
                             '\\ Always ignore Signal Events
-                            WhereParamsList.Add($"([Category] <> {CStr(900)})")
+                            WhereParamsList.Add($"([Category] <> {CStr(News.Enums.StoryCategoryEnum.Archive)})")
                         End If
                         If params.Priority > 0 Then
                             WhereParamsList.Add("([Priority] = @Prior)")

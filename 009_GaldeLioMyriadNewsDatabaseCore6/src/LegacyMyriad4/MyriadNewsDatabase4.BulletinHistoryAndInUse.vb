@@ -47,8 +47,8 @@ Partial Public Class MyriadNewsDatabase4
                                       "SELECT [ActionDate],[LoginName],[ComputerName],[Notes] " _
                                     & "FROM [EditHistory] " _
                                     & "WHERE [ItemReference] = @BullRef " _
-                                    & "AND [ItemType] = " & CInt(43) & " " _
-                                    & "ORDER BY [ActionDate]", DirectCast(connection, SqlClient.SqlConnection))
+                                    & "AND [ItemType] = " & 43 & " " _
+                                    & "ORDER BY [ActionDate]", connection)
 
                     command.Parameters.AddWithValue("@BullRef", reference)
 

@@ -121,7 +121,7 @@ Namespace LegacyMyriad4
                                     .Title = dr.SafeItem(Of String)("Title", Nothing)
                                     .Reference = dr.SafeItem(Of Integer)("Reference", 0)
                                     .HasHighlightWords = dr.SafeItem(Of Boolean)("HasHighlightWords", False)
-                                    .Category = dr.SafeItem(Of Integer)("Category", CInt(0))
+                                    .Category = dr.SafeItem(Of Integer)("Category", 0)
                                     .Priority = dr.SafeItem(Of Integer)("Priority", 0)
                                     .CreatedDateUtc = dr.SafeItem(Of DateTime)("Created", DateTime.MinValue)
                                     .LastModifiedDateUtc = dr.SafeItem(Of DateTime)("LastModified", DateTime.MinValue)

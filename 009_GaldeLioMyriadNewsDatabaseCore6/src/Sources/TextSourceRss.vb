@@ -196,7 +196,7 @@ Namespace Sources
                                         Dim type = If(rdr.GetAttribute("type"), "")
                                         Select Case type.ToLower()
                                             Case "audio/mpeg", "audio/ogg"
-                                                audiofiles.Add(New RemoteAttachment() With {.RemoteLocation = CStr(url), .MimeType = CStr(type)})
+                                                audiofiles.Add(New RemoteAttachment() With {.RemoteLocation = url, .MimeType = type})
                                         End Select
                                     End Using
                                 End If
@@ -209,16 +209,16 @@ Namespace Sources
                                 Select Case link.MediaType.ToLower().Trim()
                                     Case "audio/mpeg", "audio/ogg"
                                         ' podcast files
-                                        If Not Me.Source.Configuration.AutoAssignAudio OrElse (From m As RemoteAttachment In audiofiles Where String.Equals(m.RemoteLocation, CStr(link.Uri.ToString()), StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault() IsNot Nothing Then
+                                        If Not Me.Source.Configuration.AutoAssignAudio OrElse (From m As RemoteAttachment In audiofiles Where String.Equals(m.RemoteLocation, link.Uri.ToString(), StringComparison.InvariantCultureIgnoreCase)).FirstOrDefault() IsNot Nothing Then
 
                                         Else
-                                            audiofiles.Add(New RemoteAttachment() With {.RemoteLocation = CStr(link.Uri.ToString()), .MimeType = CStr(link.MediaType)})
+                                            audiofiles.Add(New RemoteAttachment() With {.RemoteLocation = link.Uri.ToString(), .MimeType = link.MediaType})
                                         End If
                                     ' Images go to the general attachments, not the audio list,
                                     ' and only when the feed has CaptureImages set.
                                     Case "image/png", "image/jpeg", "image/gif"
                                         ' pictures
-                                        If rssFeed.CaptureImages Then storyInfo.Attachments.Add(New RemoteAttachment() With {.RemoteLocation = CStr(link.Uri.ToString()), .MimeType = CStr(link.MediaType)})
+                                        If rssFeed.CaptureImages Then storyInfo.Attachments.Add(New RemoteAttachment() With {.RemoteLocation = link.Uri.ToString(), .MimeType = link.MediaType})
                                 End Select
                             Next
 

@@ -519,8 +519,7 @@ Namespace PaMediaUk
                                     result = JsonConvert.DeserializeObject(Of PANewsStory)(json, _JsonSettings)
                                 Else
 
-                                    Dim error0 As String = String.Format(InternetResources.NoContentReceivedFromValueHTTPResponseCodeValueRequestText, "PA Media API", response.StatusCode, vbLf, uri.ToString)
-                                    ___BRDebug.Append2(DebugMode.DebugModeNotice, error0)
+                                    ___BRDebug.Append2(DebugMode.DebugModeNotice, String.Format(InternetResources.NoContentReceivedFromValueHTTPResponseCodeValueRequestText, "PA Media API", response.StatusCode, vbLf, uri.ToString))
 
                                 End If
 
@@ -529,9 +528,8 @@ Namespace PaMediaUk
                             Case Net.HttpStatusCode.NotFound
 
                                 'break out with nothing
-                                Dim x1 As String = String.Format(My.Resources.NewsResources.StoryNotFoundInValueHTTP404StoryHeadlineText, "PA Media API", headline, uri.ToString)
                                 ' A missing story is only logged, not passed to the callback.
-                                ___BRDebug.Append2(DebugMode.DebugModeNotice, x1)
+                                ___BRDebug.Append2(DebugMode.DebugModeNotice, String.Format(My.Resources.NewsResources.StoryNotFoundInValueHTTP404StoryHeadlineText, "PA Media API", headline, uri.ToString))
                                 Exit Do
 
                             ' Covers every status not handled above, including NoContent. Only

@@ -552,9 +552,7 @@ Partial Public Class NewsSource
         ' Blocks the calling thread until text initialisation finishes. A failure surfaces from
         ' WaitAll as an AggregateException and is logged by the Catch below, leaving Status
         ' unchanged and the timer stopped.
-        Dim task1 As Task = Configuration.TextConfiguration.InitialiseAsync(Me)
-
-        Task.WaitAll(New Task() {task1})
+        Task.WaitAll(New Task() {Configuration.TextConfiguration.InitialiseAsync(Me)})
       End If
 
 

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Constants and helpers that the legacy database pieces name NewsCoreShared: the description of
-''' a category tree's hidden root and the HTML trimming of modNewsGeneral.
+''' Constants and helpers the legacy database code shares: the description of a category tree's
+''' hidden root and the HTML trimming of modNewsGeneral.
 ''' </summary>
 Public NotInheritable Class NewsCoreShared
 

@@ -4,9 +4,8 @@ Imports GaldeLio.MyriadDatabaseCore6.News.Stories
 Namespace Database
 
     ''' <summary>
-    ''' Members that the other NewsDatabase pieces call but no piece declared: the debug text kept
-    ''' while reading, the debug level of the category code, the enter/exit log calls, and the
-    ''' filter for attachments that point at a media item.
+    ''' NewsDatabase's helpers: the debug text kept while reading, the enter/exit log calls, and
+    ''' the filter for attachments that point at a media item.
     ''' </summary>
     Partial Public Class NewsDatabase
 

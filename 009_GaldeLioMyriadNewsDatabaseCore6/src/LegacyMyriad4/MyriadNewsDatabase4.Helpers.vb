@@ -4,7 +4,7 @@ Namespace LegacyMyriad4
 
     Partial Public Class MyriadNewsDatabase4
 
-        ''' <summary>The debug level of this class's log lines (the pieces pass it as DebugMode).</summary>
+        ''' <summary>The debug level of this class's log lines (passed to the log calls as DebugMode).</summary>
         Private ReadOnly Property DebugMode As DebugMode = GaldeLio.Common6.DebugMode.Database
 
         ''' <summary>True for an attachment that names a media item (media id above 0).</summary>

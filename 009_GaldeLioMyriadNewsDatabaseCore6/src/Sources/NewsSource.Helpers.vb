@@ -4,8 +4,8 @@ Imports GaldeLio.MyriadDatabaseCore6
 Namespace Sources
 
     ''' <summary>
-    ''' Members that the other NewsSource pieces call but no piece declared: the shutdown step,
-    ''' the default audio category filter, the captured-audio caption and the debug print.
+    ''' NewsSource's helpers: the shutdown wait, the default audio category filter, the
+    ''' captured-audio caption and the debug print.
     ''' </summary>
     Partial Public Class NewsSource
 

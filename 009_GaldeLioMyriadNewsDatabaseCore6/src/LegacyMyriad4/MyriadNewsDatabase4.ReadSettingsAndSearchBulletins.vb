@@ -19,15 +19,15 @@ Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports System.Timers
 Imports GaldeLio.MyriadCore6.Database.Databases
-Imports which = GaldeLio.MyriadDatabaseCore6.News.Database
+Imports NewsDatabaseTypes = GaldeLio.MyriadDatabaseCore6.News.Database
 
 Namespace LegacyMyriad4
 Partial Public Class MyriadNewsDatabase4
     Implements INewsDatabase, INewsSr6, INotifyPropertyChanged
 
-    Public Async Function ReadDatabaseSettingsAsync() As Task(Of ObjectResult(Of which.NewsDatabaseSettings)) Implements INewsDatabase.ReadDatabaseSettingsAsync
+    Public Async Function ReadDatabaseSettingsAsync() As Task(Of ObjectResult(Of NewsDatabaseTypes.NewsDatabaseSettings)) Implements INewsDatabase.ReadDatabaseSettingsAsync
         Try
-            Dim settings As which.NewsDatabaseSettings = Await ReadDatabaseSettingsInternalAsync()
+            Dim settings As NewsDatabaseTypes.NewsDatabaseSettings = Await ReadDatabaseSettingsInternalAsync()
             settings.HtmlTemplateFiles = ReadHtmlTemplateFiles(True)
             ' The cached settings are replaced only once both the read and the template lookup
             ' succeed.
@@ -37,7 +37,7 @@ Partial Public Class MyriadNewsDatabase4
             ' an exception.
             _DatabaseSettings = Nothing
         End Try
-        Return (New ObjectResult(Of which.NewsDatabaseSettings)(_DatabaseSettings))
+        Return (New ObjectResult(Of NewsDatabaseTypes.NewsDatabaseSettings)(_DatabaseSettings))
     End Function
 
     ''' <summary>

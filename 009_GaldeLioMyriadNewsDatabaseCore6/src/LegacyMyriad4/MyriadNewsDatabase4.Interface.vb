@@ -32,14 +32,14 @@ Namespace LegacyMyriad4
         ''' <summary>Handlers added through INewsDatabase hear this class's own StoryWritten event.</summary>
         Private Custom Event INewsDatabase_StoryWritten As Database.NewsDatabase.StoryWrittenEventHandler Implements INewsDatabase.StoryWritten
             AddHandler(value As Database.NewsDatabase.StoryWrittenEventHandler)
-                Dim own As New StoryWrittenEventHandler(Sub(sender, e) value(sender, e))
-                _StoryWrittenHandlers(value) = own
-                AddHandler StoryWritten, own
+                Dim legacyHandler As New StoryWrittenEventHandler(Sub(sender, e) value(sender, e))
+                _StoryWrittenHandlers(value) = legacyHandler
+                AddHandler StoryWritten, legacyHandler
             End AddHandler
             RemoveHandler(value As Database.NewsDatabase.StoryWrittenEventHandler)
-                Dim own As StoryWrittenEventHandler = Nothing
-                If _StoryWrittenHandlers.TryGetValue(value, own) Then
-                    RemoveHandler StoryWritten, own
+                Dim legacyHandler As StoryWrittenEventHandler = Nothing
+                If _StoryWrittenHandlers.TryGetValue(value, legacyHandler) Then
+                    RemoveHandler StoryWritten, legacyHandler
                     _StoryWrittenHandlers.Remove(value)
                 End If
             End RemoveHandler

@@ -282,8 +282,7 @@ Namespace Database
         Public Function GetPriorityFromId(id As Integer) As Category
             ' Returns Nothing when no priority has this reference, and the first match when
             ' several do.
-            Dim priority = DatabaseSettings.StoryPriorities.Where(Function(p) p.Reference = id).FirstOrDefault
-            Return priority
+            Return DatabaseSettings.StoryPriorities.Where(Function(p) p.Reference = id).FirstOrDefault
         End Function
 
 

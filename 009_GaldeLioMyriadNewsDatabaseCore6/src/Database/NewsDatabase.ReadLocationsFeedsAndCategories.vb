@@ -110,8 +110,7 @@ Partial Public Class NewsDatabase
     End Function
 
     Public Async Function ReadBulletinCategoriesAsync() As Task(Of ObjectResult(Of List(Of Global.GaldeLio.MyriadDatabaseCore6.News.Database.Category))) Implements News.Database.INewsDatabase.ReadBulletinCategoriesAsync
-        Dim catResults = Await ReadCategoriesAsync(CategoryTypeEnum.Bulletin)
-        Return catResults
+        Return Await ReadCategoriesAsync(CategoryTypeEnum.Bulletin)
     End Function
 End Class
 End Namespace

@@ -140,8 +140,7 @@ Public Class LDRSNewsNinja
             If Not storyUriString.EndsWith("?") Then storyUriString &= "&"c
             storyUriString &= $"start={intervalRelative}"
         End If
-        Dim lp As LDRSNewsPacket = Await GetApiStoriesAsync(New Uri(storyUriString), ct)
-        Return lp
+        Return Await GetApiStoriesAsync(New Uri(storyUriString), ct)
     End Function
 
     Public Async Function GetImageResponseAsync(url As String, width As Integer?, ct As Threading.CancellationToken) As Task(Of HttpResponseMessage)

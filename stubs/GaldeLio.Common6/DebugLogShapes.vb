@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): debug-log shapes
-' that first-commit lines of parts 003 to 009 call as written (a timed enter/exit block made with a
+' that parts 003 to 009 call (a timed enter/exit block made with a
 ' debug mode, the log called with a message for such a block, the older name of the debug-mode
 ' values). Like the rest of the debug stand-in, they write plain debug lines and nothing more.
 Imports System.Runtime.CompilerServices

@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): the
 ' playout rules part 005's hub core asks (may a user edit a log item or hour) and the playout
 ' client's connection state. The rules answer from what is known here (a signed-in user, an open
-' log); the client does not connect here (issue 14 makes it a working client).
+' log); the client connects through ResStationPlayoutClient.vb.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports Microsoft.AspNet.SignalR.Client
@@ -43,7 +43,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 
     Partial Public Class PlayoutManagerClient
 
-        ''' <summary>The hub proxy of part 001's PlayoutManager once connected (never here).</summary>
+        ''' <summary>The hub proxy of part 001's PlayoutManager once connected (Nothing until then).</summary>
         Public ReadOnly Property HubProxy As IHubProxy
 
         Public ReadOnly Property IsConnected As Boolean

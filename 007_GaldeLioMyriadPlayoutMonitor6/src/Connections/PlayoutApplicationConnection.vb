@@ -22,14 +22,14 @@ Public Class PlayoutApplicationConnection
     End Sub
 
     Protected Overrides Sub ApplicationClicked()
-        Dim am As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86), "GaldeLio", "Myriad Playout Remote v6", "MyriadPlayoutRemote6.exe")
+        Dim remoteAppPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86), "GaldeLio", "Myriad Playout Remote v6", "MyriadPlayoutRemote6.exe")
 
-        If CheckFileExists(am) Then
+        If CheckFileExists(remoteAppPath) Then
             ' A playout daemon opens in "SingleStationEngine" mode and any other type in
             ' "SingleStation" mode.
-            Process.Start(am, $"/Profile={My.Application.ProfileName} /Connect={_Settings.NetworkName} /Mode=" & If(_Settings.ApplicationType = ApplicationTypeEnum.PlayoutDaemon, "SingleStationEngine", "SingleStation"))
+            Process.Start(remoteAppPath, $"/Profile={My.Application.ProfileName} /Connect={_Settings.NetworkName} /Mode=" & If(_Settings.ApplicationType = ApplicationTypeEnum.PlayoutDaemon, "SingleStationEngine", "SingleStation"))
         Else
-            MessageBox.Show(String.Format(My.Resources.DatabaseResources.MyriadPlayoutRemoteAppCouldNotBeFoundAtValueErrorText, am), GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
+            MessageBox.Show(String.Format(My.Resources.DatabaseResources.MyriadPlayoutRemoteAppCouldNotBeFoundAtValueErrorText, remoteAppPath), GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
 
         End If
 

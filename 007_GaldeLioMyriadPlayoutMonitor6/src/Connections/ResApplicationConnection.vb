@@ -73,9 +73,7 @@ Public Class ResApplicationConnection
             ' Online status clears any earlier "no status" text.
             Summary = ""
             ConnectionStatus = ConnectionStatusEnum.OK
-            Dim response As Net.Http.HttpResponseMessage
-            Dim tResponse As Net.Http.HttpResponseMessage = Await _HttpClient.SendAsync(GetHttpRequest(HttpMethod.Get, Path.Combine(baseUrl, "Session/GetSessions")))
-            response = tResponse
+            Dim response As Net.Http.HttpResponseMessage = Await _HttpClient.SendAsync(GetHttpRequest(HttpMethod.Get, Path.Combine(baseUrl, "Session/GetSessions")))
             ' On failure, or if the body cannot be read, the previous session list is kept.
             If response.IsSuccessStatusCode Then
                 Try
@@ -98,8 +96,7 @@ Public Class ResApplicationConnection
             Dim url As String = Path.Combine(baseUrl, $"Application/GetAnywhereSiteName")
             Dim request As New HttpRequestMessage(HttpMethod.Get, url)
             AddRequestHeaders(request)
-            Dim tResponse As Net.Http.HttpResponseMessage = Await _HttpClient.SendAsync(request)
-            Dim response As Net.Http.HttpResponseMessage = tResponse
+            Dim response As Net.Http.HttpResponseMessage = Await _HttpClient.SendAsync(request)
             If response.IsSuccessStatusCode Then
                 Try
                     Dim outputString As String = Await response.Content.ReadAsStringAsync()

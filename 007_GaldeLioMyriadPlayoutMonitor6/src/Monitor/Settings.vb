@@ -133,11 +133,10 @@ Namespace Monitor
           'Audio Monitor
           Dim xmlAudioMon = xmlDoc.Root.Elements("audioMonitorSettings").FirstOrDefault
           If xmlAudioMon IsNot Nothing Then
-            Dim tAttr = xmlAudioMon.Attribute("isEnabled")?.Value
             ' Boolean.TryParse sets the result to False when the attribute is missing or
             ' unparsable. That case disables the audio monitor rather than keeping the True
             ' default.
-            Boolean.TryParse(tAttr, IsAudioMonitorEnabled)
+            Boolean.TryParse(xmlAudioMon.Attribute("isEnabled")?.Value, IsAudioMonitorEnabled)
 
             Dim AudioMonitorSettings As New AudioMonitorSettings
             ' The monitor settings are the first child node, matching the single child SaveProfile

@@ -129,7 +129,7 @@ Public Class PlayoutServiceApplicationConnection
                 Dim result = Await responseMessage.Content.ReadAsAsync(Of BooleanResult)()
                 ' The ?. yields an empty message when the result itself is Nothing.
                 If Not CommonMethods.IsSuccess(result) Then
-                    Dim msg = $"{CType(result, ResultBase)?.FailOrExceptionMessage()}"
+                    Dim msg = $"{result?.FailOrExceptionMessage()}"
                     MessageBox.Show(msg, ___BRGeneral.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 End If
 

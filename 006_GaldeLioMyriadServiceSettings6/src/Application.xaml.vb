@@ -160,7 +160,7 @@ Partial Public Class Application
 	Private Const BR_TOKEN_URL As String = "myriad6://setStationAPIKey/"
 
 	Private Function GetGaldeLioApiKey() As String
-		Dim kk = New WebBrowserWindowParams With {
+		Dim windowParams = New WebBrowserWindowParams With {
 			.IsInPrivateModeEnabled = False,
 			.BrowserTempFolder = Path.GetTempPath,
 			.WindowSize = New System.Windows.Size(670, 470),
@@ -173,7 +173,7 @@ Partial Public Class Application
 			.HeaderText = "Connecting to GaldeLio...",
 			.WindowText = "Login to GaldeLio"
 		}
-		Dim browserWindow = New WebBrowserWindow(kk) With {.Owner = Nothing}
+		Dim browserWindow = New WebBrowserWindow(windowParams) With {.Owner = Nothing}
 		Dim key As String = Nothing
 		Dim haveKey As Boolean
 		AddHandler browserWindow.OnCoreWebView2InitializationCompleted,
@@ -209,7 +209,7 @@ Partial Public Class Application
 			End Sub
 		AddHandler browserWindow.OnNavigated,
 			Sub(uri As Uri, args As CoreWebView2NavigationCompletedEventArgs)
-				kk.ShowHeader = False
+				windowParams.ShowHeader = False
 			End Sub
 		browserWindow.ShowDialog()
 		Return key

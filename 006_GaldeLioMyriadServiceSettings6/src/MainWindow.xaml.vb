@@ -584,9 +584,9 @@ Public Class MainWindow : Implements INotifyPropertyChanged
 
         Try
 
-          Dim optionsDialog As Boolean = Await directoryDB.ChangeUserPasswordAsync(administrator.Reference, dlgEditPassword.NewPasswordBox.Password, True, True)
+          Dim passwordChanged As Boolean = Await directoryDB.ChangeUserPasswordAsync(administrator.Reference, dlgEditPassword.NewPasswordBox.Password, True, True)
 
-          If optionsDialog Then
+          If passwordChanged Then
             MessageBox.Show(DatabaseResources.PasswordForAdministratorAccountHasBeenChangedText, GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
           Else
             MessageBox.Show(DatabaseResources.PasswordForAdministratorAccountWasNotChangedText, GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Warning)

@@ -76,11 +76,11 @@ Public Class PlayoutApplicationConnection
             Dim url As String = Path.Combine(_Settings.GetApplicationBaseApiUrl, $"Qae/GetCurrentItem?stationId={currentStationId}")
             Dim request As New HttpRequestMessage(HttpMethod.Get, url)
             AddRequestHeaders(request)
-            Dim tResponse As Net.Http.HttpResponseMessage = Await _HttpClient.SendAsync(request)
+            Dim response As Net.Http.HttpResponseMessage = Await _HttpClient.SendAsync(request)
             ' A non-success status throws here, after StationName, QaeMode and ConnectionStatus
             ' are already updated.
-            tResponse.EnsureSuccessStatusCode()
-            Dim outputString As String = Await tResponse.Content.ReadAsStringAsync()
+            response.EnsureSuccessStatusCode()
+            Dim outputString As String = Await response.Content.ReadAsStringAsync()
             Select Case outputString
                 ' Nothing compares equal to "" in Visual Basic, so a null or empty body skips
                 ' parsing.

@@ -86,12 +86,12 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "FavouritesSetItem", setType, title, favouriteIndex, mediaId)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
+    ' ConnectionSr-PlayoutRemote.MediaEngineVersionAndEvents.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerGetApplicationVersion() As Task(Of ObjectResult(Of ApplicationVersion)) Implements IPlayoutManager.GetApplicationVersion
         Return InvokePlayoutAsync(Of ObjectResult(Of ApplicationVersion))(Function(m) New ObjectResult(Of ApplicationVersion)(Nothing, m), "GetApplicationVersion")
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
+    ' ConnectionSr-PlayoutRemote.MediaEngineVersionAndEvents.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerGetMediaEngineEncodersStateAsync() As Task(Of ObjectResult(Of List(Of String))) Implements IPlayoutManager.GetMediaEngineEncodersStateAsync
         Return InvokePlayoutAsync(Of ObjectResult(Of List(Of String)))(Function(m) New ObjectResult(Of List(Of String))(Nothing, m), "GetMediaEngineEncodersStateAsync")
     End Function
@@ -120,12 +120,12 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "LogSetItemChainType", itemSequence, newChainType)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
+    ' ConnectionSr-PlayoutRemote.MediaEngineVersionAndEvents.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerMediaEngineStartEvents(rapidPositionUpdates As Boolean) As Task(Of BooleanResult) Implements IPlayoutManager.MediaEngineStartEvents
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "MediaEngineStartEvents", rapidPositionUpdates)
     End Function
 
-    ' ConnectionSr-PlayoutRemote.14.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
+    ' ConnectionSr-PlayoutRemote.MediaEngineVersionAndEvents.vb holds this member too, under #If PLAYOUT = 1, which this build does not set.
     Private Function PlayoutManagerMediaEngineStopEvents(rapidPositionUpdates As Boolean) As Task(Of BooleanResult) Implements IPlayoutManager.MediaEngineStopEvents
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "MediaEngineStopEvents", rapidPositionUpdates)
     End Function

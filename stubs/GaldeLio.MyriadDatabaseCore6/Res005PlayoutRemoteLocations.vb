@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
-' locations read by kinds of software, as part 005's hub (PlayoutRemote .4) and part 001's hub read
+' locations read by kinds of software, as part 005's hub (PlayoutRemote .ReadLocations) and part 001's hub read
 ' them: from the locations registered with the database (kept in memory).
 Namespace GaldeLio.MyriadDatabaseCore6
 

@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' automatic scheduler that part 005's pre-schedule check and auto-schedule pieces of the remote edit hub
-' (ConnectionSr-Schedule.6, .7) run, and part 001's log command. Each hour of the range takes the clock
+' (ConnectionSr-Schedule.PreScheduleCheck, .AutoScheduleLog) run, and part 001's log command. Each hour of the range takes the clock
 ' that the station's clock assignment set (the set whose dates cover the hour's day, else the default
 ' set) assigns to its weekday and hour, both in local time; the clock's items are written into the hour
 ' of the station's log kept in memory. Hours that already hold items are left as they are. No media

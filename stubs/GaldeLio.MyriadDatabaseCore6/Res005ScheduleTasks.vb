@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
-' scheduling tasks that part 005's hub (ConnectionSr-Schedule.9, .10, .12, Log .11) and its engine's
-' queue messages (RemoteEditEngine.7) create, add to the task manager, prepare and start. A task works
+' scheduling tasks that part 005's hub (ConnectionSr-Schedule.AutoScheduleLogByTask, .UnScheduleAndRemoveAdvertsByTask, .ScheduleAdvertsAndElements, Log .11) and its engine's
+' queue messages (RemoteEditEngine.QueueMessagesAndLogEvents) create, add to the task manager, prepare and start. A task works
 ' on the database whose task storage made it; the database's logs and schedule storage are those of
 ' every instance opened on the same database name, as SQL Server keeps one copy of a database. Started,
 ' a task runs in the background and ends Completed or Failed with its run's result. Auto-scheduling runs

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): the
-' playout manager contract members that part 005's remote playout pieces (PlayoutRemote .4, .24, .25)
+' playout manager contract members that part 005's remote playout pieces (PlayoutRemote .ReadLocations, .QuickPlayAndActiveLoop, .SplitsManager)
 ' implement and part 001's hub PlayoutManager implements too: the locations read, and the split
 ' registrations and notices of the hub-side split manager contract (ISplitManager under the
 ' remote-edit namespace, which those pieces name; the playout library's split manager of the same

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core library (not served by any registry): the
-' conversions, cached files and upload answers of part 005's media Web API (MediaController .13-.15:
+' conversions, cached files and upload answers of part 005's media Web API (MediaController .UploadMediaFileAndCreateTransportFile, .TransportFileExportAndDownload, .ExportClosure:
 ' uploads, transport files). Plain data; the cache entry's times are kept for real.
 Namespace GaldeLio.MyriadRemote6.Core
 

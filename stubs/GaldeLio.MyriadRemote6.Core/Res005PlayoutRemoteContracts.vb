@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core library (not served by any registry): the hub
-' contract members that part 005's remote playout pieces PlayoutRemote .11 and .24 implement, with the
+' contract members that part 005's remote playout pieces PlayoutRemote .QaeItemsAndAiVoiceLinkScript and .QuickPlayAndActiveLoop implement, with the
 ' signatures they implement them with. Declarations only.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6

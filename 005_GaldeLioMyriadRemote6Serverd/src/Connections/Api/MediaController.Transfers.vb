@@ -5,8 +5,8 @@ Imports GaldeLio.MyriadRemote6.Core
 Namespace Connections.Api
 
     ''' <summary>
-    ''' The controller's handlers for a file upload (MediaController.13) and the start of a transport
-    ''' file render (MediaController.13/.14), through the state classes of MediaController.15.
+    ''' The controller's handlers for a file upload (MediaController.UploadMediaFileAndCreateTransportFile) and the start of a transport
+    ''' file render (MediaController.UploadMediaFileAndCreateTransportFile/.TransportFileExportAndDownload), through the state classes of MediaController.ExportClosure.
     ''' </summary>
     Partial Public Class MediaController
 
@@ -112,7 +112,7 @@ Partial Public Class RemoteEditEngine
 End Class
 
 Partial Public Class RemoteFileTransferState
-    ''' <summary>A conversion's progress (a preview's, MediaController.3) as this transfer's.</summary>
+    ''' <summary>A conversion's progress (a preview's, MediaController.FinaliseUploadAndPreview) as this transfer's.</summary>
     Friend Sub ProgressUpdate(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs)
         Progress = e.ProgressPercentage
     End Sub

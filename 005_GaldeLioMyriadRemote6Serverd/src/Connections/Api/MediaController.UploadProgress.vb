@@ -4,7 +4,7 @@ Namespace Connections.Api
     Partial Public Class MediaController
 
         ''' <summary>
-        ''' Handles an upload stream's write progress (MediaController.9 hands the stream's WriteProgress
+        ''' Handles an upload stream's write progress (MediaController.ImportSessionListFile hands the stream's WriteProgress
         ''' to it): the bytes written, of those expected, go to the debug log.
         ''' </summary>
         Friend Shared Sub FileTransferProgress_Write(progress As Long, totalProgress As Long, streamObject As Object)

@@ -63,17 +63,17 @@ Partial Public Class MediaController
 
 #Region "Events"
 
-    Partial Friend NotInheritable Class dd
+    Partial Friend NotInheritable Class UploadProgressClosure
         ''' <summary>
         ''' As an Async Sub, the raiser does not wait for the progress message to be sent.
         ''' </summary>
         Friend Async Sub OnProgressChanged(sender As Object, args As System.ComponentModel.ProgressChangedEventArgs)
-            If args.ProgressPercentage = bbu.Progress Then
+            If args.ProgressPercentage = TransferState.Progress Then
                 ' Don't process message if the progress has not been increased by more than 1%
                 Return
             End If
 
-            Await bbv.Connection.SetTransferProgressAsync(bbu, args.ProgressPercentage)
+            Await Upload.Connection.SetTransferProgressAsync(TransferState, args.ProgressPercentage)
         End Sub
     End Class
 

@@ -10,11 +10,11 @@ Namespace Connections.Api
     ''' </summary>
     Partial Public Class MediaController
 
-        Partial Friend NotInheritable Class dd
+        Partial Friend NotInheritable Class UploadProgressClosure
             ''' <summary>The transfer whose progress is reported.</summary>
-            Friend bbu As RemoteFileTransferState
+            Friend TransferState As RemoteFileTransferState
             ''' <summary>The upload the transfer belongs to (its connection and stream).</summary>
-            Friend bbv As UploadStreamClosure
+            Friend Upload As UploadStreamClosure
         End Class
 
         ''' <summary>
@@ -28,7 +28,7 @@ Namespace Connections.Api
             Dim connection = RemoteConnectionManager.GetFromSessionId(sessionId)
             Dim transferState = connection?.FileTransfers?.FirstOrDefault(Function(t) TypeOf t.Transfer Is MediaFileUpload AndAlso t.MediaId.ToString = mediaIdText)
             If transferState Is Nothing OrElse totalProgress <= 0 Then Return
-            Dim handler As New dd With {.bbu = transferState, .bbv = New UploadStreamClosure With {.Connection = connection, .ProgressStream = TryCast(streamObject, Common6.ReadWriteProgressStream)}}
+            Dim handler As New UploadProgressClosure With {.TransferState = transferState, .Upload = New UploadStreamClosure With {.Connection = connection, .ProgressStream = TryCast(streamObject, Common6.ReadWriteProgressStream)}}
             handler.OnProgressChanged(streamObject, New System.ComponentModel.ProgressChangedEventArgs(CInt(Math.Min(100, progress * 100 \ totalProgress)), Nothing))
         End Sub
 

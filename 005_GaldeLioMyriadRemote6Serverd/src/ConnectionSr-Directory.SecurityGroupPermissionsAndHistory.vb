@@ -118,9 +118,9 @@ Partial Public Class ConnectionSr : Inherits Microsoft.AspNet.SignalR.Hub(Of Gal
             connection.AddToLog(My.Resources.PlayoutStringResources.ReadingDirectoryHistoryText, GaldeLio.MyriadMediaEngineCore6.AppLogItemStruct.SourceTypeEnum.Remote, GaldeLio.MyriadRemote6.Core.RemoteLogging.LoggingLevelEnum.Normal)
 
             Try
-                Dim x As EventsSearchParams
-                x = New EventsSearchParams
-                With x
+                Dim searchParams As EventsSearchParams
+                searchParams = New EventsSearchParams
+                With searchParams
                     ' A zero id means no filter, and the same applies to EventId.
                     If params.ApplicationAreaId <> 0 Then .ApplicationArea = New BrComboBoxItem With {.Key = params.ApplicationAreaId}
                     If params.EventId <> 0 Then .LogEvent = New BrComboBoxItem With {.Key = params.EventId}
@@ -144,12 +144,12 @@ Partial Public Class ConnectionSr : Inherits Microsoft.AspNet.SignalR.Hub(Of Gal
                     .SuccessType = params.SuccessType
                 End With
 
-                Dim x2 As List(Of EventItem) = Await connection.DirectoryDatabase.ReadEventsAsync(x, True)
+                Dim events As List(Of EventItem) = Await connection.DirectoryDatabase.ReadEventsAsync(searchParams, True)
 
                 ' Logins are masked only while Azure storage is connected. Otherwise they are
                 ' returned exactly as read.
-                If x2 IsNot Nothing AndAlso AzureMethods.AzureStorage.IsConnected Then
-                    For Each item In x2
+                If events IsNot Nothing AndAlso AzureMethods.AzureStorage.IsConnected Then
+                    For Each item In events
                         ' A login containing "USER MANAGER\" in any letter case is shown as the
                         ' not-applicable initials. Null items and empty logins are skipped.
                         If item?.WindowsLogin > "" AndAlso item.WindowsLogin.IndexOf("USER MANAGER\", StringComparison.CurrentCultureIgnoreCase) >= 0 Then
@@ -158,7 +158,7 @@ Partial Public Class ConnectionSr : Inherits Microsoft.AspNet.SignalR.Hub(Of Gal
                     Next
                 End If
 
-                Return New ObjectResult(Of List(Of EventItem))(x2)
+                Return New ObjectResult(Of List(Of EventItem))(events)
             Catch ex As Exception
                 Return New ObjectResult(Of List(Of EventItem))(ex)
             End Try

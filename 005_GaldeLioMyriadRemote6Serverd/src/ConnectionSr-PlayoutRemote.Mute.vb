@@ -23,16 +23,16 @@ Partial Public Class ConnectionSr
    Public Async Function MuteAllPlayersAsync(ByVal fadeDuration As TimeSpan) As Task(Of BooleanResult) Implements Core.ISessionSr.MuteAllPlayersAsync
 
      Try
-       Dim rv As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
+       Dim connection As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
        ' Runs before any check, so even a request that is then refused counts as activity from
        ' this client.
-       rv.UpdateMessageReceivedDate()
+       connection.UpdateMessageReceivedDate()
 
-       If rv.PlayoutRemoteManagerClient Is Nothing Then
+       If connection.PlayoutRemoteManagerClient Is Nothing Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.ConnectionToPlayoutLocationHasNotBeenOpenedText)
        End If
 
-       Dim RC As PlayoutManagerClient = rv.PlayoutRemoteManagerClient
+       Dim RC As PlayoutManagerClient = connection.PlayoutRemoteManagerClient
        If RC.IsConnected = False Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.NotCurrentlyConnectedToThePlayoutLocationText)
        End If
@@ -71,14 +71,14 @@ Partial Public Class ConnectionSr
    Public Async Function UnMuteAllPlayersAsync(ByVal fadeDuration As TimeSpan) As Task(Of BooleanResult) Implements Core.ISessionSr.UnMuteAllPlayersAsync
 
      Try
-       Dim rv As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
-       rv.UpdateMessageReceivedDate()
+       Dim connection As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
+       connection.UpdateMessageReceivedDate()
 
-       If rv.PlayoutRemoteManagerClient Is Nothing Then
+       If connection.PlayoutRemoteManagerClient Is Nothing Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.ConnectionToPlayoutLocationHasNotBeenOpenedText)
        End If
 
-       Dim RC As PlayoutManagerClient = rv.PlayoutRemoteManagerClient
+       Dim RC As PlayoutManagerClient = connection.PlayoutRemoteManagerClient
        If RC.IsConnected = False Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.NotCurrentlyConnectedToThePlayoutLocationText)
        End If
@@ -113,14 +113,14 @@ Partial Public Class ConnectionSr
    Public Async Function MuteAsync(playerReference As Integer, fadeDuration As TimeSpan) As Task(Of BooleanResult) Implements ISessionSr.MuteAsync
 
      Try
-       Dim rv As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
-       rv.UpdateMessageReceivedDate()
+       Dim connection As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
+       connection.UpdateMessageReceivedDate()
 
-       If rv.PlayoutRemoteManagerClient Is Nothing Then
+       If connection.PlayoutRemoteManagerClient Is Nothing Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.ConnectionToPlayoutLocationHasNotBeenOpenedText)
        End If
 
-       Dim RC As PlayoutManagerClient = rv.PlayoutRemoteManagerClient
+       Dim RC As PlayoutManagerClient = connection.PlayoutRemoteManagerClient
        If RC.IsConnected = False Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.NotCurrentlyConnectedToThePlayoutLocationText)
        End If
@@ -156,14 +156,14 @@ Partial Public Class ConnectionSr
    Public Async Function UnMuteAsync(playerReference As Integer, fadeDuration As TimeSpan) As Task(Of BooleanResult) Implements ISessionSr.UnMuteAsync
 
      Try
-       Dim rv As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
-       rv.UpdateMessageReceivedDate()
+       Dim connection As RemoteConnection = RemoteConnectionManager.GetFromSessionId(Me.Context.ConnectionId)
+       connection.UpdateMessageReceivedDate()
 
-       If rv.PlayoutRemoteManagerClient Is Nothing Then
+       If connection.PlayoutRemoteManagerClient Is Nothing Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.ConnectionToPlayoutLocationHasNotBeenOpenedText)
        End If
 
-       Dim RC As PlayoutManagerClient = rv.PlayoutRemoteManagerClient
+       Dim RC As PlayoutManagerClient = connection.PlayoutRemoteManagerClient
        If RC.IsConnected = False Then
          Return New BooleanResult(False, My.Resources.PlayoutStringResources.NotCurrentlyConnectedToThePlayoutLocationText)
        End If

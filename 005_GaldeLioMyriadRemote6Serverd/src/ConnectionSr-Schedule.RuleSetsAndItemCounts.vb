@@ -36,9 +36,9 @@ Partial Public Class ConnectionSr
             ' mapped to it before the lookup.
             stationId = cl.MyriadDatabase.GetStationAttributesId(stationId)
 
-            Dim bob As List(Of ItemCountStructure) = Nothing
-            If cl.MyriadDatabase.ScheduleStorage.AllStationsItemCountPerCategory.TryGetValue(stationId, bob) Then
-                Return New ObjectResult(Of List(Of ItemCountStructure))(bob)
+            Dim itemCounts As List(Of ItemCountStructure) = Nothing
+            If cl.MyriadDatabase.ScheduleStorage.AllStationsItemCountPerCategory.TryGetValue(stationId, itemCounts) Then
+                Return New ObjectResult(Of List(Of ItemCountStructure))(itemCounts)
             Else
                 ' An unknown station gives an empty result with a message rather than an
                 ' exception.
@@ -73,8 +73,8 @@ Partial Public Class ConnectionSr
             ' A negative id falls back to the connection's station.
             If stationId < 0 Then stationId = cl.StationId
 
-            Dim bob As List(Of Rules.RuleSet) = Await cl.MyriadDatabase.ScheduleStorage.ReadRuleSetsAsync(stationId, itemType, setType, setReference, attributeNumber, ensureHasAllRules, True)
-            Return New ObjectResult(Of List(Of Rules.RuleSet))(bob)
+            Dim ruleSets As List(Of Rules.RuleSet) = Await cl.MyriadDatabase.ScheduleStorage.ReadRuleSetsAsync(stationId, itemType, setType, setReference, attributeNumber, ensureHasAllRules, True)
+            Return New ObjectResult(Of List(Of Rules.RuleSet))(ruleSets)
 
 
         Catch ex As Exception
@@ -100,8 +100,8 @@ Partial Public Class ConnectionSr
             ' rules.
             Dim allowCrossfade As Boolean = Await cl.MyriadDatabase.IsStationFeatureEnabledAsync(stationId, Stations.EnablerCodeFeaturesFlags.Crossfade_Feature)
 
-            Dim bob = cl.MyriadDatabase.ScheduleStorage.GetNewStationRules(stationId, allowCrossfade, setToDefaults)
-            Return New ObjectResult(Of Rules.StationRules)(bob)
+            Dim newRules = cl.MyriadDatabase.ScheduleStorage.GetNewStationRules(stationId, allowCrossfade, setToDefaults)
+            Return New ObjectResult(Of Rules.StationRules)(newRules)
 
 
         Catch ex As Exception

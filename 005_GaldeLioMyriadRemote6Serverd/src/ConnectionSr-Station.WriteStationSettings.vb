@@ -63,12 +63,12 @@ Partial Public Class ConnectionSr
 			End If
 
 			'read complete settings so that those we aren't saving this time 
-			Dim _T = connection.MyriadDatabase.ReadStationSettings(settings.StationId)
-			If _T?.Result Is Nothing Then
+			Dim settingsResult = connection.MyriadDatabase.ReadStationSettings(settings.StationId)
+			If settingsResult?.Result Is Nothing Then
 				DebugAppend($"Station {settings.StationId} Settings not read")
 				Return New BooleanResult(False, String.Format(My.Resources.PlayoutStringResources.StationSettingsWereNotReadFromDatabaseText, settings.StationId))
 			End If
-			Dim completeSettings = _T.Result
+			Dim completeSettings = settingsResult.Result
 
 			'keep original settings for sections that not editable in the app & might come from NMS
 			If settings.Scheduling Is Nothing Then settings.Scheduling = completeSettings.Scheduling

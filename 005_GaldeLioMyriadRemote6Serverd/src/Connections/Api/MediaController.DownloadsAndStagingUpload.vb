@@ -212,16 +212,16 @@ Partial Public Class MediaController
 
                                                                            Dim webAPIUrl = String.Format(ModGeneral.UrlWebApiFilesBasePath, RemoteEditEngine.Current.SharedServerSettings.ApiListeningPort)
 
-                                                                           Dim b As BluebirdSharedLogging = CType(controller.SharedLogging, BluebirdSharedLogging)
+                                                                           Dim downloadLogging As BluebirdSharedLogging = CType(controller.SharedLogging, BluebirdSharedLogging)
 
-                                                                           Dim b2 As BluebirdSharedMetrics = CType(controller.SharedMetrics, BluebirdSharedMetrics)
+                                                                           Dim downloadMetrics As BluebirdSharedMetrics = CType(controller.SharedMetrics, BluebirdSharedMetrics)
 
                                                                            Dim requestURL = controller.Request.RequestUri.ToString
 
 
                                                                            Dim parameters = controller.Request.GetQueryNameValuePairs
 
-                                                                           Dim source As New FileDownloadFromMyriad(connection, b, b2, requestURL, parameters, controller.Url, webAPIUrl, filename)
+                                                                           Dim source As New FileDownloadFromMyriad(connection, downloadLogging, downloadMetrics, requestURL, parameters, controller.Url, webAPIUrl, filename)
 
                                                                            Return DownloadHelper.ProcessRequest(source, controller.User, filepath, encodedfilename, mediaItem.IsSensitiveAudio, format, True, (filedetails.Length), filename, tag2, sessionId, tokenSource, RemoteEditEngine.Current.FileLocations)
 
@@ -297,16 +297,16 @@ Partial Public Class MediaController
 
                                                                            Dim webAPIUrl = String.Format(ModGeneral.UrlWebApiFilesBasePath, RemoteEditEngine.Current.SharedServerSettings.ApiListeningPort)
 
-                                                                           Dim b As BluebirdSharedLogging = CType(controller.SharedLogging, BluebirdSharedLogging)
+                                                                           Dim downloadLogging As BluebirdSharedLogging = CType(controller.SharedLogging, BluebirdSharedLogging)
 
-                                                                           Dim b2 As BluebirdSharedMetrics = CType(controller.SharedMetrics, BluebirdSharedMetrics)
+                                                                           Dim downloadMetrics As BluebirdSharedMetrics = CType(controller.SharedMetrics, BluebirdSharedMetrics)
 
                                                                            Dim requestURL = controller.Request.RequestUri.ToString
 
 
                                                                            Dim parameters = controller.Request.GetQueryNameValuePairs
 
-                                                                           Dim source As New FileDownloadFromMyriad(connection, b, b2, requestURL, parameters, controller.Url, webAPIUrl, filename)
+                                                                           Dim source As New FileDownloadFromMyriad(connection, downloadLogging, downloadMetrics, requestURL, parameters, controller.Url, webAPIUrl, filename)
 
                                                                            Return DownloadHelper.ProcessRequest(source, controller.User, filepath, filename, False, 0, False, (filedetails.Length), filename, tag2, sessionId, tokenSource, RemoteEditEngine.Current.FileLocations)
 

@@ -96,15 +96,15 @@ Partial Public Class MediaController
             If Params.Result = False Then
                 Return New GuidResult(Params)
             End If
-            Dim MmediaInsert = NewTask.StartTask()
-            If MmediaInsert.Result = True Then
+            Dim startResult = NewTask.StartTask()
+            If startResult.Result = True Then
 
                 ' This returns as soon as the task starts. The download and install continue in
                 ' the background under this task's GUID.
                 Return New GuidResult(NewTask.TaskGuid)
             Else
                 Await RemoteEditEngine.Current.TaskManager.RemoveTaskAsync(NewTask.TaskGuid)
-                Return New GuidResult(MmediaInsert)
+                Return New GuidResult(startResult)
             End If
         Catch ex As Exception
             ' Any exception becomes a failed GuidResult instead of an HTTP error response.

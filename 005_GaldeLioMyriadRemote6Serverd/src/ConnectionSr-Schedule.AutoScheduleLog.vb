@@ -81,7 +81,7 @@ Partial Public Class ConnectionSr
 
             Try
                 Dim result = Await scheduler.AutoScheduleAsync(params, Nothing)
-                remoteConnection.AddToLog(String.Format(PlayoutStringResources.ScheduleLogValueToValueSuccessText, CStr(params.FirstHourUtc.ToLocalTime.ToString("g")), CStr(params.LastHourUtc.ToLocalTime.ToString("g")), result.SchedulingResult))
+                remoteConnection.AddToLog(String.Format(PlayoutStringResources.ScheduleLogValueToValueSuccessText, params.FirstHourUtc.ToLocalTime.ToString("g"), params.LastHourUtc.ToLocalTime.ToString("g"), result.SchedulingResult))
                 ___BRDebug.Append("Result: " & CStr(result.SchedulingResult))
                 Return New ObjectResult(Of AutoScheduleResult)(result)
             Catch ex As Exception

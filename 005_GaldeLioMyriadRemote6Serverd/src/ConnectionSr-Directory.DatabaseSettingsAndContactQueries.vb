@@ -151,8 +151,7 @@ Partial Public Class ConnectionSr
       ' A failed read is returned to the caller as the exception's result without going through
       ' ReportError.
       Try
-        Dim res = Await connection.DirectoryDatabase.ReadContactsWithStreamUrlAsync
-        Return res
+        Return Await connection.DirectoryDatabase.ReadContactsWithStreamUrlAsync
       Catch ex As Exception
         Return New ObjectResult(Of List(Of ContactUrlStreamInfo))(ex)
       End Try
@@ -184,8 +183,7 @@ Partial Public Class ConnectionSr
       connection.AddToLog(String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ReadingListOfValueSecurityDatabaseItemsLastModifiedText, elementType), AppLogItemStruct.SourceTypeEnum.Information, RemoteLogging.LoggingLevelEnum.Verbose)
 
       ' A null modifiedSinceUtc is passed through unchanged.
-      Dim res = Await connection.DirectoryDatabase.ReadElementsModifiedSinceAsync(elementType, modifiedSinceUtc)
-      Return res
+      Return Await connection.DirectoryDatabase.ReadElementsModifiedSinceAsync(elementType, modifiedSinceUtc)
 
     Catch ex As Exception
       Dim msg = BRDebug.ReportError(Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex)

@@ -53,8 +53,7 @@ Partial Public Class ConnectionSr
             BRDebug.ReportError(ex:=lEx,
                                         description:=RESStringResources.CouldntFindConnectionErrorText,
                                         manuallyReported:=True)
-            Dim lVal = New ObjectResult(Of QaeState)(lEx)
-            Return lVal
+            Return New ObjectResult(Of QaeState)(lEx)
         Finally
             ' This runs on every return and on the catch path, so each EnterMethod is paired with
             ' an ExitMethod.
@@ -91,8 +90,7 @@ Partial Public Class ConnectionSr
             BRDebug.ReportError(ex:=lEx,
                                         description:=RESStringResources.CouldntFindConnectionErrorText,
                                         manuallyReported:=True)
-            Dim lVal = New BooleanResult(False, lEx)
-            Return lVal
+            Return New BooleanResult(False, lEx)
         Finally
             BRDebug.ExitMethod()
         End Try
@@ -125,8 +123,7 @@ Partial Public Class ConnectionSr
             BRDebug.ReportError(ex:=lEx,
                                         description:=RESStringResources.CouldntFindConnectionErrorText,
                                         manuallyReported:=True)
-            Dim lVal = New BooleanResult(False, lEx)
-            Return lVal
+            Return New BooleanResult(False, lEx)
         Finally
             BRDebug.ExitMethod()
         End Try
@@ -158,8 +155,7 @@ Partial Public Class ConnectionSr
             BRDebug.ReportError(ex:=lEx,
                                         description:=RESStringResources.CouldntFindConnectionErrorText,
                                         manuallyReported:=True)
-            Dim lVal = New BooleanResult(False, lEx)
-            Return lVal
+            Return New BooleanResult(False, lEx)
         Finally
             BRDebug.ExitMethod()
         End Try
@@ -190,8 +186,7 @@ Partial Public Class ConnectionSr
             BRDebug.ReportError(ex:=lEx,
                                         description:=RESStringResources.CouldntFindConnectionErrorText,
                                         manuallyReported:=True)
-            Dim lVal = New BooleanResult(False, lEx)
-            Return lVal
+            Return New BooleanResult(False, lEx)
         Finally
             BRDebug.ExitMethod()
         End Try

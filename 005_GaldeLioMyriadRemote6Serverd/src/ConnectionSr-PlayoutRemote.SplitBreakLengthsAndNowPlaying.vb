@@ -55,8 +55,7 @@ Partial Public Class ConnectionSr
                 ' The method name string must match the station hub's method name exactly, and
                 ' arguments are matched by position. The await is inside the Try, so a failed
                 ' remote call is also caught.
-                Dim plRes = Await .HubProxy.Invoke(Of IPlayoutManager.ReadSplitBreakLengthsResult)("ReadSplitBreakLengths", breakDates)
-                Return plRes
+                Return Await .HubProxy.Invoke(Of IPlayoutManager.ReadSplitBreakLengthsResult)("ReadSplitBreakLengths", breakDates)
             End With
         Catch ex As Exception
             ' This text is used for every exception, including ones raised by the remote call, not
@@ -86,8 +85,7 @@ Partial Public Class ConnectionSr
                 End If
                 ' awaitCompletion is passed through unchanged. This hub always awaits the call
                 ' itself; the flag only tells the station how to respond.
-                Dim plRes = Await .HubProxy.Invoke(Of BooleanResult)("SetCurrentAndNextLogItems", currentItems, awaitCompletion)
-                Return plRes
+                Return Await .HubProxy.Invoke(Of BooleanResult)("SetCurrentAndNextLogItems", currentItems, awaitCompletion)
             End With
         Catch ex As Exception
             Dim reportText = ___BRDebug.ReportError(MyriadRemote6.Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex, True)
@@ -111,8 +109,7 @@ Partial Public Class ConnectionSr
                 If (Not .IsConnected) Then
                     Return New BooleanResult(False) With {.FailMessage = MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NotCurrentlyConnectedToThePlayoutLocationText}
                 End If
-                Dim plRes = Await .HubProxy.Invoke(Of BooleanResult)("SetCurrentShowInformation", info)
-                Return plRes
+                Return Await .HubProxy.Invoke(Of BooleanResult)("SetCurrentShowInformation", info)
             End With
         Catch ex As Exception
             Dim reportText = ___BRDebug.ReportError(MyriadRemote6.Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex, True)
@@ -137,8 +134,7 @@ Partial Public Class ConnectionSr
                 If (Not .IsConnected) Then
                     Return New BooleanResult(False) With {.FailMessage = MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NotCurrentlyConnectedToThePlayoutLocationText}
                 End If
-                Dim plRes = Await .HubProxy.Invoke(Of BooleanResult)("SendSocialMessage", reference, message, source)
-                Return plRes
+                Return Await .HubProxy.Invoke(Of BooleanResult)("SendSocialMessage", reference, message, source)
             End With
         Catch ex As Exception
             Dim reportText = ___BRDebug.ReportError(MyriadRemote6.Core.My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex, True)

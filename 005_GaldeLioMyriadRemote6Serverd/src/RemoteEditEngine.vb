@@ -166,8 +166,7 @@ Partial Public Class RemoteEditEngine
   ''' </summary>
   Public Function GetAllTasks() As List(Of MyriadTaskBase)
     Try
-      Dim lst = _Tasks?.ToList
-      Return lst
+      Return _Tasks?.ToList
     Catch ex As Exception
       Return Nothing
     End Try

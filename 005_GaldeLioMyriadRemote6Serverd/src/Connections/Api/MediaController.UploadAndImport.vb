@@ -266,8 +266,7 @@ Namespace Connections.Api
                     ExitMethod("Success: Task Guid: " + importTask.TaskGuid.ToString)
                     ' The result carries the resolved mediaId, which may have been chosen from
                     ' itemType rather than supplied by the caller.
-                    Dim result = New UploadAndImportResult(importTask.TaskGuid, mediaId.Value)
-                    Return result
+                    Return New UploadAndImportResult(importTask.TaskGuid, mediaId.Value)
                 Catch ex As Exception
                     ' Exceptions from saving, moving or preparing the files land here and get the
                     ' same task removal and reservation release.

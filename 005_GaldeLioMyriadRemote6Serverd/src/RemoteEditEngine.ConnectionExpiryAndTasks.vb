@@ -34,15 +34,15 @@ Partial Public Class RemoteEditEngine
         If activeConnectionsToCheck.Count <> 0 Then
             hubContext = GlobalHost.ConnectionManager.GetHubContext(Of ConnectionSr, ICallbackSr)
             ' Read on every pass, so a changed timeout applies without a restart.
-            connectionTimeoutConfig = CInt(BRRegistry.ReadDWord(BRRegistry.HiveConstants.HKLM, $"{GaldeLio.MyriadPlayoutCore6.PlayoutSettingsCore.SharedHkcuRegistryKey}\RemoteEditServer", "AnywhereConnectionTimeoutSeconds", 300))
+            connectionTimeoutConfig = CInt(BRRegistry.ReadDWord(BRRegistry.HiveConstants.HKLM, $"{GaldeLio.MyriadPlayoutCore6.PlayoutSettingsCore.SharedHkcuRegistryKey}\RemoteEditServer", "AnywhereConnectionTimeoutSeconds", SIGNALR_CONNECTION_TIMEOUT_SECONDS))
 
             For Each activeConnection In activeConnectionsToCheck.ToList
                 Dim lastActivity As DateTime = activeConnection.LastMessageReceivedDateTimeUtc
 
                 'Look at the lastactivity and see if left without closing cleanly
-                If DateTime.UtcNow > lastActivity.AddSeconds(60) Then
+                If DateTime.UtcNow > lastActivity.AddSeconds(SIGNALR_CONNECTION_POKE_INTERVAL_SECONDS) Then
                     'Poke the client
-                    If DateTime.UtcNow > activeConnection.LastPokedDateTimeUtc.AddSeconds(60) AndAlso hubContext IsNot Nothing Then
+                    If DateTime.UtcNow > activeConnection.LastPokedDateTimeUtc.AddSeconds(SIGNALR_CONNECTION_POKE_INTERVAL_SECONDS) AndAlso hubContext IsNot Nothing Then
                         Try
                             hubContext.Clients.Client(activeConnection.SessionId).Poke("")
                             ' Set only after Poke succeeds, so a failed poke is retried on the

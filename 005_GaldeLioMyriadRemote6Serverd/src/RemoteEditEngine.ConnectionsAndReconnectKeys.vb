@@ -279,7 +279,7 @@ Partial Public Class RemoteEditEngine
                 UserReconnectKeys.Add(userName.ToUpper(), keySet)
             End If
 
-            keySet.ReconnectKeys.Add(myGuid, Date.UtcNow.AddHours(48))
+            keySet.ReconnectKeys.Add(myGuid, Date.UtcNow.AddHours(RECONNECTKEY_VALIDHOURS))
 
             Return myGuid
         End SyncLock

@@ -97,7 +97,7 @@ End Namespace
 Namespace GaldeLio.Common6.ImportExport.Base
 
     ''' <summary>
-    ''' The debug log under the name Debugger, in the namespace part 009's NewsDatabase.4 imports for
+    ''' The debug log under the name Debugger, in the namespace part 009's NewsDatabase.DefaultDataAndSaveSettings imports for
     ''' it (Debugger.EnterMethod(), Debugger.Append(...)); found there before System.Diagnostics'.
     ''' </summary>
     Public NotInheritable Class Debugger

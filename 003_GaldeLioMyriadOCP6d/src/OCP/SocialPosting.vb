@@ -3,7 +3,7 @@ Imports GaldeLio.MyriadDatabaseCore6.OCP.SocialMedia
 Namespace OCP
 
     ' The parts of the station's social posting that DoSocialPostAsync (OCPStation.ShowInfoResetAndSocialPost.vb) and the
-    ' posting closures (OCPStation.SocialPostState.vb, FormserviceStation.vb) call but the repo does not hold.
+    ' posting closures (OCPStation.SocialPostState.vb, OCPStation.TypesAndState.vb) call but the repo does not hold.
 
     Partial Public Class OCPStation
 

@@ -1,7 +1,7 @@
 Imports GaldeLio.Common6
 
 ''' <summary>
-''' The hub's debug line under the name the media catalog piece (ConnectionSr-Media.31) writes it,
+''' The hub's debug line under the name the media catalog piece (ConnectionSr-Media.FutureMovesReportAndExternalReferences) writes it,
 ''' _Debug("..."); it goes to the shared debug module.
 ''' </summary>
 Partial Public Class ConnectionSr

@@ -1,7 +1,7 @@
 Imports GaldeLio.Common6
 
 ''' <summary>
-''' The two housekeeping runs that RunHousekeeping (ConnectionSr.3) starts on the thread pool: the Myriad
+''' The two housekeeping runs that RunHousekeeping (ConnectionSr.StagingCommandsAndHousekeeping) starts on the thread pool: the Myriad
 ''' database's, as the Database API's RunHousekeeping runs it, and the security (directory) database's.
 ''' </summary>
 Partial Public Class ConnectionSr

@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.Common6 library (not served by any registry): the debug-log calls
-' in the further shapes part 005's media catalog pieces (ConnectionSr Media .28, .33, .35, .39) make
-' them -- calls on the debug mode in force with the mode to log at, a method tracker, an error report
+' in the further shapes part 005's media catalog pieces (ConnectionSr-Media .AdvertLines,
+' .MediaPackAndPersonalJumps, .ChangeNotificationAndStatistics, .ImportReportAndDecks) make them -- calls on the debug mode in force with the mode to log at, a method tracker, an error report
 ' named fatal or with the sender left out -- and a folder made without a silent flag. They write plain debug lines, as the rest of the stand-in does.
 Imports System.Runtime.CompilerServices
 

@@ -1,5 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the media
-' catalog members part 005's hub pieces (ConnectionSr Media .25-.31, .33-.36, .39) call -- artist group
+' catalog members part 005's hub pieces (ConnectionSr-Media .ArtistGroupCollections,
+' .ReadMediaPackets, .MediaPacketItems, .AdvertLines, .AdvertBreaksAndFutureMoves, .FutureMoveEdits,
+' .FutureMovesReportAndExternalReferences, .MediaPackAndPersonalJumps, .MediaJumpsAndUsedByReport,
+' .ChangeNotificationAndStatistics, .CountsDurationAndCueFile, .ImportReportAndDecks) call -- artist group
 ' members, media packets and their items, future moves, advert lines, decks and item counts by attribute
 ' (read from the items' station attributes), jump sets (XML files), and the future-moves, media-used-by
 ' and statistics reports. No SQL Server runs here: what callers write is kept in memory (beside the

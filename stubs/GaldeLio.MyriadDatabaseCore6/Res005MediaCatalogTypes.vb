@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the media
-' packet and future-move data that part 005's media catalog pieces (ConnectionSr Media .26, .27, .30)
-' read and write. Plain data.
+' packet and future-move data that part 005's media catalog pieces (ConnectionSr-Media
+' .ReadMediaPackets, .MediaPacketItems, .FutureMoveEdits) read and write. Plain data.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadDatabaseCore6.Packets

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (not served by any registry): the cue
-' sheet reader part 005's ConnectionSr-Media.36 calls (CueFileReader.ReadFromStringAsync). It reads the
+' sheet reader part 005's ConnectionSr-Media.CountsDurationAndCueFile calls (CueFileReader.ReadFromStringAsync). It reads the
 ' sheet for real: each TRACK gives one item, with its TITLE, its PERFORMER (the sheet's when the track
 ' names none) and the start of its INDEX 01 (minutes:seconds:frames, 75 frames a second).
 Imports System.Text.RegularExpressions

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): the debug
-' line that part 005's ConnectionSr-Media.26 writes as Debug("..."), in the namespace only that piece
+' line that part 005's ConnectionSr-Media.ReadMediaPackets writes as Debug("..."), in the namespace only that piece
 ' imports (elsewhere the project's Debug alias names the shared debug module). It writes a plain line.
 Namespace GaldeLio.MyriadPlayoutCore6.ResourceService
 

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core library (not served by any registry): the news
-' contract member that part 005's media catalog piece (ConnectionSr-Media.35) implements, with the
+' contract member that part 005's media catalog piece (ConnectionSr-Media.ChangeNotificationAndStatistics) implements, with the
 ' signature it implements it with. Declaration only.
 Imports GaldeLio.Common6
 

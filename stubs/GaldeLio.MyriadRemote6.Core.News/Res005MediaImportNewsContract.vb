@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core library (not served by any registry): the news
-' contract member that part 005's media piece ConnectionSr-Media.18 implements. Declarations only.
+' contract member that part 005's media piece ConnectionSr-Media.ImportTransportFile implements. Declarations only.
 Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadRemote6.Core.News

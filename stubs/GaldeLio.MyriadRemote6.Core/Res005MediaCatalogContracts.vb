@@ -1,8 +1,10 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
-' served by any registry): the hub contract members that part 005's media catalog pieces (ConnectionSr
-' Media .25-.31, .33-.36, .39: artist groups, decks, packets, adverts, future moves, external references,
-' jumps, statistics, item counts, cue files) implement, with the signatures they implement them with.
-' Declarations only.
+' served by any registry): the hub contract members that part 005's media catalog pieces (ConnectionSr-Media
+' .ArtistGroupCollections, .ReadMediaPackets, .MediaPacketItems, .AdvertLines, .AdvertBreaksAndFutureMoves,
+' .FutureMoveEdits, .FutureMovesReportAndExternalReferences, .MediaPackAndPersonalJumps,
+' .MediaJumpsAndUsedByReport, .ChangeNotificationAndStatistics, .CountsDurationAndCueFile, .ImportReportAndDecks:
+' artist groups, decks, packets, adverts, future moves, external references, jumps, statistics, item counts, cue files)
+' implement, with the signatures they implement them with. Declarations only.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6

@@ -1,7 +1,8 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
-' served by any registry): the hub contract members that part 005's media import pieces (ConnectionSr
-' Media .14, .15, .18, .37, .38) implement, with the signatures they implement them with, and the client
-' callback Media .38 calls. Declarations only.
+' served by any registry): the hub contract members that part 005's media import pieces (ConnectionSr-Media
+' .ImportMediaFileFromStaging, .ImportFromStagingByTask, .ImportTransportFile, .ImportSummaryAndMusic1,
+' .RunMediaImport) implement, with the signatures they implement them with, and the client
+' callback .RunMediaImport calls. Declarations only.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.MediaImportWizard

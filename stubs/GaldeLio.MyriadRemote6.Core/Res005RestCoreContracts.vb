@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core library (not served by any registry): the hub
-' contract members part 005's ConnectionSr.4 and the play-history piece implement (the play log's
+' contract members part 005's ConnectionSr.PlayLogAndCopyrightReports and the play-history piece implement (the play log's
 ' display items, the copyright report and its formats), with the signatures they implement them with,
 ' and the copyright report's parameters. Declarations and plain data.
 Imports GaldeLio.Common6

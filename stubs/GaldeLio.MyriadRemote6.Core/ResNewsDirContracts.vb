@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
 ' served by any registry): the members of the remote edit hub's service contracts that part 005's
-' news, directory, database, tasks and live-room pieces (and the base piece ConnectionSr.3, whose
+' news, directory, database, tasks and live-room pieces (and the base piece ConnectionSr.StagingCommandsAndHousekeeping, whose
 ' category lookup the directory's contact search calls) implement, each with the signature the piece
 ' implements it with (what IConnectionSr, IDatabaseSr, IDirectorySr, ITasksSr ... hold of theirs),
 ' and the parameter and answer types nested in those contracts. Declarations and plain data.
@@ -27,7 +27,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function SearchNewsEditHistory(params As MyriadDatabaseCore6.News.SearchNewsEditHistoryParams) As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.News.EditHistoryItem)))
         Function ReadNewsLocationNames() As Task(Of ObjectResult(Of List(Of String)))
         Function RemoveLiveRoomFromLocation(locationId As Integer) As Task(Of BooleanResult)
-        ' The base piece (ConnectionSr.3) that holds the contact search's category lookup.
+        ' The base piece (ConnectionSr.StagingCommandsAndHousekeeping) that holds the contact search's category lookup.
         Function DeleteFileFromStaging(filename As String) As BooleanResult
         Function GetAllFilesInfoInStaging() As ObjectResult(Of List(Of IConnectionSr.StagedFileInfo))
         Function GetAllCommands() As ObjectResult(Of List(Of MyriadPlayoutCore6.Commands.CommandDetailsStructure))
@@ -46,7 +46,7 @@ Namespace GaldeLio.MyriadRemote6.Core
         Function ReadNotificationSubscriptions(notificationClass As NotificationClassEnum?, notificationReference As String) As Task(Of ObjectResult(Of List(Of Subscription)))
         Function WriteNotificationChannels(jItems As Newtonsoft.Json.Linq.JArray, replaceAllExisting As Boolean) As Task(Of BooleanResult)
         Function WriteDatabaseSettingsWithParams(settings As DatabaseSettings, params As IDatabaseSr.WriteDatabaseSettingsParams) As Task(Of BooleanResult)
-        ' The base piece ConnectionSr.11, whose settings write hands on to WriteDatabaseSettingsWithParams.
+        ' The base piece ConnectionSr.DatabaseReportsAndSettings, whose settings write hands on to WriteDatabaseSettingsWithParams.
         Function ReadDatabaseFileStatsReport() As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.Reports.ReportItem)))
         Function ReadStationInformationReport() As Task(Of ObjectResult(Of List(Of MyriadDatabaseCore6.Reports.ReportItem)))
         Function WriteDatabaseSettings(settings As DatabaseSettings) As Task(Of BooleanResult)

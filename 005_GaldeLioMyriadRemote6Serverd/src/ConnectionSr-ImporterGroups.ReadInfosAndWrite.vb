@@ -45,8 +45,7 @@ Partial Class ConnectionSr
 
       Try
         ' The storage result, success or error, goes back to the client unchanged.
-        Dim res = Await conn.MyriadDatabase.ImporterGroupStorage.ReadImporterGroupInfosAsync(locationId)
-        Return res
+        Return Await conn.MyriadDatabase.ImporterGroupStorage.ReadImporterGroupInfosAsync(locationId)
       Catch ex As Exception
         conn.AddToLog(String.Format(PlayoutStringResources.FailedToReadImporterGroupsInfoText, ex.ToString), AppLogItemStruct.SourceTypeEnum.MyriadPlayout, LoggingLevelEnum.Normal)
         Return New ObjectResult(Of List(Of ImporterGroupInfo))(ex)

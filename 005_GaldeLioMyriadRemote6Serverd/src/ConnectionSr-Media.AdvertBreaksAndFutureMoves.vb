@@ -117,8 +117,7 @@ Partial Public Class ConnectionSr
                 Return New ObjectResult(Of List(Of MediaItemFutureMove))() With {.FailMessage = My.Resources.GeneralResources.NotLoggedInText}
             End If
 
-            Dim dbResult = Await connection.MyriadDatabase.Media.ReadMediaItemFutureMovesAsync(mediaId, attributesStationId)
-            Return dbResult
+            Return Await connection.MyriadDatabase.Media.ReadMediaItemFutureMovesAsync(mediaId, attributesStationId)
         Catch ex As Exception
             ___BRDebug.ReportError(Nothing, "couldn't find connection", ex, True, False)
             Return New ObjectResult(Of List(Of MediaItemFutureMove))(ex)

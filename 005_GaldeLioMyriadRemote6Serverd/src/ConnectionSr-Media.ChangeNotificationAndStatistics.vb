@@ -94,8 +94,7 @@ Partial Public Class ConnectionSr
             ' The format text takes the file name first and the story reference second.
             RemoteConnection.AddToLog(String.Format(PlayoutStringResources.AddingAttachmentValueToStoryReferenceValueText, filename, storyReference), AppLogItemStruct.SourceTypeEnum.Remote, RemoteLogging.LoggingLevelEnum.Normal)
 
-            Dim Result = Await RemoteConnection.MyriadNewsDatabase.AddStoryImageAttachmentAsync(storyReference, filename, data)
-            Return Result
+            Return Await RemoteConnection.MyriadNewsDatabase.AddStoryImageAttachmentAsync(storyReference, filename, data)
         Catch ex As Exception
             ___BRDebug.ReportError(Nothing, RESStringResources.CouldntFindConnectionErrorText, ex, True)
             Return New StringResult(Nothing, ex)
@@ -126,8 +125,7 @@ Partial Public Class ConnectionSr
                     Return New ObjectResult(Of MediaStatistics)(Nothing, PlayoutStringResources.UserNotLoggedInText)
                 End If
 
-                Dim Result = Await .MyriadDatabase.Media.ReadMediaStatisticsAsync(fullDetails)
-                Return Result
+                Return Await .MyriadDatabase.Media.ReadMediaStatisticsAsync(fullDetails)
             End With
 
         Catch ex As Exception

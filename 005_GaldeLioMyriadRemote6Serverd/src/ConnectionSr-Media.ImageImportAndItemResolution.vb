@@ -190,8 +190,7 @@ Partial Public Class ConnectionSr
         Try
             Dim jSerializer As New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto}
 
-            Dim x As t = jSerializer.Deserialize(Of t)(New JTokenReader(jItem))
-            Return x
+            Return jSerializer.Deserialize(Of t)(New JTokenReader(jItem))
         Catch ex As Exception
         End Try
     End Function

@@ -163,22 +163,19 @@ Partial Public Class ConnectionSr
 
                 If Not .CanRemoteManageSchedule Then
                     Debug_Append("Does not have Manage Schedule feature")
-                    Dim result1 = New BooleanResult(False, My.Resources.RESStringResources.StationNotEnabledForRemoteScheduleManagementText)
-                    Return result1
+                    Return New BooleanResult(False, My.Resources.RESStringResources.StationNotEnabledForRemoteScheduleManagementText)
                 End If
 
                 ' This check also proves MyriadUser and MyriadPermissions are set, which the
                 ' permission check below relies on.
                 If .MyriadUser?.MyriadPermissions?.Log Is Nothing Then
                     Debug_Append("Not logged in")
-                    Dim result1 = New BooleanResult(False, My.Resources.GeneralResources.NotLoggedInText)
-                    Return result1
+                    Return New BooleanResult(False, My.Resources.GeneralResources.NotLoggedInText)
                 End If
 
                 If Not .MyriadUser.MyriadPermissions.General.CanSetMediaItemScheduling Then
                     Debug_Append("Doesn't have CanSetMediaItemScheduling permissions")
-                    Dim result1 = New BooleanResult(False, My.Resources.PlayoutStringResources.NoPermissionsToEditMediaItemSchedulingCannotCheckDeckIntegrityText)
-                    Return result1
+                    Return New BooleanResult(False, My.Resources.PlayoutStringResources.NoPermissionsToEditMediaItemSchedulingCannotCheckDeckIntegrityText)
                 End If
 
                 Try
@@ -186,8 +183,7 @@ Partial Public Class ConnectionSr
 
                     Dim res As Boolean = Await .MyriadDatabase.ScheduleStorage.CheckDeckIntegrityAsync(.StationId, itemType, True)
 
-                    Dim result = New BooleanResult(res)
-                    Return result
+                    Return New BooleanResult(res)
 
                 Catch ex As Exception
                     ' Failures after the checks are wrapped and caught by the outer handler,

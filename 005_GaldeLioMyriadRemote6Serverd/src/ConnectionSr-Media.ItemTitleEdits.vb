@@ -15,8 +15,7 @@ Partial Public Class ConnectionSr
     Public Async Function RenameItemTitle(info As ItemTitleInfo) As Task(Of BooleanResult) Implements IConnectionSr.RenameItemTitle
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId, True)
-            Dim result = Await remoteConnection.MyriadDatabase.Media.RenameItemTitleAsync(info)
-            Return result
+            Return Await remoteConnection.MyriadDatabase.Media.RenameItemTitleAsync(info)
         Catch ex As Exception
             ' Any failure, including a database error, is reported and returned as a failed
             ' result instead of reaching the client as a hub exception.
@@ -28,8 +27,7 @@ Partial Public Class ConnectionSr
     Public Async Function DeleteItemTitle(itemTitleId As Integer) As Task(Of BooleanResult) Implements IConnectionSr.DeleteItemTitle
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId, True)
-            Dim result = Await remoteConnection.MyriadDatabase.Media.DeleteItemTitleAsync(itemTitleId)
-            Return result
+            Return Await remoteConnection.MyriadDatabase.Media.DeleteItemTitleAsync(itemTitleId)
         Catch ex As Exception
             ReportError(Nothing, "couldn't find connection", ex, True, False)
             Return New BooleanResult(False, ex)
@@ -39,8 +37,7 @@ Partial Public Class ConnectionSr
     Public Async Function DeleteAllUnusedItemTitles() As Task(Of IntegerResult) Implements IConnectionSr.DeleteAllUnusedItemTitles
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId, True)
-            Dim result = Await remoteConnection.MyriadDatabase.Media.DeleteAllUnusedItemTitlesAsync()
-            Return result
+            Return Await remoteConnection.MyriadDatabase.Media.DeleteAllUnusedItemTitlesAsync()
         Catch ex As Exception
             ReportError(Nothing, "couldn't find connection", ex, True, False)
             Return New IntegerResult(0, ex)
@@ -50,8 +47,7 @@ Partial Public Class ConnectionSr
     Public Async Function MergeItemTitles(itemTitleIds As List(Of ItemTitleInfo), destinationItemTitleInfo As ItemTitleInfo) As Task(Of IntegerResult) Implements IConnectionSr.MergeItemTitles
         Try
             Dim remoteConnection = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId, True)
-            Dim result = Await remoteConnection.MyriadDatabase.Media.MergeItemTitlesAsync(itemTitleIds, destinationItemTitleInfo)
-            Return result
+            Return Await remoteConnection.MyriadDatabase.Media.MergeItemTitlesAsync(itemTitleIds, destinationItemTitleInfo)
         Catch ex As Exception
             ReportError(Nothing, "couldn't find connection", ex, True, False)
             Return New IntegerResult(0, ex)

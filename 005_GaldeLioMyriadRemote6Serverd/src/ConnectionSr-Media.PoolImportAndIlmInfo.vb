@@ -127,8 +127,7 @@ Partial Public Class ConnectionSr
             Dim fromSession = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
             fromSession.UpdateMessageReceivedDate()
 
-            Dim result = Await fromSession.MyriadDatabase.Media.RequestIlmUserInfoAsync(CancellationToken.None)
-            Return result
+            Return Await fromSession.MyriadDatabase.Media.RequestIlmUserInfoAsync(CancellationToken.None)
         Catch ex As Exception
             ReportError(Nothing, "couldn't find connection", ex, True, False)
             Return New ObjectResult(Of IlmClient.UserInfo)(ex)
@@ -140,8 +139,7 @@ Partial Public Class ConnectionSr
             Dim fromSession = RemoteConnectionManager.GetFromSessionId(Context.ConnectionId)
             fromSession.UpdateMessageReceivedDate()
 
-            Dim result = Await fromSession.MyriadDatabase.Media.RequestIlmTrackInfoAsync(ilmId, CancellationToken.None)
-            Return result
+            Return Await fromSession.MyriadDatabase.Media.RequestIlmTrackInfoAsync(ilmId, CancellationToken.None)
         Catch ex As Exception
             ReportError(Nothing, "couldn't find connection", ex, True, False)
             Return New ObjectResult(Of IlmClient.AssetsResultDto)(ex)

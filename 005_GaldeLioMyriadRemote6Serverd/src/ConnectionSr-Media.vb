@@ -140,8 +140,7 @@ Partial Public Class ConnectionSr
                 Return New BooleanResult With {.FailMessage = My.Resources.GeneralResources.NotLoggedInText}
             End If
 
-            Dim result As BooleanResult = conn.MyriadDatabase.Media.ReadMediaItemHasFutureMoves(mediaId)
-            Return result
+            Return conn.MyriadDatabase.Media.ReadMediaItemHasFutureMoves(mediaId)
         Catch ex As Exception
             Dim reportMessage As String = ___BRDebug.ReportError(message:=
                                      "couldn't find the user connection to read media packets",

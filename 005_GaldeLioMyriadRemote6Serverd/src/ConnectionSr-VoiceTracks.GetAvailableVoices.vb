@@ -36,8 +36,7 @@ Partial Public Class ConnectionSr
             connStruct.ExitData("No voice link generator created")
             Return New ObjectResult(Of List(Of VoicesByLocale))(PlayoutStringResources.VoiceLinkProviderNotConfiguredText, Nothing)
           End If
-          Dim voices = Await voiceLinkGenerator.GetAvailableVoicesAsync(forceRefresh, remoteConnection.MyriadDatabase.DatabaseName, stationId)
-          Return voices
+          Return Await voiceLinkGenerator.GetAvailableVoicesAsync(forceRefresh, remoteConnection.MyriadDatabase.DatabaseName, stationId)
         End If
 
       Catch ex As Exception

@@ -121,8 +121,7 @@ Partial Public Class ConnectionSr
 
     Public Async Function ReadCopyrightReport(params As IPlayLog.ReadDisplayItemsParams, reportFormat As CopyrightReportFormat) As Task(Of ObjectResult(Of List(Of CopyrightReportResultItem))) Implements IPlayHistorySr.ReadCopyrightReport
         ' ReturnPlayLogItems is False, so this overload asks for the report items only.
-        Dim sr = Await ReadCopyrightReportWithParams(params:=New IPlayHistorySr.ReadCopyrightReportParams With {.PlayLogParams = params, .ReportFormat = reportFormat, .ReturnPlayLogItems = False})
-        Return sr
+        Return Await ReadCopyrightReportWithParams(params:=New IPlayHistorySr.ReadCopyrightReportParams With {.PlayLogParams = params, .ReportFormat = reportFormat, .ReturnPlayLogItems = False})
     End Function
 
 #End Region

@@ -390,8 +390,7 @@ Partial Public Class ConnectionSr
 
             ' The features are engine-wide and the same for every session. The lookup above makes
             ' an unknown session fail with a NullReferenceException that is reported.
-            Dim result = New ObjectResult(Of IConnectionSr.EnabledRESFeaturesInfo)(RemoteEditEngine.Current.EnabledFeatures)
-            Return result
+            Return New ObjectResult(Of IConnectionSr.EnabledRESFeaturesInfo)(RemoteEditEngine.Current.EnabledFeatures)
 
         Catch ex As Exception
             ReportError(, RESStringResources.CouldntFindConnectionErrorText, ex)

@@ -10,7 +10,10 @@ Partial Public Class ConnectionSr
         Return D
     End Function
 
-    ''' <summary>Runs a task the hub has prepared and handed to the task manager (Media.MixcloudAndItemTitles starts it so, unawaited).</summary>
+    ''' <summary>
+    ''' Runs a task the hub has prepared and handed to the task manager (ConnectionSr-Media.MixcloudAndItemTitles
+    ''' starts it so, unawaited).
+    ''' </summary>
     Friend Shared Function DoConnectionTaskAsync(task As MyriadDatabaseCore6.MediaMyriadTaskBase) As Task(Of BooleanResult)
         Return Threading.Tasks.Task.FromResult(task.StartTask())
     End Function

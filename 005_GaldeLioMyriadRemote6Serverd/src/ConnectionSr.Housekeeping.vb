@@ -1,8 +1,9 @@
 Imports GaldeLio.Common6
 
 ''' <summary>
-''' The two housekeeping runs that RunHousekeeping (ConnectionSr.StagingCommandsAndHousekeeping) starts on the thread pool: the Myriad
-''' database's, as the Database API's RunHousekeeping runs it, and the security (directory) database's.
+''' The two housekeeping runs that RunHousekeeping (ConnectionSr.StagingCommandsAndHousekeeping) starts
+''' on the thread pool: the Myriad database's, as the Database API's RunHousekeeping runs it, and the
+''' security (directory) database's.
 ''' </summary>
 Partial Public Class ConnectionSr
 

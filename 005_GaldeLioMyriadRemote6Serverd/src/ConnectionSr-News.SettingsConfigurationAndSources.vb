@@ -124,7 +124,7 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Private Async Function ReadNewsSources(locaiotnId As Integer?, silentMode As Boolean) As Task(Of ObjectResult(Of List(Of NewsSource))) Implements INewsSr6.ReadNewsSources
+    Private Async Function ReadNewsSources(locationId As Integer?, silentMode As Boolean) As Task(Of ObjectResult(Of List(Of NewsSource))) Implements INewsSr6.ReadNewsSources
         DebugInfo()
 
         If Not My.Application.RemoteEditServerSettings.UseNewsDatabase Then

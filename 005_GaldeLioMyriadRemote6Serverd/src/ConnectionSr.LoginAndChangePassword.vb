@@ -123,11 +123,11 @@ Partial Public Class ConnectionSr
             'unsuccessfully validated user - update security rate limit queues
             If userNameRateLimiter Is Nothing Then
                 'queue doesn't yet exist for this userId
-                userNameRateLimiter = New RateLimiter(5, TimeSpan.FromSeconds(30))
+                userNameRateLimiter = New RateLimiter(MAX_CONCURRENT_REQUESTS, TimeSpan.FromSeconds(MAX_CONCURRENT_REQUESTS_TIMEUNIT_SECONDS))
                 UserNameRateLimiters.TryAdd(userName, userNameRateLimiter)
             End If
             If RemoteEditEngine.Current.RESSettings.Security.UseIpRateLimiter AndAlso ipAddress > "" AndAlso ipAddressRateLimiter Is Nothing Then
-                ipAddressRateLimiter = New RateLimiter(5, TimeSpan.FromSeconds(30))
+                ipAddressRateLimiter = New RateLimiter(MAX_CONCURRENT_REQUESTS, TimeSpan.FromSeconds(MAX_CONCURRENT_REQUESTS_TIMEUNIT_SECONDS))
                 IpAddressRateLimiters.TryAdd(ipAddress, ipAddressRateLimiter)
             End If
             If TypeOf ex Is Directory6.OTPCodeNeededException Then

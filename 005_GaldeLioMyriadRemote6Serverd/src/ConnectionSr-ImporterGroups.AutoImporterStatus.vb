@@ -141,8 +141,7 @@ Partial Public Class ConnectionSr
 
                     Dim processedStringResult As ImporterGroups.AutoImporterApplicationStatus = Await Result2.Content.ReadAsAsync(Of ImporterGroups.AutoImporterApplicationStatus)()
 
-                    Dim processedString As ImporterGroups.AutoImporterApplicationStatus = processedStringResult
-                    Return New ObjectResult(Of ImporterGroups.AutoImporterApplicationStatus)(processedString)
+                    Return New ObjectResult(Of ImporterGroups.AutoImporterApplicationStatus)(processedStringResult)
                 Catch ex As Net.Http.HttpRequestException
                     Dim errorMessage1 = ___BRDebug.ReportError("reading the processed string from the AutoImporter instance", ex, (True))
                     ' HttpResponseException is itself an Exception, so the handler at the end

@@ -117,31 +117,31 @@ Partial Public Class ConnectionSr
 
             Try
 
-                Dim Result0 As ObjectResult(Of ReadValues) = Await ReadAutoImporterOpenAPIValues(groupReference)
-                ' Hands Result0 on unchanged, so its FailMessage reaches the client.
-                If String.IsNullOrWhiteSpace(Result0?.Result.baseUrl) Then
-                    Return New ObjectResult(Of ImporterGroups.AutoImporterApplicationStatus)(Result0)
+                Dim openApiValues As ObjectResult(Of ReadValues) = Await ReadAutoImporterOpenAPIValues(groupReference)
+                ' Hands openApiValues on unchanged, so its FailMessage reaches the client.
+                If String.IsNullOrWhiteSpace(openApiValues?.Result.baseUrl) Then
+                    Return New ObjectResult(Of ImporterGroups.AutoImporterApplicationStatus)(openApiValues)
                 End If
 
                 Dim ParameterString As String = ""
 
                 ' The path is appended with no separator, so baseUrl must already end with
                 ' '/'.
-                Dim uri As String = String.Concat(Result0?.Result.baseUrl, "Application/GetStatus", ParameterString)
+                Dim uri As String = String.Concat(openApiValues?.Result.baseUrl, "Application/GetStatus", ParameterString)
 
                 Dim request = New HttpRequestMessage(HttpMethod.Get, uri)
 
                 Try
 
-                    Dim Result2 As System.Net.Http.HttpResponseMessage = Await WebUtilitiesShared.SharedHttpClient.SendAsync(request)
+                    Dim response As System.Net.Http.HttpResponseMessage = Await WebUtilitiesShared.SharedHttpClient.SendAsync(request)
 
                     ' A non-success status throws HttpRequestException, which the first
                     ' handler below catches.
-                    Result2.EnsureSuccessStatusCode()
+                    response.EnsureSuccessStatusCode()
 
-                    Dim processedStringResult As ImporterGroups.AutoImporterApplicationStatus = Await Result2.Content.ReadAsAsync(Of ImporterGroups.AutoImporterApplicationStatus)()
+                    Dim applicationStatus As ImporterGroups.AutoImporterApplicationStatus = Await response.Content.ReadAsAsync(Of ImporterGroups.AutoImporterApplicationStatus)()
 
-                    Return New ObjectResult(Of ImporterGroups.AutoImporterApplicationStatus)(processedStringResult)
+                    Return New ObjectResult(Of ImporterGroups.AutoImporterApplicationStatus)(applicationStatus)
                 Catch ex As Net.Http.HttpRequestException
                     Dim errorMessage1 = ___BRDebug.ReportError("reading the processed string from the AutoImporter instance", ex, (True))
                     ' HttpResponseException is itself an Exception, so the handler at the end

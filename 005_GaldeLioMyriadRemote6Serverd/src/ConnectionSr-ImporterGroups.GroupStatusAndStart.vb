@@ -56,24 +56,24 @@ Partial Public Class ConnectionSr
 				' ending ".../api/" gives ".../api/Application/GetStatus".
 				Dim completeUri As String = $"{doReadAutoImporterOpenAPIValuesResult?.Result.baseUrl}Application/GetStatus{parameters}"
 
-				Dim reply1 As HttpResponseMessage
+				Dim response As HttpResponseMessage
 
-				Dim request1 As New HttpRequestMessage(HttpMethod.Get, completeUri)
+				Dim request As New HttpRequestMessage(HttpMethod.Get, completeUri)
 
 				Try
-					reply1 = Await WebUtilitiesShared.SharedHttpClient.SendAsync(request1)
+					response = Await WebUtilitiesShared.SharedHttpClient.SendAsync(request)
 
 					' A non-success status code throws HttpRequestException, handled by the
 					' first catch below.
-					reply1.EnsureSuccessStatusCode()
-					Dim do1 = Await reply1.Content.ReadAsAsync(Of AutoImporterApplicationStatus)
+					response.EnsureSuccessStatusCode()
+					Dim applicationStatus = Await response.Content.ReadAsAsync(Of AutoImporterApplicationStatus)
 
 					Dim output As AutoImporterApplicationStatus.AutoImporterGroupStatus = Nothing
-					If do1?.Groups IsNot Nothing Then
+					If applicationStatus?.Groups IsNot Nothing Then
 						' The service reports every group and only the first with a matching
 						' reference is kept. No match gives a successful result holding
 						' Nothing.
-						output = do1.Groups.Where(Function(x) x.reference = groupReference).FirstOrDefault
+						output = applicationStatus.Groups.Where(Function(x) x.reference = groupReference).FirstOrDefault
 					End If
 
 					Return New ObjectResult(Of AutoImporterApplicationStatus.AutoImporterGroupStatus)(output)
@@ -138,18 +138,18 @@ Partial Public Class ConnectionSr
 				Dim parameters As String = $"?reference={groupReference.ToInvariantString}"
 				Dim completeUri As String = $"{doReadAutoImporterOpenAPIValuesResult?.Result.baseUrl}AutoImporter/StartImporterGroup{parameters}"
 
-				Dim reply1 As HttpResponseMessage
+				Dim response As HttpResponseMessage
 
-				Dim request1 As New HttpRequestMessage(HttpMethod.Post, completeUri)
+				Dim request As New HttpRequestMessage(HttpMethod.Post, completeUri)
 
 				Try
-					reply1 = Await WebUtilitiesShared.SharedHttpClient.SendAsync(request1)
+					response = Await WebUtilitiesShared.SharedHttpClient.SendAsync(request)
 
-					reply1.EnsureSuccessStatusCode()
-					Dim do1 = Await reply1.Content.ReadAsAsync(Of BooleanResult)
+					response.EnsureSuccessStatusCode()
+					Dim startResult = Await response.Content.ReadAsAsync(Of BooleanResult)
 
 					' The service's own BooleanResult is passed through unchanged.
-					Return do1
+					Return startResult
 
 				Catch ex As HttpRequestException
 					Dim memo As String = ___BRDebug.ReportError($"reading the success/fail result from the AutoImporter instance", ex)

@@ -210,7 +210,7 @@ Partial Public Class ConnectionSr
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitPlayerStartEvents")
     End Function
 
-    ' ConnectionSr-BRLive.2.vb (under #If PLAYOUT Or RESLIVE) implements this member too: its copy replaces this one when the piece joins.
+    ' ConnectionSr-BRLive.LiveRoomJoinAndSplitStop.vb (under #If PLAYOUT Or RESLIVE) implements this member too: its copy replaces this one when the piece joins.
     Private Function PlayoutManagerSplitPlayerStopEvents() As Task(Of BooleanResult) Implements IPlayoutManager.SplitPlayerStopEvents
         Return InvokePlayoutAsync(Of BooleanResult)(Function(m) New BooleanResult(False, m), "SplitPlayerStopEvents")
     End Function

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadCore6 library (not served by any registry): what part 005's
-' media Web API (MediaController .13-.15: transport files rendered for a user) records on a
+' media Web API (MediaController .UploadMediaFileAndCreateTransportFile, .TransportFileExportAndDownload, .ExportClosure: transport files rendered for a user) records on a
 ' conversion so that a second request for the same render finds it. Plain data.
 Namespace GaldeLio.MyriadCore6
 

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): what
-' part 005's media Web API (MediaController.2) needs to send a media item's files to a client: the
+' part 005's media Web API (MediaController.DownloadsAndStagingUpload) needs to send a media item's files to a client: the
 ' state of a file converted for a download, the download's source and the helper that answers the
 ' request with the file. A file is sent as stored; no audio converter is here, so a download that
 ' asks for another audio format is refused saying so.

@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
 ' media file transfers (their session; a download), transport-file export parameters, item file
-' readings and previews that part 005's media Web API (MediaController .2, .3, .13, .14: downloads,
+' readings and previews that part 005's media Web API (MediaController .DownloadsAndStagingUpload, .FinaliseUploadAndPreview, .UploadMediaFileAndCreateTransportFile, .TransportFileExportAndDownload: downloads,
 ' uploads, previews, transport files) uses. No audio encoder is here: a preview fails saying so.
 Imports GaldeLio.Common6
 

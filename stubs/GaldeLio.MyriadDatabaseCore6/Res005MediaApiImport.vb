@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): what
-' part 005's media Web API needs to import files by task (MediaController .5: ImportMediaFile, with
+' part 005's media Web API needs to import files by task (MediaController .ImportCopyAndMove: ImportMediaFile, with
 ' an importer group's settings). The import task takes the group's source files and imports each
 ' into the media library kept in memory (the file is recorded as the item's audio, not converted).
 Imports System.IO

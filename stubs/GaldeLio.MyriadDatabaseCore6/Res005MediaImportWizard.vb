@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the media
 ' import wizard that part 005's media import pieces (ConnectionSr-Media
 ' .ImportMediaFileFromStaging, .ImportFromStagingByTask, .ImportSummaryAndMusic1, .RunMediaImport and
-' MediaController .9) call. The importer lists files or items, works out where each goes in the media
+' MediaController .ImportSessionListFile) call. The importer lists files or items, works out where each goes in the media
 ' library kept in memory (MyriadMedia) and imports them there: a file is recorded as the item's audio,
 ' no audio is converted. Music1 (Microsoft Access) databases and peak (waveform) scans need programs
 ' that are not here: those calls fail saying so.

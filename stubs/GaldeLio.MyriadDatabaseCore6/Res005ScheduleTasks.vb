@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): the
-' scheduling tasks that part 005's hub (ConnectionSr-Schedule.AutoScheduleLogByTask, .UnScheduleAndRemoveAdvertsByTask, .ScheduleAdvertsAndElements, Log .11) and its engine's
+' scheduling tasks that part 005's hub (ConnectionSr-Schedule.AutoScheduleLogByTask, .UnScheduleAndRemoveAdvertsByTask, .ScheduleAdvertsAndElements, Log .MixdownAndRefresh) and its engine's
 ' queue messages (RemoteEditEngine.QueueMessagesAndLogEvents) create, add to the task manager, prepare and start. A task works
 ' on the database whose task storage made it; the database's logs and schedule storage are those of
 ' every instance opened on the same database name, as SQL Server keeps one copy of a database. Started,

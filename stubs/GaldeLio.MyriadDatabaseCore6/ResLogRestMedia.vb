@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (Myriad database client, not served
-' by any registry): the media item file members part 005's media read piece of ConnectionSr (Log .5) calls.
+' by any registry): the media item file members part 005's media read piece of ConnectionSr (Log .EditChecksAndMediaItemReads) calls.
 ' An item's files are those GetItemFilename names; a deleted item is kept with its DeleteDateTime (the
 ' time it was deleted) and listed as a previous version of its id.
 Imports GaldeLio.Common6

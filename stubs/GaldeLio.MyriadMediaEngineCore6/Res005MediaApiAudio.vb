@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (media engine core and its
 ' Multimedia6 audio helpers, not served by any registry): the audio calls of part 005's media Web
-' API when it finalises an upload (MediaController.3): the shorter forms of the WAV scan and copy
+' API when it finalises an upload (MediaController.FinaliseUploadAndPreview): the shorter forms of the WAV scan and copy
 ' in Res005CoreMedia.vb (NAudio.Core), which a file it cannot read fails.
 Imports GaldeLio.Common6
 

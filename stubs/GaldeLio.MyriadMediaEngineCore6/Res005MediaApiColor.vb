@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (media engine core, not served by
 ' any registry): the colour a media item keeps for its text and background. Part 001 writes it as an
 ' ARGB integer and part 003 reads it as one, while part 005's media Web API (UpdatableMediaItem,
-' MediaController .8) reads and writes it as a WPF colour: one value, held as ARGB, that converts
+' MediaController .UpdateMediaItem) reads and writes it as a WPF colour: one value, held as ARGB, that converts
 ' both ways (to WPF's colour only on request, so that integer callers keep the integer overloads).
 Imports System.Globalization
 

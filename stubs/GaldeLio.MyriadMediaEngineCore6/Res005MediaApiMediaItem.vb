@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadMediaEngineCore6 library (media engine core, not served by
 ' any registry): the media item members that part 005's media Web API (UpdatableMediaItem,
-' MediaController .8: an item read and updated field by field) calls. Plain data, worked for real.
+' MediaController .UpdateMediaItem: an item read and updated field by field) calls. Plain data, worked for real.
 Namespace GaldeLio.MyriadMediaEngineCore6
 
     Partial Public Class MediaLength

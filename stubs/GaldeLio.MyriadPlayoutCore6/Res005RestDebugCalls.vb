@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): the
-' error report part 005's ConnectionSr-Credentials.3 makes on the debug mode (DebugMode.ReportError(
+' error report part 005's ConnectionSr-Credentials.StationCredentialsLogHoursAndTestTask makes on the debug mode (DebugMode.ReportError(
 ' message:=, ex:=)). It stands in a namespace only that piece imports: as an extension in the shared
 ' DebugModeCalls namespace, its module would make the unqualified ReportError calls of part 009 (and
 ' of part 005's other pieces) ambiguous with ___BRDebug's. It writes a plain debug line.

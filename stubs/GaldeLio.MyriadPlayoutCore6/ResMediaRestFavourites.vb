@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadPlayoutCore6 library (not served by any registry): a
-' favourites set deleted, as the remote edit server's media pieces (part 005, ConnectionSr-Media.11)
+' favourites set deleted, as the remote edit server's media pieces (part 005, ConnectionSr-Media.IlmSearchAndImport)
 ' delete one -- from the personal or shared list ResMediaFavourites.vb keeps, by its title.
 Imports System.IO
 Imports GaldeLio.Common6

@@ -1,5 +1,5 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
-' served by any registry): the hub contract members part 005's ConnectionSr-Credentials.3 implements
+' served by any registry): the hub contract members part 005's ConnectionSr-Credentials.StationCredentialsLogHoursAndTestTask implements
 ' (a station's credentials, a station log's display items by hours), with the signatures it implements
 ' them with, and the hours-read parameters it takes. Declarations and plain data.
 Imports GaldeLio.Common6

@@ -1,6 +1,6 @@
 ' Stand-in for the maker's GaldeLio.MyriadDatabaseCore6 library (not served by any registry): what part
 ' 005's hub asks of a log item and an AI voice link when it writes a voice link's script (PlayoutRemote
-' .11): the item's hour and how the link's script is made. Plain data.
+' .QaeItemsAndAiVoiceLinkScript): the item's hour and how the link's script is made. Plain data.
 Namespace GaldeLio.MyriadDatabaseCore6
 
     Partial Public Class LogItem

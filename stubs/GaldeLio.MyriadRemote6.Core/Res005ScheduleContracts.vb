@@ -1,7 +1,7 @@
 ' Stand-in for the maker's GaldeLio.MyriadRemote6.Core and GaldeLio.MyriadPlayoutCore6 libraries (not
 ' served by any registry): the members of the remote edit hub's schedule contract that part 005's clock,
 ' station rules, scheduling preset, deck shift and pre-schedule check pieces of ConnectionSr implement
-' (Schedule .vb, .3, .6), each with the signature of its implementation, and the core library's
+' (Schedule .vb, .DeckShifts, .PreScheduleCheck), each with the signature of its implementation, and the core library's
 ' RemoteException, which the hub's pieces name both unqualified and as MyriadRemote6.Core.RemoteException.
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCore6

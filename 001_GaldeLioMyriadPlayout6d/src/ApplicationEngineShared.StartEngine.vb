@@ -348,7 +348,7 @@ Partial Public Class Application
             End If
         End If
 
-        Dim url = MyriadCore6.Connections.SharedFn.GetPlayoutEngineOpenApiEndpoint(ps.Connections.EngineReference, "127.0.0.1", 9180, False)
+        Dim url = MyriadCore6.Connections.SharedFn.GetPlayoutEngineOpenApiEndpoint(ps.Connections.EngineReference, "127.0.0.1", Connections.WebServiceHost.ServicePort, False)
         url &= "Application/GetVersion"
 
         Try

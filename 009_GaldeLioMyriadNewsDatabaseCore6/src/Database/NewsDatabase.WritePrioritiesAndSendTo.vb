@@ -16,7 +16,7 @@ Partial Public Class NewsDatabase
 
     Public Async Function WriteStoryPrioritiesAsync(priorities As List(Of Category)) As Task(Of BooleanResult)
 
-        ' Get a list of the priorities that have been edited
+        ' Get a list of the priorities to keep
         Dim editedPriorities As List(Of String) = New List(Of String)
 
         Try
@@ -55,9 +55,9 @@ Partial Public Class NewsDatabase
 
                         End If
 
-                        editedPriorities.Add(CStr(priority.Reference))
-
                     End If
+
+                    editedPriorities.Add(CStr(priority.Reference))
 
                 Next
 

@@ -62,10 +62,9 @@ Partial Public Class MyriadNewsDatabase4
 
                             End Using
                         End If
-                        ' Only edited priorities reach this point, whether newly inserted or
-                        ' updated.
-                        objDBs.Add(CStr(objPriority.Reference))
                     End If
+                    ' Every priority in the list keeps its row, edited or not.
+                    objDBs.Add(CStr(objPriority.Reference))
                 Next
 
                 ' Every row whose ID was not collected in objDBs is deleted, so the table ends up

@@ -299,6 +299,8 @@ Partial Public Class NewsDatabase
 
                 'Start a transaction.
                 Using transaction = DatabaseMethods.CreateTransactionScope(IsolationLevel.ReadCommitted)
+                    ' The connection was opened before the scope, so it joins the scope's transaction here.
+                    sqlConnection.EnlistTransaction(Transactions.Transaction.Current)
 
                     'Delete the existing media attachments.
                     Using deleteMediaCommand As New SqlCommand("DELETE FROM [StoryMedia] WHERE [StoryReference] = @StoryID", sqlConnection)

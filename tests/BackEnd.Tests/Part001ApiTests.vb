@@ -99,6 +99,8 @@ Public Class Part001ApiTests
         ' The hub is made for each call, as SignalR makes it; what a call sets on the caller's state is there for its next call.
         Assert.Equal("False|Not authenticated", _Host.OpenStationsForCaller("caller-1", authenticateFirst:=False))
         Assert.Equal("True|Studio", _Host.OpenStationsForCaller("caller-2", authenticateFirst:=True))
+        ' A password that is not the user's signs no one in.
+        Assert.Equal("not signed in: Not authenticated", _Host.OpenStationsForCaller("caller-3", authenticateFirst:=True, password:="off air"))
     End Sub
 
     <Fact>
@@ -125,6 +127,10 @@ Public Class Part001ApiHost
         Dim station As New ActiveStationInfo(database, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
             .OnAir = New OnAirControl, .MyriadLog = log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
+        ' The directory holds the studio's user (password "on air"), as the daemon opens it at start.
+        Dim directory As New GaldeLio.Directory6.DirectoryDatabase
+        directory.WriteContactAsync(New GaldeLio.Directory6.Contact With {.LoginName = "studio", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
+        GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("DirectoryDatabase", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(app, directory)
         ' The status monitor calls with the read key the engine wrote for its location.
         AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add(ReadKey)
         AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add(WriteKey)
@@ -158,10 +164,10 @@ Public Class Part001ApiHost
         Return _Media.ReadItem(mediaId, True).Extro.Start
     End Function
 
-    ''' <summary>Lists the open stations through the hub for the caller (signing it in first through the hub when asked); "Success|names" or "Success|message".</summary>
-    Public Function OpenStationsForCaller(connectionId As String, authenticateFirst As Boolean) As String
+    ''' <summary>Lists the open stations through the hub for the caller (signing it in first through the hub as the studio's user with the password's hash when asked); "Success|names" or "Success|message".</summary>
+    Public Function OpenStationsForCaller(connectionId As String, authenticateFirst As Boolean, Optional password As String = "on air") As String
         If authenticateFirst Then
-            Dim signIn = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.Authenticate("studio", "").Result
+            Dim signIn = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.Authenticate("studio", GaldeLio.Directory6.DirectoryShared.CreateMd5Hash(password)).Result
             If Not signIn.Success Then Return $"not signed in: {signIn.ErrorMessage}"
         End If
         Dim result = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.StationGetOpenStations().Result

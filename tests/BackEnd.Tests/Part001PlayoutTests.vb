@@ -237,6 +237,10 @@ Public Class Part001OnAirHost
         Dim station As New ActiveStationInfo(database, info, New GaldeLio.MyriadMediaEngineCore6.MediaEngine, Nothing, Nothing, app, True) With {
             .OnAir = New OnAirControl, .MyriadLog = _Log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
+        ' The directory the station's programs share holds the presenter's account (password "on air"), which part 005's sessions sign in to the hub with.
+        Dim directory As New GaldeLio.Directory6.DirectoryDatabase
+        directory.WriteContactAsync(New GaldeLio.Directory6.Contact With {.LoginName = "presenter", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
+        GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("DirectoryDatabase", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(app, directory)
         _Station = station
         _Processor = New Processor()
     End Sub

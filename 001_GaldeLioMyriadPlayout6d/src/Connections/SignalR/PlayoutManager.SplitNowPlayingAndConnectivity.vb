@@ -51,6 +51,12 @@ Namespace Connections.SignalR
 
             Await Task.CompletedTask
 
+            ' The user must be one of the directory's, allowed to log in, with this password.
+            Dim contact = If(My.Application?.DirectoryDatabase Is Nothing, Nothing, Await My.Application.DirectoryDatabase.ReadContactByLoginNameAsync(username, True))
+            If contact Is Nothing OrElse Not contact.AllowLogin OrElse Not String.Equals(contact.PasswordMd5, passwordMd5, StringComparison.OrdinalIgnoreCase) Then
+                Return New BooleanResult(False, GeneralResources.NotAuthenticatedText)
+            End If
+
             Me.Clients.CallerState.IsAuthenticated = True
             Me.Clients.CallerState.UserName = username
             Me.Clients.CallerState.ApplicationType = appType

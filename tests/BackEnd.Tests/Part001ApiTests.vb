@@ -101,6 +101,8 @@ Public Class Part001ApiTests
         Assert.Equal("True|Studio", _Host.OpenStationsForCaller("caller-2", authenticateFirst:=True))
         ' A password that is not the user's signs no one in.
         Assert.Equal("not signed in: Not authenticated", _Host.OpenStationsForCaller("caller-3", authenticateFirst:=True, password:="off air"))
+        ' A client sends its caller state with each call: one whose state says it is authenticated is not, until it signs in.
+        Assert.Equal("False|Not authenticated", _Host.OpenStationsForCaller("caller-4", authenticateFirst:=False, stateSaysAuthenticated:=True))
     End Sub
 
     <Fact>
@@ -165,12 +167,15 @@ Public Class Part001ApiHost
     End Function
 
     ''' <summary>Lists the open stations through the hub for the caller (signing it in first through the hub as the studio's user with the password's hash when asked); "Success|names" or "Success|message".</summary>
-    Public Function OpenStationsForCaller(connectionId As String, authenticateFirst As Boolean, Optional password As String = "on air") As String
+    Public Function OpenStationsForCaller(connectionId As String, authenticateFirst As Boolean, Optional password As String = "on air", Optional stateSaysAuthenticated As Boolean = False) As String
         If authenticateFirst Then
             Dim signIn = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.Authenticate("studio", GaldeLio.Directory6.DirectoryShared.CreateMd5Hash(password)).Result
             If Not signIn.Success Then Return $"not signed in: {signIn.ErrorMessage}"
         End If
-        Dim result = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}.StationGetOpenStations().Result
+        Dim hub = New PlayoutManager With {.Context = New HubCallerContext(connectionId)}
+        ' As the caller state a SignalR client sends with its call.
+        If stateSaysAuthenticated Then hub.Clients.CallerState.IsAuthenticated = True
+        Dim result = hub.StationGetOpenStations().Result
         Return $"{result.Success}|" & If(result.Success, String.Join(",", result.Result.Select(Function(s) s.StationName)), result.ErrorMessage)
     End Function
 

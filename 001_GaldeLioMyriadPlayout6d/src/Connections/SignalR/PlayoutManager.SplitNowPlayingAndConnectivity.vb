@@ -57,6 +57,7 @@ Namespace Connections.SignalR
                 Return New BooleanResult(False, GeneralResources.NotAuthenticatedText)
             End If
 
+            AuthenticatedConnections(Context.ConnectionId) = True
             Me.Clients.CallerState.IsAuthenticated = True
             Me.Clients.CallerState.UserName = username
             Me.Clients.CallerState.ApplicationType = appType

@@ -15,6 +15,9 @@ Namespace Connections.SignalR
 
         Private Shared ReadOnly SplitPlayers As New Concurrent.ConcurrentDictionary(Of String, MyriadPlayoutCore6.Splits.RemoteSplitPlayer)
 
+        ''' <summary>The connections signed in through Authenticate, kept here: a client sends its caller state itself.</summary>
+        Private Shared ReadOnly AuthenticatedConnections As New Concurrent.ConcurrentDictionary(Of String, Boolean)
+
         ''' <remarks>Use connection.connectionId to correlate connections. If you have multiple connections for the same user or you want the ability to 
         ''' push information to a specific user you need to map the connectionIds to their associated app security. i.e. create a connection manager that 
         ''' stores this information appropriately. This will usually be done feathered through the OnConnected() events (from the client you can use 
@@ -28,6 +31,7 @@ Namespace Connections.SignalR
             Try
                 Dim connectionId As String = Context.ConnectionId
 
+                Call AuthenticatedConnections.TryRemove(connectionId, Nothing)
                 Call My.Application.SharedWebServiceHost.RemoveConnection(connectionId)
 
                 'Tidy up splits
@@ -169,7 +173,7 @@ Namespace Connections.SignalR
         ''' </summary>
         Public Overrides Function IsAuthenticated() As Boolean
             'No need to connect to a MyriadUser connection
-            Return (Me.Clients.CallerState.IsAuthenticated = True)
+            Return AuthenticatedConnections.ContainsKey(Context.ConnectionId)
         End Function
 
         ''' <summary>

@@ -163,6 +163,22 @@ Public Class Part001OnAirTests
     End Sub
 
     <Fact>
+    Public Sub AiMediaWithoutAScriptIsRefusedAndOnlyTheRenderCacheVerbRemovesTheItem()
+        Dim file = IO.Path.GetTempFileName()
+        Try
+            Assert.StartsWith("Success|", _Host.Perform($"MEDIA ImportFile|1|7|{file}"))
+            _Host.GiveStationAVoiceSource()
+
+            Assert.StartsWith(PerformResult.ResultEnum.ParametersRequired.ToString & "|", _Host.Perform("AI CreateAiMedia|1| |7"))
+            Assert.Equal("Success|True", _Host.Perform("MEDIA Exists|7"))
+            Assert.Equal("Success|True", _Host.Perform("AI CreateRenderCacheAiMedia|1| |7"))
+            Assert.Equal("Success|False", _Host.Perform("MEDIA Exists|7"))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SystemCommandsAnswerDatesWithOffsetsAndRefuseUnknownIntervals()
         Dim before = Date.UtcNow.AddDays(1).ToString("yyyy-MM-dd")
         Dim answer = _Host.Perform("SYSTEM GetUTCDateWithOffset|Day|1|yyyy-MM-dd")
@@ -285,6 +301,13 @@ Public Class Part001OnAirHost
 
     Public Sub StopServing()
         _WebHost?.Dispose()
+    End Sub
+
+    ''' <summary>Sets an AI voice source (Azure) in station 1's settings.</summary>
+    Public Sub GiveStationAVoiceSource()
+        Dim settings = _Log.MyriadDatabase.GetStationSettings(1, True)
+        settings.aiVoiceLink.VoiceSource = StationSettings.AiVoiceLinkSettingsClass.VoiceSourceEnum.Azure
+        _Log.MyriadDatabase.WriteStationSettingsAsync(settings, True).Wait()
     End Sub
 
     ''' <summary>Writes an item into the log hour (a local time) at the index.</summary>

@@ -179,10 +179,13 @@ Namespace Commands
           End If
 
           Dim script As String = parametersArray(1)
-          ' The command type is not checked here, so an empty script deletes the media for both
-          ' CreateAiMedia and CreateRenderCacheAiMedia. The mediaId has already passed
-          ' IsMediaIdValid.
+          ' An empty script deletes the media only for CreateRenderCacheAiMedia; CreateAiMedia
+          ' needs a script. The mediaId has already passed IsMediaIdValid.
           If String.IsNullOrWhiteSpace(script) Then
+            If commandType <> AiCommandTypeEnum.CreateRenderCacheAiMedia Then
+              Debug_ExitMethod("failed, missing script")
+              Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, CommandResources.ParametersRequiredStationidScriptMediaidText)
+            End If
             ' Having nothing for Script is legal if commandType is CreateRenderCacheAiMedia, this command is removing this item from the Render Cache
             Dim deleted As Boolean = media.DeleteItemAsync(mediaId, Nothing, True).GetAwaiter.GetResult()
             Debug_ExitMethod("delete item result: " & deleted.ToString)

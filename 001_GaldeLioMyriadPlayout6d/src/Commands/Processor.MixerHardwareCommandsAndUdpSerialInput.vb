@@ -93,7 +93,7 @@ Partial Public Class Processor
                     End If
                     Dim result As Boolean = Await hw.SetHardwareLineAsync(hla, state, TimeSpan.FromSeconds(1))
                     ___BRDebug.ExitMethod2(DebugMode.Commands, $"result: {result.ToString}", THISMETHOD)
-                    Return New PerformResult(If(result, PerformResult.ResultEnum.ok, PerformResult.ResultEnum.success))
+                    Return New PerformResult(If(result, PerformResult.ResultEnum.ok, PerformResult.ResultEnum.Failed))
 #End Region
 #Region "hwpulse"
                 Case HardwareCommandTypeEnum.hwpulse
@@ -110,7 +110,7 @@ Partial Public Class Processor
                     If duration <= 0 Then duration = 0.001 '1ms to reverse it
                     Dim result As Boolean = Await hw.SetHardwareLineAsync(hla, HardwareLineStateEnum.On, TimeSpan.FromSeconds(duration))
                     ___BRDebug.ExitMethod2(DebugMode.Commands, $"result: {result.ToString}", THISMETHOD)
-                    Return New PerformResult(If(result, PerformResult.ResultEnum.ok, PerformResult.ResultEnum.success))
+                    Return New PerformResult(If(result, PerformResult.ResultEnum.ok, PerformResult.ResultEnum.Failed))
 #End Region
                 Case Else
                     ___BRDebug.ExitMethod2(DebugMode.Commands, "failed, unknown command", THISMETHOD)

@@ -78,7 +78,7 @@ Partial Public Class Processor
                     Dim hla As New HardwareManagerBase.LineAddress(CInt(Val(parametersArray(0))), CInt(Val(parametersArray(1))))
                     Dim result As HardwareLineStateEnum = Await hw.GetHardwareLineStateAsync(hla)
                     ___BRDebug.ExitMethod2(DebugMode.Commands, $"result: {result.ToString}", THISMETHOD)
-                    Return New PerformResult(If(result <> -1, PerformResult.ResultEnum.ok, PerformResult.ResultEnum.success), "", result.ToString)
+                    Return New PerformResult(If(result <> -1, PerformResult.ResultEnum.ok, PerformResult.ResultEnum.Failed), "", result.ToString)
 #Region "hwp"
                 Case HardwareCommandTypeEnum.hwp
                     If parametersArray Is Nothing OrElse parametersArray.Count < 3 Then

@@ -268,7 +268,7 @@ Partial Public Class Processor
                                 ' existing type in place.
                                 If itemType <> Nothing Then mainLogItem.ItemType = itemType
 
-                                SyncLock stationInfo.CurrentOcpLogItems
+                                SyncLock stationInfo.CurrentOcpLogItemsLock
                                     ' Unlike SetOcp, only the top item is replaced, and the rest
                                     ' of the list is kept.
                                     If stationInfo.CurrentOcpLogItems.Count = 0 Then

@@ -92,7 +92,7 @@ Try
 
         ' The result is ignored, so a failed history insert still reports success because the
         ' story is already saved.
-        Await AddToEditHistoryAsync(conn, NewsItemTypeEnum.StoryFileHandler, reference, Date.UtcNow, My.Resources.NewsResources.StoryArchivedText)
+        Await AddToEditHistoryAsync(conn, NewsItemTypeEnum.Story, reference, Date.UtcNow, My.Resources.NewsResources.StoryArchivedText)
 
     End Using
 

@@ -63,6 +63,7 @@ Partial Public Class ConnectionSr
                 Dim c As New JsonSerializer
 
                 c.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto
+                c.SerializationBinder = New RulesTypeBinder()
 
                 Dim rules = c.Deserialize(Of GaldeLio.MyriadDatabaseCore6.Schedule.Rules.StationRules)(New JTokenReader(jRules))
 
@@ -111,6 +112,18 @@ Partial Public Class ConnectionSr
             ExitMethod2(context, "", EnterMethodName)
         End Try
     End Function
+
+    Private Class RulesTypeBinder
+        Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim boundType As Type = MyBase.BindToType(assemblyName, typeName)
+            If boundType Is Nothing OrElse boundType.Assembly IsNot GetType(GaldeLio.MyriadDatabaseCore6.Schedule.Rules.StationRules).Assembly Then
+                Throw New JsonSerializationException($"Type {typeName} is not permitted.")
+            End If
+            Return boundType
+        End Function
+    End Class
 
 
     ''' <summary>

@@ -224,6 +224,14 @@ Public Class Part005LogTests
     End Sub
 
     <Fact>
+    Public Sub RulesWhoseCriteriaNameATypeOutsideTheRulesAreRefusedAndThoseOfTheRulesOwnTypesWritten()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("True | Own:False", _Host.WriteRulesWithCriteria("session-1", "Own", criteriaOfARulesType:=True))
+        Assert.Equal("0 | Own:False", _Host.WriteRulesWithCriteria("session-1", "Other", criteriaOfARulesType:=False))
+    End Sub
+
+    <Fact>
     Public Sub AMediaItemWrittenIsFoundByTheTestedItemsReport()
         _Host.SignInWithStation1("session-1")
 
@@ -594,6 +602,19 @@ Public Class Part005LogHost
         Dim listed = Hub(connectionId).ReadStationRulesInformation().Result.Result
         Return $"{If(names.ContainsKey(firstDefault), names(firstDefault), "(none)")} | {If(names.ContainsKey(secondDefault), names(secondDefault), "(none)")} | " &
             String.Join(",", listed.Select(Function(r) $"{r.RulesName}:{r.IsDefault}"))
+    End Function
+
+    ''' <summary>
+    ''' Writes station rules whose song criteria are a rule item, or else a text builder, sent as a client sends them (a
+    ''' value's type named where it is not the declared one); answers True when written, else the reference (0), and the sets
+    ''' as the hub lists them.
+    ''' </summary>
+    Public Function WriteRulesWithCriteria(connectionId As String, name As String, criteriaOfARulesType As Boolean) As String
+        Dim rules As New Schedule.Rules.StationRules With {.RulesName = name, .StationId = 1}
+        rules.Settings.SongCategoryCriteria = If(criteriaOfARulesType, New Schedule.Rules.AvailableRuleItem With {.RuleNumber = 3, .Name = "Rock"}, CObj(New Text.StringBuilder("Rock")))
+        Dim written = Hub(connectionId).WriteStationRulesWithFlags(JObject.FromObject(rules, New Newtonsoft.Json.JsonSerializer With {.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto}), Nothing).Result
+        Dim listed = Hub(connectionId).ReadStationRulesInformation().Result.Result
+        Return $"{If(written.Result > 0, "True", written.Result.ToString)} | " & String.Join(",", listed.Select(Function(r) $"{r.RulesName}:{r.IsDefault}"))
     End Function
 
     ''' <summary>Writes a media item into the session's database; answers whether the tested-items report of it, and of an id no item has, succeeds.</summary>

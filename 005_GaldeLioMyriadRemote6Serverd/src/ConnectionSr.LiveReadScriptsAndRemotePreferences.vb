@@ -153,7 +153,7 @@ Partial Public Class ConnectionSr
         rc.AddToLog(RR.RejectedWriteLiveReadScriptRemoteAdminNotEnabledErrorText, , RemoteLogging.LoggingLevelEnum.Important)
         Return New StringResult(Nothing, RR.RemoteAdminFeaturesNotEnabledErrorText)
 
-      ElseIf Not (rc?.MyriadUser?.MyriadPermissions?.General?.CanEditLiveReadScripts) Then
+      ElseIf Not If(rc?.MyriadUser?.MyriadPermissions?.General?.CanEditLiveReadScripts, False) Then
         D.Append("Doesn't have CanEditLiveReadScripts permissions")
         Return New StringResult(Nothing, RR.DontHaveCorrectPermissionsToEditLiveReadScriptsErrorText)
       End If

@@ -232,6 +232,13 @@ Public Class Part005LogTests
     End Sub
 
     <Fact>
+    Public Sub ASessionWhoseUserHasNoPermissionsMayNotChangeLiveReadScripts()
+        _Host.SignInWithStation1("session-1")
+
+        Assert.Equal("False | Morning", _Host.ChangeLiveReadScriptsWithoutPermissions("session-1"))
+    End Sub
+
+    <Fact>
     Public Sub AMediaItemWrittenIsFoundByTheTestedItemsReport()
         _Host.SignInWithStation1("session-1")
 
@@ -615,6 +622,20 @@ Public Class Part005LogHost
         Dim written = Hub(connectionId).WriteStationRulesWithFlags(JObject.FromObject(rules, New Newtonsoft.Json.JsonSerializer With {.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto}), Nothing).Result
         Dim listed = Hub(connectionId).ReadStationRulesInformation().Result.Result
         Return $"{If(written.Result > 0, "True", written.Result.ToString)} | " & String.Join(",", listed.Select(Function(r) $"{r.RulesName}:{r.IsDefault}"))
+    End Function
+
+    ''' <summary>
+    ''' Writes a live read script as the signed-in session on a station that may be administered remotely, then, with its user
+    ''' left without permissions (as when the user's preferences cannot be loaded), writes another; answers whether that write
+    ''' succeeded and the scripts' titles read back.
+    ''' </summary>
+    Public Function ChangeLiveReadScriptsWithoutPermissions(connectionId As String) As String
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        connection.CanRemoteAdminister = True
+        Hub(connectionId).WriteLiveReadScript(Nothing, "Morning")
+        connection.MyriadUser.MyriadPermissions = Nothing
+        Dim written = Hub(connectionId).WriteLiveReadScript(Nothing, "Evening")
+        Return $"{written.Success} | {String.Join(",", Hub(connectionId).ReadLiveReadScripts().Result.Select(Function(s) s.Title).OrderBy(Function(t) t))}"
     End Function
 
     ''' <summary>Writes a media item into the session's database; answers whether the tested-items report of it, and of an id no item has, succeeds.</summary>

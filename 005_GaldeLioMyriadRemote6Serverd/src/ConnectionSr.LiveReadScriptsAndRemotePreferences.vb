@@ -185,7 +185,7 @@ Partial Public Class ConnectionSr
         rc.AddToLog(PlayoutStringResources.RejectedDeleteLiveReadScriptRemoteAdminNotEnabledText, , RemoteLogging.LoggingLevelEnum.Important)
         Return New BooleanResult(False, RR.RemoteAdminFeaturesNotEnabledErrorText)
 
-      ElseIf Not (rc?.MyriadUser?.MyriadPermissions?.General?.CanEditLiveReadScripts) Then
+      ElseIf Not If(rc?.MyriadUser?.MyriadPermissions?.General?.CanEditLiveReadScripts, False) Then
         D.Append("Doesn't have CanEditLiveReadScripts permissions")
         Return New BooleanResult(False, RR.DontHaveCorrectPermissionsToEditLiveReadScriptsErrorText)
       End If

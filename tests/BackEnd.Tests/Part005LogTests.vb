@@ -235,7 +235,7 @@ Public Class Part005LogTests
     Public Sub ASessionWhoseUserHasNoPermissionsMayNotChangeLiveReadScripts()
         _Host.SignInWithStation1("session-1")
 
-        Assert.Equal("False | Morning", _Host.ChangeLiveReadScriptsWithoutPermissions("session-1"))
+        Assert.Equal("False False | Morning", _Host.ChangeLiveReadScriptsWithoutPermissions("session-1"))
     End Sub
 
     <Fact>
@@ -626,16 +626,17 @@ Public Class Part005LogHost
 
     ''' <summary>
     ''' Writes a live read script as the signed-in session on a station that may be administered remotely, then, with its user
-    ''' left without permissions (as when the user's preferences cannot be loaded), writes another; answers whether that write
-    ''' succeeded and the scripts' titles read back.
+    ''' left without permissions (as when the user's preferences cannot be loaded), writes another and deletes the first; answers
+    ''' whether that write succeeded, whether the script was deleted and the scripts' titles read back.
     ''' </summary>
     Public Function ChangeLiveReadScriptsWithoutPermissions(connectionId As String) As String
         Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
         connection.CanRemoteAdminister = True
-        Hub(connectionId).WriteLiveReadScript(Nothing, "Morning")
+        Dim morning = Hub(connectionId).WriteLiveReadScript(Nothing, "Morning").Result
         connection.MyriadUser.MyriadPermissions = Nothing
         Dim written = Hub(connectionId).WriteLiveReadScript(Nothing, "Evening")
-        Return $"{written.Success} | {String.Join(",", Hub(connectionId).ReadLiveReadScripts().Result.Select(Function(s) s.Title).OrderBy(Function(t) t))}"
+        Dim deleted = Hub(connectionId).DeleteLiveReadScript(morning)
+        Return $"{written.Success} {deleted.Result} | {String.Join(",", Hub(connectionId).ReadLiveReadScripts().Result.Select(Function(s) s.Title).OrderBy(Function(t) t))}"
     End Function
 
     ''' <summary>Writes a media item into the session's database; answers whether the tested-items report of it, and of an id no item has, succeeds.</summary>

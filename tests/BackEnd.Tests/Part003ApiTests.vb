@@ -228,6 +228,18 @@ Public Class Part003OcpLinkTests
     End Sub
 
     <Fact>
+    Public Sub NowPlayingSentThroughTheHubTakesTheLibrariesTypesAndRefusesOtherTypesItNames()
+        Using connection As New Microsoft.AspNet.SignalR.Client.HubConnection($"http://{_Address}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/")
+            Dim hub = connection.CreateHubProxy("OcpStationManager")
+            connection.Start().Wait(TimeSpan.FromSeconds(30))
+
+            Dim send = Function(items As String) hub.Invoke(Of GaldeLio.Common6.BooleanResult)("SetNowPlaying", "StationId1", JArray.Parse(items))
+            Assert.True(send("[{""$type"":""GaldeLio.MyriadDatabaseCore6.LogItem, GaldeLio.MyriadDatabaseCore6"",""ItemTitle"":""Ceremony""}]").Result.Success)
+            Assert.ThrowsAny(Of Exception)(Sub() send("[{""ItemTitle"":""Ceremony"",""EndTriggers"":[{""$type"":""System.Text.StringBuilder, mscorlib""}]}]").GetAwaiter().GetResult())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AMethodTheHubDoesNotHaveAnswersAnErrorToTheClient()
         Using connection As New Microsoft.AspNet.SignalR.Client.HubConnection($"http://{_Address}/{GaldeLio.MyriadCore6.Connections.SharedFn.OcpServiceBasePathv6}/")
             Dim hub = connection.CreateHubProxy("OcpStationManager")

@@ -18,6 +18,7 @@ Namespace Connections
 
             Dim jsonSerializer = CType(GlobalHost.DependencyResolver.GetService(GetType(JsonSerializer)), JsonSerializer)
             jsonSerializer.TypeNameHandling = TypeNameHandling.Auto
+            jsonSerializer.SerializationBinder = New LibraryTypesBinder()
 
             GlobalHost.DependencyResolver.Register(GetType(JsonSerializer), Function() jsonSerializer)
 
@@ -50,6 +51,28 @@ Namespace Connections
             app.MapSignalR("", New HubConfiguration())
             GlobalHost.Configuration.MaxIncomingWebSocketMessageSize = Nothing
         End Sub
+
+        ''' <summary>
+        ''' Binds the type names that messages carry only to the program's own types, its libraries'
+        ''' types and the strings, values and generic collections that hold them; any other type is refused.
+        ''' </summary>
+        Private Class LibraryTypesBinder
+            Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                Dim boundType As Type = MyBase.BindToType(assemblyName, typeName)
+                If Not IsPermitted(boundType) Then Throw New JsonSerializationException($"Type {typeName} is not permitted.")
+                Return boundType
+            End Function
+
+            Private Shared Function IsPermitted(type As Type) As Boolean
+                If type.IsArray Then Return IsPermitted(type.GetElementType())
+                If type.IsGenericType AndAlso Not type.GetGenericArguments().All(AddressOf IsPermitted) Then Return False
+                Return type.Assembly Is GetType(StartupWebApp).Assembly OrElse type.Assembly.GetName().Name.StartsWith("GaldeLio.", StringComparison.Ordinal) OrElse
+                    type Is GetType(String) OrElse (type.IsValueType AndAlso type.Assembly Is GetType(Object).Assembly) OrElse
+                    (type.IsGenericType AndAlso type.Namespace = "System.Collections.Generic")
+            End Function
+        End Class
     End Class
 
 End Namespace

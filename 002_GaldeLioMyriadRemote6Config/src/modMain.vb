@@ -9,8 +9,8 @@ Module modMain
     Private _UseHttp As Boolean
 
     ''' <summary>
-    ''' Exit code is 0 on success, -1 when the certificate cannot be imported, otherwise the
-    ''' exception's HResult.
+    ''' Exit code is 0 on success, -1 when the certificate cannot be imported, netsh's exit code
+    ''' when a required netsh step fails, otherwise the exception's HResult.
     ''' </summary>
     Function Main() As Int32
         ' Switches match the whole argument, ignoring case; /silent skips every key-press wait so
@@ -56,7 +56,7 @@ Module modMain
                 Console.ForegroundColor = ConsoleColor.Gray
             End If
 
-            ConfigurePorts()
+            Dim intPortsResult As Int32 = ConfigurePorts()
 
             Console.WriteLine()
             Console.WriteLine()
@@ -65,7 +65,7 @@ Module modMain
                 Console.ReadKey()
             End If
 
-            Return 0
+            Return intPortsResult
 
         Catch ex As AggregateException
             Console.ForegroundColor = ConsoleColor.White
@@ -169,9 +169,9 @@ Module modMain
 
     ''' <summary>
     ''' Steps run in list order; Item1 True marks a step whose failure is ignored, False a required
-    ''' step whose failure stops all remaining steps.
+    ''' step whose failure stops all remaining steps. Returns 0, or the failed required step's exit code.
     ''' </summary>
-    Private Sub ConfigurePorts()
+    Private Function ConfigurePorts() As Int32
         Dim ArgumentsList As List(Of String) = Environment.GetCommandLineArgs.ToList
         Dim ArgumentsArray() As String = ArgumentsList.ToArray
         ' Val gives 0 for a missing or non-numeric value, which turns the test port steps off.
@@ -227,6 +227,7 @@ Module modMain
 
         Console.WriteLine(My.Resources.OpeningFirewallPortsForMyriadRESEllipsisText)
 
+        Dim intExitCode As Int32
         Using manualResetEvent As New Threading.ManualResetEvent(initialState:=False)
             For Each PortToOpen As Tuple(Of Boolean, String) In PortsToOpenList
                 Console.WriteLine()
@@ -249,8 +250,7 @@ Module modMain
                     If PortToOpen.Item1 = False AndAlso NetshProcess.ExitCode Then
                         Console.ForegroundColor = ConsoleColor.Red
                         Console.WriteLine(GeneralResources.FailedText)
-                        ' Only the remaining steps are skipped; ConfigurePorts returns normally,
-                        ' so Main still returns 0.
+                        intExitCode = NetshProcess.ExitCode
                         Exit For
                     End If
 
@@ -265,6 +265,7 @@ Module modMain
             Next
             Console.ForegroundColor = ConsoleColor.Gray
         End Using
-    End Sub
+        Return intExitCode
+    End Function
 
 End Module

@@ -19,4 +19,21 @@ Public Class Part002RemoteConfigTests
         }, run.NetshCommands)
     End Sub
 
+    <Fact>
+    Public Sub ARequiredNetshStepThatFailsEndsTheRunWithNetshsExitCode()
+        ' netsh refuses the URL reservation (as it does without administrator rights) and does the other steps.
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "backend-tests-" & Guid.NewGuid.ToString("N"))).FullName
+        File.WriteAllText(Path.Combine(folder, "netsh"), "#!/bin/sh" & vbLf & "case ""$*"" in *""add urlacl""*) exit 1;; esac" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(folder, "netsh") & """").WaitForExit()
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MyriadRES6Config.exe") & """ /silent /UseHttp /addwebcontrolport=6950") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        info.EnvironmentVariables("PATH") = folder & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH")
+
+        Using p = Process.Start(info)
+            Assert.Contains("Failed", p.StandardOutput.ReadToEnd())
+            p.WaitForExit()
+            Assert.Equal(1, p.ExitCode)
+        End Using
+    End Sub
+
 End Class

@@ -348,13 +348,17 @@ Public Class GaldeLioOutput
 
             Dim response = Await SendHttpRequestAsync(request, Nothing)
             Try
-                _LastShowInfo = New BrApiShowPresentersUpdate
                 Await BrApiCommon.ThrowOnApiErrorAsync(response)
 
             Finally
                 response?.Dispose()
             End Try
 
+        Catch ex As Exception
+            ' Clearing the remembered show info means the next update is not suppressed as unchanged
+            ' after a failed send.
+            _LastShowInfo = New BrApiShowPresentersUpdate
+            Throw
         Finally
             request?.Dispose()
         End Try

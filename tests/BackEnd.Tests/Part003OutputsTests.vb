@@ -129,6 +129,44 @@ Public Class Part003OutputsTests
     End Function
 
     <Fact>
+    Public Sub TheBroadcastRadioOutputSendsAShowThatHasNotChangedOnlyOnce()
+        Dim port = FreePort()
+        Dim showPosts As Integer
+        Dim baseUrl = BroadcastDotRadio.ApiServerBaseUrl
+        Dim station = StationPlaying("Heroes", "David Bowie", proMode:=True)
+        Using listener As New HttpListener()
+            listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+            listener.Start()
+            Task.Run(Sub()
+                         Do
+                             Dim context = listener.GetContext()
+                             If context.Request.Url.AbsolutePath.StartsWith("/api/show/new/") Then Interlocked.Increment(showPosts)
+                             context.Response.Close()
+                         Loop
+                     End Sub)
+            Try
+                BroadcastDotRadio.ApiServerBaseUrl = $"http://127.0.0.1:{port}"
+                Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
+                output.Settings.UseSendDelay = False
+                output.Settings.UpdateOnlyOnChange = True
+                station.AddOutput(output)
+                output.StartupOutput()
+                station.Initialise(Path.Combine(Path.GetTempPath(), "Part003Logs")) ' as the engine runs it
+
+                ' With change-only updates on, the same show sent twice reaches the server once.
+                For Each pass In {1, 2}
+                    station.SetShowInfoAsync(New NowPlaying.ShowInformation With {.Reference = 7, .ShowTitle = "Breakfast"}).Wait(TimeSpan.FromSeconds(20))
+                Next
+
+                Assert.Equal(1, showPosts)
+            Finally
+                station.Shutdown()
+                BroadcastDotRadio.ApiServerBaseUrl = baseUrl
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TagConditionsChooseTheTextByItemType()
         Const template As String = "[(<OCP_NOW_ITEMTYPE>=Song)<OCP_NOW_ITEMTITLE> by <OCP_NOW_ARTISTNAMES>][(<OCP_NOW_ITEMTYPE>!=Song)<OCP_NOW_ITEMTITLE>]"
 

@@ -79,7 +79,8 @@ Namespace Global.GaldeLio
   ''' <summary>
   ''' Returns True when value and parameter are numerically equal: value 2 with parameter "2" gives
   ''' True. ConvertBack returns the parameter unchanged when checked, which is still a string if it
-  ''' was set in XAML, and 0 when unchecked.
+  ''' was set in XAML, and leaves the source as it is when unchecked (a radio button unchecked by
+  ''' another of its group being chosen).
   ''' </summary>
   Public Class NumberEqualsValueConverter
     Implements IValueConverter
@@ -96,7 +97,7 @@ Namespace Global.GaldeLio
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-      If Not value.Equals(True) Then Return 0
+      If Not value.Equals(True) Then Return Binding.DoNothing
       Return parameter
     End Function
   End Class

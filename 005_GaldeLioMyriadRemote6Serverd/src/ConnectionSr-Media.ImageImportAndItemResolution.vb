@@ -188,7 +188,7 @@ Partial Public Class ConnectionSr
     Private Function GetItemFromJObject(Of t)(jItem As JObject) As t
         If jItem Is Nothing Then Return Nothing
         Try
-            Dim jSerializer As New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto}
+            Dim jSerializer As New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto, .SerializationBinder = New LibraryTypesBinder()}
 
             Return jSerializer.Deserialize(Of t)(New JTokenReader(jItem))
         Catch ex As Exception
@@ -197,7 +197,7 @@ Partial Public Class ConnectionSr
 
     Private Function GetClockFromJObject(jClock As JObject) As Schedule.Clock
         If jClock Is Nothing Then Return Nothing
-        Dim jSerializer As New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto}
+        Dim jSerializer As New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto, .SerializationBinder = New LibraryTypesBinder()}
 
         Dim x As Schedule.Clock = jSerializer.Deserialize(Of Schedule.Clock)(New JTokenReader(jClock))
 

@@ -63,7 +63,7 @@ Partial Public Class ConnectionSr
                 Dim c As New JsonSerializer
 
                 c.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto
-                c.SerializationBinder = New RulesTypeBinder()
+                c.SerializationBinder = New LibraryTypesBinder()
 
                 Dim rules = c.Deserialize(Of GaldeLio.MyriadDatabaseCore6.Schedule.Rules.StationRules)(New JTokenReader(jRules))
 
@@ -113,12 +113,13 @@ Partial Public Class ConnectionSr
         End Try
     End Function
 
-    Private Class RulesTypeBinder
+    ''' <summary>Binds the type names that a client's JSON carries only to the GaldeLio libraries' types; any other type is refused.</summary>
+    Private Class LibraryTypesBinder
         Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
 
         Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
             Dim boundType As Type = MyBase.BindToType(assemblyName, typeName)
-            If boundType Is Nothing OrElse boundType.Assembly IsNot GetType(GaldeLio.MyriadDatabaseCore6.Schedule.Rules.StationRules).Assembly Then
+            If boundType Is Nothing OrElse Not boundType.Assembly.GetName().Name.StartsWith("GaldeLio.", StringComparison.Ordinal) Then
                 Throw New JsonSerializationException($"Type {typeName} is not permitted.")
             End If
             Return boundType

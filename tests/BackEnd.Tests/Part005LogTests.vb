@@ -142,6 +142,8 @@ Public Class Part005LogTests
         _Host.SignInWithStation1("session-1")
 
         Assert.Equal("True Breakfast 1", _Host.WriteAndReadClock("session-1", "Breakfast"))
+        ' A clock item's end trigger that names a type outside the libraries is refused.
+        Assert.StartsWith("Error resolving type specified in JSON 'System.Text.StringBuilder", _Host.WriteAndReadClock("session-1", "Drive", New Text.StringBuilder("Fade")))
     End Sub
 
     <Fact>
@@ -478,9 +480,11 @@ Public Class Part005LogHost
         Return Hub(connectionId).DeleteLogItemAsync(1, reference, False, False).Result.Result
     End Function
 
-    ''' <summary>Writes a clock as a client sends it and reads it back; answers "same-reference name station", or the refusal.</summary>
-    Public Function WriteAndReadClock(connectionId As String, name As String) As String
-        Dim written = Hub(connectionId).WriteClock(JObject.FromObject(New Schedule.Clock With {.ClockName = name, .StationId = 1})).Result
+    ''' <summary>Writes a clock (with an item holding the end trigger, when given) as a client sends it and reads it back; answers "same-reference name station", or the refusal.</summary>
+    Public Function WriteAndReadClock(connectionId As String, name As String, Optional endTrigger As Object = Nothing) As String
+        Dim clock As New Schedule.Clock With {.ClockName = name, .StationId = 1}
+        If endTrigger IsNot Nothing Then clock.ClockItems.Add(New LogItem With {.EndTriggers = New List(Of Object) From {endTrigger}})
+        Dim written = Hub(connectionId).WriteClock(JObject.FromObject(clock, New Newtonsoft.Json.JsonSerializer With {.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto})).Result
         If written.Result = 0 Then Return written.FailOrExceptionMessage
         Dim read = Hub(connectionId).ReadClock(written.Result, 1, False).Result
         If Not read.Success Then Return read.FailOrExceptionMessage

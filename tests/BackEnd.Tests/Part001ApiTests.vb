@@ -106,6 +106,12 @@ Public Class Part001ApiTests
     End Sub
 
     <Fact>
+    Public Sub HubWritesAClockThatNamesOnlyTheLibrariesTypes()
+        Assert.Equal("written", _Host.WriteClockForCaller("caller-5", endTrigger:=Nothing))
+        Assert.StartsWith("Error resolving type specified in JSON 'System.Text.StringBuilder", _Host.WriteClockForCaller("caller-6", New Text.StringBuilder("Fade")))
+    End Sub
+
+    <Fact>
     Public Sub HubAnswersItsCurrentTimeAsAGoodAnswer()
         Assert.True(_Host.CurrentTimeAnswerSucceeds())
     End Sub
@@ -164,6 +170,20 @@ Public Class Part001ApiHost
 
     Public Function ExtroStartOf(mediaId As Integer) As TimeSpan
         Return _Media.ReadItem(mediaId, True).Extro.Start
+    End Function
+
+    ''' <summary>Signs the caller in and writes a clock (with an item holding the end trigger, when given) as a client sends it; "written", or why not.</summary>
+    Public Function WriteClockForCaller(connectionId As String, endTrigger As Object) As String
+        Dim hub As New PlayoutManager With {.Context = New HubCallerContext(connectionId)}
+        hub.Authenticate("studio", GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")).Wait()
+        Dim clock As New Schedule.Clock With {.ClockName = "Drive", .StationId = 1}
+        If endTrigger IsNot Nothing Then clock.ClockItems.Add(New LogItem With {.EndTriggers = New List(Of Object) From {endTrigger}})
+        Try
+            Dim written = hub.WriteClockWithFlags(JObject.FromObject(clock, New Newtonsoft.Json.JsonSerializer With {.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto}), Nothing).Result
+            Return If(written.Result > 0, "written", written.FailOrExceptionMessage)
+        Catch ex As Exception
+            Return ex.Message
+        End Try
     End Function
 
     ''' <summary>Lists the open stations through the hub for the caller (signing it in first through the hub as the studio's user with the password's hash when asked); "Success|names" or "Success|message".</summary>

@@ -25,7 +25,7 @@ Namespace Connections.SignalR
             Dim database = My.Application?.MyriadDatabase
             If database Is Nothing Then Return Task.FromResult(New IntegerResult(0, My.Resources.DatabaseResources.NoDatabaseOpenText))
             If jClock Is Nothing Then Return Task.FromResult(New IntegerResult(0, "No clock supplied"))
-            Dim clock = New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto}.Deserialize(Of Clock)(New JTokenReader(jClock))
+            Dim clock = New JsonSerializer With {.TypeNameHandling = TypeNameHandling.Auto, .SerializationBinder = New LibraryTypesBinder()}.Deserialize(Of Clock)(New JTokenReader(jClock))
             Return Task.FromResult(database.ScheduleStorage.WriteClock(clock, flags))
         End Function
 
@@ -41,6 +41,19 @@ Namespace Connections.SignalR
             If database Is Nothing Then Return New ObjectResult(Of List(Of LocationInfo))(Nothing, My.Resources.DatabaseResources.NoDatabaseOpenText)
             Return New ObjectResult(Of List(Of LocationInfo))(Await database.ReadLocationInfosAsync(New MyriadDatabase.ReadLocationParams With {.SilentMode = True, .SoftwareTypes = softwareTypes}))
         End Function
+
+        ''' <summary>Binds the type names that a client's JSON carries only to the GaldeLio libraries' types; any other type is refused.</summary>
+        Private Class LibraryTypesBinder
+            Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                Dim boundType As Type = MyBase.BindToType(assemblyName, typeName)
+                If boundType Is Nothing OrElse Not boundType.Assembly.GetName().Name.StartsWith("GaldeLio.", StringComparison.Ordinal) Then
+                    Throw New JsonSerializationException($"Type {typeName} is not permitted.")
+                End If
+                Return boundType
+            End Function
+        End Class
 
     End Class
 End Namespace

@@ -135,10 +135,7 @@ Public Class Part001ApiHost
         Dim station As New ActiveStationInfo(database, New StationInfo With {.StationId = 1, .StationName = "Studio"}, Nothing, Nothing, Nothing, app, True) With {
             .OnAir = New OnAirControl, .MyriadLog = log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
-        ' The directory holds the studio's user (password "on air"), as the daemon opens it at start.
-        Dim directory As New GaldeLio.Directory6.DirectoryDatabase
-        directory.WriteContactAsync(New GaldeLio.Directory6.Contact With {.LoginName = "studio", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
-        GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("DirectoryDatabase", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(app, directory)
+        OpenDirectoryWithUser(app, "studio")
         ' The status monitor calls with the read key the engine wrote for its location.
         AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add(ReadKey)
         AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add(WriteKey)
@@ -171,6 +168,13 @@ Public Class Part001ApiHost
     Public Function ExtroStartOf(mediaId As Integer) As TimeSpan
         Return _Media.ReadItem(mediaId, True).Extro.Start
     End Function
+
+    ''' <summary>Gives the daemon a directory holding the user (password "on air"), as the daemon opens it at start.</summary>
+    Friend Shared Sub OpenDirectoryWithUser(app As GaldeLio.MyriadPlayout6d.Application, loginName As String)
+        Dim directory As New GaldeLio.Directory6.DirectoryDatabase
+        directory.WriteContactAsync(New GaldeLio.Directory6.Contact With {.LoginName = loginName, .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
+        GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("DirectoryDatabase", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(app, directory)
+    End Sub
 
     ''' <summary>Signs the caller in and writes a clock (with an item holding the end trigger, when given) as a client sends it; "written", or why not.</summary>
     Public Function WriteClockForCaller(connectionId As String, endTrigger As Object) As String

@@ -254,9 +254,7 @@ Public Class Part001OnAirHost
             .OnAir = New OnAirControl, .MyriadLog = _Log, .Qae = New QnxtAudioEngine(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)}
         app.ActiveStations.Add(1, station)
         ' The directory the station's programs share holds the presenter's account (password "on air"), which part 005's sessions sign in to the hub with.
-        Dim directory As New GaldeLio.Directory6.DirectoryDatabase
-        directory.WriteContactAsync(New GaldeLio.Directory6.Contact With {.LoginName = "presenter", .AllowLogin = True, .PasswordMd5 = GaldeLio.Directory6.DirectoryShared.CreateMd5Hash("on air")}, True).Wait()
-        GetType(GaldeLio.MyriadPlayout6d.Application).GetProperty("DirectoryDatabase", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(app, directory)
+        Part001ApiHost.OpenDirectoryWithUser(app, "presenter")
         _Station = station
         _Processor = New Processor()
     End Sub

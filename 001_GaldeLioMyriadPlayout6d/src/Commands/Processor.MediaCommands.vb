@@ -180,9 +180,9 @@ Partial Public Class Processor
                 Dim result = myMedia.WriteItem(item, MediaItemAdditionalInfoEnum.Notes, MyriadMedia.WriteMediaItemFlags.None)
                 ExitMethod(MethodName, "result: " & result)
 
-                ' Success is returned whatever WriteItem gives back. Its result is passed through
-                ' only as the value.
-                Return New PerformResult(PerformResult.ResultEnum.Success, "", result)
+                ' A write that fails is reported as a failure. The result is also passed through as
+                ' the value.
+                Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Failure), "", result)
 
             Case MediaCommandTypeEnum.MoveItem, MediaCommandTypeEnum.CopyItem
                 If parametersArray.Count <= 2 Then

@@ -115,7 +115,11 @@ Public Class FavouritesController
 		' The list item only carries the title and file name, so the full set is built and loaded
 		' from that file.
 		Dim [set] As New FavouritesSet(setsType, model.MyriadDatabase, model.StationId)
-		Await [set].LoadFromFileAsync(lightSet.Filename)
+		Dim loaded As BooleanResult = Await [set].LoadFromFileAsync(lightSet.Filename)
+		If loaded?.Result = False Then
+			___BRDebug.ExitMethod2(traceMode, $"Favourites Set '{title}' could not be loaded")
+			Return New ObjectResult(Of FavouritesSet)(DirectCast(loaded, ResultBase))
+		End If
 		___BRDebug.ExitMethod2(traceMode, "Returning  Sets")
 		Return New ObjectResult(Of FavouritesSet)([set])
 	End Function

@@ -140,7 +140,13 @@ Partial Public Class PlayoutManager
 
         Dim newSet As New FavouritesSet(setsType, My.Application.MyriadDatabase, Max(Me.GetSelectedStationId, 0))
 
-        Await newSet.LoadFromFileAsync(setListItem.Filename)
+        Dim result As BooleanResult = Await newSet.LoadFromFileAsync(setListItem.Filename)
+        If result?.Result = False Then
+
+            ' this is an error loading the file
+            ExitMethod(DebugThis, $"Favourites Set '{title}' could not be loaded", "FavouritesReadSet")
+            Return New ObjectResult(Of FavouritesSet)(DirectCast(result, ResultBase))
+        End If
 
         ExitMethod(DebugThis, "Returning  Sets", "FavouritesReadSet")
 

@@ -45,7 +45,7 @@ Partial Public Class ConnectionSr
         ' or activity update.
         If Not My.Application.RemoteEditServerSettings.UseNewsDatabase Then
             DebugExitMethod("News database access disabled")
-            Return New ObjectResult(Of List(Of BulletinInfo))(Nothing, PlayoutStringResources.RESNotConfiguredToUseMyriadNewsDatabaseText)
+            Return New INewsDatabase.SearchNewsBulletinsResults(Nothing, PlayoutStringResources.RESNotConfiguredToUseMyriadNewsDatabaseText)
         End If
 
         Try
@@ -57,7 +57,7 @@ Partial Public Class ConnectionSr
 
             ' A connection with no news database open gets an explanatory message, not an
             ' exception.
-            If connection.MyriadNewsDatabase Is Nothing Then Return New ObjectResult(Of List(Of BulletinInfo))(Nothing, PlayoutStringResources.NoNewsDatabaseOpenText)
+            If connection.MyriadNewsDatabase Is Nothing Then Return New INewsDatabase.SearchNewsBulletinsResults(Nothing, PlayoutStringResources.NoNewsDatabaseOpenText)
 
             ' A zero MaxResults means the client set no limit, so the station's remote search
             ' limit is written into params before searching; any non-zero value is passed on
@@ -70,7 +70,7 @@ Partial Public Class ConnectionSr
             ' is reported with the connection error text. The client always gets a failed result
             ' instead of a hub exception.
             ReportError(Nothing, My.Resources.RESStringResources.CouldntFindConnectionErrorText, ex)
-            Return New ObjectResult(Of List(Of BulletinInfo))(ex)
+            Return New INewsDatabase.SearchNewsBulletinsResults(ex)
         Finally
             DebugExitMethod()
         End Try

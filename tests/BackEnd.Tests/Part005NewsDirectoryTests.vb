@@ -4,7 +4,7 @@ Imports GaldeLio.MyriadRemote6.Serverd
 Imports Xunit
 
 ''' <summary>
-''' Part 005's directory and tasks jobs through the hub as a logged-in session runs them:
+''' Part 005's directory, news and tasks jobs through the hub as a logged-in session runs them:
 ''' the program's Application, engine and directory made as Part005Host makes them (in an application
 ''' domain of their own), a signed-in session given its open station as OpenStation gives it once
 ''' the station enabler check has passed.
@@ -98,6 +98,13 @@ Public Class Part005NewsDirectoryTests
         Assert.False(_Host.TaskIsListed("manager-session", unknown))
         Assert.Equal("FalseTask not found errror", _Host.CancelTask("manager-session", unknown))
         Assert.Null(_Host.TaskStatus("manager-session", unknown))
+    End Sub
+
+    <Fact>
+    Public Sub SearchingBulletinsOnAServerThatUsesNoNewsDatabaseAnswersSoUnderBothNames()
+        Assert.True(_Host.SignInToStation("manager-session", "presenter", "on air"))
+
+        Assert.Equal("False RES not configured to use myriad news database | False RES not configured to use myriad news database", _Host.SearchNewsBulletins("manager-session"))
     End Sub
 
 End Class
@@ -216,6 +223,13 @@ Public Class Part005NewsDirectoryHost
 
     Public Function TaskStatus(connectionId As String, taskGuid As Guid) As String
         Return HubFor(connectionId).GetTaskStatus(taskGuid).Result.Result?.Status.ToString
+    End Function
+
+    ''' <summary>The hub's bulletin search and its older name for the session: "Success message | Success message".</summary>
+    Public Function SearchNewsBulletins(connectionId As String) As String
+        Dim search = HubFor(connectionId).SearchNewsBulletins(New GaldeLio.MyriadDatabaseCore6.News.Stories.SearchStoriesParams).Result
+        Dim infos = HubFor(connectionId).ReadNewsBulletinInfos(New GaldeLio.MyriadDatabaseCore6.News.Stories.SearchStoriesParams).Result
+        Return $"{search.Success} {search.FailOrExceptionMessage} | {infos.Success} {infos.FailOrExceptionMessage}"
     End Function
 
 End Class

@@ -87,7 +87,7 @@ Partial Public Class ConnectionSr
 
                 ___BRDebug.ReportError("Requesting the Playout Application Version", ex, True)
 
-                Return Nothing
+                Return New ObjectResult(Of ApplicationVersion)(ex)
 
             End Try
 

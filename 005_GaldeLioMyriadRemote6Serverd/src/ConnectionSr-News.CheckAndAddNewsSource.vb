@@ -137,7 +137,11 @@ Partial Public Class ConnectionSr
 
             Dim res = Await db.WriteNewsSourceAsync(source, True)
             If Not res.Result Then
-                'failed for some reason
+                'failed for some reason, so the copied configuration file goes as in the Catch below
+                Try
+                    DFSDelete(configFileName)
+                Catch
+                End Try
                 Return New IntegerResult(0, res.FailOrExceptionMessage)
             Else
                 ' The record is already written at this point, so a missing messaging provider

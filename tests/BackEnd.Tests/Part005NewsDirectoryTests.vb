@@ -107,6 +107,17 @@ Public Class Part005NewsDirectoryTests
         Assert.Equal("False RES not configured to use myriad news database | False RES not configured to use myriad news database", _Host.SearchNewsBulletins("manager-session"))
     End Sub
 
+    <Fact>
+    Public Sub ANewsSourceWhoseDatabaseWriteFailsLeavesNoCopiedConfigurationSoAddingItAgainFailsTheSameWay()
+        Assert.True(_Host.SignInToTheNewsDatabase("manager-session"))
+
+        Dim first = _Host.AddNewsSourceFromTemplate("manager-session", "Local Weather")
+        Dim again = _Host.AddNewsSourceFromTemplate("manager-session", "Local Weather")
+
+        Assert.StartsWith("0 ", first)
+        Assert.Equal(first, again)
+    End Sub
+
 End Class
 
 ''' <summary>Part005Host's program with a user who may not edit users, and the hub calls these tests make.</summary>
@@ -230,6 +241,31 @@ Public Class Part005NewsDirectoryHost
         Dim search = HubFor(connectionId).SearchNewsBulletins(New GaldeLio.MyriadDatabaseCore6.News.Stories.SearchStoriesParams).Result
         Dim infos = HubFor(connectionId).ReadNewsBulletinInfos(New GaldeLio.MyriadDatabaseCore6.News.Stories.SearchStoriesParams).Result
         Return $"{search.Success} {search.FailOrExceptionMessage} | {infos.Success} {infos.FailOrExceptionMessage}"
+    End Function
+
+    ''' <summary>
+    ''' Signs the presenter in to station 1 with Myriad News on a server set to use a v6 news database, opens the session's
+    ''' database through the hub, and gives the session its news database as OpenNewsDatabase makes it (opening it needs SQL Server).
+    ''' </summary>
+    Public Function SignInToTheNewsDatabase(connectionId As String) As Boolean
+        _App.RemoteEditServerSettings.UseNewsDatabase = True
+        _App.SharedSettings.FileLocations.News = Path.Combine(Path.GetTempPath(), "Part005News-" & Guid.NewGuid.ToString("N"))
+        RemoteEditEngine.Current.EnabledFeatures.News = True
+        OpenDatabase("Part005News")
+        If Not SignInToStation(connectionId, "presenter", "on air") OrElse Not HubFor(connectionId).OpenDatabase(Nothing).Result.Result Then Return False
+        Dim connection = RemoteConnectionManager.GetFromSessionId(connectionId)
+        connection.MyriadNewsDatabase = New GaldeLio.MyriadNewsDatabaseCore6.Database.NewsDatabase(Nothing, _App.SharedSettings.FileLocations) With {
+            .CurrentUser = connection.MyriadUser, .MyriadDatabase = connection.MyriadDatabase, .SharedSettings = _App.SharedSettings}
+        Return True
+    End Function
+
+    ''' <summary>Adds a source of the name, without a configuration of its own, through the hub from a template saved among the news sources: "reference message".</summary>
+    Public Function AddNewsSourceFromTemplate(connectionId As String, name As String) As String
+        Dim sources = Directory.CreateDirectory(Path.Combine(_App.SharedSettings.FileLocations.News, "Sources")).FullName
+        File.WriteAllText(Path.Combine(sources, "Weather.xml"), "<configuration><title>Weather</title></configuration>")
+        Dim template As New GaldeLio.MyriadNewsDatabaseCore6.Sources.SourceTemplateInfo("Weather", "Weather.xml", GaldeLio.MyriadDatabaseCore6.NewsTemplateLocationTypeEnum.Existing)
+        Dim result = HubFor(connectionId).AddNewsSource(template, New GaldeLio.MyriadNewsDatabaseCore6.Sources.NewsSource With {.Name = name, .Configuration = Nothing}).Result
+        Return $"{result.Result} {result.FailOrExceptionMessage}"
     End Function
 
 End Class

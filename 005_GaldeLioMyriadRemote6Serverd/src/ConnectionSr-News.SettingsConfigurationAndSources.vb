@@ -160,7 +160,7 @@ Partial Public Class ConnectionSr
                     Return New ObjectResult(Of List(Of NewsSource))(Nothing, PlayoutStringResources.NotANews6DatabaseText)
                 End If
 
-                Dim newsSources = Await newsDb.ReadNewsSourcesAsync(Nothing, True)
+                Dim newsSources = Await newsDb.ReadNewsSourcesAsync(locationId, silentMode)
                 If newsSources Is Nothing Then
                     ' This indicates an unloaded or corrupt Db
                     Return New ObjectResult(Of List(Of NewsSource))

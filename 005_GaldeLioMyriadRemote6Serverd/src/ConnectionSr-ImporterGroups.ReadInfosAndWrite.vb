@@ -124,7 +124,7 @@ Partial Class ConnectionSr
           ' The notification is sent only after a successful save and only when a messaging
           ' provider is set. Without one, the save still succeeds and nothing is sent.
           If RemoteEditEngine.Current.AzureMessagingProvider IsNot Nothing Then
-            Dim topic = New MyriadCore6.ServiceMessaging.TopicStructure(MyriadCore6.ServiceMessaging.TopicStructure.TopicEnum.Database)
+            Dim topic = New MyriadCore6.ServiceMessaging.TopicStructure(MyriadCore6.ServiceMessaging.TopicStructure.TopicEnum.Settings)
             ' Receivers are told which group changed by its Reference, sent as text.
             Dim msg = New Messaging.SettingsChangedMessage() With {.SettingsType = Messaging.SettingsChangedMessage.SettingsTypeEnum.ImporterGroup, .SettingsReferenceString = CStr(group.Reference)}
             Await RemoteEditEngine.Current.AzureMessagingProvider.SendTopicMessageAsync(topic, msg)

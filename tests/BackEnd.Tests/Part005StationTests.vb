@@ -107,6 +107,14 @@ Public Class Part005StationTests
     End Sub
 
     <Fact>
+    Public Sub AnImporterGroupSavedThroughTheHubIsAnnouncedOnTheSettingsTopicAsItsOtherChangesAre()
+        _Host.GiveOpenStation("session-1", 1)
+        _Host.GiveAnywhereProFeatures("session-1")
+
+        Assert.Equal("Settings ImporterGroup", _Host.WriteImporterGroupWithMessaging("session-1", "Songs"))
+    End Sub
+
+    <Fact>
     Public Sub ReadingTheStationSettingsThroughTheHubLeavesTheStoredDropboxTokenAndPlaylistFolderDetails()
         _Host.GiveOpenStation("client-5-20", 1)
         _Host.GiveOpenStation("client-6-0", 1)
@@ -532,6 +540,20 @@ Public Class Part005StationHost
         Dim result = HubFor(connectionId).ReadStationAttributesAsync(stationId, Nothing, Nothing).Result
         If Not result.Success Then Return result.FailOrExceptionMessage
         Return String.Join(vbLf, result.Result.Select(Function(a) $"{a.StationId}/{a.AttributeNumber} {a.Description}"))
+    End Function
+
+    ''' <summary>
+    ''' Saves a new importer group through the hub while the engine has its messaging provider (made as its start makes it
+    ''' for a service bus): "topic settings type" of each message sent, or why the save failed.
+    ''' </summary>
+    Public Function WriteImporterGroupWithMessaging(connectionId As String, name As String) As String
+        Dim provider As New AzureMethods.AzureMessagingProvider("sb://part005", "RES0")
+        GetType(RemoteEditEngine).GetProperty("AzureMessagingProvider", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(RemoteEditEngine.Current, provider)
+        Dim group = HubFor(connectionId).GetNewImporterGroup().Result.Result
+        group.GroupName = name
+        Dim written = HubFor(connectionId).WriteImporterGroup(group).Result
+        If Not written.Success Then Return written.FailOrExceptionMessage
+        Return String.Join(vbLf, provider.SentMessages.Select(Function(m) $"{m.Item1.Topic} {DirectCast(m.Item2, Messaging.SettingsChangedMessage).SettingsType}"))
     End Function
 
 End Class

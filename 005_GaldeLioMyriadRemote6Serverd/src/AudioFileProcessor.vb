@@ -78,7 +78,8 @@ Public Class AudioFileProcessor
                 p.StartInfo.CreateNoWindow = True
                 p.Start()
                 'We have to read the StandardError Stream otherwise the Process will hang when it tries to write to it
-                Dim buf = p.StandardError.ReadToEnd()
+                'It is read on its own task, so the wait below still times out while the tool runs.
+                Dim buf = p.StandardError.ReadToEndAsync()
                 ' On timeout the process is killed and success stays False. No exitCode or
                 ' processingDuration metric is recorded.
                 If Not p.WaitForExit(CInt(timeout)) Then
@@ -92,7 +93,7 @@ Public Class AudioFileProcessor
                     ' Tool output is logged at Detailed level on success but at Standard level
                     ' on failure.
                     Dim debugLevel As DebugMode = If(p.ExitCode = successExitCode, DebugMode.Detailed, DebugMode.Standard)
-                    Append2(debugLevel, $"Processing Voice Track {fileName} with {IO.Path.GetFileName(exeFile)}: {buf}")
+                    Append2(debugLevel, $"Processing Voice Track {fileName} with {IO.Path.GetFileName(exeFile)}: {buf.Result}")
 
                     If p.ExitCode <> successExitCode Then
                         RemoteEditEngine.Current.SharedLogging.Add(AppLogItemStruct.SourceTypeEnum.RemoteEditServer, RemoteResources.VoiceLinkProcessingText, String.Format(RemoteResources.ProcessingExitCodeDoesNotIndicateSuccessText, IO.Path.GetFileName(exeFile), fileName, p.ExitCode))

@@ -283,6 +283,11 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub AVoiceTrackToolStillRunningAtItsTimeoutIsStopped()
+        Assert.StartsWith("Processing did not complete within sleep ", _Host.ProcessVoiceTrack("sleep", "600", timeoutMinutes:=1))
+    End Sub
+
+    <Fact>
     Public Sub AFavouritesSetAddedThroughTheHubRefusesItsNameTwiceAndKeepsTheItemWrittenToIt()
         _Host.OpenSession("favourites-1", canManageImporterGroups:=False)
         _Host.WriteMediaItem("favourites-1", 81, "Top of the Hour")
@@ -474,6 +479,21 @@ Public Class Part005MediaHost
             Thread.Sleep(100)
         Next
         Return $"still running: {conversion}"
+    End Function
+
+    ''' <summary>Queues a voice track for the tool set in the server's settings, as an upload does, and starts it as the engine's timer does: the first log line about it (waits up to the timeout and fifteen seconds more).</summary>
+    Public Function ProcessVoiceTrack(tool As String, arguments As String, timeoutMinutes As Integer) As String
+        _App.RemoteEditServerSettings.VoiceLinkProcessingFile = tool
+        _App.RemoteEditServerSettings.VoiceLinkProcessingArgs = arguments
+        _App.RemoteEditServerSettings.VoiceLinkProcessingTimeout = timeoutMinutes
+        AudioFileProcessor.AddFile(Path.GetTempFileName())
+        AudioFileProcessor.NextFiles()
+        Dim deadline = Date.UtcNow.AddMinutes(timeoutMinutes).AddSeconds(15)
+        Do
+            Dim logged = RemoteEditEngine.Current.SharedLogging.Items.Select(Function(i) i.Text).FirstOrDefault(Function(t) t.StartsWith("Process"))
+            If logged IsNot Nothing OrElse Date.UtcNow > deadline Then Return If(logged, "(none)")
+            Thread.Sleep(200)
+        Loop
     End Function
 
     Private Shared Function Hub(connectionId As String) As ConnectionSr

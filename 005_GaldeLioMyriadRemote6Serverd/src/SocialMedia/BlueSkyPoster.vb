@@ -134,8 +134,8 @@ Public Class BlueskyPoster
             facets = BlueskyPoster.ProcessMessageForFacets(message, tags)
 
             Dim createPostResult = Await AtProtocol.Feed.CreatePostAsync(message, facets)
-            ' A server error is only logged here. The method still returns True whenever no
-            ' exception is thrown.
+            ' A server error is logged and returned as the failure.
+            Dim result As New BooleanResult(True)
             createPostResult.Switch(
                 Sub(success)
                     Dim str As String = $"Post: {success.Uri} {success.Cid}"
@@ -146,8 +146,9 @@ Public Class BlueskyPoster
                     Dim str As String = $"Error: {[error].StatusCode} {[error].Detail}"
                     Debug.Append($"Bluesky Post FAILED '{str}'")
                     Console.WriteLine(str)
+                    result = New BooleanResult(False) With {.FailMessage = str}
                 End Sub)
-            Return New BooleanResult(True)
+            Return result
         Catch ex As Exception
             Return New BooleanResult(Debug.ReportError("posting the message to Bluesky", ex), ex)
         Finally

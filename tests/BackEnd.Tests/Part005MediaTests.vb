@@ -283,6 +283,13 @@ Public Class Part005MediaTests
     End Sub
 
     <Fact>
+    Public Sub TheHashtagAndLinkOfABlueskyPostAfterAnAccentedLetterAreMarkedByTheirUtf8Bytes()
+        Dim facets = SocialMedia.BlueskyPoster.ProcessMessageForFacets($"Caf{ChrW(233)} #news https://example.org", Nothing)
+
+        Assert.Equal("6-11 12-31", String.Join(" ", facets.Select(Function(f) $"{f.ByteStart}-{f.ByteEnd}")))
+    End Sub
+
+    <Fact>
     Public Sub AVoiceTrackToolStillRunningAtItsTimeoutIsStopped()
         Assert.StartsWith("Processing did not complete within sleep ", _Host.ProcessVoiceTrack("sleep", "600", timeoutMinutes:=1))
     End Sub

@@ -32,7 +32,7 @@ Public Class BlueskyPoster
 
     ''' <summary>
     ''' Always replaces tags with a new list. Facets hold hashtags first, then links, and each range
-    ''' is a start index and an end index that is one past the last character of message.
+    ''' is a start and an end UTF-8 byte offset into message, the end one past the last byte.
     ''' </summary>
     Public Shared Function ProcessMessageForFacets(message As String, ByRef tags As List(Of String)) As List(Of Lexicon.App.Bsky.Richtext.Facet)
         Dim lstFacets As New List(Of Lexicon.App.Bsky.Richtext.Facet)
@@ -48,7 +48,8 @@ Public Class BlueskyPoster
             tags.Add(tag)
             ' Group 2 leaves out the leading whitespace. For "Hi #news" the range is 3 to 8 and
             ' the tag is "news" without its '#'.
-            Dim facet As Lexicon.App.Bsky.Richtext.Facet = Lexicon.App.Bsky.Richtext.Facet.CreateFacetHashtag(tagGroup.Index, tagGroup.Index + tagGroup.Length, tag.Substring(1))
+            Dim byteStart As Integer = System.Text.Encoding.UTF8.GetByteCount(message.Substring(0, tagGroup.Index))
+            Dim facet As Lexicon.App.Bsky.Richtext.Facet = Lexicon.App.Bsky.Richtext.Facet.CreateFacetHashtag(byteStart, byteStart + System.Text.Encoding.UTF8.GetByteCount(tag), tag.Substring(1))
             lstFacets.Add(facet)
         Next
 
@@ -59,7 +60,8 @@ Public Class BlueskyPoster
         ' A link runs to the next whitespace.
         For Each urlMatch As Match In urlRegex.Matches(message)
             Dim url As String = urlMatch.Value
-            Dim facet As Lexicon.App.Bsky.Richtext.Facet = Lexicon.App.Bsky.Richtext.Facet.CreateFacetLink(urlMatch.Index, urlMatch.Index + urlMatch.Length, url)
+            Dim byteStart As Integer = System.Text.Encoding.UTF8.GetByteCount(message.Substring(0, urlMatch.Index))
+            Dim facet As Lexicon.App.Bsky.Richtext.Facet = Lexicon.App.Bsky.Richtext.Facet.CreateFacetLink(byteStart, byteStart + System.Text.Encoding.UTF8.GetByteCount(url), url)
             lstFacets.Add(facet)
         Next
 

@@ -11,7 +11,7 @@ Imports GaldeLio.MyriadPlayoutCore6
 ''' through the configured external tool on its own task.
 ''' </summary>
 Public Class AudioFileProcessor
-    Private Shared _runningCount As Integer       'The total number of items currently being processed
+    Private Shared _runningCount As Long          'The total number of items currently being processed
 
     Private Shared AudioFilesToProcess As New ConcurrentQueue(Of ProcessAudioFile)
 

@@ -32,8 +32,10 @@ Namespace Database
                 Dim tableName = EnumDescription(catType)
                 Dim strSql As String = ""
 
-                ' One batch updates the row when ItemNumber exists and inserts it otherwise. It
-                ' then selects SCOPE_IDENTITY, which is NULL when only the update ran.
+                ' One batch updates the row when ItemNumber exists and inserts it otherwise. A
+                ' number of zero or less is first replaced by one above the highest in the table,
+                ' and the batch then selects the number it wrote.
+                strSql &= $"IF @ItemNumber <= 0 SELECT @ItemNumber = ISNULL(MAX([ItemNumber]), 0) + 1 FROM {tableName}; "
                 strSql &= $"IF EXISTS(SELECT [ItemNumber] FROM {tableName} WHERE [ItemNumber] = @ItemNumber) "
                 strSql &= $"UPDATE {tableName} SET ParentItemNumber = @ParentItemNumber,
                                                 SortKey = @SortKey,
@@ -50,7 +52,7 @@ Namespace Database
                                             (ItemNumber,ParentItemNumber,   SortKey,  Description,  BackColour,  ForeColour,  KillHours,  ArchiveHours,  UserLong,  WriteToScriptFile, IconReference)
                                             VALUES 
                                             (@ItemNumber,@ParentItemNumber, @SortKey, @Description, @BackColour, @ForeColour, @KillHours, @ArchiveHours, @UserLong, @WriteToScriptFile, @IconReference);"
-                strSql &= "SELECT SCOPE_IDENTITY();"
+                strSql &= "SELECT @ItemNumber;"
 
                 Using cmd As New SqlCommand(strSql, conn)
                     cmd.Parameters.AddWithValue("@ItemNumber", cat.Reference)

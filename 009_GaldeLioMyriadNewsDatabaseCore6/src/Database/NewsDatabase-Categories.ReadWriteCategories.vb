@@ -43,7 +43,8 @@ Namespace Database
 
                     ' This must run after every category is written, so that doneIDs holds the
                     ' full set of saved references.
-                    Await DeleteCategoriesAsync(sqlConn, catType, doneIDs)
+                    Dim deleteResult = Await DeleteCategoriesAsync(sqlConn, catType, doneIDs)
+                    If Not deleteResult.Success Then Return deleteResult
 
                 End Using
 

@@ -10,9 +10,10 @@ Imports Xunit
 
 ''' <summary>
 ''' Part 009's news database jobs that need no SQL Server: the category icon export that part 005
-''' runs at start, the checks part 005's hub reaches through INewsDatabase before any SQL, and the
-''' table scripts that create a new database against the library's own SQL. (Opening, reading and
-''' writing a news database need SQL Server.)
+''' runs at start, the checks part 005's hub reaches through INewsDatabase before any SQL, the
+''' media range check that archiving a story makes on its audio, and the table scripts that
+''' create a new database against the library's own SQL. (Opening, reading and writing a news
+''' database need SQL Server.)
 ''' </summary>
 Public Class Part009DatabaseTests
 
@@ -51,6 +52,16 @@ Public Class Part009DatabaseTests
         Dim roots = {100, 900, 1000}.Select(Function(r) New Category With {.Reference = r}).ToList
 
         Assert.Equal(1100, db.GetNewCategoryReference(CategoryTypeEnum.Story, New Category, roots))
+    End Sub
+
+    <Fact>
+    Public Sub ArchivingMayMoveOnlyAudioInsideAMediaRangeOfTheCurrentUser()
+        Dim myriad As New MyriadDatabase(New SharedSettings.FileLocationsClass, "Part009Ranges", Nothing, True)
+        MyriadMedia.WriteMediaRanges(myriad.GetNewDbConnectionAsync(False).Result, New List(Of MediaRange) From {New MediaRange With {.StartId = 1000, .EndId = 1099, .UserReference = 7}})
+        Dim db As New NewsDatabase(Nothing, New SharedSettings.FileLocationsClass With {.News = Path.GetTempPath()}) With {.MyriadDatabase = myriad, .CurrentUser = New MyriadUser With {.Reference = 7}}
+
+        Assert.True(db.CanAutoAlterAudio(1050).Result)
+        Assert.False(db.CanAutoAlterAudio(5000).Result)
     End Sub
 
     ''' <summary>

@@ -338,8 +338,8 @@ Namespace Database
                 Return New BooleanResult(True)
             End If
             ' Only a missing user or a system account with a reference above zero skips this lookup. For everyone
-            ' else the answer is True when the current user owns at least one range.
-            Dim ranges = MyriadDatabase.Media.ReadMediaRanges.Where(Function(r) r.UserReference = CurrentUser.Reference).ToList
+            ' else the answer is True when the current user owns a range that holds the media id.
+            Dim ranges = MyriadDatabase.Media.ReadMediaRanges.Where(Function(r) r.UserReference = CurrentUser.Reference AndAlso mediaId >= r.StartId AndAlso mediaId <= r.EndId).ToList
             Return New BooleanResult(ranges.Any)
         End Function
 

@@ -86,7 +86,7 @@ Public Class TextSourceLDRS
                         .Body = If(story.BodyText, ""),
                         .ExternalReference = story.Id,
                         .HyperLink = story.Uri,
-                        .ItemType = Enums.NewsItemTypeEnum.AudioFile,
+                        .ItemType = Enums.NewsItemTypeEnum.Story,
                         .CreatedDateUtc = story.FirstCreated,
                         .LastModifiedDateUtc = story.VersionCreated,
                         .Notes = story.DescriptionText,

@@ -11,8 +11,8 @@ Imports Xunit
 
 ''' <summary>
 ''' Part 009's capture sources, as NewsSource drives them: stories read from an RSS feed (a file
-''' and a local HTTP server) and from story files in a folder. Writing the captured stories needs
-''' SQL Server and is not run here.
+''' and a local HTTP server), from the LDRS service (a local HTTP server) and from story files in
+''' a folder. Writing the captured stories needs SQL Server and is not run here.
 ''' </summary>
 Public Class Part009CaptureTests
 
@@ -83,6 +83,34 @@ Public Class Part009CaptureTests
             Assert.Equal(2, stories.Count)
             Assert.Equal(prefix & "news/feed.xml", stories(1).SourceItem)
             Assert.Equal("Council meets", stories(1).StoryObject.Title)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function LdrsSourceReadsATextStoryFromTheServiceAsAStory() As Task
+        Dim port = FreePort()
+        Dim prefix = $"http://127.0.0.1:{port}/"
+        Using listener As New HttpListener
+            listener.Prefixes.Add(prefix)
+            listener.Start()
+            Dim serve = Task.Run(Sub()
+                                     Dim context = listener.GetContext()
+                                     Dim body = Text.Encoding.UTF8.GetBytes("{""total"":1,""limit"":10,""item"":[{""id"":""ldrs-1"",""uri"":""http://127.0.0.1/ldrs-1"",""type"":""text"",""headline"":""Council meets"",""body_text"":""Budget talks."",""versioncreated"":""2026-12-14T10:00:00Z""}]}")
+                                     context.Response.ContentType = "application/json"
+                                     context.Response.OutputStream.Write(body, 0, body.Length)
+                                     context.Response.Close()
+                                 End Sub)
+            Dim source = NewSource(TempFolder())
+            source.Configuration.BasePath = prefix & "items"
+            Dim ldrs = NewsSourceTextBase.Create(NewsSourceTextBase.TextSourceTypeEnum.LDRS)
+            source.Configuration.TextConfiguration = ldrs
+            Await ldrs.InitialiseAsync(source)
+
+            Dim story = (Await ldrs.GetNewStoriesAsync(source, CancellationToken.None)).Single.StoryObject
+
+            Await serve
+            Assert.Equal("Budget talks.", story.Body)
+            Assert.Equal(News.Enums.NewsItemTypeEnum.Story, story.ItemType)
         End Using
     End Function
 

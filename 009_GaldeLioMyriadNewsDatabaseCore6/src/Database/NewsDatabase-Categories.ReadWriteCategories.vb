@@ -14,9 +14,9 @@ Namespace Database
             ' Only these three types are accepted. The type also names the table that
             ' ReadCategoriesAsync reads, so any other value is refused before the database is
             ' touched.
-            If Not (catType = CategoryTypeEnum.Programme OrElse
+            If Not (catType = CategoryTypeEnum.Bulletin OrElse
                 catType = CategoryTypeEnum.Story OrElse
-                catType = CategoryTypeEnum.WorkExperience) Then
+                catType = CategoryTypeEnum.Destination) Then
                 Return New BooleanResult(False, GeneralResources.InvalidCategoryTypeText)
             End If
 
@@ -69,9 +69,9 @@ Namespace Database
 
         Public Async Function ReadCategoriesAsync(catType As CategoryTypeEnum) As Task(Of ObjectResult(Of List(Of Category))) Implements INewsDatabase.ReadCategoriesAsync
 
-            If Not (catType = CategoryTypeEnum.Programme OrElse
+            If Not (catType = CategoryTypeEnum.Bulletin OrElse
                 catType = CategoryTypeEnum.Story OrElse
-                catType = CategoryTypeEnum.WorkExperience) Then
+                catType = CategoryTypeEnum.Destination) Then
                 Append2(DebugMode.Database, "Invalid Category Type")
                 Return New ObjectResult(Of List(Of Category))(Nothing, GeneralResources.InvalidCategoryTypeText)
             End If

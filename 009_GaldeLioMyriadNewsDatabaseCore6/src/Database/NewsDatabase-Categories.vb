@@ -17,8 +17,8 @@ Namespace Database
 
             Select Case catType 'not using enum description as the enum may not contain description for all the types
                 Case CategoryTypeEnum.Story,
-                     CategoryTypeEnum.MediaLibraries,
-                     CategoryTypeEnum.MediaFiles
+                     CategoryTypeEnum.Bulletin,
+                     CategoryTypeEnum.Destination
 
                 ' Any other type is rejected before a table name is derived, so only these three
                 ' types ever reach the SQL text.

@@ -11,7 +11,7 @@ Namespace Database
       ' Only these three types are accepted, and the type's enum description gives the table name
       ' in the DELETE.
       Select Case catType
-        Case CategoryTypeEnum.Story, CategoryTypeEnum.Bulletin, CategoryTypeEnum.AudioAction
+        Case CategoryTypeEnum.Story, CategoryTypeEnum.Bulletin, CategoryTypeEnum.Destination
         Case Else
           Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.InvalidCategoryTypeText)
 

@@ -127,7 +127,8 @@ Partial Public Class ConnectionSr
 
       '-----------------------
       ' Load it from file
-      Await NewSet.LoadFromFileAsync(CurSet.Filename)
+      Dim loaded As BooleanResult = Await NewSet.LoadFromFileAsync(CurSet.Filename)
+      If loaded?.Result = False Then Return New ObjectResult(Of FavouritesSet)(DirectCast(loaded, ResultBase))
 
       '-----------------------
       ' Send it down

@@ -115,7 +115,8 @@ Partial Public Class ConnectionSr : Inherits Hub(Of ICallbackSr) : Implements IC
 
                         ' Max keeps the station id at zero or above when loading the set.
                         Dim FavouritesSet1 = New FavouritesSet(setsType, Favourites.MyriadDatabase, Max(Favourites.StationId, 0))
-                        Await FavouritesSet1.LoadFromFileAsync(SetsListItem.Filename)
+                        Dim loaded As BooleanResult = Await FavouritesSet1.LoadFromFileAsync(SetsListItem.Filename)
+                        If loaded?.Result = False Then Return New ObjectResult(Of FavouritesSet)(DirectCast(loaded, ResultBase))
 
 #If DEBUG Then
                         ExitMethod2(DebugThisMethod, "Returning set")

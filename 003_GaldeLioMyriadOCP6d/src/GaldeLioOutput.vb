@@ -255,8 +255,9 @@ Public Class GaldeLioOutput
 
     Protected Overrides Async Function DoUpdateOutputWorkAsync(updateMode As MyriadDatabaseCore6.OCP.ForceUpdateModeEnum, ct As Threading.CancellationToken) As Task
 
-        ' Grab the current ANC item for further processing...
-        Dim currentItem = Station.CurrentItem
+        ' Grab the current ANC item for further processing. With none (as a reset leaves the
+        ' station), an empty item stands in, so that an empty update can be sent...
+        Dim currentItem = If(Station.CurrentItem, New Formats.OcpLogItem)
 
         If _LastGotBrStationNameUtc + TimeSpan.FromHours(1) < Date.UtcNow Then
             Await UpdateGaldeLioStationNameAsync(Settings.APIKey)

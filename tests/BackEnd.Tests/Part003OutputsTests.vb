@@ -130,22 +130,11 @@ Public Class Part003OutputsTests
 
     <Fact>
     Public Sub TheBroadcastRadioOutputSendsAShowThatHasNotChangedOnlyOnce()
-        Dim port = FreePort()
-        Dim showPosts As Integer
         Dim baseUrl = BroadcastDotRadio.ApiServerBaseUrl
         Dim station = StationPlaying("Heroes", "David Bowie", proMode:=True)
         Using listener As New HttpListener()
-            listener.Prefixes.Add($"http://127.0.0.1:{port}/")
-            listener.Start()
-            Task.Run(Sub()
-                         Do
-                             Dim context = listener.GetContext()
-                             If context.Request.Url.AbsolutePath.StartsWith("/api/show/new/") Then Interlocked.Increment(showPosts)
-                             context.Response.Close()
-                         Loop
-                     End Sub)
+            Dim requests = ServeBroadcastRadio(listener)
             Try
-                BroadcastDotRadio.ApiServerBaseUrl = $"http://127.0.0.1:{port}"
                 Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
                 output.Settings.UseSendDelay = False
                 output.Settings.UpdateOnlyOnChange = True
@@ -158,13 +147,61 @@ Public Class Part003OutputsTests
                     station.SetShowInfoAsync(New NowPlaying.ShowInformation With {.Reference = 7, .ShowTitle = "Breakfast"}).Wait(TimeSpan.FromSeconds(20))
                 Next
 
-                Assert.Equal(1, showPosts)
+                Assert.Equal(1, requests.Where(Function(r) r.Path.StartsWith("/api/show/new/")).Count)
             Finally
                 station.Shutdown()
                 BroadcastDotRadio.ApiServerBaseUrl = baseUrl
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub TheBroadcastRadioOutputSendsAnEmptyUpdateOnceTheStationIsReset()
+        Dim baseUrl = BroadcastDotRadio.ApiServerBaseUrl
+        Dim station = StationPlaying("Heroes", "David Bowie", proMode:=True)
+        Using listener As New HttpListener()
+            Dim requests = ServeBroadcastRadio(listener)
+            Try
+                Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
+                output.Settings.UseSendDelay = False
+                station.AddOutput(output)
+                output.StartupOutput()
+                output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+
+                station.ResetAsync().Wait(TimeSpan.FromSeconds(20)) ' the station has no current item now
+                output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+
+                Assert.Equal(UpdateStatusEnum.Good, output.Status)
+                Dim songs = requests.Where(Function(r) r.Path.StartsWith("/api/song/new/")).Select(Function(r) Newtonsoft.Json.Linq.JObject.Parse(r.Body)).ToList
+                Assert.Equal({"Heroes", ""}, songs.Select(Function(song) song.Value(Of String)("title")))
+                Assert.Null(songs(1)("media_id"))
+            Finally
+                BroadcastDotRadio.ApiServerBaseUrl = baseUrl
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Serves the broadcast radio service on 127.0.0.1 with the listener, at a free port that BroadcastDotRadio is pointed at:
+    ''' each request's path and body is queued, and the request answered with 200, or left waiting when answer is False.
+    ''' </summary>
+    Friend Shared Function ServeBroadcastRadio(listener As HttpListener, Optional answer As Boolean = True) As Concurrent.ConcurrentQueue(Of (Path As String, Body As String))
+        Dim port = FreePort()
+        listener.Prefixes.Add($"http://127.0.0.1:{port}/")
+        listener.Start()
+        BroadcastDotRadio.ApiServerBaseUrl = $"http://127.0.0.1:{port}"
+        Dim requests As New Concurrent.ConcurrentQueue(Of (Path As String, Body As String))
+        Task.Run(Sub()
+                     Do
+                         Dim context = listener.GetContext()
+                         Using reader As New StreamReader(context.Request.InputStream)
+                             requests.Enqueue((context.Request.Url.AbsolutePath, reader.ReadToEnd()))
+                         End Using
+                         If answer Then context.Response.Close()
+                     Loop
+                 End Sub)
+        Return requests
+    End Function
 
     <Fact>
     Public Sub TagConditionsChooseTheTextByItemType()

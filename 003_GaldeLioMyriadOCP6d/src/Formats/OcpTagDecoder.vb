@@ -1146,9 +1146,9 @@ Public Class OcpTagDecoder
                                         Dim catNumbers = xItem.MediaItem.GetAttributeNumbers(attId, AttributeTypeInfo.AttributesTypeEnum.AttCategory)
                                         If Not HasItems(catNumbers) Then Exit Select
 
-                                        ' Every category number is looked up, and the names are
-                                        ' joined with ", ".
-                                        Dim cats = catNumbers.Select(Function(c) My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttCategory, c)).ToList()
+                                        ' Every category number is looked up, and the names of those
+                                        ' found are joined with ", ".
+                                        Dim cats = catNumbers.Select(Function(c) My.Application.MyriadDatabase.GetStationAttribute(attId, xItem.MediaItem.ItemType, AttributeTypeInfo.AttributesTypeEnum.AttCategory, c)).Where(Function(c) c IsNot Nothing).ToList()
 
                                         subString = Join(cats.Select(Function(c) c.Description).ToArray, ", ")
 

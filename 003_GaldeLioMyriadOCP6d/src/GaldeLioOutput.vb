@@ -318,10 +318,11 @@ Public Class GaldeLioOutput
             Task.Run(Async Function()
                          Try
                              ' The token reaches the delay, so a cancellation during the wait ends
-                             ' in the cancellation handlers rather than the error one.
+                             ' in the cancellation handlers rather than the error one. A request
+                             ' that timed out was not cancelled by the token, and is an error.
                              Await PostNowPlayingUpdateAsync(currentItem, Settings.SendDelay, ct)
-                         Catch ex As TaskCanceledException
-                         Catch ex As OperationCanceledException
+                         Catch ex As TaskCanceledException When ct.IsCancellationRequested
+                         Catch ex As OperationCanceledException When ct.IsCancellationRequested
                              Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
                              UpdateStatus = New MyriadDatabaseCore6.Outputs.OutputStatus(0, MyriadDatabaseCore6.My.Resources.OCPResources.UpdateCancelledText, MyriadDatabaseCore6.My.Resources.OCPResources.UpdateCancelledBeforeItCouldCompleteText)
                          Catch ex As Exception

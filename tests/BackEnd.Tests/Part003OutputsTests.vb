@@ -181,6 +181,19 @@ Public Class Part003OutputsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheBroadcastRadioOutputReportsADelayedSendThatTimedOutAsAnError()
+        ' The program's shared HTTP client takes a timeout only before its first request, so this runs in a domain of its own.
+        Dim domain = AppDomain.CreateDomain("part003-slow-" & Guid.NewGuid.ToString("N"), Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+        Try
+            Dim host = DirectCast(domain.CreateInstanceAndUnwrap(GetType(Part003SlowServiceHost).Assembly.FullName, GetType(Part003SlowServiceHost).FullName), Part003SlowServiceHost)
+
+            Assert.Equal(UpdateStatusEnum.Error.ToString, host.StatusOnceADelayedPostTimedOut())
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Serves the broadcast radio service on 127.0.0.1 with the listener, at a free port that BroadcastDotRadio is pointed at:
     ''' each request's path and body is queued, and the request answered with 200, or left waiting when answer is False.
@@ -274,5 +287,33 @@ Public Class Part003OutputsTests
         Assert.Contains(NameOf(OCPStationSettings.IsEnabled), changed)
         Assert.True(station.LastUpdateReceivedUtc >= before, "the station's update time was not reset")
     End Sub
+
+End Class
+
+''' <summary>A broadcast radio output whose service never answers, with the program's shared HTTP client timing out after a second.</summary>
+Public Class Part003SlowServiceHost
+    Inherits MarshalByRefObject
+
+    Public Sub New()
+        GaldeLio.Common6.HttpController.Instance.Timeout = TimeSpan.FromSeconds(1)
+    End Sub
+
+    ''' <summary>The output's status once its delayed now-playing post has timed out (or ten seconds have passed).</summary>
+    Public Function StatusOnceADelayedPostTimedOut() As String
+        Using listener As New HttpListener()
+            Part003OutputsTests.ServeBroadcastRadio(listener, answer:=False)
+            Dim station = Part003OutputsTests.StationPlaying("Heroes", "David Bowie", proMode:=True)
+            Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
+            output.Settings.UseSendDelay = True
+            output.Settings.SendDelay = TimeSpan.FromMilliseconds(10)
+            station.AddOutput(output)
+            output.StartupOutput()
+
+            output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+
+            SpinWait.SpinUntil(Function() output.Status = UpdateStatusEnum.Error, TimeSpan.FromSeconds(10))
+            Return output.Status.ToString
+        End Using
+    End Function
 
 End Class

@@ -233,12 +233,13 @@ Public Class GaldeLioOutput
         ' Send the update immediately or using a background task (if 'production' delay is used)...
         If _SendingIsDelayed Then
             ' This is not awaited, and it has no cancellation token, so the delay cannot be
-            ' cancelled once started.
+            ' cancelled once started. A post that timed out while the output was not being
+            ' cancelled is an error.
             Task.Run(Async Function()
                          Try
                              Await PostShowPresentersUpdateAsync(payload, Settings.SendDelay)
-                         Catch ex As TaskCanceledException
-                         Catch ex As OperationCanceledException
+                         Catch ex As TaskCanceledException When CancellationToken.IsCancellationRequested
+                         Catch ex As OperationCanceledException When CancellationToken.IsCancellationRequested
                              Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
                              UpdateStatus = New MyriadDatabaseCore6.Outputs.OutputStatus(0, MyriadDatabaseCore6.My.Resources.OCPResources.ShowUpdateCancelledText, MyriadDatabaseCore6.My.Resources.OCPResources.ShowUpdateCancelledBeforeCouldCompleteText)
                          Catch ex As Exception

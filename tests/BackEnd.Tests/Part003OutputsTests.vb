@@ -188,7 +188,8 @@ Public Class Part003OutputsTests
         Try
             Dim host = DirectCast(domain.CreateInstanceAndUnwrap(GetType(Part003SlowServiceHost).Assembly.FullName, GetType(Part003SlowServiceHost).FullName), Part003SlowServiceHost)
 
-            Assert.Equal(UpdateStatusEnum.Error.ToString, host.StatusOnceADelayedPostTimedOut())
+            Assert.True(host.ReportsAnErrorOnceADelayedPostTimesOut(show:=False), "a now-playing post that timed out was not reported")
+            Assert.True(host.ReportsAnErrorOnceADelayedPostTimesOut(show:=True), "a show post that timed out was not reported")
         Finally
             AppDomain.Unload(domain)
         End Try
@@ -196,9 +197,9 @@ Public Class Part003OutputsTests
 
     ''' <summary>
     ''' Serves the broadcast radio service on 127.0.0.1 with the listener, at a free port that BroadcastDotRadio is pointed at:
-    ''' each request's path and body is queued, and the request answered with 200, or left waiting when answer is False.
+    ''' each request's path and body is queued, and the request answered with 200, unless its path starts with keepWaiting.
     ''' </summary>
-    Friend Shared Function ServeBroadcastRadio(listener As HttpListener, Optional answer As Boolean = True) As Concurrent.ConcurrentQueue(Of (Path As String, Body As String))
+    Friend Shared Function ServeBroadcastRadio(listener As HttpListener, Optional keepWaiting As String = Nothing) As Concurrent.ConcurrentQueue(Of (Path As String, Body As String))
         Dim port = FreePort()
         listener.Prefixes.Add($"http://127.0.0.1:{port}/")
         listener.Start()
@@ -210,7 +211,7 @@ Public Class Part003OutputsTests
                          Using reader As New StreamReader(context.Request.InputStream)
                              requests.Enqueue((context.Request.Url.AbsolutePath, reader.ReadToEnd()))
                          End Using
-                         If answer Then context.Response.Close()
+                         If keepWaiting Is Nothing OrElse Not context.Request.Url.AbsolutePath.StartsWith(keepWaiting) Then context.Response.Close()
                      Loop
                  End Sub)
         Return requests
@@ -290,7 +291,7 @@ Public Class Part003OutputsTests
 
 End Class
 
-''' <summary>A broadcast radio output whose service never answers, with the program's shared HTTP client timing out after a second.</summary>
+''' <summary>A running station's broadcast radio output, whose service leaves a post unanswered, with the program's shared HTTP client timing out after a second.</summary>
 Public Class Part003SlowServiceHost
     Inherits MarshalByRefObject
 
@@ -298,21 +299,27 @@ Public Class Part003SlowServiceHost
         GaldeLio.Common6.HttpController.Instance.Timeout = TimeSpan.FromSeconds(1)
     End Sub
 
-    ''' <summary>The output's status once its delayed now-playing post has timed out (or ten seconds have passed).</summary>
-    Public Function StatusOnceADelayedPostTimedOut() As String
+    ''' <summary>Whether the output's status turns to Error within ten seconds once its delayed now-playing post, or else show post, is left unanswered.</summary>
+    Public Function ReportsAnErrorOnceADelayedPostTimesOut(show As Boolean) As Boolean
         Using listener As New HttpListener()
-            Part003OutputsTests.ServeBroadcastRadio(listener, answer:=False)
+            Part003OutputsTests.ServeBroadcastRadio(listener, keepWaiting:=If(show, "/api/show/new/", "/api/song/new/"))
             Dim station = Part003OutputsTests.StationPlaying("Heroes", "David Bowie", proMode:=True)
             Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
             output.Settings.UseSendDelay = True
             output.Settings.SendDelay = TimeSpan.FromMilliseconds(10)
             station.AddOutput(output)
             output.StartupOutput()
-
-            output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
-
-            SpinWait.SpinUntil(Function() output.Status = UpdateStatusEnum.Error, TimeSpan.FromSeconds(10))
-            Return output.Status.ToString
+            station.Initialise(Path.Combine(Path.GetTempPath(), "Part003Logs")) ' as the engine runs it
+            Try
+                If show Then
+                    station.SetShowInfoAsync(New NowPlaying.ShowInformation With {.Reference = 7, .ShowTitle = "Breakfast"}).Wait(TimeSpan.FromSeconds(20))
+                Else
+                    output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
+                End If
+                Return SpinWait.SpinUntil(Function() output.Status = UpdateStatusEnum.Error, TimeSpan.FromSeconds(10))
+            Finally
+                station.Shutdown()
+            End Try
         End Using
     End Function
 

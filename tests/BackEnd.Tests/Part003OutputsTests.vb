@@ -182,14 +182,15 @@ Public Class Part003OutputsTests
     End Sub
 
     <Fact>
-    Public Sub TheBroadcastRadioOutputReportsADelayedSendThatTimedOutAsAnError()
+    Public Sub TheBroadcastRadioOutputReportsASendThatTimedOutAsAFailure()
         ' The program's shared HTTP client takes a timeout only before its first request, so this runs in a domain of its own.
         Dim domain = AppDomain.CreateDomain("part003-slow-" & Guid.NewGuid.ToString("N"), Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
         Try
             Dim host = DirectCast(domain.CreateInstanceAndUnwrap(GetType(Part003SlowServiceHost).Assembly.FullName, GetType(Part003SlowServiceHost).FullName), Part003SlowServiceHost)
 
-            Assert.True(host.ReportsAnErrorOnceADelayedPostTimesOut(show:=False), "a now-playing post that timed out was not reported")
-            Assert.True(host.ReportsAnErrorOnceADelayedPostTimesOut(show:=True), "a show post that timed out was not reported")
+            Assert.True(host.ReportsAFailureOnceAPostTimesOut(show:=False, delayed:=True), "a delayed now-playing post that timed out was not reported")
+            Assert.True(host.ReportsAFailureOnceAPostTimesOut(show:=True, delayed:=True), "a delayed show post that timed out was not reported")
+            Assert.True(host.ReportsAFailureOnceAPostTimesOut(show:=False, delayed:=False), "a now-playing post that timed out was not reported")
         Finally
             AppDomain.Unload(domain)
         End Try
@@ -299,13 +300,13 @@ Public Class Part003SlowServiceHost
         GaldeLio.Common6.HttpController.Instance.Timeout = TimeSpan.FromSeconds(1)
     End Sub
 
-    ''' <summary>Whether the output's status turns to Error within ten seconds once its delayed now-playing post, or else show post, is left unanswered.</summary>
-    Public Function ReportsAnErrorOnceADelayedPostTimesOut(show As Boolean) As Boolean
+    ''' <summary>Whether the output's status turns to Error or Failed within ten seconds once its now-playing post, or else show post, is left unanswered.</summary>
+    Public Function ReportsAFailureOnceAPostTimesOut(show As Boolean, delayed As Boolean) As Boolean
         Using listener As New HttpListener()
             Part003OutputsTests.ServeBroadcastRadio(listener, keepWaiting:=If(show, "/api/show/new/", "/api/song/new/"))
             Dim station = Part003OutputsTests.StationPlaying("Heroes", "David Bowie", proMode:=True)
             Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
-            output.Settings.UseSendDelay = True
+            output.Settings.UseSendDelay = delayed
             output.Settings.SendDelay = TimeSpan.FromMilliseconds(10)
             station.AddOutput(output)
             output.StartupOutput()
@@ -316,7 +317,7 @@ Public Class Part003SlowServiceHost
                 Else
                     output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
                 End If
-                Return SpinWait.SpinUntil(Function() output.Status = UpdateStatusEnum.Error, TimeSpan.FromSeconds(10))
+                Return SpinWait.SpinUntil(Function() output.Status = UpdateStatusEnum.Error OrElse output.Status = UpdateStatusEnum.Failed, TimeSpan.FromSeconds(10))
             Finally
                 station.Shutdown()
             End Try

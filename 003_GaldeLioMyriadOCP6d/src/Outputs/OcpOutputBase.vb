@@ -412,7 +412,9 @@ Namespace Outputs
 				Status = UpdateStatusEnum.Failed
 
 				UpdateStatus = New OutputStatus(ex.HResult, ex.Message, ex.Body)
-			Catch ex As OperationCanceledException
+			Catch ex As OperationCanceledException When cancelToken.IsCancellationRequested
+				' Only the cycle's own cancellation is reported so. A request that timed out was not
+				' cancelled by the token, and fails below.
 				Status = UpdateStatusEnum.Good
 
 				UpdateStatus = New OutputStatus(0, UpdateCancelledText, UpdateCancelledBeforeItCouldCompleteText)

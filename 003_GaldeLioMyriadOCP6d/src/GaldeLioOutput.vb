@@ -180,10 +180,10 @@ Public Class GaldeLioOutput
             Await UpdateGaldeLioStationNameAsync(Settings.APIKey)
         End If
 
-        ' Empty means no title and no presenters. Skipping still reports OK, so it is not shown as
-        ' a failure.
-        If Not Settings.UpdateWhenEmpty AndAlso String.IsNullOrWhiteSpace(showInformation.ShowTitle) AndAlso
-                Not showInformation.ShowPresenters.HasItems Then
+        ' Empty means no title and no presenters, or no show information at all. Skipping still
+        ' reports OK, so it is not shown as a failure.
+        If Not Settings.UpdateWhenEmpty AndAlso String.IsNullOrWhiteSpace(showInformation?.ShowTitle) AndAlso
+                Not HasItems(showInformation?.ShowPresenters) Then
             Status = MyriadDatabaseCore6.OCP.UpdateStatusEnum.OK
             Exit Function
         End If

@@ -138,6 +138,7 @@ Public Class Part003OutputsTests
                 Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
                 output.Settings.UseSendDelay = False
                 output.Settings.UpdateOnlyOnChange = True
+                output.Settings.UpdateWhenEmpty = False
                 station.AddOutput(output)
                 output.StartupOutput()
                 station.Initialise(Path.Combine(Path.GetTempPath(), "Part003Logs")) ' as the engine runs it
@@ -146,6 +147,8 @@ Public Class Part003OutputsTests
                 For Each pass In {1, 2}
                     station.SetShowInfoAsync(New NowPlaying.ShowInformation With {.Reference = 7, .ShowTitle = "Breakfast"}).Wait(TimeSpan.FromSeconds(20))
                 Next
+                ' With empty updates off, a show cleared to none is not sent at all.
+                station.SetShowInfoAsync(Nothing).Wait(TimeSpan.FromSeconds(20))
 
                 Assert.Equal(1, requests.Where(Function(r) r.Path.StartsWith("/api/show/new/")).Count)
             Finally

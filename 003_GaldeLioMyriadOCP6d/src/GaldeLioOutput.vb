@@ -205,8 +205,9 @@ Public Class GaldeLioOutput
             Dim sourceDataHasChanged = _LastShowInfo.Reference <> payload.Reference OrElse
                                        _LastShowInfo.ShowTitle <> payload.ShowTitle
 
-            ' Presenters are compared in order, so a reordered list counts as a change.
-            Dim currentPresenters = payload.PresenterNames.Select(Function(contact) contact).ToList
+            ' Presenters are compared in order, so a reordered list counts as a change. With no show
+            ' information there are none.
+            Dim currentPresenters = If(payload.PresenterNames, New String() {}).Select(Function(contact) contact).ToList
             ' ..and get the 'last' presenters list into a List...
             Dim lastPresenters As New List(Of String)
             If _LastShowInfo.PresenterNames IsNot Nothing Then

@@ -151,6 +151,13 @@ Public Class Part003OutputsTests
                 station.SetShowInfoAsync(Nothing).Wait(TimeSpan.FromSeconds(20))
 
                 Assert.Equal(1, requests.Where(Function(r) r.Path.StartsWith("/api/show/new/")).Count)
+
+                ' With them on, it is sent, as a show with no reference.
+                output.Settings.UpdateWhenEmpty = True
+                station.SetShowInfoAsync(Nothing).Wait(TimeSpan.FromSeconds(20))
+                Dim shows = requests.Where(Function(r) r.Path.StartsWith("/api/show/new/")).ToList
+                Assert.Equal(2, shows.Count)
+                Assert.Equal(Newtonsoft.Json.Linq.JTokenType.Null, Newtonsoft.Json.Linq.JObject.Parse(shows(1).Body)("reference").Type)
             Finally
                 station.Shutdown()
                 BroadcastDotRadio.ApiServerBaseUrl = baseUrl

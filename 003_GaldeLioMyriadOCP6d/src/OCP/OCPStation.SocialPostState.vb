@@ -169,7 +169,9 @@ Partial Public Class OCPStation
                     ' user.
                     Throw New System.Security.Authentication.InvalidCredentialException(result.FailOrExceptionMessage())
                 End If
-                Await b.PostAsync(Me.Message, Nothing)
+                Dim posted = Await b.PostAsync(Me.Message, Nothing)
+                ' A post the server refused gets the same failed status and log as any other failure.
+                If Not CommonMethods.IsSuccess(posted) Then Throw New InvalidOperationException(posted.FailOrExceptionMessage())
                 Me.Station.AddToLog("bluesky: " & Me.Message, True)
 
                 'Update the status

@@ -135,12 +135,11 @@ Public Class Part003OutputsTests
         Using listener As New HttpListener()
             Dim requests = ServeBroadcastRadio(listener)
             Try
-                Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
-                output.Settings.UseSendDelay = False
-                output.Settings.UpdateOnlyOnChange = True
-                output.Settings.UpdateWhenEmpty = False
-                station.AddOutput(output)
-                output.StartupOutput()
+                Dim output = StartBroadcastRadioOutput(station, Sub(settings)
+                                                                    settings.UseSendDelay = False
+                                                                    settings.UpdateOnlyOnChange = True
+                                                                    settings.UpdateWhenEmpty = False
+                                                                End Sub)
                 station.Initialise(Path.Combine(Path.GetTempPath(), "Part003Logs")) ' as the engine runs it
 
                 ' With change-only updates on, the same show sent twice reaches the server once.
@@ -172,10 +171,7 @@ Public Class Part003OutputsTests
         Using listener As New HttpListener()
             Dim requests = ServeBroadcastRadio(listener)
             Try
-                Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
-                output.Settings.UseSendDelay = False
-                station.AddOutput(output)
-                output.StartupOutput()
+                Dim output = StartBroadcastRadioOutput(station, Sub(settings) settings.UseSendDelay = False)
                 output.UpdateOutputAsync(ForceUpdateModeEnum.FullUpdateNow).Wait(TimeSpan.FromSeconds(20))
 
                 station.ResetAsync().Wait(TimeSpan.FromSeconds(20)) ' the station has no current item now
@@ -205,6 +201,15 @@ Public Class Part003OutputsTests
             AppDomain.Unload(domain)
         End Try
     End Sub
+
+    ''' <summary>A broadcast radio output, set up as given, added to the station and started.</summary>
+    Friend Shared Function StartBroadcastRadioOutput(station As OCPStation, configure As Action(Of GaldeLioOutputSettings)) As GaldeLio.MyriadOCP6d.GaldeLioOutput
+        Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
+        configure(output.Settings)
+        station.AddOutput(output)
+        output.StartupOutput()
+        Return output
+    End Function
 
     ''' <summary>
     ''' Serves the broadcast radio service on 127.0.0.1 with the listener, at a free port that BroadcastDotRadio is pointed at:
@@ -315,11 +320,10 @@ Public Class Part003SlowServiceHost
         Using listener As New HttpListener()
             Part003OutputsTests.ServeBroadcastRadio(listener, keepWaiting:=If(show, "/api/show/new/", "/api/song/new/"))
             Dim station = Part003OutputsTests.StationPlaying("Heroes", "David Bowie", proMode:=True)
-            Dim output As New GaldeLio.MyriadOCP6d.GaldeLioOutput() With {.Station = station}
-            output.Settings.UseSendDelay = delayed
-            output.Settings.SendDelay = TimeSpan.FromMilliseconds(10)
-            station.AddOutput(output)
-            output.StartupOutput()
+            Dim output = Part003OutputsTests.StartBroadcastRadioOutput(station, Sub(settings)
+                                                                                    settings.UseSendDelay = delayed
+                                                                                    settings.SendDelay = TimeSpan.FromMilliseconds(10)
+                                                                                End Sub)
             station.Initialise(Path.Combine(Path.GetTempPath(), "Part003Logs")) ' as the engine runs it
             Try
                 If show Then

@@ -46,6 +46,21 @@ Public Class Part009CaptureTests
         Return folder
     End Function
 
+    ''' <summary>Answers one request, on 127.0.0.1 at a free port, with the body as the content type: the server's address and the task that ends once it has answered.</summary>
+    Private Shared Function ServeOnce(listener As HttpListener, body As String, contentType As String) As (Prefix As String, Served As Task)
+        Dim prefix = $"http://127.0.0.1:{FreePort()}/"
+        listener.Prefixes.Add(prefix)
+        listener.Start()
+        Dim served = Task.Run(Sub()
+                                  Dim context = listener.GetContext()
+                                  Dim bytes = Text.Encoding.UTF8.GetBytes(body)
+                                  context.Response.ContentType = contentType
+                                  context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                  context.Response.Close()
+                              End Sub)
+        Return (prefix, served)
+    End Function
+
     <Fact>
     Public Async Function RssSourceReadsTheStoriesOfAFeedFileOldestFirst() As Task
         Dim folder = TempFolder()
@@ -64,51 +79,31 @@ Public Class Part009CaptureTests
 
     <Fact>
     Public Async Function RssSourceReadsAFeedFromAnHttpServer() As Task
-        Dim port = FreePort()
-        Dim prefix = $"http://127.0.0.1:{port}/"
         Using listener As New HttpListener
-            listener.Prefixes.Add(prefix)
-            listener.Start()
-            Dim serve = Task.Run(Sub()
-                                     Dim context = listener.GetContext()
-                                     Dim body = Text.Encoding.UTF8.GetBytes(FEED)
-                                     context.Response.ContentType = "application/rss+xml"
-                                     context.Response.OutputStream.Write(body, 0, body.Length)
-                                     context.Response.Close()
-                                 End Sub)
+            Dim server = ServeOnce(listener, FEED, "application/rss+xml")
 
-            Dim stories = Await ReadRssAsync(prefix & "news/feed.xml", TempFolder())
+            Dim stories = Await ReadRssAsync(server.Prefix & "news/feed.xml", TempFolder())
 
-            Await serve
+            Await server.Served
             Assert.Equal(2, stories.Count)
-            Assert.Equal(prefix & "news/feed.xml", stories(1).SourceItem)
+            Assert.Equal(server.Prefix & "news/feed.xml", stories(1).SourceItem)
             Assert.Equal("Council meets", stories(1).StoryObject.Title)
         End Using
     End Function
 
     <Fact>
     Public Async Function LdrsSourceReadsATextStoryFromTheServiceAsAStory() As Task
-        Dim port = FreePort()
-        Dim prefix = $"http://127.0.0.1:{port}/"
         Using listener As New HttpListener
-            listener.Prefixes.Add(prefix)
-            listener.Start()
-            Dim serve = Task.Run(Sub()
-                                     Dim context = listener.GetContext()
-                                     Dim body = Text.Encoding.UTF8.GetBytes("{""total"":1,""limit"":10,""item"":[{""id"":""ldrs-1"",""uri"":""http://127.0.0.1/ldrs-1"",""type"":""text"",""headline"":""Council meets"",""body_text"":""Budget talks."",""versioncreated"":""2026-12-14T10:00:00Z""}]}")
-                                     context.Response.ContentType = "application/json"
-                                     context.Response.OutputStream.Write(body, 0, body.Length)
-                                     context.Response.Close()
-                                 End Sub)
+            Dim server = ServeOnce(listener, "{""total"":1,""limit"":10,""item"":[{""id"":""ldrs-1"",""uri"":""http://127.0.0.1/ldrs-1"",""type"":""text"",""headline"":""Council meets"",""body_text"":""Budget talks."",""versioncreated"":""2026-12-14T10:00:00Z""}]}", "application/json")
             Dim source = NewSource(TempFolder())
-            source.Configuration.BasePath = prefix & "items"
+            source.Configuration.BasePath = server.Prefix & "items"
             Dim ldrs = NewsSourceTextBase.Create(NewsSourceTextBase.TextSourceTypeEnum.LDRS)
             source.Configuration.TextConfiguration = ldrs
             Await ldrs.InitialiseAsync(source)
 
             Dim story = (Await ldrs.GetNewStoriesAsync(source, CancellationToken.None)).Single.StoryObject
 
-            Await serve
+            Await server.Served
             Assert.Equal("Budget talks.", story.Body)
             Assert.Equal(News.Enums.NewsItemTypeEnum.Story, story.ItemType)
         End Using
